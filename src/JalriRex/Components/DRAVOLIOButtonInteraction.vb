@@ -1,0 +1,6 @@
+Option Strict On
+Option Explicit On
+Namespace JalriRex.Components
+#Region "DRAVOLIOButtonInteraction"
+#End Region
+End Namespace

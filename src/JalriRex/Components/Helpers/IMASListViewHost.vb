@@ -1,0 +1,4 @@
+Namespace JalriRex.Components.Helpers
+#Region "ListView host contracts (shared scrollbars + edit scope)"
+#End Region
+End Namespace

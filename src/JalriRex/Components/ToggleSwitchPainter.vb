@@ -1,0 +1,313 @@
+Imports SkiaSharp
+Imports JalriRex.Architecture
+Imports JalriRex.Diagnostics
+Imports JalriRex.General
+Imports JalriRex.Rendering
+Imports JalriRex.Theming
+Imports JalriRex.Values
+
+Namespace JalriRex.Components
+''' <summary>
+''' Internal painter that encapsulates all SkiaSharp drawing, layout math,
+''' and theme-token resolution for <see cref="DRAVOLIOToggleSwitch"/>.
+''' Handles track, thumb and label.
+''' </summary>
+Friend NotInheritable Class ToggleSwitchPainter
+    Implements IDisposable
+
+    Private _disposed As Boolean
+    Private ReadOnly _shadow As New SurfaceShadowPainter()
+
+    ' ── Persistent paints ────────────────────────────────────────────────────
+    Private ReadOnly _fill As New SKPaint() With {
+        .IsAntialias = True, .IsDither = True,
+        .Style = SKPaintStyle.Fill
+    }
+
+    ''' <summary>
+    ''' Safe to call more than once. Each resource is disposed in its own Try, so a failure on the
+    ''' shadow does not stop the fill paint from being disposed. After disposal Draw returns without
+    ''' drawing.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+        Try
+            _shadow.Dispose()
+        Catch ex As Exception
+            DRAVOLIOExceptionSilencer.Swallow(ex, Nothing)
+        End Try
+        Try
+            _fill.Dispose()
+        Catch ex As Exception
+            DRAVOLIOExceptionSilencer.Swallow(ex, Nothing)
+        End Try
+    End Sub
+
+    ' ══ Public entry point ───────────────────────────────────────────────────
+
+    Public Sub Draw(ByVal canvas As SKCanvas, ByVal ctx As ThemeContext, ByVal boundsPx As SKRect, ByVal text As String, ByVal dpi As Single, ByVal isHover As Boolean, ByVal isPressed As Boolean, ByVal hasFocus As Boolean, ByVal isEnabled As Boolean, ByVal isChecked As Boolean, ByVal contract As DRAVOLIOResolvedComponentContract)
+        ' A disposed painter, a missing canvas or a missing context draws nothing. A missing
+        ' contract throws instead.
+        If _disposed OrElse canvas Is Nothing OrElse ctx Is Nothing Then Return
+        If contract Is Nothing Then Throw New ArgumentNullException(NameOf(contract))
+        If boundsPx.Width <= 1.0F OrElse boundsPx.Height <= 1.0F Then Return
+        ' The same layer list is declared for the scope and passed to RequireAnyLayer. Keep both
+        ' lists in step when a layer is added or removed.
+        DRAVOLIOArchitectureRuntime.
+            CreateRenderScopeForComponent(Of DRAVOLIOToggleSwitch)(
+                "ToggleSwitchPainter",
+                contract,
+                New DRAVOLIORenderLayer() {
+                    DRAVOLIORenderLayer.Surface,
+                    DRAVOLIORenderLayer.Shadow,
+                    DRAVOLIORenderLayer.Text,
+                    DRAVOLIORenderLayer.Border,
+                    DRAVOLIORenderLayer.Hover,
+                    DRAVOLIORenderLayer.Pressed,
+                    DRAVOLIORenderLayer.Focus}).
+            RequireAnyLayer(
+                New DRAVOLIORenderLayer() {
+                    DRAVOLIORenderLayer.Surface,
+                    DRAVOLIORenderLayer.Shadow,
+                    DRAVOLIORenderLayer.Text,
+                    DRAVOLIORenderLayer.Border,
+                    DRAVOLIORenderLayer.Hover,
+                    DRAVOLIORenderLayer.Pressed,
+                    DRAVOLIORenderLayer.Focus})
+
+        ' Normalised before layout because every size below is multiplied by it.
+        dpi = PixelSnap.SafeDpi(dpi)
+
+        Dim layout As LayoutInfo = BuildLayout(boundsPx, dpi, isPressed, isChecked)
+        ' Small bounds can produce collapsed track or thumb rectangles; in that case nothing is
+        ' drawn.
+        If layout.TrackRect.Width <= 1.0F OrElse layout.TrackRect.Height <= 1.0F OrElse
+           layout.ThumbRect.Width <= 1.0F OrElse layout.ThumbRect.Height <= 1.0F Then Return
+
+        Dim theme As IAppTheme = ctx.Theme
+        Dim tsTheme As IToggleSwitchTheme = ctx.ToggleSwitchTheme
+        ' If any theme part is missing, the whole switch is skipped rather than partly drawn.
+        If theme Is Nothing OrElse tsTheme Is Nothing OrElse
+           tsTheme.Track Is Nothing OrElse tsTheme.Thumb Is Nothing OrElse tsTheme.Text Is Nothing Then Return
+
+        ' Paint order is track, then the interaction overlay on the track, then the thumb and
+        ' label. Hover, press and focus tints therefore sit under the thumb.
+        DrawTrack(canvas, layout.TrackRect, tsTheme, isEnabled, isChecked)
+
+        Dim interactionState As MelneZaState = ResolveSwitchMelneZaState(isEnabled, isHover, isPressed, hasFocus, isChecked)
+        Dim interactionSpec As InteractionOverlaySpec = MelneZaResolver.Build(
+            contract,
+            interactionState,
+            theme,
+            InteractionIntent.Normal)
+
+        If interactionSpec.FillEnabled OrElse interactionSpec.RingEnabled Then
+            SurfaceRing.DrawOverlay(
+                canvas,
+                layout.TrackRect,
+                contract,
+                interactionSpec,
+                dpi,
+                -1.0F,
+                -1.0F,
+                -1.0F,
+                -1.0F)
+        End If
+
+        DrawThumb(canvas, layout.ThumbRect, tsTheme, isEnabled, isChecked)
+        DrawLabel(canvas, ctx, layout.TextRect, dpi, text, tsTheme, isEnabled)
+    End Sub
+
+    ' ══ Layout ───────────────────────────────────────────────────────────────
+
+    Private Function BuildLayout(ByVal boundsPx As SKRect, ByVal dpi As Single, ByVal isPressed As Boolean, ByVal isChecked As Boolean) As LayoutInfo
+        Dim layout As New LayoutInfo()
+        layout.Host = boundsPx
+        layout.TrackRect = SKRect.Empty
+        layout.ThumbRect = SKRect.Empty
+        layout.TextRect = SKRect.Empty
+
+        ' Sizes in DIP, scaled by dpi. At dpi 1.5 the track is 54x30 px, the label gap 12 px and
+        ' the right padding 6 px.
+        Dim toggleW As Single = 36.0F * dpi
+        Dim toggleH As Single = 20.0F * dpi
+        Dim labelGap As Single = 8.0F * dpi
+        Dim pad As Single = 4.0F * dpi
+
+        Dim contentLeft As Single = boundsPx.Left
+        Dim contentTop As Single = boundsPx.Top
+        Dim contentRight As Single = boundsPx.Right
+
+        ' The track is left-aligned and vertically centred. It is not shrunk when the bounds are
+        ' narrower or shorter than the track.
+        Dim trackRect As New SKRect(contentLeft, boundsPx.MidY - (toggleH * 0.5F), contentLeft + toggleW, boundsPx.MidY + (toggleH * 0.5F))
+        ' Snapped before the thumb is derived from it, so the thumb follows the snapped track
+        ' rather than the raw one.
+        trackRect = PixelSnap.SnapRectHalf(trackRect)
+
+        ' Pressing adds 0.5 DIP of inset on each side, shrinking the thumb by 1 DIP. At dpi 1 with
+        ' a 20 px track, the thumb is 16 px, or 15 px while pressed. It never goes below 2 px.
+        Dim knobInset As Single = 2.0F * dpi
+        If isPressed Then knobInset += 0.5F * dpi
+        Dim thumbDiameter As Single = Math.Max(2.0F, trackRect.Height - (knobInset * 2.0F))
+        Dim thumbY As Single = trackRect.MidY - (thumbDiameter * 0.5F)
+        Dim thumbX As Single = If(isChecked,
+            trackRect.Right - knobInset - thumbDiameter,
+            trackRect.Left + knobInset)
+        Dim thumbRect As New SKRect(thumbX, thumbY, thumbX + thumbDiameter, thumbY + thumbDiameter)
+        thumbRect = PixelSnap.SnapRectHalf(thumbRect)
+
+        ' The label gets the space to the right of the track, less the right padding. On narrow
+        ' bounds this width can be zero or negative, and DrawLabel then skips it.
+        Dim textRect As New SKRect(trackRect.Right + labelGap, contentTop, contentRight - pad, boundsPx.Bottom)
+
+        layout.Host = boundsPx
+        layout.TrackRect = trackRect
+        layout.ThumbRect = thumbRect
+        layout.TextRect = textRect
+        Return layout
+    End Function
+
+    ' ══ Draw helpers ────────────────────────────────────────────────────────
+
+    Private Sub DrawTrack(ByVal canvas As SKCanvas, ByVal trackRect As SKRect, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
+        If canvas Is Nothing OrElse trackRect.Width <= 1.0F OrElse trackRect.Height <= 1.0F Then Return
+
+        Dim top As SKColor
+        Dim bottom As SKColor
+        Dim border As SKColor
+        ' Disabled colours take precedence over the checked state.
+        If Not isEnabled Then
+            top = tsTheme.Track.DisabledTop : bottom = tsTheme.Track.DisabledBottom : border = tsTheme.Track.DisabledBorder
+        ElseIf isChecked Then
+            top = tsTheme.Track.OnTop : bottom = tsTheme.Track.OnBottom : border = tsTheme.Track.OnBorder
+        Else
+            top = tsTheme.Track.OffTop : bottom = tsTheme.Track.OffBottom : border = tsTheme.Track.OffBorder
+        End If
+
+        ' Vertical top-to-bottom gradient. A corner radius of half the height gives the track
+        ' fully rounded ends.
+        Using fill = SKShader.CreateLinearGradient(
+            New SKPoint(trackRect.Left, trackRect.Top),
+            New SKPoint(trackRect.Left, trackRect.Bottom),
+            New SKColor() {top, bottom},
+            New Single() {0.0F, 1.0F},
+            SKShaderTileMode.Clamp),
+            gradientPaint = New SKPaint() With {
+                .IsAntialias = True,
+                .IsDither = True,
+                .Style = SKPaintStyle.Fill,
+                .Shader = fill
+            }
+            canvas.DrawRoundRect(trackRect, trackRect.Height * 0.5F, trackRect.Height * 0.5F, gradientPaint)
+        End Using
+
+        Using borderPaint = New SKPaint() With {
+            .IsAntialias = True,
+            .IsDither = True,
+            .Style = SKPaintStyle.Stroke,
+            .StrokeWidth = 1.0F,
+            .Color = border
+        }
+            canvas.DrawRoundRect(trackRect, trackRect.Height * 0.5F, trackRect.Height * 0.5F, borderPaint)
+        End Using
+    End Sub
+
+    Private Sub DrawThumb(ByVal canvas As SKCanvas, ByVal thumbRect As SKRect, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
+        If canvas Is Nothing OrElse thumbRect.Width <= 1.0F OrElse thumbRect.Height <= 1.0F Then Return
+
+        Dim fillColor As SKColor
+        Dim borderColor As SKColor
+        If Not isEnabled Then
+            fillColor = tsTheme.Thumb.DisabledFill : borderColor = tsTheme.Thumb.DisabledBorder
+        ElseIf isChecked Then
+            fillColor = tsTheme.Thumb.OnFill : borderColor = tsTheme.Thumb.OnBorder
+        Else
+            fillColor = tsTheme.Thumb.OffFill : borderColor = tsTheme.Thumb.OffBorder
+        End If
+
+        ' The fill paint persists across frames and only its colour is changed here. The border
+        ' paint is created on every call.
+        _fill.Color = fillColor
+        canvas.DrawOval(thumbRect, _fill)
+        Using borderPaint = New SKPaint() With {
+            .IsAntialias = True,
+            .IsDither = True,
+            .Style = SKPaintStyle.Stroke,
+            .StrokeWidth = 1.0F,
+            .Color = borderColor
+        }
+            canvas.DrawOval(thumbRect, borderPaint)
+        End Using
+    End Sub
+
+    Private Sub DrawLabel(ByVal canvas As SKCanvas, ByVal ctx As ThemeContext, ByVal textRect As SKRect, ByVal dpi As Single, ByVal text As String, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean)
+        ' An empty or null label draws nothing.
+        If canvas Is Nothing OrElse ctx Is Nothing OrElse textRect.Width <= 1.0F OrElse textRect.Height <= 1.0F OrElse String.IsNullOrEmpty(text) Then Return
+
+        Dim textColor As SKColor = If(isEnabled, tsTheme.Text.Normal, tsTheme.Text.Disabled)
+
+        TypographyTextPrimitives.DrawSingleLineText(
+            canvas,
+            ctx,
+            text,
+            textRect,
+            dpi,
+            JalriRex.Values.Typography.TextStyle.Body,
+            textColor,
+            TypographyTextPrimitives.TextAlign.Left,
+            False,
+            Nothing,
+            0.6F,
+            CByte(18),
+            CByte(0),
+            0.75F,
+            Nothing,
+            Nothing)
+    End Sub
+
+    ' ── Structs ──────────────────────────────────────────────────────────────
+
+    Private Structure LayoutInfo
+        Public Host As SKRect
+        Public TrackRect As SKRect
+        Public ThumbRect As SKRect
+        Public TextRect As SKRect
+    End Structure
+
+    ''' <summary>
+    ''' Only one state is reported, by priority: disabled, pressed, focused, hovered, checked,
+    ''' enabled. A hovered checked switch therefore reports Hovered.
+    ''' </summary>
+    Private Shared Function ResolveSwitchMelneZaState(
+    ByVal isEnabled As Boolean,
+    ByVal isHover As Boolean,
+    ByVal isPressed As Boolean,
+    ByVal hasFocus As Boolean,
+    ByVal isChecked As Boolean) As MelneZaState
+
+        If Not isEnabled Then
+            Return MelneZaState.Disabled
+        End If
+
+        If isPressed Then
+            Return MelneZaState.Pressed
+        End If
+
+        If hasFocus Then
+            Return MelneZaState.Focused
+        End If
+
+        If isHover Then
+            Return MelneZaState.Hovered
+        End If
+
+        If isChecked Then
+            Return MelneZaState.Checked
+        End If
+
+        Return MelneZaState.Enabled
+    End Function
+End Class
+End Namespace

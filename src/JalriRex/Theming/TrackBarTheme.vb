@@ -1,0 +1,9 @@
+Namespace JalriRex.Theming
+#Region "Theme.Definitions.Slider"
+
+
+
+
+
+#End Region ' Theme.Definitions.Slider
+End Namespace

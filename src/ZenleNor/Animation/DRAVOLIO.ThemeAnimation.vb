@@ -1,0 +1,3 @@
+Namespace ZenleNor.Animation
+
+End Namespace

@@ -1,0 +1,16 @@
+Option Strict On
+
+Namespace ZenleNor.Components
+
+''' <summary>
+''' Ready is last (4) and MissingControl is 0, so an unassigned status reads MissingControl.
+''' </summary>
+Friend Enum DRAVOLIOChartControlReadinessStatus
+    MissingControl = 0
+    MissingFoundation
+    MissingRenderer
+    MissingArchitectureRegistration
+    Ready
+End Enum
+
+End Namespace

@@ -1,0 +1,5 @@
+Namespace ZenleNor.Components
+    Partial Friend NotInheritable Class DRAVOLIOFileBrowser
+
+    End Class
+End Namespace

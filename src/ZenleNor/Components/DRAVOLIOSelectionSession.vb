@@ -1,0 +1,3 @@
+Namespace ZenleNor.Components
+
+End Namespace

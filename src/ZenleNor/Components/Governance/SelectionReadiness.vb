@@ -1,0 +1,3 @@
+Namespace ZenleNor.Components.Governance
+
+End Namespace

@@ -1,0 +1,3 @@
+Namespace ZenleNor.Composition
+
+End Namespace

@@ -1,0 +1,3 @@
+Namespace ZenleNor.Controls.Governance
+
+End Namespace

@@ -1,0 +1,25 @@
+Imports System
+
+Namespace ZenleNor.FormValidation
+
+    Friend Enum DRAVOLIOFormFieldKind
+        Text
+        Selection
+        Check
+        Numeric
+        ''' <summary>
+        ''' Date is bracketed because it is a Visual Basic keyword.
+        ''' </summary>
+        [Date]
+        Time
+        DateTime
+        Duration
+        Amount
+        File
+        Image
+        Icon
+        Color
+        Custom
+    End Enum
+
+End Namespace

@@ -1,0 +1,33 @@
+Imports System.ComponentModel
+
+Namespace ZenleNor.Theming
+    <EditorBrowsable(EditorBrowsableState.Advanced)>
+    Public NotInheritable Class DRAVOLIODarkBlueNightSkyApp
+        Inherits DRAVOLIOAppThemeBase
+
+        Private Const ThemeId As String = "dark-blue-night-sky-dravolio-signature"
+        Private Const ThemeDisplayName As String = "Dark Blue Night Sky RenleVel"
+        Private Const ThemeVersion As Integer = 1
+
+        ''' <summary>
+        ''' VB requires the chained Me.New call first, so this hands one ThemeAssembly to the
+        ''' private constructor, and Foundation and Families come from a single build.
+        ''' </summary>
+        Public Sub New()
+            Me.New(
+                ThemeAssembly.Build(
+                    New DarkBlueNightSkyFoundationFactory(),
+                    New RenleVelThemeFamiliesFactory()))
+        End Sub
+
+        Private Sub New(assembly As ThemeAssembly)
+            MyBase.New(
+                ThemeId,
+                ThemeDisplayName,
+                ThemeVersion,
+                assembly.Foundation,
+                assembly.Families)
+        End Sub
+
+    End Class
+End Namespace

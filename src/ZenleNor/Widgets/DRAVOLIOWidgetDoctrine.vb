@@ -1,0 +1,3 @@
+Namespace ZenleNor.Widgets
+
+End Namespace
