@@ -50,7 +50,7 @@ Namespace ZenleNor.FloatRuntime
             End Get
         End Property
 
-        Public ReadOnly Property Name As String Implements IMASFloatInputPolicy.Name
+        Public ReadOnly Property Name As String
             Get
                 Return _name
             End Get

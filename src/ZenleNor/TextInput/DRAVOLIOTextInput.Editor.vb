@@ -192,11 +192,11 @@ Friend NotInheritable Class DRAVOLIOTextInputEditor
 
 #Region " Private Methods "
 
-    <Diagnostics.Conditional("DEBUG")>
+    <System.Diagnostics.Conditional("DEBUG")>
     Private Shared Sub ValidateEditorPreconditions(state As DRAVOLIOTextInputState)
     End Sub
 
-    <Diagnostics.Conditional("DEBUG")>
+    <System.Diagnostics.Conditional("DEBUG")>
     Private Shared Sub ValidateEditorPostconditions(beforeText As String,
                                                   state As DRAVOLIOTextInputState,
                                                   changed As Boolean)

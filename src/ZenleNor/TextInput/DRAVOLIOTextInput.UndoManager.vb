@@ -398,7 +398,7 @@ Friend NotInheritable Class DRAVOLIOTextUndoManager
 
     End Sub
 
-    <Diagnostics.Conditional("DEBUG")>
+    <System.Diagnostics.Conditional("DEBUG")>
     Private Sub ValidateStacks()
 
         For Each unit As DRAVOLIOTextUndoUnit In _undoStack

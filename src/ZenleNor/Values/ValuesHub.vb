@@ -1,4 +1,4 @@
-Imports CommonEnums
+Imports ZenleNor.Values.CommonEnums
 
 #Region "Core Spacing Values"
 Namespace ZenleNor.Values

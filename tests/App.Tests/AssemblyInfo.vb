@@ -1,0 +1,2 @@
+' WinForms controls under Mono crash the test host when tests run in parallel.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
