@@ -8,6 +8,12 @@ Imports JalriRex.UIModel
 Namespace JalriRex
 Partial Public Class MainForm
 
+    ' Joins the SDK to this window: an application window with the standard top bar titled with the form's title.
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        ZenleNor.Application.DRAVOLIOApplication.AttachWindow(Me, configure:=Sub(window) window.Shell.AttachStandardTopBar(Text, showLogo:=True))
+    End Sub
+
 #Enable Warning BC42105 ' 函数并非所有路径都返回值
 #Enable Warning BC42105 ' 函数并非所有路径都返回值
 #Enable Warning BC42105 ' 函数并非所有路径都返回值

@@ -77,7 +77,7 @@ Namespace ZenleNor.Application
             _window.Services.Tooltips.SurfaceMaterial = normalized
             _window.Services.Tooltips.WithSurfaceMaterial(normalized)
 
-            For Each topBar In _topBars
+            For Each topBar As DRAVOLIOTopBarComponent In _topBars
                 If topBar IsNot Nothing Then topBar.WithSurfaceMaterial(normalized)
             Next
 

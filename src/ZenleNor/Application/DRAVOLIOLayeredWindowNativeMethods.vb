@@ -8,6 +8,8 @@ Namespace ZenleNor.Application
 Friend NotInheritable Class DRAVOLIOLayeredWindowNativeMethods
 
     Friend Const ULW_ALPHA As Integer = &H2
+    Friend Const GWL_EXSTYLE As Integer = -20
+    Friend Const WS_EX_LAYERED As Integer = &H80000
     Private Const AC_SRC_OVER As Byte = &H0
     Private Const AC_SRC_ALPHA As Byte = &H1
     Private Const BI_RGB As UInteger = 0UI
@@ -110,6 +112,14 @@ Friend NotInheritable Class DRAVOLIOLayeredWindowNativeMethods
                                                crKey As Integer,
                                                ByRef pblend As BLENDFUNCTION,
                                                dwFlags As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Friend Shared Function GetWindowLong(hWnd As IntPtr, nIndex As Integer) As Integer
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Friend Shared Function SetWindowLong(hWnd As IntPtr, nIndex As Integer, dwNewLong As Integer) As Integer
     End Function
 
     <DllImport("user32.dll")>

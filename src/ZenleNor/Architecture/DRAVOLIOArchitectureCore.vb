@@ -60,6 +60,10 @@ Friend Enum DRAVOLIOComponentCategory
     TooltipContent
     CompositeContent
     FloatContent
+    ''' <summary>
+    ''' The media provider registers media viewers as Control; Media names that same category.
+    ''' </summary>
+    Media = Control
 End Enum
 
 ' canonical overlay role for popup/menu/dialog/flyout/toast-style transient surfaces.
@@ -73,6 +77,7 @@ Friend Enum DRAVOLIOOverlayRole
     ContextMenu
     Menu
     Flyout
+    InlineHint
 End Enum
 
 ''' <summary>
@@ -158,6 +163,10 @@ Friend Enum MelneZaState
     Opened = 1 << 16
     Closed = 1 << 17
     Modal = 1 << 18
+    ''' <summary>
+    ''' No interaction state set, the same value as None.
+    ''' </summary>
+    Normal = None
 End Enum
 
 Friend Enum DRAVOLIOMaterialRole
@@ -231,6 +240,10 @@ Friend Enum DRAVOLIORadiusRole
     SurfaceFamily = 0
     Capsule
     None
+    ''' <summary>
+    ''' The default radius role, the same value as SurfaceFamily.
+    ''' </summary>
+    [Default] = SurfaceFamily
 End Enum
 
 

@@ -5,6 +5,7 @@ Imports System.Text
 
 Imports ZenleNor.Rendering
 Imports ZenleNor.Values
+Imports ZenleNor.Values.CommonEnums
 
 Namespace ZenleNor.Architecture
     ''' <summary>
@@ -420,7 +421,7 @@ Namespace ZenleNor.Architecture
                 )
             End If
 
-            If d.ThemeSurfaceRole = JalriRexSurfaceRole.None Then
+            If d.ThemeSurfaceRole = ZenleNorSurfaceRole.None Then
                 AddError(
                     result,
                     d.ComponentType,
@@ -428,7 +429,7 @@ Namespace ZenleNor.Architecture
                 )
             End If
 
-            If d.ThemeColorRole = JalriRexColorRole.None Then
+            If d.ThemeColorRole = ZenleNorColorRole.None Then
                 AddError(
                     result,
                     d.ComponentType,
@@ -436,7 +437,7 @@ Namespace ZenleNor.Architecture
                 )
             End If
 
-            If d.ThemeStateRole = JalriRexStateRole.None Then
+            If d.ThemeStateRole = ZenleNorStateRole.None Then
                 AddError(
                     result,
                     d.ComponentType,

@@ -14,7 +14,7 @@ Namespace ZenleNor.Architecture
         End Sub
 
         ''' <summary>
-        ''' Only these three roles can hold focus. None and Excluded cannot.
+        ''' Only these three roles can hold focus. None and NotFocusable cannot.
         ''' </summary>
         Friend Shared Function IsFocusableRole(ByVal role As DRAVOLIOFocusRole) As Boolean
             Return role = DRAVOLIOFocusRole.Focusable OrElse
@@ -32,7 +32,7 @@ Namespace ZenleNor.Architecture
                      DRAVOLIOFocusRole.Focusable,
                      DRAVOLIOFocusRole.FocusScope,
                      DRAVOLIOFocusRole.ModalFocusScope,
-                     DRAVOLIOFocusRole.Excluded
+                     DRAVOLIOFocusRole.NotFocusable
                     Return True
 
                 Case Else

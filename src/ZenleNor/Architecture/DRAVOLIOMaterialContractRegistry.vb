@@ -18,16 +18,16 @@ Namespace ZenleNor.Architecture
 		''' </summary>
 		Friend Shared Function IsSupported(role As DRAVOLIOMaterialRole) As Boolean
 			Select Case role
-				Case DRAVOLIOMaterialRole.Base,
-					 DRAVOLIOMaterialRole.Decorative,
+				Case DRAVOLIOMaterialRole.Control,
+					 DRAVOLIOMaterialRole.Action,
 					 DRAVOLIOMaterialRole.Input,
-					 DRAVOLIOMaterialRole.OverlayChrome,
-					 DRAVOLIOMaterialRole.Container,
-					 DRAVOLIOMaterialRole.ControlTrack,
-					 DRAVOLIOMaterialRole.ControlThumb,
-					 DRAVOLIOMaterialRole.Separator,
-					 DRAVOLIOMaterialRole.FloatChrome,
-					 DRAVOLIOMaterialRole.Shadow
+					 DRAVOLIOMaterialRole.ListSurface,
+					 DRAVOLIOMaterialRole.Popup,
+					 DRAVOLIOMaterialRole.Shell,
+					 DRAVOLIOMaterialRole.Panel,
+					 DRAVOLIOMaterialRole.Dialog,
+					 DRAVOLIOMaterialRole.Toast,
+					 DRAVOLIOMaterialRole.Tooltip
 					Return True
 				Case Else
 					Return False

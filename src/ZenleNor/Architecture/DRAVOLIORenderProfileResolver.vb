@@ -33,7 +33,7 @@ Namespace ZenleNor.Architecture
         Private Shared Sub AddSurfaceLayers(descriptor As DRAVOLIOComponentDescriptor, layers As DRAVOLIORenderLayerSet)
             'Not all components should render a surface.
             'A surface is rendered when the component has a material role or a theme surface role.
-            Dim needsSurface = descriptor.MaterialRole <> DRAVOLIOMaterialRole.None OrElse descriptor.ThemeSurfaceRole <> JalriRexSurfaceRole.None
+            Dim needsSurface = descriptor.MaterialRole <> DRAVOLIOMaterialRole.None OrElse descriptor.ThemeSurfaceRole <> ZenleNorSurfaceRole.None
 
             If needsSurface Then layers.Add(DRAVOLIORenderLayer.Surface)
         End Sub
@@ -69,13 +69,13 @@ Namespace ZenleNor.Architecture
                 Case DRAVOLIOShadowRole.None
                     Return
 
-                Case DRAVOLIOShadowRole.Flat,
+                Case DRAVOLIOShadowRole.Control,
                  DRAVOLIOShadowRole.Floating,
-                 DRAVOLIOShadowRole.OverlayElevated,
-                 DRAVOLIOShadowRole.Surface,
-                 DRAVOLIOShadowRole.Item,
-                 DRAVOLIOShadowRole.MenuLevel,
-                 DRAVOLIOShadowRole.Panel,
+                 DRAVOLIOShadowRole.Soft,
+                 DRAVOLIOShadowRole.Popup,
+                 DRAVOLIOShadowRole.Dialog,
+                 DRAVOLIOShadowRole.Toast,
+                 DRAVOLIOShadowRole.Tooltip,
                  DRAVOLIOShadowRole.Shell
 
                     layers.Add(DRAVOLIORenderLayer.Shadow)
@@ -93,14 +93,14 @@ Namespace ZenleNor.Architecture
         ''' </summary>
         Private Shared Sub AddBorderLayers(descriptor As DRAVOLIOComponentDescriptor, layers As DRAVOLIORenderLayerSet)
             'Explicit border tokens from the theme color role.
-            If descriptor.ThemeColorRole = ZenleNorColorRole.BorderNormal OrElse descriptor.ThemeColorRole = ZenleNorColorRole.BorderActive Then
+            If descriptor.ThemeColorRole = ZenleNorColorRole.Border OrElse descriptor.ThemeColorRole = ZenleNorColorRole.BorderStrong Then
 
                 layers.Add(DRAVOLIORenderLayer.Border)
                 Return
             End If
 
             'Components with a material, a radius and a surface family also get a border layer.
-            If descriptor.MaterialRole <> DRAVOLIOMaterialRole.None AndAlso descriptor.RadiusRole <> DRAVOLIORadiusRole.None AndAlso descriptor.SurfaceFamily <> DRAVOLIOSurfaceFamily.None Then
+            If descriptor.MaterialRole <> DRAVOLIOMaterialRole.None AndAlso descriptor.RadiusRole <> DRAVOLIORadiusRole.None AndAlso descriptor.SurfaceFamily <> Values.CommonEnums.SurfaceFamily.None Then
                 layers.Add(DRAVOLIORenderLayer.Border)
             End If
         End Sub
@@ -148,12 +148,12 @@ Namespace ZenleNor.Architecture
         Private Shared Sub AddFocusLayers(descriptor As DRAVOLIOComponentDescriptor, layers As DRAVOLIORenderLayerSet)
 
             Select Case descriptor.FocusRole
-                Case DRAVOLIOFocusRole.None, DRAVOLIOFocusRole.Passive
+                Case DRAVOLIOFocusRole.None, DRAVOLIOFocusRole.NotFocusable
                     Return
 
-                Case DRAVOLIOFocusRole.Activatable,
-                 DRAVOLIOFocusRole.Traversable,
-                 DRAVOLIOFocusRole.Navigable
+                Case DRAVOLIOFocusRole.Focusable,
+                 DRAVOLIOFocusRole.FocusScope,
+                 DRAVOLIOFocusRole.ModalFocusScope
 
                     layers.Add(DRAVOLIORenderLayer.Focus)
 

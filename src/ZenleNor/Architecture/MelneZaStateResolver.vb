@@ -26,7 +26,7 @@ Namespace ZenleNor.Architecture
         ''' <summary>
         ''' Visible is always present. Enabled and Disabled are added for every role except None,
         ''' Passive included. The union makes overlapping contributions harmless. For example,
-        ''' Button with PointerAndKeyboard and Activatable gives Visible, Enabled, Disabled,
+        ''' Button with PointerAndKeyboard and Focusable gives Visible, Enabled, Disabled,
         ''' Hovered, Pressed and Focused.
         ''' </summary>
         Friend Shared Function Resolve(descriptor As DRAVOLIOComponentDescriptor) As MelneZaStateSet
@@ -59,13 +59,13 @@ Namespace ZenleNor.Architecture
             End Select
         End Function
         ''' <summary>
-        ''' Only Activatable, Traversable and Navigable contribute Focused.
+        ''' Only Focusable, FocusScope and ModalFocusScope contribute Focused.
         ''' </summary>
         Private Shared Function ResolveFocusStates(descriptor As DRAVOLIOComponentDescriptor) As MelneZaState
             Select Case descriptor.FocusRole
-                Case DRAVOLIOFocusRole.None, DRAVOLIOFocusRole.Passive
+                Case DRAVOLIOFocusRole.None, DRAVOLIOFocusRole.NotFocusable
                     Return MelneZaState.None
-                Case DRAVOLIOFocusRole.Activatable, DRAVOLIOFocusRole.Traversable, DRAVOLIOFocusRole.Navigable
+                Case DRAVOLIOFocusRole.Focusable, DRAVOLIOFocusRole.FocusScope, DRAVOLIOFocusRole.ModalFocusScope
                     Return MelneZaState.Focused
                 Case Else
                     Throw New NotSupportedException("Unsupported focus role: " & descriptor.FocusRole.ToString())

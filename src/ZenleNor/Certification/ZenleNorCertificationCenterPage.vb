@@ -267,7 +267,7 @@ Namespace ZenleNor.Certification
                 ' Cells are added in column order: area name, status, then the customer value text
                 ' under the widest column.
                 Dim item = DRAVOLIOListViewItem.Create(ResolveAreaText(entry)) _
-                    .WithSubItems(ResolveStatusText(entry.Status), ResolveProofText(entry))
+                    .WithSubItems(New String() {ResolveStatusText(entry.Status), ResolveProofText(entry)})
                 ' The entry travels in Tag so UpdateDetailsFromSelection can recover it from the
                 ' selected row.
                 item.Tag = entry

@@ -89,8 +89,8 @@ Namespace ZenleNor.Components
             _disposed = True
             ' Each child is disposed in its own Try, so a failure in the first still lets the
             ' second be disposed.
-            Try : _shadow.Dispose() : Catch ex As Exception : DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, cleanupOwner:=Nothing, context:="Dispose") : End Try
-            Try : _prims.Dispose() : Catch ex2 As Exception : DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex2, cleanupOwner:=Nothing, context:="Dispose") : End Try
+            Try : _shadow.Dispose() : Catch ex As Exception : DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, context:="Dispose") : End Try
+            Try : _prims.Dispose() : Catch ex2 As Exception : DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex2, context:="Dispose") : End Try
         End Sub
 
     End Class

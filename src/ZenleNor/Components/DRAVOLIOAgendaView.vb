@@ -461,7 +461,7 @@ Namespace ZenleNor.Components
             Dim accent As SKColor = DRAVOLIOAgendaViewPolicy.ResolveAccentColor(ctx)
             Dim w As Single = Math.Min(rect.Width * 0.72F, 320.0F * dpi)
             ' Modes at or beyond Compact get a shorter card without the hint line.
-            Dim h As Single = If(plan IsNot Nothing AndAlso plan.Mode >= DRAVOLIOAgendaViewLayoutMode.Compact, 58.0F * dpi, 86.0F * dpi)
+            Dim h As Single = If(plan IsNot Nothing AndAlso plan.Mode >= DRAVOLIOResponsiveLayoutMode.Compact, 58.0F * dpi, 86.0F * dpi)
             Dim card As New SKRect(rect.MidX - w * 0.5F, rect.MidY - h * 0.5F, rect.MidX + w * 0.5F, rect.MidY + h * 0.5F)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(18)}
                 canvas.DrawRoundRect(card, 18.0F * dpi, 18.0F * dpi, fill)
@@ -474,7 +474,7 @@ Namespace ZenleNor.Components
             Dim titleRect As New SKRect(card.Left + 14.0F * dpi, card.Top + 16.0F * dpi, card.Right - 14.0F * dpi, card.Top + 42.0F * dpi)
             Dim detailRect As New SKRect(card.Left + 14.0F * dpi, titleRect.Bottom + 4.0F * dpi, card.Right - 14.0F * dpi, card.Bottom - 12.0F * dpi)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No events for this day", titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOAgendaViewPolicy.ResolvePrimaryTextColor(ctx), TypographyTextPrimitives.TextAlign.Center)
-            If plan Is Nothing OrElse plan.Mode < DRAVOLIOAgendaViewLayoutMode.Compact Then
+            If plan Is Nothing OrElse plan.Mode < DRAVOLIOResponsiveLayoutMode.Compact Then
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Use AddEvent to populate the day timeline", detailRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOAgendaViewPolicy.ResolveMutedTextColor(ctx), TypographyTextPrimitives.TextAlign.Center)
             End If
         End Sub

@@ -304,12 +304,9 @@ Namespace ZenleNor.Components
             New SKSize(720.0F, Single.PositiveInfinity),
             intent,
             metricsContext,
-            allowHorizontalFillStretch:=True,
-            allowVerticalFillStretch:=True,
-            preferredPadding:=New DRAVOLIOLayoutInset(18.0F, 18.0F, 18.0F, 18.0F),
-            preferredMargin:=DRAVOLIOLayoutInset.Empty,
-            preferredLayoutOffset:=DRAVOLIOLayoutInset.Empty,
-            allowIntentDrivenMinimum:=False)
+            canGrowWidth:=True,
+            canGrowHeight:=True,
+            contentInset:=New DRAVOLIOLayoutInset(18.0F, 18.0F, 18.0F, 18.0F))
 
         End Function
 
@@ -324,7 +321,7 @@ Namespace ZenleNor.Components
             Dim bounds As SKRect = PixelSnap.SnapRect(pixelBounds, dpi)
             If bounds.Width <= 1.0F OrElse bounds.Height <= 1.0F Then Return
 
-            Dim layoutContext As DRAVOLIOResponsiveLayoutContext =
+            Dim layoutContext As DRAVOLIOResponsiveLayoutProfile =
             DRAVOLIOResponsiveLayoutResolver.FromTheme(ctx, bounds, SizeIntent, DRAVOLIOCalendarViewLayoutPlan.Thresholds)
             Dim plan As DRAVOLIOCalendarViewLayoutPlan = DRAVOLIOCalendarViewLayoutPlan.Create(layoutContext)
 

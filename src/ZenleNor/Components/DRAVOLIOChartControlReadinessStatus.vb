@@ -3,7 +3,7 @@ Option Strict On
 Namespace ZenleNor.Components
 
 ''' <summary>
-''' Ready is last (4) and MissingControl is 0, so an unassigned status reads MissingControl.
+''' Ready is 4 and MissingControl is 0, so an unassigned status reads MissingControl.
 ''' </summary>
 Friend Enum DRAVOLIOChartControlReadinessStatus
     MissingControl = 0
@@ -11,6 +11,7 @@ Friend Enum DRAVOLIOChartControlReadinessStatus
     MissingRenderer
     MissingArchitectureRegistration
     Ready
+    Audited
 End Enum
 
 End Namespace

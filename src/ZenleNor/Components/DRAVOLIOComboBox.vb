@@ -727,7 +727,7 @@ Namespace ZenleNor.Components
         Private Shared Function NormalizeKeyboardSearchInput(text As String) As String
             If String.IsNullOrEmpty(text) Then Return String.Empty
 
-            Dim builder As New Text.StringBuilder(text.Length)
+            Dim builder As New System.Text.StringBuilder(text.Length)
             For Each ch As Char In text
                 If Not Char.IsControl(ch) Then
                     builder.Append(ch)

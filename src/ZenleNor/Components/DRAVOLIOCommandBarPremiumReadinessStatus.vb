@@ -12,6 +12,7 @@ Friend Enum DRAVOLIOCommandBarPremiumReadinessStatus
     MissingApplicationGateway
     MissingPremiumProfile
     ParallelCommandBarWrapperDetected
+    Incomplete
 End Enum
 
 End Namespace

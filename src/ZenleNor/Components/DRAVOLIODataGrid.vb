@@ -1514,7 +1514,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         End Get
         Set(value As Single)
             ' The value is normalized first, and tiny float differences do not trigger a repaint.
-            Dim normalized = DRAVOLIOIntrinsicControlSizeMetrics.NormalizeDataGridExtent(value, isHeaderHeight:=False)
+            Dim normalized = DRAVOLIOIntrinsicControlSizeMetrics.NormalizeDataGridExtent(value, isHeader:=False)
             If Math.Abs(_rowHeightDip - normalized) < 0.0001F Then Return
             _rowHeightDip = normalized
             InvalidateVisual()
@@ -1526,7 +1526,7 @@ Public NotInheritable Class DRAVOLIODataGrid
             Return _headerHeightDip
         End Get
         Set(value As Single)
-            Dim normalized = DRAVOLIOIntrinsicControlSizeMetrics.NormalizeDataGridExtent(value, isHeaderHeight:=True)
+            Dim normalized = DRAVOLIOIntrinsicControlSizeMetrics.NormalizeDataGridExtent(value, isHeader:=True)
             If Math.Abs(_headerHeightDip - normalized) < 0.0001F Then Return
             _headerHeightDip = normalized
             InvalidateVisual()

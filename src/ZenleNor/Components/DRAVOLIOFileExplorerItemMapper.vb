@@ -226,7 +226,7 @@ Namespace ZenleNor.Components
                 Diagnostics.DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
                 context:=Nothing,
-                callerName:=NameOf(ResolveLastWriteTime))
+                memberName:=NameOf(ResolveLastWriteTime))
 
                 Return Nothing
 

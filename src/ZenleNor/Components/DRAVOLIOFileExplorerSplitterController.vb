@@ -199,7 +199,7 @@ Namespace ZenleNor.Components
             Dim top As Single = clipTopPx
             Dim bottom As Single = clipBottomPx
 
-            Dim foundation As DRAVOLIOFoundationTheme = DRAVOLIOAppThemeContracts.Foundation(ctx.Theme)
+            Dim foundation As IJalriRexFoundation = DRAVOLIOAppThemeContracts.Foundation(ctx.Theme)
             Dim hlColor As SKColor = ColorMath.WithAlpha(foundation.Brand.BrandHighlight, 165.0F)
             Dim lineColor As SKColor = ColorMath.WithAlpha(foundation.TextColors.MutedText, 55.0F)
             Dim lineW As Single = Math.Max(1.0F, SplitterVisualWidthDip * dpi)

@@ -1341,7 +1341,7 @@ Namespace ZenleNor.Components
                 ' Only real folder and file locations can be modified. Every other location kind
                 ' is refused before any disk access.
                 Case DRAVOLIOFileExplorerLocationKind.Folder,
-                     DRAVOLIOFileExplorerLocationKind.File
+                     DRAVOLIOFileExplorerLocationKind.FileItem
                 Case Else
                     Return False
             End Select
@@ -1743,19 +1743,19 @@ Namespace ZenleNor.Components
         Public Event CloseRequested As EventHandler
 
 
-        Private ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+        Private ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult Implements IMASPanelShellHostedContent.LastPanelShellResult
             Get
                 Return _lastShellResult
             End Get
         End Property
 
-        Private ReadOnly Property PanelShellDragEnabled As Boolean
+        Private ReadOnly Property PanelShellDragEnabled As Boolean Implements IMASPanelShellHostedContent.PanelShellDragEnabled
             Get
                 Return True
             End Get
         End Property
 
-        Private ReadOnly Property PanelShellCloseEnabled As Boolean
+        Private ReadOnly Property PanelShellCloseEnabled As Boolean Implements IMASPanelShellHostedContent.PanelShellCloseEnabled
             Get
                 Return _showPanelShellCloseButton
             End Get

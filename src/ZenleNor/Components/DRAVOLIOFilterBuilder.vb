@@ -217,12 +217,9 @@ Namespace ZenleNor.Components
                 New SKSize(980.0F, Single.PositiveInfinity),
                 intent,
                 sizeContext,
-                allowHorizontalFill:=True,
-                allowVerticalFill:=True,
-                margin:=New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
-                padding:=DRAVOLIOLayoutInset.Empty,
-                border:=DRAVOLIOLayoutInset.Empty,
-                scaleMinimumWithDpi:=False)
+                canGrowWidth:=True,
+                canGrowHeight:=True,
+                contentInset:=New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F))
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As JalriRexContext, pixelBounds As SKRect)

@@ -320,8 +320,6 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             New SKSize(1240.0F, Single.PositiveInfinity),
             intent,
             resolvedContext,
-            hasAuthoredIntent:=True,
-            intrinsicDependsOnAvailable:=False,
             contentInset:=zeroInset)
     End Function
 
@@ -377,7 +375,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             ' surface rect is derived from it.
             DrawViewport(canvas, ctx, layout.Stage, layout.Viewport, dpi, controlSurfaceComposition, toolbarFloatingCornerRadiusPx)
             If drawToolbar AndAlso Not layout.ToolbarFloating Then
-                DrawToolbar(canvas, ctx, layout.Toolbar, dpi, DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), floating:=False, controlSurfaceComposition, panelShellRailCornerRadiusPx, chromeScale)
+                Me.DrawToolbar(canvas, ctx, layout.Toolbar, dpi, DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), floating:=False, controlSurfaceComposition, panelShellRailCornerRadiusPx, chromeScale)
             End If
             If _showFooter AndAlso layout.Footer.Width > 1.0F AndAlso layout.Footer.Height > 1.0F Then
                 DrawFooter(canvas, ctx, layout.Footer, dpi, controlSurfaceComposition, toolbarFloatingCornerRadiusPx, chromeScale)
@@ -386,7 +384,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             DrawPreviewFrameOutline(canvas, ctx, layout.PreviewFrame, dpi, previewFrameCornerRadiusPx)
             ' Drawn last so the floating toolbar sits above the image and the frame outline.
             If drawToolbar AndAlso layout.ToolbarFloating Then
-                DrawToolbar(canvas, ctx, layout.Toolbar, dpi, DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), floating:=True, controlSurfaceComposition, panelShellRailCornerRadiusPx, chromeScale)
+                Me.DrawToolbar(canvas, ctx, layout.Toolbar, dpi, DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), floating:=True, controlSurfaceComposition, panelShellRailCornerRadiusPx, chromeScale)
             End If
         Finally
             canvas.Restore()
@@ -484,7 +482,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         Dim surfaceStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveSurfaceStrengthLevel(DRAVOLIOComponentSurfaceRegion.Viewport, 2)
         Dim borderStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveBorderStrengthLevel(DRAVOLIOComponentSurfaceRegion.Viewport, 2)
         Dim frameStrength As DRAVOLIOSurfaceFrameStrength = DRAVOLIOImageViewerSurfacePolicy.ResolveFrameStrength(DRAVOLIOComponentSurfaceRegion.Viewport, DRAVOLIOSurfaceFrameStrength.Level1)
-        DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedMediaStageSurface(canvas, ctx, frameRect, composition, DRAVOLIOComponentSurfaceRegion.Viewport, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Viewport), dpi, cornerRadiusPx, surfaceLevelOffset:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength)
+        DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedMediaStageSurface(canvas, ctx, frameRect, composition, DRAVOLIOComponentSurfaceRegion.Viewport, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Viewport), dpi, cornerRadiusPx, opacity:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength)
     End Sub
 
     Private Shared Sub DrawPreviewFrameOutline(canvas As SKCanvas, ctx As JalriRexContext, frameRect As SKRect, dpi As Single, cornerRadiusPx As Single)
@@ -548,7 +546,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         ' square.
         ClipToPanelShellTopRail(canvas, bounds, topCornerRadiusPx)
         Try
-            DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedMediaStageSurface(canvas, ctx, bounds, composition, DRAVOLIOComponentSurfaceRegion.Viewport, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Viewport), dpi, cornerRadiusPx:=0.0F, surfaceLevelOffset:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength)
+            DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedMediaStageSurface(canvas, ctx, bounds, composition, DRAVOLIOComponentSurfaceRegion.Viewport, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Viewport), dpi, cornerRadiusPx:=0.0F, opacity:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength)
         Finally
             canvas.Restore()
         End Try
@@ -731,7 +729,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         Dim surfaceStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveSurfaceStrengthLevel(DRAVOLIOComponentSurfaceRegion.Overlay, 4)
         Dim borderStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveBorderStrengthLevel(DRAVOLIOComponentSurfaceRegion.Overlay, 3)
         Dim frameStrength As DRAVOLIOSurfaceFrameStrength = DRAVOLIOImageViewerSurfacePolicy.ResolveFrameStrength(DRAVOLIOComponentSurfaceRegion.Overlay, DRAVOLIOSurfaceFrameStrength.Level4)
-        DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedCardSurface(canvas, ctx, toolbarRect, composition, DRAVOLIOComponentSurfaceRegion.Overlay, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Overlay), dpi, cornerRadius, surfaceLevelOffset:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength, DRAVOLIOSurfaceRole.ApplicationChrome)
+        DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedCardSurface(canvas, ctx, toolbarRect, composition, DRAVOLIOComponentSurfaceRegion.Overlay, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Overlay), dpi, cornerRadius, opacity:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength, DRAVOLIOSurfaceRole.ApplicationChrome)
     End Sub
 
     Private Sub DrawToolbarButton(canvas As SKCanvas, ctx As JalriRexContext, button As DRAVOLIOMediaButtonModel, dpi As Single)
@@ -1093,7 +1091,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         ' Only the bottom corners follow the shell radius.
         ClipToPanelShellBottomRail(canvas, footerRect, railCornerRadiusPx)
         Try
-            DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedCardSurface(canvas, ctx, footerRect, composition, DRAVOLIOComponentSurfaceRegion.Footer, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Footer), dpi, cornerRadiusPx:=0.0F, surfaceLevelOffset:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength, DRAVOLIOSurfaceRole.ApplicationChrome)
+            DRAVOLIOSurfaceMaterialComponentGateway.TryDrawComposedCardSurface(canvas, ctx, footerRect, composition, DRAVOLIOComponentSurfaceRegion.Footer, DRAVOLIOImageViewerSurfacePolicy.ResolveFallbackMaterialKey(DRAVOLIOComponentSurfaceRegion.Footer), dpi, cornerRadiusPx:=0.0F, opacity:=1.0F, surfaceStrengthLevel, borderStrengthLevel, frameStrength, DRAVOLIOSurfaceRole.ApplicationChrome)
         Finally
             canvas.Restore()
         End Try

@@ -701,8 +701,8 @@ Namespace ZenleNor.Components
         _multilineController.WordWrap,
         _multilineController.VerticalScrollOffsetPx,
         _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-        includeSecondParagraphLayout:=True,
-        useOpticalGeometry:=True)
+        normalizeLineEndings:=True,
+        crispRendering:=True)
         End Function
 
         ''' <summary>
@@ -1426,7 +1426,7 @@ Namespace ZenleNor.Components
         measureContext,
         contentInset:=contentInset,
         visualOverflowInset:=DRAVOLIOIntrinsicControlSizeMetrics.InputVisualOverflowInset,
-        hitTestOverflowInset:=DRAVOLIOIntrinsicControlSizeMetrics.CreateVerticalTouchHitOverflowInset(desired, measureContext.Density))
+        hitOverflowInset:=DRAVOLIOIntrinsicControlSizeMetrics.CreateVerticalTouchHitOverflowInset(desired, measureContext.Density))
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As ZenleNor.Theming.JalriRexContext, pixelBounds As SKRect)
@@ -1793,8 +1793,8 @@ Namespace ZenleNor.Components
                     _multilineController.WordWrap,
                     _multilineController.VerticalScrollOffsetPx,
                     _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-                    includeSecondParagraphLayout:=True,
-                    useOpticalGeometry:=_textCrispRendering)
+                    normalizeLineEndings:=True,
+                    crispRendering:=_textCrispRendering)
                 Dim resolvedVerticalScroll = _multilineViewport.EnsureCaretVisible(
                     contentR,
                     paragraphLayout,
@@ -1825,8 +1825,8 @@ Namespace ZenleNor.Components
                     _multilineController.WordWrap,
                     _multilineController.VerticalScrollOffsetPx,
                     _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-                    includeSecondParagraphLayout:=True,
-                    useOpticalGeometry:=_textCrispRendering)
+                    normalizeLineEndings:=True,
+                    crispRendering:=_textCrispRendering)
                 Dim resolvedVerticalScroll = _multilineViewport.EnsureScrollInRange(
                     contentR,
                     paragraphLayout,

@@ -65,12 +65,12 @@ Namespace ZenleNor.Components
         End Property
 
         ''' <summary>
-        ''' List, Default and Tiles share the one linear lane. Switching between them is caught by
+        ''' List, Details and Tiles share the one linear lane. Switching between them is caught by
         ''' the mode check in ShouldRefreshMeasurements.
         ''' </summary>
         Friend Shared Function SupportsSharedLinearController(ByVal mode As DRAVOLIOListViewMode) As Boolean
             Return mode = DRAVOLIOListViewMode.List OrElse
-                   mode = DRAVOLIOListViewMode.[Default] OrElse
+                   mode = DRAVOLIOListViewMode.Details OrElse
                    mode = DRAVOLIOListViewMode.Tiles
         End Function
 

@@ -316,7 +316,8 @@ Namespace ZenleNor.Components
                 max,
                 intent,
                 sizeContext,
-                resizable:=True)
+                canGrowWidth:=True,
+                canGrowHeight:=True)
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas,

@@ -301,7 +301,7 @@ Namespace ZenleNor.Components
             Dim spec As Layout.DRAVOLIOIntrinsicControlSizeSpec = DRAVOLIOPivotTableSizePolicy.Intrinsic
             ' The preferred, minimum and maximum sizes come from the size policy. The result is
             ' clamped to the maximum in both directions.
-            Return Layout.DRAVOLIOSizeResolver.FromMeasured(spec.Preferred, spec.Minimum, spec.Maximum, intent, metricsContext, clampToMaximumWidth:=True, clampToMaximumHeight:=True)
+            Return Layout.DRAVOLIOSizeResolver.FromMeasured(spec.Preferred, spec.Minimum, spec.Maximum, intent, metricsContext)
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As JalriRexContext, pixelBounds As SKRect)

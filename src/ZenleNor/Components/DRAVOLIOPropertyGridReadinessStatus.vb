@@ -12,6 +12,7 @@ Friend Enum DRAVOLIOPropertyGridReadinessStatus
     MissingRenderer
     MissingControlRoute
     BlockedByParallelPath
+    NotReady
 End Enum
 
 End Namespace

@@ -223,7 +223,7 @@ Namespace ZenleNor.Components
             Dim padding As New DRAVOLIOLayoutInset(16.0F, 12.0F, 16.0F, 12.0F)
             ' Width may grow to 720 but height is fixed at the preferred height, so the control
             ' stretches horizontally only.
-            Return DRAVOLIOSizeResolver.FromMeasured(preferredSize, minSize, New SKSize(720.0F, preferredHeight), intent, sizeContext, resizable:=True, preserveAspectRatio:=False, padding:=padding)
+            Return DRAVOLIOSizeResolver.FromMeasured(preferredSize, minSize, New SKSize(720.0F, preferredHeight), intent, sizeContext, canGrowWidth:=True, contentInset:=padding)
 
         End Function
 

@@ -1158,7 +1158,7 @@ Namespace ZenleNor.Components
             Dim host As SKRect = pixelBounds
             ' The rail policy reserves the scrollbar lane in the host. Tiles are laid out in
             ' ContentRect only, and input at or right of its Right edge goes to the scrollbar.
-            Dim pad As ZenleNor.Scroll.ScrollRailMetrics = ZenleNor.Scroll.ScrollRailPolicy.Build(host, dpi)
+            Dim pad As ZenleNor.Scroll.ScrollRailPolicy.Metrics = ZenleNor.Scroll.ScrollRailPolicy.Build(host, dpi)
             Dim contentPx As SKRect = pad.ContentRect
             _lastHost = host
             _lastContent = contentPx

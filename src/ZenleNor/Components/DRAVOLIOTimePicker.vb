@@ -342,7 +342,8 @@ Namespace ZenleNor.Components
                     context?.IntegrationContext,
                     If(text, String.Empty),
                     ZenleNor.Values.DRAVOLIOTypography.DRAVOLIOTextStyle.SelectionText,
-                    Single.PositiveInfinity)
+                    Single.PositiveInfinity,
+                    False)
             Return Math.Max(0.0F, metrics.Size.Width)
         End Function
 

@@ -316,12 +316,9 @@ Namespace ZenleNor.Components
                                                 New SKSize(980.0F, Single.PositiveInfinity),
                                                 intent,
                                                 safeContext,
-                                                honorAutoDimension:=True,
-                                                honorFillDimension:=True,
-                                                contentMargin:=padding,
-                                                contentPadding:=DRAVOLIOLayoutInset.Empty,
-                                                contentBorderThickness:=DRAVOLIOLayoutInset.Empty,
-                                                includeDensityScale:=False)
+                                                canGrowWidth:=True,
+                                                canGrowHeight:=True,
+                                                contentInset:=padding)
         End Function
 
         ''' <summary>
@@ -401,13 +398,13 @@ Namespace ZenleNor.Components
 
         Private Function DrawHeader(canvas As SKCanvas, ctx As JalriRexContext, content As SKRect, dpi As Single) As Single
             Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + 26.0F * dpi)
-            canvas.DrawSingleLineText(ctx, _title, titleRect, dpi, TypographyTokens.H4,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Title,
                                       ResolvePrimaryTextColor(ctx).WithAlpha(226))
             Dim y As Single = titleRect.Bottom
             If _description.Length > 0 Then
                 y += 5.0F * dpi
                 Dim descRect As New SKRect(content.Left, y, content.Right, y + 20.0F * dpi)
-                canvas.DrawSingleLineText(ctx, _description, descRect, dpi, TypographyTokens.Caption,
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _description, descRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
                                           ResolveMutedTextColor(ctx).WithAlpha(154))
                 y = descRect.Bottom
             End If
@@ -536,10 +533,10 @@ Namespace ZenleNor.Components
                 timestampRect = New SKRect(contentRect.Right - timestampWidth, contentRect.Top, contentRect.Right, contentRect.Top + 19.0F * dpi)
             End If
 
-            canvas.DrawSingleLineText(ctx, entry.Title, titleRect, dpi, TypographyTokens.H5, ResolveItemTextColor(ctx, entry.State), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left))
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, entry.Title, titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.BodyStrong, ResolveItemTextColor(ctx, entry.State), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left))
 
             If entry.TimestampText.Length > 0 AndAlso timestampWidth > 1.0F Then
-                canvas.DrawSingleLineText(ctx, entry.TimestampText, timestampRect, dpi, TypographyTokens.Code,
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, entry.TimestampText, timestampRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption2,
                                           ResolveMutedTextColor(ctx).WithAlpha(154), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right))
             End If
 
@@ -548,7 +545,7 @@ Namespace ZenleNor.Components
                 Dim detailRect As New SKRect(contentRect.Left, titleRect.Bottom + 2.0F * dpi, contentRect.Right, contentRect.Bottom)
                 ' Disabled items use alpha 96 here, the same as their title colour in
                 ' ResolveItemTextColor.
-                canvas.DrawSingleLineText(ctx, entry.Detail, detailRect, dpi, TypographyTokens.Caption,
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, entry.Detail, detailRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
                                           ResolveMutedTextColor(ctx).WithAlpha(CByte(If(entry.State = DRAVOLIOTimelineItemState.Disabled, 96, 154))), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left))
             End If
         End Sub
@@ -615,7 +612,7 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveSurfaceColor(ctx).WithAlpha(20)}
                 canvas.DrawRoundRect(r, 14.0F * dpi, 14.0F * dpi, fill)
             End Using
-            canvas.DrawSingleLineText(ctx, "No timeline items", r, dpi, TypographyTokens.H5,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No timeline items", r, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.BodyStrong,
                                       ResolveMutedTextColor(ctx).WithAlpha(154), ZenleNor.Values.TypographyTextPrimitives.TextAlign.Center)
         End Sub
 

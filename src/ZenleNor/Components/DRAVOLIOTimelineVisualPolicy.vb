@@ -26,9 +26,9 @@ Namespace ZenleNor.Components
             Select Case value
                 Case DRAVOLIOTimelineItemState.Normal,
                      DRAVOLIOTimelineItemState.Current,
-                     DRAVOLIOTimelineItemState.Paused,
+                     DRAVOLIOTimelineItemState.Warning,
                      DRAVOLIOTimelineItemState.Error,
-                     DRAVOLIOTimelineItemState.Success,
+                     DRAVOLIOTimelineItemState.Completed,
                      DRAVOLIOTimelineItemState.Disabled
                     Return value
                 Case Else

@@ -379,7 +379,8 @@ Friend NotInheritable Class TopBarPainter
             barRect,
             item.SurfaceMaterialKey,
             dpi,
-            alphaScale:=1.0F) = False Then
+            cornerRadiusPx:=0.0F,
+            opacity:=1.0F) = False Then
             _p.DrawBarChromeFx(
                 canvas,
                 barRect,

@@ -40,7 +40,7 @@ Namespace ZenleNor.Composition
             If context Is Nothing Then
                 ' A missing context is replaced by an empty one, so ValidateCommon always receives
                 ' a context.
-                context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, Nothing, Nothing)
+                context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, integrationContext:=Nothing)
             End If
             ValidateCommon(context, NameOf(DRAVOLIOCommandActionsLayoutNode))
 

@@ -13,7 +13,8 @@ Namespace ZenleNor.Composition
 Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
     Implements IDisposable
 
-    Private ReadOnly _rootHost As ZenleNor.Host.DRAVOLIOSkiaRootHost
+    Private ReadOnly _resolveTarget As Func(Of DRAVOLIOLayoutApplyTarget)
+    Private ReadOnly _requestInvalidate As Action
     Private ReadOnly _applier As DRAVOLIOLayoutApplier
     Private ReadOnly _layout As DRAVOLIOHostLayoutFacade
     Private ReadOnly _page As DRAVOLIOHostPageFacade
@@ -30,8 +31,23 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
     Friend Event Applied As EventHandler(Of DRAVOLIOCompositionAppliedEventArgs)
 
     Friend Sub New(rootHost As ZenleNor.Host.DRAVOLIOSkiaRootHost)
+        Me.New(Function()
+                   rootHost.EnsureThemeContextForComposition()
+                   Return DRAVOLIOLayoutApplyTarget.FromRootHost(rootHost, 0F)
+               End Function,
+               Sub() rootHost.RequestInvalidate())
         If rootHost Is Nothing Then Throw New ArgumentNullException(NameOf(rootHost))
-        _rootHost = rootHost
+    End Sub
+
+    ''' <summary>
+    ''' For hosts without a root host: resolveTarget ensures the theme context and returns the
+    ''' current target each time layout is applied.
+    ''' </summary>
+    Friend Sub New(resolveTarget As Func(Of DRAVOLIOLayoutApplyTarget), requestInvalidate As Action)
+        If resolveTarget Is Nothing Then Throw New ArgumentNullException(NameOf(resolveTarget))
+        _resolveTarget = resolveTarget
+        _requestInvalidate = If(requestInvalidate, Sub()
+                                                   End Sub)
         ' Every scroll key this host reads or writes starts with this prefix, and ClearOwner and
         ' the pointer routing calls use it to reach only this host's entries. For example, a hash
         ' of 12345 gives "Host.12345.". The invariant culture keeps the digits the same on any
@@ -164,8 +180,7 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
         _lastLayout = Nothing
         Dim diagnostics As New DRAVOLIOLayoutDiagnosticBag()
         Try
-            _rootHost.EnsureThemeContextForComposition()
-            Dim target As DRAVOLIOLayoutApplyTarget = DRAVOLIOLayoutApplyTarget.FromRootHost(_rootHost, 0F)
+            Dim target As DRAVOLIOLayoutApplyTarget = _resolveTarget.Invoke()
             Dim emptyArrange As New DRAVOLIOLayoutArrangeResult()
             ' Scroll state for this host is dropped before the empty arrange result is applied.
             _scrollState.ClearOwner(_scrollKeyPrefix)
@@ -198,9 +213,8 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
         End If
 
         Try
-            _rootHost.EnsureThemeContextForComposition()
-            Dim target As DRAVOLIOLayoutApplyTarget = DRAVOLIOLayoutApplyTarget.FromRootHost(_rootHost, 0F)
-            Dim sizeIntegration As DRAVOLIOSizeLayoutIntegrationContext = DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, Nothing)
+            Dim target As DRAVOLIOLayoutApplyTarget = _resolveTarget.Invoke()
+            Dim sizeIntegration As DRAVOLIOSizeLayoutIntegrationContext = DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, textMeasurer:=Nothing)
             Dim measureContext As New DRAVOLIOLayoutMeasureContext(New SKSize(target.ViewportLogical.Width, target.ViewportLogical.Height), sizeIntegration, diagnostics)
             layout.Measure(measureContext)
             ' Arrange is skipped once measure has reported any error.
@@ -242,7 +256,7 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
             ' the applier itself added.
             SetLastResult(ok AndAlso Not diagnostics.HasErrors, diagnostics)
             ' An extra repaint is requested only when scroll offsets moved during this apply.
-            If _lastApplySucceeded AndAlso scrollRequestApplied Then _rootHost.RequestInvalidate()
+            If _lastApplySucceeded AndAlso scrollRequestApplied Then _requestInvalidate.Invoke()
             Return _lastApplySucceeded
         Catch ex As Exception
             diagnostics.AddError("DRAVOLIOComposition.ApplyException", "Composition apply failed with an exception.", ex.GetType().Name & ": " & ex.Message)
@@ -265,9 +279,8 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
 
         Dim diagnostics As New DRAVOLIOLayoutDiagnosticBag()
         Try
-            _rootHost.EnsureThemeContextForComposition()
-            Dim target As DRAVOLIOLayoutApplyTarget = DRAVOLIOLayoutApplyTarget.FromRootHost(_rootHost, 0F)
-            Dim sizeIntegration As DRAVOLIOSizeLayoutIntegrationContext = DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, Nothing)
+            Dim target As DRAVOLIOLayoutApplyTarget = _resolveTarget.Invoke()
+            Dim sizeIntegration As DRAVOLIOSizeLayoutIntegrationContext = DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, textMeasurer:=Nothing)
             Dim arrangeContext As New DRAVOLIOLayoutArrangeContext(target.ViewportLogical, sizeIntegration, diagnostics, AddressOf _scrollState.GetOffset)
             Dim arrange As DRAVOLIOLayoutArrangeResult = _lastLayout.Arrange(arrangeContext)
             If ShouldBlockCompositionApply(arrange, diagnostics, "DRAVOLIOComposition.ScrollArrangeResultMissing") Then
@@ -292,7 +305,7 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
             SetLastResult(ok AndAlso Not diagnostics.HasErrors, diagnostics)
             ' A scroll rearrange exists only to show new offsets, so every success requests a
             ' repaint.
-            If _lastApplySucceeded Then _rootHost.RequestInvalidate()
+            If _lastApplySucceeded Then _requestInvalidate.Invoke()
             Return _lastApplySucceeded
         Catch ex As Exception
             diagnostics.AddError("DRAVOLIOComposition.ScrollRearrangeException", "Composition scroll rearrange failed and will require a full rebuild on the next host rebuild.", ex.GetType().Name & ": " & ex.Message)
@@ -352,21 +365,21 @@ Friend NotInheritable Class DRAVOLIOCompositionHostRuntime
         If _disposed Then Return False
         If Not _scrollState.TryPointerUpAt(_scrollKeyPrefix, pointLogical) Then Return False
         ' Up, leave and cancel only request a repaint; no rearrange runs.
-        _rootHost.RequestInvalidate()
+        _requestInvalidate.Invoke()
         Return True
     End Function
 
     Friend Function RoutePointerLeave() As Boolean
         If _disposed Then Return False
         If Not _scrollState.PointerLeave(_scrollKeyPrefix) Then Return False
-        _rootHost.RequestInvalidate()
+        _requestInvalidate.Invoke()
         Return True
     End Function
 
     Friend Function RoutePointerCancel() As Boolean
         If _disposed Then Return False
         If Not _scrollState.CancelPointerCapture(_scrollKeyPrefix) Then Return False
-        _rootHost.RequestInvalidate()
+        _requestInvalidate.Invoke()
         Return True
     End Function
 

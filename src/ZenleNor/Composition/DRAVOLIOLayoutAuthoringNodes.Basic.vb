@@ -22,7 +22,7 @@ Namespace ZenleNor.Composition
             Public Overrides Function Measure(context As DRAVOLIOLayoutMeasureContext) As SKSize
                   If context Is Nothing Then
                         ' A missing context measures against an empty available size.
-                        context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, Nothing, Nothing)
+                        context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, integrationContext:=Nothing)
                   End If
 
                   ValidateCommon(context, NameOf(DRAVOLIODockLayoutNode))
@@ -146,7 +146,7 @@ Namespace ZenleNor.Composition
 
             Public Overrides Function Measure(context As DRAVOLIOLayoutMeasureContext) As SKSize
                   If context Is Nothing Then
-                        context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, Nothing, Nothing)
+                        context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, integrationContext:=Nothing)
                   End If
 
                   ValidateCommon(context, NameOf(DRAVOLIOScreenRegionLayoutNode))

@@ -191,7 +191,7 @@ Namespace ZenleNor.Composition
             ' Nothing assigns it directly from themeContext.
             Me.New(availableSize,
                    DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext,
-                                                             Nothing),
+                                                             textMeasurer:=Nothing),
                    diagnostics)
 
         End Sub
@@ -372,7 +372,7 @@ Namespace ZenleNor.Composition
 
             Me.New(boundsLogical,
                    DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext,
-                                                             Nothing),
+                                                             textMeasurer:=Nothing),
                    diagnostics,
                    scrollOffsetResolver)
 

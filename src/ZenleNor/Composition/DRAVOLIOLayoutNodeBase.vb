@@ -402,7 +402,7 @@ Namespace ZenleNor.Composition
             If item Is Nothing Then Return SKSize.Empty
 
             Dim measureContext As DRAVOLIOLayoutMeasureContext =
-                If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+                If(context, New DRAVOLIOLayoutMeasureContext(available, integrationContext:=Nothing))
 
             If item.Node IsNot Nothing Then
                 ' A new context is passed so the child measures against this available size while
@@ -426,7 +426,7 @@ Namespace ZenleNor.Composition
             If item Is Nothing Then Return SKSize.Empty
 
             Dim measureContext As DRAVOLIOLayoutMeasureContext =
-                If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+                If(context, New DRAVOLIOLayoutMeasureContext(available, integrationContext:=Nothing))
 
             If item.Node IsNot Nothing Then
                 ' Nested nodes report a zero minimum, so allocation may shrink them all the way
@@ -470,7 +470,7 @@ Namespace ZenleNor.Composition
             If item.Control Is Nothing Then Return Nothing
 
             Dim measureContext As DRAVOLIOLayoutMeasureContext =
-                If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+                If(context, New DRAVOLIOLayoutMeasureContext(available, integrationContext:=Nothing))
             Return DRAVOLIOIntrinsicSizeRegistry.Resolve(item.Control,
                                                    item.Control.SizeIntent,
                                                    measureContext.ToSizeContext(available))
@@ -546,7 +546,7 @@ Namespace ZenleNor.Composition
             If item Is Nothing OrElse result Is Nothing OrElse bounds.IsEmpty Then Return
 
             Dim arrangeContext As DRAVOLIOLayoutArrangeContext =
-                If(context, New DRAVOLIOLayoutArrangeContext(bounds, Nothing, Nothing, Nothing))
+                If(context, New DRAVOLIOLayoutArrangeContext(bounds, integrationContext:=Nothing))
 
             If item.Node IsNot Nothing Then
                 result.AddRange(item.Node.Arrange(arrangeContext.WithBoundsLogical(bounds)))

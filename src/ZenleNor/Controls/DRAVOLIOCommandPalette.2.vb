@@ -14,18 +14,18 @@ Namespace ZenleNor.Controls
     Friend NotInheritable Class DRAVOLIOCommandPaletteLayoutPlan
 
         ''' <summary>
-        ''' Shared by every plan. The wide and compact widths are both 420 px, so there is no band
+        ''' Shared by every plan. The dense and compact widths are both 420, so there is no band
         ''' between them.
         ''' </summary>
         Friend Shared ReadOnly Thresholds As New DRAVOLIOResponsiveLayoutThresholds(
-            extraWideWidthPx:=520.0F,
-            wideWidthPx:=420.0F,
-            compactWidthPx:=420.0F,
-            narrowWidthPx:=320.0F,
-            compactHeightPx:=300.0F,
-            shortHeightPx:=220.0F,
-            narrowHeightPx:=190.0F,
-            ultraShortHeightPx:=126.0F)
+            fullWidthDip:=520.0F,
+            denseWidthDip:=420.0F,
+            compactWidthDip:=420.0F,
+            minimalWidthDip:=320.0F,
+            fullHeightDip:=300.0F,
+            denseHeightDip:=220.0F,
+            compactHeightDip:=190.0F,
+            minimalHeightDip:=126.0F)
 
         Private _ResponsiveProfile As DRAVOLIOResponsiveLayoutProfile
         Private _Dpi As Single
@@ -285,11 +285,11 @@ Namespace ZenleNor.Controls
             Dim showHeader = resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
             ' These flags depend on the declared order of DRAVOLIOResponsiveLayoutMode. Reordering
             ' its members changes which row parts are shown at each size. Metadata and shortcut
-            ' need a mode up to Medium; category and description need one up to Tall.
-            Dim showMetadata = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Medium
-            Dim showCategory = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Tall
-            Dim showShortcut = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Medium
-            Dim showDescription = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Tall
+            ' need a mode up to Dense; category and description need one up to Compact.
+            Dim showMetadata = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Dense
+            Dim showCategory = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Compact
+            Dim showShortcut = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Dense
+            Dim showDescription = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Compact
             Return New DRAVOLIOCommandPaletteLayoutPlan(
                 profile:=resolvedProfile,
                 paddingPx:=resolvedProfile.ChromeDipToPx(16.0F),

@@ -25,6 +25,8 @@ Namespace ZenleNor.Controls
     Right = 1
     Top = 2
     Bottom = 3
+    ''' <summary>The button renderer's name for Left: the icon sits before the text.</summary>
+    IconAndText = Left
   End Enum
 
   ''' <summary>
@@ -79,6 +81,8 @@ Namespace ZenleNor.Controls
     Micro = 5
     Button = 6
     TopBarTitle = 7
+    CardTitle = 8
+    SectionTitle = 9
   End Enum
 
   Public Enum DRAVOLIOProgressBarFrameMode

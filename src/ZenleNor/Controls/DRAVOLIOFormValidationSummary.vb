@@ -294,12 +294,12 @@ Namespace ZenleNor.Controls
                 desired, minimum,
                 New SKSize(FormValidationSummaryTokens.MaximumWidthDip, Single.PositiveInfinity),
                 intent, controlContext,
-                autoSize:=True,
-                shrinkWidthToContent:=False,
-                contentPadding:=DRAVOLIOLayoutInset.All(12.0F),
-                minimumContentSize:=DRAVOLIOLayoutInset.Empty,
-                maximumContentSize:=DRAVOLIOLayoutInset.Empty,
-                canGrowHeightForContent:=False)
+                canGrowWidth:=True,
+                canGrowHeight:=False,
+                contentInset:=DRAVOLIOLayoutInset.All(12.0F),
+                visualOverflowInset:=DRAVOLIOLayoutInset.Empty,
+                hitOverflowInset:=DRAVOLIOLayoutInset.Empty,
+                isFallback:=False)
         End Function
 
         Private Shared Function CreateSizeContext(ByVal context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext

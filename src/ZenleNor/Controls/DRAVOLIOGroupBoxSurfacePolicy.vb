@@ -34,10 +34,10 @@ Friend NotInheritable Class DRAVOLIOGroupBoxSurfacePolicy
 
     Friend Shared Function NormalizeSurfaceSource(ByVal value As DRAVOLIOGroupBoxSurfaceSource) As DRAVOLIOGroupBoxSurfaceSource
         Select Case value
-            Case DRAVOLIOGroupBoxSurfaceSource.Acrylic, DRAVOLIOGroupBoxSurfaceSource.Listmaterial
+            Case DRAVOLIOGroupBoxSurfaceSource.Acrylic, DRAVOLIOGroupBoxSurfaceSource.Plain, DRAVOLIOGroupBoxSurfaceSource.TransparentFrame
                 Return value
             Case Else
-                ' Any value other than the two known sources, including an undefined cast, falls
+                ' Any value other than the known sources, including an undefined cast, falls
                 ' back to Acrylic.
                 Return DRAVOLIOGroupBoxSurfaceSource.Acrylic
         End Select

@@ -100,7 +100,7 @@ Namespace ZenleNor.Controls
                 Case DRAVOLIOToastTone.Info,
                      DRAVOLIOToastTone.Success,
                      DRAVOLIOToastTone.Warning,
-                     DRAVOLIOToastTone.Error,
+                     DRAVOLIOToastTone.Danger,
                      DRAVOLIOToastTone.Neutral
                     Return value
                 Case Else

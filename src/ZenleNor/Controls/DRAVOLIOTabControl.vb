@@ -209,9 +209,9 @@ Namespace ZenleNor.Controls
             ' depend on the tabs.
             Dim preferred As SkiaSharp.SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveTabsDesiredSize(ResolveIntrinsicTabsWidth(sizeContext))
             Dim minimum As SkiaSharp.SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveTabsMinimumSize()
-            Dim contentInset As SkiaSharp.SKRect = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsContentInset()
-            Dim visualOverflowInset As SkiaSharp.SKRect = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsVisualOverflowInset()
-            Dim hitOverflowInset As SkiaSharp.SKRect = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsHitOverflowInset(preferred, sizeContext.Density)
+            Dim contentInset As DRAVOLIOLayoutInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsContentInset()
+            Dim visualOverflowInset As DRAVOLIOLayoutInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsVisualOverflowInset()
+            Dim hitOverflowInset As DRAVOLIOLayoutInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateTabsHitOverflowInset(preferred, sizeContext.Density)
             ' Maximum size is unbounded in both directions.
             Return DRAVOLIOSizeResolver.FromMeasured(preferred, minimum, New SkiaSharp.SKSize(Single.PositiveInfinity, Single.PositiveInfinity), intent, sizeContext, True, False, contentInset, visualOverflowInset, hitOverflowInset, False)
         End Function

@@ -7,13 +7,21 @@ Namespace ZenleNor.FileSystem
 
     FileItem = 0
 
+    File = FileItem
+
     Folder = 1
+
+    SystemFolder = Folder
+
+    CustomFolder = Folder
 
     Drive = 2
 
     Special = 3
 
     Computer = 10
+
+    ThisPC = Computer
 
     RecycleBin = 11
 
@@ -28,6 +36,14 @@ Namespace ZenleNor.FileSystem
     Documents = 16
 
     Downloads = 17
+
+    OneDrive = 18
+
+    Pictures = 19
+
+    VideosMedia = 20
+
+    MusicMedia = 21
 
   End Enum
 

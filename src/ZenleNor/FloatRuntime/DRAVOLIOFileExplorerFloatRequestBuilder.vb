@@ -124,7 +124,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
 
         ' Runs last, so the callback can override anything applied from options above.
         If options.ConfigureExplorer IsNot Nothing Then
-            options.ConfigureExplorer(explorer)
+            options.ConfigureExplorer.Invoke(explorer)
         End If
 
         Return explorer

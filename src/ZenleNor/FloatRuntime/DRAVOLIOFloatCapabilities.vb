@@ -143,6 +143,7 @@ End Enum
 
 Friend Enum DRAVOLIOFloatSlot
     MainModal = 0
+    Modal = MainModal
     Popup = 1
     Tooltip = 2
     Adorner = 3
@@ -213,6 +214,8 @@ Friend Enum DRAVOLIOFloatTransitionOriginKind
     AnchorTopCenter = 7
     AnchorBottomLeft = 8
     AnchorBottomCenter = 9
+    BoundsLeftCenter = 10
+    BoundsRightCenter = 11
 End Enum
 
 Friend Enum DRAVOLIOFloatRuntimeGovernanceClosureStatus

@@ -270,9 +270,9 @@ Namespace ZenleNor.FloatRuntime
             ' overlap neighbouring controls, so it must win there.
             If HandleContentScrollDown(ptPx) Then Return True
 
-            Dim hitButtonIndex As Integer = HitButtonIndex(ptPx)
-            If hitButtonIndex >= 0 Then
-                _pressedButtonIndex = hitButtonIndex
+            Dim hitIndex As Integer = HitButtonIndex(ptPx)
+            If hitIndex >= 0 Then
+                _pressedButtonIndex = hitIndex
                 SyncButtonStatesFromPointer(ptPx, _pressedButtonIndex)
                 RequestInvalidate()
                 Return True

@@ -109,7 +109,7 @@ Namespace ZenleNor.FloatRuntime
             ' The builder gets a size at origin 0,0, not a position, so its content is laid out
             ' locally to the scrollable area.
             If options.ContentBuilder IsNot Nothing Then
-                options.ContentBuilder(
+                options.ContentBuilder.Invoke(
                     New DRAVOLIOPanelShellContentHost(host, scrollableAreaRelative),
                     ToRelativeSizeLogical(rootHost, callerContentAreaPx))
             End If
@@ -381,7 +381,7 @@ Namespace ZenleNor.FloatRuntime
                     ' The per-action Callback always runs before any accept or Completed call for
                     ' the same click.
                     If actionItem.Callback IsNot Nothing Then
-                        actionItem.Callback(actionResult)
+                        actionItem.Callback.Invoke(actionResult)
                     End If
                     Dim session = content.Session
                     ' A closing action with a live session only accepts here. Completed is then
@@ -391,10 +391,10 @@ Namespace ZenleNor.FloatRuntime
                         If session IsNot Nothing Then
                             session.Accept(actionResult)
                         ElseIf options.Completed IsNot Nothing Then
-                            options.Completed(actionResult)
+                            options.Completed.Invoke(actionResult)
                         End If
                     ElseIf notifyCompletedWhenNonClosing AndAlso options.Completed IsNot Nothing Then
-                        options.Completed(actionResult)
+                        options.Completed.Invoke(actionResult)
                     End If
                 End Sub
             Return button
@@ -540,7 +540,7 @@ Namespace ZenleNor.FloatRuntime
             If panelResult Is Nothing Then
                 panelResult = DRAVOLIOApplicationPanelResult.Cancel(options.UserState)
             End If
-            options.Completed(panelResult)
+            options.Completed.Invoke(panelResult)
         End Sub
 
     End Class

@@ -20,6 +20,10 @@ Namespace ZenleNor.FormValidation
         Icon
         Color
         Custom
+        Enabled
+        List
+        BooleanValue
+        Number
     End Enum
 
 End Namespace

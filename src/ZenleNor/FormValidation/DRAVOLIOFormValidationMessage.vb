@@ -34,6 +34,12 @@ Friend NotInheritable Class DRAVOLIOFormValidationMessage
         End Get
     End Property
 
+    Friend ReadOnly Property Label As String
+        Get
+            Return _FieldLabel
+        End Get
+    End Property
+
     Friend ReadOnly Property Message As String
         Get
             Return _Message

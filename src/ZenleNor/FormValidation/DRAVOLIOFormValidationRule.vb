@@ -42,11 +42,16 @@ Friend NotInheritable Class DRAVOLIOFormValidationRule
         ' A Custom rule with no predicate accepts every value.
         If _predicate Is Nothing Then Return True
 
-        Return _predicate.Invoke(value)
+        ' An exception from the predicate counts as a failed rule instead of reaching the caller.
+        Try
+            Return _predicate.Invoke(value)
+        Catch
+            Return False
+        End Try
     End Function
 
     Private Shared Function HasRequiredValue(value As Object) As Boolean
-        If value Is Nothing Then Return False
+        If value Is Nothing OrElse value Is DBNull.Value Then Return False
 
         Dim text As String = TryCast(value, String)
         ' Strings that are empty or only whitespace count as missing.

@@ -272,8 +272,8 @@ Namespace ZenleNor.Foundation
             ' Both default manifests must report Ready and expose an official surface. One Ready
             ' manifest alone does not pass.
             Dim ready As Boolean =
-                layoutManifest.Status = DRAVOLIOVisualReadinessStatus.Ready AndAlso
-                validationManifest.Status = DRAVOLIOVisualReadinessStatus.Ready AndAlso
+                layoutManifest.Status = DRAVOLIOAppLayoutReadinessStatus.Ready AndAlso
+                validationManifest.Status = DRAVOLIOFormValidationSummaryReadinessStatus.Ready AndAlso
                 layoutManifest.HasOfficialSurface AndAlso
                 validationManifest.HasOfficialSurface
             Return CreateClosedEntry(

@@ -78,10 +78,10 @@ Namespace ZenleNor.Foundation
 
         Friend ReadOnly Property ReadyForFinalCommercialClosure As Boolean
             Get
-                ' Needs identity, Complete status and all ten flags true; any single false value
+                ' Needs identity, Closed status and all ten flags true; any single false value
                 ' blocks closure.
                 Return HasIdentity AndAlso
-                       Status = DRAVOLIOFoundationCommercialClosureStatus.Complete AndAlso
+                       Status = DRAVOLIOFoundationCommercialClosureStatus.Closed AndAlso
                        HasFriendOnlyContracts AndAlso
                        HasNoPublicApiExpansion AndAlso
                        HasNoRuntimeBehaviorChange AndAlso

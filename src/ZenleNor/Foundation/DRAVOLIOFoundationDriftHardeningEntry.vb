@@ -90,10 +90,10 @@ Namespace ZenleNor.Foundation
 
         Friend ReadOnly Property ReadyForDriftHardening As Boolean
             Get
-                ' Only the Locked status qualifies. Any other status value makes the entry not
+                ' Only the Closed status qualifies. Any other status value makes the entry not
                 ' ready, even when every flag is True.
                 Return HasIdentity AndAlso
-                    Status = DRAVOLIOFoundationDriftHardeningStatus.Locked AndAlso
+                    Status = DRAVOLIOFoundationDriftHardeningStatus.Closed AndAlso
                     HasNoPublicApiExpansion AndAlso
                     HasExceptionAuditSync AndAlso
                     HasDocumentationSync AndAlso

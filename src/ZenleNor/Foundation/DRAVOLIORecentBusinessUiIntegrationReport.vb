@@ -136,7 +136,7 @@ Namespace ZenleNor.Foundation
         Friend ReadOnly Property ReadyForIntegrationClosure As Boolean
             Get
                 Return HasIdentity AndAlso
-                       Status = DRAVOLIORecentBusinessUiIntegrationStatus.ClosedCommercialReady AndAlso
+                       Status = DRAVOLIORecentBusinessUiIntegrationStatus.Closed AndAlso
                        HasOwnerSystemReadiness AndAlso
                        HasCompleteArchitectureProfileSweep AndAlso
                        HasCommercialGateProtection AndAlso

@@ -21,5 +21,7 @@ End Enum
 Friend Enum DRAVOLIOVisualInteractionIntent
     Normal = 0
     Danger = 1
+    ' Alias of Normal, the name button policy uses.
+    Neutral = Normal
 End Enum
 End Namespace

@@ -81,9 +81,9 @@ Namespace ZenleNor.Host
                 DRAVOLIOExceptionSilencer.SwallowBoundary(
                 ex,
                 category:=DRAVOLIOExceptionHandlingCategory.DiagnosticOnly,
-                operation:="StopVisualPulse",
-                filePath:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
-                lineNumber:=86
+                memberName:="StopVisualPulse",
+                sourceFile:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
+                sourceLine:=86
                 )
             End Try
         End Sub
@@ -303,9 +303,9 @@ Namespace ZenleNor.Host
                 DRAVOLIOExceptionSilencer.SwallowBoundary(
                 ex,
                 category:=DRAVOLIOExceptionHandlingCategory.DiagnosticOnly,
-                operation:="Dispose",
-                filePath:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
-                lineNumber:=276)
+                memberName:="Dispose",
+                sourceFile:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
+                sourceLine:=276)
             End Try
 
             Try
@@ -314,9 +314,9 @@ Namespace ZenleNor.Host
                 DRAVOLIOExceptionSilencer.SwallowBoundary(
                 ex,
                 category:=DRAVOLIOExceptionHandlingCategory.DiagnosticOnly,
-                operation:="Dispose",
-                filePath:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
-                lineNumber:=282)
+                memberName:="Dispose",
+                sourceFile:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
+                sourceLine:=282)
             End Try
 
             Try
@@ -325,9 +325,9 @@ Namespace ZenleNor.Host
                 DRAVOLIOExceptionSilencer.SwallowBoundary(
                 ex,
                 category:=DRAVOLIOExceptionHandlingCategory.DiagnosticOnly,
-                operation:="Dispose",
-                filePath:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
-                lineNumber:=288)
+                memberName:="Dispose",
+                sourceFile:="D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Core\Framework\runtime\DRAVOLIOSkiaHostRuntime.vb",
+                sourceLine:=288)
             End Try
             Try
                 If _frameScheduler IsNot Nothing Then _frameScheduler.Dispose()

@@ -70,5 +70,9 @@ Namespace ZenleNor.Icons
         Failure
         Question
         Security
+
+        'Same glyphs under the names the file drop zone uses
+        FileUpload = Upload
+        DismissCircle = Failure
     End Enum
 End Namespace

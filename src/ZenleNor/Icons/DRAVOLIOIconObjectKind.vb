@@ -20,5 +20,12 @@ Namespace ZenleNor.Icons
         Desktop = 15
         Documents = 16
         Downloads = 17
+        KnownFolder = 18
+        PicturesFolder = 19
+        VideosFolder = 20
+        MusicFolder = 21
+        MyPhoneLocation = 22
+        Location = 23
+        LocationWithPath = 24
     End Enum
 End Namespace

@@ -12,5 +12,7 @@ Public Enum DRAVOLIOControlDensity
     [Default] = 1
     Comfortable = 2
     TouchFriendly = 3
+    Touch = TouchFriendly
+    Large = Comfortable
 End Enum
 End Namespace

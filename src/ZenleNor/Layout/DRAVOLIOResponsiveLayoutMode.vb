@@ -9,6 +9,10 @@ Namespace ZenleNor.Layout
 ''' </summary>
 Friend Enum DRAVOLIOResponsiveLayoutMode
     Full = 0
+    Normal = Full
+    Regular = Full
+    Expanded = Full
+    [Default] = Full
     Dense = 1
     Compact = 2
     Minimal = 3

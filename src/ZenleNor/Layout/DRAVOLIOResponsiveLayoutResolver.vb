@@ -26,7 +26,7 @@ Friend NotInheritable Class DRAVOLIOResponsiveLayoutResolver
         Optional thresholds As DRAVOLIOResponsiveLayoutThresholds = Nothing) As DRAVOLIOResponsiveLayoutProfile
         ' Theme callers go through the integration path, so both entry points share the same
         ' context, DPI and bounds normalization.
-        Return FromIntegration(DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext, Nothing), pixelBounds, sizeIntent, thresholds)
+        Return FromIntegration(DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext, textMeasurer:=Nothing), pixelBounds, sizeIntent, thresholds)
     End Function
 
     ''' <summary>

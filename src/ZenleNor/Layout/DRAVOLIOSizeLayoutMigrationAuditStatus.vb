@@ -11,6 +11,8 @@ Friend Enum DRAVOLIOSizeLayoutMigrationAuditStatus
     Migrated = 0
     RuntimeOwned = 1
     PendingMigration = 2
+    Complete = Migrated
+    Incomplete = PendingMigration
 End Enum
 
 ''' <summary>

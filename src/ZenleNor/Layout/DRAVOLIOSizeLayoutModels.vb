@@ -123,6 +123,10 @@ Public Structure DRAVOLIOLayoutInset
         End Get
     End Property
 
+    Friend Shared Function All(value As Single) As DRAVOLIOLayoutInset
+        Return New DRAVOLIOLayoutInset(value)
+    End Function
+
     Public ReadOnly Property Left As Single
     Public ReadOnly Property Top As Single
     Public ReadOnly Property Right As Single

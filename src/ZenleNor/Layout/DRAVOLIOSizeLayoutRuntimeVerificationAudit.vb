@@ -102,7 +102,7 @@ Namespace ZenleNor.Layout
                 Dim profile As DRAVOLIOSizeProfile = DRAVOLIOSizeProfile.FromKind(kind)
                 ' The same 1.75 scale is asserted on the result below. Changing it here means
                 ' updating the expected 630x455 px bounds and the messages that quote it.
-                Dim integration As DRAVOLIOSizeLayoutIntegrationReport =
+                Dim integration As DRAVOLIOSizeLayoutIntegrationContext =
                     DRAVOLIOSizeLayoutIntegrationGateway.Create(Nothing, profile, 1.75F, Nothing)
                 Dim responsive As DRAVOLIOResponsiveLayoutProfile =
                     DRAVOLIOResponsiveLayoutResolver.FromLogicalSize(integration,
@@ -142,7 +142,7 @@ Namespace ZenleNor.Layout
             ' One more probe for the inverse direction, pixel bounds to DIP.
             probeCount += 1
 
-            Dim pixelBoundsIntegration As DRAVOLIOSizeLayoutIntegrationReport =
+            Dim pixelBoundsIntegration As DRAVOLIOSizeLayoutIntegrationContext =
                 DRAVOLIOSizeLayoutIntegrationGateway.Create(Nothing, DRAVOLIOSizeProfile.Default, 2.0F, Nothing)
             ' The pixel rect divided by the 2.0 scale must give the same 360x260 DIP used for the
             ' full-mode sample: 720 / 2 = 360 and 520 / 2 = 260.
@@ -257,7 +257,7 @@ Namespace ZenleNor.Layout
 
             ' 64x40 DIP at scale 1.0 is smaller than the 96x80 sample that must already resolve to
             ' Collapsed, and it uses the Compact profile and size.
-            Dim tinyIntegration As DRAVOLIOSizeLayoutIntegrationReport =
+            Dim tinyIntegration As DRAVOLIOSizeLayoutIntegrationContext =
                 DRAVOLIOSizeLayoutIntegrationGateway.Create(Nothing, DRAVOLIOSizeProfile.Compact, 1.0F, Nothing)
             Dim tinyProfile As DRAVOLIOResponsiveLayoutProfile =
                 DRAVOLIOResponsiveLayoutResolver.FromLogicalSize(tinyIntegration,

@@ -84,13 +84,13 @@ Namespace ZenleNor.Localization
         ''' </summary>
         Friend ReadOnly Property ErrorCount As Integer
             Get
-                Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOLocalizationReadinessSeverity.Error)
+                Return Enumerable.Count(Findings, Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOLocalizationReadinessSeverity.Error)
             End Get
         End Property
 
         Friend ReadOnly Property WarningCount As Integer
             Get
-                Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOLocalizationReadinessSeverity.Warning)
+                Return Enumerable.Count(Findings, Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOLocalizationReadinessSeverity.Warning)
             End Get
         End Property
 

@@ -20,5 +20,8 @@ Friend Enum DRAVOLIOMotionTokenId
     FocusOut = 9
     ValueChange = 10
     MenuButtonMorph = 11
+    ' Menus open and close with the float transition tokens.
+    MenuOpen = FloatOpen
+    MenuClose = FloatClose
 End Enum
 End Namespace

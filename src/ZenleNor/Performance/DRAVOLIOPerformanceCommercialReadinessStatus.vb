@@ -12,5 +12,6 @@ Friend Enum DRAVOLIOPerformanceCommercialReadinessStatus
     Ready = 1
     ReadyWithMonitoredRemediation = 2
     BlockedByRegression = 3
+    NotEvaluated = 4
 End Enum
 End Namespace

@@ -33,5 +33,10 @@ Friend Enum DRAVOLIOPerformanceConsumerKind
     MotionConsumer = 21
     VirtualizationConsumer = 22
     ThemeSystem = 23
+    ''' <summary>
+    ''' None and Unknown name the unset kind, the same value as Generic.
+    ''' </summary>
+    None = Generic
+    Unknown = Generic
 End Enum
 End Namespace

@@ -12,5 +12,6 @@ Friend Enum DRAVOLIOPerformanceReleaseCertificationStatus
     Certified = 1
     CertifiedWithMonitoring = 2
     BlockedByRegression = 3
+    NotEvaluated = 4
 End Enum
 End Namespace

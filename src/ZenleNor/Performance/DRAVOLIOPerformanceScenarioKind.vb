@@ -21,5 +21,10 @@ Friend Enum DRAVOLIOPerformanceScenarioKind
     TopBarMenuMorph = 9
     MotionTransition = 10
     ThemeSwitch = 11
+    ''' <summary>
+    ''' None and Unknown name the unset kind, the same value as Generic.
+    ''' </summary>
+    None = Generic
+    Unknown = Generic
 End Enum
 End Namespace

@@ -61,8 +61,8 @@ Namespace ZenleNor.Rendering
         Private _isScrollbarHover As Boolean
         Private _disposed As Boolean
 
-        Public Property PanelShellDragEnabled As Boolean = True
-        Public Property PanelShellCloseEnabled As Boolean = True
+        Public Property PanelShellDragEnabled As Boolean = True Implements IMASPanelShellHostedContent.PanelShellDragEnabled
+        Public Property PanelShellCloseEnabled As Boolean = True Implements IMASPanelShellHostedContent.PanelShellCloseEnabled
 
         ''' <summary>
         ''' These pads are in pixels and shrink the drawn frame inside the pixel bounds. Negative
@@ -94,7 +94,7 @@ Namespace ZenleNor.Rendering
             End Set
         End Property
 
-        Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+        Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult Implements IMASPanelShellHostedContent.LastPanelShellResult
             Get
                 Return _lastPanelShellResult
             End Get

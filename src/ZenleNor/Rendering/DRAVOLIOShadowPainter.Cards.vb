@@ -40,7 +40,7 @@ Namespace ZenleNor.Rendering
             EnsureCardCache(r, radiusPx, dpi, shadowBase, spec)
 
             If _cardImg Is Nothing Then Exit Sub
-            canvas.DrawImage(_cardImg, r.Left - _cardPad, r.Top - _cardPad + _cardOffsetY, Nothing)
+            canvas.DrawImage(_cardImg, r.Left - _cardPad, r.Top - _cardPad + _cardOffsetY, CType(Nothing, SKPaint))
         End Sub
 
         Private Sub EnsureCardCache(r As SKRect, radiusPx As Single, dpi As Single,

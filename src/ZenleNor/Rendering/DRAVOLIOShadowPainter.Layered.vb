@@ -76,7 +76,7 @@ Namespace ZenleNor.Rendering
             If _layerImg Is Nothing Then Exit Sub
             ' The image starts pad pixels up and left. Layer offsets are already drawn into the
             ' image.
-            canvas.DrawImage(_layerImg, r.Left - _layerPad, r.Top - _layerPad + _layerOffsetY, Nothing)
+            canvas.DrawImage(_layerImg, r.Left - _layerPad, r.Top - _layerPad + _layerOffsetY, CType(Nothing, SKPaint))
         End Sub
 
         ''' <summary>

@@ -199,7 +199,7 @@ Namespace ZenleNor.Rendering
             If _img Is Nothing Then Exit Sub
             ' The image origin sits pad pixels up and left of the rect. The vertical offset is
             ' already drawn into the image, so _offsetY stays 0.
-            canvas.DrawImage(_img, r.Left - _pad, r.Top - _pad + _offsetY, Nothing)
+            canvas.DrawImage(_img, r.Left - _pad, r.Top - _pad + _offsetY, CType(Nothing, SKPaint))
         End Sub
 
         ''' <summary>

@@ -181,7 +181,7 @@ Namespace ZenleNor.Rendering
                     Return False
                 End If
 
-                If definition.Category = DRAVOLIOMaterialCategory.Unknown Then
+                If definition.Category = DRAVOLIOSurfaceMaterialCategory.Unknown Then
                     Return False
                 End If
 
@@ -189,7 +189,7 @@ Namespace ZenleNor.Rendering
                     Return False
                 End If
 
-                If definition.ThemeInfluenceMode = DRAVOLIOSurfaceMaterialThemeInfluence.Unknown Then
+                If definition.ThemeInfluenceMode = DRAVOLIOSurfaceTreatmentThemeInfluenceMode.Unknown Then
                     Return False
                 End If
             Next

@@ -49,7 +49,7 @@ Namespace ZenleNor.Rendering
             ' BlockedUnsupportedConsumer.
             Dim status As DRAVOLIOSurfaceTreatmentRuntimeAlignmentStatus
             If defaultPreserving Then
-                status = DRAVOLIOSurfaceTreatmentRuntimeAlignmentStatus.AlignedResolvedDefaultPreservesVisual
+                status = DRAVOLIOSurfaceTreatmentRuntimeAlignmentStatus.AlignedLowRiskRuntimeSurfaceVisualRoute
             Else
                 status = DRAVOLIOSurfaceTreatmentRuntimeAlignmentStatus.BlockedUnsupportedConsumer
             End If

@@ -549,8 +549,8 @@ Namespace ZenleNor.Rendering
             If canvas Is Nothing Then Return
             If ctx Is Nothing Then Return
             If ctx.Theme Is Nothing Then Return
-            Dim toastFamilies As JalriRexComponentFamilies = DRAVOLIOAppThemeContracts.Families(ctx.Theme)
-            Dim toastFrameSurface As SurfaceFrameTheme = toastFamilies.FrameSurface
+            Dim toastFamilies As IJalriRexFamilies = DRAVOLIOAppThemeContracts.Families(ctx.Theme)
+            Dim toastFrameSurface As IMASFrameSurfaceTheme = toastFamilies.FrameSurface
             ' Without a frame surface theme the whole toast is skipped, even if the material
             ' gateway could have drawn it.
             If toastFrameSurface Is Nothing Then Return

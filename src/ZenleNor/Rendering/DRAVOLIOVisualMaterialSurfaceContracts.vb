@@ -15,6 +15,7 @@ Namespace ZenleNor.Rendering
         ''' than as a concrete role.
         ''' </summary>
         Unknown = 0
+        None = Unknown
         PanelShell = 1
         Dialog = 2
         Toast = 3
@@ -36,6 +37,7 @@ Namespace ZenleNor.Rendering
         ''' assembly as constants, so renumbering needs those callers rebuilt.
         ''' </summary>
         ThemeDefault = 0
+        Auto = ThemeDefault
         Level1 = 1
         Level2 = 2
         Level3 = 3
@@ -54,6 +56,7 @@ Namespace ZenleNor.Rendering
         ''' through Integer keeps the name only while both lists stay identical.
         ''' </summary>
         Unknown = 0
+        None = Unknown
         Root = 1
         Background = 2
         Header = 3
@@ -137,6 +140,7 @@ Namespace ZenleNor.Rendering
     ''' </summary>
     Friend Enum DRAVOLIOSurfaceMaterialVariant
         Unknown = 0
+        None = Unknown
         Adaptive = 1
         Native = 2
     End Enum
@@ -188,6 +192,7 @@ Namespace ZenleNor.Rendering
         ''' cannot index a dense array, and a cast from Integer can produce an unnamed value.
         ''' </summary>
         Unknown = 0
+        None = Unknown
         ApplicationChromeSurface = 1
         PanelShellSurface = 2
         FloatingOverlaySurface = 3
@@ -206,6 +211,7 @@ Namespace ZenleNor.Rendering
         AlignedLowRiskRuntimeSurfaceVisualRoute = 1
         PlannedFramePairingOnly = 2
         BlockedByIncompleteResolver = 3
+        BlockedUnsupportedConsumer = 4
     End Enum
 
     Friend Enum DRAVOLIOSurfaceTreatmentRuntimeSurfaceVisualApplicationStatus
@@ -230,6 +236,7 @@ Namespace ZenleNor.Rendering
         CapturedLowRiskSurfaceVisualDefaultWithFrameStrengthCoverage = 2
         BlockedLegacyPainterRequiresCapture = 3
         BlockedByIncompleteResolution = 4
+        Deferred = 5
     End Enum
 
     Friend Enum DRAVOLIOSurfaceTreatmentFramePairingStatus
@@ -261,10 +268,13 @@ Namespace ZenleNor.Rendering
 
     Friend Enum DRAVOLIOSurfaceTreatmentThemeInfluenceMode
         Unknown = 0
+        None = Unknown
+        [Default] = Unknown
         ThemeBound = 1
         ThemeTinted = 2
         IdentityPreserving = 3
         AccentOnly = 4
+        ThemeHarmonized = 5
     End Enum
 
     ''' <summary>
@@ -294,6 +304,10 @@ Namespace ZenleNor.Rendering
         InputField = 2
         Chip = 3
         Bar = 4
+        StandardButton = 5
+        DangerButton = 6
+        IconButton = 7
+        ThemeSwitchButton = 8
     End Enum
 
     ''' <summary>
@@ -430,6 +444,12 @@ Namespace ZenleNor.Rendering
         Level4 = 4
         Level5 = 5
         Level6 = 6
+        Subtle = Level1
+        Low = Level2
+        Normal = Level3
+        High = Level4
+        Accent = Level5
+        Override = Level6
     End Enum
 
     ''' <summary>

@@ -8,6 +8,9 @@ Friend Interface IMASPanelShellHostedContent
     ''' </summary>
     Sub SetPanelShellCloseButtonInteraction(isHover As Boolean, isPressed As Boolean)
     Function RequestPanelShellClose() As Boolean
+    ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+    ReadOnly Property PanelShellDragEnabled As Boolean
+    ReadOnly Property PanelShellCloseEnabled As Boolean
 End Interface
 
 ''' <summary>

@@ -74,7 +74,7 @@ Friend NotInheritable Class DRAVOLIOTextMetrics
             ' Only typeface and size affect the result. Horizontal scale is fixed at 1 and skew at
             ' 0.
             Using font As New SKFont(resolvedTypeface, resolvedTextSize, 1.0F, 0.0F)
-                Return SanitizeNonNegative(font.MeasureText(text, Nothing))
+                Return SanitizeNonNegative(font.MeasureText(text, CType(Nothing, SKPaint)))
             End Using
         Catch ex As Exception
             ZenleNor.Diagnostics.DRAVOLIOExceptionSilencer.SwallowTextShapingFallback(

@@ -162,13 +162,13 @@ Friend NotInheritable Class JalriRexStudioReadinessReport
 
     Friend ReadOnly Property ErrorCount As Integer
         Get
-            Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = JalriRexStudioReadinessSeverity.Error)
+            Return Enumerable.Count(Findings, Function(finding) finding IsNot Nothing AndAlso finding.Severity = JalriRexStudioReadinessSeverity.Error)
         End Get
     End Property
 
     Friend ReadOnly Property WarningCount As Integer
         Get
-            Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = JalriRexStudioReadinessSeverity.Warning)
+            Return Enumerable.Count(Findings, Function(finding) finding IsNot Nothing AndAlso finding.Severity = JalriRexStudioReadinessSeverity.Warning)
         End Get
     End Property
 
@@ -229,7 +229,7 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
 
         ' There is no current entry when ThemeManager has no current theme, or when the current
         ' instance is not in the list. There are two if the same instance is listed twice.
-        If snapshot.Themes.Count(Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent) <> 1 Then
+        If Enumerable.Count(snapshot.Themes, Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent) <> 1 Then
             findings.Add(New JalriRexStudioReadinessFinding(
                 "JalriRexStudio.InvalidCurrentTheme",
                 "Exactly one Theme Studio theme entry must be marked as current.",
@@ -252,7 +252,7 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
 
         ' At least two profiles must carry native assignments. Passing the total profile count
         ' alone is not enough.
-        If snapshot.MaterialProfiles.Count(Function(profile) profile IsNot Nothing AndAlso profile.HasNativeAssignments) < 2 Then
+        If Enumerable.Count(snapshot.MaterialProfiles, Function(profile) profile IsNot Nothing AndAlso profile.HasNativeAssignments) < 2 Then
             findings.Add(New JalriRexStudioReadinessFinding(
                 "DRAVOLIOSurfaceDesigner.MissingNativeMaterialProfiles",
                 "Surface Designer must expose native/identity-preserving material profiles without dissolving them into theme colors.",
@@ -291,7 +291,7 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
 
         ' Failed contrast ratios are only a warning. They add to WarningCount, not ErrorCount, so
         ' they never block readiness on their own.
-        Dim failedChecks As Integer = snapshot.ContrastChecks.Count(Function(check) check IsNot Nothing AndAlso Not check.Passes)
+        Dim failedChecks As Integer = Enumerable.Count(snapshot.ContrastChecks, Function(check) check IsNot Nothing AndAlso Not check.Passes)
         If failedChecks > 0 Then
             ' The invariant culture keeps the count free of locale-specific digit grouping in the
             ' message.

@@ -45,4 +45,14 @@ Namespace ZenleNor.Theming
 
     End Class
 
+    ''' <summary>
+    ''' Lets a caller read the family contract straight off a theme, as theme.Families().
+    ''' </summary>
+    Friend Module DRAVOLIOAppThemeContractExtensions
+        <System.Runtime.CompilerServices.Extension()>
+        Friend Function Families(theme As IMASAppTheme) As IJalriRexFamilies
+            Return DRAVOLIOAppThemeContracts.Families(theme)
+        End Function
+    End Module
+
 End Namespace

@@ -10,6 +10,10 @@ Namespace ZenleNor.Theming
         ''' </summary>
         [Default]
         Secondary
+        ''' <summary>
+        ''' Alias of Default.
+        ''' </summary>
+        Primary = [Default]
     End Enum
 
 End Namespace

@@ -185,6 +185,22 @@ Namespace ZenleNor.Values
             Chart = 93
             PropertyGrid = 94
             Media = 95
+            ''' <summary>
+            ''' Aliases under the names some callers use: None is Generic (no family), the two
+            ''' boxes are Input and ComboBox, and the popup names are the families those popups use.
+            ''' </summary>
+            None = 0
+            TextBox = 10
+            NumericBox = 11
+            ComboPopup = 41
+            MenuItem = 42
+            ContextMenuPopup = 77
+            MenuPopup = 78
+            ''' <summary>
+            ''' A popup that borrows the tooltip look but is its own family, so it does not
+            ''' qualify for the Tooltip shadow role.
+            ''' </summary>
+            TooltipPopup = 76
         End Enum
 
         ''' <summary>

@@ -32,6 +32,19 @@ Namespace ZenleNor.Values
             FieldText
             FieldPlaceholder
             SelectionText
+            ' Aliases for the names some callers use; each shares the value, and so the paint, of
+            ' the style it names.
+            Caption = Small
+            Caption1 = Small
+            Caption2 = Micro
+            CaptionStrong = Button
+            Label = Body
+            UIRegular = Body
+            BodyStrong = Button
+            Subtitle = Title
+            CardTitle = Title
+            SectionTitle = Title
+            Section = Title
         End Enum
 
 #Region "Layout constants"

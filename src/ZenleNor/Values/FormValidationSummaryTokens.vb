@@ -23,6 +23,10 @@ Friend NotInheritable Class FormValidationSummaryTokens
     Friend Const MinWidthDip As Single = 320.0F
     Friend Const PreferredWidthDip As Single = 560.0F
     Friend Const MaxWidthDip As Single = 900.0F
+    ' The same widths under the names the control's size measure uses.
+    Friend Const MinimumWidthDip As Single = MinWidthDip
+    Friend Const DesiredWidthDip As Single = PreferredWidthDip
+    Friend Const MaximumWidthDip As Single = MaxWidthDip
     Friend Const MinHeightDip As Single = 136.0F
     Friend Const PreferredHeightDip As Single = 180.0F
     Friend Const PaddingDip As Single = 12.0F

@@ -20,6 +20,10 @@ Namespace ZenleNor.Values
             Left = 0
             Center = 1
             Right = 2
+            ' Text is always centred vertically, so these name the same alignments.
+            LeftCenter = Left
+            RightCenter = Right
+            Start = Left
         End Enum
 
         ''' <summary>
@@ -41,7 +45,8 @@ Namespace ZenleNor.Values
                                              Optional embossAlpha As Byte = 0,
                                              Optional embossDyDip As Single = 0.75F,
                                              Optional embossHighlight As SkiaSharp.SKColor = Nothing,
-                                             Optional embossShadow As SkiaSharp.SKColor = Nothing)
+                                             Optional embossShadow As SkiaSharp.SKColor = Nothing,
+                                             Optional truncateWithEllipsis As Boolean = True)
 
             ' Missing context or typography is a silent no-op, not an error.
             If ctx Is Nothing Then Exit Sub
@@ -50,7 +55,7 @@ Namespace ZenleNor.Values
             DrawSingleLineTextCore(canvas, typography, text, bounds, dpi, style, color,
                                     align, drawShadow, shadowColor, shadowDyDip,
                                     shadowAlpha, embossAlpha, embossDyDip,
-                                    embossHighlight, embossShadow)
+                                    embossHighlight, embossShadow, truncateWithEllipsis)
         End Sub
 
         Friend Shared Sub DrawSingleLineText(canvas As SkiaSharp.SKCanvas,
@@ -91,7 +96,8 @@ Namespace ZenleNor.Values
                                                  embossAlpha As Byte,
                                                  embossDyDip As Single,
                                                  embossHighlight As SkiaSharp.SKColor,
-                                                 embossShadow As SkiaSharp.SKColor)
+                                                 embossShadow As SkiaSharp.SKColor,
+                                                 Optional truncateWithEllipsis As Boolean = True)
 
             If canvas Is Nothing OrElse typography Is Nothing Then Exit Sub
             ' A rect 2 units or less wide or tall draws nothing.
@@ -110,9 +116,9 @@ Namespace ZenleNor.Values
             Dim paint As SkiaSharp.SKPaint = typography.GetPaint(style, color)
             If paint Is Nothing Then Exit Sub
 
-            ' Text is fitted to the full bounds width. If nothing survives fitting, nothing is
-            ' drawn.
-            Dim fitted = DRAVOLIOTextCore.FitEllipsis(t, bounds.Width, paint)
+            ' Text is fitted to the full bounds width unless the caller turns truncation off. If
+            ' nothing survives fitting, nothing is drawn.
+            Dim fitted = If(truncateWithEllipsis, DRAVOLIOTextCore.FitEllipsis(t, bounds.Width, paint), t)
             If fitted.Length = 0 Then Exit Sub
 
             ' Measures the fitted (possibly ellipsised) string, not the raw text, so centre and

@@ -74,10 +74,10 @@ Namespace ZenleNor.Verification
 
             ReportProgress(progress, 0, totalScenarios, "Preparing Render Verification target catalog...", String.Empty, String.Empty, percentOverride:=0.0R)
 
-            ' One missing baseline switches the whole run to AcceptIfMissing, not just that
-            ' scenario. A catalog with no scenarios also gets AcceptIfMissing, because
+            ' One missing baseline switches the whole run to CreateMissing, not just that
+            ' scenario. A catalog with no scenarios also gets CreateMissing, because
             ' AllBaselinesExist returns False when it counts nothing.
-            Dim mode As DRAVOLIORenderBaselineMode = If(AllBaselinesExist(targets, store), DRAVOLIORenderBaselineMode.Compare, DRAVOLIORenderBaselineMode.AcceptIfMissing)
+            Dim mode As DRAVOLIORenderBaselineMode = If(AllBaselinesExist(targets, store), DRAVOLIORenderBaselineMode.CompareOnly, DRAVOLIORenderBaselineMode.CreateMissing)
             Dim options As New DRAVOLIORenderVerificationOptions(mode, DRAVOLIORenderDiffSettings.Strict)
             ' The caller's reporter is wrapped so runner percentages stay below 87, leaving room
             ' for the artifact phase. A null progress gives the runner a null reporter.

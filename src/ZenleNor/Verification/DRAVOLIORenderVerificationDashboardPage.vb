@@ -849,12 +849,12 @@ Namespace ZenleNor.Verification
 
                 ' Sub-item order must match the columns added in CreateControls: Component,
                 ' Coverage, State, Route, Target / scenario, Evidence.
-                Dim item As DRAVOLIOListViewItem = DRAVOLIOListViewItem.Create(coverageEntry.ComponentTypeName).WithSubItems(
+                Dim item As DRAVOLIOListViewItem = DRAVOLIOListViewItem.Create(coverageEntry.ComponentTypeName).WithSubItems(New String() {
                     coverageEntry.CoverageKind.ToString(),
                     coverageEntry.StateText,
                     coverageEntry.EvidenceRouteText,
                     target,
-                    evidence)
+                    evidence})
                 item.Tag = coverageEntry
                 _elementCoverageRows.AddItem(item)
             Next
@@ -898,12 +898,12 @@ Namespace ZenleNor.Verification
                 Dim deltaText As String = If(snapshotEntry Is Nothing, "No PNG row", FormatDelta(snapshotEntry))
                 ' Sub-item order must match the queue columns: State, Component, Delta, Target /
                 ' scenario, Evidence route, Meaning.
-                Dim item As DRAVOLIOListViewItem = DRAVOLIOListViewItem.Create(coverageEntry.StateText).WithSubItems(
+                Dim item As DRAVOLIOListViewItem = DRAVOLIOListViewItem.Create(coverageEntry.StateText).WithSubItems(New String() {
                     coverageEntry.ComponentTypeName,
                     deltaText,
                     target,
                     route,
-                    ResolveReviewQueueMeaning(coverageEntry))
+                    ResolveReviewQueueMeaning(coverageEntry)})
                 item.Tag = coverageEntry
                 _reviewQueueRows.AddItem(item)
                 reviewCount += 1

@@ -48,7 +48,7 @@ Namespace ZenleNor.Verification
 
         Friend ReadOnly Property ErrorCount() As Integer
             Get
-                Return Me._findings.Count(Function(finding) finding.Severity = DRAVOLIORenderVerificationFindingSeverity.Error)
+                Return Enumerable.Count(Me._findings, Function(finding) finding.Severity = DRAVOLIORenderVerificationFindingSeverity.Error)
             End Get
         End Property
 

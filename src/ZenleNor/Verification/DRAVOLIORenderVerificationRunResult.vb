@@ -52,25 +52,25 @@ Namespace ZenleNor.Verification
 
         Friend ReadOnly Property MatchedScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Passed)
+                Return Enumerable.Count(_diffs, Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Passed)
             End Get
         End Property
 
         Friend ReadOnly Property SeededScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.BaselineSeeded)
+                Return Enumerable.Count(_diffs, Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.BaselineSeeded)
             End Get
         End Property
 
         Friend ReadOnly Property FailedScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Failed)
+                Return Enumerable.Count(_diffs, Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Failed)
             End Get
         End Property
 
         Friend ReadOnly Property InvalidScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Invalid)
+                Return Enumerable.Count(_diffs, Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Invalid)
             End Get
         End Property
 

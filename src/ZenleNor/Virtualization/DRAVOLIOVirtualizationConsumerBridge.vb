@@ -503,7 +503,7 @@ Namespace ZenleNor.Virtualization
             Get
                 ' Counts only bindings that both consume the shared controller and are at the
                 ' active stage.
-                Return _bindings.Count(
+                Return Enumerable.Count(_bindings,
                     Function(binding) binding.ConsumesSharedController AndAlso
                                       binding.Stage = DRAVOLIOVirtualizationIntegrationStage.ActiveSharedControllerConsumer)
             End Get
@@ -511,13 +511,13 @@ Namespace ZenleNor.Virtualization
 
         Friend ReadOnly Property ComposedSharedControllerConsumerCount As Integer
             Get
-                Return _bindings.Count(Function(binding) binding.IsComposedSharedControllerConsumer)
+                Return Enumerable.Count(_bindings, Function(binding) binding.IsComposedSharedControllerConsumer)
             End Get
         End Property
 
         Friend ReadOnly Property SharedControllerConsumerCount As Integer
             Get
-                Return _bindings.Count(Function(binding) binding.IsActiveOrComposedSharedControllerConsumer)
+                Return Enumerable.Count(_bindings, Function(binding) binding.IsActiveOrComposedSharedControllerConsumer)
             End Get
         End Property
 

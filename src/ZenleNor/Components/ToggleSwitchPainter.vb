@@ -1,12 +1,12 @@
 Imports SkiaSharp
-Imports JalriRex.Architecture
-Imports JalriRex.Diagnostics
-Imports JalriRex.General
-Imports JalriRex.Rendering
-Imports JalriRex.Theming
-Imports JalriRex.Values
+Imports ZenleNor.Architecture
+Imports ZenleNor.Diagnostics
+Imports ZenleNor.General
+Imports ZenleNor.Rendering
+Imports ZenleNor.Theming
+Imports ZenleNor.Values
 
-Namespace JalriRex.Components
+Namespace ZenleNor.Components
 ''' <summary>
 ''' Internal painter that encapsulates all SkiaSharp drawing, layout math,
 ''' and theme-token resolution for <see cref="DRAVOLIOToggleSwitch"/>.
@@ -16,7 +16,7 @@ Friend NotInheritable Class ToggleSwitchPainter
     Implements IDisposable
 
     Private _disposed As Boolean
-    Private ReadOnly _shadow As New SurfaceShadowPainter()
+    Private ReadOnly _shadow As New DRAVOLIOShadowPainter()
 
     ' ── Persistent paints ────────────────────────────────────────────────────
     Private ReadOnly _fill As New SKPaint() With {
@@ -46,7 +46,7 @@ Friend NotInheritable Class ToggleSwitchPainter
 
     ' ══ Public entry point ───────────────────────────────────────────────────
 
-    Public Sub Draw(ByVal canvas As SKCanvas, ByVal ctx As ThemeContext, ByVal boundsPx As SKRect, ByVal text As String, ByVal dpi As Single, ByVal isHover As Boolean, ByVal isPressed As Boolean, ByVal hasFocus As Boolean, ByVal isEnabled As Boolean, ByVal isChecked As Boolean, ByVal contract As DRAVOLIOResolvedComponentContract)
+    Public Sub Draw(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal boundsPx As SKRect, ByVal text As String, ByVal dpi As Single, ByVal isHover As Boolean, ByVal isPressed As Boolean, ByVal hasFocus As Boolean, ByVal isEnabled As Boolean, ByVal isChecked As Boolean, ByVal contract As DRAVOLIOResolvedComponentContract)
         ' A disposed painter, a missing canvas or a missing context draws nothing. A missing
         ' contract throws instead.
         If _disposed OrElse canvas Is Nothing OrElse ctx Is Nothing Then Return
@@ -79,14 +79,14 @@ Friend NotInheritable Class ToggleSwitchPainter
         ' Normalised before layout because every size below is multiplied by it.
         dpi = PixelSnap.SafeDpi(dpi)
 
-        Dim layout As LayoutInfo = BuildLayout(boundsPx, dpi, isPressed, isChecked)
+        Dim layout As ToggleSwitchLayoutHelper.LayoutInfo = ToggleSwitchLayoutHelper.BuildLayout(ctx, boundsPx, dpi, text, isPressed, isChecked)
         ' Small bounds can produce collapsed track or thumb rectangles; in that case nothing is
         ' drawn.
         If layout.TrackRect.Width <= 1.0F OrElse layout.TrackRect.Height <= 1.0F OrElse
            layout.ThumbRect.Width <= 1.0F OrElse layout.ThumbRect.Height <= 1.0F Then Return
 
-        Dim theme As IAppTheme = ctx.Theme
-        Dim tsTheme As IToggleSwitchTheme = ctx.ToggleSwitchTheme
+        Dim theme As IMASAppTheme = ctx.Theme
+        Dim tsTheme As IMASToggleSwitchTheme = ctx.ToggleSwitchTheme
         ' If any theme part is missing, the whole switch is skipped rather than partly drawn.
         If theme Is Nothing OrElse tsTheme Is Nothing OrElse
            tsTheme.Track Is Nothing OrElse tsTheme.Thumb Is Nothing OrElse tsTheme.Text Is Nothing Then Return
@@ -96,14 +96,14 @@ Friend NotInheritable Class ToggleSwitchPainter
         DrawTrack(canvas, layout.TrackRect, tsTheme, isEnabled, isChecked)
 
         Dim interactionState As MelneZaState = ResolveSwitchMelneZaState(isEnabled, isHover, isPressed, hasFocus, isChecked)
-        Dim interactionSpec As InteractionOverlaySpec = MelneZaResolver.Build(
+        Dim interactionSpec As DRAVOLIOVisualInteractionOverlaySpec = MelneZaResolver.Build(
             contract,
             interactionState,
             theme,
-            InteractionIntent.Normal)
+            DRAVOLIOVisualInteractionIntent.Normal)
 
         If interactionSpec.FillEnabled OrElse interactionSpec.RingEnabled Then
-            SurfaceRing.DrawOverlay(
+            DRAVOLIOSurfaceInteractionRing.DrawOverlay(
                 canvas,
                 layout.TrackRect,
                 contract,
@@ -119,59 +119,9 @@ Friend NotInheritable Class ToggleSwitchPainter
         DrawLabel(canvas, ctx, layout.TextRect, dpi, text, tsTheme, isEnabled)
     End Sub
 
-    ' ══ Layout ───────────────────────────────────────────────────────────────
-
-    Private Function BuildLayout(ByVal boundsPx As SKRect, ByVal dpi As Single, ByVal isPressed As Boolean, ByVal isChecked As Boolean) As LayoutInfo
-        Dim layout As New LayoutInfo()
-        layout.Host = boundsPx
-        layout.TrackRect = SKRect.Empty
-        layout.ThumbRect = SKRect.Empty
-        layout.TextRect = SKRect.Empty
-
-        ' Sizes in DIP, scaled by dpi. At dpi 1.5 the track is 54x30 px, the label gap 12 px and
-        ' the right padding 6 px.
-        Dim toggleW As Single = 36.0F * dpi
-        Dim toggleH As Single = 20.0F * dpi
-        Dim labelGap As Single = 8.0F * dpi
-        Dim pad As Single = 4.0F * dpi
-
-        Dim contentLeft As Single = boundsPx.Left
-        Dim contentTop As Single = boundsPx.Top
-        Dim contentRight As Single = boundsPx.Right
-
-        ' The track is left-aligned and vertically centred. It is not shrunk when the bounds are
-        ' narrower or shorter than the track.
-        Dim trackRect As New SKRect(contentLeft, boundsPx.MidY - (toggleH * 0.5F), contentLeft + toggleW, boundsPx.MidY + (toggleH * 0.5F))
-        ' Snapped before the thumb is derived from it, so the thumb follows the snapped track
-        ' rather than the raw one.
-        trackRect = PixelSnap.SnapRectHalf(trackRect)
-
-        ' Pressing adds 0.5 DIP of inset on each side, shrinking the thumb by 1 DIP. At dpi 1 with
-        ' a 20 px track, the thumb is 16 px, or 15 px while pressed. It never goes below 2 px.
-        Dim knobInset As Single = 2.0F * dpi
-        If isPressed Then knobInset += 0.5F * dpi
-        Dim thumbDiameter As Single = Math.Max(2.0F, trackRect.Height - (knobInset * 2.0F))
-        Dim thumbY As Single = trackRect.MidY - (thumbDiameter * 0.5F)
-        Dim thumbX As Single = If(isChecked,
-            trackRect.Right - knobInset - thumbDiameter,
-            trackRect.Left + knobInset)
-        Dim thumbRect As New SKRect(thumbX, thumbY, thumbX + thumbDiameter, thumbY + thumbDiameter)
-        thumbRect = PixelSnap.SnapRectHalf(thumbRect)
-
-        ' The label gets the space to the right of the track, less the right padding. On narrow
-        ' bounds this width can be zero or negative, and DrawLabel then skips it.
-        Dim textRect As New SKRect(trackRect.Right + labelGap, contentTop, contentRight - pad, boundsPx.Bottom)
-
-        layout.Host = boundsPx
-        layout.TrackRect = trackRect
-        layout.ThumbRect = thumbRect
-        layout.TextRect = textRect
-        Return layout
-    End Function
-
     ' ══ Draw helpers ────────────────────────────────────────────────────────
 
-    Private Sub DrawTrack(ByVal canvas As SKCanvas, ByVal trackRect As SKRect, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
+    Private Sub DrawTrack(ByVal canvas As SKCanvas, ByVal trackRect As SKRect, ByVal tsTheme As IMASToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
         If canvas Is Nothing OrElse trackRect.Width <= 1.0F OrElse trackRect.Height <= 1.0F Then Return
 
         Dim top As SKColor
@@ -214,7 +164,7 @@ Friend NotInheritable Class ToggleSwitchPainter
         End Using
     End Sub
 
-    Private Sub DrawThumb(ByVal canvas As SKCanvas, ByVal thumbRect As SKRect, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
+    Private Sub DrawThumb(ByVal canvas As SKCanvas, ByVal thumbRect As SKRect, ByVal tsTheme As IMASToggleSwitchTheme, ByVal isEnabled As Boolean, ByVal isChecked As Boolean)
         If canvas Is Nothing OrElse thumbRect.Width <= 1.0F OrElse thumbRect.Height <= 1.0F Then Return
 
         Dim fillColor As SKColor
@@ -242,7 +192,7 @@ Friend NotInheritable Class ToggleSwitchPainter
         End Using
     End Sub
 
-    Private Sub DrawLabel(ByVal canvas As SKCanvas, ByVal ctx As ThemeContext, ByVal textRect As SKRect, ByVal dpi As Single, ByVal text As String, ByVal tsTheme As IToggleSwitchTheme, ByVal isEnabled As Boolean)
+    Private Sub DrawLabel(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal textRect As SKRect, ByVal dpi As Single, ByVal text As String, ByVal tsTheme As IMASToggleSwitchTheme, ByVal isEnabled As Boolean)
         ' An empty or null label draws nothing.
         If canvas Is Nothing OrElse ctx Is Nothing OrElse textRect.Width <= 1.0F OrElse textRect.Height <= 1.0F OrElse String.IsNullOrEmpty(text) Then Return
 
@@ -254,7 +204,7 @@ Friend NotInheritable Class ToggleSwitchPainter
             text,
             textRect,
             dpi,
-            JalriRex.Values.Typography.TextStyle.Body,
+            DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
             textColor,
             TypographyTextPrimitives.TextAlign.Left,
             False,
@@ -266,15 +216,6 @@ Friend NotInheritable Class ToggleSwitchPainter
             Nothing,
             Nothing)
     End Sub
-
-    ' ── Structs ──────────────────────────────────────────────────────────────
-
-    Private Structure LayoutInfo
-        Public Host As SKRect
-        Public TrackRect As SKRect
-        Public ThumbRect As SKRect
-        Public TextRect As SKRect
-    End Structure
 
     ''' <summary>
     ''' Only one state is reported, by priority: disabled, pressed, focused, hovered, checked,

@@ -1,7 +1,6 @@
-Imports JalriRex.Icons
 Imports SkiaSharp
 
-Namespace JalriRex.Icons
+Namespace ZenleNor.Icons
 Friend NotInheritable Class DRAVOLIOIconPaintFactory
 
     Private Sub New()

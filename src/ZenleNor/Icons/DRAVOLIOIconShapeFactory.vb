@@ -1,7 +1,6 @@
-Imports JalriRex.Icons
 Imports SkiaSharp
 
-Namespace JalriRex.Icons
+Namespace ZenleNor.Icons
 Friend NotInheritable Class DRAVOLIOIconShapeFactory
 
     Private Sub New()
@@ -117,6 +116,38 @@ Friend NotInheritable Class DRAVOLIOIconShapeFactory
             path.LineTo(cx + CSng(Math.Cos(angle)) * outerRadius, cy + CSng(Math.Sin(angle)) * outerRadius)
         Next
 
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' Open return curve of the undo glyph: runs right from just behind the arrowhead at 37.5% of
+    ''' the height, turns down round the right side and comes back left at 79%.
+    ''' </summary>
+    Public Shared Function UndoReturnCurve(box As SKRect) As SKPath
+        Dim topY = box.Top + box.Height * 0.375F
+        Dim bottomY = box.Top + box.Height * 0.79F
+        Dim turnX = box.Left + box.Width * 0.6F
+        Dim rightX = box.Right - box.Width * 0.17F
+        Dim path = New SKPath()
+        path.MoveTo(box.Left + box.Width * 0.3F, topY)
+        path.LineTo(turnX, topY)
+        path.CubicTo(rightX, topY, rightX, bottomY, turnX, bottomY)
+        path.LineTo(box.Left + box.Width * 0.38F, bottomY)
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' Closed triangle pointing left; its base at 33% of the width covers the start of
+    ''' UndoReturnCurve laid out in the same box.
+    ''' </summary>
+    Public Shared Function UndoArrowHead(box As SKRect) As SKPath
+        Dim tipY = box.Top + box.Height * 0.375F
+        Dim baseX = box.Left + box.Width * 0.33F
+        Dim path = New SKPath()
+        path.MoveTo(box.Left + box.Width * 0.15F, tipY)
+        path.LineTo(baseX, tipY - box.Height * 0.14F)
+        path.LineTo(baseX, tipY + box.Height * 0.14F)
+        path.Close()
         Return path
     End Function
 

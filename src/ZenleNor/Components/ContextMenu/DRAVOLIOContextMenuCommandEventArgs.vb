@@ -1,4 +1,4 @@
-Namespace JalriRex.Components.ContextMenu
+Namespace ZenleNor.Components.ContextMenu
 ''' <summary>
 ''' Carries the id of the chosen context-menu command. Nothing becomes an empty string, so CommandId
 ''' is never Nothing.

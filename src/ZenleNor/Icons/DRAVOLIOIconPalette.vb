@@ -1,6 +1,6 @@
 Imports SkiaSharp
 
-Namespace JalriRex.Icons
+Namespace ZenleNor.Icons
 ''' <summary>
 ''' Immutable set of four colours, fixed at construction.
 ''' </summary>
