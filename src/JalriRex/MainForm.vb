@@ -8,10 +8,10 @@ Imports JalriRex.UIModel
 Namespace JalriRex
 Partial Public Class MainForm
 
-    ' Joins the SDK to this window: an application window with the standard top bar titled with the form's title.
+    ' Joins the SDK to this window: an application window whose standard top bar bears the form's title.
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
-        ZenleNor.Application.DRAVOLIOApplication.AttachWindow(Me, configure:=Sub(window) window.Shell.AttachStandardTopBar(Text, showLogo:=True))
+        ZenleNor.Application.DRAVOLIOApplication.AttachWindow(Me, configure:=Sub(window) window.Shell.AttachStandardTopBar())
     End Sub
 
 #Enable Warning BC42105 ' 函数并非所有路径都返回值
