@@ -12,7 +12,7 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=":$(head -n1 "$fd")"
 fi
 rm -rf tests/App.Tests/TestResults
-dotnet test tests/App.Tests/App.Tests.vbproj --logger "trx;LogFileName=results.trx" 2>&1 | tail -n 40
+dotnet test tests/App.Tests/App.Tests.vbproj --logger "trx;LogFileName=results.trx" 2>&1 | grep -v "warning BC" | tail -n 40
 rc=${PIPESTATUS[0]}
 trx=tests/App.Tests/TestResults/results.trx
 passed=0; failed=0

@@ -35,6 +35,9 @@ Namespace ZenleNor.Components
         Private _minimumDate As Date? = Nothing
         Private _maximumDate As Date? = Nothing
         Private _synchronizingEndpoints As Boolean
+        ' The range last committed, so a child picker that already holds its new date still counts as a change.
+        Private _committedStart As Date?
+        Private _committedEnd As Date?
         Private _disposedLocal As Boolean
 
 #End Region
@@ -486,13 +489,19 @@ Namespace ZenleNor.Components
         ''' by their date part only.
         ''' </summary>
         Private Sub SetRangeNormalized(startDate As Date?, endDate As Date?, raiseChanged As Boolean)
-            Dim changed = Not NullableDatesEqual(_startPicker.SelectedDate, startDate) OrElse
-                          Not NullableDatesEqual(_endPicker.SelectedDate, endDate)
+            Dim changed = Not NullableDatesEqual(_committedStart, startDate) OrElse
+                          Not NullableDatesEqual(_committedEnd, endDate)
+            _committedStart = startDate
+            _committedEnd = endDate
             ' Setting a child picker raises its SelectedDateChanged. This flag makes both child
             ' handlers return at once instead of re-entering the range policy partway through.
             ' Finally clears the flag even if a setter throws.
             _synchronizingEndpoints = True
             Try
+                ' The cross-links are loosened first, so neither picker clamps its new date to the
+                ' other's old one.
+                _startPicker.MaximumDate = _maximumDate
+                _endPicker.MinimumDate = _minimumDate
                 _startPicker.SelectedDate = startDate
                 _endPicker.SelectedDate = endDate
                 ' Runs after both dates are assigned, so each picker's bounds reflect the other's

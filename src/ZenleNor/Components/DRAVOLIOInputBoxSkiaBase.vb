@@ -1860,7 +1860,13 @@ Namespace ZenleNor.Components
         End Function
 
         Private Function NormalizeIncomingText(value As String, allowedSpace As Integer) As String
-            Dim normalized = NormalizeTextForInputMode(FilterIncomingText(If(value, String.Empty)))
+            ' The filter sees the text before the insertion point as well, so whole-text rules (one
+            ' decimal separator, a leading minus) also hold for typed and pasted pieces.
+            Dim head = _state.Text.Substring(0, Math.Min(_state.Text.Length, If(_state.SelectionLength > 0, _state.SelectionStart, _state.CaretIndex)))
+            Dim filteredHead = FilterIncomingText(head)
+            Dim filtered = FilterIncomingText(head & If(value, String.Empty))
+            Dim piece = If(filtered.StartsWith(filteredHead, StringComparison.Ordinal), filtered.Substring(filteredHead.Length), FilterIncomingText(If(value, String.Empty)))
+            Dim normalized = NormalizeTextForInputMode(piece)
 
             ' Unlike assignment, incoming text with no remaining capacity is dropped entirely.
             If allowedSpace <= 0 Then Return ""

@@ -29,6 +29,7 @@ Namespace ZenleNor.FloatRuntime
             RegisterIfMissing(registry, CreateTimePickerClockDescriptor())
             RegisterIfMissing(registry, CreateContextMenuDescriptor())
             RegisterIfMissing(registry, CreateTooltipDescriptor())
+            RegisterIfMissing(registry, CreatePopoverDescriptor())
             RegisterIfMissing(registry, CreateDrawerDescriptor())
             RegisterIfMissing(registry, CreateToastDescriptor())
             RegisterIfMissing(registry, CreateProgressDescriptor())
@@ -316,6 +317,29 @@ Namespace ZenleNor.FloatRuntime
                                 DRAVOLIOFloatCapabilities.EscapeDismiss Or
                                 DRAVOLIOFloatCapabilities.OwnsFocus,
                 .DefaultPresentation = DRAVOLIOFloatPresentationProfiles.AnchoredContextMenu(),
+                .CanQueue = False,
+                .CanReplaceSameOwner = True,
+                .RequiresOwnerKey = True
+            }
+        End Function
+
+        ''' <summary>
+        ''' The popover shares the DropDownList presentation. Its content decides outside and
+        ''' escape dismissal through its input policy.
+        ''' </summary>
+        Private Shared Function CreatePopoverDescriptor() As DRAVOLIOFloatDescriptor
+            Return New DRAVOLIOFloatDescriptor() With {
+                .Key = DRAVOLIOFloatKeys.Popover,
+                .DisplayName = "Popover",
+                .Category = DRAVOLIOFloatCategory.Popup,
+                .DefaultSlot = DRAVOLIOFloatSlot.Popup,
+                .DefaultScope = DRAVOLIOFloatScope.Owner,
+                .DefaultLayer = DRAVOLIOFloatLayerLevel.Interactive,
+                .Capabilities = DRAVOLIOFloatCapabilities.PointerInput Or
+                                DRAVOLIOFloatCapabilities.KeyboardInput Or
+                                DRAVOLIOFloatCapabilities.OutsideDismiss Or
+                                DRAVOLIOFloatCapabilities.EscapeDismiss,
+                .DefaultPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList(),
                 .CanQueue = False,
                 .CanReplaceSameOwner = True,
                 .RequiresOwnerKey = True

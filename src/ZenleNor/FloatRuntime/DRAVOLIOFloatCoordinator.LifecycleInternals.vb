@@ -310,7 +310,8 @@ Namespace ZenleNor.FloatRuntime
                     Return False
                 End If
 
-                Return record.State = DRAVOLIOFloatLifecycleState.Open
+                ' A float still playing its open transition is already on screen and counts as open.
+                Return record.State = DRAVOLIOFloatLifecycleState.Open OrElse record.State = DRAVOLIOFloatLifecycleState.Opening
             End SyncLock
         End Function
 
