@@ -174,7 +174,8 @@ Namespace ZenleNor.Application
             If changed AndAlso previousPage IsNot Nothing Then
                 previousPage.InvalidateCachedPage()
             End If
-            _currentPageId = key
+            ' The registered id is kept, not the caller's casing: bound rails match keys exactly.
+            _currentPageId = _pageById(key).PageId
             ' Tree and rails are synced before the surface is applied. The guards stop their
             ' change events from re-entering NavigateTo.
             SyncNavigationSelection()

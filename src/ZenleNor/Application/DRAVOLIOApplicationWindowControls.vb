@@ -325,9 +325,18 @@ Public NotInheritable Class DRAVOLIOApplicationWindowControls
 
             ' Stacking follows the order of the desired list. This runs for every desired control,
             ' including ones that were already present. Reordering alone does not set the result.
-            For Each control In desiredControls
-                _layer.BringToFront(control)
+            ' Layers already stacked in that order are left alone: every pass of a retained layout
+            ' (one per painted frame) would otherwise ask for another frame.
+            Dim snapshot = _layer.GetSnapshot()
+            Dim stacked As Boolean = snapshot.Length >= desiredControls.Count
+            For index = 0 To desiredControls.Count - 1
+                If stacked Then stacked = ReferenceEquals(snapshot(snapshot.Length - desiredControls.Count + index), desiredControls(index))
             Next
+            If Not stacked Then
+                For Each control In desiredControls
+                    _layer.BringToFront(control)
+                Next
+            End If
         Finally
             _layer.EndUpdateInternal()
         End Try

@@ -596,6 +596,9 @@ Namespace ZenleNor.Components
         <EditorBrowsable(EditorBrowsableState.Advanced)>
         Friend Sub SetItemWidth(id As String, widthDip As Single)
             Dim entry = FindEntry(id)
+            ' An unchanged fixed width asks for no layout or frame, so an owner may set it on
+            ' every frame it renders.
+            If entry IsNot Nothing AndAlso entry.Sizing = DRAVOLIOToolbarItemSizing.Fixed AndAlso entry.WidthDip = Math.Max(0.0F, widthDip) Then Return
             If entry IsNot Nothing Then
                 entry.WidthDip = Math.Max(0.0F, widthDip)
                 entry.Sizing = DRAVOLIOToolbarItemSizing.Fixed

@@ -191,7 +191,9 @@ Namespace ZenleNor.Controls
                 Nothing,
                 NormalizeText(category, String.Empty),
                 NormalizeText(description, String.Empty))
-            _ownedRegistry.BindCommandPalette(Me, Name, New String() {normalizedCommandId})
+            ' Binding replaces the palette's id set, so every command the owned registry holds is
+            ' bound again, not only the one just added.
+            _ownedRegistry.BindCommandPalette(Me, Name, _ownedRegistry.CreateSnapshot().Commands.Select(Function(entry) entry.CommandId).ToArray())
 
             RefreshSelectionAfterCommandsChanged()
             RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOCommandPalette.AddCommand")

@@ -24,8 +24,16 @@ Namespace ZenleNor.Controls
                 If clipPx.Width <= 0.5F OrElse clipPx.Height <= 0.5F OrElse Not RectsIntersect(renderBounds, clipPx) Then Return
             End If
 
-            Render(canvas, ctx, pixelBounds)
+            s_renderDepth += 1
+            Try
+                Render(canvas, ctx, pixelBounds)
+            Finally
+                s_renderDepth -= 1
+            End Try
         End Sub
+
+        ''' <summary>How many Render calls are running on this thread; see SetLocalLayoutBoundsInternal.</summary>
+        <ThreadStatic> Private Shared s_renderDepth As Integer
 
         Protected Sub InvalidateVisual()
             'Consumer invalidation is now merged into one pending invalidate action so bursts avoid repeated node traversal.

@@ -194,9 +194,10 @@ Namespace ZenleNor.Controls
 
         'Updates only the control's local assigned outer bounds. Parent pixel-final bounds are applied by the route owner.
         Friend Sub SetLocalLayoutBoundsInternal(boundsLogical As SKRect)
-            ' The current clip is kept, so only the outer bounds change.
+            ' The current clip is kept, so only the outer bounds change. Bounds set while a parent
+            ' renders are drawn later in that same pass, so they ask for no further frame.
             SetLayoutPlacementInternal(boundsLogical, _clipBoundsL)
-            InvalidateVisual()
+            If s_renderDepth = 0 Then InvalidateVisual()
         End Sub
 
         'Builds a layout slot for owner routes that need placement before the control property is updated.

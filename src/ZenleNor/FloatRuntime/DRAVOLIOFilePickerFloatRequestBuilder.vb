@@ -351,7 +351,16 @@ Namespace ZenleNor.FloatRuntime
                     ' Accept and Cancel are ignored while content has no session.
                     Dim session = content.Session
                     If session IsNot Nothing Then
-                        session.Accept(e.Result)
+                        ' A save onto an existing file asks first when ConfirmOverwrite is on.
+                        If picker.IsSaveMode AndAlso picker.ConfirmOverwrite AndAlso System.IO.File.Exists(e.Result.SelectedPath) Then
+                            ShowOverwriteConfirmation(rootHost,
+                                                      ownerKey & ".Overwrite.Confirm",
+                                                      e.Result.SelectedPath,
+                                                      ResolveParentHandle(getParentHandle),
+                                                      Sub() session.Accept(e.Result))
+                        Else
+                            session.Accept(e.Result)
+                        End If
                     End If
                 End Sub
 
@@ -503,6 +512,41 @@ Namespace ZenleNor.FloatRuntime
             request.RequestedSlot = DRAVOLIOFloatSlot.Popup
             request.RequestedLayer = DRAVOLIOFloatLayerLevel.SystemCritical
             request.Shield = DRAVOLIOFloatShieldOptions.None
+            ShowCompatibility(rootHost, request)
+        End Sub
+
+        ''' <summary>
+        ''' Asks whether the existing file at path is to be replaced. onYes runs only for Yes; No,
+        ''' Escape or the close button leave the picker open. Shown like the rename warning.
+        ''' </summary>
+        Private Shared Sub ShowOverwriteConfirmation(rootHost As DRAVOLIOSkiaRootHost,
+                                                     ownerKey As String,
+                                                     path As String,
+                                                     parentHandle As DRAVOLIOFloatHandle,
+                                                     onYes As Action)
+            Dim request = rootHost.CreateMessageBoxFloatRequest(ownerKey,
+                                                                MessageBoxRequestFactory.Question("Confirm Save As", System.IO.Path.GetFileName(path) & " already exists. Do you want to replace it?"),
+                                                                Nothing,
+                                                                DRAVOLIOFloatShowPolicy.CloseSameOwnerThenShow,
+                                                                Nothing,
+                                                                Nothing,
+                                                                Sub(args)
+                                                                    If args IsNot Nothing AndAlso args.Result IsNot Nothing AndAlso
+                                                                       Equals(args.Result.Value, MessageBoxResult.Yes) Then
+                                                                        onYes()
+                                                                    End If
+                                                                End Sub)
+            If request Is Nothing Then
+                Return
+            End If
+
+            If parentHandle IsNot Nothing Then
+                request.ParentHandle = parentHandle
+                request.RequestedScope = DRAVOLIOFloatScope.ParentFloat
+                request.RequestedSlot = DRAVOLIOFloatSlot.Popup
+                request.RequestedLayer = DRAVOLIOFloatLayerLevel.SystemCritical
+                request.Shield = DRAVOLIOFloatShieldOptions.None
+            End If
             ShowCompatibility(rootHost, request)
         End Sub
 

@@ -1,0 +1,335 @@
+Imports System.Reflection
+Imports ZenleNor.Application
+Imports ZenleNor.Components
+Imports ZenleNor.Controls
+Imports ZenleNor.TextInput
+
+''' <summary>Jobs 29-33: numeric and path boxes, search box, tag input, slider and rating, date and time pickers.</summary>
+Public Class InputValueTests
+    ' Job 29: the numeric box keeps only the characters its mode allows and Up/PageDown step the value; the path
+    ' box rewrites typed slashes and drops wildcards, and a click on its browse button asks the program to browse.
+    <Fact>
+    Public Sub NumericAndPathBoxesFilterTypingAndStep()
+        Using w As New TestWindow()
+            Dim num = w.Window.Controls.AddNumericTextBox()
+            num.BoundsLogical = New SKRect(20, 60, 320, 96)
+            Dim path = w.Window.Controls.AddPathTextBox(Nothing, Sub(p) p.EnableSlashNormalization().UseForwardSlashes())
+            path.BoundsLogical = New SKRect(20, 120, 420, 156)
+            Dim browse As Integer = 0
+            path.OnBrowseRequested(Sub() browse += 1)
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, num)
+            InputDriver.Type(w, "1x2.5")
+            Assert.Equal("125", num.Text)
+            InputDriver.Key(w, Keys.Up)
+            Assert.Equal(126, num.IntegerValue)
+            InputDriver.Key(w, Keys.PageDown)
+            Assert.Equal(116, num.IntegerValue)
+
+            InputDriver.Click(w, path)
+            InputDriver.Type(w, "C:\logs\a*.txt")
+            Assert.Equal("C:/logs/a.txt", path.Text)
+            Assert.True(path.LooksLikeAbsolutePath)
+            InputDriver.ClickAt(w, New Point(405, 138))
+            Assert.Equal(1, browse)
+        End Using
+    End Sub
+
+    ' Decimal mode keeps one separator and a leading minus only; without negatives a step below zero clamps to 0.
+    <Fact>
+    Public Sub NumericBoxDecimalAndNegativeRules()
+        Using w As New TestWindow()
+            Dim dec = w.Window.Controls.AddNumericTextBox(Sub(n) n.AllowDecimalNumbers().WithDecimalSeparator("."c))
+            dec.BoundsLogical = New SKRect(20, 60, 320, 96)
+            Dim pos = w.Window.Controls.AddNumericTextBox(Sub(n) n.DisallowNegativeNumbers())
+            pos.BoundsLogical = New SKRect(20, 120, 320, 156)
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, dec)
+            InputDriver.Type(w, "-1.2.5-")
+            Assert.Equal("-1.25", dec.Text)
+            Assert.Equal(-1.25, dec.DoubleValue)
+            Assert.Null(dec.IntegerValue)
+
+            InputDriver.Click(w, pos)
+            InputDriver.Type(w, "-3")
+            Assert.Equal("3", pos.Text)
+            InputDriver.Key(w, Keys.PageDown)
+            Assert.Equal(0, pos.IntegerValue)
+        End Using
+    End Sub
+
+    ' Job 30: typing in a search box bound to a grid filters the grid's rows and opens the matching suggestions;
+    ' a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
+    <Fact>
+    Public Sub SearchBoxSuggestsAndFiltersItsGrid()
+        Using w As New TestWindow()
+            Dim grid = w.Window.Controls.AddDataGrid(Sub(g)
+                                                         g.AddColumn("city", "City")
+                                                         g.AddRow("Berlin")
+                                                         g.AddRow("Bern")
+                                                         g.AddRow("Paris")
+                                                     End Sub)
+            grid.BoundsLogical = New SKRect(20, 300, 520, 560)
+            Dim search = w.Window.Controls.AddSearchTextBox(Nothing, Sub(s) s.SetSuggestions({"Berlin", "Bern", "Paris"}).BindToDataGrid(grid))
+            search.BoundsLogical = New SKRect(20, 60, 340, 96)
+            Dim commits As Integer = 0
+            AddHandler search.SearchCommitted, Sub() commits += 1
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, search)
+            InputDriver.Type(w, "ber")
+            Assert.Equal(2, grid.VisibleRowCount)
+            InputDriver.Settle(w)
+            InputDriver.ClickAt(w, New Point(120, 96 + 4 + 7 + 18 + 36))
+            Assert.Equal("Bern", search.Text)
+            Assert.Equal(1, commits)
+            Assert.Equal(1, grid.VisibleRowCount)
+            Assert.Equal(1, search.RecentSearchCount)
+        End Using
+    End Sub
+
+    ' Job 31: typed text becomes tags at a comma or Enter; a click on a chip selects it and Delete removes it.
+    <Fact>
+    Public Sub TagInputCommitsTypedTagsAndRemovesTheClickedOne()
+        Using w As New TestWindow()
+            Dim tags = w.Window.Controls.AddTagInput({"alpha"})
+            tags.BoundsLogical = New SKRect(20, 60, 620, 110)
+            Dim changes As Integer = 0
+            AddHandler tags.TagsChanged, Sub() changes += 1
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, tags)
+            InputDriver.Type(w, "red,blue")
+            InputDriver.Key(w, Keys.Enter)
+            Assert.Equal(3, tags.TagCount)
+            Assert.Equal("red", tags.GetTagText(1))
+            Assert.Equal("blue", tags.GetTagText(2))
+            Assert.Equal(2, changes)
+
+            w.Capture().Dispose()
+            InputDriver.ClickAt(w, New Point(38, 85))
+            Assert.Equal(0, tags.SelectedIndex)
+            InputDriver.Key(w, Keys.Delete)
+            Assert.Equal(2, tags.TagCount)
+            Assert.Equal("red", tags.GetTagText(0))
+        End Using
+    End Sub
+
+    ' A tag already present (in any case) is not added again; Escape drops pending text; Back erases pending text
+    ' before it removes a selected tag.
+    <Fact>
+    Public Sub TagInputRejectsDuplicatesAndBackspaceErasesPendingFirst()
+        Using w As New TestWindow()
+            Dim tags = w.Window.Controls.AddTagInput({"Red"})
+            tags.BoundsLogical = New SKRect(20, 60, 620, 110)
+            w.Capture().Dispose()
+            InputDriver.Click(w, tags)
+            InputDriver.Type(w, "red")
+            InputDriver.Key(w, Keys.Enter)
+            Assert.Equal(1, tags.TagCount)
+            InputDriver.Type(w, "xyz")
+            InputDriver.Key(w, Keys.Escape)
+            InputDriver.Key(w, Keys.Enter)
+            Assert.Equal(1, tags.TagCount)
+            InputDriver.Key(w, Keys.Home)
+            InputDriver.Type(w, "q")
+            InputDriver.Key(w, Keys.Back)
+            Assert.Equal(1, tags.TagCount)
+            InputDriver.Key(w, Keys.Back)
+            Assert.Equal(0, tags.TagCount)
+        End Using
+    End Sub
+
+    ' Job 32: pressing the slider at its left end and dragging past its right end takes it from minimum to maximum,
+    ' and Left steps it back; a click on the fourth star rates 4 and End rates the maximum.
+    <Fact>
+    Public Sub SliderDragsAndRatingTakesTheClickedStar()
+        Using w As New TestWindow()
+            Dim slider = w.Window.Controls.AddSlider(0, 100, 40, Sub(s) s.WithStep(1))
+            slider.BoundsLogical = New SKRect(20, 60, 420, 100)
+            Dim sliderChanges As Integer = 0
+            AddHandler slider.ValueChanged, Sub() sliderChanges += 1
+            Dim rating = w.Window.Controls.AddRating(0, 5)
+            rating.BoundsLogical = New SKRect(20, 140, 320, 210)
+            w.Capture().Dispose()
+
+            InputDriver.Press(w, New Point(21, 80))
+            Assert.Equal(0.0, slider.Value)
+            InputDriver.MoveTo(w, New Point(520, 80), MouseButtons.Left)
+            InputDriver.Release(w, New Point(520, 80))
+            Assert.Equal(100.0, slider.Value)
+            Assert.True(sliderChanges >= 2)
+            InputDriver.Key(w, Keys.Left)
+            Assert.Equal(99.0, slider.Value)
+
+            InputDriver.ClickAt(w, StarCenter(rating, 3))
+            Assert.Equal(4.0, rating.Value)
+            InputDriver.Key(w, Keys.End)
+            Assert.Equal(5.0, rating.Value)
+        End Using
+    End Sub
+
+    ' The slider snaps to its step and pages by ten steps; a rating press released on another star changes nothing,
+    ' and a read-only rating ignores clicks and keys.
+    <Fact>
+    Public Sub SliderSnapsToStepAndRatingIgnoresCancelledOrReadOnlyInput()
+        Using w As New TestWindow()
+            Dim slider = w.Window.Controls.AddSlider(0, 100, 0, Sub(s) s.WithStep(5))
+            slider.BoundsLogical = New SKRect(20, 60, 420, 100)
+            Dim rating = w.Window.Controls.AddRating(2, 5)
+            rating.BoundsLogical = New SKRect(20, 140, 320, 210)
+            Dim locked = w.Window.Controls.AddRating(1, 5, Sub(r) r.WithReadOnly(True))
+            locked.BoundsLogical = New SKRect(20, 240, 320, 310)
+            w.Capture().Dispose()
+
+            InputDriver.ClickAt(w, New Point(220, 80))
+            Assert.Equal(0.0, slider.Value Mod 5)
+            Dim before = slider.Value
+            InputDriver.Key(w, Keys.PageUp)
+            Assert.Equal(Math.Min(100.0, before + 50), slider.Value)
+            InputDriver.Key(w, Keys.Up)
+            Assert.Equal(0.0, slider.Value Mod 5)
+
+            InputDriver.Press(w, StarCenter(rating, 4))
+            InputDriver.Release(w, StarCenter(rating, 0))
+            Assert.Equal(2.0, rating.Value)
+
+            InputDriver.ClickAt(w, StarCenter(locked, 4))
+            InputDriver.Key(w, Keys.End)
+            Assert.Equal(1.0, locked.Value)
+        End Using
+    End Sub
+
+    ''' <summary>Centre of a rating's star as last painted.</summary>
+    Private Shared Function StarCenter(rating As DRAVOLIORating, index As Integer) As Point
+        Dim rects = CType(GetType(DRAVOLIORating).GetField("_starRects", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(rating), List(Of SKRect))
+        Return New Point(CInt(rects(index).MidX), CInt(rects(index).MidY))
+    End Function
+
+    ' Job 33: each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
+    ' popup; digits typed into the clock); the calendar view selects the clicked day and Right moves on.
+    <Fact>
+    Public Sub DateRangeAndTimePickersAndCalendarTakeTheUsersChoice()
+        Using w As New TestWindow()
+            Dim datePicker = w.Window.Controls.AddDatePicker(New Date(2024, 3, 10))
+            datePicker.BoundsLogical = New SKRect(20, 60, 260, 96)
+            Dim dateChanges As Integer = 0
+            AddHandler datePicker.SelectedDateChanged, Sub() dateChanges += 1
+            Dim range = w.Window.Controls.AddDateRangePicker(New Date(2024, 3, 1), New Date(2024, 3, 5))
+            range.BoundsLogical = New SKRect(20, 140, 520, 176)
+            Dim rangeChanges As Integer = 0
+            AddHandler range.RangeChanged, Sub() rangeChanges += 1
+            Dim time = w.Window.Controls.AddTimePicker(New TimeSpan(9, 0, 0))
+            time.BoundsLogical = New SKRect(600, 60, 840, 96)
+            Dim calendar = w.Window.Controls.AddCalendarView(New Date(2024, 3, 10), New Date(2024, 3, 1))
+            calendar.BoundsLogical = New SKRect(560, 300, 900, 640)
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, datePicker)
+            InputDriver.Settle(w)
+            InputDriver.ClickAt(w, PopupDayCenter(datePicker, New Date(2024, 3, 17)))
+            InputDriver.Settle(w)
+            Assert.Equal(New Date(2024, 3, 17), datePicker.SelectedDate.GetValueOrDefault())
+            Assert.Equal(1, dateChanges)
+            Assert.Null(PopupOf(datePicker))
+
+            Dim endPicker = CType(GetType(DRAVOLIODateRangePicker).GetField("_endPicker", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(range), DRAVOLIODatePicker)
+            InputDriver.ClickAt(w, New Point(420, 158))
+            InputDriver.Settle(w)
+            InputDriver.ClickAt(w, PopupDayCenter(endPicker, New Date(2024, 3, 12)))
+            InputDriver.Settle(w)
+            Assert.Equal(New Date(2024, 3, 1), range.StartDate.GetValueOrDefault())
+            Assert.Equal(New Date(2024, 3, 12), range.EndDate.GetValueOrDefault())
+            Assert.Equal(1, rangeChanges)
+
+            InputDriver.Click(w, time)
+            InputDriver.Settle(w)
+            Dim clock = PopupOf(time)
+            InputDriver.ClickAt(w, RectCenter(clock, "_lastDisplayRect"))
+            InputDriver.Key(w, Keys.D1)
+            InputDriver.Key(w, Keys.D4)
+            InputDriver.Key(w, Keys.D3)
+            InputDriver.Key(w, Keys.D0)
+            InputDriver.Key(w, Keys.Enter)
+            InputDriver.Settle(w)
+            Assert.Equal(New TimeSpan(14, 30, 0), time.SelectedTime.GetValueOrDefault())
+
+            InputDriver.ClickAt(w, DayCenter(calendar, New Date(2024, 3, 20)))
+            Assert.Equal(New Date(2024, 3, 20), calendar.SelectedDate.GetValueOrDefault())
+            InputDriver.Key(w, Keys.Right)
+            Assert.Equal(New Date(2024, 3, 21), calendar.SelectedDate.GetValueOrDefault())
+        End Using
+    End Sub
+
+    ''' <summary>The control shown in a picker's open popup, or Nothing when none is open.</summary>
+    Private Shared Function PopupOf(picker As DRAVOLIOControlBase) As DRAVOLIOControlBase
+        Dim service = CType(picker.GetType().GetField("_popupService", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(picker), ZenleNor.Components.ListPopup.DropDownService)
+        Dim content = TryCast(service.CurrentContent, ZenleNor.FloatRuntime.DRAVOLIOFloatControlsContent)
+        If content Is Nothing Then Return Nothing
+        Return content.Layer.GetSnapshot().FirstOrDefault()
+    End Function
+
+    Private Shared Function RectCenter(owner As Object, fieldName As String) As Point
+        Dim r = CType(owner.GetType().GetField(fieldName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), SKRect)
+        Return New Point(CInt(r.MidX), CInt(r.MidY))
+    End Function
+
+    ''' <summary>Centre of a day cell in a date picker's open calendar popup, as last painted.</summary>
+    Private Shared Function PopupDayCenter(picker As DRAVOLIODatePicker, day As Date) As Point
+        Dim view = PopupOf(picker)
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim cells = CType(view.GetType().GetField("_lastDayCells", flags).GetValue(view), SKRect())
+        Dim dates = CType(view.GetType().GetField("_lastDayDates", flags).GetValue(view), DateTime())
+        Dim i = Array.IndexOf(dates, day)
+        Return New Point(CInt(cells(i).MidX), CInt(cells(i).MidY))
+    End Function
+
+    ''' <summary>Centre of a calendar view's day cell as last painted.</summary>
+    Private Shared Function DayCenter(calendar As DRAVOLIOCalendarView, day As Date) As Point
+        Dim cells = CType(GetType(DRAVOLIOCalendarView).GetField("_cells", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(calendar), IEnumerable)
+        For Each cell In cells
+            Dim t = cell.GetType()
+            If CDate(t.GetField("Value", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cell)) = day Then
+                Dim r = CType(t.GetField("Rect", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cell), SKRect)
+                Return New Point(CInt(r.MidX), CInt(r.MidY))
+            End If
+        Next
+        Throw New InvalidOperationException("day not drawn")
+    End Function
+
+    ' Keyboard steps stay inside a picker's limits (Home goes to the minimum, Delete clears); a range end set before
+    ' its start pulls the start back; the time picker steps by its minute step and clamps to its range.
+    <Fact>
+    Public Sub PickersKeepToTheirLimits()
+        Using w As New TestWindow()
+            Dim datePicker = w.Window.Controls.AddDatePicker(New Date(2024, 3, 18), Sub(d) d.WithDateRange(New Date(2024, 3, 5), New Date(2024, 3, 20)))
+            datePicker.BoundsLogical = New SKRect(20, 60, 260, 96)
+            Dim range = w.Window.Controls.AddDateRangePicker(New Date(2024, 3, 10), New Date(2024, 3, 15))
+            Dim time = w.Window.Controls.AddTimePicker(New TimeSpan(17, 30, 0), Sub(t) t.WithTimeRange(New TimeSpan(8, 0, 0), New TimeSpan(18, 0, 0)).WithMinuteStep(15))
+            time.BoundsLogical = New SKRect(600, 60, 840, 96)
+            w.Capture().Dispose()
+
+            w.Window.Controls.Focus(datePicker)
+            For i = 1 To 5
+                InputDriver.Key(w, Keys.Right)
+            Next
+            Assert.Equal(New Date(2024, 3, 20), datePicker.SelectedDate.GetValueOrDefault())
+            InputDriver.Key(w, Keys.Home)
+            Assert.Equal(New Date(2024, 3, 5), datePicker.SelectedDate.GetValueOrDefault())
+            InputDriver.Key(w, Keys.Delete)
+            Assert.False(datePicker.SelectedDate.HasValue)
+
+            range.EndDate = New Date(2024, 3, 1)
+            Assert.Equal(New Date(2024, 3, 1), range.StartDate.GetValueOrDefault())
+            Assert.Equal(New Date(2024, 3, 1), range.EndDate.GetValueOrDefault())
+
+            w.Window.Controls.Focus(time)
+            InputDriver.Key(w, Keys.Up)
+            Assert.Equal(New TimeSpan(18, 0, 0), time.SelectedTime.GetValueOrDefault())
+            InputDriver.Key(w, Keys.Left)
+            Assert.Equal(New TimeSpan(17, 45, 0), time.SelectedTime.GetValueOrDefault())
+        End Using
+    End Sub
+End Class
