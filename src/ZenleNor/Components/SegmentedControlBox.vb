@@ -128,11 +128,12 @@ Implements IDisposable
 
         If _disposed Then Return
 
-        ' The raw rect is compared with the stored snapped rect, so a rect that snaps to the same
-        ' value is still passed on.
-        If hostRect = Me._hostRect Then Return
+        ' The snapped rect is compared with the stored snapped rect. The control passes its rect
+        ' on every render, so an unsnapped rect would otherwise ask for a new frame each time.
+        Dim snapped As SKRect = PixelSnap.SnapRectHalf(hostRect)
+        If snapped = Me._hostRect Then Return
 
-        Me._hostRect = PixelSnap.SnapRectHalf(hostRect)
+        Me._hostRect = snapped
 
         _sw.SetHostRect(Me._hostRect)
         SafeInvalidate()
