@@ -36,7 +36,7 @@ Public Class ArchitectureTests
                     Dim ex = Assert.Throws(Of InvalidOperationException)(Function() app.CreateWindow(form))
                     Assert.Contains("DRAVOLIOTopBarComponent -> Architectural component is not registered", ex.Message)
                     Assert.Equal(0, app.WindowCount)
-                    Assert.Null(ShellSurface.Find(form))
+                    Assert.Null(TestWindow.FindSurface(form))
                 End Using
             End Using
         Finally

@@ -4,19 +4,10 @@ Imports ZenleNor.Components
 Public Class DataTests
     ' Raises the surface control's own input events, as WinForms does when a user types or clicks.
     Friend Shared Sub Raise(w As TestWindow, onName As String, e As EventArgs)
-        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-        GetType(Control).GetMethod(onName, flags).Invoke(Surface(w.Form), {e})
+        TestWindow.RaiseOnSurface(w.Form, onName, e)
         TestWindow.Pump()
     End Sub
 
-    Private Shared Function Surface(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner As Control = Surface(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
     Friend Shared Sub Key(w As TestWindow, k As Keys)
         Raise(w, "OnKeyDown", New KeyEventArgs(k))

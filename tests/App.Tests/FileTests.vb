@@ -58,18 +58,10 @@ Public Class FileTests
         End While
     End Sub
 
-    Private Shared Function Surface(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner As Control = Surface(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
     ''' <summary>Raises the surface control's own input handlers, as WinForms does for a key press or a click.</summary>
     Private Shared Sub Raise(w As TestWindow, onName As String, e As EventArgs)
-        GetType(Control).GetMethod(onName, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Surface(w.Form), {e})
+        TestWindow.RaiseOnSurface(w.Form, onName, e)
         Settle(150)
     End Sub
 
@@ -85,7 +77,7 @@ Public Class FileTests
     End Sub
 
     Private Shared Sub Click(w As TestWindow, x As Single, y As Single)
-        Cursor.Position = Surface(w.Form).PointToScreen(New Point(CInt(x), CInt(y)))
+        Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(New Point(CInt(x), CInt(y)))
         Raise(w, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, CInt(x), CInt(y), 0))
         Raise(w, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, CInt(x), CInt(y), 0))
         Raise(w, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, CInt(x), CInt(y), 0))

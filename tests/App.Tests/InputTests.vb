@@ -298,20 +298,12 @@ End Class
 ''' <summary>Drives the SDK surface the way a user does: WinForms mouse and key events on the host control.</summary>
 Friend Module InputDriver
     Friend Function Surface(w As TestWindow) As Control
-        Return Find(w.Form)
+        Return TestWindow.FindSurface(w.Form)
     End Function
 
-    Private Function Find(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner = Find(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
-    Private Sub Raise(c As Control, name As String, e As EventArgs)
-        GetType(Control).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(c, {e})
+    Private Sub Raise(w As TestWindow, name As String, e As EventArgs)
+        TestWindow.RaiseOnSurface(w.Form, name, e)
     End Sub
 
     Friend Function CenterOf(w As TestWindow, control As DRAVOLIOControlBase) As Point
@@ -320,16 +312,16 @@ Friend Module InputDriver
     End Function
 
     Friend Sub MoveTo(w As TestWindow, p As Point, Optional buttons As MouseButtons = MouseButtons.None)
-        Raise(Surface(w), "OnMouseMove", New MouseEventArgs(buttons, 0, p.X, p.Y, 0))
+        Raise(w, "OnMouseMove", New MouseEventArgs(buttons, 0, p.X, p.Y, 0))
     End Sub
 
     Friend Sub Press(w As TestWindow, p As Point, Optional button As MouseButtons = MouseButtons.Left)
         MoveTo(w, p)
-        Raise(Surface(w), "OnMouseDown", New MouseEventArgs(button, 1, p.X, p.Y, 0))
+        Raise(w, "OnMouseDown", New MouseEventArgs(button, 1, p.X, p.Y, 0))
     End Sub
 
     Friend Sub Release(w As TestWindow, p As Point, Optional button As MouseButtons = MouseButtons.Left)
-        Raise(Surface(w), "OnMouseUp", New MouseEventArgs(button, 1, p.X, p.Y, 0))
+        Raise(w, "OnMouseUp", New MouseEventArgs(button, 1, p.X, p.Y, 0))
         TestWindow.Pump()
     End Sub
 
@@ -353,9 +345,8 @@ Friend Module InputDriver
     End Sub
 
     Friend Sub Key(w As TestWindow, keyData As Keys)
-        Dim s = Surface(w)
-        Raise(s, "OnKeyDown", New KeyEventArgs(keyData))
-        Raise(s, "OnKeyUp", New KeyEventArgs(keyData))
+        Raise(w, "OnKeyDown", New KeyEventArgs(keyData))
+        Raise(w, "OnKeyUp", New KeyEventArgs(keyData))
     End Sub
 
     ''' <summary>Holds modifier keys (Shift, Control) in the windowing layer's keyboard state while the action runs, as
@@ -388,9 +379,8 @@ Friend Module InputDriver
     End Sub
 
     Friend Sub Type(w As TestWindow, text As String)
-        Dim s = Surface(w)
         For Each ch In text
-            Raise(s, "OnKeyPress", New KeyPressEventArgs(ch))
+            Raise(w, "OnKeyPress", New KeyPressEventArgs(ch))
         Next
     End Sub
 End Module

@@ -380,17 +380,9 @@ End Class
 
 ''' <summary>Feeds WinForms mouse and key events to the SDK surface, as a user's input arrives.</summary>
 Friend Module Nav
-    Private Function Surface(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner = Surface(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
     Friend Sub Raise(form As Form, name As String, e As EventArgs)
-        GetType(Control).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(Surface(form), {e})
+        TestWindow.RaiseOnSurface(form, name, e)
     End Sub
 
     Friend Sub ClickAt(w As TestWindow, p As Point)

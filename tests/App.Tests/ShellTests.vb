@@ -9,14 +9,6 @@ Imports ZenleNor.WinForms
 
 ''' <summary>Finds, paints and clicks the SDK surface of a form (also used by StartTests).</summary>
 Friend Module ShellSurface
-    Friend Function Find(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner As Control = Find(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
     Friend Function Draw(surface As Control) As Bitmap
         Dim bmp As New Bitmap(surface.Width, surface.Height)
@@ -26,10 +18,9 @@ Friend Module ShellSurface
 
     ''' <summary>A left click at a surface point, raised as the surface's own mouse events.</summary>
     Friend Sub Click(form As Form, x As Integer, y As Integer)
-        Dim surface As Control = Find(form)
         For Each name As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
             Dim e As New MouseEventArgs(If(name = "OnMouseMove", MouseButtons.None, MouseButtons.Left), If(name = "OnMouseMove", 0, 1), x, y, 0)
-            GetType(Control).GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(surface, New Object() {e})
+            TestWindow.RaiseOnSurface(form, name, e)
         Next
         TestWindow.Pump()
     End Sub
@@ -75,7 +66,7 @@ Public Class ShellTests
             TestWindow.Pump()
 
             Assert.Same(window, configured)
-            Dim surface = ShellSurface.Find(form)
+            Dim surface = TestWindow.FindSurface(form)
             Assert.NotNull(surface)
             Assert.Equal(form.ClientSize, surface.Size)
 
@@ -98,12 +89,12 @@ Public Class ShellTests
                                                                              End Sub))
             Assert.Equal("configure failed", ex.Message)
             Assert.True(configured.IsDisposed)
-            Assert.Null(ShellSurface.Find(form))
+            Assert.Null(TestWindow.FindSurface(form))
 
             ' The form can still be joined afterwards.
             Dim window = DRAVOLIOApplication.AttachWindow(form)
             Assert.False(window.IsDisposed)
-            Assert.NotNull(ShellSurface.Find(form))
+            Assert.NotNull(TestWindow.FindSurface(form))
         End Using
     End Sub
 
@@ -115,7 +106,7 @@ Public Class ShellTests
             Dim paints As New Dictionary(Of Form, Integer) From {{first.Form, 0}, {second, 0}}
             For Each f In paints.Keys.ToList()
                 Dim owner = f
-                AddHandler ShellSurface.Find(owner).Paint, Sub(s, e) paints(owner) += 1
+                AddHandler TestWindow.FindSurface(owner).Paint, Sub(s, e) paints(owner) += 1
             Next
             TestWindow.Pump()
             paints(first.Form) = 0

@@ -5,7 +5,7 @@ Public Class StartTests
         Using form As New JalriRex.MainForm()
             form.Show()
             TestWindow.Pump()
-            Dim surface = ShellSurface.Find(form)
+            Dim surface = TestWindow.FindSurface(form)
             Assert.NotNull(surface)
 
             Using bmp = ShellSurface.Draw(surface)

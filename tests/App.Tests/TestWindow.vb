@@ -32,7 +32,8 @@ Friend NotInheritable Class TestWindow
         Return bmp
     End Function
 
-    Private Shared Function FindSurface(parent As Control) As Control
+    ''' <summary>The SDK's host surface control inside a form.</summary>
+    Friend Shared Function FindSurface(parent As Control) As Control
         For Each c As Control In parent.Controls
             If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
             Dim inner As Control = FindSurface(c)
@@ -40,6 +41,12 @@ Friend NotInheritable Class TestWindow
         Next
         Return Nothing
     End Function
+
+    ''' <summary>Raises the surface control's own input handler (OnMouseDown, OnKeyPress, ...), as WinForms does for a user's input.</summary>
+    Friend Shared Sub RaiseOnSurface(form As Form, onName As String, e As EventArgs)
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        GetType(Control).GetMethod(onName, flags, Nothing, {e.GetType()}, Nothing).Invoke(FindSurface(form), {e})
+    End Sub
 
     ''' <summary>Counts pixels of the captured surface in the rectangle that differ from the given colour.</summary>
     Friend Shared Function CountOtherThan(bmp As Bitmap, background As Color, area As Rectangle) As Integer
