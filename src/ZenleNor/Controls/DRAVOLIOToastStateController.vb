@@ -134,8 +134,9 @@ Friend NotInheritable Class DRAVOLIOToastStateController
                 item.OpenElapsedMs = openElapsed
 
                 ' Changes below 0.0001 are not reported, so a finished animation stops asking for
-                ' repaints.
-                If Math.Abs(nextOpen - item.OpenProgress) > 0.0001F Then
+                ' repaints. The end value 1 is always taken, or the last eased step (0.99996 at
+                ' 176 of 180 ms) would leave the toast opening, and repainting, forever.
+                If Math.Abs(nextOpen - item.OpenProgress) > 0.0001F OrElse (nextOpen >= 1.0F AndAlso item.OpenProgress < 1.0F) Then
                     item.OpenProgress = nextOpen
                     changed = True
                 End If
