@@ -5,21 +5,10 @@ Imports ZenleNor.Controls
 Public Class OverlayTests
     Private Shared ReadOnly Centre As New Rectangle(250, 230, 500, 240)
 
-    ' Raises the surface control's own input events, as WinForms does when a user types or clicks.
     Friend Shared Sub Raise(w As TestWindow, onName As String, e As EventArgs, Optional pump As Boolean = True)
-        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-        GetType(Control).GetMethod(onName, flags).Invoke(Surface(w.Form), {e})
+        TestWindow.RaiseOnSurface(w.Form, onName, e)
         If pump Then TestWindow.Pump()
     End Sub
-
-    Friend Shared Function Surface(parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If TypeOf c Is SkiaSharp.Views.Desktop.SKGLControl Then Return c
-            Dim inner As Control = Surface(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
 
     ' Pumps first: a key pressed while an overlay is still opening is not routed to it.
     Friend Shared Sub Key(w As TestWindow, k As Keys)
@@ -258,7 +247,7 @@ Public Class OverlayTests
 
     ' An open tooltip animates every frame, so DoEvents never drains: these paint without pumping.
     Private Shared Function Paint(w As TestWindow) As Bitmap
-        Dim s = Surface(w.Form)
+        Dim s = TestWindow.FindSurface(w.Form)
         Dim bmp As New Bitmap(s.Width, s.Height)
         s.DrawToBitmap(bmp, New Rectangle(0, 0, s.Width, s.Height))
         Return bmp
