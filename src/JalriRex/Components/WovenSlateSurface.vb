@@ -16,7 +16,7 @@ Friend NotInheritable Class WovenSlateSurface
     If canvas Is Nothing OrElse rectPx.IsEmpty OrElse rectPx.Width <= 0.0F OrElse rectPx.Height <= 0.0F Then Exit Sub
 
     ' A new painter is made for each call and disposed right after.
-    Using painter As New WovenSlateMaterialPainter()
+    Using painter As New DRAVOLIOWovenSlateTexturePainter()
       painter.Draw(canvas, rectPx, dpi, cornerRadiusDip)
     End Using
   End Sub

@@ -35,7 +35,7 @@ Module DRAVOLIOLayoutGeometry
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Function SafeRect(ByVal value As SKRect) As SKRect
-        Return DRAVOLIOLayoutThickness.SafeRect(value)
+        Return DRAVOLIOLayoutContext.SafeRect(value)
     End Function
 
     ''' <summary>

@@ -3,7 +3,7 @@ Imports JalriRex.Components
 Namespace JalriRex.Controls
 
 
-Public Interface IMessageBoxHost
+Friend Interface IMessageBoxHost
     ReadOnly Property IsOpen As Boolean
 
     ''' <summary>

@@ -8,7 +8,7 @@ Namespace JalriRex.Overlay
 ''' DRAVOLIO Overlay Content Contract.
 ''' A content family implements OverlayContent and is mounted by an overlay layer.
 ''' </summary>
-Public Interface OverlayContent
+Friend Interface OverlayContent
     Inherits IOverlayInputPolicy, IMASArchitecturalComponent
 
     Sub OnOpen()
@@ -50,7 +50,7 @@ End Interface
 ''' <summary>
 ''' Hands the content the service that hosts it, so the content can call back into it.
 ''' </summary>
-Public Interface IOverlayOwnerAware
+Friend Interface IOverlayOwnerAware
     Sub SetOverlayOwner(owner As OverlayService)
 End Interface
 

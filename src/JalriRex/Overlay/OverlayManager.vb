@@ -7,7 +7,7 @@ Namespace JalriRex.Overlay
 ''' keyed stacks: adorners and passive overlays. Once disposed, queries return False and commands do
 ''' nothing.
 ''' </summary>
-Public NotInheritable Class OverlayManager
+Friend NotInheritable Class OverlayManager
     Implements OverlayService, IDisposable
 
     ''' <summary>

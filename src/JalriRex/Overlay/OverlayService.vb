@@ -5,7 +5,7 @@ Namespace JalriRex.Overlay
 ''' DRAVOLIO Overlay System service contract: overlay lifecycle, input routing and
 ''' rendering order.
 ''' </summary>
-Public Interface OverlayService
+Friend Interface OverlayService
     ReadOnly Property HasAnyOverlayVisual As Boolean
     ReadOnly Property HasInteractiveOverlay As Boolean
     ReadOnly Property HasBlockingOverlay As Boolean

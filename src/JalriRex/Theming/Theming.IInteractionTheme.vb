@@ -6,7 +6,7 @@ Namespace JalriRex.Theming
 ''' <summary>
 ''' There are four states each for normal and danger intent; the disabled look is one fill layer.
 ''' </summary>
-Public Interface IInteractionTheme
+Friend Interface IInteractionTheme
     ReadOnly Property Hover As MelneZaThemeState
     ReadOnly Property Pressed As MelneZaThemeState
     ReadOnly Property Selected As MelneZaThemeState
