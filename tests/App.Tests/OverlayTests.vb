@@ -166,6 +166,16 @@ Public Class OverlayTests
                 w.Capture().Dispose()
                 Assert.False(t.HasAnyToast)
                 Assert.False(t.Dismiss(id))
+
+                ' A toast shown while a progress operation is open is drawn at once.
+                Dim p = w.Window.Services.Progress.ShowOperation("Copying", "file 1 of 4", 10)
+                Using during = w.Capture()
+                    t.Show(DRAVOLIOToastOptions.Success("Saved").Persistent())
+                    Using both = w.Capture()
+                        Assert.True(Changed(during, both, corner) > 300)
+                    End Using
+                End Using
+                p.Close()
             End Using
         End Using
     End Sub
@@ -202,21 +212,28 @@ Public Class OverlayTests
     <Fact>
     Public Sub ProgressOverlayShowsUpdatesAndCloses()
         Using w As New TestWindow()
+            Dim toasts = w.Window.Services.Toasts
             Using blank = w.Capture()
+                ' A toast still showing neither keeps the progress overlay out nor is hidden by it.
+                toasts.Show(DRAVOLIOToastOptions.Warning("Export started").Persistent())
                 Dim p = w.Window.Services.Progress.ShowOperation("Copying", "file 1 of 4", 10)
                 Assert.True(p.IsOpen)
                 Using at10 = w.Capture()
                     Assert.True(Changed(blank, at10, Centre) > 500)
+                    Assert.True(Changed(blank, at10, New Rectangle(540, 540, 460, 160)) > 300)
                     p.Update("file 3 of 4", 75)
                     Using at75 = w.Capture()
                         Assert.True(Count(at75, AddressOf IsBlue) > Count(at10, AddressOf IsBlue) * 3)
                     End Using
                 End Using
                 p.Close()
+                toasts.ClearAll()
                 Assert.False(p.IsOpen)
                 Using after = w.Capture()
                     Assert.Equal(0, Changed(blank, after, Centre))
                 End Using
+                ' Nor does a toast that has gone.
+                Assert.True(w.Window.Services.Progress.ShowOperation("Moving", "b", 20).IsOpen)
             End Using
         End Using
     End Sub

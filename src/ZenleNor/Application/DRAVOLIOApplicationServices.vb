@@ -112,9 +112,9 @@ Namespace ZenleNor.Application
             Dim request As DRAVOLIOFloatRequest = New DRAVOLIOFloatRequest() With
             {
                 .FloatKey = "DRAVOLIO.Progress",
-                .OwnerKey = ProgressLaneOwnerKey,
+                .OwnerKey = ownerKey,
                 .Content = content,
-                .RequestedSlot = DRAVOLIOFloatSlot.System,
+                .RequestedSlot = DRAVOLIOFloatSlot.Adorner,
                 .RequestedScope = DRAVOLIOFloatScope.Owner,
                 .RequestedLayer = DRAVOLIOFloatLayerLevel.Passive,
                 .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.Progress(),

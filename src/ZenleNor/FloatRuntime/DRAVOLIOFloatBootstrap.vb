@@ -37,13 +37,14 @@ Namespace ZenleNor.FloatRuntime
 
         ''' <summary>
         ''' Progress takes no input at all. Unlike Toast, it allows replacement for the same owner.
+        ''' It has a slot of its own, so it and the toast layer in the System slot show together.
         ''' </summary>
         Private Shared Function CreateProgressDescriptor() As DRAVOLIOFloatDescriptor
             Return New DRAVOLIOFloatDescriptor() With {
                 .Key = DRAVOLIOFloatKeys.Progress,
                 .DisplayName = "Progress",
                 .Category = DRAVOLIOFloatCategory.System,
-                .DefaultSlot = DRAVOLIOFloatSlot.System,
+                .DefaultSlot = DRAVOLIOFloatSlot.Adorner,
                 .DefaultScope = DRAVOLIOFloatScope.Owner,
                 .DefaultLayer = DRAVOLIOFloatLayerLevel.Passive,
                 .Capabilities = DRAVOLIOFloatCapabilities.None,
