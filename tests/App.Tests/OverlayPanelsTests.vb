@@ -12,6 +12,19 @@ Public Class OverlayPanelsTests
         Return New Rectangle(CInt(r.Left), CInt(r.Top), CInt(r.Width), CInt(r.Height))
     End Function
 
+    ''' <summary>Share of the box around all changed pixels of the area that changed: near 1 where a surface is drawn, low for bare text.</summary>
+    Private Shared Function Filled(a As Bitmap, b As Bitmap, area As Rectangle) As Double
+        Dim box = Rectangle.Empty
+        For y As Integer = area.Top To area.Bottom - 1
+            For x As Integer = area.Left To area.Right - 1
+                If a.GetPixel(x, y).ToArgb() <> b.GetPixel(x, y).ToArgb() Then
+                    box = If(box.IsEmpty, New Rectangle(x, y, 1, 1), Rectangle.Union(box, New Rectangle(x, y, 1, 1)))
+                End If
+            Next
+        Next
+        Return If(box.IsEmpty, 0, Changed(a, b, box) / Math.Ceiling(box.Width / 2) / Math.Ceiling(box.Height / 2))
+    End Function
+
     ' ---- 15. Popover, drawer, side panel ----
 
     <Fact>
@@ -24,12 +37,15 @@ Public Class OverlayPanelsTests
             Dim drawer = w.Window.Controls.CreateDrawer("Filters")
             AddHandler drawer.Opened, Sub() events.Add("drawer opened")
             AddHandler drawer.Closed, Sub() events.Add("drawer closed")
+            Dim note = DRAVOLIOLabel.Create("Only unread")
+            drawer.Add(note, New SKRect(0, 0, 200, 40))
             Dim rightSide As New Rectangle(640, 0, 360, 700)
             Using blank = w.Capture()
                 pop.Open(100, 100, 80, 30)
                 Assert.True(pop.IsOpen)
                 Using shown = w.Capture()
                     Assert.True(Changed(blank, shown, New Rectangle(0, 100, 400, 150)) > 100)
+                    Assert.True(Filled(blank, shown, New Rectangle(0, 100, 400, 150)) > 0.6)
                 End Using
                 OverlayTests.Key(w, Keys.Escape)
                 Assert.False(pop.IsOpen)
@@ -38,6 +54,13 @@ Public Class OverlayPanelsTests
                 Assert.True(drawer.IsOpen)
                 Using shown = w.Capture()
                     Assert.True(Changed(blank, shown, rightSide) > 2000)
+                    ' The label added to the drawer is placed in its panel and drawn there.
+                    Dim placed = Area(note.BoundsLogical)
+                    Assert.True(rightSide.Contains(placed) AndAlso placed.Width = 200, placed.ToString())
+                    drawer.Remove(note)
+                    Using removed = w.Capture()
+                        Assert.True(Changed(shown, removed, placed) > 20)
+                    End Using
                 End Using
                 ' The side panel's close button: a 32 px square, 12 px from the right, centred in the 56 px header.
                 Dim panel = drawer.Panel.BoundsLogical
@@ -90,16 +113,18 @@ Public Class OverlayPanelsTests
         Using w As New TestWindow()
             Dim c = w.Window.Controls
             Using blank = w.Capture()
+                Dim callout = c.AddCallout("Tip", "Drag files here")
                 Dim placed = New ZenleNor.Controls.DRAVOLIOControlBase() {
-                    c.AddStatusBanner("Saved", "All changes are stored", DRAVOLIOToastTone.Success, Sub(x) x.BoundsLogical = New SKRect(20, 20, 420, 80)),
-                    c.AddCallout("Tip", "Drag files here", Sub(x) x.BoundsLogical = New SKRect(20, 100, 320, 200)),
-                    c.AddBadge("3", DRAVOLIOToastTone.Danger, Sub(x) x.BoundsLogical = New SKRect(440, 20, 480, 44)),
-                    c.AddEmptyState("No files", "Add a file to begin", Sub(x) x.BoundsLogical = New SKRect(20, 220, 320, 420)),
-                    c.AddLoadingSkeleton(3, Sub(x) x.BoundsLogical = New SKRect(340, 220, 640, 420))}
+                    c.AddStatusBanner("Saved", "All changes are stored", DRAVOLIOToastTone.Success), callout,
+                    c.AddBadge("3", DRAVOLIOToastTone.Danger), c.AddEmptyState("No files", "Add a file to begin"),
+                    c.AddLoadingSkeleton(3)}
+                c.LayoutPage(Sub(p) p.Section(placed))
                 Using after = w.Capture()
                     For Each control In placed
-                        Assert.True(Changed(blank, after, Area(control.BoundsLogical)) > 20, control.GetType().Name)
+                        Assert.True(Changed(blank, after, Area(w.Window.Geometry.ControlOuterBoundsPx(control))) > 20, control.GetType().Name)
                     Next
+                    ' The callout's surface lies behind its text.
+                    Assert.True(Filled(blank, after, Area(w.Window.Geometry.ControlOuterBoundsPx(callout))) > 0.6)
                 End Using
             End Using
         End Using

@@ -463,7 +463,8 @@ Public NotInheritable Class DRAVOLIOSidePanel
 #Region "Private placement"
 
     Private Sub ApplyAllChildPlacements()
-        Dim childSnapshot() As DRAVOLIOControlBase = Me.GetChildrenSnapshotInternal()
+        If Not Me.HasChildLayerInternal() Then Exit Sub
+        Dim childSnapshot() As DRAVOLIOControlBase = Me.ChildLayerInternal.GetSnapshot()
         For i As Integer = 0 To childSnapshot.Length - 1
             Dim child As DRAVOLIOControlBase = childSnapshot(i)
             ApplyChildPlacement(child)

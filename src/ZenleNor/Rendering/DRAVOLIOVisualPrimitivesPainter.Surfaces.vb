@@ -393,9 +393,6 @@ REM Bounds
             If contract Is Nothing Then Throw New ArgumentNullException(NameOf(contract))
             If r.Width <= 1.0F OrElse r.Height <= 1.0F Then Return
             contract.AssertConsumable()
-            ' Families other than Card are ignored silently, after the contract check has already
-            ' run.
-            If contract.SurfaceFamily <> SurfaceFamily.Card Then Return
 REM Radius and ring boundary resolve from the same rect.
             Dim fxBase As SKRect
             If Not DRAVOLIOVisualEffectGeometry.TryResolveBaseRect(r, dpi, Nothing, fxBase) Then
