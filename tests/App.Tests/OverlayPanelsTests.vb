@@ -186,18 +186,20 @@ Public Class OverlayPanelsTests
 
     <Fact>
     Public Sub NotificationCentreRejectsBadIndexesAndSkipsNoOps()
-        Dim panel = DRAVOLIONotificationPanel.Create()
-        Dim changes As Integer = 0
-        AddHandler panel.NotificationsChanged, Sub() changes += 1
-        panel.ClearNotifications()
-        panel.AddNotification("A", "first", isUnread:=False)
-        panel.AddNotification("B", "second")
-        panel.MarkRead(0).MarkAllRead().MarkAllRead()
-        Assert.Equal(3, changes)
-        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() panel.MarkRead(2))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() panel.RemoveNotification(-1))
-        panel.RemoveNotification(0)
-        Assert.Equal("B", panel.GetNotificationTitle(0))
-        Assert.Equal(4, changes)
+        Using w As New TestWindow()
+            Dim panel = w.Window.Controls.AddNotificationPanel("Inbox")
+            Dim changes As Integer = 0
+            AddHandler panel.NotificationsChanged, Sub() changes += 1
+            panel.ClearNotifications()
+            panel.AddNotification("A", "first", isUnread:=False)
+            panel.AddNotification("B", "second")
+            panel.MarkRead(0).MarkAllRead().MarkAllRead()
+            Assert.Equal(3, changes)
+            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() panel.MarkRead(2))
+            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() panel.RemoveNotification(-1))
+            panel.RemoveNotification(0)
+            Assert.Equal("B", panel.GetNotificationTitle(0))
+            Assert.Equal(4, changes)
+        End Using
     End Sub
 End Class

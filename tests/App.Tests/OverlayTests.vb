@@ -184,14 +184,27 @@ Public Class OverlayTests
     Public Sub TimedToastExpiresWhilePersistentToastStays()
         Using w As New TestWindow()
             Dim t = w.Window.Services.Toasts
-            Dim timed = t.Show(DRAVOLIOToastOptions.Info("Copied").WithDuration(200))
-            Dim kept = t.Show(DRAVOLIOToastOptions.Info("Offline").Persistent())
-            Dim clock = Stopwatch.StartNew()
-            While clock.ElapsedMilliseconds < 1500
-                w.Capture().Dispose()
-            End While
-            Assert.False(t.Dismiss(timed))
-            Assert.True(t.Dismiss(kept))
+            Dim corner As New Rectangle(540, 540, 460, 160)
+            Using blank = w.Capture()
+                Dim timed = t.Show(DRAVOLIOToastOptions.Info("Copied").WithDuration(1000))
+                Dim clock = Stopwatch.StartNew()
+                ' Well before its time is up the timed toast is still drawn. Paint, not Capture:
+                ' pumping would wait for its motion to end.
+                Dim last As Integer = 0
+                While clock.ElapsedMilliseconds < 700
+                    Threading.Thread.Sleep(40)
+                    Using now = Paint(w)
+                        last = Changed(blank, now, corner)
+                    End Using
+                End While
+                Assert.True(last > 300)
+                Dim kept = t.Show(DRAVOLIOToastOptions.Info("Offline").Persistent())
+                While clock.ElapsedMilliseconds < 2500
+                    w.Capture().Dispose()
+                End While
+                Assert.False(t.Dismiss(timed))
+                Assert.True(t.Dismiss(kept))
+            End Using
         End Using
     End Sub
 
