@@ -48,6 +48,35 @@ Public Class DataTests
         Return w.Capture()
     End Function
 
+    ''' <summary>Lays the control out across the page, as a program does, and paints once, so hit areas exist.</summary>
+    Friend Shared Function Place(w As TestWindow, control As ZenleNor.Controls.DRAVOLIOControlBase) As Bitmap
+        w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(control))
+        Return w.Capture()
+    End Function
+
+    ''' <summary>The lines of dark ink (text) in the area, top to bottom, each as the rectangle that holds it.</summary>
+    Private Shared Function InkLines(bmp As Bitmap, area As SKRect) As List(Of Rectangle)
+        Dim lines As New List(Of Rectangle)
+        For y As Integer = CInt(area.Top) + 8 To CInt(area.Bottom) - 8
+            Dim left As Integer = -1, right As Integer = -1
+            For x As Integer = CInt(area.Left) + 8 To CInt(area.Right) - 8
+                Dim c = bmp.GetPixel(x, y)
+                If CInt(c.R) + c.G + c.B < 480 Then
+                    If left < 0 Then left = x
+                    right = x
+                End If
+            Next
+            If left < 0 Then Continue For
+            Dim row As New Rectangle(left, y, right - left + 1, 1)
+            If lines.Count > 0 AndAlso lines(lines.Count - 1).Bottom >= y - 3 Then
+                lines(lines.Count - 1) = Rectangle.Union(lines(lines.Count - 1), row)
+            Else
+                lines.Add(row)
+            End If
+        Next
+        Return lines
+    End Function
+
     Private Shared Function VisibleColumn(grid As DRAVOLIODataGrid, key As String) As List(Of Object)
         Dim result As New List(Of Object)
         For i As Integer = 0 To grid.VisibleRowCount - 1
@@ -97,20 +126,35 @@ Public Class DataTests
         Using w As New TestWindow()
             Dim list = w.Window.Controls.AddListView({"report.pdf", "notes.txt"},
                                                       Sub(l) l.AddColumnFluent("Name", 200).AddColumnFluent("Size", 80))
-            Dim shots As New List(Of Bitmap)
+            Dim lines As New Dictionary(Of DRAVOLIOListViewMode, List(Of Rectangle))
             For Each mode In {DRAVOLIOListViewMode.Details, DRAVOLIOListViewMode.List, DRAVOLIOListViewMode.Tiles, DRAVOLIOListViewMode.LargeIcon}
                 list.ViewMode = mode
-                shots.Add(Show(w, list))
+                lines(mode) = InkLines(Place(w, list), list.BoundsLogical)
             Next
-            For i As Integer = 1 To shots.Count - 1
-                Assert.NotEqual(Hash(shots(0)), Hash(shots(i)))
-            Next
+            ' Details: the column captions "Name" and "Size" a column apart over one row per item, each after its icon.
+            Dim details = lines(DRAVOLIOListViewMode.Details)
+            Assert.Equal(3, details.Count)
+            Assert.True(details(0).Width > 150, "the header holds both captions")
+            ' List: one row per item, no header and no icon before the name.
+            Dim plain = lines(DRAVOLIOListViewMode.List)
+            Assert.Equal(2, plain.Count)
+            Assert.True(plain(0).Left < details(1).Left - 10)
+            ' Tiles: one taller tile per item, the name after a large icon.
+            Dim tiles = lines(DRAVOLIOListViewMode.Tiles)
+            Assert.Equal(2, tiles.Count)
+            Assert.True(tiles(1).Top - tiles(0).Top > plain(1).Top - plain(0).Top + 10)
+            Assert.True(tiles(0).Left > details(1).Left + 10)
+            ' Large icons: both items side by side, their names on one line under the icons.
+            Dim icons = lines(DRAVOLIOListViewMode.LargeIcon)
+            Assert.Equal(1, icons.Count)
+            Assert.True(icons(0).Width > 2 * plain(1).Width, "both names stand side by side")
 
             list.ViewMode = DRAVOLIOListViewMode.Details
-            Show(w, list)
+            Place(w, list)
+            Dim bounds = list.BoundsLogical
             Dim clicked As DRAVOLIOListViewColumnClickEventArgs = Nothing
             AddHandler list.ColumnHeaderClicked, Sub(s, e) clicked = e
-            Click(w, 60, 36)
+            Click(w, bounds.Left + 40, bounds.Top + 20)
             Assert.NotNull(clicked)
             Assert.Equal(0, clicked.ColumnIndex)
             Assert.Equal(DRAVOLIOListViewSortDirection.Ascending, list.SortDirection)

@@ -2,17 +2,24 @@ Imports ZenleNor.Components
 
 ''' <summary>Data display jobs: charts and legend, metric cards and dashboard grid, kanban, agenda and timeline.</summary>
 Public Class DataVisualTests
-    Private Shared Function Region(bmp As Bitmap) As Long
-        Using part = bmp.Clone(New Rectangle(20, 20, 600, 400), bmp.PixelFormat)
-            Return DataTests.Hash(part)
-        End Using
+    ''' <summary>The rectangle holding the pixels of the area that differ between two captures.</summary>
+    Private Shared Function Changed(before As Bitmap, after As Bitmap, area As SKRect) As Rectangle
+        Dim result = Rectangle.Empty
+        For y As Integer = CInt(area.Top) To CInt(area.Bottom) - 1 Step 2
+            For x As Integer = CInt(area.Left) To CInt(area.Right) - 1 Step 2
+                If before.GetPixel(x, y) <> after.GetPixel(x, y) Then
+                    result = If(result.IsEmpty, New Rectangle(x, y, 1, 1), Rectangle.Union(result, New Rectangle(x, y, 1, 1)))
+                End If
+            Next
+        Next
+        Return result
     End Function
 
     <Fact>
     Public Sub ChartsDrawEachKindDifferently()
         Using w As New TestWindow()
             Dim chart = w.Window.Controls.AddChart()
-            Dim empty = Region(DataTests.Show(w, chart))
+            Dim empty = DataTests.Hash(DataTests.Place(w, chart))
             Dim kinds As New Dictionary(Of String, Func(Of DRAVOLIOChart)) From {
                 {"Line", Function() chart.WithLineChart("Sales")},
                 {"Bar", Function() chart.WithBarChart("Sales")},
@@ -22,14 +29,25 @@ Public Class DataVisualTests
                 {"Sparkline", Function() chart.WithSparklineChart("Sales")}}
             Dim seen As New HashSet(Of Long) From {empty}
             For Each kind In kinds
-                kind.Value.Invoke().ClearSeries()
-                If kind.Key = "Kpi" Then
-                    chart.AddTrendPoint("rev", "Revenue", 120, 8)
-                Else
-                    chart.AddPoint("jan", "Jan", 3).AddPoint("feb", "Feb", 9).AddPoint("mar", "Mar", 5)
-                End If
+                ' Drawn twice: the first point's value changes between the others, so the scale stays.
+                Dim shots As New List(Of Bitmap)
+                For Each first In {5, 7}
+                    kind.Value.Invoke().ClearSeries()
+                    If kind.Key = "Kpi" Then
+                        chart.AddTrendPoint("rev", "Revenue", first * 20, 8)
+                    Else
+                        chart.AddPoint("jan", "Jan", first).AddPoint("feb", "Feb", 9).AddPoint("mar", "Mar", 3)
+                    End If
+                    shots.Add(DataTests.Place(w, chart))
+                Next
                 Assert.Equal(kind.Key, chart.ChartKindName)
-                Assert.True(seen.Add(Region(DataTests.Show(w, chart))), kind.Key & " drew the same as an earlier chart")
+                Assert.True(seen.Add(DataTests.Hash(shots(0))), kind.Key & " drew the same as an earlier chart")
+                Dim bounds = chart.BoundsLogical
+                Dim redrawn = Changed(shots(0), shots(1), bounds)
+                Assert.False(redrawn.IsEmpty, kind.Key & " ignored the changed value")
+                If kind.Key = "Line" OrElse kind.Key = "Bar" OrElse kind.Key = "Sparkline" Then
+                    Assert.True(redrawn.Right < bounds.Left + bounds.Width * 0.6F, kind.Key & " redrew beyond the first point's part")
+                End If
             Next
         End Using
     End Sub
@@ -58,11 +76,20 @@ Public Class DataVisualTests
     Public Sub MetricCardShowsFormattedValueAndDashboardGridNavigates()
         Using w As New TestWindow()
             Dim card = w.Window.Controls.AddMetricCard("Latency", "0")
-            Dim before = Region(DataTests.Show(w, card, 300, 160))
+            DataTests.Place(w, card)
             card.SetMetricValue(1234.5, "ms")
             Assert.Equal(1234.5.ToString("N0") & " ms", card.ValueText)
+            Dim before = w.Capture()
             card.SetTrendSamples({1, 4, 2, 6})
-            Assert.NotEqual(before, Region(DataTests.Show(w, card, 300, 160)))
+            Dim after = w.Capture()
+            ' The trend line is drawn in the card's lower half and rises to its last, highest sample.
+            Dim b = card.BoundsLogical
+            Dim trend = Changed(before, after, b)
+            Assert.False(trend.IsEmpty, "the trend line is drawn")
+            Assert.True(trend.Top > b.MidY)
+            Dim leftQuarter = Changed(before, after, New SKRect(b.Left, b.Top, b.Left + b.Width / 4, b.Bottom))
+            Dim rightQuarter = Changed(before, after, New SKRect(b.Right - b.Width / 4, b.Top, b.Right, b.Bottom))
+            Assert.True(rightQuarter.Top < leftQuarter.Top, "the line follows the samples")
             w.Window.Controls.Remove(card)
 
             Dim dash = w.Window.Controls.AddDashboardGrid("Ops", Sub(d)
@@ -70,7 +97,7 @@ Public Class DataVisualTests
                                                                      d.AddWidget("mem", "Memory", "3 GB")
                                                                      d.AddWidget("disk", "Disk", "70%")
                                                                  End Sub)
-            DataTests.Show(w, dash)
+            DataTests.Place(w, dash)
             Assert.Equal("cpu", dash.SelectedWidgetKey)
             w.Window.Controls.Focus(dash)
             DataTests.Key(w, Keys.Right)

@@ -76,12 +76,25 @@ Public Class FileTests
         Settle()
     End Sub
 
-    Private Shared Sub Click(w As TestWindow, x As Single, y As Single)
+    Private Shared Sub Click(w As TestWindow, x As Single, y As Single, Optional button As MouseButtons = MouseButtons.Left)
         Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(New Point(CInt(x), CInt(y)))
         Raise(w, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, CInt(x), CInt(y), 0))
-        Raise(w, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, CInt(x), CInt(y), 0))
-        Raise(w, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, CInt(x), CInt(y), 0))
+        Raise(w, "OnMouseDown", New MouseEventArgs(button, 1, CInt(x), CInt(y), 0))
+        Raise(w, "OnMouseUp", New MouseEventArgs(button, 1, CInt(x), CInt(y), 0))
         Settle()
+    End Sub
+
+    ''' <summary>Clicks the middle of a list's row, placed by the rows area and row height of the list's last paint.</summary>
+    Private Shared Sub ClickRow(w As TestWindow, list As DRAVOLIOListView, index As Integer, Optional button As MouseButtons = MouseButtons.Left)
+        Dim rows = DirectCast(DataTests.MemberOf(list, "_lastRowsViewportPx"), SKRect)
+        Dim height = CSng(DataTests.MemberOf(DataTests.MemberOf(list, "_lastLayoutPlan"), "RowHeightPx"))
+        Click(w, rows.Left + 60, rows.Top + height * (index + 0.5F), button)
+    End Sub
+
+    ''' <summary>Clicks one of the picker's footer buttons ("_primaryButton" is Select or Save, "_cancelButton" Cancel).</summary>
+    Private Shared Sub ClickButton(w As TestWindow, picker As DRAVOLIOFilePickerControl, name As String)
+        Dim bounds = w.Window.Geometry.ControlHitBoundsLogical(DirectCast(DataTests.MemberOf(picker, name), ZenleNor.Controls.DRAVOLIOControlBase))
+        Click(w, bounds.MidX, bounds.MidY)
     End Sub
 
     Private Shared Function Index(picker As DRAVOLIOFilePickerControl, fullPath As String) As Integer
@@ -92,14 +105,9 @@ Public Class FileTests
         Return -1
     End Function
 
-    ''' <summary>Raises the list's right-click request for the row showing name, as a right-click on it does.</summary>
-    Private Shared Sub RightClickRow(explorer As DRAVOLIOFileExplorerView, name As String)
-        Dim list = explorer.ListView
-        Dim idx = list.Items.ToList().FindIndex(Function(i) i.Tag Is Child(explorer, name))
-        Dim args = New DRAVOLIOListViewItemContextMenuRequestedEventArgs(idx, list.Items(idx), New SKPoint(300, 300), New SKRect(300, 300, 340, 320))
-        Dim handler = DirectCast(GetType(DRAVOLIOListView).GetField("ItemContextMenuRequestedEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(list), [Delegate])
-        handler.DynamicInvoke(list, args)
-        Settle()
+    ''' <summary>Right-clicks the row showing name on the surface.</summary>
+    Private Shared Sub RightClickRow(w As TestWindow, explorer As DRAVOLIOFileExplorerView, name As String)
+        ClickRow(w, explorer.ListView, explorer.ListView.Items.ToList().FindIndex(Function(i) i.Tag Is Child(explorer, name)), MouseButtons.Right)
     End Sub
 
     Private Shared Function Names(explorer As DRAVOLIOFileExplorerView) As List(Of String)
@@ -112,10 +120,9 @@ Public Class FileTests
         Next
     End Sub
 
-    Private Shared Sub RightClickEmptySpace(explorer As DRAVOLIOFileExplorerView)
-        Dim handler = DirectCast(GetType(DRAVOLIOListView).GetField("EmptySpaceContextMenuRequestedEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(explorer.ListView), [Delegate])
-        handler.DynamicInvoke(explorer.ListView, New DRAVOLIOListViewEmptySpaceContextMenuRequestedEventArgs(New SKPoint(300, 300), New SKRect(300, 300, 340, 320)))
-        Settle()
+    ''' <summary>Right-clicks the empty space below the rows on the surface.</summary>
+    Private Shared Sub RightClickEmptySpace(w As TestWindow, explorer As DRAVOLIOFileExplorerView)
+        ClickRow(w, explorer.ListView, explorer.ListView.Items.Count + 1, MouseButtons.Right)
     End Sub
 
     ''' <summary>Picks the n-th enabled entry (0 = Open) of the context menu that is open.</summary>
@@ -142,9 +149,8 @@ Public Class FileTests
             Settle()
             Dim picker = InFloat(Of DRAVOLIOFilePickerControl)(w, handle)
             Assert.Equal(_root, picker.CurrentPath)
-            picker.SelectFirst()
-            picker.AcceptSelection()
-            Settle()
+            ClickRow(w, DirectCast(DataTests.MemberOf(picker.Browser, "_list"), DRAVOLIOListView), Index(picker, P("a.txt")))
+            ClickButton(w, picker, "_primaryButton")
 
             Assert.Equal(P("a.txt"), accepted.SelectedPath)
             Assert.False(w.Window.Services.FilePicker.IsOpen(handle))
@@ -160,8 +166,7 @@ Public Class FileTests
             Dim handle = w.Window.Services.FilePicker.ShowSaveFile(initialPath:=_root, fileName:="a.txt",
                                                                   onAccepted:=Sub(r) accepted = r)
             Settle()
-            InFloat(Of DRAVOLIOFilePickerControl)(w, handle).AcceptSelection()
-            Settle()
+            ClickButton(w, InFloat(Of DRAVOLIOFilePickerControl)(w, handle), "_primaryButton")
             Assert.Null(accepted)
             Assert.Contains(OpenOwners(w), Function(o) o.EndsWith(".Overwrite.Confirm"))
 
@@ -239,12 +244,12 @@ Public Class FileTests
             Assert.Equal(DRAVOLIOListViewMode.List, explorer.ListView.ViewMode)
 
             ' Copy a.txt from its menu, open sub, paste from the folder menu.
-            RightClickRow(explorer, "a.txt")
+            RightClickRow(w, explorer, "a.txt")
             MenuEntry(w, 3)
             explorer.NavigateToFolder(Child(explorer, "sub"))
             Settle()
             Assert.Equal("sub", explorer.CurrentFolder.Name)
-            RightClickEmptySpace(explorer)
+            RightClickEmptySpace(w, explorer)
             MenuEntry(w, 0)
 
             Assert.True(File.Exists(P("sub", "a.txt")))
@@ -262,7 +267,7 @@ Public Class FileTests
             Dim explorer = InFloat(Of DRAVOLIOFileExplorerView)(w, handle)
 
             ' Rename: the editor selects the name without its extension.
-            RightClickRow(explorer, "a.txt")
+            RightClickRow(w, explorer, "a.txt")
             MenuEntry(w, 5)
             Type(w, "c")
             Press(w, Keys.Enter)
@@ -271,7 +276,7 @@ Public Class FileTests
             Assert.Contains("c.txt", Names(explorer))
 
             ' A clash keeps the file and shows the warning.
-            RightClickRow(explorer, "c.txt")
+            RightClickRow(w, explorer, "c.txt")
             MenuEntry(w, 5)
             Type(w, "d")
             Press(w, Keys.Enter)
@@ -281,18 +286,18 @@ Public Class FileTests
             Assert.DoesNotContain(OpenOwners(w), Function(o) o = "files.Rename.Warning")
 
             ' Cut then paste into sub moves the file.
-            RightClickRow(explorer, "b.log")
+            RightClickRow(w, explorer, "b.log")
             MenuEntry(w, 2)
             explorer.NavigateToFolder(Child(explorer, "sub"))
             Settle()
-            RightClickEmptySpace(explorer)
+            RightClickEmptySpace(w, explorer)
             MenuEntry(w, 0)
             Assert.True(File.Exists(P("sub", "b.log")))
             Assert.False(File.Exists(P("b.log")))
             Assert.False(Clipboard.ContainsFileDropList())
 
             ' Delete removes it from the disk and the list.
-            RightClickRow(explorer, "b.log")
+            RightClickRow(w, explorer, "b.log")
             MenuEntry(w, 6)
             Assert.False(File.Exists(P("sub", "b.log")))
             Assert.Empty(Names(explorer))
@@ -338,7 +343,8 @@ Public Class FileTests
         Using w As New TestWindow()
             Dim changes = 0
             Dim zone = w.Window.Controls.AddFileDropZone("Drop files", "Text files only",
-                                                        Sub(z) z.WithAllowedExtensions("txt").WithMultipleSelection(True).BoundsLogical = New SKRect(20, 60, 640, 380))
+                                                        Sub(z) z.WithAllowedExtensions("txt").WithMultipleSelection(True))
+            w.Window.Controls.LayoutPage(Sub(page) page.FullWidth(zone))
             AddHandler zone.FilesChanged, Sub(s, e) changes += 1
             Dim before = w.Capture()
 
@@ -350,8 +356,9 @@ Public Class FileTests
             Assert.Equal(1, changes)
             Dim after = w.Capture()
             Dim differing = 0
-            For y = 70 To 370 Step 3
-                For x = 30 To 630 Step 3
+            Dim b = zone.BoundsLogical
+            For y = CInt(b.Top) + 10 To CInt(b.Bottom) - 10 Step 3
+                For x = CInt(b.Left) + 10 To CInt(b.Right) - 10 Step 3
                     If before.GetPixel(x, y) <> after.GetPixel(x, y) Then differing += 1
                 Next
             Next
@@ -410,8 +417,7 @@ Public Class FileTests
             Assert.Equal(-1, Index(picker, P("a.txt")))
             picker.Browser.SelectOnly(Index(picker, P("sub")))
             Assert.False(picker.CanAccept)
-            picker.CancelSelection()
-            Settle()
+            ClickButton(w, picker, "_cancelButton")
             Assert.Equal(1, cancelled)
             Assert.False(fp.IsOpen(handle))
 
