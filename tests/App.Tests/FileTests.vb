@@ -152,7 +152,7 @@ Public Class FileTests
             ClickRow(w, DirectCast(DataTests.MemberOf(picker.Browser, "_list"), DRAVOLIOListView), Index(picker, P("a.txt")))
             ClickButton(w, picker, "_primaryButton")
 
-            Assert.Equal(P("a.txt"), accepted.SelectedPath)
+            Assert.Equal(P("a.txt"), accepted?.SelectedPath)
             Assert.False(w.Window.Services.FilePicker.IsOpen(handle))
         End Using
     End Sub
@@ -172,7 +172,7 @@ Public Class FileTests
 
             Press(w, Keys.Enter)  ' Yes, the question's default answer
 
-            Assert.Equal(P("a.txt"), accepted.SelectedPath)
+            Assert.Equal(P("a.txt"), accepted?.SelectedPath)
             Assert.False(w.Window.Services.FilePicker.IsOpen(handle))
         End Using
     End Sub
