@@ -12,34 +12,50 @@ Imports ZenleNor.Verification
 ''' <summary>Jobs 59-64: the screens the SDK attaches to a window, application output, and the settings window.</summary>
 Public Class ScreenTests
 
-    ' Job 59: the localization page lists the cultures; picking Arabic previews right-to-left, mirrored text.
+    ' Job 59: the localization page lists the cultures; picking Arabic in the opened picker previews right-to-left,
+    ' mirrored text, and Refresh goes back to the first culture.
     <Fact>
     Public Sub LocalizationPageShowsCultureFactsAndPreviewsTheChosenCulture()
-        Using w As New TestWindow()
+        Using w = ProgramWindow()
             Using DRAVOLIOLocalizationRtl.AttachPage(w.Window)
                 Assert.Equal("Localization / RTL status: product-layer ready", LabelStartingWith(w, "Localization / RTL status:").Text)
                 Assert.Contains("RTL: Yes", LabelStartingWith(w, "Cultures: 3").Text)
                 Dim picker = Controls(Of DRAVOLIOComboBox)(w).Single()
                 Assert.Equal(3, picker.Items.Count)
 
-                picker.SelectedIndex = 2
+                ' End moves the selection only while the drop-down is open.
+                ScrollToAndClick(w, picker)
+                Nav.Key(w, Keys.End)
+                Nav.Key(w, Keys.Enter)
+                Assert.Equal(2, picker.SelectedIndex)
                 Dim preview = LabelStartingWith(w, "ar-SY preview")
                 Assert.StartsWith("ar-SY preview — Right-to-left, Mirrored", preview.Text)
                 Assert.Equal(4, Controls(Of DRAVOLIOListView)(w).Where(Function(list) list.Items.Count > 0).Count())
+
+                ScrollToAndClick(w, Controls(Of DRAVOLIOButton)(w).Single(Function(b) b.Text = "Refresh localization facts"))
+                Assert.Equal(0, picker.SelectedIndex)
+                Assert.StartsWith("en-US preview", preview.Text)
             End Using
         End Using
     End Sub
 
-    ' Job 60: the dashboard lists the components; a snapshot writes baseline images, and a second one compares against them.
+    ' Job 60: the dashboard lists the components, steps to the next one and starts a capture; a snapshot writes
+    ' baseline images, a second one compares against them and reports a changed baseline as failed.
     <Fact>
     Public Sub RenderVerificationDashboardAndSnapshotWriteAndCompareImages()
         Dim dir = NewTempDir()
         Try
-            Using w As New TestWindow()
+            Using w = ProgramWindow()
                 Using DRAVOLIORenderVerification.AttachDashboard(w.Window, dir)
                     Dim status = LabelStartingWith(w, "PNG capture: not started |")
                     Assert.Matches("\| [1-9][0-9]* components listed", status.Text)
                     Assert.Contains(Controls(Of DRAVOLIOListView)(w), Function(list) list.Items.Count > 0)
+
+                    Dim selected = LabelStartingWith(w, "Selected component 1 of ")
+                    ScrollToAndClick(w, Controls(Of DRAVOLIOButton)(w).Single(Function(b) b.Text = "Next component"))
+                    Assert.StartsWith("Selected component 2 of ", selected.Text)
+                    ScrollToAndClick(w, Controls(Of DRAVOLIOButton)(w).Single(Function(b) b.Text = "Start PNG capture"))
+                    Assert.StartsWith("Visual proof: ", status.Text)
                 End Using
             End Using
 
@@ -51,9 +67,16 @@ Public Class ScreenTests
                 Assert.True(bmp.Width > 0 AndAlso bmp.Height > 0)
             End Using
 
+            ' The second run compares against the baselines: the unchanged ones pass, a changed one is reported as failed.
+            Dim baseline = first.Entries(0).BaselineImagePath
+            Using image As New Bitmap(New MemoryStream(File.ReadAllBytes(baseline))), g = Graphics.FromImage(image)
+                g.FillRectangle(Brushes.Magenta, 0, 0, image.Width \ 2, image.Height \ 2)
+                image.Save(baseline, Imaging.ImageFormat.Png)
+            End Using
             Dim second = DRAVOLIORenderVerification.CreateSnapshot(dir)
-            Assert.Equal(second.EntryCount, second.PassedCount)
-            Assert.True(second.Passed)
+            Assert.Equal(DRAVOLIORenderVerificationOutcome.Failed, second.Entries.Single(Function(e) e.BaselineImagePath = baseline).Outcome)
+            Assert.Equal(second.EntryCount - 1, second.PassedCount)
+            Assert.False(second.Passed)
         Finally
             Directory.Delete(dir, True)
         End Try
@@ -77,16 +100,27 @@ Public Class ScreenTests
         End Using
     End Sub
 
-    ' Job 62: the certification centre states the readiness and lists the certified areas.
+    ' Job 62: the certification centre states the readiness that its areas' audits compute, lists the areas, describes
+    ' the selected one, and Refresh lists them anew.
     <Fact>
     Public Sub CertificationCenterStatesReadinessAndDescribesTheSelectedArea()
-        Using w As New TestWindow()
+        Using w = ProgramWindow()
             Using ZenleNorCertification.AttachCenter(w.Window)
-                Assert.NotNull(LabelStartingWith(w, "Commercial readiness: "))
                 Dim areas = Controls(Of DRAVOLIOListView)(w).Single()
                 Assert.True(areas.Items.Count > 1)
+                Dim statuses = areas.Items.Select(Function(area) area.SubItems(0)).ToList()
+                Dim certified = statuses.Where(Function(status) status.StartsWith("Ready")).Count()
+                Assert.Equal("Commercial readiness: " & If(statuses.Contains("Blocked") OrElse statuses.Contains("Incomplete"), "Blocked",
+                                                          If(statuses.All(Function(status) status = "Ready"), "Certified — ready to show", "Pass with warnings")),
+                             LabelStartingWith(w, "Commercial readiness: ").Text)
+                Assert.Contains(certified & " of " & areas.Items.Count & " certification areas are gate-certified", LabelStartingWith(w, "ZenleNor ").Text)
+
                 areas.SelectedIndex = 1
                 Assert.Contains("ZenleNor owner: ", LabelStartingWith(w, areas.Items(1).Text & ": ").Text)
+                Dim listed = areas.Items(0)
+                ScrollToAndClick(w, Controls(Of DRAVOLIOButton)(w).Single(Function(b) b.Text = "Refresh status"))
+                Assert.NotSame(listed, areas.Items(0))
+                Assert.Equal(statuses.Count, areas.Items.Count)
             End Using
         End Using
     End Sub
@@ -220,6 +254,28 @@ Public Class ScreenTests
                 w.Window.Sizing.Use(kindBefore)
             End Try
         End Using
+    End Sub
+
+    ' The window as the program joins it: 1100x720 under the standard top bar.
+    Private Shared Function ProgramWindow() As TestWindow
+        Dim w As New TestWindow(1100, 720)
+        w.Window.Shell.AttachStandardTopBar()
+        Return w
+    End Function
+
+    ' Rolls the wheel over the page until the control lies below the top bar and inside the window, checks that it has
+    ' usable bounds there, and clicks its centre.
+    Private Shared Sub ScrollToAndClick(w As TestWindow, control As DRAVOLIOControlBase)
+        Dim view = w.Window.Geometry.SurfaceViewportPx(w.Window.Shell.StandardContentTopLogical)
+        Dim r = w.Window.Geometry.ControlHitBoundsPx(control)
+        For i = 1 To 60
+            If r.Top >= view.Top AndAlso r.Bottom <= view.Bottom Then Exit For
+            Nav.Raise(w.Form, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, CInt(view.MidX), CInt(view.MidY), If(r.Top < view.Top, 120, -120)))
+            TestWindow.Pump()
+            r = w.Window.Geometry.ControlHitBoundsPx(control)
+        Next
+        Assert.True(r.Width >= 24 AndAlso r.Height >= 24 AndAlso r.Top >= view.Top AndAlso r.Bottom <= view.Bottom, r.ToString())
+        Nav.ClickAt(w, New Point(CInt(r.MidX), CInt(r.MidY)))
     End Sub
 
     Private Shared Function Controls(Of T As DRAVOLIOControlBase)(w As TestWindow) As List(Of T)

@@ -180,13 +180,13 @@ Namespace ZenleNor.Certification
         End Sub
 
         ''' <summary>
-        ''' Standalone layout uses the window's own page builder and includes the header. The
-        ''' host-page Build passes its builder straight to the other overload.
+        ''' Standalone layout uses a vertically scrolling workspace of the window and includes the
+        ''' header. The host-page Build passes its builder straight to the other overload.
         ''' </summary>
         Private Sub LayoutControls()
-            _window.Controls.LayoutPage(
-                Sub(page)
-                    LayoutControls(page, includeHeader:=True)
+            _window.Controls.LayoutApplicationSurface(
+                Sub(surface)
+                    surface.Workspace(Sub(page) LayoutControls(page.EnableVerticalScrollInternal("DRAVOLIO.Certification.Center"), includeHeader:=True))
                 End Sub)
         End Sub
 

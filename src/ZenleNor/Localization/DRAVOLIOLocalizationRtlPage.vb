@@ -47,7 +47,8 @@ Friend NotInheritable Class DRAVOLIOLocalizationRtlPage
     Private _disposed As Boolean
 
     ''' <summary>
-    ''' Standalone build: it creates the title and lays out its own page. The order matters:
+    ''' Standalone build: it creates the title and lays out its own page in a vertically scrolling
+    ''' workspace. The order matters:
     ''' controls must exist before layout places them, and before the refresh fills them.
     ''' </summary>
     Friend Sub Build(window As DRAVOLIOApplicationWindow)
@@ -204,7 +205,7 @@ Friend NotInheritable Class DRAVOLIOLocalizationRtlPage
     End Sub
 
     Private Sub LayoutControls()
-        _window.Controls.LayoutPage(Sub(page) LayoutControls(page, True))
+        _window.Controls.LayoutApplicationSurface(Sub(surface) surface.Workspace(Sub(page) LayoutControls(page.EnableVerticalScrollInternal("DRAVOLIO.LocalizationRtl.Page"), True)))
     End Sub
 
     Private Sub LayoutControls(page As DRAVOLIOApplicationLayoutPageBuilder, includeHeader As Boolean)

@@ -395,12 +395,13 @@ Namespace ZenleNor.Verification
         End Function
 
         ''' <summary>
-        ''' This overload wraps layout in the window's own page and includes the header.
+        ''' This overload wraps layout in a vertically scrolling workspace of the window and includes
+        ''' the header.
         ''' </summary>
         Private Sub LayoutControls()
-            _window.Controls.LayoutPage(
-                Sub(page)
-                    LayoutControls(page, includeHeader:=True)
+            _window.Controls.LayoutApplicationSurface(
+                Sub(surface)
+                    surface.Workspace(Sub(page) LayoutControls(page.EnableVerticalScrollInternal("DRAVOLIO.RenderVerification.Dashboard"), includeHeader:=True))
                 End Sub)
         End Sub
 
