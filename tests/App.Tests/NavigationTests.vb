@@ -301,17 +301,44 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' The card is a WinForms control of its own; its size intent seeds the form's layout size.
-    ' (It cannot paint here: its paint reads Control.DeviceDpi, which Mono's WinForms lacks.)
+    ' The card is a WinForms control of its own; its size intent seeds the form's layout size, and on a form it
+    ' paints its surface with the content placed in it on top, as the screen shows.
     <Fact>
     Public Sub CardTakesItsWinFormsSizeFromItsSizeIntent()
-        Using compact = DRAVOLIOCard.Create(), large = DRAVOLIOCard.Create()
+        Using compact = DRAVOLIOCard.Create(), large = DRAVOLIOCard.Create(),
+              form As New Form() With {.ClientSize = New Size(600, 400), .StartPosition = FormStartPosition.Manual, .BackColor = Color.White}
             compact.WithSize(DRAVOLIOSize.Compact)
             large.WithSize(DRAVOLIOSize.Large)
             Assert.True(compact.Width > 0 AndAlso compact.Height > 0, compact.Size.ToString())
             Assert.True(large.Width * large.Height > compact.Width * compact.Height, compact.Size.ToString() & " / " & large.Size.ToString())
+
+            Dim content As New Label() With {.Text = "Card content", .AutoSize = True, .Location = New Point(24, 24), .BackColor = Color.White}
+            large.Controls.Add(content)
+            large.Location = New Point(20, 20)
+            form.Controls.Add(large)
+            form.Show()
+            For i = 1 To 10
+                TestWindow.Pump()
+                Threading.Thread.Sleep(20)
+            Next
+            Using shot As New Bitmap(form.ClientSize.Width, form.ClientSize.Height)
+                Using g = Graphics.FromImage(shot)
+                    g.CopyFromScreen(form.PointToScreen(Point.Empty), Point.Empty, shot.Size)
+                End Using
+                ' Below the content the card's own surface shows: nothing of the form's white or of an error cross.
+                Dim surface = Rectangle.FromLTRB(large.Left + 24, large.Top + content.Bottom + 8, large.Right - 24, large.Bottom - 24)
+                Assert.Equal(0, CountMatching(shot, surface, Function(c) c.ToArgb() = Color.White.ToArgb() OrElse (c.R > 200 AndAlso c.G < 60)))
+                ' The content is drawn over the surface: its white background and its dark text.
+                Dim label As New Rectangle(large.Left + content.Left, large.Top + content.Top, content.Width, content.Height)
+                Assert.True(CountMatching(shot, label, Function(c) c.ToArgb() = Color.White.ToArgb()) > 0)
+                Assert.True(CountMatching(shot, label, Function(c) c.GetBrightness() < 0.3) > 0)
+            End Using
         End Using
     End Sub
+
+    Private Shared Function CountMatching(bmp As Bitmap, area As Rectangle, test As Func(Of Color, Boolean)) As Integer
+        Return Enumerable.Range(area.Left, area.Width).Sum(Function(x) Enumerable.Range(area.Top, area.Height).Count(Function(y) test(bmp.GetPixel(x, y))))
+    End Function
 
     ' Job 57: the command palette filters what is typed and runs the chosen command on Enter.
     <Fact>

@@ -525,11 +525,13 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Function GetDpiScale() As Single
-            If DeviceDpi > 0 Then
-                ' 96 DPI is scale 1.0, so 120 gives 1.25 and 144 gives 1.5. A non-positive
-                ' DeviceDpi falls back to 1.0.
-                Return CSng(DeviceDpi / 96.0F)
-            End If
+            Using g As Graphics = CreateGraphics()
+                If g.DpiX > 0 Then
+                    ' 96 DPI is scale 1.0, so 120 gives 1.25 and 144 gives 1.5. A non-positive
+                    ' DpiX falls back to 1.0.
+                    Return g.DpiX / 96.0F
+                End If
+            End Using
             Return 1.0F
         End Function
 
