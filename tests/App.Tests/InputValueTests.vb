@@ -12,11 +12,13 @@ Public Class InputValueTests
     Public Sub NumericAndPathBoxesFilterTypingAndStep()
         Using w As New TestWindow()
             Dim num = w.Window.Controls.AddNumericTextBox()
-            num.BoundsLogical = New SKRect(20, 60, 320, 96)
             Dim path = w.Window.Controls.AddPathTextBox(Nothing, Sub(p) p.EnableSlashNormalization().UseForwardSlashes())
-            path.BoundsLogical = New SKRect(20, 120, 420, 156)
+            w.Window.Controls.LayoutPage(Sub(p) p.Add(num).FullWidth(path))
             Dim browse As Integer = 0
-            path.OnBrowseRequested(Sub() browse += 1)
+            ' Bound as a program outside the SDK sees the box: only its public members.
+            Dim requested = GetType(DRAVOLIOPathTextBox).GetEvent("PathBrowseRequested")
+            Assert.NotNull(requested)
+            requested.AddEventHandler(path, New EventHandler(Sub() browse += 1))
             w.Capture().Dispose()
 
             InputDriver.Click(w, num)
@@ -31,7 +33,9 @@ Public Class InputValueTests
             InputDriver.Type(w, "C:\logs\a*.txt")
             Assert.Equal("C:/logs/a.txt", path.Text)
             Assert.True(path.LooksLikeAbsolutePath)
-            InputDriver.ClickAt(w, New Point(405, 138))
+            Assert.Equal(0, browse)
+            Dim box = w.Window.Geometry.ControlOuterBoundsPx(path)
+            InputDriver.ClickAt(w, New Point(CInt(box.Right) - 15, CInt(box.MidY)))
             Assert.Equal(1, browse)
         End Using
     End Sub
@@ -60,8 +64,8 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ' Job 30: typing in a search box bound to a grid filters the grid's rows and opens the matching suggestions;
-    ' a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
+    ' Job 30: typing in a search box bound to a grid filters the grid's rows and refreshes the list of matching
+    ' suggestions; a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
     <Fact>
     Public Sub SearchBoxSuggestsAndFiltersItsGrid()
         Using w As New TestWindow()
@@ -71,9 +75,8 @@ Public Class InputValueTests
                                                          g.AddRow("Bern")
                                                          g.AddRow("Paris")
                                                      End Sub)
-            grid.BoundsLogical = New SKRect(20, 300, 520, 560)
-            Dim search = w.Window.Controls.AddSearchTextBox(Nothing, Sub(s) s.SetSuggestions({"Berlin", "Bern", "Paris"}).BindToDataGrid(grid))
-            search.BoundsLogical = New SKRect(20, 60, 340, 96)
+            Dim search = w.Window.Controls.AddSearchTextBox(Nothing, Sub(s) s.SetSuggestions({"Berlin", "Bern", "Bergen", "Paris", "Lisbon"}).BindToDataGrid(grid))
+            w.Window.Controls.LayoutPage(Sub(p) p.Add(search).FullWidth(grid))
             Dim commits As Integer = 0
             AddHandler search.SearchCommitted, Sub() commits += 1
             w.Capture().Dispose()
@@ -82,13 +85,23 @@ Public Class InputValueTests
             InputDriver.Type(w, "ber")
             Assert.Equal(2, grid.VisibleRowCount)
             InputDriver.Settle(w)
-            InputDriver.ClickAt(w, New Point(120, 96 + 4 + 7 + 18 + 36))
+            Assert.Equal({"Berlin", "Bern", "Bergen"}, SuggestionsShown(search))
+            Dim box = w.Window.Geometry.ControlOuterBoundsPx(search)
+            InputDriver.ClickAt(w, New Point(CInt(box.MidX), CInt(box.Bottom) + 4 + 7 + 18 + 36))
             Assert.Equal("Bern", search.Text)
             Assert.Equal(1, commits)
             Assert.Equal(1, grid.VisibleRowCount)
             Assert.Equal(1, search.RecentSearchCount)
         End Using
     End Sub
+
+    ''' <summary>The entries of a search box's open suggestion list, or Nothing when none is open.</summary>
+    Private Shared Function SuggestionsShown(search As DRAVOLIOSearchTextBox) As String()
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim service = CType(GetType(DRAVOLIOSearchTextBox).GetField("_advancedDropDownService", flags).GetValue(search), ZenleNor.Components.ListPopup.DropDownService)
+        If service.CurrentContent Is Nothing Then Return Nothing
+        Return CType(service.CurrentContent.GetType().GetField("_items", flags).GetValue(service.CurrentContent), IList(Of String)).ToArray()
+    End Function
 
     ' Job 31: typed text becomes tags at a comma or Enter; a click on a chip selects it and Delete removes it.
     <Fact>

@@ -32,7 +32,7 @@ Namespace ZenleNor.Components
         ''' This is raised by a left click released on the browse button or by a browse shortcut.
         ''' The control never opens a picker itself.
         ''' </summary>
-        Friend Event PathBrowseRequested As EventHandler
+        Public Event PathBrowseRequested As EventHandler
 
         Public Sub New()
             Placeholder = DRAVOLIOPathTextBoxPolicy.ResolveDefaultPlaceholder()

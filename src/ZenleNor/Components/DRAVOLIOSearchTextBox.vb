@@ -620,7 +620,9 @@ Namespace ZenleNor.Components
 
         Private Function ResolveAdvancedAnchorBoundsPx(dpi As Single) As SKRect
             Dim normalizedDpi = PixelSnap.SafeDpi(dpi)
-            Dim boundsPx = GetLayoutFloatAnchorBoundsPxInternal(normalizedDpi)
+            ' Typing makes the cached slot stale before TextChanged runs, so the slot is rebuilt
+            ' from the current bounds here rather than read strictly.
+            Dim boundsPx = DRAVOLIOLayoutSlotBoundsResolver.ResolvePixel(Me, DRAVOLIOLayoutSlotBoundsRole.FloatAnchor, normalizedDpi)
             ' Returns SKRect.Empty for anchors of one pixel or less. Callers treat that width of 0
             ' as no anchor.
             If boundsPx.Width > 1.0F AndAlso boundsPx.Height > 1.0F Then Return boundsPx

@@ -130,10 +130,11 @@ Namespace ZenleNor.FloatRuntime
 
                     ' The current float is prepared for close with processQueue False. Its close
                     ' therefore does not let a queued request take the slot ahead of this one.
-                    ' With an empty slot this case falls through to a plain open below.
+                    ' With an empty slot, or a float already closing there, this case falls through
+                    ' to a plain open below.
                     Case DRAVOLIOFloatPolicyAction.Replace
                         Dim slotState As DRAVOLIOFloatSlotState = _state.GetSlotState(resolved.Slot)
-                        If slotState.Current IsNot Nothing Then
+                        If slotState.Current IsNot Nothing AndAlso slotState.Current.State <> DRAVOLIOFloatLifecycleState.Closing Then
                             replacementRequested = True
                             pendingClose = PrepareCloseInternal(slotState.Current, DRAVOLIOFloatCloseReason.Replaced, False, Nothing, False)
                         End If
@@ -141,7 +142,7 @@ Namespace ZenleNor.FloatRuntime
                     ' Handled exactly like Replace.
                     Case DRAVOLIOFloatPolicyAction.CloseSameOwnerThenShow
                         Dim slotState As DRAVOLIOFloatSlotState = _state.GetSlotState(resolved.Slot)
-                        If slotState.Current IsNot Nothing Then
+                        If slotState.Current IsNot Nothing AndAlso slotState.Current.State <> DRAVOLIOFloatLifecycleState.Closing Then
                             replacementRequested = True
                             pendingClose = PrepareCloseInternal(slotState.Current, DRAVOLIOFloatCloseReason.Replaced, False, Nothing, False)
                         End If
