@@ -103,32 +103,53 @@ Public Class InputValueTests
         Return CType(service.CurrentContent.GetType().GetField("_items", flags).GetValue(service.CurrentContent), IList(Of String)).ToArray()
     End Function
 
-    ' Job 31: typed text becomes tags at a comma or Enter; a click on a chip selects it and Delete removes it.
+    ' Job 31: typed text becomes tags at a comma or Enter, each chip showing its whole text; a click on a chip
+    ' selects it and Delete removes it.
     <Fact>
     Public Sub TagInputCommitsTypedTagsAndRemovesTheClickedOne()
         Using w As New TestWindow()
-            Dim tags = w.Window.Controls.AddTagInput({"alpha"})
-            tags.BoundsLogical = New SKRect(20, 60, 620, 110)
+            Dim tags = w.Window.Controls.AddTagInput({"alpha", "beta"})
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(tags))
             Dim changes As Integer = 0
             AddHandler tags.TagsChanged, Sub() changes += 1
             w.Capture().Dispose()
 
             InputDriver.Click(w, tags)
-            InputDriver.Type(w, "red,blue")
+            InputDriver.Type(w, "red,green")
             InputDriver.Key(w, Keys.Enter)
-            Assert.Equal(3, tags.TagCount)
-            Assert.Equal("red", tags.GetTagText(1))
-            Assert.Equal("blue", tags.GetTagText(2))
+            Assert.Equal(4, tags.TagCount)
+            Assert.Equal("red", tags.GetTagText(2))
+            Assert.Equal("green", tags.GetTagText(3))
             Assert.Equal(2, changes)
 
-            w.Capture().Dispose()
-            InputDriver.ClickAt(w, New Point(38, 85))
+            ' Every tag ends in a letter of x-height or taller; an ellipsis would end the text in a dot.
+            Dim chips As SKRect()
+            Using bmp = w.Capture()
+                chips = CType(GetType(DRAVOLIOTagInput).GetField("_lastTagRects", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(tags), SKRect())
+                Assert.Equal(4, chips.Length)
+                For Each chip In chips
+                    Assert.True(LastGlyphInkRows(bmp, chip) >= 4, "chip at " & chip.ToString() & " ends in a dot")
+                Next
+            End Using
+            InputDriver.ClickAt(w, New Point(CInt(chips(0).MidX) - 10, CInt(chips(0).MidY)))
             Assert.Equal(0, tags.SelectedIndex)
             InputDriver.Key(w, Keys.Delete)
-            Assert.Equal(2, tags.TagCount)
-            Assert.Equal("red", tags.GetTagText(0))
+            Assert.Equal(3, tags.TagCount)
+            Assert.Equal("beta", tags.GetTagText(0))
         End Using
     End Sub
+
+    ''' <summary>Rows spanned by the ink of the last glyph before a drawn chip's remove cross.</summary>
+    Private Shared Function LastGlyphInkRows(bmp As Bitmap, chip As SKRect) As Integer
+        Dim fill = bmp.GetPixel(CInt(chip.Left) + 4, CInt(chip.MidY)).GetBrightness()
+        Dim ink = Function(x As Integer) Enumerable.Range(CInt(chip.Top) + 2, CInt(chip.Height) - 4).Where(Function(y) bmp.GetPixel(x, y).GetBrightness() < fill - 0.25F).ToList()
+        Dim col = CInt(chip.Right) - 2
+        While ink(col).Count = 0 : col -= 1 : End While
+        While ink(col).Count > 0 : col -= 1 : End While
+        While ink(col).Count = 0 : col -= 1 : End While
+        Dim rows = Enumerable.Range(col - 2, 3).SelectMany(ink).ToList()
+        Return rows.Max() - rows.Min() + 1
+    End Function
 
     ' A tag already present (in any case) is not added again; Escape drops pending text; Back erases pending text
     ' before it removes a selected tag.
@@ -222,7 +243,8 @@ Public Class InputValueTests
     End Function
 
     ' Job 33: each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
-    ' popup; digits typed into the clock); the calendar view selects the clicked day and Right moves on.
+    ' popup; four digits typed into the clock, the fourth committing); the calendar view selects the clicked day
+    ' and Right moves on.
     <Fact>
     Public Sub DateRangeAndTimePickersAndCalendarTakeTheUsersChoice()
         Using w As New TestWindow()
@@ -265,7 +287,6 @@ Public Class InputValueTests
             InputDriver.Key(w, Keys.D4)
             InputDriver.Key(w, Keys.D3)
             InputDriver.Key(w, Keys.D0)
-            InputDriver.Key(w, Keys.Enter)
             InputDriver.Settle(w)
             Assert.Equal(New TimeSpan(14, 30, 0), time.SelectedTime.GetValueOrDefault())
 

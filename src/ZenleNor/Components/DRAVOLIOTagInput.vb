@@ -338,7 +338,7 @@ Namespace ZenleNor.Components
             Dim layoutPlan As DRAVOLIOTagInputLayoutPlan = If(plan, DRAVOLIOTagInputLayoutPlan.CreateForMeasure(context, 720.0F, SizeIntent))
             Dim textWidth As Single = Math.Min(layoutPlan.TagTextMaxWidthDip, Math.Max(1.0F, MeasureTextDip(context, text)))
             Return Math.Max(layoutPlan.TagMinWidthDip,
-                            textWidth + layoutPlan.TagPaddingHorizontalDip * 2.0F +
+                            textWidth + 1.0F + layoutPlan.TagPaddingHorizontalDip * 2.0F +
                             layoutPlan.TagRemoveGapDip + layoutPlan.TagRemoveWidthDip)
         End Function
 
@@ -527,8 +527,10 @@ Namespace ZenleNor.Components
             Dim layoutPlan As DRAVOLIOTagInputLayoutPlan = If(plan, DRAVOLIOTagInputLayoutPlan.Create(ctx, SKRect.Empty, SizeIntent))
             Dim textWidth As Single = MeasureTextWidthPx(ctx, text)
             textWidth = Math.Min(layoutPlan.TagTextMaxWidthPx, Math.Max(1.0F, textWidth))
+            ' One DIP beyond the text: DrawTag snaps the chip's edges to that grid, which can take
+            ' up to that much from the text's room.
             Return Math.Max(layoutPlan.TagMinWidthPx,
-                            textWidth + layoutPlan.TagPaddingHorizontalPx * 2.0F +
+                            textWidth + layoutPlan.Dpi + layoutPlan.TagPaddingHorizontalPx * 2.0F +
                             layoutPlan.TagRemoveGapPx + layoutPlan.TagRemoveWidthPx)
         End Function
 
