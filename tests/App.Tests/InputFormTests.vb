@@ -44,25 +44,27 @@ Public Class InputFormTests
 
     ''' <summary>An ordinary object for the property grid to edit by reflection.</summary>
     Public Class Person
-        Public Property Name As String = "Ada"
-        Public Property Age As Integer = 36
-        Public Property Active As Boolean
-        Public ReadOnly Property Id As Integer = 7
+        <ComponentModel.Category("General")> Public Property Name As String = "Ada"
+        <ComponentModel.Category("Details")> Public Property Age As Integer = 36
+        <ComponentModel.Category("General")> Public Property Active As Boolean
+        <ComponentModel.Category("Details")> Public ReadOnly Property Id As Integer = 7
     End Class
 
-    ' Job 35: the grid lists the object's public properties; a text edit writes the parsed value into the object and
-    ' reports the change; Space on the selected boolean row toggles it in the object.
+    ' Job 35: the grid lists the object's public properties under one header per category; a text edit writes the
+    ' parsed value into the object and reports the change; Space on the selected boolean row toggles it in the object.
     <Fact>
     Public Sub PropertyGridEditsTheObjectByReflection()
         Using w As New TestWindow()
             Dim person As New Person()
             Dim grid = w.Window.Controls.AddPropertyGrid(person)
-            grid.BoundsLogical = New SKRect(20, 60, 520, 460)
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(grid))
             Dim changes As Integer = 0
             AddHandler grid.PropertyValueChanged, Sub() changes += 1
             w.Capture().Dispose()
 
             Assert.Equal(4, grid.PropertyCount)
+            Dim rows = CType(GetType(DRAVOLIOPropertyGrid).GetField("_lastRows", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(grid), IReadOnlyList(Of DRAVOLIOPropertyGridRenderRow))
+            Assert.Equal({"Details", "Age", "Id", "General", "Active", "Name"}, rows.Select(Function(r) If(r.IsCategory, r.Category, r.Name)))
             Assert.True(grid.TrySetValueText("Age", " 42 "))
             Assert.Equal(42, person.Age)
             Assert.Equal(1, changes)

@@ -29,7 +29,9 @@ Friend NotInheritable Class DRAVOLIOPropertyGridObjectInspector
             result.Add(DRAVOLIOPropertyGridPropertyState.CreateBound(source, info, fallbackCategory))
         Next
 
-        Return result
+        ' The grid starts a header at each change of category, so rows are grouped by category;
+        ' the sort is stable and keeps names in order inside each group.
+        Return result.OrderBy(Function(item) item.Category, StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
 End Class
