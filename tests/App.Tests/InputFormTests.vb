@@ -95,18 +95,17 @@ Public Class InputFormTests
         End Using
     End Sub
 
-    ' Job 36: a field's validation state and a validation message are drawn in the state's colours (an error looks
-    ' different from a success); the summary counts errors and warnings, reports each change, and once focused (it
-    ' never takes focus from a click) its message list follows Down and End.
+    ' Job 36: a field's validation state and a validation message are drawn in the state's colours (an error in
+    ' red where a success was green); the summary counts errors and warnings, lists each message in its state's
+    ' colour in the order added, reports each change, and once focused (it never takes focus from a click) its
+    ' message list follows Down and End.
     <Fact>
     Public Sub ValidationIsDisplayedAndSummarised()
         Using w As New TestWindow()
             Dim field = w.Window.Controls.AddTextBox("not-an-email")
-            field.BoundsLogical = New SKRect(20, 60, 320, 96)
             Dim message = w.Window.Controls.AddValidationMessage("Enter a valid e-mail address.", DRAVOLIOTextValidationState.Success)
-            message.BoundsLogical = New SKRect(20, 100, 320, 130)
             Dim summary = w.Window.Controls.AddFormValidationSummary("Please fix")
-            summary.BoundsLogical = New SKRect(400, 60, 800, 400)
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(field).FullWidth(message).FullWidth(summary))
             Dim summaryChanges As Integer = 0
             AddHandler summary.FormValidationSummaryChanged, Sub() summaryChanges += 1
 
@@ -114,9 +113,16 @@ Public Class InputFormTests
             field.SetValidation(DRAVOLIOTextValidationState.Error, "Enter a valid e-mail address.")
             message.State = DRAVOLIOTextValidationState.Error
             Dim after = w.Capture()
-            Assert.True(Changed(before, after, w.Window.Geometry.ControlVisualBoundsPx(field)) > 0)
-            Assert.True(Changed(before, after, w.Window.Geometry.ControlVisualBoundsPx(message)) > 0)
+            Dim fieldPx = w.Window.Geometry.ControlVisualBoundsPx(field)
+            Dim messagePx = w.Window.Geometry.ControlVisualBoundsPx(message)
+            Assert.Equal(0, Hued(before, fieldPx, "red"))
+            Assert.True(Hued(after, fieldPx, "red") > 20)
+            Assert.True(Hued(before, messagePx, "green") > 20)
+            Assert.Equal(0, Hued(before, messagePx, "red"))
+            Assert.True(Hued(after, messagePx, "red") > 20)
+            Assert.Equal(0, Hued(after, messagePx, "green"))
             Assert.Equal(DRAVOLIOTextValidationState.Error, field.ValidationState)
+            Assert.Equal("Enter a valid e-mail address.", field.ValidationMessage)
 
             summary.AddMessage("E-mail", "Enter a valid e-mail address.")
             summary.AddMessage("Name", "Required.")
@@ -126,9 +132,11 @@ Public Class InputFormTests
             Assert.Equal(5, summary.MessageCount)
             Assert.Equal(3, summary.ErrorCount)
             Assert.Equal(2, summary.WarningCount)
+            Assert.Equal("3 errors / 2 warnings", summary.SummaryText)
             Assert.Equal(5, summaryChanges)
-            Dim listed = w.Capture()
-            Assert.True(Changed(after, listed, w.Window.Geometry.ControlVisualBoundsPx(summary)) > 0)
+            ' The field labels of the rows that fit, top to bottom.
+            Dim summaryPx = w.Window.Geometry.ControlVisualBoundsPx(summary)
+            Assert.Equal({"red", "red", "amber", "red"}, HueBands(w.Capture(), New SKRect(summaryPx.Left + 20, summaryPx.Top, summaryPx.Left + 100, summaryPx.Bottom)))
 
             w.Window.Controls.Focus(summary)
             InputDriver.Key(w, Keys.Down)
@@ -138,6 +146,44 @@ Public Class InputFormTests
             Assert.Equal(4, summary.SelectedMessageIndex)
         End Using
     End Sub
+
+    ''' <summary>The validation state colour a pixel is drawn in: danger red, warning amber, success green, or Nothing.</summary>
+    Private Shared Function StateHue(c As Color) As String
+        Dim r = CInt(c.R), g = CInt(c.G), b = CInt(c.B)
+        If r - g > 45 AndAlso Math.Abs(g - b) < 30 Then Return "red"
+        If r - b > 60 AndAlso g - b > 40 Then Return "amber"
+        If g - r > 40 Then Return "green"
+        Return Nothing
+    End Function
+
+    ''' <summary>Pixels of a capture inside a rectangle drawn in the given state colour.</summary>
+    Private Shared Function Hued(bmp As Bitmap, area As SKRect, hue As String) As Integer
+        Dim n As Integer = 0
+        For y = CInt(area.Top) To CInt(area.Bottom) - 1
+            For x = CInt(area.Left) To CInt(area.Right) - 1
+                If StateHue(bmp.GetPixel(x, y)) = hue Then n += 1
+            Next
+        Next
+        Return n
+    End Function
+
+    ''' <summary>State colours of the lines of coloured text in a strip of a capture, top to bottom; rules of a row or
+    ''' two (a selection outline) are left out.</summary>
+    Private Shared Function HueBands(bmp As Bitmap, area As SKRect) As List(Of String)
+        Dim bands As New List(Of String)()
+        Dim hue As String = Nothing
+        Dim rows As Integer = 0
+        For y = CInt(area.Top) To CInt(area.Bottom)
+            Dim line = If(y < CInt(area.Bottom), Enumerable.Range(CInt(area.Left), CInt(area.Width)).Select(Function(x) StateHue(bmp.GetPixel(x, y))).FirstOrDefault(Function(h) h IsNot Nothing), Nothing)
+            If line <> hue Then
+                If hue IsNot Nothing AndAlso rows > 3 Then bands.Add(hue)
+                hue = line
+                rows = 0
+            End If
+            rows += 1
+        Next
+        Return bands
+    End Function
 
     ' A passive summary ignores navigation keys; clearing empties it and reports once, and clearing again is silent.
     <Fact>

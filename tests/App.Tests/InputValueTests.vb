@@ -177,28 +177,28 @@ Public Class InputValueTests
     End Sub
 
     ' Job 32: pressing the slider at its left end and dragging past its right end takes it from minimum to maximum,
-    ' and Left steps it back; a click on the fourth star rates 4 and End rates the maximum.
+    ' and Left steps it back; a click on the right half of the fourth star rates 4 and End rates the maximum.
     <Fact>
     Public Sub SliderDragsAndRatingTakesTheClickedStar()
         Using w As New TestWindow()
             Dim slider = w.Window.Controls.AddSlider(0, 100, 40, Sub(s) s.WithStep(1))
-            slider.BoundsLogical = New SKRect(20, 60, 420, 100)
             Dim sliderChanges As Integer = 0
             AddHandler slider.ValueChanged, Sub() sliderChanges += 1
             Dim rating = w.Window.Controls.AddRating(0, 5)
-            rating.BoundsLogical = New SKRect(20, 140, 320, 210)
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(slider).Add(rating))
             w.Capture().Dispose()
 
-            InputDriver.Press(w, New Point(21, 80))
+            Dim track = w.Window.Geometry.ControlVisualBoundsPx(slider)
+            InputDriver.Press(w, New Point(CInt(track.Left) + 1, CInt(track.MidY)))
             Assert.Equal(0.0, slider.Value)
-            InputDriver.MoveTo(w, New Point(520, 80), MouseButtons.Left)
-            InputDriver.Release(w, New Point(520, 80))
+            InputDriver.MoveTo(w, New Point(CInt(track.Right) + 100, CInt(track.MidY)), MouseButtons.Left)
+            InputDriver.Release(w, New Point(CInt(track.Right) + 100, CInt(track.MidY)))
             Assert.Equal(100.0, slider.Value)
             Assert.True(sliderChanges >= 2)
             InputDriver.Key(w, Keys.Left)
             Assert.Equal(99.0, slider.Value)
 
-            InputDriver.ClickAt(w, StarCenter(rating, 3))
+            InputDriver.ClickAt(w, StarCenter(rating, 3, 0.75F))
             Assert.Equal(4.0, rating.Value)
             InputDriver.Key(w, Keys.End)
             Assert.Equal(5.0, rating.Value)
@@ -236,10 +236,10 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ''' <summary>Centre of a rating's star as last painted.</summary>
-    Private Shared Function StarCenter(rating As DRAVOLIORating, index As Integer) As Point
+    ''' <summary>Centre of a rating's star as last painted, or the point that far across it.</summary>
+    Private Shared Function StarCenter(rating As DRAVOLIORating, index As Integer, Optional across As Single = 0.5F) As Point
         Dim rects = CType(GetType(DRAVOLIORating).GetField("_starRects", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(rating), List(Of SKRect))
-        Return New Point(CInt(rects(index).MidX), CInt(rects(index).MidY))
+        Return New Point(CInt(rects(index).Left + rects(index).Width * across), CInt(rects(index).MidY))
     End Function
 
     ' Job 33: each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
