@@ -12,11 +12,13 @@ Public Class InputValueTests
     Public Sub NumericAndPathBoxesFilterTypingAndStep()
         Using w As New TestWindow()
             Dim num = w.Window.Controls.AddNumericTextBox()
-            num.BoundsLogical = New SKRect(20, 60, 320, 96)
             Dim path = w.Window.Controls.AddPathTextBox(Nothing, Sub(p) p.EnableSlashNormalization().UseForwardSlashes())
-            path.BoundsLogical = New SKRect(20, 120, 420, 156)
+            w.Window.Controls.LayoutPage(Sub(p) p.Add(num).FullWidth(path))
             Dim browse As Integer = 0
-            path.OnBrowseRequested(Sub() browse += 1)
+            ' Bound as a program outside the SDK sees the box: only its public members.
+            Dim requested = GetType(DRAVOLIOPathTextBox).GetEvent("PathBrowseRequested")
+            Assert.NotNull(requested)
+            requested.AddEventHandler(path, New EventHandler(Sub() browse += 1))
             w.Capture().Dispose()
 
             InputDriver.Click(w, num)
@@ -31,7 +33,9 @@ Public Class InputValueTests
             InputDriver.Type(w, "C:\logs\a*.txt")
             Assert.Equal("C:/logs/a.txt", path.Text)
             Assert.True(path.LooksLikeAbsolutePath)
-            InputDriver.ClickAt(w, New Point(405, 138))
+            Assert.Equal(0, browse)
+            Dim box = w.Window.Geometry.ControlOuterBoundsPx(path)
+            InputDriver.ClickAt(w, New Point(CInt(box.Right) - 15, CInt(box.MidY)))
             Assert.Equal(1, browse)
         End Using
     End Sub
@@ -60,8 +64,8 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ' Job 30: typing in a search box bound to a grid filters the grid's rows and opens the matching suggestions;
-    ' a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
+    ' Job 30: typing in a search box bound to a grid filters the grid's rows and refreshes the list of matching
+    ' suggestions; a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
     <Fact>
     Public Sub SearchBoxSuggestsAndFiltersItsGrid()
         Using w As New TestWindow()
@@ -71,9 +75,8 @@ Public Class InputValueTests
                                                          g.AddRow("Bern")
                                                          g.AddRow("Paris")
                                                      End Sub)
-            grid.BoundsLogical = New SKRect(20, 300, 520, 560)
-            Dim search = w.Window.Controls.AddSearchTextBox(Nothing, Sub(s) s.SetSuggestions({"Berlin", "Bern", "Paris"}).BindToDataGrid(grid))
-            search.BoundsLogical = New SKRect(20, 60, 340, 96)
+            Dim search = w.Window.Controls.AddSearchTextBox(Nothing, Sub(s) s.SetSuggestions({"Berlin", "Bern", "Bergen", "Paris", "Lisbon"}).BindToDataGrid(grid))
+            w.Window.Controls.LayoutPage(Sub(p) p.Add(search).FullWidth(grid))
             Dim commits As Integer = 0
             AddHandler search.SearchCommitted, Sub() commits += 1
             w.Capture().Dispose()
@@ -82,7 +85,9 @@ Public Class InputValueTests
             InputDriver.Type(w, "ber")
             Assert.Equal(2, grid.VisibleRowCount)
             InputDriver.Settle(w)
-            InputDriver.ClickAt(w, New Point(120, 96 + 4 + 7 + 18 + 36))
+            Assert.Equal({"Berlin", "Bern", "Bergen"}, SuggestionsShown(search))
+            Dim box = w.Window.Geometry.ControlOuterBoundsPx(search)
+            InputDriver.ClickAt(w, New Point(CInt(box.MidX), CInt(box.Bottom) + 4 + 7 + 18 + 36))
             Assert.Equal("Bern", search.Text)
             Assert.Equal(1, commits)
             Assert.Equal(1, grid.VisibleRowCount)
@@ -90,32 +95,61 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ' Job 31: typed text becomes tags at a comma or Enter; a click on a chip selects it and Delete removes it.
+    ''' <summary>The entries of a search box's open suggestion list, or Nothing when none is open.</summary>
+    Private Shared Function SuggestionsShown(search As DRAVOLIOSearchTextBox) As String()
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim service = CType(GetType(DRAVOLIOSearchTextBox).GetField("_advancedDropDownService", flags).GetValue(search), ZenleNor.Components.ListPopup.DropDownService)
+        If service.CurrentContent Is Nothing Then Return Nothing
+        Return CType(service.CurrentContent.GetType().GetField("_items", flags).GetValue(service.CurrentContent), IList(Of String)).ToArray()
+    End Function
+
+    ' Job 31: typed text becomes tags at a comma or Enter, each chip showing its whole text; a click on a chip
+    ' selects it and Delete removes it.
     <Fact>
     Public Sub TagInputCommitsTypedTagsAndRemovesTheClickedOne()
         Using w As New TestWindow()
-            Dim tags = w.Window.Controls.AddTagInput({"alpha"})
-            tags.BoundsLogical = New SKRect(20, 60, 620, 110)
+            Dim tags = w.Window.Controls.AddTagInput({"alpha", "beta"})
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(tags))
             Dim changes As Integer = 0
             AddHandler tags.TagsChanged, Sub() changes += 1
             w.Capture().Dispose()
 
             InputDriver.Click(w, tags)
-            InputDriver.Type(w, "red,blue")
+            InputDriver.Type(w, "red,green")
             InputDriver.Key(w, Keys.Enter)
-            Assert.Equal(3, tags.TagCount)
-            Assert.Equal("red", tags.GetTagText(1))
-            Assert.Equal("blue", tags.GetTagText(2))
+            Assert.Equal(4, tags.TagCount)
+            Assert.Equal("red", tags.GetTagText(2))
+            Assert.Equal("green", tags.GetTagText(3))
             Assert.Equal(2, changes)
 
-            w.Capture().Dispose()
-            InputDriver.ClickAt(w, New Point(38, 85))
+            ' Every tag ends in a letter of x-height or taller; an ellipsis would end the text in a dot.
+            Dim chips As SKRect()
+            Using bmp = w.Capture()
+                chips = CType(GetType(DRAVOLIOTagInput).GetField("_lastTagRects", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(tags), SKRect())
+                Assert.Equal(4, chips.Length)
+                For Each chip In chips
+                    Assert.True(LastGlyphInkRows(bmp, chip) >= 4, "chip at " & chip.ToString() & " ends in a dot")
+                Next
+            End Using
+            InputDriver.ClickAt(w, New Point(CInt(chips(0).MidX) - 10, CInt(chips(0).MidY)))
             Assert.Equal(0, tags.SelectedIndex)
             InputDriver.Key(w, Keys.Delete)
-            Assert.Equal(2, tags.TagCount)
-            Assert.Equal("red", tags.GetTagText(0))
+            Assert.Equal(3, tags.TagCount)
+            Assert.Equal("beta", tags.GetTagText(0))
         End Using
     End Sub
+
+    ''' <summary>Rows spanned by the ink of the last glyph before a drawn chip's remove cross.</summary>
+    Private Shared Function LastGlyphInkRows(bmp As Bitmap, chip As SKRect) As Integer
+        Dim fill = bmp.GetPixel(CInt(chip.Left) + 4, CInt(chip.MidY)).GetBrightness()
+        Dim ink = Function(x As Integer) Enumerable.Range(CInt(chip.Top) + 2, CInt(chip.Height) - 4).Where(Function(y) bmp.GetPixel(x, y).GetBrightness() < fill - 0.25F).ToList()
+        Dim col = CInt(chip.Right) - 2
+        While ink(col).Count = 0 : col -= 1 : End While
+        While ink(col).Count > 0 : col -= 1 : End While
+        While ink(col).Count = 0 : col -= 1 : End While
+        Dim rows = Enumerable.Range(col - 2, 3).SelectMany(ink).ToList()
+        Return rows.Max() - rows.Min() + 1
+    End Function
 
     ' A tag already present (in any case) is not added again; Escape drops pending text; Back erases pending text
     ' before it removes a selected tag.
@@ -143,28 +177,28 @@ Public Class InputValueTests
     End Sub
 
     ' Job 32: pressing the slider at its left end and dragging past its right end takes it from minimum to maximum,
-    ' and Left steps it back; a click on the fourth star rates 4 and End rates the maximum.
+    ' and Left steps it back; a click on the right half of the fourth star rates 4 and End rates the maximum.
     <Fact>
     Public Sub SliderDragsAndRatingTakesTheClickedStar()
         Using w As New TestWindow()
             Dim slider = w.Window.Controls.AddSlider(0, 100, 40, Sub(s) s.WithStep(1))
-            slider.BoundsLogical = New SKRect(20, 60, 420, 100)
             Dim sliderChanges As Integer = 0
             AddHandler slider.ValueChanged, Sub() sliderChanges += 1
             Dim rating = w.Window.Controls.AddRating(0, 5)
-            rating.BoundsLogical = New SKRect(20, 140, 320, 210)
+            w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(slider).Add(rating))
             w.Capture().Dispose()
 
-            InputDriver.Press(w, New Point(21, 80))
+            Dim track = w.Window.Geometry.ControlVisualBoundsPx(slider)
+            InputDriver.Press(w, New Point(CInt(track.Left) + 1, CInt(track.MidY)))
             Assert.Equal(0.0, slider.Value)
-            InputDriver.MoveTo(w, New Point(520, 80), MouseButtons.Left)
-            InputDriver.Release(w, New Point(520, 80))
+            InputDriver.MoveTo(w, New Point(CInt(track.Right) + 100, CInt(track.MidY)), MouseButtons.Left)
+            InputDriver.Release(w, New Point(CInt(track.Right) + 100, CInt(track.MidY)))
             Assert.Equal(100.0, slider.Value)
             Assert.True(sliderChanges >= 2)
             InputDriver.Key(w, Keys.Left)
             Assert.Equal(99.0, slider.Value)
 
-            InputDriver.ClickAt(w, StarCenter(rating, 3))
+            InputDriver.ClickAt(w, StarCenter(rating, 3, 0.75F))
             Assert.Equal(4.0, rating.Value)
             InputDriver.Key(w, Keys.End)
             Assert.Equal(5.0, rating.Value)
@@ -202,14 +236,15 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ''' <summary>Centre of a rating's star as last painted.</summary>
-    Private Shared Function StarCenter(rating As DRAVOLIORating, index As Integer) As Point
+    ''' <summary>Centre of a rating's star as last painted, or the point that far across it.</summary>
+    Private Shared Function StarCenter(rating As DRAVOLIORating, index As Integer, Optional across As Single = 0.5F) As Point
         Dim rects = CType(GetType(DRAVOLIORating).GetField("_starRects", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(rating), List(Of SKRect))
-        Return New Point(CInt(rects(index).MidX), CInt(rects(index).MidY))
+        Return New Point(CInt(rects(index).Left + rects(index).Width * across), CInt(rects(index).MidY))
     End Function
 
     ' Job 33: each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
-    ' popup; digits typed into the clock); the calendar view selects the clicked day and Right moves on.
+    ' popup; four digits typed into the clock, the fourth committing); the calendar view selects the clicked day
+    ' and Right moves on.
     <Fact>
     Public Sub DateRangeAndTimePickersAndCalendarTakeTheUsersChoice()
         Using w As New TestWindow()
@@ -252,7 +287,6 @@ Public Class InputValueTests
             InputDriver.Key(w, Keys.D4)
             InputDriver.Key(w, Keys.D3)
             InputDriver.Key(w, Keys.D0)
-            InputDriver.Key(w, Keys.Enter)
             InputDriver.Settle(w)
             Assert.Equal(New TimeSpan(14, 30, 0), time.SelectedTime.GetValueOrDefault())
 
