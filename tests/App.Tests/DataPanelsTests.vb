@@ -164,8 +164,44 @@ Public Class DataPanelsTests
             Assert.Equal("CD", group.GetAvatar(group.SelectedIndex).Initials)
             DataTests.Key(w, Keys.Enter)
             Assert.Equal(1, groupClicks)
+
+            ' Seven avatars, four shown: a click on the "+3" chip opens the overflow; with the pointer resting on the chip the
+            ' window then goes idle.
+            group.WithMaxVisible(4).AddAvatar("Di Eng").AddAvatar("Ed Fox").AddAvatar("Flo Gu").AddAvatar("Gus Ho")
+            Using shown = DataTests.Show(w, group, 300, 64)
+                Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(New Point(176, 52))
+                Assert.True(GoesIdle(w, Sub() DataTests.Click(w, 176, 52)), "the window keeps repainting")
+                Using opened = w.Capture()
+                    Assert.True(OverlayTests.Changed(shown, opened, New Rectangle(100, 80, 300, 200)) > 300, "the overflow opens")
+                End Using
+            End Using
         End Using
     End Sub
+
+    ''' <summary>True when, after the user's action, no paint follows once the window's messages are handled. After 200
+    ''' paints the pointer leaves the window, so that a surface that keeps repainting lets DoEvents return and the test
+    ''' fails instead of hanging.</summary>
+    Friend Shared Function GoesIdle(w As TestWindow, action As Action) As Boolean
+        Dim surface = TestWindow.FindSurface(w.Form)
+        Dim paints As Integer = 0
+        Dim count As PaintEventHandler = Sub(s, e)
+                                             paints += 1
+                                             If paints = 200 Then Cursor.Position = surface.PointToScreen(New Point(surface.Width + 5, surface.Height + 5))
+                                         End Sub
+        AddHandler surface.Paint, count
+        Try
+            action()
+            InputDriver.Settle(w)
+            Dim settled = paints
+            For i = 1 To 20
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Next
+            Return paints < 200 AndAlso paints = settled
+        Finally
+            RemoveHandler surface.Paint, count
+        End Try
+    End Function
 
     <Fact>
     Public Sub MasterDetailViewFollowsTheKeyboardSelection()

@@ -29,10 +29,14 @@ Public Class InputTests
             InputDriver.ClickAt(w, New Point(370, 81))
             InputDriver.Settle(w)
             Assert.True(split.IsMenuOpen)
-            InputDriver.Key(w, Keys.Down)
-            InputDriver.Key(w, Keys.Down)
-            InputDriver.Key(w, Keys.Enter)
+            ' The pointer rests in the window outside the menu while frames are drawn between the keys.
+            Cursor.Position = InputDriver.Surface(w).PointToScreen(New Point(700, 500))
+            InputDriver.MoveTo(w, New Point(700, 500))
             TestWindow.Pump()
+            For Each k In {Keys.Down, Keys.Down, Keys.Enter}
+                InputDriver.Key(w, k)
+                TestWindow.Pump()
+            Next
             Assert.Equal("export", picked)
             Assert.False(split.IsMenuOpen)
             Assert.Equal(1, mainClicks)

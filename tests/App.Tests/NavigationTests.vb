@@ -113,6 +113,13 @@ Public Class NavigationTests
             Assert.Equal("Advanced", tabs.SelectedItem.Text)
             Assert.Equal("Edit", menu.GetMenuText(menu.SelectedIndex))
             Assert.Equal(1, stepper.CurrentIndex)
+
+            ' A click selects a tab; with the pointer left resting on it the window goes idle.
+            Dim tabArea = w.Window.Geometry.ControlHitBoundsPx(tabs)
+            Dim general As New Point(CInt(tabArea.Left + tabArea.Width / 4), CInt(tabArea.MidY))
+            Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(general)
+            Assert.True(DataPanelsTests.GoesIdle(w, Sub() InputDriver.ClickAt(w, general)), "the window keeps repainting")
+            Assert.Equal("General", tabs.SelectedItem.Text)
         End Using
     End Sub
 

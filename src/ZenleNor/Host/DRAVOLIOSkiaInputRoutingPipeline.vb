@@ -177,6 +177,8 @@ Namespace ZenleNor.Host
                 Return True
             End If
 
+            ' A routed move counts as synced, so the next frame's sync does not replay it.
+            MarkMouseSync(New Point(args.XPx, args.YPx), ResolveMouseSyncTarget(args.XPx, args.YPx))
             Return RoutePointerMoveCore(args, Nothing)
         End Function
 

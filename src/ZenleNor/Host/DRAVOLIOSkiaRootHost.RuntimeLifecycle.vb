@@ -577,7 +577,7 @@ Namespace ZenleNor.Host
         Private Sub RaiseSyncInputBeforeRender()
             If _disposed Then Return
             If _rootInput IsNot Nothing Then
-                _rootInput.SyncMouseFromCursor(True)
+                _rootInput.SyncMouseFromCursor()
             End If
 
             RaiseEvent SyncInputBeforeRender()
