@@ -471,6 +471,9 @@ Public Class ShellTests
         Using w As New TestWindow()
             Dim topBar = w.Window.Shell.AttachStandardTopBar()
             Dim scope = DRAVOLIOApplicationSurfaceMaterialGateway.CreateScope(w.Window).RegisterTopBar(topBar).RegisterTopBar(topBar)
+            ' The top bar takes the material from the scope and from the window; back on auto it looks as before.
+            Dim bar As New Rectangle(0, 0, 1000, 46)
+            Dim plain = w.Capture()
 
             scope.Apply(" warm_paper ")
             Assert.Equal("surface.material.warm-paper", scope.CurrentMaterialKey)
@@ -478,10 +481,21 @@ Public Class ShellTests
             Assert.Equal("surface.material.warm-paper", topBar.SurfaceMaterial)
             Assert.Equal("surface.material.warm-paper", w.Window.Services.Tooltips.SurfaceMaterial)
             Assert.Equal("surface.material.warm-paper", scope.CreateToastOptions("Saved").SurfaceMaterial)
+            Using paper = w.Capture()
+                Assert.True(OverlayTests.Changed(plain, paper, bar) > 5000, "the top bar is drawn with warm paper")
+            End Using
 
             scope.Apply("   ")
             Assert.Equal("auto", w.Window.SurfaceMaterial)
             Assert.Equal("auto", topBar.SurfaceMaterial)
+            Using again = w.Capture()
+                Assert.Equal(0, OverlayTests.Changed(plain, again, bar))
+            End Using
+            w.Window.WithSurfaceMaterial("Graphite Metal")
+            Using graphite = w.Capture()
+                Assert.True(OverlayTests.Changed(plain, graphite, bar) > 5000, "the top bar is drawn with graphite metal")
+            End Using
+            plain.Dispose()
         End Using
     End Sub
 End Class

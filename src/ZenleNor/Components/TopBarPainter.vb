@@ -181,7 +181,7 @@ Friend NotInheritable Class TopBarPainter
         _cachedStaticTopBarRectPx = item.BarRectPx
         _cachedStaticTopBarTitle = If(item.Title, String.Empty)
         _cachedStaticTopBarShowLogo = item.ShowLogo
-        _cachedStaticTopBarSurfaceMaterialKey = DRAVOLIOSurfaceTreatmentMaterialKeyNormalizer.NormalizeForStorage(item.SurfaceMaterialKey)
+        _cachedStaticTopBarSurfaceMaterialKey = ResolveSurfaceMaterialKey(item)
         _cachedStaticTopBarWidthPx = cacheWidthPx
         _cachedStaticTopBarHeightPx = cacheHeightPx
 
@@ -205,10 +205,19 @@ Friend NotInheritable Class TopBarPainter
         If _cachedStaticTopBarShowLogo <> item.ShowLogo Then Return False
         ' Both sides go through the same normalizer and are compared case-insensitively, so keys
         ' differing only in case reuse the image.
-        If String.Equals(_cachedStaticTopBarSurfaceMaterialKey, DRAVOLIOSurfaceTreatmentMaterialKeyNormalizer.NormalizeForStorage(item.SurfaceMaterialKey), StringComparison.OrdinalIgnoreCase) = False Then Return False
+        If String.Equals(_cachedStaticTopBarSurfaceMaterialKey, ResolveSurfaceMaterialKey(item), StringComparison.OrdinalIgnoreCase) = False Then Return False
         If _cachedStaticTopBarWidthPx <= 0 OrElse _cachedStaticTopBarHeightPx <= 0 Then Return False
 
         Return True
+    End Function
+
+    ''' <summary>
+    ''' The material the bar is drawn with: its own key, or for "auto" the material that the
+    ''' window's runtime scope selects.
+    ''' </summary>
+    Private Shared Function ResolveSurfaceMaterialKey(item As TopBarItem) As String
+        Return DRAVOLIOSurfaceTreatmentMaterialKeyNormalizer.NormalizeForStorage(DRAVOLIOSurfaceMaterialRuntimeSwitch.ResolveRuntimeMaterialKey(
+            DRAVOLIOSurfaceTreatmentConsumerKind.TopBarSurface, item.SurfaceMaterialKey, True, DRAVOLIOSurfaceSlot.Header))
     End Function
 
     Private Shared Function CloneTopBarItemWithOffset(source As TopBarItem, offsetX As Single, offsetY As Single) As TopBarItem
@@ -372,7 +381,8 @@ Friend NotInheritable Class TopBarPainter
         End With
 
         ' The material gateway gets the first chance to draw the surface. The chrome effect is
-        ' drawn only when the gateway returns False, although its spec is always built.
+        ' drawn only when the gateway returns False, although its spec is always built. The glaze
+        ' covers the chrome effect and the platform default material, never a chosen material.
         If DRAVOLIOSurfaceMaterialComponentGateway.TryDrawTopBarSurface(
             canvas,
             ctx,
@@ -389,10 +399,12 @@ Friend NotInheritable Class TopBarPainter
                 chromeFx,
                 timePhase
             )
+            DrawVerticalGlaze(canvas, barRect, tbTheme)
+        ElseIf DRAVOLIOSurfaceMaterialRuntimeSwitch.IsSwitchableDefaultMaterialKey(ResolveSurfaceMaterialKey(item)) Then
+            DrawVerticalGlaze(canvas, barRect, tbTheme)
         End If
 
         ' Each layer paints over the previous one, so this order sets what stays visible.
-        DrawVerticalGlaze(canvas, barRect, tbTheme)
         DrawTopAccentStrip(canvas, barRect, ringM, dpi, tbTheme, intensity)
         DrawSheenVeil(canvas, barRect, tbTheme, intensity)
         DrawArchitecturalInnerEdge(canvas, barRect, ringM, dpi, tbTheme, intensity)
