@@ -169,8 +169,7 @@ Public Class DataPanelsTests
             ' window then goes idle.
             group.WithMaxVisible(4).AddAvatar("Di Eng").AddAvatar("Ed Fox").AddAvatar("Flo Gu").AddAvatar("Gus Ho")
             Using shown = DataTests.Show(w, group, 300, 64)
-                Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(New Point(176, 52))
-                Assert.True(GoesIdle(w, Sub() DataTests.Click(w, 176, 52)), "the window keeps repainting")
+                Assert.True(GoesIdle(w, New Point(176, 52), Sub() DataTests.Click(w, 176, 52)), "the window keeps repainting")
                 Using opened = w.Capture()
                     Assert.True(OverlayTests.Changed(shown, opened, New Rectangle(100, 80, 300, 200)) > 300, "the overflow opens")
                 End Using
@@ -178,11 +177,13 @@ Public Class DataPanelsTests
         End Using
     End Sub
 
-    ''' <summary>True when, after the user's action, no paint follows once the window's messages are handled. After 200
-    ''' paints the pointer leaves the window, so that a surface that keeps repainting lets DoEvents return and the test
-    ''' fails instead of hanging.</summary>
-    Friend Shared Function GoesIdle(w As TestWindow, action As Action) As Boolean
+    ''' <summary>True when, after the user's action with the pointer resting at the point, no paint follows once the
+    ''' window's messages are handled. After 200 paints the pointer leaves the window, so that a surface that keeps
+    ''' repainting lets DoEvents return and the test fails instead of hanging. The pointer is put back afterwards.</summary>
+    Friend Shared Function GoesIdle(w As TestWindow, restAt As Point, action As Action) As Boolean
         Dim surface = TestWindow.FindSurface(w.Form)
+        Dim before = Cursor.Position
+        Cursor.Position = surface.PointToScreen(restAt)
         Dim paints As Integer = 0
         Dim count As PaintEventHandler = Sub(s, e)
                                              paints += 1
@@ -200,6 +201,7 @@ Public Class DataPanelsTests
             Return paints < 200 AndAlso paints = settled
         Finally
             RemoveHandler surface.Paint, count
+            Cursor.Position = before
         End Try
     End Function
 

@@ -30,6 +30,7 @@ Public Class InputTests
             InputDriver.Settle(w)
             Assert.True(split.IsMenuOpen)
             ' The pointer rests in the window outside the menu while frames are drawn between the keys.
+            Dim resting = Cursor.Position
             Cursor.Position = InputDriver.Surface(w).PointToScreen(New Point(700, 500))
             InputDriver.MoveTo(w, New Point(700, 500))
             TestWindow.Pump()
@@ -37,6 +38,7 @@ Public Class InputTests
                 InputDriver.Key(w, k)
                 TestWindow.Pump()
             Next
+            Cursor.Position = resting
             Assert.Equal("export", picked)
             Assert.False(split.IsMenuOpen)
             Assert.Equal(1, mainClicks)

@@ -117,8 +117,7 @@ Public Class NavigationTests
             ' A click selects a tab; with the pointer left resting on it the window goes idle.
             Dim tabArea = w.Window.Geometry.ControlHitBoundsPx(tabs)
             Dim general As New Point(CInt(tabArea.Left + tabArea.Width / 4), CInt(tabArea.MidY))
-            Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(general)
-            Assert.True(DataPanelsTests.GoesIdle(w, Sub() InputDriver.ClickAt(w, general)), "the window keeps repainting")
+            Assert.True(DataPanelsTests.GoesIdle(w, general, Sub() InputDriver.ClickAt(w, general)), "the window keeps repainting")
             Assert.Equal("General", tabs.SelectedItem.Text)
         End Using
     End Sub

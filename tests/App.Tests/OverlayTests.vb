@@ -329,11 +329,13 @@ Public Class OverlayTests
                 Assert.Equal({"copy"}, commands)
                 ' With the pointer resting in the window outside the menu, the keys pick the second row.
                 RightClick(w, New Point(100, 500))
+                Dim resting = Cursor.Position
                 Cursor.Position = TestWindow.FindSurface(w.Form).PointToScreen(New Point(700, 300))
                 Raise(w, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 700, 300, 0))
                 For Each k In {Keys.Down, Keys.Down, Keys.Enter}
                     Key(w, k)
                 Next
+                Cursor.Position = resting
                 Assert.Equal({"copy", "paste"}, commands)
                 Using after = w.Capture()
                     Assert.Equal(0, Changed(blank, after, menuArea))
