@@ -20,6 +20,11 @@ Namespace JalriRex.Application
         ''' only accessed under _ownerGate.
         ''' </summary>
         Private ReadOnly _activeOwnerKeys As New Dictionary(Of String, Integer)(StringComparer.Ordinal)
+        ''' <summary>
+        ''' Maps each explorer float content to the action that removes the explorer handlers
+        ''' wired for it. It is only accessed under a lock on itself.
+        ''' </summary>
+        Private ReadOnly _explorerDetachByContent As New Dictionary(Of DRAVOLIOFloatControlsContent, Action)()
 
         Friend Sub New(rootHost As DRAVOLIOSkiaRootHost)
             ' Every method relies on the root host for bounds, DPI, redraws and the float runtime,
@@ -166,7 +171,10 @@ Namespace JalriRex.Application
                                 parentHandle = handle
                                 If onOpened IsNot Nothing Then onOpened(handle)
                             End Sub,
-                .OnClosed = onClosed
+                .OnClosed = Sub(args As DRAVOLIOFloatClosedEventArgs)
+                                DetachExplorer(controlsContent)
+                                If onClosed IsNot Nothing Then onClosed(args)
+                            End Sub
             }
             Dim viewportBounds = _rootHost.GetSurfaceViewportPx(0.0F)
             ' The available bounds are set only when the viewport is more than 1 px in each
@@ -283,9 +291,10 @@ Namespace JalriRex.Application
             ' Closing from inside the explorer cancels the session rather than closing the handle,
             ' so onCancelled fires instead of onAccepted. Nothing happens if there is no session
             ' yet.
-            AddHandler explorer.CloseRequested, Sub(sender As Object, e As EventArgs) content.Session?.Cancel()
+            Dim closeHandler As EventHandler = Sub(sender As Object, e As EventArgs) content.Session?.Cancel()
+            AddHandler explorer.CloseRequested, closeHandler
 
-            AddHandler explorer.ViewModeRequested, Sub(sender As Object, e As DRAVOLIOFileExplorerViewModeRequestedEventArgs)
+            Dim viewModeHandler As EventHandler(Of DRAVOLIOFileExplorerViewModeRequestedEventArgs) = Sub(sender As Object, e As DRAVOLIOFileExplorerViewModeRequestedEventArgs)
                                                        If e Is Nothing Then Return
                                                        ' Marked handled here, before the picker request is
                                                        ' built, because this service shows the picker
@@ -314,6 +323,21 @@ Namespace JalriRex.Application
                                                            End Sub)
                                                        ShowRequest(request)
                                                    End Sub
+            AddHandler explorer.ViewModeRequested, viewModeHandler
+            SyncLock _explorerDetachByContent
+                _explorerDetachByContent(content) = Sub()
+                                                        RemoveHandler explorer.CloseRequested, closeHandler
+                                                        RemoveHandler explorer.ViewModeRequested, viewModeHandler
+                                                    End Sub
+            End SyncLock
+        End Sub
+
+        Private Sub DetachExplorer(content As DRAVOLIOFloatControlsContent)
+            Dim detach As Action = Nothing
+            SyncLock _explorerDetachByContent
+                If _explorerDetachByContent.TryGetValue(content, detach) Then _explorerDetachByContent.Remove(content)
+            End SyncLock
+            If detach IsNot Nothing Then detach()
         End Sub
 
         Friend Function GetDefaultExplorerBoundsPx() As SKRect
