@@ -40,27 +40,39 @@ Friend NotInheritable Class DRAVOLIODescriptorCache
         End SyncLock
     End Sub
 
+    Private Shared Function GetMap() As Dictionary(Of Type, DRAVOLIOComponentDescriptor)
+        Dim map = System.Threading.Volatile.Read(_registeredByType)
+        If map IsNot Nothing Then
+            Return map
+        End If
+
+        SyncLock _gate
+            EnsureBuilt()
+            Return _registeredByType
+        End SyncLock
+    End Function
+
     Friend Shared Function TryGetRegistered(ByVal componentType As Type,
                                             ByRef descriptor As DRAVOLIOComponentDescriptor) As Boolean
-        EnsureBuilt()
+        Dim map = GetMap()
         descriptor = Nothing
 
         If componentType Is Nothing Then
             Return False
         End If
 
-        Return _registeredByType.TryGetValue(componentType, descriptor)
+        Return map.TryGetValue(componentType, descriptor)
     End Function
 
     Friend Shared Function GetRegistered(ByVal componentType As Type) As DRAVOLIOComponentDescriptor
-        EnsureBuilt()
+        Dim map = GetMap()
 
         If componentType Is Nothing Then
             Throw New ArgumentNullException(NameOf(componentType))
         End If
 
         Dim descriptor As DRAVOLIOComponentDescriptor = Nothing
-        If Not _registeredByType.TryGetValue(componentType, descriptor) Then
+        If Not map.TryGetValue(componentType, descriptor) Then
             Throw New InvalidOperationException("Architectural component is not registered in DRAVOLIOComponentRegistry: " & componentType.FullName)
         End If
 
@@ -68,8 +80,7 @@ Friend NotInheritable Class DRAVOLIODescriptorCache
     End Function
 
     Friend Shared Function GetAllRegistered() As DRAVOLIOComponentDescriptor()
-        EnsureBuilt()
-        Return _registeredByType.Values.ToArray()
+        Return GetMap().Values.ToArray()
     End Function
 
     ''' <summary>
@@ -81,15 +92,17 @@ Friend NotInheritable Class DRAVOLIODescriptorCache
             Where(Function(d) d IsNot Nothing AndAlso d.ComponentType IsNot Nothing).
             ToArray()
 
-        _registeredByType = New Dictionary(Of Type, DRAVOLIOComponentDescriptor)()
+        Dim map = New Dictionary(Of Type, DRAVOLIOComponentDescriptor)()
 
         For Each descriptor In allDescriptors
-            If _registeredByType.ContainsKey(descriptor.ComponentType) Then
+            If map.ContainsKey(descriptor.ComponentType) Then
                 Throw New InvalidOperationException("Duplicate DRAVOLIO architecture descriptor for type: " & descriptor.ComponentType.FullName)
             End If
 
-            _registeredByType.Add(descriptor.ComponentType, descriptor)
+            map.Add(descriptor.ComponentType, descriptor)
         Next
+
+        System.Threading.Volatile.Write(_registeredByType, map)
     End Sub
 End Class
 End Namespace
