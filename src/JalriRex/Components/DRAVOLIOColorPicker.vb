@@ -376,6 +376,8 @@ Namespace JalriRex.Components
 
             If Not Enabled Then
                 If _controller.EndPointer(_state) Then
+                    RaiseEvent EditingEnded(Me, EventArgs.Empty)
+                    RaiseColorChanged(False)
                     InvalidateVisual()
                 End If
                 Return False
