@@ -22,9 +22,9 @@ Namespace JalriRex.Components
         Private ReadOnly _requestFocus As Action(Of ControlsBase)
         Private ReadOnly _invalidate As Action
         ''' <summary>
-        ''' Starts on the list, so the first keyboard focus lands on the file list.
+        ''' Starts as None, so the first keyboard focus lands on the file list.
         ''' </summary>
-        Private _activeArea As ExplorerActiveArea = ExplorerActiveArea.List
+        Private _activeArea As ExplorerActiveArea = ExplorerActiveArea.None
 
         Friend Sub New(commandBar As DRAVOLIOFileExplorerNavigationBar,
                        tree As DRAVOLIOTreeView,
