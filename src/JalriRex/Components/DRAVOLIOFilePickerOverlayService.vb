@@ -24,6 +24,10 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
     ''' picker without new bounds.
     ''' </summary>
     Private _lastAvailableBoundsLogical As SKRect = SKRect.Empty
+    ''' <summary>
+    ''' These are the overlay bounds last applied to the open picker, read by a posted show when it runs.
+    ''' </summary>
+    Private _overlayBoundsPx As SKRect = SKRect.Empty
 
     ''' <summary>
     ''' Show, Close and Dispose each increment this. A posted show runs only if the value is
@@ -80,10 +84,6 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
 
         _lastAvailableBoundsLogical = availableBoundsLogical
 
-        Dim safeOptions As FilePickerOptions = FilePickerOptions.SafeClone(options)
-        _content = New DRAVOLIOFilePickerOverlayContent(safeOptions)
-        WireContent(_content)
-
         ' Both rects are computed and validated before the overlay is touched. A placement that
         ' yields an invalid rect throws InvalidOperationException.
         Dim pickerBoundsPx As SKRect = CalculatePickerBoundsPx(availableBoundsLogical)
@@ -92,7 +92,12 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
         Dim overlayBoundsPx As SKRect = CalculateOverlayBoundsPx(availableBoundsLogical)
         ValidateOverlayBounds(overlayBoundsPx)
 
+        Dim safeOptions As FilePickerOptions = FilePickerOptions.SafeClone(options)
+        _content = New DRAVOLIOFilePickerOverlayContent(safeOptions)
+        WireContent(_content)
+
         _content.SetPickerBoundsPx(pickerBoundsPx)
+        _overlayBoundsPx = overlayBoundsPx
 
         ' These are captured so the posted lambda checks against this call's content, not whatever
         ' _content holds when it runs.
@@ -110,7 +115,7 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
                 If _disposed OrElse showSerial <> _openSerial OrElse Not ReferenceEquals(_content, pickerContent) Then Return
 
                 Try
-                    _overlay.ShowInteractiveOverlay(pickerContent, overlayBoundsPx, OverlayTransitionOptions.FadeScale())
+                    _overlay.ShowInteractiveOverlay(pickerContent, _overlayBoundsPx, OverlayTransitionOptions.FadeScale())
                     RaiseEvent PickerOpened(Me, EventArgs.Empty)
                     RaiseEvent StateChanged(Me, EventArgs.Empty)
 
@@ -235,6 +240,7 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
         If Not IsValidRect(overlayBoundsPx) Then Return
 
         _content.SetPickerBoundsPx(pickerBoundsPx)
+        _overlayBoundsPx = overlayBoundsPx
         _overlay.SetInteractiveOverlayBounds(overlayBoundsPx)
 
         RaiseEvent StateChanged(Me, EventArgs.Empty)
@@ -306,6 +312,7 @@ Public NotInheritable Class DRAVOLIOFilePickerOverlayService
         Dim overlayBoundsPx As SKRect = CalculateOverlayBoundsPx(_lastAvailableBoundsLogical)
         If IsValidRect(pickerBoundsPx) AndAlso IsValidRect(overlayBoundsPx) Then
             _content.SetPickerBoundsPx(pickerBoundsPx)
+            _overlayBoundsPx = overlayBoundsPx
             _overlay.SetInteractiveOverlayBounds(overlayBoundsPx)
             RaiseEvent StateChanged(Me, EventArgs.Empty)
         End If
