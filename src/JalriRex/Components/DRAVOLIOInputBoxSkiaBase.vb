@@ -1023,7 +1023,7 @@ Namespace JalriRex.Components
         End Sub
 
         Private Function IsDoubleClick(ptPx As SKPoint, idx As Integer) As Boolean
-            Dim dtMs = Environment.TickCount - _lastClickTick
+            Dim dtMs As Long = CLng(Environment.TickCount) - CLng(_lastClickTick)
             ' Environment.TickCount wraps from positive to negative. A negative difference is
             ' pushed to Integer.MaxValue, so a click across the wrap is never taken as a
             ' double-click.
