@@ -245,7 +245,7 @@ Namespace JalriRex.Components
         Public Sub SetDoubleValue(value As Double)
             ' Invariant formatting always writes ".", so the comma setting needs an explicit swap:
             ' 2.5 becomes "2,5".
-            Dim s = value.ToString(CultureInfo.InvariantCulture)
+            Dim s = value.ToString("0." & New String("#"c, 340), CultureInfo.InvariantCulture)
             If _decimalSeparator = ","c Then
                 s = s.Replace("."c, ","c)
             End If
@@ -682,13 +682,14 @@ Namespace JalriRex.Components
                 .StrokeJoin = SKStrokeJoin.Round,
                 .Color = color
             }
-                Dim p As New SKPath()
-                p.MoveTo(cx - rx * 1.9F, cy)
-                ' The two cubics share end points and mirror their control points across the
-                ' center line, forming the upper and lower lids of one closed outline.
-                p.CubicTo(cx - rx, cy - ry * 1.9F, cx + rx, cy - ry * 1.9F, cx + rx * 1.9F, cy)
-                p.CubicTo(cx + rx, cy + ry * 1.9F, cx - rx, cy + ry * 1.9F, cx - rx * 1.9F, cy)
-                canvas.DrawPath(p, strokePaint)
+                Using p As New SKPath()
+                    p.MoveTo(cx - rx * 1.9F, cy)
+                    ' The two cubics share end points and mirror their control points across the
+                    ' center line, forming the upper and lower lids of one closed outline.
+                    p.CubicTo(cx - rx, cy - ry * 1.9F, cx + rx, cy - ry * 1.9F, cx + rx * 1.9F, cy)
+                    p.CubicTo(cx + rx, cy + ry * 1.9F, cx - rx, cy + ry * 1.9F, cx - rx * 1.9F, cy)
+                    canvas.DrawPath(p, strokePaint)
+                End Using
 
                 canvas.DrawCircle(cx, cy, Math.Min(rx, ry) * 0.55F, strokePaint)
 
