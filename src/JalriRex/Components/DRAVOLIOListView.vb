@@ -1250,7 +1250,7 @@ Namespace JalriRex.Components
                     End If
 
                 Case Keys.Down
-                    current = FindKeyboardTargetIndex(current, 1, vertical:=True)
+                    current = If(SelectedIndex < 0, current, FindKeyboardTargetIndex(current, 1, vertical:=True))
                     If current >= 0 Then
                         SelectedIndex = current
                         Return True
@@ -1269,7 +1269,7 @@ Namespace JalriRex.Components
 
                 Case Keys.Right
                     If _viewMode = DRAVOLIOListViewMode.LargeIcon Then
-                        current = FindKeyboardTargetIndex(current, 1, vertical:=False)
+                        current = If(SelectedIndex < 0, current, FindKeyboardTargetIndex(current, 1, vertical:=False))
                         If current >= 0 Then
                             SelectedIndex = current
                             Return True
@@ -2006,7 +2006,7 @@ Namespace JalriRex.Components
                 TypographyTextPrimitives.DrawSingleLineText(
                     canvas,
                     ctx,
-                    item.GetCellText(idx),
+                    item.GetCellText(actualColumnIndex),
                     textRect,
                     dpi,
                     Typography.TextStyle.Body,
