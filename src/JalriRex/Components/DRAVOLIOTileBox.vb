@@ -216,8 +216,8 @@ Namespace JalriRex.Components
                 ' Setting the current non-empty id again returns without raising SelectionChanged.
                 If value = _selectedId AndAlso (value <> System.Guid.Empty OrElse _selectedRef Is Nothing) Then Return
                 _selectedId = value
-                ' A non-empty id drops any reference selection, so the two modes never coexist.
-                If value <> System.Guid.Empty Then
+                ' Any id assignment drops a reference selection, so the two modes never coexist.
+                If value <> System.Guid.Empty OrElse _selectedRef IsNot Nothing Then
                     _selectedRef = Nothing
                 End If
                 EnsureSelectionVisible()
@@ -1069,7 +1069,8 @@ Namespace JalriRex.Components
                 _cacheThemeVersion = If(rt Is Nothing, Integer.MinValue, rt.Version)
                 _cacheThemeStamp = ctx.ThemeStamp
                 _cacheDirty = False
-            Catch
+            Catch ex As Exception
+                DRAVOLIOExceptionSilencer.Swallow(ex)
                 DisposeFrameCache()
                 _cacheDirty = True
             End Try
