@@ -131,16 +131,16 @@ Public NotInheritable Class DRAVOLIOToastOverlayService : Implements IDisposable
             Return
         End If
 
-        _content = New DRAVOLIOToastOverlayContent()
-        ApplySettings(_content)
-        WireContent(_content)
-
         Dim viewport = ResolveViewportPx()
         ' Creating the first content requires a usable viewport. Otherwise ShowToast fails with
         ' InvalidOperationException.
         If Not IsValidRect(viewport) Then
             Throw New InvalidOperationException("Toast overlay viewport is empty or invalid.")
         End If
+
+        _content = New DRAVOLIOToastOverlayContent()
+        ApplySettings(_content)
+        WireContent(_content)
 
         _lastViewportPx = viewport
         _overlay.ShowPassiveOverlay(OverlayKey, _content, viewport)
