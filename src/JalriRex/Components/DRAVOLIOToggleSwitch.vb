@@ -247,6 +247,7 @@ Public NotInheritable Class DRAVOLIOToggleSwitch
                 DRAVOLIOExceptionSilencer.Swallow(ex, Nothing)
             End Try
         End If
+        MyBase.Dispose(disposing)
     End Sub
 
 End Class
