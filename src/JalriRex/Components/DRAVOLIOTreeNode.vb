@@ -201,7 +201,7 @@ Namespace JalriRex.Components
         ''' </summary>
         Public Function AddChildren(nodes As IEnumerable(Of DRAVOLIOTreeNode)) As DRAVOLIOTreeNode
             If nodes Is Nothing Then Return Me
-            For Each item As DRAVOLIOTreeNode In nodes
+            For Each item As DRAVOLIOTreeNode In New List(Of DRAVOLIOTreeNode)(nodes)
                 AddChild(item)
             Next
             Return Me
