@@ -163,7 +163,12 @@ Public NotInheritable Class DRAVOLIOTreeView
     Public Sub SetIconResolver(resolver As JalriRex.Icons.IMASIconResolver, ownsResolver As Boolean)
         ' The previous resolver is always detached and dropped, but it is disposed only if this
         ' view owned it. The new ownership flag then applies to the new resolver alone.
-        DisposeOwnedIconResolver()
+        ' Assigning the resolver already held keeps it alive and only updates ownership.
+        If Object.ReferenceEquals(resolver, _iconResolver) Then
+            DetachIconResolverEvents()
+        Else
+            DisposeOwnedIconResolver()
+        End If
         _iconResolver = resolver
         _ownsIconResolver = ownsResolver
         AttachIconResolverEvents()
@@ -248,9 +253,10 @@ Public NotInheritable Class DRAVOLIOTreeView
     End Function
 
     Public Function WithRoots(nodes As IEnumerable(Of DRAVOLIOTreeNode)) As DRAVOLIOTreeView
+        Dim incoming As List(Of DRAVOLIOTreeNode) = If(nodes Is Nothing, Nothing, New List(Of DRAVOLIOTreeNode)(nodes))
         Me.ClearNodes()
-        If nodes IsNot Nothing Then
-            For Each node As DRAVOLIOTreeNode In nodes
+        If incoming IsNot Nothing Then
+            For Each node As DRAVOLIOTreeNode In incoming
                 Me.AddRoot(node)
             Next
         End If
@@ -358,6 +364,7 @@ Public NotInheritable Class DRAVOLIOTreeView
     End Function
 
     Friend Sub ClearNodesInternal()
+        Dim hadSelection As Boolean = _selection.SelectedNode IsNot Nothing
         '1. Clear Node State Value
         _nodes.Clear()
         _flattened.Clear()
@@ -368,6 +375,7 @@ Public NotInheritable Class DRAVOLIOTreeView
         _interaction.ClearAll()
         ResetClickMemory()
         CancelScrollInteraction()
+        If hadSelection Then RaiseEvent SelectedNodeChanged(Me, EventArgs.Empty)
         InvalidateVisual()
     End Sub
 
