@@ -322,8 +322,9 @@ Namespace JalriRex.Components.DropDownMenu
             ' Min and Max cover the gap whichever side the submenu sits on. The band reaches
             ' subGap past both edges and spans both the open row and the submenu, plus
             ' subVerticalPad.
-            Dim left As Single = Math.Min(parentPanel.Right - subGap, currentPanel.Left - subGap)
-            Dim right As Single = Math.Max(parentPanel.Right + subGap, currentPanel.Left + subGap)
+            Dim onRight As Boolean = currentPanel.MidX >= parentPanel.MidX
+            Dim left As Single = Math.Min(If(onRight, parentPanel.Right, currentPanel.Right), If(onRight, currentPanel.Left, parentPanel.Left)) - subGap
+            Dim right As Single = Math.Max(If(onRight, parentPanel.Right, currentPanel.Right), If(onRight, currentPanel.Left, parentPanel.Left)) + subGap
             Dim top As Single = Math.Min(bandTop, currentPanel.Top) - subVerticalPad
             Dim bottom As Single = Math.Max(bandBottom, currentPanel.Bottom) + subVerticalPad
 
