@@ -151,13 +151,13 @@ Namespace JalriRex.Components.DropDownMenu
 
             End Try
 
-            ' Only a non-blank command runs, and its exceptions are swallowed so a failing command
-            ' cannot escape OnClose.
+            ' Only a non-blank command runs, and its exceptions are traced and not rethrown so a
+            ' failing command cannot escape OnClose.
             If deferred.Length > 0 Then
                 Try
                     _executeCommand.Invoke(deferred)
-                Catch
-
+                Catch ex As Exception
+                    System.Diagnostics.Trace.TraceError("DropDownMenu command '{0}' failed: {1}", deferred, ex)
                 End Try
             End If
         End Sub
