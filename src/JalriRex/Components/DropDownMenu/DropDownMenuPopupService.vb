@@ -175,9 +175,13 @@ Namespace JalriRex.Components.DropDownMenu
                 .AvailableBoundsPx = viewportBoundsPx,
                 .InitialBoundsPx = viewportBoundsPx,
                 .OnClosed = Sub(args As DRAVOLIOFloatClosedEventArgs)
-                                ' A later Show may already have replaced _content and _handle, so
-                                ' they are cleared here only when they still belong to the popup
-                                ' that just closed.
+                                ' A later Show may already have replaced _content and _handle. In
+                                ' that case the newer menu's state is left as it is and Closed is
+                                ' not raised for it.
+                                If _content IsNot Nothing AndAlso
+                                   Not ReferenceEquals(_content, content) Then
+                                    Return
+                                End If
                                 If ReferenceEquals(_content, content) Then _content = Nothing
                                 If _handle IsNot Nothing AndAlso
                                    args IsNot Nothing AndAlso
