@@ -156,11 +156,12 @@ Namespace JalriRex.Components.DropDownMenu
                 ' next panel or the caller, even if drawing throws.
                 canvas.Save()
                 Try
-                    Dim clipRR As New SKRoundRect()
-                    ' The clip uses the same radius as the frame, so highlights that run to the
-                    ' panel edge get the frame's rounded corners.
-                    clipRR.SetRectRadii(pr, New SKPoint() {New SKPoint(r, r), New SKPoint(r, r), New SKPoint(r, r), New SKPoint(r, r)})
-                    canvas.ClipRoundRect(clipRR, SKClipOperation.Intersect, False)
+                    Using clipRR As New SKRoundRect()
+                        ' The clip uses the same radius as the frame, so highlights that run to the
+                        ' panel edge get the frame's rounded corners.
+                        clipRR.SetRectRadii(pr, New SKPoint() {New SKPoint(r, r), New SKPoint(r, r), New SKPoint(r, r), New SKPoint(r, r)})
+                        canvas.ClipRoundRect(clipRR, SKClipOperation.Intersect, False)
+                    End Using
 
                     ' Rows start padY below the panel top. No bottom padding is added here.
                     Dim ry = pr.Top + padY
