@@ -463,9 +463,9 @@ Namespace JalriRex.Components
 
             Dim value = path.Trim()
 
-            ' A second character of ':' plus a trailing separator marks a drive root: "C:\" or
-            ' "D:/" gives Drive. "C:\Data" and "C:" give Folder.
-            If value.Length >= 2 AndAlso value(1) = ":"c Then
+            ' Three characters, with ':' second and a trailing separator, mark a drive root: "C:\" or
+            ' "D:/" gives Drive. "C:\Data", "C:\Data\" and "C:" give Folder.
+            If value.Length = 3 AndAlso value(1) = ":"c Then
                 If value.EndsWith("\", StringComparison.Ordinal) OrElse value.EndsWith("/", StringComparison.Ordinal) Then
                     Return FileSystemEntryType.Drive
                 End If
