@@ -27,7 +27,7 @@ Namespace JalriRex.Components.ListPopup
                 If surfaceW > 0 AndAlso surfaceH > 0 Then
                     ' A surface smaller than the anchor's extent is read as DIP and scaled by dpi.
                     ' Example: 400x300 at dpi 1.5 with anchor bottom 420 becomes 600x450.
-                    If surfaceW < CInt(Math.Ceiling(anchor.Right + 2.0F)) OrElse surfaceH < CInt(Math.Ceiling(anchor.Bottom + 2.0F)) Then
+                    If surfaceW < CInt(Math.Ceiling(anchor.Right)) OrElse surfaceH < CInt(Math.Ceiling(anchor.Bottom)) Then
                         surfaceW = CInt(surfaceW * dpi)
                         surfaceH = CInt(surfaceH * dpi)
                     End If
