@@ -323,17 +323,20 @@ Friend NotInheritable Class SegmentedControl
     Private Sub StartIndicatorAnim(fromIdx As Integer, toIdx As Integer)
         If _m Is Nothing OrElse _m.Segments Is Nothing Then
             _animActive = False
+            _shapeIndex = toIdx
             Return
         End If
 
         ' Out-of-range indexes leave the animation off, so the indicator jumps instead of sliding.
         If fromIdx < 0 OrElse toIdx < 0 Then
             _animActive = False
+            _shapeIndex = toIdx
             Return
         End If
 
         If fromIdx >= _m.Segments.Length OrElse toIdx >= _m.Segments.Length Then
             _animActive = False
+            _shapeIndex = toIdx
             Return
         End If
 
