@@ -380,11 +380,7 @@ Namespace JalriRex.Components
 
             ' The fill is a vertical gradient across r. Each colour keeps its own alpha unless
             ' that alpha is 0, in which case it is drawn opaque.
-            Using fillPaint As New SKPaint() With {
-                .IsAntialias = True,
-                .IsDither = True,
-                .Style = SKPaintStyle.Fill,
-                .Shader = SKShader.CreateLinearGradient(
+            Using fillShader = SKShader.CreateLinearGradient(
                     New SKPoint(r.Left, r.Top),
                     New SKPoint(r.Left, r.Bottom),
                     New SKColor() {
@@ -392,7 +388,12 @@ Namespace JalriRex.Components
                         ForceOpaque(fillBottom).WithAlpha(ResolveBaseAlpha(fillBottom))
                     },
                     New Single() {0.0F, 1.0F},
-                    SKShaderTileMode.Clamp)
+                    SKShaderTileMode.Clamp),
+                  fillPaint As New SKPaint() With {
+                .IsAntialias = True,
+                .IsDither = True,
+                .Style = SKPaintStyle.Fill,
+                .Shader = fillShader
             }
                 canvas.DrawRoundRect(rr, fillPaint)
             End Using
@@ -431,11 +432,7 @@ Namespace JalriRex.Components
                     Dim fade = Math.Max(0.05F, Math.Min(0.95F, fxSpec.InnerGlossFadeT))
                     Dim fadeY = ir.Top + (ir.Height * fade)
 
-                    Using glossPaint As New SKPaint() With {
-                        .IsAntialias = True,
-                        .IsDither = True,
-                        .Style = SKPaintStyle.Fill,
-                        .Shader = SKShader.CreateLinearGradient(
+                    Using glossShader = SKShader.CreateLinearGradient(
                             New SKPoint(ir.Left, ir.Top),
                             New SKPoint(ir.Left, fadeY),
                             New SKColor() {
@@ -443,20 +440,22 @@ Namespace JalriRex.Components
                                 fxSpec.InnerGlossColor.WithAlpha(0)
                             },
                             New Single() {0.0F, 1.0F},
-                            SKShaderTileMode.Clamp)
+                            SKShaderTileMode.Clamp),
+                          glossPaint As New SKPaint() With {
+                        .IsAntialias = True,
+                        .IsDither = True,
+                        .Style = SKPaintStyle.Fill,
+                        .Shader = glossShader
                     }
                         canvas.DrawRoundRect(irr, glossPaint)
                     End Using
+                    irr.Dispose()
                 End If
             End If
 
             ' Cierre inferior suave para densidad premium sin tocar la compacidad base.
             Dim shadowTopY = r.Top + (r.Height * 0.46F)
-            Using bottomShadowPaint As New SKPaint() With {
-                .IsAntialias = True,
-                .IsDither = True,
-                .Style = SKPaintStyle.Fill,
-                .Shader = SKShader.CreateLinearGradient(
+            Using bottomShadowShader = SKShader.CreateLinearGradient(
                     New SKPoint(r.Left, shadowTopY),
                     New SKPoint(r.Left, r.Bottom),
                     New SKColor() {
@@ -466,6 +465,11 @@ Namespace JalriRex.Components
                     },
                     New Single() {0.0F, 0.58F, 1.0F},
                     SKShaderTileMode.Clamp),
+                  bottomShadowPaint As New SKPaint() With {
+                .IsAntialias = True,
+                .IsDither = True,
+                .Style = SKPaintStyle.Fill,
+                .Shader = bottomShadowShader,
                 .BlendMode = SKBlendMode.Multiply
             }
                 canvas.DrawRoundRect(rr, bottomShadowPaint)
@@ -478,11 +482,7 @@ Namespace JalriRex.Components
             ' The dome radius is the larger of 0.55 × width and 0.82 × height. Drawing through rr
             ' confines the radial glow to the indicator's outline.
             Dim domeRadius = Math.Max(r.Width * 0.55F, r.Height * 0.82F)
-            Using domePaint As New SKPaint() With {
-                .IsAntialias = True,
-                .IsDither = True,
-                .Style = SKPaintStyle.Fill,
-                .Shader = SKShader.CreateRadialGradient(
+            Using domeShader = SKShader.CreateRadialGradient(
                     New SKPoint(domeCx, domeCy),
                     domeRadius,
                     New SKColor() {
@@ -492,6 +492,11 @@ Namespace JalriRex.Components
                     },
                     New Single() {0.0F, 0.58F, 1.0F},
                     SKShaderTileMode.Clamp),
+                  domePaint As New SKPaint() With {
+                .IsAntialias = True,
+                .IsDither = True,
+                .Style = SKPaintStyle.Fill,
+                .Shader = domeShader,
                 .BlendMode = SKBlendMode.SrcOver
             }
                 canvas.DrawRoundRect(rr, domePaint)
@@ -530,6 +535,7 @@ Namespace JalriRex.Components
             }
                 canvas.DrawRoundRect(rr, footprintPaint)
             End Using
+            rr.Dispose()
         End Sub
 
         Private Shared Function BuildPerCornerRoundRect(r As SKRect, tl As Single, tr As Single, br As Single, bl As Single) As SKRoundRect
