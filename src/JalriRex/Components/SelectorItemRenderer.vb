@@ -126,7 +126,7 @@ Friend NotInheritable Class SelectorItemRenderer
 
         ' Shadows for every chip are drawn first and outside the list clip, so they may spill past
         ' ListR, and no chip's shadow covers a neighbouring chip's surface.
-        DrawItemShadows(canvas, lay, count, scrollOffset, contentShiftX, needScroll, env)
+        DrawItemShadows(canvas, lay, owner, count, scrollOffset, contentShiftX, needScroll, env)
 
         Dim save = canvas.Save()
         Try
@@ -188,6 +188,7 @@ Friend NotInheritable Class SelectorItemRenderer
 
     Private Sub DrawItemShadows(canvas As SKCanvas,
                                 lay As SelectorItemLayout.Metrics,
+                                owner As SelectorItem,
                                 count As Integer,
                                 scrollOffset As Single,
                                 contentShiftX As Single,
@@ -195,6 +196,8 @@ Friend NotInheritable Class SelectorItemRenderer
                                 env As SelectorItemRenderEnv)
 
         For i As Integer = 0 To count - 1
+            ' A Nothing entry has no chip surface, so it gets no shadow either.
+            If owner.Items(i) Is Nothing Then Continue For
             Dim rawR = GetItemRawRect(lay, i, scrollOffset, contentShiftX, needScroll)
             If rawR.IsEmpty Then Continue For
 
