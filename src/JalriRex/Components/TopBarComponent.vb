@@ -342,7 +342,8 @@ Public NotInheritable Class TopBarComponent
             ' The visual follows IsOpen after Show rather than assuming Show opened the popup.
             _engine.SetMenuButtonOpenVisual(popupService.IsOpen)
             Invalidate()
-        Catch
+        Catch ex As Exception
+            DRAVOLIOExceptionSilencer.Swallow(ex, , "OnMenuButtonClicked")
             _engine.SetMenuButtonOpenVisual(False)
             Invalidate()
         End Try
