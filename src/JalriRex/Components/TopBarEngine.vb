@@ -521,11 +521,12 @@ Namespace JalriRex.Components
                 ' rendering throws.
                 canvas.Save()
                 Try
-                    Dim rr As New SKRoundRect()
-                    Dim rad As Single = PixelSnap.SafeRadius(7.0F)
-                    rr.SetRectRadii(boundsPx, {New SKPoint(rad, rad), New SKPoint(rad, rad), New SKPoint(rad, rad), New SKPoint(rad, rad)})
-                    canvas.ClipRoundRect(rr, SKClipOperation.Intersect, antialias:=False)
-                    _lottie.Render(canvas, boundsPx)
+                    Using rr As New SKRoundRect()
+                        Dim rad As Single = PixelSnap.SafeRadius(7.0F)
+                        rr.SetRectRadii(boundsPx, {New SKPoint(rad, rad), New SKPoint(rad, rad), New SKPoint(rad, rad), New SKPoint(rad, rad)})
+                        canvas.ClipRoundRect(rr, SKClipOperation.Intersect, antialias:=False)
+                        _lottie.Render(canvas, boundsPx)
+                    End Using
                 Finally
                     canvas.Restore()
                 End Try
