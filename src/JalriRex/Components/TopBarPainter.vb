@@ -141,7 +141,7 @@ Namespace JalriRex.Components
 
                 ' The gradient runs top to bottom with the base colour at the midpoint. Clamp
                 ' keeps the end colours at the exact edges.
-                gradPaint.Shader =
+                Using gradShader As SKShader =
                 SKShader.CreateLinearGradient(
                     New SKPoint(0.0F, barRect.Top),
                     New SKPoint(0.0F, barRect.Bottom),
@@ -150,7 +150,9 @@ Namespace JalriRex.Components
                     SKShaderTileMode.Clamp
                 )
 
+                gradPaint.Shader = gradShader
                 canvas.DrawRect(barRect, gradPaint)
+                End Using
             End Using
 
         End Sub
@@ -201,7 +203,7 @@ Namespace JalriRex.Components
                 veilPaint.IsDither = True
                 ' The veil fades to fully transparent at its own bottom, so no hard edge shows
                 ' across the bar.
-                veilPaint.Shader =
+                Using veilShader As SKShader =
                     SKShader.CreateLinearGradient(
                         New SKPoint(0.0F, barRect.Top),
                         New SKPoint(0.0F, barRect.Top + veilHeightPx),
@@ -209,7 +211,9 @@ Namespace JalriRex.Components
                         New Single() {0.0F, 1.0F},
                         SKShaderTileMode.Clamp
                     )
+                veilPaint.Shader = veilShader
                 canvas.DrawRect(New SKRect(barRect.Left, barRect.Top, barRect.Right, barRect.Top + veilHeightPx), veilPaint)
+                End Using
             End Using
         End Sub
 
