@@ -230,11 +230,14 @@ Namespace JalriRex.Components
             End Sub
 
             ''' <summary>
-            ''' Repeated calls return early. Only the two dictionaries are cleared.
+            ''' Repeated calls return early. The cached paints are disposed and the two dictionaries are cleared.
             ''' </summary>
             Public Sub Dispose() Implements IDisposable.Dispose
                 If _disposed Then Return
                 _disposed = True
+                For Each entry As PaintCacheEntry In MetricsCache.Values
+                    If entry IsNot Nothing AndAlso entry.Paint IsNot Nothing Then entry.Paint.Dispose()
+                Next
                 MetricsCache.Clear()
                 MeasureCache.Clear()
             End Sub
@@ -264,9 +267,12 @@ Namespace JalriRex.Components
                String.Equals(e.TypefaceKey, SafeTypefaceKey(p), StringComparison.Ordinal) Then
                 ' On a hit the entry takes the fresh paint, so callers always draw with the paint
                 ' just created.
+                If e.Paint IsNot Nothing AndAlso e.Paint IsNot p Then e.Paint.Dispose()
                 e.Paint = p
                 Return e
             End If
+
+            If e IsNot Nothing AndAlso e.Paint IsNot Nothing AndAlso e.Paint IsNot p Then e.Paint.Dispose()
 
             ' HasMetrics starts False, so metrics are read on first use in DrawContent. This entry
             ' overwrites any stale one with the same key.
@@ -289,7 +295,10 @@ Namespace JalriRex.Components
             If p Is Nothing Then Return "paint:null"
             Dim tf As SKTypeface = p.Typeface
             If tf Is Nothing Then Return "typeface:null"
-            Return "typeface:" & tf.ToString()
+            Return "typeface:" & tf.FamilyName & ":" &
+                tf.FontWeight.ToString(CultureInfo.InvariantCulture) & ":" &
+                tf.FontWidth.ToString(CultureInfo.InvariantCulture) & ":" &
+                tf.FontSlant.ToString()
         End Function
 
         Private Shared Function MeasureTextCached(
@@ -401,9 +410,9 @@ Namespace JalriRex.Components
                 If(pe.HasMetrics, pe.Metrics, CacheMetrics(pe))
 
             Dim textWidth As Single = MeasureTextCached(pLabel, pe.TypefaceKey, t, res)
-            ' Height comes from the font metrics, not the string, so it stays non-zero for empty
-            ' text. Vertical layouts therefore still reserve text height plus the gap.
-            Dim textHeight As Single = Math.Abs(fm.Ascent) + Math.Abs(fm.Descent)
+            ' Height comes from the font metrics and is zero for empty text, so vertical layouts
+            ' reserve no text height or gap for an icon-only button.
+            Dim textHeight As Single = If(textWidth > 0.0F, Math.Abs(fm.Ascent) + Math.Abs(fm.Descent), 0.0F)
 
             Dim hasIcon As Boolean = (drawIcon IsNot Nothing OrElse drawIconEmphasis IsNot Nothing)
             ' Only Auto and Right lay the icon out horizontally. Top places it above the text, and
