@@ -79,10 +79,11 @@ Namespace JalriRex.Composition
             Dim fixedWidth As Single = 0.0F
             Dim totalFillWeight As Single = 0.0F
             ' First pass: non-fill children use their resolved width plus margins, and fill
-            ' children only add weight.
+            ' children add weight and their margins.
             For Each item In visible
                 If item.WidthPolicy.Kind = DRAVOLIOSizePolicyKind.Fill Then
                     totalFillWeight += item.WidthPolicy.SafeWeight()
+                    fixedWidth += item.Margin.Horizontal
                 Else
                     Dim preferred = ChildPreferredSize(item, New SKSize(content.Width, content.Height), New DRAVOLIOLayoutMeasureContext(New SKSize(content.Width, content.Height), context.ThemeContext, context.Diagnostics))
                     fixedWidth += ResolveLength(item.WidthPolicy, preferred.Width, content.Width) + item.Margin.Horizontal
