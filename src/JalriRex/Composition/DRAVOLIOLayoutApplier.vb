@@ -178,6 +178,12 @@ Namespace JalriRex.Composition
                         Return False
                     End If
                 Next
+
+                ' Claims are taken under the same lock as the checks, so no other applier can
+                ' pass the checks for these controls in between.
+                For Each placement In placements
+                    _globalOwners(placement.Control) = Me
+                Next
             End SyncLock
 
             Return True
