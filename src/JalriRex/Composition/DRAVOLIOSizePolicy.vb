@@ -58,11 +58,11 @@ Public NotInheritable Class DRAVOLIOSizePolicy
                     ByVal minValue As Single,
                     ByVal maxValue As Single)
         _Kind = policyKind
-        ' Records whether any raw argument was NaN, infinite or negative before clamping;
-        ' ValidatePolicy reports it as an error.
-        _hasInvalidSpacing = Single.IsNaN(policyValue) OrElse Single.IsInfinity(policyValue) OrElse policyValue < 0.0F OrElse
-                             Single.IsNaN(minValue) OrElse Single.IsInfinity(minValue) OrElse minValue < 0.0F OrElse
-                             Single.IsNaN(maxValue) OrElse Single.IsInfinity(maxValue) OrElse maxValue < 0.0F
+        ' Records whether any raw argument was NaN, infinite or negative (other than the -1 unused-slot
+        ' marker) before clamping; ValidatePolicy reports it as an error.
+        _hasInvalidSpacing = Single.IsNaN(policyValue) OrElse Single.IsInfinity(policyValue) OrElse (policyValue < 0.0F AndAlso policyValue <> -1.0F) OrElse
+                             Single.IsNaN(minValue) OrElse Single.IsInfinity(minValue) OrElse (minValue < 0.0F AndAlso minValue <> -1.0F) OrElse
+                             Single.IsNaN(maxValue) OrElse Single.IsInfinity(maxValue) OrElse (maxValue < 0.0F AndAlso maxValue <> -1.0F)
 
         ' Values are clamped after the check, so resolve math never sees NaN or negatives.
         _Value = SafeNonNegative(policyValue)
@@ -116,7 +116,7 @@ Public NotInheritable Class DRAVOLIOSizePolicy
             Case DRAVOLIOSizePolicyKind.Fixed
                 Return If(Value > 0.0F, Value, safePreferred)
             Case DRAVOLIOSizePolicyKind.Min
-                Return Math.Max(Minimum, safePreferred)
+                Return Math.Max(Value, safePreferred)
             ' Auto, Preferred and Fill all return the measured value unchanged; Fill is exposed
             ' separately through IsFill.
             Case Else
