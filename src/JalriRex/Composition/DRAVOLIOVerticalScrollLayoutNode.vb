@@ -52,13 +52,31 @@ Namespace JalriRex.Composition
             ' Negative, NaN or infinite sizes become 0.
             Dim viewportWidth As Single = SafeSize(context.AvailableSize.Width)
             Dim viewportHeight As Single = SafeSize(context.AvailableSize.Height)
-            Dim contentWidth As Single = ResolveContentWidth(viewportWidth)
+            ' Measure in the same padded area that Arrange uses.
+            Dim padLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
+            Dim padTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
+            Dim padRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
+            Dim padBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
+            If padLeft <= 0.0F AndAlso padRight <= 0.0F AndAlso padTop <= 0.0F AndAlso padBottom <= 0.0F Then
+                padLeft = 24.0F
+                padTop = 24.0F
+                padRight = 24.0F
+                padBottom = 32.0F
+            End If
+            Dim paddedWidth As Single = SafeSize(viewportWidth - padLeft - padRight)
+            Dim paddedHeight As Single = SafeSize(viewportHeight - padTop - padBottom)
+            Dim contentWidth As Single = ResolveContentWidth(paddedWidth)
 
             ' Scroll-measure request: the child receives a finite width and an
             ' unbounded height. Text wraps to contentWidth and composite controls
             ' such as DRAVOLIOForm can report their full natural height.
             Dim childMeasure As New SKSize(contentWidth, Single.PositiveInfinity)
             _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(childMeasure, context.ThemeContext, context.Diagnostics))
+            ' When the content overflows, Arrange reserves 13 units for the scrollbar, so measure again at that width.
+            If SafeSize(_lastMeasuredContentSize.Height) > paddedHeight + 0.5F Then
+                contentWidth = ResolveContentWidth(Math.Max(0.0F, paddedWidth - 13.0F))
+                _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(New SKSize(contentWidth, Single.PositiveInfinity), context.ThemeContext, context.Diagnostics))
+            End If
             _hasMeasuredContent = True
 
             Return New SKSize(viewportWidth, viewportHeight)
