@@ -1061,7 +1061,11 @@ Namespace JalriRex.Controls
                 ' The key combines control type, name and exception type. The same failure is
                 ' stored once across all layers, because the set is Shared.
                 Dim key As String = $"{ctrl.GetType().FullName}|{ctrl.Name}|{ex.GetType().FullName}"
-                If Not _renderFailureLogged.Contains(key) Then _renderFailureLogged.Add(key)
+                If Not _renderFailureLogged.Contains(key) Then
+                    _renderFailureLogged.Add(key)
+                    DRAVOLIOExceptionSilencer.Swallow(ex, Nothing, "RenderControlTree",
+                        "D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Framework\Controls\Core\ControlsLayer.vb", 1060)
+                End If
                 Return
             Finally
                 canvas.RestoreToCount(saveCount)
@@ -1080,7 +1084,11 @@ Namespace JalriRex.Controls
                     ctrl.ChildLayerInternal.Render(canvas, ctx)
                 Catch ex As Exception
                     Dim key As String = $"ChildLayer|{ctrl.GetType().FullName}|{ctrl.Name}|{ex.GetType().FullName}"
-                    If Not _renderFailureLogged.Contains(key) Then _renderFailureLogged.Add(key)
+                    If Not _renderFailureLogged.Contains(key) Then
+                        _renderFailureLogged.Add(key)
+                        DRAVOLIOExceptionSilencer.Swallow(ex, Nothing, "RenderControlTree",
+                            "D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\DRAVOLIOSystem\Framework\Controls\Core\ControlsLayer.vb", 1083)
+                    End If
                 End Try
             End If
         End Sub
