@@ -313,10 +313,11 @@ Namespace JalriRex.Controls
         End Function
 
         Public Function GetMinLayoutSize(context As DRAVOLIOLayoutMeasureContext) As SKSize Implements IMASLayoutParticipant.GetMinLayoutSize
-            ' For multi-line text this measures the whole text as one unwrapped line, so the
-            ' minimum width can exceed the width-constrained preferred size.
+            ' Word-wrapped multi-line text uses the width-constrained preferred size, so the
+            ' minimum width never exceeds it.
             If context Is Nothing OrElse context.ThemeContext Is Nothing Then Return SKSize.Empty
-            ' Min size is the unconstrained preferred size.
+            If _multiLine AndAlso _wordWrap Then Return GetPreferredLayoutSize(context)
+            ' Otherwise min size is the unconstrained preferred size.
             Return PixelSizeToLogicalSize(MeasurePreferredSize(context.ThemeContext, 0.0F), context.ThemeContext)
         End Function
 
