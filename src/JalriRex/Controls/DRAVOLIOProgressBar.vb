@@ -268,6 +268,7 @@ Namespace JalriRex.Controls
             If disposing Then
                 _renderer.Dispose()
             End If
+            MyBase.Dispose(disposing)
         End Sub
 
     End Class
