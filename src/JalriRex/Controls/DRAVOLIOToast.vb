@@ -245,6 +245,7 @@ Namespace JalriRex.Controls
         Private ReadOnly _items As New List(Of DRAVOLIOToastItem)()
         Private ReadOnly _pending As New Queue(Of DRAVOLIOToastItem)()
         Private _nextId As Integer = 1
+        Private ReadOnly _evictedIds As New List(Of Integer)()
 
         Public ReadOnly Property Items As List(Of DRAVOLIOToastItem)
             Get
@@ -333,6 +334,7 @@ Namespace JalriRex.Controls
                 removedIds.Add(item.Id)
             Next
 
+            removedIds.AddRange(_evictedIds)
             _pending.Clear()
             PurgeClosed(1)
             Return removedIds
@@ -403,7 +405,8 @@ Namespace JalriRex.Controls
         End Function
 
         Public Function PurgeClosed(maxVisible As Integer) As List(Of Integer)
-            Dim removedIds As New List(Of Integer)()
+            Dim removedIds As New List(Of Integer)(_evictedIds)
+            _evictedIds.Clear()
 
             ' Iterates backwards so RemoveAt does not skip elements. Null entries are dropped
             ' without being reported.
@@ -505,7 +508,7 @@ Namespace JalriRex.Controls
                 Exit For
             Next
 
-            PurgeClosed(1)
+            _evictedIds.AddRange(PurgeClosed(1))
             _items.Add(item)
         End Sub
 
