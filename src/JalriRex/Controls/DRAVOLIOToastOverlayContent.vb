@@ -435,7 +435,12 @@ Namespace JalriRex.Controls
 
             If result.BecameEmpty Then
                 StopTimer()
-                RaiseEvent BecameEmpty(Me, EventArgs.Empty)
+                ' A toast shown since the tick keeps the content: the timer restarts instead.
+                If HasAnyToast Then
+                    EnsureTimerRunning()
+                Else
+                    RaiseEvent BecameEmpty(Me, EventArgs.Empty)
+                End If
             End If
 
             If result.Changed OrElse result.BecameEmpty Then
