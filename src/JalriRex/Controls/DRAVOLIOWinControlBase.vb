@@ -299,7 +299,11 @@ Namespace JalriRex.Controls
         Private Sub OnThemeManagerCurrentChanged(newTheme As IAppTheme)
             If _disposed Then Exit Sub
             If _themeOverride IsNot Nothing Then Exit Sub
-            If Not _autoTheme Then Exit Sub
+            ' With AutoTheme off and no override, the global theme is used directly.
+            If Not _autoTheme Then
+                RefreshResolvedTheme(True)
+                Exit Sub
+            End If
             ' With a parent source, a global change arrives through the parent's
             ' ResolvedThemeChanged. Refreshing here as well would resolve twice for one change.
             If _parentThemeSource IsNot Nothing Then Exit Sub
