@@ -81,9 +81,9 @@ Public NotInheritable Class DRAVOLIOWindowService
             Throw New ArgumentNullException(NameOf(configure))
         End If
 
-        ' Called with default arguments, so ShowLogo becomes False and the title is resynced from
-        ' the window.
-        Dim bar = EnableTopBar()
+        ' An existing bar is reused as is. Only when no bar exists is it enabled with default
+        ' arguments, which shows no logo and takes the title from the window.
+        Dim bar = If(_topBar, EnableTopBar())
         Dim builder = New JalriRex.Components.DropDownMenu.DropDownMenuBuilder()
         configure(builder)
         ' The whole model is replaced. If configure throws, the previous model stays.
