@@ -147,7 +147,7 @@ Namespace JalriRex.FloatRuntime
             Dim contentHeightPx = contentPx.Height
 
             If ShouldBuildFooter(options) Then
-                contentHeightPx -= Math.Max(0.0F, options.FooterHeightPx)
+                contentHeightPx -= Math.Max(DRAVOLIOFloatPanelTokens.ActionButtonHeightPx, options.FooterHeightPx)
                 contentHeightPx -= Math.Max(0.0F, options.ContentFooterGapPx)
             End If
 
