@@ -122,15 +122,19 @@ Namespace JalriRex.FloatRuntime
             End If
 
             ' Either the Replaceable capability or CanReplaceSameOwner passes this gate.
-            ' CanReplaceSameOwner alone still needs a matching owner further down, unless the
-            ' policy is ReplaceCurrent.
+            ' CanReplaceSameOwner alone still needs a matching owner further down.
             If Not incoming.Descriptor.Capabilities.HasFlag(DRAVOLIOFloatCapabilities.Replaceable) AndAlso
                Not incoming.Descriptor.CanReplaceSameOwner Then
                 Return DRAVOLIOFloatPolicyDecision.Reject("Incoming Float type is not replaceable.")
             End If
 
-            ' Once the gate above is passed, ReplaceCurrent is approved without comparing owners.
+            ' ReplaceCurrent follows the same owner rules as the show path.
             If incoming.Request.ShowPolicy = DRAVOLIOFloatShowPolicy.ReplaceCurrent Then
+                Dim replaceDecision = CanReplaceCurrentForIncoming(current, incoming)
+                If Not replaceDecision.Allowed Then
+                    Return replaceDecision
+                End If
+
                 Return DRAVOLIOFloatPolicyDecision.Replace("ReplaceCurrent policy approved.")
             End If
 
