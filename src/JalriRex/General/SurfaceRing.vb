@@ -458,26 +458,20 @@ Namespace JalriRex.General
                     path.LineTo(rPx.Right, rPx.Bottom)
 
                 Case InteractionOverlayShape.OpenTop
-                    path.MoveTo(rPx.Left + r, rPx.Top)
-                    path.LineTo(rPx.Right - r, rPx.Top)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right, rPx.Top + r)
-                    path.LineTo(rPx.Right, rPx.Bottom - r)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right - r, rPx.Bottom)
-                    path.LineTo(rPx.Left + r, rPx.Bottom)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left, rPx.Bottom - r)
-                    path.LineTo(rPx.Left, rPx.Top + r)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left + r, rPx.Top)
-
-                Case InteractionOverlayShape.OpenBottom
-                    path.MoveTo(rPx.Left + r, rPx.Bottom)
-                    path.LineTo(rPx.Right - r, rPx.Bottom)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right, rPx.Bottom - r)
-                    path.LineTo(rPx.Right, rPx.Top + r)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right - r, rPx.Top)
-                    path.LineTo(rPx.Left + r, rPx.Top)
-                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Left, rPx.Top + r)
+                    path.MoveTo(rPx.Left, rPx.Top)
                     path.LineTo(rPx.Left, rPx.Bottom - r)
                     path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Left + r, rPx.Bottom)
+                    path.LineTo(rPx.Right - r, rPx.Bottom)
+                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right, rPx.Bottom - r)
+                    path.LineTo(rPx.Right, rPx.Top)
+
+                Case InteractionOverlayShape.OpenBottom
+                    path.MoveTo(rPx.Left, rPx.Bottom)
+                    path.LineTo(rPx.Left, rPx.Top + r)
+                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left + r, rPx.Top)
+                    path.LineTo(rPx.Right - r, rPx.Top)
+                    path.ArcTo(r, r, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right, rPx.Top + r)
+                    path.LineTo(rPx.Right, rPx.Bottom)
 
                 Case Else
                     Throw New NotSupportedException(
@@ -621,12 +615,13 @@ Namespace JalriRex.General
                     _fill.Style = SKPaintStyle.Fill
                     _fill.BlendMode = spec.FillBlendMode
 
-                    Dim rrFill As SKRoundRect = BuildOverlayRoundRect(
+                    Using rrFill As SKRoundRect = BuildOverlayRoundRect(
                         rcFillP,
                         radFillP,
                         spec.Shape
                     )
-                    canvas.DrawRoundRect(rrFill, _fill)
+                        canvas.DrawRoundRect(rrFill, _fill)
+                    End Using
                 End If
             End If
 
@@ -674,12 +669,13 @@ RING_PASS:
                     _ring.Color = spec.Ring
                     _ring.BlendMode = SKBlendMode.SrcOver
 
-                    Dim rrRing As SKRoundRect = BuildOverlayRoundRect(
+                    Using rrRing As SKRoundRect = BuildOverlayRoundRect(
                         rcRingP,
                         radRingP,
                         spec.Shape
                     )
-                    canvas.DrawRoundRect(rrRing, _ring)
+                        canvas.DrawRoundRect(rrRing, _ring)
+                    End Using
                 End If
             End If
         End Sub
@@ -781,12 +777,13 @@ RING_PASS:
                 _ring.Color = Values.ColorMath.WithAlpha(rimColor, rimAlpha)
                 _ring.BlendMode = SKBlendMode.SrcOver
 
-                Dim rr As SKRoundRect = BuildOverlayRoundRect(
+                Using rr As SKRoundRect = BuildOverlayRoundRect(
                     rc,
                     r,
                     shape
                 )
-                canvas.DrawRoundRect(rr, _ring)
+                    canvas.DrawRoundRect(rr, _ring)
+                End Using
             End If
         End Sub
 
@@ -884,6 +881,7 @@ RING_BRANCH:
                             baseRadiusPx,
                             m.FillInsetPx
                         )
+                    rrFill.Dispose()
                     rrFill = BuildOverlayRoundRect(rcFillP, radFillP, seg)
                 End If
             End If
@@ -898,11 +896,17 @@ RING_BRANCH:
                             baseRadiusPx,
                             m.RingPathInsetPx
                         )
+                    rrRing.Dispose()
                     rrRing = BuildOverlayRoundRect(rcRingP, radRingP, seg)
                 End If
             End If
 
-            DrawOverlayRoundRects(canvas, rrFill, rrRing, segSpec, m.RingStrokePx)
+            Try
+                DrawOverlayRoundRects(canvas, rrFill, rrRing, segSpec, m.RingStrokePx)
+            Finally
+                rrFill.Dispose()
+                rrRing.Dispose()
+            End Try
         End Sub
 
     End Class
