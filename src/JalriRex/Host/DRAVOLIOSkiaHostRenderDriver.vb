@@ -110,9 +110,10 @@ Namespace JalriRex.Host
             ' previous frame's pixels showing.
             canvas.Clear(SKColors.White)
 
-            InvokeRenderStageOnce("Render.BeforeContent", _beforeContent, canvas, e.Info, ctx)
-            InvokeRenderStageOnce("Render.Content", _renderContent, canvas, e.Info, ctx)
-            InvokeRenderStageOnce("Render.AfterContent", _afterContent, canvas, e.Info, ctx)
+            Dim stageInfo As SKImageInfo = e.Info.WithSize(surfaceW, surfaceH)
+            InvokeRenderStageOnce("Render.BeforeContent", _beforeContent, canvas, stageInfo, ctx)
+            InvokeRenderStageOnce("Render.Content", _renderContent, canvas, stageInfo, ctx)
+            InvokeRenderStageOnce("Render.AfterContent", _afterContent, canvas, stageInfo, ctx)
         End Sub
 
         Private Sub InvokeRenderStageOnce(context As String,
