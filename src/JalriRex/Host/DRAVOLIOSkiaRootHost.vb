@@ -618,6 +618,7 @@ Friend NotInheritable Class DRAVOLIOSkiaRootHost
         End If
 
         Try
+            RemoveHandler _attachedTopBar.RequestInvalidate, AddressOf AttachedTopBar_RequestInvalidate
             AddHandler _attachedTopBar.RequestInvalidate, AddressOf AttachedTopBar_RequestInvalidate
         Catch ex As Exception
              DRAVOLIOExceptionSilencer.Swallow(ex, Nothing, "AttachTopBar")
