@@ -606,7 +606,7 @@ Namespace JalriRex.Host
                 Exit Sub
             End If
 
-            If _topBarCaptured Then
+            If _topBarCaptured AndAlso e.Button = MouseButtons.Left Then
                 Dim cursorPos = Cursor.Position
                 If _topBar IsNot Nothing Then
                     _topBar.PointerUp(ToSurfacePointPx(e.X, e.Y),
@@ -623,14 +623,14 @@ Namespace JalriRex.Host
                 Exit Sub
             End If
 
-            If _compositionCaptured Then
+            If _compositionCaptured AndAlso e.Button = MouseButtons.Left Then
                 ClearTopBarHotState()
                 RouteCompositionPointerUp(e.X, e.Y, e.Button)
                 RequestInvalidate()
                 Exit Sub
             End If
 
-            If _controlsCaptured Then
+            If _controlsCaptured AndAlso e.Button = MouseButtons.Left Then
                 ClearTopBarHotState()
                 _controls.ProcessMouseUp(e.X, e.Y, CInt(e.Button))
                 ReleaseControlsCapture()
