@@ -25,6 +25,7 @@ Namespace JalriRex.Host
         Private ReadOnly _alive As New HashSet(Of Control)()
         Private ReadOnly _lastNativeActive As New Dictionary(Of Control, Boolean)()
         Private ReadOnly _lastProviderSignature As New Dictionary(Of IMASWinFormsNativeControlHost, Integer)()
+        Private ReadOnly _seenProviders As New HashSet(Of IMASWinFormsNativeControlHost)()
         Private _disposed As Boolean
 
         Public Sub New(owner As Form, hostSurface As Control)
@@ -42,6 +43,7 @@ Namespace JalriRex.Host
             If _hostSurface Is Nothing OrElse _hostSurface.IsDisposed Then Exit Sub
 
             _alive.Clear()
+            _seenProviders.Clear()
 
             If roots IsNot Nothing Then
                 For Each root In roots
@@ -50,6 +52,7 @@ Namespace JalriRex.Host
             End If
 
             RemoveDeadNativeControls(_alive)
+            PruneProviderSignatures()
         End Sub
 
         ''' <summary>
@@ -63,10 +66,22 @@ Namespace JalriRex.Host
             If _hostSurface Is Nothing OrElse _hostSurface.IsDisposed Then Exit Sub
 
             _alive.Clear()
+            _seenProviders.Clear()
 
             SyncControlRecursive(root, ctx, _alive, True)
 
             RemoveDeadNativeControls(_alive)
+            PruneProviderSignatures()
+        End Sub
+
+        Private Sub PruneProviderSignatures()
+            Dim stale As New List(Of IMASWinFormsNativeControlHost)()
+            For Each knownProvider In _lastProviderSignature.Keys
+                If Not _seenProviders.Contains(knownProvider) Then stale.Add(knownProvider)
+            Next
+            For Each knownProvider In stale
+                _lastProviderSignature.Remove(knownProvider)
+            Next
         End Sub
 
         Public Sub RemoveAll()
@@ -122,6 +137,8 @@ Namespace JalriRex.Host
                                  alive As HashSet(Of Control),
                                  isActive As Boolean)
             If provider Is Nothing OrElse ctx Is Nothing OrElse alive Is Nothing Then Exit Sub
+
+            _seenProviders.Add(provider)
 
             Dim controls As IEnumerable(Of Control) = Nothing
 
