@@ -105,6 +105,16 @@ Namespace JalriRex.Icons
         Public Shared Sub SetIcon(kind As DRAVOLIOSvgProjectIconKind, layers As List(Of ColoredPath))
             ' A null list is stored as empty, so drawing that kind falls back to the circle.
             Colored(kind) = If(layers, New List(Of ColoredPath)())
+            Dim old As IconCache = Nothing
+            If _cache.TryGetValue(kind, old) AndAlso old IsNot Nothing AndAlso old.Parsed IsNot Nothing Then
+                For Each p In old.Parsed
+                    Try
+                        p?.Dispose()
+                    Catch ex As Exception
+                        Diagnostics.DRAVOLIOExceptionSilencer.Swallow(ex)
+                    End Try
+                Next
+            End If
             _cache.Remove(kind)
         End Sub
 
