@@ -34,7 +34,7 @@ Namespace JalriRex.Input
         End Sub
         Public Function IsDoubleClick(key As TKey, ptPx As SKPoint) As Boolean
             Dim nowTick As Integer = Environment.TickCount
-            Dim elapsed As Integer = nowTick - _lastTick
+            Dim elapsed As Long = CLng(nowTick) - CLng(_lastTick)
 
             Dim sameKey As Boolean = _hasLastKey AndAlso _comparer.Equals(_lastKey, key)
             ' A negative elapsed time is rejected as out of time.
