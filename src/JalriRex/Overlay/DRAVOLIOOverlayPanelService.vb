@@ -219,7 +219,7 @@ Public NotInheritable Class DRAVOLIOOverlayPanelService
 
         ' Example: content 400x300, FooterHeight 40, ContentFooterGap 12 gives a 400x248 area.
         If ShouldBuildFooter(options) Then
-            contentHeight -= Math.Max(0.0F, options.FooterHeight)
+            contentHeight -= Math.Max(34.0F, options.FooterHeight)
             contentHeight -= Math.Max(0.0F, options.ContentFooterGap)
         End If
 
