@@ -80,7 +80,7 @@ Public NotInheritable Class DRAVOLIOPanelStackLayout
 
         Dim rect As New SkiaSharp.SKRect(left, top, right, bottom)
         ' Spacing is added after every row, including the last one handed out.
-        _currentY = bottom + _spacing
+        _currentY = bottom - _paddingTop + _spacing
 
         Return rect
     End Function
@@ -95,7 +95,7 @@ Public NotInheritable Class DRAVOLIOPanelStackLayout
         Dim top = _currentY + _paddingTop
 
         Dim rect As New SkiaSharp.SKRect(left, top, left + side, top + side)
-        _currentY = rect.Bottom + _spacing
+        _currentY = rect.Bottom - _paddingTop + _spacing
 
         Return rect
     End Function
