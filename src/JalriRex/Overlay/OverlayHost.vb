@@ -452,6 +452,7 @@ Namespace JalriRex.Overlay
             ' layer captures outside moves.
             If slot.LastMoveInside AndAlso
                Not inside AndAlso
+               Not slot.PointerCapturedByOverlay AndAlso
                Not policy.WantsPointerCaptureOutside Then
                 slot.LastMoveInside = False
                 SafeMouseLeave(slot)
@@ -971,6 +972,7 @@ Namespace JalriRex.Overlay
             _primary.InputFrozen = True
             _primary.LastMoveInside = False
             _primary.PointerCapturedByOverlay = False
+            SafeCancelCurrentInteraction(_primary)
             SafeInvalidate()
         End Sub
 
