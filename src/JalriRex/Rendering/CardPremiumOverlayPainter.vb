@@ -118,6 +118,7 @@ Namespace JalriRex.Rendering
 
             Dim glowRadius As Single = ResolveInsetRadius(radiusPx, glowInset)
             Dim glowColor = ColorMath.WithAlpha(spec.GlowColor, spec.GlowAlpha)
+            Dim blurFilter As SKImageFilter = Nothing
 
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
@@ -128,10 +129,12 @@ Namespace JalriRex.Rendering
             }
                 ' Blur is skipped for near-zero sigma, leaving a plain stroke.
                 If spec.GlowBlurSigmaPx > 0.01F Then
-                    paint.ImageFilter = SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx)
+                    blurFilter = SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx)
+                    paint.ImageFilter = blurFilter
                 End If
                 canvas.DrawRoundRect(glowRect, glowRadius, glowRadius, paint)
             End Using
+            blurFilter?.Dispose()
         End Sub
 
         Private Shared Sub DrawStroke(canvas As SKCanvas,
