@@ -433,12 +433,13 @@ Friend NotInheritable Class DRAVOLIOGroupBoxRenderer
         ' The shadow is blurred by 1.2 px and shifted 1.4 px upward at the top, with its bottom
         ' raised by 0.2 px.
         If shadow.Alpha > 0 Then
-            Using shadowPaint As New SKPaint() With {
+            Using shadowBlur = SKImageFilter.CreateBlur(1.2F * dpi, 1.2F * dpi),
+                  shadowPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .IsDither = True,
                 .Style = SKPaintStyle.Fill,
                 .Color = shadow,
-                .ImageFilter = SKImageFilter.CreateBlur(1.2F * dpi, 1.2F * dpi)
+                .ImageFilter = shadowBlur
             }
                 shadowRect = New SKRect(r.Left, r.Top - 1.4F * dpi, r.Right, r.Bottom - 0.2F * dpi)
                 canvas.DrawRoundRect(shadowRect, radius, radius, shadowPaint)
