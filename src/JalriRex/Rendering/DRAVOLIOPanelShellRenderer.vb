@@ -125,6 +125,10 @@ Namespace JalriRex.Rendering
 
                 Dim rr As SKRoundRect = PanelShellMaterialPaintUtils.RoundRect(shadowRect, result.RadiusPx)
                 canvas.DrawRoundRect(rr, shadowPaint)
+                If shadowPaint.MaskFilter IsNot Nothing Then
+                    shadowPaint.MaskFilter.Dispose()
+                    shadowPaint.MaskFilter = Nothing
+                End If
             End Using
 
         End Sub
