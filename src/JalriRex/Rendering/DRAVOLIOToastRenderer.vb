@@ -675,7 +675,12 @@ Namespace JalriRex.Rendering
                 ' that overflows after other text starts the next line instead.
                 If current.Length > 0 Then
                     result.Add(current)
-                    current = word
+                    If paint.MeasureText(word) > maxWidth Then
+                        result.Add(FitEllipsis(word, paint, maxWidth))
+                        current = String.Empty
+                    Else
+                        current = word
+                    End If
                 Else
                     result.Add(FitEllipsis(word, paint, maxWidth))
                     current = String.Empty
