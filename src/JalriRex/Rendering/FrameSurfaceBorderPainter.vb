@@ -91,11 +91,13 @@ Namespace JalriRex.Rendering
                 .Color = color
             }
                 ' A sigma of 0.01 or less skips the blur filter and draws a plain stroke.
-                If spec.GlowBlurSigmaPx > 0.01F Then
-                    paint.ImageFilter = SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx)
-                End If
+                Using blur As SKImageFilter = If(spec.GlowBlurSigmaPx > 0.01F, SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx), Nothing)
+                    If blur IsNot Nothing Then
+                        paint.ImageFilter = blur
+                    End If
 
-                canvas.DrawRoundRect(glowRect, radius, radius, paint)
+                    canvas.DrawRoundRect(glowRect, radius, radius, paint)
+                End Using
             End Using
         End Sub
 
