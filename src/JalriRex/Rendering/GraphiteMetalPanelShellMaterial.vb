@@ -33,7 +33,7 @@ Namespace JalriRex.Rendering
 
             Dim palette As PanelShellMaterialPalette =
                 PanelShellMaterialThemeResolver.Resolve(Id, context)
-            Dim roundRect As SKRoundRect =
+            Using roundRect As SKRoundRect =
                 PanelShellMaterialPaintUtils.RoundRect(rectPx,
                                                        radiusPx)
 
@@ -99,6 +99,7 @@ Namespace JalriRex.Rendering
             Finally
                 canvas.Restore()
             End Try
+            End Using
 
         End Sub
 
