@@ -201,29 +201,33 @@ Friend NotInheritable Class SoftChipMaterialPainter
         .IsDither = True,
         .Style = SKPaintStyle.Fill
     }
-            SurfacePrimitivesPainter.WithClipRoundRect(canvas, r, radius, Sub()
-                                                                              ' The edge highlight uses SrcOver, the sheen uses
-                                                                              ' Screen to lighten, and the bottom shade uses
-                                                                              ' Multiply to darken.
-                                                                              fillPaint.BlendMode = SKBlendMode.SrcOver
-                                                                              fillPaint.Shader = _edgeHighlightShader
-                                                                              canvas.DrawRoundRect(r, radius, radius, fillPaint)
+            ' Cached gradients run from y=0 to key.H in local space, so the layers draw inside a
+            ' rect translated to the origin.
+            SurfacePrimitivesPainter.WithTranslatedLocalRect(canvas, r, Sub(lr)
+                                                                            SurfacePrimitivesPainter.WithClipRoundRect(canvas, lr, radius, Sub()
+                                                                                                                                               ' The edge highlight uses SrcOver, the sheen uses
+                                                                                                                                               ' Screen to lighten, and the bottom shade uses
+                                                                                                                                               ' Multiply to darken.
+                                                                                                                                               fillPaint.BlendMode = SKBlendMode.SrcOver
+                                                                                                                                               fillPaint.Shader = _edgeHighlightShader
+                                                                                                                                               canvas.DrawRoundRect(lr, radius, radius, fillPaint)
 
-                                                                              fillPaint.BlendMode = SKBlendMode.Screen
-                                                                              fillPaint.Shader = _sheenShader
-                                                                              ' The sheen shader is Nothing whenever the recipe's
-                                                                              ' SheenA is 0.
-                                                                              If _sheenShader IsNot Nothing Then
-                                                                                  canvas.DrawRoundRect(r, radius, radius, fillPaint)
-                                                                              End If
+                                                                                                                                               fillPaint.BlendMode = SKBlendMode.Screen
+                                                                                                                                               fillPaint.Shader = _sheenShader
+                                                                                                                                               ' The sheen shader is Nothing whenever the recipe's
+                                                                                                                                               ' SheenA is 0.
+                                                                                                                                               If _sheenShader IsNot Nothing Then
+                                                                                                                                                   canvas.DrawRoundRect(lr, radius, radius, fillPaint)
+                                                                                                                                               End If
 
-                                                                              fillPaint.BlendMode = SKBlendMode.Multiply
-                                                                              fillPaint.Shader = _innerShadeShader
-                                                                              canvas.DrawRoundRect(r, radius, radius, fillPaint)
+                                                                                                                                               fillPaint.BlendMode = SKBlendMode.Multiply
+                                                                                                                                               fillPaint.Shader = _innerShadeShader
+                                                                                                                                               canvas.DrawRoundRect(lr, radius, radius, fillPaint)
 
-                                                                              fillPaint.Shader = Nothing
-                                                                              fillPaint.BlendMode = SKBlendMode.SrcOver
-                                                                          End Sub)
+                                                                                                                                               fillPaint.Shader = Nothing
+                                                                                                                                               fillPaint.BlendMode = SKBlendMode.SrcOver
+                                                                                                                                           End Sub)
+                                                                        End Sub)
         End Using
 
         ' These layers run after the clipped block and set their own clips.
