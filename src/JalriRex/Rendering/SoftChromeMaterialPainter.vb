@@ -426,15 +426,17 @@ Namespace JalriRex.Rendering
             ' ShadowSigmaDip is 0.
             Dim sigma As Single = Math.Max(0.01F, spec.ShadowSigmaDip * dpi)
 
+            Using blurFilter As SKImageFilter = SKImageFilter.CreateBlur(sigma, sigma)
             Using shadowPaint As New SKPaint With {
                 .IsAntialias = True,
                 .IsDither = True,
                 .Style = SKPaintStyle.Fill,
                 .Color = ColorMath.WithAlpha(spec.ShadowBase, spec.ShadowAlpha),
-                .ImageFilter = SKImageFilter.CreateBlur(sigma, sigma)
+                .ImageFilter = blurFilter
             }
                 ' The radius drops by 1 to match the caster's 1 px inset, and never goes below 0.
                 canvas.DrawRoundRect(casterMoved, Math.Max(0.0F, radiusPx - 1.0F), Math.Max(0.0F, radiusPx - 1.0F), shadowPaint)
+            End Using
             End Using
 
             ' The inner highlight and the outer dark stroke use fixed alphas, not values from the
