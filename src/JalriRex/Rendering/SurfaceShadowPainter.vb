@@ -416,10 +416,12 @@ Namespace JalriRex.Rendering
             _haloPaint.BlendMode = SKBlendMode.SrcOver
             ' Opacity comes from the alpha argument; the cleaned colour contributes only its RGB.
             _haloPaint.Color = New SKColor(halo.Red, halo.Green, halo.Blue, alpha)
-            _haloPaint.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
-            canvas.DrawRoundRect(ir, rr, rr, _haloPaint)
-            ' Cleared because every later halo call reuses this paint.
-            _haloPaint.MaskFilter = Nothing
+            Using haloBlur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
+                _haloPaint.MaskFilter = haloBlur
+                canvas.DrawRoundRect(ir, rr, rr, _haloPaint)
+                ' Cleared because every later halo call reuses this paint.
+                _haloPaint.MaskFilter = Nothing
+            End Using
             _haloPaint.BlendMode = SKBlendMode.SrcOver
         End Sub
 
