@@ -97,6 +97,7 @@ Public NotInheritable Class TitleSeparator
         lineAlpha = Math.Max(0, Math.Min(255, lineAlpha))
 
         _stroke.StrokeWidth = strokeWidth
+        _stroke.Color = SKColors.White
 
         Dim startX As Single = x
         Dim endX As Single = bounds.Right - insetX
