@@ -98,6 +98,7 @@ Namespace JalriRex.Rendering
                 End Using
             Finally
                 canvas.Restore()
+                roundRect.Dispose()
             End Try
         End Sub
 
