@@ -53,6 +53,7 @@ Namespace JalriRex.Scroll
 
             ' Content rectangle (to the left of the rail).
             Dim contentRight As Single = railX - gapPx
+            If contentRight < hostRectPx.Left Then Return m
 
             ' Rail and content are snapped separately. RailWidth and ThicknessPx keep the
             ' unsnapped width.
