@@ -241,7 +241,7 @@ Friend NotInheritable Class ScrollbarController
         If top < newPos Then
             newPos = top
         ElseIf bottom > newPos + _viewportHeight Then
-            newPos = bottom - _viewportHeight
+            newPos = Math.Min(bottom - _viewportHeight, top)
         End If
 
         If newPos < 0.0F Then newPos = 0.0F
@@ -281,7 +281,7 @@ Friend NotInheritable Class ScrollbarController
         ' Repeats fire at 280 ms or later, then at least 45 ms apart. Missed intervals are not
         ' caught up, so the real rate depends on how often Tick runs.
         If _repeatLastFireMs < 0 Then
-            _repeatLastFireMs = nowMs
+            _repeatLastFireMs = nowMs - REPEAT_INTERVAL_MS
         End If
 
         If (nowMs - _repeatLastFireMs) < REPEAT_INTERVAL_MS Then Return False
