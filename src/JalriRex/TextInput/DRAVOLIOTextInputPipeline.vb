@@ -34,8 +34,10 @@ Friend NotInheritable Class DRAVOLIOTextInputPipeline
                 If ctx.IsReadOnly Then Return DRAVOLIOTextInputPipelineResult.Consumed
                 Return DRAVOLIOTextInputPipelineResult.Text(InvokeBoolean(ctx.PasteClipboard))
             Case DRAVOLIOTextShortcutAction.Undo
+                If ctx.IsReadOnly Then Return DRAVOLIOTextInputPipelineResult.Consumed
                 Return DRAVOLIOTextInputPipelineResult.Text(ctx.Controller.Undo())
             Case DRAVOLIOTextShortcutAction.Redo
+                If ctx.IsReadOnly Then Return DRAVOLIOTextInputPipelineResult.Consumed
                 Return DRAVOLIOTextInputPipelineResult.Text(ctx.Controller.Redo())
             Case DRAVOLIOTextShortcutAction.SelectAll
                 Return DRAVOLIOTextInputPipelineResult.Caret(ctx.Controller.SelectAll())
