@@ -37,13 +37,13 @@ Friend NotInheritable Class DRAVOLIOTextInputSnapshot
         Implements IEquatable(Of DRAVOLIOTextInputSnapshot).Equals
         If other Is Nothing Then Return False
 
-        ' Text compares ordinally. Scroll offsets less than 0.01 px apart count as equal.
+        ' Text compares ordinally. Scroll offsets that round to the same hundredth of a pixel count as equal.
         Return String.Equals(Me.Text, other.Text, StringComparison.Ordinal) AndAlso
                Me.CaretIndex = other.CaretIndex AndAlso
                Me.SelectionStart = other.SelectionStart AndAlso
                Me.SelectionLength = other.SelectionLength AndAlso
                Me.SelectionAnchor = other.SelectionAnchor AndAlso
-               Math.Abs(Me.ScrollOffsetPx - other.ScrollOffsetPx) < 0.01F
+               Math.Round(Me.ScrollOffsetPx * 100.0F) = Math.Round(other.ScrollOffsetPx * 100.0F)
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
