@@ -94,8 +94,9 @@ Namespace JalriRex.TextInput
                 If line Is Nothing OrElse String.IsNullOrEmpty(line.Text) Then Continue For
                 If line.Bounds.Bottom < snap.ContentRect.Top OrElse line.Bounds.Top > snap.ContentRect.Bottom Then Continue For
 
-                ' Right-to-left lines and text without spans are drawn as one plain run per line.
-                If line.IsRtl OrElse sortedSpans Is Nothing OrElse sortedSpans.Count = 0 Then
+                ' Right-to-left lines, lines without an inline layout and text without spans are
+                ' drawn as one plain run per line.
+                If line.IsRtl OrElse line.InlineLayout Is Nothing OrElse sortedSpans Is Nothing OrElse sortedSpans.Count = 0 Then
                     DrawPlainLine(canvas, snap, line, fontProfile)
                 Else
                     DrawStyledLine(canvas, snap, line, sortedSpans, fontProfile)
