@@ -129,9 +129,10 @@ Friend NotInheritable Class DRAVOLIOTextUndoManager
         If state Is Nothing Then Return
 
         BreakMerge()
+        Dim before As DRAVOLIOTextInputSnapshot = If(_undoStack.Count > 0, _undoStack.Peek().AfterSnapshot, CreateSnapshot(state))
         PushUndoUnit(New DRAVOLIOTextUndoUnit(
             DRAVOLIOTextEditKind.Programmatic,
-            CreateSnapshot(state),
+            before,
             CreateSnapshot(state)))
         _redoStack.Clear()
     End Sub
@@ -157,7 +158,7 @@ Friend NotInheritable Class DRAVOLIOTextUndoManager
         If _undoStack.Count <= 0 Then Return False
 
         ' TickCount wraps around, so a negative delta is treated as too old.
-        Dim deltaTime As Integer = Environment.TickCount - _lastEditTick
+        Dim deltaTime As Long = CLng(Environment.TickCount) - _lastEditTick
         If deltaTime < 0 OrElse deltaTime > MERGE_TIMEOUT_MS Then Return False
 
         Dim top As DRAVOLIOTextUndoUnit = _undoStack.Peek()
