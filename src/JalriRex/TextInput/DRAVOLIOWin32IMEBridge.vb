@@ -120,14 +120,20 @@ Friend NotInheritable Class DRAVOLIOWin32IMEBridge
         Dim flags As Integer = lParam.ToInt32()
 
         ' The result string is checked first. When one message carries both a result and a
-        ' composition string, only the commit is dispatched.
+        ' composition string, the commit is dispatched and then the update.
+        Dim committed As Boolean = False
+
         If (flags And GCS_RESULTSTR) = GCS_RESULTSTR Then
             Dim resultText As String =
                 GetCompositionString(hwnd, GCS_RESULTSTR)
 
-            Return dispatch.Invoke(
+            committed = dispatch.Invoke(
                 DRAVOLIOTextCompositionCommand.Commit(resultText)
             )
+
+            If (flags And GCS_COMPSTR) <> GCS_COMPSTR Then
+                Return committed
+            End If
         End If
 
         If (flags And GCS_COMPSTR) = GCS_COMPSTR Then
@@ -153,7 +159,7 @@ Friend NotInheritable Class DRAVOLIOWin32IMEBridge
                     cursorPosition,
                     0
                 )
-            )
+            ) Or committed
 
         End If
 
