@@ -161,6 +161,7 @@ Namespace JalriRex.Theming
             ValidateRequiredColor(info, NameOf(info))
             ValidateRequiredColor(muted, NameOf(muted))
             ValidateRequiredColor(disabled, NameOf(disabled))
+            ValidateRequiredColor(navigationAccent, NameOf(navigationAccent))
             ValidateRequiredColor(focusStrong, NameOf(focusStrong))
             ValidateRequiredColor(selectionSoft, NameOf(selectionSoft))
 
