@@ -430,7 +430,10 @@ Friend NotInheritable Class DRAVOLIOApplicationControlsApplicationSurfaceLayoutS
             ' The plan's size is the logical viewport's size.
             Dim plan As New DRAVOLIOLayoutPlan(New SKSize(viewportLogical.Width, viewportLogical.Height), controlSlots)
             Dim appliedPlan = _controls.TryApplySizeLayoutPlanInternal(plan, diagnostics, controlHitBounds)
-            If diagnostics.HasErrors Then Return False
+            If diagnostics.HasErrors Then
+                If backgroundsChanged Then _rootHost.RequestInvalidate()
+                Return False
+            End If
             Dim reconciledTree = _controls.ReconcileLayoutHostedControlsInternal(registeredControls)
             ' A repaint is requested only when something visible may have changed. Any scrollable
             ' region always forces one.
