@@ -52,6 +52,7 @@ Namespace ZenleNor.Application
             ' Construction fails outright when the page cannot be built, so a session that exists
             ' always has its page shown.
             If setupResult Is Nothing OrElse Not setupResult.Succeeded Then
+                Dispose()
                 Throw New InvalidOperationException("DRAVOLIO Application settings window could not build its settings page.")
             End If
         End Sub
