@@ -3,6 +3,7 @@ Option Infer Off
 Option Strict On
 
 Imports System
+Imports System.Runtime.CompilerServices
 Imports ZenleNor.Components
 Imports ZenleNor.FloatRuntime
 Imports ZenleNor.Host
@@ -52,6 +53,7 @@ Namespace ZenleNor.Application
         ''' owner key. Comparison is ordinal, so "Owner" and "owner" are separate keys.
         ''' </summary>
         Private ReadOnly _activeOwnerKeys As New Dictionary(Of String, Integer)(StringComparer.Ordinal)
+        Private ReadOnly _explorerWirings As New ConditionalWeakTable(Of DRAVOLIOFileExplorerView, ExplorerWiring)()
 
         Friend Sub New(rootHost As DRAVOLIOSkiaRootHost)
             If rootHost Is Nothing Then Throw New ArgumentNullException(NameOf(rootHost))
@@ -324,8 +326,8 @@ Namespace ZenleNor.Application
 
             Dim normalizedOwnerKey As String = NormalizeOwnerKey(ownerKey)
             Dim content As New DRAVOLIOFloatControlsContent("DRAVOLIOFileExplorerFloatContent", _rootHost.ThemeHostCore, AddressOf _rootHost.RequestInvalidate)
-            ' The handlers wired below are added and never removed here. Each request built for
-            ' the same view instance adds another full set.
+            ' The view's handlers are wired once per view instance. Each later request for the
+            ' same view retargets them, and closing the float releases this content from them.
             content.Add(explorer)
             content.AcceptsPointerInput = True
             content.AcceptsKeyboardInput = True
@@ -353,7 +355,10 @@ Namespace ZenleNor.Application
                                 openedHandle = handle
                                 If onOpened IsNot Nothing Then onOpened(handle)
                             End Sub,
-                .OnClosed = onClosed
+                .OnClosed = Sub(args As DRAVOLIOFloatClosedEventArgs)
+                                ReleaseExplorerWiring(explorer, content)
+                                If onClosed IsNot Nothing Then onClosed(args)
+                            End Sub
             }
 
             ' When the viewport is not usable, AvailableBoundsPx is left at the value
@@ -632,10 +637,25 @@ Namespace ZenleNor.Application
                                         ownerKey As String,
                                         getParentHandle As Func(Of DRAVOLIOFloatHandle))
 
+            ' Each view instance is wired once. A later request for the same view only retargets
+            ' the existing handlers to its content, owner key and parent handle.
+            Dim wiring As ExplorerWiring = Nothing
+            Dim alreadyWired As Boolean = _explorerWirings.TryGetValue(explorer, wiring)
+            If Not alreadyWired Then
+                wiring = New ExplorerWiring()
+                _explorerWirings.Add(explorer, wiring)
+            End If
+            wiring.Content = content
+            wiring.OwnerKey = ownerKey
+            wiring.GetParentHandle = getParentHandle
+            If alreadyWired Then Return
+
             ' Cancelling the session closes the float without a result, so onCancelled fires. If
             ' the view is not yet attached to a session, the request is ignored.
             AddHandler explorer.CloseRequested, Sub(sender As Object, e As EventArgs)
-                                                    Dim session As IMASFloatSession = content.Session
+                                                    Dim activeContent As DRAVOLIOFloatControlsContent = wiring.Content
+                                                    If activeContent Is Nothing Then Return
+                                                    Dim session As IMASFloatSession = activeContent.Session
                                                     If session IsNot Nothing Then session.Cancel()
                                                 End Sub
 
@@ -648,14 +668,14 @@ Namespace ZenleNor.Application
                                                        e.Handled = True
 
                                                        Dim parentHandle As DRAVOLIOFloatHandle = Nothing
-                                                       If getParentHandle IsNot Nothing Then parentHandle = getParentHandle()
+                                                       If wiring.GetParentHandle IsNot Nothing Then parentHandle = wiring.GetParentHandle()
 
                                                        ' Each popup kind gets its own suffixed owner key.
                                                        ' Popups shown through ShowRequest are counted under
                                                        ' that key, separately from the explorer's own key.
                                                        Dim request As DRAVOLIOFloatRequest = DRAVOLIOFileExplorerViewModeFloatRequestBuilder.CreateRequest(
                                                            _rootHost,
-                                                           ownerKey & ".ViewMode",
+                                                           wiring.OwnerKey & ".ViewMode",
                                                            e.CurrentViewMode,
                                                            e.AnchorRectPx,
                                                            parentHandle,
@@ -673,12 +693,12 @@ Namespace ZenleNor.Application
                                                               If e Is Nothing OrElse e.Item Is Nothing Then Return
 
                                                               Dim parentHandle As DRAVOLIOFloatHandle = Nothing
-                                                              If getParentHandle IsNot Nothing Then parentHandle = getParentHandle()
+                                                              If wiring.GetParentHandle IsNot Nothing Then parentHandle = wiring.GetParentHandle()
 
                                                               Dim pendingRenameItem As DRAVOLIOFileExplorerItem = Nothing
                                                               Dim request As DRAVOLIOFloatRequest = DRAVOLIOFileExplorerItemContextMenuFloatRequestBuilder.CreateRequest(
                                                               _rootHost,
-                                                              ownerKey & ".ItemContextMenu",
+                                                              wiring.OwnerKey & ".ItemContextMenu",
                                                               e.Item,
                                                               e.AnchorRectPx,
                                                               parentHandle,
@@ -722,11 +742,11 @@ Namespace ZenleNor.Application
                 If e Is Nothing Then Return
 
                 Dim parentHandle As DRAVOLIOFloatHandle = Nothing
-                If getParentHandle IsNot Nothing Then parentHandle = getParentHandle()
+                If wiring.GetParentHandle IsNot Nothing Then parentHandle = wiring.GetParentHandle()
 
                 Dim request As DRAVOLIOFloatRequest = DRAVOLIOFileExplorerItemContextMenuFloatRequestBuilder.CreateBackgroundRequest(
                 _rootHost,
-                ownerKey & ".FolderContextMenu",
+                wiring.OwnerKey & ".FolderContextMenu",
                 explorer.CurrentFolder,
                 e.AnchorRectPx,
                 parentHandle,
@@ -744,10 +764,10 @@ Namespace ZenleNor.Application
                                                         If e Is Nothing Then Return
 
                                                         Dim parentHandle As DRAVOLIOFloatHandle = Nothing
-                                                        If getParentHandle IsNot Nothing Then parentHandle = getParentHandle()
+                                                        If wiring.GetParentHandle IsNot Nothing Then parentHandle = wiring.GetParentHandle()
 
                                                         ShowInlineRenameWarning(
-                                                ownerKey & ".Rename.Warning",
+                                                wiring.OwnerKey & ".Rename.Warning",
                                                 If(String.IsNullOrWhiteSpace(e.Message), "Rename failed.", e.Message),
                                                 parentHandle)
                                                     End Sub
@@ -782,6 +802,20 @@ Namespace ZenleNor.Application
             request.Shield = DRAVOLIOFloatShieldOptions.None
             ShowRequest(request)
         End Sub
+
+        Private Sub ReleaseExplorerWiring(explorer As DRAVOLIOFileExplorerView, content As DRAVOLIOFloatControlsContent)
+            Dim wiring As ExplorerWiring = Nothing
+            If Not _explorerWirings.TryGetValue(explorer, wiring) Then Return
+            If wiring.Content IsNot content Then Return
+            wiring.Content = Nothing
+            wiring.GetParentHandle = Nothing
+        End Sub
+
+        Private NotInheritable Class ExplorerWiring
+            Friend Content As DRAVOLIOFloatControlsContent
+            Friend OwnerKey As String
+            Friend GetParentHandle As Func(Of DRAVOLIOFloatHandle)
+        End Class
 
 #End Region
 
