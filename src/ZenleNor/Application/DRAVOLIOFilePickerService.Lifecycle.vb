@@ -1,6 +1,7 @@
 Option Strict On
 Option Explicit On
 
+Imports System.Runtime.CompilerServices
 Imports SkiaSharp
 Imports ZenleNor.Components
 Imports ZenleNor.Diagnostics
@@ -27,6 +28,10 @@ Namespace ZenleNor.Application
         ''' Keys compare ordinally.
         ''' </summary>
         Private ReadOnly _activeOwnerKeys As New Dictionary(Of String, Integer)(StringComparer.Ordinal)
+        ''' <summary>
+        ''' Maps each OnClosed wrapper installed by ProtectOwnedRequest to the callback it wraps.
+        ''' </summary>
+        Private ReadOnly _wrappedOnClosed As New ConditionalWeakTable(Of Action(Of DRAVOLIOFloatClosedEventArgs), Action(Of DRAVOLIOFloatClosedEventArgs))()
 
         ''' <summary>
         ''' Every member uses the root host, either for float runtime calls or for repaint requests,
@@ -698,8 +703,8 @@ Namespace ZenleNor.Application
 
         ''' <summary>
         ''' The caller's request object is changed in place: its OwnerKey is normalized and its
-        ''' OnClosed is replaced by a wrapper. If the same instance is shown again, the wrapper is
-        ''' wrapped again, and each close then releases one count per layer.
+        ''' OnClosed is replaced by a wrapper. If the same instance is shown again, the earlier
+        ''' wrapper is replaced rather than wrapped, so each close releases one count.
         ''' </summary>
         Private Function ProtectOwnedRequest(request As DRAVOLIOFloatRequest) As DRAVOLIOFloatRequest
             If request Is Nothing Then
@@ -708,6 +713,12 @@ Namespace ZenleNor.Application
 
             Dim ownerKey = NormalizeOwnerKey(request.OwnerKey)
             Dim originalOnClosed As Action(Of DRAVOLIOFloatClosedEventArgs) = request.OnClosed
+            Dim unwrapped As Action(Of DRAVOLIOFloatClosedEventArgs) = Nothing
+
+            If originalOnClosed IsNot Nothing AndAlso
+               _wrappedOnClosed.TryGetValue(originalOnClosed, unwrapped) Then
+                originalOnClosed = unwrapped
+            End If
 
             request.OwnerKey = ownerKey
             request.OnClosed =
@@ -722,6 +733,8 @@ Namespace ZenleNor.Application
                         UnregisterOwnerKey(ownerKey)
                     End Try
                 End Sub
+
+            _wrappedOnClosed.Add(request.OnClosed, originalOnClosed)
 
             Return request
         End Function
