@@ -229,7 +229,7 @@ Namespace ZenleNor.Application
                 Exit Sub
             End If
 
-            If _borderlessResize Is Nothing Then
+            If _borderlessResize Is Nothing OrElse Not _borderlessResize.IsAttached Then
                 _borderlessResize = New DRAVOLIOBorderlessResizeController(_owner, options.BorderlessResizeGripPx)
             Else
                 ' The existing controller is reused and only its grip changes. Attach returns
