@@ -844,8 +844,22 @@ Namespace ZenleNor.Architecture
 
             ' Only the assembly that defines IMASArchitecturalComponent is scanned for
             ' unregistered components.
-            Dim allTypes As Type() =
-                GetType(IMASArchitecturalComponent).Assembly.GetTypes()
+            Dim allTypes As Type()
+            Try
+                allTypes = GetType(IMASArchitecturalComponent).Assembly.GetTypes()
+            Catch ex As System.Reflection.ReflectionTypeLoadException
+                result.AddIssue(
+                    DRAVOLIOArchitectureValidationSeverity.Warning,
+                    Nothing,
+                    "Architectural type coverage used partial type loading."
+                )
+                ' ex.Types holds Nothing for each type that failed to load. The types that did
+                ' load are still scanned.
+                allTypes =
+                    ex.Types.
+                    Where(Function(t) t IsNot Nothing).
+                    ToArray()
+            End Try
 
             Dim concreteComponentTypes As Type() =
                 allTypes.
