@@ -276,6 +276,8 @@ Namespace ZenleNor.Architecture
 
             contract.AssertConsumable()
 
+            If Not allowPointerTextEntry AndAlso DRAVOLIOFocusContractRegistry.RequiresTextFocus(contract.InputRole) Then Return False
+
             Return DRAVOLIOFocusResolver.CanReceivePointerFocus(contract)
 
         End Function
