@@ -261,6 +261,7 @@ Namespace ZenleNor.Certification
             ' adding a fragment can move a type to a different family.
             If ContainsAny(name, "SplitButton", "GlyphButton") Then Return scenarioIndex.Find("DRAVOLIOButton", "Button")
             If ContainsAny(name, "CheckBox", "RadioButton", "ToggleSwitch") Then Return scenarioIndex.Find("DRAVOLIOChoiceControls", controlName)
+            If ContainsAny(name, "PathTextBox") Then Return scenarioIndex.Find("DRAVOLIOAdvancedInputs", controlName)
             If ContainsAny(name, "TextBox", "PasswordTextBox", "SearchTextBox", "NumericTextBox", "MultilineTextBox") Then Return scenarioIndex.Find("DRAVOLIOTextInputs", controlName)
             If ContainsAny(name, "PathTextBox", "ColorPicker", "Validation") Then Return scenarioIndex.Find("DRAVOLIOAdvancedInputs", controlName)
             If ContainsAny(name, "Segmented", "SelectorItem", "TabControl") Then Return scenarioIndex.Find("DRAVOLIOSelectors", controlName)
@@ -274,6 +275,7 @@ Namespace ZenleNor.Certification
             If ContainsAny(name, "FileExplorer", "FileBrowser") Then Return scenarioIndex.Find("DRAVOLIOFileExplorer", "FileExplorer")
             If ContainsAny(name, "FilePicker") Then Return scenarioIndex.Find("DRAVOLIOFilePicker", "FilePicker")
             If ContainsAny(name, "Tooltip") Then Return scenarioIndex.Find("DRAVOLIOTooltip", "Tooltip")
+            If ContainsAny(name, "MetricCard") Then Return scenarioIndex.Find("DRAVOLIOProductSystems", "ProductSystems")
             If ContainsAny(name, "GroupBox", "Card", "PanelShell", "Surface") Then Return scenarioIndex.Find("DRAVOLIOSurfaces", surfaceName)
             If ContainsAny(name, "DataGrid") Then Return scenarioIndex.Find("DRAVOLIODataGrid", "DataGrid")
             If ContainsAny(name, "Chart", "PropertyGrid", "MetricCard", "Pivot", "TreeGrid") Then Return scenarioIndex.Find("DRAVOLIOProductSystems", "ProductSystems")
