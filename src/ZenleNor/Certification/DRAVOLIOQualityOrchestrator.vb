@@ -990,7 +990,11 @@ Namespace ZenleNor.Certification
             If Not String.IsNullOrWhiteSpace(projectRoot) Then
                 ' The path is trimmed and made absolute, so a relative root resolves against the
                 ' current directory.
-                Dim candidate As String = System.IO.Path.GetFullPath(projectRoot.Trim())
+                Dim candidate As String = String.Empty
+                Try
+                    candidate = System.IO.Path.GetFullPath(projectRoot.Trim())
+                Catch
+                End Try
                 If System.IO.Directory.Exists(candidate) AndAlso System.IO.File.Exists(System.IO.Path.Combine(candidate, "ZenleNor.vbproj")) Then
                     Return candidate
                 End If
