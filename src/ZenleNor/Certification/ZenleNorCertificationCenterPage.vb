@@ -242,10 +242,11 @@ Namespace ZenleNor.Certification
         End Sub
 
         Private Sub RefreshManifest()
-            ' The manifest is replaced before any row is touched. If CreateManifest throws,
-            ' _manifest and the list keep their previous contents while SetUnavailableState
-            ' rewrites the labels, so rows from the last good refresh can sit under an unavailable
-            ' status.
+            ' The previous manifest and its rows are cleared before the new manifest is created.
+            ' If CreateManifest throws, the list stays empty while SetUnavailableState rewrites
+            ' the labels, so no rows from the last good refresh sit under an unavailable status.
+            _manifest = Nothing
+            PopulateRows()
             _manifest = ZenleNorCertification.CreateManifest()
             PopulateRows()
             UpdateSummary()
