@@ -403,7 +403,8 @@ Namespace ZenleNor.CommandActions
                     For Each rawCommandId As String In ids
                         ' Definitions are looked up again when the builder callback runs, so text,
                         ' accelerator and enable state reflect the registry at that time.
-                        Dim definition As DRAVOLIOCommandDefinition = Me.RequireDefinition(rawCommandId)
+                        Dim definition As DRAVOLIOCommandDefinition = Nothing
+                        If Not Me.TryGetCommand(rawCommandId, definition) Then Continue For
                         Dim resolvedCommandId As String = definition.CommandId
                         ' Menu bar items always execute with a Nothing parameter.
                         Dim context As New DRAVOLIOCommandExecutionContext(resolvedCommandId, DRAVOLIOCommandBindingSurfaceKind.MenuBar, resolvedSourceName, Nothing)
