@@ -726,7 +726,8 @@ Namespace ZenleNor.Components
                     topSheen = topSheen.WithAlpha(34)
 
                 Case MelneZaState.Disabled
-                    Return BuildDisabledDangerSurface(surface, app)
+                    ' ResolveDangerBaseSurface has already built the disabled danger surface.
+                    Return surface
             End Select
 
             Return New DRAVOLIOButtonSurfaceTheme(
