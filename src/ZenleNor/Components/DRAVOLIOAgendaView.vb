@@ -722,9 +722,9 @@ Namespace ZenleNor.Components
 
         Private Sub MoveSelection(delta As Integer)
             If _events.Count = 0 Then Return
-            ' With nothing selected the move starts from index 0. Down asks for index 1 and Up
-            ' asks for -1, and both go through ClampIndex.
-            Dim current As Integer = If(_selectedEventIndex < 0, 0, _selectedEventIndex)
+            ' With nothing selected, Down asks for index 0 and Up asks for -1, and both go
+            ' through ClampIndex.
+            Dim current As Integer = If(_selectedEventIndex < 0, If(delta > 0, -1, 0), _selectedEventIndex)
             SetSelection(DRAVOLIOAgendaViewPolicy.ClampIndex(current + delta, _events.Count), True)
         End Sub
 
@@ -746,13 +746,15 @@ Namespace ZenleNor.Components
             ' Sorts by start minute, then by title ignoring case. List(Of T).Sort is not stable,
             ' so events with the same start minute and the same title may swap places between
             ' sorts.
+            Dim selected As AgendaEventState = GetSelectedEvent()
             _events.Sort(Function(left, right)
                              Dim result As Integer = left.StartMinute.CompareTo(right.StartMinute)
                              If result <> 0 Then Return result
                              Return StringComparer.OrdinalIgnoreCase.Compare(left.Title, right.Title)
                          End Function)
-            ' The selection is kept by position, not by key. After a re-sort the same index can
-            ' point at a different event, and no SelectedEventChanged is raised for that.
+            ' The selection follows the selected event, so a re-sort keeps the same event
+            ' selected.
+            If selected IsNot Nothing Then _selectedEventIndex = _events.IndexOf(selected)
             _selectedEventIndex = DRAVOLIOAgendaViewPolicy.ClampIndex(_selectedEventIndex, _events.Count)
             _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(_selectedEventIndex, _topEventIndex, _events.Count)
         End Sub
