@@ -444,7 +444,7 @@ Namespace ZenleNor.Components
             ' The saved-view pill is capped at 36% of the header width. For example, a 500 px
             ' header allows at most 180 px even if the plan asks for more.
             Dim savedViewWidth As Single = If(plan.HideSavedViewPill, 0.0F, Math.Min(plan.SavedViewPillWidthPx, headerRect.Width * 0.36F))
-            Dim pillHeight As Single = If(plan.HideSavedViewPill, 0.0F, plan.SavedViewPillHeightPx)
+            Dim pillHeight As Single = plan.SavedViewPillHeightPx
             ' The pill is centred vertically. Math.Max keeps its top inside the header when the
             ' pill is taller than the header.
             Dim pillTop As Single = headerRect.Top + Math.Max(0.0F, (headerRect.Height - pillHeight) / 2.0F)
@@ -640,6 +640,7 @@ Namespace ZenleNor.Components
                 ' Rows can also run out vertically before MaxVisibleRows is reached, so the height
                 ' of the band is checked too.
                 If top + chipHeight > chipBand.Bottom Then
+                    row = Math.Max(0, row - 1)
                     Exit For
                 End If
 
@@ -683,6 +684,8 @@ Namespace ZenleNor.Components
                                       moreTop + chipHeight)
             End If
 
+            ' Chips covered by the "+N more" chip no longer accept clicks.
+            _chipHits.RemoveAll(Function(chipHit As AppliedFilterChipHit) chipHit.ChipRect.IntersectsWith(moreRect))
             ' The "+N more" chip passes index -1 and removable False. It gets no close box and no
             ' hit record, so it cannot be clicked away.
             DrawChip(canvas, ctx, PixelSnap.SnapRect(moreRect, dpi), moreText, -1, False, plan, accent, isRtl)
