@@ -125,6 +125,8 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         End If
 
         _avatars.RemoveAt(index)
+        ' Removing an avatar before the selected one moves the index down with it.
+        If index < _selectedIndex Then _selectedIndex -= 1
         CloseOverflowSafe()
         NormalizeSelectionAfterCollectionChange()
         ResetPointerState()
@@ -532,6 +534,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         If _avatars.Count <= 0 Then Return
         _keyboardOverflowActive = False
         SetSelectedIndexInternal(0, True)
+        InvalidateVisual()
     End Sub
 
     Private Sub MoveKeyboardFocusToEnd()
@@ -588,6 +591,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
 
         _keyboardOverflowActive = False
         SetSelectedIndexInternal(Math.Max(0, Math.Min(slot, Math.Max(0, visibleCount - 1))), True)
+        InvalidateVisual()
     End Sub
 
     Private Function IsKeyboardOverflowActive() As Boolean
