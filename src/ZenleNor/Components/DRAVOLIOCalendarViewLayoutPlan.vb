@@ -88,7 +88,7 @@ Namespace ZenleNor.Components
             ' Each combined scale is floored at 0.64. For example, dpi 1.0 with ChromeScale 0.5
             ' gives 0.64, so the header is 46 × 0.64 = 29.44 px. Dpi 1.25 with GapScale 0.8 gives
             ' 1.0, so padding is 18 px.
-            Dim dpi As Single = Math.Max(0.64F, safeProfile.DpiScale)
+            Dim dpi As Single = Math.Max(0.64F, PositiveOrDefault(safeProfile.DpiScale, 1.0F))
             Dim chromeScale As Single = Math.Max(0.64F, dpi * safeProfile.ChromeScale)
             Dim gapScale As Single = Math.Max(0.64F, dpi * safeProfile.GapScale)
             Dim contentScale As Single = Math.Max(0.64F, dpi * safeProfile.ContentScale)
