@@ -289,8 +289,11 @@ Namespace ZenleNor.Components
             Dim maxRows = Math.Max(1, CInt(Math.Floor((itemViewport.Height + rowGap) / Math.Max(1.0F, rowHeight + rowGap))))
             ' The visible count is cached for scrolling, keyboard moves and hit limits between
             ' renders. Until the first render it stays at its starting value of 5.
+            Dim previousVisibleCount = _lastVisibleCount
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, maxRows)
-            _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            ' Only a changed visible count brings the selection back into view, so a wheel scroll
+            ' past the selection is kept.
+            If _lastVisibleCount <> previousVisibleCount Then _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
 
             ' The bound stops at the last item when the list is scrolled near its end, so no index
             ' past the item count is drawn.
@@ -458,9 +461,9 @@ Namespace ZenleNor.Components
 
             Dim parsed As Single
             If Not Single.TryParse(numeric.Replace(","c, "."c), NumberStyles.Float, CultureInfo.InvariantCulture, parsed) Then Return 0.0F
-            ' Values above 100 wrap by Mod 100 before scaling, so "150" gives 50 and a ratio of
-            ' 0.5, and "200" gives 0, which the floor below raises to 0.08.
-            If parsed > 100.0F Then parsed = parsed Mod 100.0F
+            ' Values above 100 are capped at 100 before scaling, so "150" and "200" both give a
+            ' ratio of 1 and a full bar.
+            If parsed > 100.0F Then parsed = 100.0F
             ' The ratio is held between 0.08 and 1, so any parsable value, including "0" or "3.5",
             ' still shows a short sliver. Only blank, digit-free or unparsable text returns 0, and
             ' then no bar is drawn.
@@ -644,7 +647,7 @@ Namespace ZenleNor.Components
             End If
 
             _selectedIndex = DRAVOLIOChartLegendPolicy.ClampIndex(_selectedIndex, _items.Count)
-            _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveItemViewportMaxTop()))
         End Sub
 
         Private Function FindItemIndex(itemKey As String) As Integer
