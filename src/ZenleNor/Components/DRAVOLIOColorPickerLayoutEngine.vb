@@ -108,10 +108,10 @@ Friend NotInheritable Class DRAVOLIOColorPickerLayoutEngine
 
         Dim minHueDimension As Single = If(compact, 176F * dpi, 208F * dpi)
         Dim maxHueDimension As Single = If(compact, 228F * dpi, 258F * dpi)
-        ' The clamp can lift the diameter above the measured space. Example at dpi 1 with a 300 x
+        ' The measured space is capped at the maximum hue size. Example at dpi 1 with a 300 x
         ' 324 compact control: cw = 268, avH = 300, so min(250, 192) = 192, which lies within
         ' 176-228.
-        Dim hueDiameter As Single = Clamp(Math.Min(miscMaxHueVisualRect, miscMaxHueDecorativeHeight), minHueDimension, maxHueDimension)
+        Dim hueDiameter As Single = Math.Min(Math.Min(miscMaxHueVisualRect, miscMaxHueDecorativeHeight), maxHueDimension)
         If hueDiameter < minHueDimension Then Return l
 
         Dim slotMinSpace As Single = 10F * dpi
