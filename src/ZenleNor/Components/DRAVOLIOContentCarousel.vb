@@ -642,7 +642,7 @@ Namespace ZenleNor.Components
 
         Private Sub MoveBy(ByVal delta As Integer)
             If _items.Count = 0 Then Return
-            SetSelectedIndex(DRAVOLIOContentCarouselPolicy.MoveIndex(_selectedIndex, delta, _items.Count, _isLooping), True)
+            SetSelectedIndex(DRAVOLIOContentCarouselPolicy.MoveIndex(_selectedIndex, delta, _items.Count, _isLooping), True, Math.Sign(delta))
         End Sub
 
         ''' <summary>
@@ -663,12 +663,12 @@ Namespace ZenleNor.Components
         ''' index actually changes. The field is updated before the event, so handlers read the new
         ''' selection.
         ''' </summary>
-        Private Sub SetSelectedIndex(ByVal index As Integer, ByVal shouldRaiseEvent As Boolean)
+        Private Sub SetSelectedIndex(ByVal index As Integer, ByVal shouldRaiseEvent As Boolean, Optional ByVal stepDirection As Integer = 0)
             Dim normalized As Integer = DRAVOLIOContentCarouselPolicy.ClampIndex(index, _items.Count)
             Dim oldIndex As Integer = _selectedIndex
             Dim changed As Boolean = _selectedIndex <> normalized
             _selectedIndex = normalized
-            If changed Then StartSelectionMotion(oldIndex, normalized)
+            If changed Then StartSelectionMotion(oldIndex, normalized, stepDirection)
             InvalidateVisual()
             If changed AndAlso shouldRaiseEvent Then RaiseSelectedItemChangedSafe()
         End Sub
@@ -697,7 +697,7 @@ Namespace ZenleNor.Components
         ''' no animation when there was no valid previous selection, for example the first
         ''' selection.
         ''' </summary>
-        Private Sub StartSelectionMotion(ByVal oldIndex As Integer, ByVal newIndex As Integer)
+        Private Sub StartSelectionMotion(ByVal oldIndex As Integer, ByVal newIndex As Integer, ByVal stepDirection As Integer)
             CancelSelectionMotion()
             If oldIndex < 0 OrElse oldIndex >= _items.Count OrElse newIndex < 0 OrElse newIndex >= _items.Count OrElse oldIndex = newIndex Then
                 _motionProgress = 1.0F
@@ -706,7 +706,7 @@ Namespace ZenleNor.Components
             _motionFromIndex = oldIndex
             _motionToIndex = newIndex
             _motionProgress = 0.0F
-            _motionDirection = ResolveMotionDirection(oldIndex, newIndex)
+            _motionDirection = ResolveMotionDirection(oldIndex, newIndex, stepDirection)
             Dim plan As Motion.DRAVOLIOMotionTransitionPlan = Motion.DRAVOLIOMotionSystem.CreateTransitionPlan(Motion.DRAVOLIOMotionTokenId.SelectionMove, 0.0F, 1.0F)
             _selectionMotionRunner = Motion.DRAVOLIOMotionSystem.CreateTimelineRunner(Me, NameOf(DRAVOLIOContentCarousel) & ".SelectionMove", plan, AddressOf RequestSelectionMotionFrame, AddressOf ApplySelectionMotionFrame, AddressOf CompleteSelectionMotionFrame)
             _selectionMotionRunner.Start()
@@ -723,14 +723,12 @@ Namespace ZenleNor.Components
         End Sub
 
         ''' <summary>
-        ''' Looping wraps are treated as moves in the stepping direction: last to first slides
-        ''' forward (1) and first to last slides back (-1). Every other pair uses plain index order.
+        ''' A previous or next step slides in its stepping direction, so a looping wrap from last
+        ''' to first slides forward (1) and from first to last slides back (-1). Every other move
+        ''' (first, last, a click or SelectItem) uses plain index order.
         ''' </summary>
-        Private Function ResolveMotionDirection(ByVal oldIndex As Integer, ByVal newIndex As Integer) As Integer
-            If _items.Count > 1 AndAlso _isLooping Then
-                If oldIndex = _items.Count - 1 AndAlso newIndex = 0 Then Return 1
-                If oldIndex = 0 AndAlso newIndex = _items.Count - 1 Then Return -1
-            End If
+        Private Function ResolveMotionDirection(ByVal oldIndex As Integer, ByVal newIndex As Integer, ByVal stepDirection As Integer) As Integer
+            If stepDirection <> 0 Then Return stepDirection
             Return If(newIndex >= oldIndex, 1, -1)
         End Function
 
