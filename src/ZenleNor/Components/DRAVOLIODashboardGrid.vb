@@ -52,6 +52,7 @@ Namespace ZenleNor.Components
         ''' measures the real one.
         ''' </summary>
         Private _lastVisibleCount As Integer = 12
+        Private _lastColumnCount As Integer = 2
         Private _contentRect As SKRect = SKRect.Empty
         Private _widgetsRect As SKRect = SKRect.Empty
         Private _lastDpi As Single = 1.0F
@@ -300,6 +301,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim columns As Integer = plan.ResolveColumnCount(_widgetsRect.Width)
+            _lastColumnCount = columns
             Dim gap As Single = plan.CellGapPx
             ' Columns share the width left after the gaps between them. Example: width 700, 3
             ' columns, gap 16 gives (700 - 32) / 3, about 222.7 px per card.
@@ -312,13 +314,17 @@ Namespace ZenleNor.Components
             ' This count is at least 1 and at most the plan's limit. It is reused outside
             ' rendering by paging keys, the wheel and the scroll limits, so those follow the most
             ' recent frame. Before the first frame they use the initial value of 12.
+            Dim previousVisibleCount As Integer = _lastVisibleCount
             _lastVisibleCount = Math.Max(1, Math.Min(plan.MaxVisibleWidgets, rows * columns))
-            ' The window is recomputed with the freshly measured visible count, so a resize keeps
+            ' The window is recomputed when the measured visible count changes, so a resize keeps
             ' the selected card in view.
-            _topIndex = DRAVOLIODashboardGridPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _widgets.Count, _lastVisibleCount)
+            If _lastVisibleCount <> previousVisibleCount Then
+                _topIndex = DRAVOLIODashboardGridPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _widgets.Count, _lastVisibleCount)
+            End If
 
             Dim occupiedColumn As Integer = 0
             Dim occupiedRow As Integer = 0
+            Dim coveredUntilRow(columns - 1) As Integer
             Dim endIndex As Integer = Math.Min(_widgets.Count - 1, _topIndex + _lastVisibleCount - 1)
             For index As Integer = _topIndex To endIndex
                 Dim item As DashboardWidgetState = _widgets(index)
@@ -326,11 +332,19 @@ Namespace ZenleNor.Components
                 ' therefore still shows in a 1-column layout.
                 Dim spanColumns As Integer = Math.Min(item.SpanColumns, columns)
                 ' A card that does not fit in the rest of the row wraps to a new row. The cells it
-                ' skipped stay empty.
-                If occupiedColumn + spanColumns > columns Then
-                    occupiedColumn = 0
-                    occupiedRow += 1
-                End If
+                ' skipped stay empty. Cells still covered by a taller card above are skipped too.
+                Do
+                    If occupiedColumn + spanColumns > columns Then
+                        occupiedColumn = 0
+                        occupiedRow += 1
+                    End If
+
+                    If Not IsSpanCovered(coveredUntilRow, occupiedColumn, spanColumns, occupiedRow) Then
+                        Exit Do
+                    End If
+
+                    occupiedColumn += 1
+                Loop
 
                 ' Cards in the window that fall below the last row are not drawn. They also get no
                 ' hit rectangle this frame.
@@ -352,6 +366,10 @@ Namespace ZenleNor.Components
                 If rect.Height > (8.0F * plan.Dpi) Then
                     DrawWidget(canvas, ctx, item, index, rect, plan, accent, isRtl)
                 End If
+
+                For column As Integer = occupiedColumn To occupiedColumn + spanColumns - 1
+                    coveredUntilRow(column) = occupiedRow + item.SpanRows
+                Next
 
                 occupiedColumn += spanColumns
                 If occupiedColumn >= columns Then
@@ -537,12 +555,11 @@ Namespace ZenleNor.Components
                     MoveBy(If(DRAVOLIODashboardGridPolicy.ResolveRightToLeft(), -1, 1))
                     Return True
                 Case Keys.Up
-                    ' Up and Down always step two positions, independent of the resolved column
-                    ' count.
-                    MoveBy(-Math.Max(1, 2))
+                    ' Up and Down step by the column count resolved in the last render.
+                    MoveBy(-Math.Max(1, _lastColumnCount))
                     Return True
                 Case Keys.Down
-                    MoveBy(Math.Max(1, 2))
+                    MoveBy(Math.Max(1, _lastColumnCount))
                     Return True
                 Case Keys.Home
                     SetSelectedIndex(0, True)
@@ -653,6 +670,16 @@ Namespace ZenleNor.Components
 
         Private Shared Function Inset(rect As SKRect, amount As Single) As SKRect
             Return New SKRect(rect.Left + amount, rect.Top + amount, rect.Right - amount, rect.Bottom - amount)
+        End Function
+
+        Private Shared Function IsSpanCovered(coveredUntilRow As Integer(), column As Integer, span As Integer, row As Integer) As Boolean
+            For c As Integer = column To column + span - 1
+                If coveredUntilRow(c) > row Then
+                    Return True
+                End If
+            Next
+
+            Return False
         End Function
 
         ''' <summary>
