@@ -156,6 +156,10 @@ Public NotInheritable Class DRAVOLIODataGrid
         RemoveHandler _view.Changed, AddressOf OnDataViewChanged
         _view = view
         AddHandler _view.Changed, AddressOf OnDataViewChanged
+        CancelColumnResize()
+        If IsCellEditActive() Then
+            CancelCellEdit()
+        End If
         _columnViewportCache.Invalidate()
         _lastColumnLayout = Nothing
         _view.PrepareVisibleSummarySnapshot()
@@ -2465,7 +2469,11 @@ Public NotInheritable Class DRAVOLIODataGrid
                     ' Ctrl+Shift+C includes headers.
                     Dim profile = If(extendSelection, DRAVOLIODataGridClipboardProfile.FormattedTsvWithHeaders, DRAVOLIODataGridClipboardProfile.FormattedTsv)
                     Dim text = CreateClipboardText(profile)
-                    If text.Length > 0 Then System.Windows.Forms.Clipboard.SetText(text)
+                    Try
+                        If text.Length > 0 Then System.Windows.Forms.Clipboard.SetText(text)
+                    Catch ex As Exception
+                        DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, "DRAVOLIODataGrid.Copy.Selection", NameOf(OnKeyDown))
+                    End Try
                     Return True
                 End If
         End Select
