@@ -127,7 +127,7 @@ Namespace ZenleNor.Components
             If leftPx < OffsetPx Then
                 targetOffset = leftPx
             ElseIf rightPx > OffsetPx + _viewportWidthPx Then
-                targetOffset = rightPx - _viewportWidthPx
+                targetOffset = Math.Min(leftPx, rightPx - _viewportWidthPx)
             End If
 
             Return ScrollToOffset(targetOffset)
