@@ -54,7 +54,7 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend ReadOnly Property HasText As Boolean
             Get
-                Return Me.Text.Length > 0
+                Return Not String.IsNullOrWhiteSpace(Me.Text)
             End Get
         End Property
     End Class
