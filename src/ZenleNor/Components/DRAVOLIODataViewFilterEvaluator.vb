@@ -113,6 +113,9 @@ Friend NotInheritable Class DRAVOLIODataViewFilterEvaluator
             Case DRAVOLIODataViewFilterOperator.Contains
                 ' Contains works on the displayed text, not the underlying value, so it finds what
                 ' the user sees.
+                If cellText Is Nothing OrElse filterText Is Nothing Then
+                    Return False
+                End If
                 Return cellText.IndexOf(filterText, StringComparison.CurrentCultureIgnoreCase) >= 0
 
             Case DRAVOLIODataViewFilterOperator.Equals
