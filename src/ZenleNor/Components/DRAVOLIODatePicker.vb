@@ -557,6 +557,7 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
                 RequestFocus()
                 _pressed = True
                 ToggleCalendar(ctx)
+                _pressed = False
                 InvalidateVisual()
                 Return True
             Case Keys.Left
@@ -612,8 +613,9 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         If Not Enabled OrElse Not Visible Then Return
 
         If _isCalendarOpen Then
+            Dim stillOpen As Boolean = IsCurrentCalendarHandleOpen()
             CloseCalendarSafe()
-            Return
+            If stillOpen Then Return
         End If
 
         Dim anchor As SKRect = ResolveCalendarAnchorBoundsPx(_lastPixelBounds)
@@ -863,7 +865,7 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         If Not Enabled Then Return MelneZaState.Disabled
         If _pressed Then Return MelneZaState.Pressed
         ' An open calendar keeps the trigger in the Focused look even without keyboard focus.
-        If _isCalendarOpen OrElse HasKeyboardFocus Then Return MelneZaState.Focused
+        If (_isCalendarOpen AndAlso IsCurrentCalendarHandleOpen()) OrElse HasKeyboardFocus Then Return MelneZaState.Focused
         If _hover Then Return MelneZaState.Hovered
         Return MelneZaState.Enabled
     End Function
