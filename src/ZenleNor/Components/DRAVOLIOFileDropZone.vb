@@ -207,6 +207,7 @@ Namespace ZenleNor.Components
             If paths Is Nothing Then Return 0
 
             Dim accepted As Integer = 0
+            Dim hadRows As Boolean = _rows.Count > 0
             For Each path As String In paths
                 ' Paths are checked in order, and each rejection records its own row and reason.
                 If TryAcceptFile(path) Then accepted += 1
@@ -216,6 +217,8 @@ Namespace ZenleNor.Components
             ' was accepted.
             If accepted > 0 Then
                 RaiseFilesChangedSafe()
+                RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOFileDropZone.AcceptDroppedFiles")
+            ElseIf Not hadRows AndAlso _rows.Count > 0 Then
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOFileDropZone.AcceptDroppedFiles")
             End If
             ' Repaints even when everything was rejected, because rejected rows and the reason
@@ -230,6 +233,7 @@ Namespace ZenleNor.Components
         ''' raises no FilesChanged.
         ''' </summary>
         Public Function SetFiles(paths As IEnumerable(Of String)) As DRAVOLIOFileDropZone
+            Dim hadRows As Boolean = _rows.Count > 0
             _acceptedPaths.Clear()
             _rows.Clear()
             _rowHits.Clear()
@@ -237,6 +241,7 @@ Namespace ZenleNor.Components
             _hoverRemoveIndex = -1
             _pressedRemoveIndex = -1
             AcceptDroppedFiles(paths)
+            If hadRows AndAlso _rows.Count = 0 Then RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOFileDropZone.SetFiles")
             Return Me
         End Function
 
@@ -381,12 +386,12 @@ Namespace ZenleNor.Components
                 canvas.DrawRoundRect(_dropRect, radius, radius, fill)
             End Using
 
-            Using stroke As New SKPaint() With {
+            Using dash As SKPathEffect = SKPathEffect.CreateDash(New Single() {7.0F * dpi, 5.0F * dpi}, 0.0F), stroke As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, 1.25F * dpi),
                 .Color = contourColor.WithAlpha(contourAlpha),
-                .PathEffect = SKPathEffect.CreateDash(New Single() {7.0F * dpi, 5.0F * dpi}, 0.0F)
+                .PathEffect = dash
             }
                 canvas.DrawRoundRect(_dropRect, radius, radius, stroke)
             End Using
@@ -527,7 +532,7 @@ Namespace ZenleNor.Components
             ' The overflow row takes one slot, and only when there are at least two slots. With
             ' capacity 1, just the newest row shows.
             If hiddenCount > 0 AndAlso visibleCount > 1 Then
-                DrawOverflowRow(canvas, ctx, previewRect, y, hiddenCount, dpi, isRtl)
+                DrawOverflowRow(canvas, ctx, previewRect, y, hiddenCount + 1, dpi, isRtl)
                 y += rowHeight + rowGap
                 visibleCount -= 1
             End If
