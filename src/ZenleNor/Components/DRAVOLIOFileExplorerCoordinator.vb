@@ -1046,7 +1046,7 @@ Namespace ZenleNor.Components
 
             ' While the current folder's load is in flight, the list holds only a loading header
             ' row.
-            If Object.ReferenceEquals(Me._loadingFolder, Me._currentFolder) Then
+            If Me._loadingFolder IsNot Nothing AndAlso Object.ReferenceEquals(Me._loadingFolder, Me._currentFolder) Then
                 Call Me._list.AddItem(DRAVOLIOListViewItem.CreateGroupHeader("Loading folder..."))
                 Return
             End If
