@@ -960,15 +960,19 @@ Namespace ZenleNor.Components
             End If
 
             Dim targetPath As String = Path.Combine(parentDirectory, validatedName)
-            ' If the source and target paths are equal when case is ignored, the rename counts as
-            ' success. Nothing is moved on disk and no refresh happens.
-            If String.Equals(sourcePath, targetPath, StringComparison.OrdinalIgnoreCase) Then
+            ' If the source and target paths are exactly equal, the rename counts as success.
+            ' Nothing is moved on disk and no refresh happens.
+            If String.Equals(sourcePath, targetPath, StringComparison.Ordinal) Then
                 Return True
             End If
+            ' A case-only change finds the item itself, unless the folder already holds a separate
+            ' item spelled exactly like the new name (a case-sensitive file system).
+            Dim caseOnlyChange As Boolean = String.Equals(sourcePath, targetPath, StringComparison.OrdinalIgnoreCase) AndAlso
+                Not Directory.GetFileSystemEntries(parentDirectory).Any(Function(entryPath) String.Equals(Path.GetFileName(entryPath), validatedName, StringComparison.Ordinal))
 
             ' This existence check runs before the move so a name clash reports a specific message
             ' instead of the exception text.
-            If File.Exists(targetPath) OrElse Directory.Exists(targetPath) Then
+            If Not caseOnlyChange AndAlso (File.Exists(targetPath) OrElse Directory.Exists(targetPath)) Then
                 errorMessage = "An item with the same name already exists."
                 Return False
             End If
@@ -977,6 +981,11 @@ Namespace ZenleNor.Components
                 If File.Exists(sourcePath) Then
                     File.Move(sourcePath, targetPath)
                 ElseIf Directory.Exists(sourcePath) Then
+                    If caseOnlyChange Then
+                        Dim tempPath As String = Path.Combine(parentDirectory, Guid.NewGuid().ToString("N"))
+                        Directory.Move(sourcePath, tempPath)
+                        sourcePath = tempPath
+                    End If
                     Directory.Move(sourcePath, targetPath)
                 Else
                     errorMessage = "The selected item no longer exists."
@@ -1036,7 +1045,7 @@ Namespace ZenleNor.Components
                     .Arguments = arguments,
                     .UseShellExecute = True
                 }
-                Process.Start(startInfo)
+                Process.Start(startInfo)?.Dispose()
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowNativeInterop(ex, Nothing, "OpenItemInWindowsShell")
             End Try
@@ -1059,7 +1068,7 @@ Namespace ZenleNor.Components
                     .Verb = "properties",
                     .UseShellExecute = True
                 }
-                Process.Start(startInfo)
+                Process.Start(startInfo)?.Dispose()
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(ex, Nothing, "ShowItemProperties")
             End Try
@@ -1656,20 +1665,20 @@ Namespace ZenleNor.Components
                             .Arguments = "shell:RecycleBinFolder",
                             .UseShellExecute = True
                         }
-                        Process.Start(startInfo)
+                        Process.Start(startInfo)?.Dispose()
                     Case DRAVOLIOIconObjectKind.ControlPanel
                         Dim startInfo As New ProcessStartInfo() With {
                             .FileName = "control.exe",
                             .UseShellExecute = True
                         }
-                        Process.Start(startInfo)
+                        Process.Start(startInfo)?.Dispose()
                     Case DRAVOLIOIconObjectKind.Network
                         Dim startInfo As New ProcessStartInfo() With {
                             .FileName = "explorer.exe",
                             .Arguments = "shell:NetworkPlacesFolder",
                             .UseShellExecute = True
                         }
-                        Process.Start(startInfo)
+                        Process.Start(startInfo)?.Dispose()
                 End Select
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(ex, Nothing, "OpenExternalShellFolder")
