@@ -655,15 +655,19 @@ Namespace ZenleNor.Components
 
             Dim newPath As String = System.IO.Path.Combine(parentFolder, cleanName)
 
-            ' A name that resolves to the same path, ignoring case, returns True without touching
-            ' the disk. A rename that only changes letter case therefore moves nothing.
-            If String.Equals(oldPath, newPath, StringComparison.OrdinalIgnoreCase) Then
+            ' A name that resolves to exactly the same path returns True without touching the
+            ' disk. A rename that only changes letter case still moves the item.
+            If String.Equals(oldPath, newPath, StringComparison.Ordinal) Then
                 Return True
             End If
 
             ' A name collision with either a file or a folder is rejected before any move is
-            ' attempted.
-            If System.IO.File.Exists(newPath) OrElse System.IO.Directory.Exists(newPath) Then
+            ' attempted. A case-only rename finds the item itself, so it is not a collision,
+            ' unless the folder holds a separate item spelled exactly like the new name.
+            Dim caseOnlyChange As Boolean = String.Equals(oldPath, newPath, StringComparison.OrdinalIgnoreCase) AndAlso
+                Not System.IO.Directory.GetFileSystemEntries(parentFolder).Any(Function(entryPath) String.Equals(System.IO.Path.GetFileName(entryPath), cleanName, StringComparison.Ordinal))
+            If Not caseOnlyChange AndAlso
+               (System.IO.File.Exists(newPath) OrElse System.IO.Directory.Exists(newPath)) Then
                 errorMessage = "An item with the same name already exists."
                 Return False
             End If
@@ -675,6 +679,13 @@ Namespace ZenleNor.Components
                     System.IO.File.Move(oldPath, newPath)
 
                 ElseIf System.IO.Directory.Exists(oldPath) Then
+                    ' Directory.Move refuses two paths that differ only in case, so a case-only
+                    ' rename goes through a temporary name.
+                    If caseOnlyChange Then
+                        Dim tempPath As String = System.IO.Path.Combine(parentFolder, Guid.NewGuid().ToString("N"))
+                        System.IO.Directory.Move(oldPath, tempPath)
+                        oldPath = tempPath
+                    End If
                     System.IO.Directory.Move(oldPath, newPath)
 
                 Else
@@ -751,7 +762,8 @@ Namespace ZenleNor.Components
                     .UseShellExecute = True
                 }
 
-                Process.Start(psi)
+                Using startedProcess As Process = Process.Start(psi)
+                End Using
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowNativeInterop(ex)
             End Try
@@ -776,7 +788,8 @@ Namespace ZenleNor.Components
                     .UseShellExecute = True
                 }
 
-                Process.Start(psi)
+                Using startedProcess As Process = Process.Start(psi)
+                End Using
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(ex)
             End Try
