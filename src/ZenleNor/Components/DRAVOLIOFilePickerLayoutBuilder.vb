@@ -138,17 +138,18 @@ Namespace ZenleNor.Components
                 browserBottom = browserTop
             End If
 
-            ' The minimum height may push the browser down over the file-name section. The step
-            ' that follows stops it at the footer only.
+            ' The minimum height may push the browser down past its computed bottom. The step
+            ' that follows stops it at the file-name section, or at the footer.
             Dim browserMinimumHeight As Single = 120.0F * scaledDpi
             If browserBottom < browserTop + browserMinimumHeight Then
                 browserBottom = browserTop + browserMinimumHeight
             End If
 
-            ' Overrides the minimum height so the browser never crosses the footer, and never ends
-            ' above its own top.
-            If browserBottom > footerReservedTop - fileNameActionGap Then
-                browserBottom = Math.Max(browserTop, footerReservedTop - fileNameActionGap)
+            ' Overrides the minimum height so the browser never crosses the file-name section or
+            ' the footer, and never ends above its own top.
+            Dim browserLimit As Single = If(result.FileNameLabelRect.IsEmpty, footerReservedTop, result.FileNameLabelRect.Top) - fileNameActionGap
+            If browserBottom > browserLimit Then
+                browserBottom = Math.Max(browserTop, browserLimit)
             End If
 
             If browserBottom <= browserTop Then
