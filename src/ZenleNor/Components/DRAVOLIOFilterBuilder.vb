@@ -626,7 +626,7 @@ Namespace ZenleNor.Components
             End If
             ' A press that was cancelled by dragging off its target still counts as handled, and
             ' the repaint drops the pressed look.
-            If action <> FilterAction.None OrElse ruleIndex >= 0 Then
+            If action <> FilterAction.None OrElse ruleIndex >= 0 OrElse toggleIndex >= 0 Then
                 InvalidateVisual()
                 Return True
             End If
