@@ -33,8 +33,8 @@ Namespace ZenleNor.Components
             Dim maxConditionChips As Integer = If(effectiveProfile.Mode = DRAVOLIOResponsiveLayoutMode.Normal OrElse effectiveProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense, 5, If(effectiveProfile.Mode = DRAVOLIOResponsiveLayoutMode.Compact, 4, 3))
             ' Hidden header and footer get zero height rather than a scaled one, so later layout
             ' can add them unconditionally.
-            Return New DRAVOLIOFilterBuilderLayoutPlan(effectiveProfile, 16.0F * gapScale, If(showHeader, 34.0F * chromeScale, 0.0F), 38.0F * contentScale, 6.0F * gapScale, If(showFooter, 28.0F * chromeScale, 0.0F), 68.0F * chromeScale, 28.0F * chromeScale, 8.0F * gapScale, 14.0F * chromeScale, 10.0F * gapScale, 44.0F * chromeScale, 28.0F * chromeScale, 6.0F * gapScale, maxConditionChips, showHeader, showTitle, showFooter, showClearAction, showRemoveAction,
-                                                effectiveProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Minimal AndAlso effectiveProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed, maxVisibleRows)
+            Return New DRAVOLIOFilterBuilderLayoutPlan(effectiveProfile, 16.0F * gapScale, If(showHeader, 34.0F * chromeScale, 0.0F), 38.0F * contentScale, 6.0F * gapScale, If(showFooter, 28.0F * chromeScale, 0.0F), 68.0F * chromeScale, 28.0F * chromeScale, 8.0F * gapScale, 14.0F * chromeScale, 10.0F * gapScale, 44.0F * chromeScale, 28.0F * chromeScale, 6.0F * gapScale, maxVisibleRows, showHeader, showTitle, showFooter, showClearAction, showRemoveAction,
+                                                effectiveProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Minimal AndAlso effectiveProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed, maxConditionChips)
         End Function
 
         ''' <summary>
@@ -107,7 +107,7 @@ Namespace ZenleNor.Components
             Me.ShowClearAction = showClearAction
             Me.ShowRemoveAction = showRemoveAction
             Me.ShowToggleText = showToggleText
-            Me.MaxConditionChips = Math.Max(1, Math.Min(3, maxConditionChips))
+            Me.MaxConditionChips = Math.Max(1, maxConditionChips)
         End Sub
     End Class
 End Namespace
