@@ -40,8 +40,8 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
 
     Public Function ActualSize() As DRAVOLIOImageViewer
         _fitMode = False
-        ' The floor is 0.02 rather than the fit zoom, so 1.0 is allowed below fit. The next render
-        ' still snaps back to fit when 1.0 is at or below the fit zoom.
+        ' The floor is 0.02 rather than the fit zoom, so 1.0 is allowed below fit. It stays until
+        ' a resize raises the fit zoom to or above it, which snaps back to fit.
         _zoom = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(1.0F, 0.02F, 8.0F)
         _panX = 0.0F
         _panY = 0.0F

@@ -765,6 +765,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
 
         ' The fit zoom is recomputed every frame from the current window, because resizing changes
         ' it.
+        Dim previousFitZoom As Single = _lastFitZoom
         _lastFitZoom = ResolveFitZoomForRect(fixedWindowRect)
         If _fitMode Then
             _zoom = _lastFitZoom
@@ -773,7 +774,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         Else
             ' When a resize raises the fit zoom to or above the current zoom, the view snaps back
             ' into fit mode and re-centres. Otherwise the pan is re-clamped to the new window.
-            If _zoom <= _lastFitZoom + 0.0001F Then
+            If _lastFitZoom > previousFitZoom + 0.0001F AndAlso _zoom <= _lastFitZoom + 0.0001F Then
                 _zoom = _lastFitZoom
                 _fitMode = True
                 _panX = 0.0F
