@@ -1105,7 +1105,10 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
             ' Negative delta scrolls toward later cards and positive delta toward earlier ones,
             ' one card per event, clamped to 0 and the max top.
             If delta < 0 Then
-                column.TopCardIndex = Math.Min(ResolveColumnMaxTop(column), column.TopCardIndex + 1)
+                column.TopCardIndex = Math.Min(If(_lastLayoutPlan Is Nothing,
+                                                  ResolveColumnMaxTop(column),
+                                                  Math.Max(0, column.Cards.Count - _lastLayoutPlan.MaxVisibleCardsPerColumn)),
+                                               column.TopCardIndex + 1)
             ElseIf delta > 0 Then
                 column.TopCardIndex = Math.Max(0, column.TopCardIndex - 1)
             End If
