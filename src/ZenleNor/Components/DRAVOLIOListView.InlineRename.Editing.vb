@@ -87,10 +87,10 @@ Partial Public NotInheritable Class DRAVOLIOListView
         Dim cleanIndex As Integer = Math.Max(0, Math.Min(textLength, index))
 
         If extendSelection Then
-            ' The anchor is the selection start when a selection exists, otherwise the caret. In
-            ' "abcdef" with the caret at 2, two Shift+Right steps select 2 to 4 and leave the
-            ' caret at 4.
-            Dim anchor As Integer = If(HasInlineRenameSelection(), _inlineRenameSelectionStart, _inlineRenameCaretIndex)
+            ' The anchor is the selection end opposite the caret when a selection exists, otherwise
+            ' the caret. In "abcdef" with the caret at 2, two Shift+Right steps select 2 to 4 and
+            ' leave the caret at 4.
+            Dim anchor As Integer = If(HasInlineRenameSelection(), If(_inlineRenameCaretIndex = _inlineRenameSelectionStart, _inlineRenameSelectionStart + _inlineRenameSelectionLength, _inlineRenameSelectionStart), _inlineRenameCaretIndex)
             Dim selectionStart As Integer = Math.Min(anchor, cleanIndex)
             Dim selectionEnd As Integer = Math.Max(anchor, cleanIndex)
             SelectInlineRenameRange(selectionStart, selectionEnd - selectionStart)
@@ -192,11 +192,12 @@ Partial Public NotInheritable Class DRAVOLIOListView
         End If
 
         ' Clipboard access throws when the clipboard is busy or the thread is not STA. The error
-        ' is swallowed and editing continues.
+        ' is swallowed and editing continues, and a cut then leaves the text in place.
         Try
             Clipboard.SetText(currentText.Substring(selectionStart, selectionLength), TextDataFormat.UnicodeText)
         Catch ex As Exception
             DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(ex, Nothing, "CopyInlineRenameSelectionToClipboard", "D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\Component\Navigation\List\ListView\InlineRename\DRAVOLIOListView.InlineRename.Editing.vb", 156)
+            Return
         End Try
 
         If cutSelection Then
