@@ -644,7 +644,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                     Return True
                 End If
             Case Keys.Down
-                current = FindKeyboardTargetIndex(current, 1, True)
+                current = If(SelectedIndex < 0, current, FindKeyboardTargetIndex(current, 1, True))
                 If current >= 0 Then
                     SelectedIndex = current
                     Return True
@@ -660,7 +660,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                 End If
             Case Keys.Right
                 If _viewMode = DRAVOLIOListViewMode.LargeIcon Then
-                    current = FindKeyboardTargetIndex(current, 1, False)
+                    current = If(SelectedIndex < 0, current, FindKeyboardTargetIndex(current, 1, False))
                     If current >= 0 Then
                         SelectedIndex = current
                         Return True
