@@ -461,7 +461,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
             TypographyTextPrimitives.DrawSingleLineText(
                 canvas,
                 ctx,
-                item.GetCellText(ci),
+                item.GetCellText(actualColumnIndex),
                 textRect,
                 dpi,
                 ZenleNor.Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
