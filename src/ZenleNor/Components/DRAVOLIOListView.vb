@@ -156,11 +156,17 @@ Public NotInheritable Partial Class DRAVOLIOListView
     ''' or control disposal.
     ''' </summary>
     Public Sub SetIconResolver(resolver As IMASIconResolver, ownsResolver As Boolean)
+        ' The same instance is kept as is; ownership is only added, never dropped.
+        If resolver Is _iconResolver Then
+            _ownsIconResolver = _ownsIconResolver OrElse ownsResolver
+            Return
+        End If
+
         ' Dispose previous resolver if we owned it.
         DisposeOwnedIconResolver()
 
         ' The previous resolver is released before this assignment. If it was owned, it is
-        ' disposed even when it is the same instance passed in here.
+        ' disposed here.
         _iconResolver = resolver
         _ownsIconResolver = ownsResolver
         AttachIconResolverEvents()
