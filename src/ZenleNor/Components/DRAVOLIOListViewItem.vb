@@ -138,13 +138,16 @@ Namespace ZenleNor.Components
             ' actually differs. A Nothing argument clears the list, and Nothing entries are stored
             ' as empty strings.
             Dim oldItems As New List(Of String)(_subItems)
-            _subItems.Clear()
+            Dim newItems As New List(Of String)()
 
             If values IsNot Nothing Then
                 For Each value As String In values
-                    _subItems.Add(If(value, String.Empty))
+                    newItems.Add(If(value, String.Empty))
                 Next
             End If
+
+            _subItems.Clear()
+            _subItems.AddRange(newItems)
 
             If Not oldItems.SequenceEqual(_subItems) Then
                 NotifyOwnerVisualChanged()
