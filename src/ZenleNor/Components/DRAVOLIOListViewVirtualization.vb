@@ -195,6 +195,7 @@ Namespace ZenleNor.Components
             Dim safeTileHeight As Single = Math.Max(1.0F, tileHeightPx)
             Dim itemCount As Integer = Math.Max(0, safeItems.Count)
 
+            Dim projectionRebuilt As Boolean = False
             If Me.ShouldRebuildLargeIconProjection(itemCollectionRevision,
                                                   layoutRevision,
                                                   safeColumnCount,
@@ -205,6 +206,7 @@ Namespace ZenleNor.Components
                                               safeTileHeight,
                                               resolveHeaderExtentPx)
                 Me._hasLargeIconBaseline = True
+                projectionRebuilt = True
                 Me._lastLargeIconItemRevision = itemCollectionRevision
                 Me._lastLargeIconLayoutRevision = layoutRevision
                 Me._lastLargeIconColumnCount = safeColumnCount
@@ -234,9 +236,9 @@ Namespace ZenleNor.Components
                     viewportRectPx.Height)
             Dim invalidation As DRAVOLIOVirtualizationInvalidationDecision =
                 Me._largeIconRows.EvaluateEnvironment(environmentRevision)
-            ' Band extents are recorded when the environment invalidates, and also when no plan or
-            ' a zero-extent plan exists, so the first pass gets real row heights.
-            If invalidation IsNot Nothing AndAlso invalidation.Invalidated Then
+            ' Band extents are recorded when the environment invalidates or the bands were rebuilt,
+            ' and also when no plan or a zero-extent plan exists, so the first pass gets real row heights.
+            If (invalidation IsNot Nothing AndAlso invalidation.Invalidated) OrElse projectionRebuilt Then
                 Me._largeIconRows.InvalidateMeasurements(DRAVOLIOVirtualizationInvalidationReason.ItemExtentChanged)
                 Me.RecordLargeIconMeasuredRows()
             ElseIf Me._largeIconRows.LastPlan Is Nothing OrElse Me._largeIconRows.LastPlan.TotalExtentPx <= 0.0F Then
