@@ -341,7 +341,11 @@ Namespace ZenleNor.Components
             Dim possibleVisibleCount As Integer = Math.Max(1, CInt(Math.Floor((bodyRect.Height + itemGap) / Math.Max(1.0F, itemHeight + itemGap))))
             ' Stored for paging, wheel limits and EnsureVisibleIndex between paints. Until the
             ' first paint it keeps its initial value of 7.
+            Dim previousVisibleCount As Integer = _lastVisibleCount
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, possibleVisibleCount)
+            ' A changed visible count (a resize) brings the selection back into view; otherwise
+            ' the wheel position is kept.
+            If _lastVisibleCount <> previousVisibleCount Then _topIndex = DRAVOLIOMasterDetailViewPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
 
             Dim visibleLimit As Integer = Math.Min(_lastVisibleCount, _items.Count - _topIndex)
             If visibleLimit <= 0 Then Return
@@ -661,8 +665,7 @@ Namespace ZenleNor.Components
             ElseIf delta > 0 Then
                 _topIndex = Math.Max(0, _topIndex - 1)
             End If
-            ' The next paint passes _topIndex through EnsureVisibleIndex together with the current
-            ' selection.
+            ' The next paint clamps _topIndex into the range allowed by the visible row count.
             InvalidateVisual()
         End Sub
 
@@ -762,7 +765,7 @@ Namespace ZenleNor.Components
                 Return
             End If
             _selectedIndex = DRAVOLIOMasterDetailViewPolicy.ClampIndex(_selectedIndex, _items.Count)
-            _topIndex = DRAVOLIOMasterDetailViewPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveMasterViewportMaxTop()))
         End Sub
 
         Private Function FindItemIndex(ByVal itemKey As String) As Integer
