@@ -318,8 +318,11 @@ Namespace ZenleNor.Components
             If Not _allowNegative AndAlso newValue < 0.0R Then newValue = 0.0R
 
             If Not _allowDecimal Then
-                ' Midpoints round away from zero: 2.5 becomes 3 and -2.5 becomes -3.
-                SetIntegerValue(CInt(Math.Round(newValue, MidpointRounding.AwayFromZero)))
+                ' Midpoints round away from zero: 2.5 becomes 3 and -2.5 becomes -3. The result is
+                ' held within Integer range.
+                Dim roundedValue As Double = Math.Round(newValue, MidpointRounding.AwayFromZero)
+                roundedValue = Math.Min(Math.Max(roundedValue, CDbl(Integer.MinValue)), CDbl(Integer.MaxValue))
+                SetIntegerValue(CInt(roundedValue))
             Else
                 SetDoubleValue(newValue)
             End If
@@ -458,6 +461,9 @@ Namespace ZenleNor.Components
             ' The value is formatted invariant first, then the dot is swapped when the box uses a
             ' comma: 1.5 becomes "1,5".
             Dim formattedText As String = value.ToString("G", CultureInfo.InvariantCulture)
+            If formattedText.IndexOf("E"c) >= 0 Then
+                formattedText = value.ToString("0." & New String("#"c, 340), CultureInfo.InvariantCulture)
+            End If
             If ResolveDecimalSeparator(decimalSeparator, culture) = ","c Then
                 formattedText = formattedText.Replace("."c, ","c)
             End If
