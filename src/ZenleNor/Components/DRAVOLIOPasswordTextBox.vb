@@ -395,11 +395,11 @@ Namespace ZenleNor.Components
         End Function
 
         Friend Shared Function NormalizePlaceholder(value As String) As String
-            Dim normalized As String = NormalizePasswordText(value)
-            normalized = normalized.Replace(ControlChars.CrLf, " ").
+            Dim normalized As String = If(value, String.Empty)
+            normalized = NormalizePasswordText(normalized.Replace(ControlChars.CrLf, " ").
                                   Replace(ControlChars.Cr, " ").
                                   Replace(ControlChars.Lf, " ").
-                                  Replace(ControlChars.Tab, " ")
+                                  Replace(ControlChars.Tab, " "))
             ' Runs of whitespace become one space before trimming; for example "  Enter   key "
             ' becomes "Enter key".
             normalized = CollapseSpaces(normalized).Trim()
