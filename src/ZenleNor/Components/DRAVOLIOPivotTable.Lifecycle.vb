@@ -345,7 +345,15 @@ Namespace ZenleNor.Components
                                isRtl As Boolean)
             Dim dpi As Single = plan.Dpi
             Dim headerRect As New SKRect(content.Left, content.Top, content.Right, content.Top + plan.HeaderHeightPx)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, headerRect, dpi,
+            Dim titleRect As SKRect = headerRect
+            If plan.ShowHeaderSummary Then
+                Dim reservedWidth As Single = Math.Min(plan.SummaryWidthPx, headerRect.Width * 0.5F)
+                titleRect = If(
+                    isRtl,
+                    New SKRect(headerRect.Left + reservedWidth, headerRect.Top, headerRect.Right, headerRect.Bottom),
+                    New SKRect(headerRect.Left, headerRect.Top, headerRect.Right - reservedWidth, headerRect.Bottom))
+            End If
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, titleRect, dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Title, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx),
                                   If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
                                   False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -478,11 +486,16 @@ Namespace ZenleNor.Components
             ' Counts rows that fit, where n rows take n*height + (n-1)*gap. For example, a height
             ' of 300 with rows of 36 and gaps of 4 gives floor(304/40) = 7.
             Dim maxVisibleRows As Integer = Math.Max(1, CInt(Math.Floor((rowsRect.Height + rowGap) / (rowHeight + rowGap))))
+            Dim previousRowCapacity As Integer = _rowViewportCapacity
             _rowViewportCapacity = Math.Max(1, Math.Min(plan.MaxVisibleRows, maxVisibleRows))
 
-            ' Keeps the selected row inside the new window, because the capacity may have shrunk
-            ' since the last paint.
-            _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, _rowViewportCapacity)
+            ' Keeps the selected row inside the new window when the capacity changed since the
+            ' last paint. Otherwise the offset is only clamped, so the wheel position is kept.
+            If _rowViewportCapacity <> previousRowCapacity Then
+                _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, _rowViewportCapacity)
+            Else
+                _topRowIndex = Math.Max(0, Math.Min(_topRowIndex, ResolveRowViewportMaxTop()))
+            End If
             Dim visibleCount As Integer = Math.Min(_rowViewportCapacity, _rows.Count - _topRowIndex)
             If visibleCount <= 0 Then Return
 
@@ -910,7 +923,7 @@ Namespace ZenleNor.Components
 
         Private Sub NormalizeViewState()
             EnsureSelectionExists()
-            _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, Math.Max(1, _rowViewportCapacity))
+            _topRowIndex = Math.Max(0, Math.Min(_topRowIndex, ResolveRowViewportMaxTop()))
             _leftColumnIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedColumnIndex(), _leftColumnIndex, _columns.Count, Math.Max(1, _columnViewportCapacity))
         End Sub
 
