@@ -655,8 +655,8 @@ Namespace ZenleNor.Components
         End Function
 
         ''' <summary>
-        ''' This must use the same 25 and 29 DIP heights as BuildRenderRows. Each distinct category
-        ''' among filter-matching entries adds one header, and only entries in expanded categories
+        ''' This must use the same 25 and 29 DIP heights as BuildRenderRows. Each change of category
+        ''' between consecutive filter-matching entries adds one header, and only entries in expanded categories
         ''' add a row. Where ToPx returns the DIP value unchanged, 2 categories and 3 expanded
         ''' entries give 2*25 + 3*29 = 137 px.
         ''' </summary>
@@ -665,7 +665,8 @@ Namespace ZenleNor.Components
                 Return 0.0F
             End If
 
-            Dim categories As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Dim currentCategory As String = Nothing
+            Dim headerCount As Integer = 0
             Dim visibleEntryCount As Integer = 0
 
             For Each item As DRAVOLIOPropertyGridPropertyState In _properties
@@ -673,7 +674,11 @@ Namespace ZenleNor.Components
                     Continue For
                 End If
 
-                categories.Add(item.Category)
+                If Not String.Equals(currentCategory, item.Category, StringComparison.OrdinalIgnoreCase) Then
+                    headerCount += 1
+                    currentCategory = item.Category
+                End If
+
                 If Not _collapsedCategories.Contains(item.Category) Then
                     visibleEntryCount += 1
                 End If
@@ -681,7 +686,7 @@ Namespace ZenleNor.Components
 
             Dim categoryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(25.0F, dpi)
             Dim entryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(29.0F, dpi)
-            Return (categories.Count * categoryHeight) + (visibleEntryCount * entryHeight)
+            Return (headerCount * categoryHeight) + (visibleEntryCount * entryHeight)
         End Function
 
         Private Function ResolveEntryIndexAt(ptPx As SKPoint) As Integer
