@@ -194,8 +194,8 @@ Namespace ZenleNor.Components
             Dim kindWidth As Single = Math.Min(DRAVOLIOPropertyGridTokens.ToPx(72.0F, dpi), valueRect.Width * 0.34F)
             Dim kindRect As New SKRect(valueRect.Right - kindWidth - DRAVOLIOPropertyGridTokens.ToPx(6.0F, dpi), valueRect.Top + DRAVOLIOPropertyGridTokens.ToPx(5.0F, dpi),
                                        valueRect.Right - DRAVOLIOPropertyGridTokens.ToPx(6.0F, dpi), valueRect.Bottom - DRAVOLIOPropertyGridTokens.ToPx(5.0F, dpi))
-            ' Value text stops 4 DIP short of the pill and is clipped there.
-            Dim textRect As New SKRect(valueRect.Left, valueRect.Top, kindRect.Left - DRAVOLIOPropertyGridTokens.ToPx(4.0F, dpi), valueRect.Bottom)
+            ' Value text stops 4 DIP short of the leftmost pill and is clipped there.
+            Dim textRect As New SKRect(valueRect.Left, valueRect.Top, kindRect.Left - DRAVOLIOPropertyGridTokens.ToPx(If(row.IsEditable, 4.0F, 64.0F), dpi), valueRect.Bottom)
 
             DrawClippedText(canvas, row.ValueText, textRect, valuePaint, dpi)
             DrawKindPill(canvas, ctx, row.KindName, kindRect, If(row.IsEditable, accent, mutedText), dpi)
