@@ -334,11 +334,14 @@ Namespace ZenleNor.Components
                 canvas.DrawPath(starPath, fill)
             End Using
 
-            ' The fill is clipped to the left fraction of the star's box, and Save/Restore keeps
-            ' the clip from reaching the stroke and later stars.
+            ' The fill is clipped to the leading fraction of the star's box (the right fraction in
+            ' right-to-left layout), and Save/Restore keeps the clip from reaching the stroke and
+            ' later stars.
             If fillAmount > 0.0F Then
                 canvas.Save()
-                Dim fillRect As New SKRect(rect.Left, rect.Top, rect.Left + rect.Width * fillAmount, rect.Bottom)
+                Dim fillRect As SKRect = If(DRAVOLIORatingPolicy.ResolveRightToLeft(),
+                                            New SKRect(rect.Right - rect.Width * fillAmount, rect.Top, rect.Right, rect.Bottom),
+                                            New SKRect(rect.Left, rect.Top, rect.Left + rect.Width * fillAmount, rect.Bottom))
                 canvas.ClipRect(fillRect)
                 Using activeFill As New SKPaint() With {
                     .IsAntialias = True,
