@@ -268,6 +268,7 @@ Namespace ZenleNor.Components
         Private _advancedRuntimeServices As DRAVOLIOControlRuntimeServices
         Private _advancedBoundDataGrid As DRAVOLIODataGrid
         Private _advancedSuggestionPopupOpen As Boolean
+        Private _advancedSuggestionPopupDpi As Single = 1.0F
 
         Public Event SearchCommitted As EventHandler
 
@@ -531,6 +532,7 @@ Namespace ZenleNor.Components
                 Return
             End If
             Dim normalizedDpi = PixelSnap.SafeDpi(ctx.Dpi)
+            _advancedSuggestionPopupDpi = normalizedDpi
             Dim anchorBoundsPx = ResolveAdvancedAnchorBoundsPx(normalizedDpi)
             ' An anchor of one pixel or less means no layout yet, so no popup is shown.
             If anchorBoundsPx.Width <= 1.0F OrElse anchorBoundsPx.Height <= 1.0F Then Return
@@ -605,7 +607,7 @@ Namespace ZenleNor.Components
                 .RequestedScope = DRAVOLIOFloatScope.Owner,
                 .RequestedLayer = DRAVOLIOFloatLayerLevel.Interactive,
                 .ShowPolicy = DRAVOLIOFloatShowPolicy.CloseSameOwnerThenShow,
-                .AnchorRectPx = ResolveAdvancedAnchorBoundsPx(1.0F),
+                .AnchorRectPx = ResolveAdvancedAnchorBoundsPx(_advancedSuggestionPopupDpi),
                 .InitialBoundsPx = boundsPx,
                 .AvailableBoundsPx = New SKRect(0.0F, 0.0F, Math.Max(boundsPx.Right, boundsPx.Width), Math.Max(boundsPx.Bottom, boundsPx.Height)),
                 .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList()
