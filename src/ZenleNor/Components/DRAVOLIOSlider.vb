@@ -962,13 +962,13 @@ Namespace ZenleNor.Components
 
             ' Tick intervals are counted with floor, so a trailing partial interval gets no tick
             ' of its own. Range 0–100 with frequency 30 gives 3.
-            Dim count As Integer = CInt(Math.Floor(span / frequency))
+            Dim count As Double = Math.Floor(span / frequency)
             ' More than 100 intervals draws no ticks at all instead of a dense band.
             If count < 0 OrElse count > 100 Then
                 Return 0
             End If
 
-            Return count
+            Return CInt(count)
 
         End Function
 
