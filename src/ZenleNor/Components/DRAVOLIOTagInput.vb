@@ -662,6 +662,11 @@ Namespace ZenleNor.Components
             ' Selection changes only when press and release land on the same chip. Releasing on
             ' empty space leaves the selection as it was.
             If pressed >= 0 AndAlso pressed = released Then
+                ' Releasing on the drawn remove glyph removes that tag instead of selecting it.
+                If Enabled AndAlso HitsRemoveGlyph(released, ptPx) Then
+                    RemoveTagAt(released)
+                    Return True
+                End If
                 SetSelectedIndexInternal(released, raiseChanged:=True)
                 InvalidateVisual()
                 Return True
@@ -928,6 +933,25 @@ Namespace ZenleNor.Components
 
         Private Shared Function ResolveRightToLeft() As Boolean
             Return DRAVOLIOLocalization.IsCurrentRightToLeft()
+        End Function
+
+        ''' <summary>
+        ''' True when the point lies on the remove glyph of the chip at index, as placed by DrawTag
+        ''' in the last paint.
+        ''' </summary>
+        Private Function HitsRemoveGlyph(index As Integer, ptPx As SKPoint) As Boolean
+            If _lastLayoutPlan Is Nothing OrElse _lastTagRects Is Nothing Then Return False
+            If index < 0 OrElse index >= _lastTagRects.Length Then Return False
+            Dim tagBounds As SKRect = PixelSnap.SnapRect(_lastTagRects(index), _lastLayoutPlan.Dpi)
+            Dim pad As Single = _lastLayoutPlan.TagPaddingHorizontalPx
+            Dim removeWidth As Single = _lastLayoutPlan.TagRemoveWidthPx
+            Dim removeRect As SKRect
+            If _lastRenderedRtl Then
+                removeRect = New SKRect(tagBounds.Left + pad, tagBounds.Top, tagBounds.Left + pad + removeWidth, tagBounds.Bottom)
+            Else
+                removeRect = New SKRect(tagBounds.Right - pad - removeWidth, tagBounds.Top, tagBounds.Right - pad, tagBounds.Bottom)
+            End If
+            Return removeRect.Contains(ptPx.X, ptPx.Y)
         End Function
 
         ''' <summary>
