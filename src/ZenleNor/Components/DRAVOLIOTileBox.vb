@@ -693,18 +693,25 @@ Namespace ZenleNor.Components
         End Function
 
         ''' <summary>
-        ''' The old items' owned bitmaps are freed, but the items themselves are not disposed.
+        ''' Owned bitmaps of old items left out of the new set are freed, but no item is disposed.
         ''' Selection, hover and press are cleared without raising SelectionChanged. The layout
         ''' cache is reset because indexes no longer refer to the same items.
         ''' </summary>
         Public Function ReplaceItems(items As IEnumerable(Of DRAVOLIOTileItem)) As DRAVOLIOTileBox
             If items Is Nothing Then Throw New ArgumentNullException(NameOf(items))
 
-            ReleaseOwnedBitmapResourcesForItems(_items)
+            Dim incoming As New List(Of DRAVOLIOTileItem)(items)
+            Dim retained As New HashSet(Of DRAVOLIOTileItem)(incoming)
+            Dim removed As New List(Of DRAVOLIOTileItem)()
+            For Each old In _items
+                If old IsNot Nothing AndAlso Not retained.Contains(old) Then removed.Add(old)
+            Next
+
+            ReleaseOwnedBitmapResourcesForItems(removed)
 
             _items.Clear()
 
-            For Each item In items
+            For Each item In incoming
                 If item IsNot Nothing Then
                     PrepareItemBitmapSnapshot(item)
                     _items.Add(item)
@@ -778,12 +785,13 @@ Namespace ZenleNor.Components
             Set(value As Guid)
                 ' A repeated non-empty id is ignored. A repeated Guid.Empty is ignored only while
                 ' no reference selection exists. A non-empty id always replaces reference-based
-                ' selection. Unlike SetSelectionInternal, this setter raises SelectionChanged on
-                ' every accepted assignment. The id is not checked against the items: an unknown
-                ' id leaves SelectedIndex at -1 and SelectedItem at Nothing.
+                ' selection, and Guid.Empty clears it. Unlike SetSelectionInternal, this setter
+                ' raises SelectionChanged on every accepted assignment. The id is not checked
+                ' against the items: an unknown id leaves SelectedIndex at -1 and SelectedItem at
+                ' Nothing.
                 If value = _selectedId AndAlso (value <> Guid.Empty OrElse _selectedRef Is Nothing) Then Return
                 _selectedId = value
-                If value <> Guid.Empty Then _selectedRef = Nothing
+                _selectedRef = Nothing
                 EnsureSelectionVisible()
                 MarkFrameCacheDirty()
                 InvalidateVisual()
