@@ -233,6 +233,9 @@ Namespace ZenleNor.Components
                 ' the explicit no-selection value.
                 If _items.Count = 0 Then _selectedIndex = -1
                 RaiseSelectedIndexChangedSafe()
+            ElseIf index < _selectedIndex Then
+                _selectedIndex -= 1
+                RaiseSelectedIndexChangedSafe()
             ElseIf _selectedIndex <> oldSelection Then
                 _selectedIndex = oldSelection
                 RaiseSelectedIndexChangedSafe()
