@@ -653,6 +653,10 @@ Namespace ZenleNor.Components
                 If item Is Nothing OrElse item.Control Is Nothing Then Continue For
                 Dim btn As GlyphButton = TryCast(item.Control, GlyphButton)
                 If btn IsNot Nothing Then RemoveHandler btn.Click, AddressOf OnInternalButtonClick
+                Dim commandBtn As DRAVOLIOButton = TryCast(item.Control, DRAVOLIOButton)
+                If commandBtn IsNot Nothing Then RemoveHandler commandBtn.Click, AddressOf OnInternalButtonClick
+                Dim splitBtn As DRAVOLIOSplitButton = TryCast(item.Control, DRAVOLIOSplitButton)
+                If splitBtn IsNot Nothing Then RemoveHandler splitBtn.Click, AddressOf OnInternalButtonClick
                 UnregisterChild(item.Control)
                 Try
                     item.Control.Dispose()
