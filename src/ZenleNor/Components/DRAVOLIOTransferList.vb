@@ -458,6 +458,10 @@ Namespace ZenleNor.Components
             _availablePanelRect = SKRect.Empty
             _selectedPanelRect = SKRect.Empty
             _railRect = SKRect.Empty
+            _addOneRect = SKRect.Empty
+            _addAllRect = SKRect.Empty
+            _removeOneRect = SKRect.Empty
+            _removeAllRect = SKRect.Empty
             If body.Width <= 1.0F OrElse body.Height <= 1.0F OrElse plan Is Nothing Then Return
 
             Dim _gap As Single = plan.GapPx
@@ -762,6 +766,7 @@ Namespace ZenleNor.Components
                 Else
                     SetSelectedSelection(pressedRow.Index, shouldRaise:=True)
                 End If
+                InvalidateVisual()
                 Return True
             End If
 
@@ -930,7 +935,8 @@ Namespace ZenleNor.Components
             ' this list and does not restore the other.
             If normalized >= 0 Then _selectedSelectedIndex = -1
             ' The list scrolls so that the new selection is inside the visible window.
-            _availableTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(_availableSelectedIndex, _availableTopIndex, _available.Count)
+            Dim visibleIndexes As List(Of Integer) = BuildVisibleIndexes(_available, _availableFilterText)
+            _availableTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(visibleIndexes.IndexOf(_availableSelectedIndex), _availableTopIndex, visibleIndexes.Count)
             InvalidateVisual()
             If shouldRaise Then RaiseSelectionChangedSafe()
         End Sub
@@ -940,7 +946,8 @@ Namespace ZenleNor.Components
             If _selectedSelectedIndex = normalized Then Return
             _selectedSelectedIndex = normalized
             If normalized >= 0 Then _availableSelectedIndex = -1
-            _selectedTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(_selectedSelectedIndex, _selectedTopIndex, _selected.Count)
+            Dim visibleIndexes As List(Of Integer) = BuildVisibleIndexes(_selected, _selectedFilterText)
+            _selectedTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(visibleIndexes.IndexOf(_selectedSelectedIndex), _selectedTopIndex, visibleIndexes.Count)
             InvalidateVisual()
             If shouldRaise Then RaiseSelectionChangedSafe()
         End Sub
@@ -1002,8 +1009,10 @@ Namespace ZenleNor.Components
             ' If both lists still hold a valid selection after a change, the available side wins
             ' and the other is cleared.
             If _availableSelectedIndex >= 0 Then _selectedSelectedIndex = -1
-            _availableTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(_availableSelectedIndex, _availableTopIndex, _available.Count)
-            _selectedTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(_selectedSelectedIndex, _selectedTopIndex, _selected.Count)
+            Dim availableVisible As List(Of Integer) = BuildVisibleIndexes(_available, _availableFilterText)
+            Dim selectedVisible As List(Of Integer) = BuildVisibleIndexes(_selected, _selectedFilterText)
+            _availableTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(availableVisible.IndexOf(_availableSelectedIndex), _availableTopIndex, availableVisible.Count)
+            _selectedTopIndex = DRAVOLIOTransferListPolicy.EnsureVisibleTopIndex(selectedVisible.IndexOf(_selectedSelectedIndex), _selectedTopIndex, selectedVisible.Count)
         End Sub
 
         Private Function CanAddOne() As Boolean
@@ -1078,7 +1087,7 @@ Namespace ZenleNor.Components
             ' below the panel body.
             If visualIndex < 0 OrElse visualIndex >= plan.MaxVisibleRows OrElse safeTop + visualIndex < 0 OrElse safeTop + visualIndex >= visibleIndexes.Count Then Return New RowHit(False, -1)
             Dim rowTop As Single = firstRowTop + visualIndex * (rowHeight + gap)
-            If pt.Y > rowTop + rowHeight Then Return New RowHit(False, -1)
+            If pt.Y > rowTop + rowHeight OrElse rowTop + rowHeight > panelRect.Bottom - padding + (0.5F * dpi) Then Return New RowHit(False, -1)
             ' This returns the raw index into the source list rather than the visual slot, so
             ' selection and hover match DrawRow's actualIndex comparison.
             Return New RowHit(availablePanel, visibleIndexes(safeTop + visualIndex))
