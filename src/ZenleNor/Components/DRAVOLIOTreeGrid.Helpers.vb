@@ -500,7 +500,7 @@ Namespace ZenleNor.Components
 
             Dim x As Single = valueArea.Left
             For i As Integer = 0 To columnsToDraw - 1
-                Dim columnIndex As Integer = _leftColumnIndex + i
+                Dim columnIndex As Integer = If(isRtl, _leftColumnIndex + columnsToDraw - 1 - i, _leftColumnIndex + i)
                 Dim columnWidth As Single = valueArea.Width * Math.Max(0.25F, _columns(columnIndex).WidthWeight) / totalWeight
                 Dim columnRect As New SKRect(x, valueArea.Top, x + columnWidth, valueArea.Bottom)
                 result.Add(PixelSnap.SnapRect(columnRect, dpi))
