@@ -154,7 +154,8 @@ Namespace ZenleNor.Components
                              isRtl As Boolean)
             Dim dpi = plan.Dpi
             ' Runs before the projection is read so that the selection and top index match the
-            ' current tree.
+            ' current tree. The top row from before is kept for the wheel position.
+            Dim previousTopRowIndex As Integer = _topRowIndex
             NormalizeViewState()
             Dim visibleRows As List(Of VisibleTreeGridRow) = BuildVisibleRows()
             If visibleRows.Count = 0 Then
@@ -173,10 +174,15 @@ Namespace ZenleNor.Components
             Dim maxRowsThatFit As Integer = Math.Max(1, CInt(Math.Floor(totalAvailableHeight / (rowHeight + rowGap))))
             ' At least one row is always drawn, even when it does not fit, and never more than the
             ' plan allows.
+            Dim previousRowCapacity As Integer = _rowViewportCapacity
             _rowViewportCapacity = Math.Max(1, Math.Min(plan.MaxVisibleRows, maxRowsThatFit))
-            ' Runs on every paint, so the selected row always stays inside the viewport, including
-            ' after wheel scrolling.
-            _topRowIndex = EnsureVisibleRowIndex(FindVisibleIndex(_selectedRowKey, visibleRows), _topRowIndex, visibleRows.Count, _rowViewportCapacity)
+            ' A changed capacity brings the selected row back into the viewport. Otherwise the top
+            ' row is only clamped, so a wheel scroll past the selection is kept.
+            If _rowViewportCapacity <> previousRowCapacity Then
+                _topRowIndex = EnsureVisibleRowIndex(FindVisibleIndex(_selectedRowKey, visibleRows), _topRowIndex, visibleRows.Count, _rowViewportCapacity)
+            Else
+                _topRowIndex = Math.Max(0, Math.Min(previousTopRowIndex, ResolveRowViewportMaxTop()))
+            End If
 
             Dim visibleCount As Integer = Math.Min(_rowViewportCapacity, visibleRows.Count - _topRowIndex)
             If visibleCount <= 0 Then Return
@@ -266,12 +272,12 @@ Namespace ZenleNor.Components
                                       labelVisibleRect.Right - 12.0F * dpi, labelVisibleRect.Bottom)
             End If
 
-            ' In left-to-right layout, leaf labels start where parent labels start (left + 12 +
-            ' depth + 14 + 6), so siblings line up.
+            ' Leaf labels start where parent labels start (12 + depth + 14 + 6 from the leading
+            ' edge), so siblings line up.
             If state.Children.Count = 0 Then
                 If isRtl Then
                     textRect = New SKRect(labelVisibleRect.Left + 12.0F * dpi, labelVisibleRect.Top,
-                                          labelVisibleRect.Right - 12.0F * dpi - depthOffset, labelVisibleRect.Bottom)
+                                          labelVisibleRect.Right - 12.0F * dpi - depthOffset - expanderGap, labelVisibleRect.Bottom)
                 Else
                     textRect = New SKRect(labelVisibleRect.Left + 12.0F * dpi + depthOffset + expanderGap, labelVisibleRect.Top,
                                           labelVisibleRect.Right - 12.0F * dpi, labelVisibleRect.Bottom)
