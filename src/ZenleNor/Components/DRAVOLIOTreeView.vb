@@ -161,9 +161,14 @@ Namespace ZenleNor.Components
         End Property
 
         Public Sub SetIconResolver(resolver As Icons.IMASIconResolver, ownsResolver As Boolean)
-            ' Any owned resolver is disposed before the new one is stored. Events are detached
-            ' from the old source before they are attached to the new one.
-            DisposeOwnedIconResolver()
+            ' Any owned resolver is disposed before the new one is stored; passing the resolver
+            ' already held keeps it and only updates ownership. Events are detached from the old
+            ' source before they are attached to the new one.
+            If ReferenceEquals(resolver, _iconResolver) Then
+                DetachIconResolverEvents()
+            Else
+                DisposeOwnedIconResolver()
+            End If
             _iconResolver = resolver
             _ownsIconResolver = ownsResolver
             AttachIconResolverEvents()
@@ -242,10 +247,12 @@ Namespace ZenleNor.Components
         End Function
 
         Public Function WithRoots(nodes As IEnumerable(Of DRAVOLIOTreeNode)) As DRAVOLIOTreeView
-            ' Existing roots are cleared even when nodes is Nothing.
+            ' Existing roots are cleared even when nodes is Nothing. The nodes are copied first, so
+            ' this view's Nodes or another node's Children can be passed.
+            Dim incoming As List(Of DRAVOLIOTreeNode) = If(nodes Is Nothing, Nothing, New List(Of DRAVOLIOTreeNode)(nodes))
             ClearNodes()
-            If nodes IsNot Nothing Then
-                For Each node As DRAVOLIOTreeNode In nodes
+            If incoming IsNot Nothing Then
+                For Each node As DRAVOLIOTreeNode In incoming
                     AddRoot(node)
                 Next
             End If
@@ -460,6 +467,7 @@ Namespace ZenleNor.Components
             End If
 
             If Not IsAttached Then Return
+            InvalidateVisual()
         End Sub
 
         Private Sub DisposeOwnedIconResolver()
