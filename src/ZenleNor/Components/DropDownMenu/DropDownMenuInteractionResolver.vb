@@ -308,12 +308,13 @@ Namespace ZenleNor.Components.DropDownMenu
                         .Color = SKColors.White,
                         .BlendMode = SKBlendMode.SrcOver
                     }
-                        Dim rr As New SKRoundRect()
+                        Using rr As New SKRoundRect()
                         rr.SetRectRadii(baseR, New SKPoint() {New SKPoint(shellTL, shellTL),
                                         New SKPoint(shellTR, shellTR),
                                         New SKPoint(shellBR, shellBR),
                                         New SKPoint(shellBL, shellBL)})
                         canvas.DrawRoundRect(rr, fillPaint)
+                        End Using
 
                     End Using
 
@@ -443,7 +444,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 .StrokeWidth = rimWidth,
                 .Color = rimColor.WithAlpha(alpha)
             }
-                Dim rr As New SKRoundRect()
+                Using rr As New SKRoundRect()
                 ' The stroke is centred on its path, so insetting by half the width keeps the rim
                 ' inside baseR.
                 rr.SetRectRadii(PixelSnap.InsetAll(baseR, rimWidth * 0.5F),
@@ -452,6 +453,7 @@ Namespace ZenleNor.Components.DropDownMenu
                                 New SKPoint(br, br),
                                 New SKPoint(bl, bl)})
                 canvas.DrawRoundRect(rr, rimPaint)
+                End Using
             End Using
 
         End Sub
