@@ -168,7 +168,7 @@ dpi,
                 ' the next panel, even if drawing throws.
                 canvas.Save()
                 Try
-                    Dim clipRR As New SKRoundRect()
+                    Using clipRR As New SKRoundRect()
                     clipRR.SetRectRadii(
                         pr,
                         {New SKPoint(currentCornerRadiusPx, currentCornerRadiusPx),
@@ -176,6 +176,7 @@ dpi,
                          New SKPoint(currentCornerRadiusPx, currentCornerRadiusPx),
                          New SKPoint(currentCornerRadiusPx, currentCornerRadiusPx)})
                     canvas.ClipRoundRect(clipRR, SKClipOperation.Intersect, False)
+                    End Using
 
                     Dim scrollOffsetPx = m.GetScrollOffsetPx(lvl)
 
