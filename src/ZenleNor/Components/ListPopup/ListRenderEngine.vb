@@ -110,6 +110,7 @@ Namespace ZenleNor.Components.ListPopup
             Dim firstIndex As Integer = -1
             Dim firstY As Single = contentRect.Top
             Dim drawn As Integer = 0
+            Dim drawnRows As New List(Of Tuple(Of Integer, Single, Single))()
 
             For Each request As DRAVOLIOVirtualizationItemRequest In realizationPlan.Requests
                 ' Null or out-of-range requests are skipped, not clamped.
@@ -141,12 +142,15 @@ Namespace ZenleNor.Components.ListPopup
                 Dim text As String = SafeGetText(getText, request.Index)
                 rowPainter.DrawRow(canvas, ctx, metrics, dpi, text, state, contract)
                 drawn += 1
+                drawnRows.Add(Tuple.Create(request.Index, rowTop, itemHeight))
             Next
 
             If firstIndex >= 0 AndAlso drawn > 0 Then
-                ListSeparatorRenderer.DrawBoundaries(canvas, ctx, contentRect, firstIndex, drawn, firstY,
-                                                     fallbackRowHeight, itemCount, dpi,
-                                                     Function(index As Integer) index = hoverIndex OrElse index = selectedIndex OrElse index = pressedIndex)
+                For Each row As Tuple(Of Integer, Single, Single) In drawnRows
+                    ListSeparatorRenderer.DrawBoundaries(canvas, ctx, contentRect, row.Item1, 1, row.Item2,
+                                                         row.Item3, itemCount, dpi,
+                                                         Function(index As Integer) index = hoverIndex OrElse index = selectedIndex OrElse index = pressedIndex)
+                Next
             End If
         End Sub
 
