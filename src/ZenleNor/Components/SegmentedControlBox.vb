@@ -196,10 +196,10 @@ Implements IDisposable
         If _disposed Then Return False
         If Not Enabled Then Return False
         Dim clicked As Boolean = Me._sw.PointerUp(x, y)
-        ' True for any release of an active press. When nothing new was selected and the inner
-        ' control is not animating, StartAnimIfNeeded only drops a runner.
+        ' True for any release of an active press. A runner that is already gliding is left to
+        ' finish; otherwise StartAnimIfNeeded starts one only when the inner control is animating.
         If clicked Then
-            StartAnimIfNeeded()
+            If _selectionMotionRunner Is Nothing Then StartAnimIfNeeded()
             SafeInvalidate()
         End If
 
