@@ -630,7 +630,7 @@ Namespace ZenleNor.Components
                     ' Lottie 資源常帶有白色整框 / 白色底圓，不能直接播放。
                     ' 這裡在 TopBar composite 層先把 Button 外框 clip 回圓角 rect，
                     ' 確保圖標只呈現在 Button 的圓內圖形，不帶白色大扇形。
-                    Dim clip As New SKRoundRect()
+                    Using clip As New SKRoundRect()
                     dpi = NormalizeDpi(dpi)
                     Dim radius As Single = PixelSnap.SafeRadius(7.5F * dpi)
                     clip.SetRectRadii(
@@ -645,6 +645,7 @@ Namespace ZenleNor.Components
                     canvas.ClipRoundRect(clip, SKClipOperation.Intersect, False)
 
                     _lottie.Render(canvas, boundsPx)
+                    End Using
                 Finally
                     ' Restore runs in Finally, so the clip never stays on the canvas for later
                     ' drawing, even if the clip's render throws.
