@@ -43,6 +43,9 @@ Friend NotInheritable Class TopBarPainter
     Private _cachedStaticTopBarThemeStamp As Integer = Integer.MinValue
     Private _cachedStaticTopBarDpi As Single = 0.0F
     Private _cachedStaticTopBarRectPx As SKRect = SKRect.Empty
+    Private _cachedStaticTopBarTitleRectPx As SKRect = SKRect.Empty
+    Private _cachedStaticTopBarLogoRectPx As SKRect = SKRect.Empty
+    Private _cachedStaticTopBarContract As DRAVOLIOResolvedComponentContract = Nothing
     Private _cachedStaticTopBarTitle As String = Nothing
     Private _cachedStaticTopBarShowLogo As Boolean
     Private _cachedStaticTopBarSurfaceMaterialKey As String = Nothing
@@ -109,7 +112,7 @@ Friend NotInheritable Class TopBarPainter
         If item.BarRectPx.Width <= 1.0F Then Return False
         If item.BarRectPx.Height <= 1.0F Then Return False
 
-        If IsStaticTopBarCacheValid(ctx, item, dpi) = False Then
+        If IsStaticTopBarCacheValid(ctx, item, dpi) = False OrElse Not ReferenceEquals(_cachedStaticTopBarContract, contract) Then
             ' A miss is counted even when the rebuild then fails.
             DRAVOLIOFrameDiagnostics.RecordTopBarStaticCacheMiss()
             If RebuildStaticTopBarCache(ctx, contract, item, dpi, timeSeconds) = False Then Return False
@@ -179,6 +182,9 @@ Friend NotInheritable Class TopBarPainter
         _cachedStaticTopBarThemeStamp = ctx.ThemeStamp
         _cachedStaticTopBarDpi = dpi
         _cachedStaticTopBarRectPx = item.BarRectPx
+        _cachedStaticTopBarTitleRectPx = item.TitleRectPx
+        _cachedStaticTopBarLogoRectPx = item.LogoRectPx
+        _cachedStaticTopBarContract = contract
         _cachedStaticTopBarTitle = If(item.Title, String.Empty)
         _cachedStaticTopBarShowLogo = item.ShowLogo
         _cachedStaticTopBarSurfaceMaterialKey = ResolveSurfaceMaterialKey(item)
@@ -201,6 +207,8 @@ Friend NotInheritable Class TopBarPainter
         If _cachedStaticTopBarThemeStamp <> ctx.ThemeStamp Then Return False
         If NearlyEqual(_cachedStaticTopBarDpi, dpi) = False Then Return False
         If RectsEqual(_cachedStaticTopBarRectPx, item.BarRectPx) = False Then Return False
+        If RectsEqual(_cachedStaticTopBarTitleRectPx, item.TitleRectPx) = False Then Return False
+        If RectsEqual(_cachedStaticTopBarLogoRectPx, item.LogoRectPx) = False Then Return False
         If String.Equals(_cachedStaticTopBarTitle, If(item.Title, String.Empty), StringComparison.Ordinal) = False Then Return False
         If _cachedStaticTopBarShowLogo <> item.ShowLogo Then Return False
         ' Both sides go through the same normalizer and are compared case-insensitively, so keys
@@ -448,15 +456,17 @@ Friend NotInheritable Class TopBarPainter
             Dim cMid As SKColor = tbTheme.BarBase
             Dim cBot As SKColor = ColorMath.Mix(tbTheme.BarBottomShade, tbTheme.ShadowBase, 0.08F)
 
-            pGlaze.Shader = SKShader.CreateLinearGradient(
+            Using glazeShader As SKShader = SKShader.CreateLinearGradient(
             New SKPoint(0.0F, barRect.Top),
             New SKPoint(0.0F, barRect.Bottom),
             New SKColor() {cTop, cMid, cBot},
             New Single() {0.0F, 0.5F, 1.0F},
             SKShaderTileMode.Clamp
         )
+            pGlaze.Shader = glazeShader
 
             canvas.DrawRect(barRect, pGlaze)
+            End Using
         End Using
     End Sub
 
@@ -508,15 +518,17 @@ Friend NotInheritable Class TopBarPainter
         Using p2 As New SKPaint()
             p2.IsAntialias = True
             p2.IsDither = True
-            p2.Shader = SKShader.CreateLinearGradient(
+            Using veilShader As SKShader = SKShader.CreateLinearGradient(
             New SKPoint(0.0F, veilTop),
             New SKPoint(0.0F, veilBot),
             New SKColor() {veilTopColor, SKColors.Transparent},
             New Single() {0.0F, 1.0F},
             SKShaderTileMode.Clamp
         )
+            p2.Shader = veilShader
 
             canvas.DrawRect(New SKRect(barRect.Left, barRect.Top, barRect.Right, veilBot), p2)
+            End Using
         End Using
     End Sub
 
