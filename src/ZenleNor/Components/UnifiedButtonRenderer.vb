@@ -10,8 +10,8 @@ Friend NotInheritable Class UnifiedButtonRenderer
     Private Sub New()
     End Sub
     ''' <summary>
-    ''' Owned by the caller and passed to every Draw call. Dispose only empties both caches and does
-    ''' not dispose the cached paints.
+    ''' Owned by the caller and passed to every Draw call. Dispose disposes the cached paints and
+    ''' empties both caches.
     ''' </summary>
     Friend NotInheritable Class RenderResources
         Implements IDisposable
@@ -22,6 +22,9 @@ Friend NotInheritable Class UnifiedButtonRenderer
         Public Sub Dispose() Implements IDisposable.Dispose
             If _disposed Then Return
             _disposed = True
+            For Each entry As PaintCacheEntry In MetricsCache.Values
+                If entry IsNot Nothing AndAlso entry.Paint IsNot Nothing Then entry.Paint.Dispose()
+            Next
             MetricsCache.Clear()
             MeasureCache.Clear()
         End Sub
@@ -132,9 +135,11 @@ Friend NotInheritable Class UnifiedButtonRenderer
         If res.MetricsCache.TryGetValue(key, entry) AndAlso
            entry IsNot Nothing AndAlso
            String.Equals(entry.TypefaceKey, SafeTypefaceKey(p), StringComparison.Ordinal) Then
+            If entry.Paint IsNot Nothing AndAlso entry.Paint IsNot p Then entry.Paint.Dispose()
             entry.Paint = p
             Return entry
         End If
+        If entry IsNot Nothing AndAlso entry.Paint IsNot Nothing AndAlso entry.Paint IsNot p Then entry.Paint.Dispose()
         entry = New PaintCacheEntry() With {
             .Paint = p,
             .HasMetrics = False,
@@ -185,7 +190,7 @@ Friend NotInheritable Class UnifiedButtonRenderer
         If p Is Nothing Then Return "paint:null"
         Dim typeface = p.Typeface
         If typeface Is Nothing Then Return "typeface:null"
-        Return "typeface:" & typeface.ToString()
+        Return "typeface:" & typeface.FamilyName & "|" & typeface.FontWeight.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & typeface.FontWidth.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & CInt(typeface.FontSlant).ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
     ''' <summary>
     ''' The key joins typeface key, text size (at most three decimals, invariant culture) and text,
@@ -305,7 +310,7 @@ Friend NotInheritable Class UnifiedButtonRenderer
         renderText = FitTextToWidth(renderText, maxTextWidth, paint, paintEntry.TypefaceKey, res)
         Dim textWidth = MeasureTextCached(paint, paintEntry.TypefaceKey, renderText, res)
         ' Skia reports ascent as negative, hence the absolute values.
-        Dim textHeight = Math.Abs(metrics.Ascent) + Math.Abs(metrics.Descent)
+        Dim textHeight = If(textWidth > 0.0F, Math.Abs(metrics.Ascent) + Math.Abs(metrics.Descent), 0.0F)
         Dim contentW As Single
         Dim contentH As Single
         If hasIcon AndAlso iconAtStart Then
