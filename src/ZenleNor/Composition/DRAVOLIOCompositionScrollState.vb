@@ -352,6 +352,8 @@ Friend NotInheritable Class DRAVOLIOCompositionScrollState
             Dim changed As Boolean = False
             If Not [String].IsNullOrEmpty(_capturedKey) Then
                 Dim capturedRecord As ScrollRecord = Nothing
+                If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso
+                   Not IsOwnedRecord(capturedRecord, ownerToken) Then Return False
                 If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso Not capturedRecord.Adapter Is Nothing AndAlso
                    IsOwnedRecord(capturedRecord, ownerToken) Then
                     changed = InvokeAdapterInput(Function()
@@ -361,8 +363,8 @@ Friend NotInheritable Class DRAVOLIOCompositionScrollState
                 End If
             End If
 
-            ' The capture is cleared unconditionally, even when it belonged to another owner or
-            ' its record is gone.
+            ' The capture is cleared unless another owner's record holds it, including when its
+            ' record is gone.
             _capturedKey = Nothing
             Return changed
         End SyncLock
@@ -412,14 +414,16 @@ Friend NotInheritable Class DRAVOLIOCompositionScrollState
             Dim changed As Boolean = False
             If Not [String].IsNullOrEmpty(_capturedKey) Then
                 Dim capturedRecord As ScrollRecord = Nothing
+                If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso
+                   Not IsOwnedRecord(capturedRecord, ownerToken) Then Return False
                 If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso Not capturedRecord.Adapter Is Nothing AndAlso
                    IsOwnedRecord(capturedRecord, ownerToken) Then
                     changed = InvokeAdapterInput(Function()
                                                       capturedRecord.Adapter.CancelInteraction()
                                                       Return True
                                                   End Function)
-                    ' The capture is cleared here and again below, even when the record was
-                    ' missing or belonged to another owner.
+                    ' The capture is cleared here and again below, also when the record is gone.
+                    ' Another owner's capture is left alone.
                     capturedRecord.IsCaptured = False
                 End If
             End If
