@@ -219,6 +219,9 @@ Namespace ZenleNor.Composition
                         Return False
                     End If
                 Next
+                For Each placement In placements
+                    _globalOwners(placement.Control) = Me
+                Next
             End SyncLock
 
             Return True
