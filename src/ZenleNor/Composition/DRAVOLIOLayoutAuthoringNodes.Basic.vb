@@ -34,26 +34,33 @@ Namespace ZenleNor.Composition
 
                   Dim requiredWidth As Single = 0.0F
                   Dim requiredHeight As Single = 0.0F
+                  Dim usedWidth As Single = 0.0F
+                  Dim usedHeight As Single = 0.0F
+                  Dim centerWidth As Single = 0.0F
+                  Dim centerHeight As Single = 0.0F
 
                   For Each item As DRAVOLIOLayoutItem In Items
                         If item Is Nothing OrElse Not item.IsVisibleForLayout Then Continue For
                         Dim desired As SKSize = DRAVOLIOLayoutNodeBase.ChildPreferredSize(item, innerAvailable, context)
-                        ' Left and Right widths add into the same total that Top, Bottom and
-                        ' Center take the maximum of, so the result depends on item order.
-                        ' Example: Left 200 then Center 300 gives 300, while Center 300 then Left
-                        ' 200 gives 500.
+                        ' Edge items take their slices in item order, as Arrange does: Top and Bottom
+                        ' sit beside the width that earlier Left and Right items used, and Left and
+                        ' Right below the height that earlier Top and Bottom items used. Example: Left
+                        ' 200 and Center 300 give 500 in either order.
                         Select Case item.Dock
                               Case DRAVOLIOLayoutDock.Top, DRAVOLIOLayoutDock.Bottom
-                                    requiredHeight += desired.Height + item.Margin.Vertical
-                                    requiredWidth = Math.Max(requiredWidth, desired.Width + item.Margin.Horizontal)
+                                    requiredWidth = Math.Max(requiredWidth, usedWidth + desired.Width + item.Margin.Horizontal)
+                                    usedHeight += desired.Height + item.Margin.Vertical
                               Case DRAVOLIOLayoutDock.Left, DRAVOLIOLayoutDock.Right
-                                    requiredWidth += desired.Width + item.Margin.Horizontal
-                                    requiredHeight = Math.Max(requiredHeight, desired.Height + item.Margin.Vertical)
+                                    requiredHeight = Math.Max(requiredHeight, usedHeight + desired.Height + item.Margin.Vertical)
+                                    usedWidth += desired.Width + item.Margin.Horizontal
                               Case Else
-                                    requiredWidth = Math.Max(requiredWidth, desired.Width + item.Margin.Horizontal)
-                                    requiredHeight = Math.Max(requiredHeight, desired.Height + item.Margin.Vertical)
+                                    centerWidth = Math.Max(centerWidth, desired.Width + item.Margin.Horizontal)
+                                    centerHeight = Math.Max(centerHeight, desired.Height + item.Margin.Vertical)
                         End Select
                   Next
+                  ' Center items get the rect left after every edge item.
+                  requiredWidth = Math.Max(requiredWidth, usedWidth + centerWidth)
+                  requiredHeight = Math.Max(requiredHeight, usedHeight + centerHeight)
 
                   ' Padding is added back so the size covers the whole node.
                   Return New SKSize(requiredWidth + Padding.Horizontal, requiredHeight + Padding.Vertical)
