@@ -636,8 +636,8 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
         If line.Length = 0 Then
             Return String.Empty
         End If
-        If DRAVOLIOShapedText.MeasureWidth(line, paint) <= maxWidthPx Then
-            Return line
+        If DRAVOLIOShapedText.MeasureWidth(line & "...", paint) <= maxWidthPx Then
+            Return line & "..."
         End If
 
         Const ellipsis As String = "..."
