@@ -498,9 +498,11 @@ Namespace ZenleNor.Controls
                              ctx As JalriRexContext,
                              bounds As SKRect,
                              plan As DRAVOLIOCommandPaletteLayoutPlan)
-            ' Runs before the rows are built, so _topRowIndex already covers the selection this
-            ' paint draws.
+            ' Runs before the rows are built, so the selection is clamped into the list this
+            ' paint draws. The scroll offset is kept, clamped to the current list.
+            Dim topRowIndex = _topRowIndex
             NormalizeViewportState(raiseSelectionChanged:=False)
+            _topRowIndex = Math.Max(0, Math.Min(topRowIndex, ResolveMaxTopRowIndex()))
             Dim rows = BuildRows(bounds, plan, True)
             ' Mouse hit tests read these rows, so pointer input always sees the rows as of the
             ' last paint.
