@@ -40,6 +40,7 @@ Namespace ZenleNor.Controls
         Private _interactionMode As DRAVOLIOFormValidationSummaryInteractionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable
         Private _topMessageIndex As Integer
         Private _selectedMessageIndex As Integer = -1
+        Private _visibleMessageCapacity As Integer = 4
 
         Public Event FormValidationSummaryChanged As EventHandler
 
@@ -161,9 +162,9 @@ Namespace ZenleNor.Controls
             If normalizedIndex < 0 Then Return False
             Dim changed As Boolean = normalizedIndex <> _selectedMessageIndex
             _selectedMessageIndex = normalizedIndex
-            ' Moves the top row only as far as needed to keep the selection within a four-row
+            ' Moves the top row only as far as needed to keep the selection within the visible
             ' window. This method invalidates but never raises FormValidationSummaryChanged.
-            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, 4)
+            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, _visibleMessageCapacity)
             InvalidateVisual()
             Return changed
         End Function
@@ -402,6 +403,8 @@ Namespace ZenleNor.Controls
             ' If not even one row fits, no rows are drawn and the scroll indicator is skipped as
             ' well.
             If visibleCapacity <= 0 Then Return
+            _visibleMessageCapacity = visibleCapacity
+            NormalizeScrollState()
             ' Near the end of the list fewer rows than capacity remain, and only those rows are
             ' drawn.
             Dim visibleCount As Integer = Math.Min(visibleCapacity, _messages.Count - _topMessageIndex)
@@ -484,12 +487,12 @@ Namespace ZenleNor.Controls
         Private Sub DrawFooter(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal isRtl As Boolean)
             Dim footerRect As New SKRect(content.Left, content.Bottom - 20.0F * dpi, content.Right, content.Bottom)
             Dim text As String = "Visual summary only • FormValidationSystem owns rules and submit state"
-            If _messages.Count > 4 Then
+            If _messages.Count > _visibleMessageCapacity Then
                 NormalizeScrollState()
-                ' The range is 1-based and assumes the full four-row window. With top 5 and 10
-                ' messages it reads "Showing 6-9 of 10".
+                ' The range is 1-based and assumes a full visible window. With four rows, top 5
+                ' and 10 messages it reads "Showing 6-9 of 10".
                 Dim firstVisible As Integer = Math.Min(_messages.Count, _topMessageIndex + 1)
-                Dim lastVisible As Integer = Math.Min(_messages.Count, _topMessageIndex + 4)
+                Dim lastVisible As Integer = Math.Min(_messages.Count, _topMessageIndex + _visibleMessageCapacity)
                 Dim gestureHint As String = If(_interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable,
                     "Wheel / keyboard navigates messages",
                     "Wheel scrolls messages")
@@ -530,9 +533,9 @@ Namespace ZenleNor.Controls
         End Sub
 
         Friend Overrides Function WantsPointerWheel(ByVal ctx As JalriRexContext, ByVal ptPx As SKPoint) As Boolean
-            ' The wheel is claimed only when the list overflows four rows. With fewer messages
-            ' there is nothing to scroll.
-            If Not Visible OrElse Not Enabled OrElse _messages.Count <= 4 Then Return False
+            ' The wheel is claimed only when the list overflows the visible rows. With fewer
+            ' messages there is nothing to scroll.
+            If Not Visible OrElse Not Enabled OrElse _messages.Count <= _visibleMessageCapacity Then Return False
             Return GetPixelHitBounds(ctx).Contains(ptPx.X, ptPx.Y)
         End Function
 
@@ -583,17 +586,17 @@ Namespace ZenleNor.Controls
 
         Protected Overrides Function WantsKeyboardFocus() As Boolean
             ' Keyboard focus is requested only when there is something to navigate: Navigable
-            ' mode, visible, enabled, and more than four messages.
-            Return _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable AndAlso Visible AndAlso Enabled AndAlso _messages.Count > 4
+            ' mode, visible, enabled, and more messages than the visible rows.
+            Return _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable AndAlso Visible AndAlso Enabled AndAlso _messages.Count > _visibleMessageCapacity
         End Function
 
         Private Function CanScrollMessages(ByVal delta As Integer) As Boolean
             NormalizeScrollState()
-            If _messages.Count <= 4 Then Return False
+            If _messages.Count <= _visibleMessageCapacity Then Return False
             If _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Passive Then
                 ' Passive mode can scroll down until the window's last row is the last message,
-                ' which means top equals Count-4.
-                If delta < 0 Then Return _topMessageIndex < Math.Max(0, _messages.Count - 4)
+                ' which means top equals Count minus the visible rows.
+                If delta < 0 Then Return _topMessageIndex < Math.Max(0, _messages.Count - _visibleMessageCapacity)
                 If delta > 0 Then Return _topMessageIndex > 0
                 Return False
             End If
@@ -608,7 +611,7 @@ Namespace ZenleNor.Controls
         Private Sub ScrollPassive(ByVal delta As Integer)
             If delta = 0 Then Return
             NormalizeScrollState()
-            Dim maxTopIndex As Integer = Math.Max(0, _messages.Count - 4)
+            Dim maxTopIndex As Integer = Math.Max(0, _messages.Count - _visibleMessageCapacity)
             Dim nextTop As Integer = _topMessageIndex
             If delta < 0 Then
                 nextTop += 1
@@ -623,9 +626,9 @@ Namespace ZenleNor.Controls
 
         ''' <summary>
         ''' Restores the scroll invariants. An empty list has top 0 and no selection. Passive mode
-        ''' has no selection and keeps top within 0..Count-4. Navigable mode clamps the selection
-        ''' and keeps it inside a four-row window, with top pinned to 0 when four or fewer messages
-        ''' exist. Many readers call this first, so it must stay free of events.
+        ''' has no selection and keeps top within 0..Count minus the visible rows. Navigable mode
+        ''' clamps the selection and keeps it inside the visible window, with top pinned to 0 when
+        ''' every message fits. Many readers call this first, so it must stay free of events.
         ''' </summary>
         Private Sub NormalizeScrollState()
             If _messages.Count <= 0 Then
@@ -636,15 +639,15 @@ Namespace ZenleNor.Controls
 
             If _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Passive Then
                 _selectedMessageIndex = -1
-                _topMessageIndex = Math.Max(0, Math.Min(_topMessageIndex, Math.Max(0, _messages.Count - 4)))
+                _topMessageIndex = Math.Max(0, Math.Min(_topMessageIndex, Math.Max(0, _messages.Count - _visibleMessageCapacity)))
                 Return
             End If
 
             _selectedMessageIndex = DRAVOLIOFormValidationSummaryPolicy.ClampIndex(_selectedMessageIndex, _messages.Count)
-            If _messages.Count <= 4 Then
+            If _messages.Count <= _visibleMessageCapacity Then
                 _topMessageIndex = 0
             Else
-                _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, 4)
+                _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, _visibleMessageCapacity)
             End If
         End Sub
 
