@@ -475,7 +475,7 @@ Namespace ZenleNor.Controls
             Dim availableWidthDip As Single = resolvedContext.AvailableSize.Width
 
             Dim desiredSize As SKSize = ResolveIntrinsicDesiredSize(resolvedContext, availableWidthDip)
-            Dim minSize As SKSize = ResolveIntrinsicMinimumSize(resolvedContext)
+            Dim minSize As SKSize = ResolveIntrinsicMinimumSize(resolvedContext, desiredSize)
             Dim padding As New DRAVOLIOLayoutInset(_paddingLeft, _paddingTop, _paddingRight, _paddingBottom)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desiredSize,
@@ -527,11 +527,11 @@ Namespace ZenleNor.Controls
                 _paddingBottom)
         End Function
 
-        Private Function ResolveIntrinsicMinimumSize(context As DRAVOLIOSizeContext) As SKSize
+        Private Function ResolveIntrinsicMinimumSize(context As DRAVOLIOSizeContext, desiredSize As SKSize) As SKSize
             ' Measured with width 0, i.e. unconstrained, whatever space is available.
             Dim unconstrainedDesiredSize As SKSize = ResolveIntrinsicDesiredSize(context, 0F)
             ' For wrapping multi-line text, the minimum height is a single line. The width is the
-            ' smaller of the unconstrained and single-line widths, never negative.
+            ' smaller of the width-constrained desired and single-line widths, never negative.
             If _multiLine AndAlso _wordWrap Then
                 Dim singleLineDesiredSize As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveLabelDesiredSize(
                     DRAVOLIOLayoutTextMeasureGateway.Measure(
@@ -547,7 +547,7 @@ Namespace ZenleNor.Controls
                 Return New SKSize(
                     Math.Max(
                         0F,
-                        Math.Min(unconstrainedDesiredSize.Width, singleLineDesiredSize.Width)),
+                        Math.Min(desiredSize.Width, singleLineDesiredSize.Width)),
                     Math.Max(0F, singleLineDesiredSize.Height))
             End If
 
