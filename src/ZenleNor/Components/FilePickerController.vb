@@ -760,7 +760,7 @@ Namespace ZenleNor.Components
 
             Dim trimmed As String = path.Trim()
 
-            If trimmed.Length >= 2 AndAlso trimmed(1) = ":"c Then
+            If trimmed.Length = 3 AndAlso trimmed(1) = ":"c Then
                 If trimmed.EndsWith("\", StringComparison.Ordinal) OrElse
                    trimmed.EndsWith("/", StringComparison.Ordinal) Then
                     Return FileSystemEntryType.Drive
