@@ -171,6 +171,18 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub ListViewDownWithNothingSelectedSelectsTheFirstItem()
+        Using w As New TestWindow()
+            Dim list = w.Window.Controls.AddListView({"a.txt", "b.txt", "c.txt"})
+            Place(w, list)
+            w.Window.Controls.Focus(list)
+            Assert.Equal(-1, list.SelectedIndex)
+            Key(w, Keys.Down)
+            Assert.Equal(0, list.SelectedIndex)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TreeViewExpandsAndMovesByKeyboard()
         Using w As New TestWindow()
             Dim tree = w.Window.Controls.AddTreeView()
