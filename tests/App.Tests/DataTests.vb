@@ -183,6 +183,20 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub ListViewItemUpdatesOneCellFromItsOwnSubItems()
+        Using w As New TestWindow()
+            Dim list = w.Window.Controls.AddListView({"report.pdf"},
+                                                      Sub(l) l.AddColumnFluent("Name", 200).AddColumnFluent("Size", 80).AddColumnFluent("Type", 80))
+            Place(w, list)
+            Dim item = list.Items(0)
+            item.SetSubItems({"12 KB", "PDF"})
+            item.SetSubItems(item.SubItems.Select(Function(text, i) If(i = 0, "13 KB", text)))
+            Assert.Equal("13 KB", item.GetCellText(1))
+            Assert.Equal("PDF", item.GetCellText(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TreeViewExpandsAndMovesByKeyboard()
         Using w As New TestWindow()
             Dim tree = w.Window.Controls.AddTreeView()
