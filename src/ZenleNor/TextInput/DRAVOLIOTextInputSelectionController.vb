@@ -105,7 +105,7 @@ Namespace ZenleNor.TextInput
         ''' </summary>
         Friend Function IsDoubleClick(pointPx As SKPoint, textIndex As Integer) As Boolean
 
-            Dim elapsed As Integer = Environment.TickCount - _lastClickTick
+            Dim elapsed As Long = CLng(Environment.TickCount) - _lastClickTick
             ' A negative delta is forced to the maximum value so it fails the time test.
             If elapsed < 0 Then
                 elapsed = Integer.MaxValue
