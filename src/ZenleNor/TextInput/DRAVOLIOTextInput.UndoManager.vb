@@ -208,8 +208,9 @@ Friend NotInheritable Class DRAVOLIOTextUndoManager
         End If
 
         BreakMerge()
+        Dim before As DRAVOLIOTextInputSnapshot = If(_undoStack.Count > 0, _undoStack.Peek().AfterSnapshot, CreateSnapshot(state))
         PushUndoUnit(New DRAVOLIOTextUndoUnit(DRAVOLIOTextEditKind.Programmatic,
-                                         CreateSnapshot(state),
+                                         before,
                                          CreateSnapshot(state)))
         _redoStack.Clear()
 
@@ -272,7 +273,7 @@ Friend NotInheritable Class DRAVOLIOTextUndoManager
 
         ' A negative gap, or one above MERGE_TIMEOUT_MS, ends the run. Example: keystrokes 400 ms
         ' apart merge, but 1000 ms apart do not.
-        Dim deltaMs As Integer = Environment.TickCount - _lastEditTick
+        Dim deltaMs As Long = CLng(Environment.TickCount) - _lastEditTick
         If deltaMs < 0 OrElse deltaMs > MERGE_TIMEOUT_MS Then
             Return False
         End If
