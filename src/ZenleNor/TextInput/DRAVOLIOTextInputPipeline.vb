@@ -43,9 +43,11 @@ Namespace ZenleNor.TextInput
                     Return DRAVOLIOTextInputPipelineResult.Text(InvokeBoolean(ctx.PasteClipboard))
 
                 Case DRAVOLIOTextShortcutAction.Undo
+                    If ctx.IsReadOnly Then Return DRAVOLIOTextInputPipelineResult.Consumed
                     Return DRAVOLIOTextInputPipelineResult.Text(ctx.Controller.Undo())
 
                 Case DRAVOLIOTextShortcutAction.Redo
+                    If ctx.IsReadOnly Then Return DRAVOLIOTextInputPipelineResult.Consumed
                     Return DRAVOLIOTextInputPipelineResult.Text(ctx.Controller.Redo())
 
                 Case DRAVOLIOTextShortcutAction.SelectAll
