@@ -93,11 +93,13 @@ Namespace ZenleNor.TextInput
             Dim compositionFlags As Integer = lParam.ToInt32()
 
 
-            ' The result is checked first. When one message carries both flags, only the commit is
-            ' dispatched and the new composition string is not read.
+            ' The result is checked first. When one message carries both flags, the commit is
+            ' dispatched and then the new composition string.
+            Dim committed As Boolean = False
             If (compositionFlags And GCS_RESULTSTR) = GCS_RESULTSTR Then
                 Dim resultText As String = GetCompositionString(hwnd, GCS_RESULTSTR)
-                Return dispatch.Invoke(DRAVOLIOTextCompositionCommand.Commit(resultText))
+                committed = dispatch.Invoke(DRAVOLIOTextCompositionCommand.Commit(resultText))
+                If (compositionFlags And GCS_COMPSTR) <> GCS_COMPSTR Then Return committed
             End If
 
             If (compositionFlags And GCS_COMPSTR) = GCS_COMPSTR Then
@@ -109,7 +111,7 @@ Namespace ZenleNor.TextInput
                 If caret < 0 Then caret = compositionText.Length
                 If caret > compositionText.Length Then caret = compositionText.Length
 
-                Return dispatch.Invoke(DRAVOLIOTextCompositionCommand.Update(compositionText, caret, 0))
+                Return dispatch.Invoke(DRAVOLIOTextCompositionCommand.Update(compositionText, caret, 0)) Or committed
             End If
 
 
