@@ -613,6 +613,7 @@ Namespace ZenleNor.Components
                     RequestFocus()
                     _pressed = True
                     ToggleClock(ctx)
+                    _pressed = False
                     InvalidateVisual()
                     Return True
 
@@ -677,8 +678,9 @@ Namespace ZenleNor.Components
             If Not Enabled OrElse Not Visible Then Exit Sub
 
             If _isClockOpen Then
+                Dim stillOpen As Boolean = IsCurrentClockHandleOpen()
                 CloseClockSafe()
-                Exit Sub
+                If stillOpen Then Exit Sub
             End If
 
             Dim anchorBoundsPx As SKRect = ResolveClockAnchorBoundsPx(_lastPixelBounds)
@@ -912,7 +914,7 @@ Namespace ZenleNor.Components
         Private Function ResolveInteractionState() As ZenleNor.Architecture.MelneZaState
             If Not Enabled Then Return ZenleNor.Architecture.MelneZaState.Disabled
             If _pressed Then Return ZenleNor.Architecture.MelneZaState.Pressed
-            If _isClockOpen Then Return ZenleNor.Architecture.MelneZaState.Focused
+            If _isClockOpen AndAlso IsCurrentClockHandleOpen() Then Return ZenleNor.Architecture.MelneZaState.Focused
             If HasKeyboardFocus Then Return ZenleNor.Architecture.MelneZaState.Focused
             If _hover Then Return ZenleNor.Architecture.MelneZaState.Hovered
             Return ZenleNor.Architecture.MelneZaState.Enabled
