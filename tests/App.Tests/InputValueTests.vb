@@ -64,6 +64,28 @@ Public Class InputValueTests
         End Using
     End Sub
 
+    ' A step on a number too long for Integer (whole box) or for plain digits (decimal box) keeps the number.
+    <Fact>
+    Public Sub NumericBoxStepsLongNumbers()
+        Using w As New TestWindow()
+            Dim num = w.Window.Controls.AddNumericTextBox()
+            num.BoundsLogical = New SKRect(20, 60, 320, 96)
+            Dim dec = w.Window.Controls.AddNumericTextBox(Sub(n) n.AllowDecimalNumbers().WithDecimalSeparator("."c))
+            dec.BoundsLogical = New SKRect(20, 120, 320, 156)
+            w.Capture().Dispose()
+
+            InputDriver.Click(w, num)
+            InputDriver.Type(w, "99999999999")
+            InputDriver.Key(w, Keys.Up)
+            Assert.Equal("2147483647", num.Text)
+
+            InputDriver.Click(w, dec)
+            InputDriver.Type(w, "1" & New String("0"c, 20))
+            InputDriver.Key(w, Keys.Up)
+            Assert.Equal("1" & New String("0"c, 20), dec.Text)
+        End Using
+    End Sub
+
     ' Job 30: typing in a search box bound to a grid filters the grid's rows and refreshes the list of matching
     ' suggestions; a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
     <Fact>
@@ -294,6 +316,31 @@ Public Class InputValueTests
             Assert.Equal(New Date(2024, 3, 20), calendar.SelectedDate.GetValueOrDefault())
             InputDriver.Key(w, Keys.Right)
             Assert.Equal(New Date(2024, 3, 21), calendar.SelectedDate.GetValueOrDefault())
+        End Using
+    End Sub
+
+    ' A click outside a picker's open popup closes it, and the next click on the picker opens it again.
+    <Fact>
+    Public Sub PickersReopenAfterAnOutsideClick()
+        Using w As New TestWindow()
+            Dim datePicker = w.Window.Controls.AddDatePicker(New Date(2024, 3, 10))
+            datePicker.BoundsLogical = New SKRect(20, 60, 260, 96)
+            Dim time = w.Window.Controls.AddTimePicker(New TimeSpan(9, 0, 0))
+            time.BoundsLogical = New SKRect(600, 60, 840, 96)
+            w.Capture().Dispose()
+
+            For Each picker As DRAVOLIOControlBase In {datePicker, time}
+                InputDriver.Click(w, picker)
+                InputDriver.Settle(w)
+                Assert.NotNull(PopupOf(picker))
+                InputDriver.ClickAt(w, New Point(960, 670))
+                InputDriver.Settle(w)
+                InputDriver.Click(w, picker)
+                InputDriver.Settle(w)
+                Assert.NotNull(PopupOf(picker))
+                InputDriver.Key(w, Keys.Escape)
+                InputDriver.Settle(w)
+            Next
         End Using
     End Sub
 
