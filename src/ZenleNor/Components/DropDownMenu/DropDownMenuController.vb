@@ -587,10 +587,11 @@ Namespace ZenleNor.Components.DropDownMenu
             ' there.
             Dim openedRowTop = parentPanel.Top + pad + GetRowTopOffsetPx(parentRows, parentOpenIndex, dpi) - m.GetScrollOffsetPx(level - 1)
             Dim openedRowBottom = openedRowTop + GetRowHeightPx(parentOpenNode, dpi)
-            ' Min and max keep the rectangle well-formed even when the child has been flipped to
-            ' the left of its parent.
-            Dim left = Math.Min(parentPanel.Right - marginX, childPanel.Left - marginX)
-            Dim right = Math.Max(parentPanel.Right + marginX, childPanel.Left + marginX)
+            ' The band covers the gap on whichever side the child sits, so a child flipped to the
+            ' left of its parent bridges its own right edge to the parent's left edge.
+            Dim onRight As Boolean = childPanel.MidX >= parentPanel.MidX
+            Dim left = Math.Min(If(onRight, parentPanel.Right, childPanel.Right), If(onRight, childPanel.Left, parentPanel.Left)) - marginX
+            Dim right = Math.Max(If(onRight, parentPanel.Right, childPanel.Right), If(onRight, childPanel.Left, parentPanel.Left)) + marginX
             Dim top = Math.Min(openedRowTop, childPanel.Top) - marginY
             Dim bottom = Math.Max(openedRowBottom, childPanel.Bottom) + marginY
 
