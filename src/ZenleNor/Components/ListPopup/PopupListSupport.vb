@@ -54,12 +54,12 @@ Namespace ZenleNor.Components.ListPopup
 
                     'Candidate APIs may report logical dip dimensions.
                     If surfaceW > 0 AndAlso surfaceH > 0 Then
-                        ' Provider sizes smaller than the anchor's far corner plus 2 px are read
-                        ' as dips and scaled by dpi. Both sides are scaled when either looks too
+                        ' Provider sizes smaller than the anchor's far corner are read as dips
+                        ' and scaled by dpi. Both sides are scaled when either looks too
                         ' small. Example: anchor right 1500, reported width 1280, dpi 1.5 gives
                         ' 1920 px.
-                        Dim looksLikeDip = surfaceW < CInt(Math.Ceiling(anchor.Right + 2.0F)) OrElse
-                                           surfaceH < CInt(Math.Ceiling(anchor.Bottom + 2.0F))
+                        Dim looksLikeDip = surfaceW < CInt(Math.Ceiling(anchor.Right)) OrElse
+                                           surfaceH < CInt(Math.Ceiling(anchor.Bottom))
                         If looksLikeDip Then
                             surfaceW = CInt(Math.Round(surfaceW * dpi))
                             surfaceH = CInt(Math.Round(surfaceH * dpi))
