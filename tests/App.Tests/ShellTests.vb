@@ -259,6 +259,28 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub PressBesideASubMenuThatOpenedToTheLeftClosesTheMenu()
+        Using w As New TestWindow()
+            Dim anchor = w.Window.Controls.AddButton("Anchor")
+            w.Window.Controls.Place(anchor, 840, 300, 120, 32)
+            w.Capture()
+            w.Window.Shell.ShowDropDownMenuForControl(anchor,
+                Sub(m) m.AddSubMenu("More", Sub(s) s.AddAction("A", "cmd.a").AddAction("B", "cmd.b").AddAction("C", "cmd.c").AddAction("D", "cmd.d")))
+            w.Capture()
+            ShellSurface.Click(w.Form, 870, 356)
+            Dim subMenuArea As New Rectangle(600, 340, 170, 115)
+            Using opened = w.Capture()
+                Assert.True(ShellSurface.Ink(opened, subMenuArea) > 20, "the submenu opens left of the menu, which has no room on its right")
+            End Using
+
+            ShellSurface.Click(w.Form, 870, 430)
+            Using closed = w.Capture()
+                Assert.Equal(0, ShellSurface.Ink(closed, New Rectangle(600, 340, 355, 115)))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MenuBuilderDerivesMissingIdsAndSharesHandlersWithSubMenus()
         Dim calls As New List(Of String)
         Dim builder = DRAVOLIODropDownMenuBuilder.Create().
