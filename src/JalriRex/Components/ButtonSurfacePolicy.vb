@@ -838,10 +838,10 @@ Namespace JalriRex.Components
                     bodyGlow = ColorMath.Mix(bodyGlow, app.Semantics.FocusStrong, 0.08F).WithAlpha(34)
                     topSheen = topSheen.WithAlpha(34)
 
-                ' Disabled returns straight away. It skips the shared rebuild below and uses the
-                ' same neutral treatment as the base surface.
+                ' Disabled returns straight away: the base surface already has the neutral
+                ' disabled treatment.
                 Case MelneZaState.Disabled
-                    Return BuildDisabledDangerSurface(surface, app)
+                    Return surface
 
             End Select
 
