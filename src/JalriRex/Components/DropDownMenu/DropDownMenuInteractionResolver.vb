@@ -247,6 +247,7 @@ Namespace JalriRex.Components.DropDownMenu
                     })
 
                         canvas.DrawRoundRect(fillRR, fillPaint)
+                        fillRR.Dispose()
                     End Using
                 End Using
             End If
@@ -336,6 +337,7 @@ Namespace JalriRex.Components.DropDownMenu
                 })
 
                 canvas.DrawRoundRect(rimRR, rimPaint)
+                rimRR.Dispose()
             End Using
 
         End Sub
