@@ -439,26 +439,20 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
                 path.LineTo(rPx.Right, rPx.Bottom)
 
             Case DRAVOLIOVisualInteractionOverlayShape.OpenTop
-                path.MoveTo(rPx.Left + radius, rPx.Top)
-                path.LineTo(rPx.Right - radius, rPx.Top)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right, rPx.Top + radius)
-                path.LineTo(rPx.Right, rPx.Bottom - radius)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right - radius, rPx.Bottom)
-                path.LineTo(rPx.Left + radius, rPx.Bottom)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left, rPx.Bottom - radius)
-                path.LineTo(rPx.Left, rPx.Top + radius)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left + radius, rPx.Top)
-
-            Case DRAVOLIOVisualInteractionOverlayShape.OpenBottom
-                path.MoveTo(rPx.Left + radius, rPx.Bottom)
-                path.LineTo(rPx.Right - radius, rPx.Bottom)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right, rPx.Bottom - radius)
-                path.LineTo(rPx.Right, rPx.Top + radius)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right - radius, rPx.Top)
-                path.LineTo(rPx.Left + radius, rPx.Top)
-                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Left, rPx.Top + radius)
+                path.MoveTo(rPx.Left, rPx.Top)
                 path.LineTo(rPx.Left, rPx.Bottom - radius)
                 path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Left + radius, rPx.Bottom)
+                path.LineTo(rPx.Right - radius, rPx.Bottom)
+                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.CounterClockwise, rPx.Right, rPx.Bottom - radius)
+                path.LineTo(rPx.Right, rPx.Top)
+
+            Case DRAVOLIOVisualInteractionOverlayShape.OpenBottom
+                path.MoveTo(rPx.Left, rPx.Bottom)
+                path.LineTo(rPx.Left, rPx.Top + radius)
+                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Left + radius, rPx.Top)
+                path.LineTo(rPx.Right - radius, rPx.Top)
+                path.ArcTo(radius, radius, 0.0F, SKPathArcSize.Small, SKPathDirection.Clockwise, rPx.Right, rPx.Top + radius)
+                path.LineTo(rPx.Right, rPx.Bottom)
 
             Case Else
                 Throw New NotSupportedException("BuildOpenShapeRingPath does not support shape: " & CInt(shape).ToString())
@@ -583,8 +577,9 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
                     _fill.Style = SKPaintStyle.Fill
                     _fill.BlendMode = spec.FillBlendMode
 
-                    Dim rrFillLocal As SKRoundRect = BuildOverlayRoundRect(rFill, rFillRadius, spec.Shape)
-                    canvas.DrawRoundRect(rrFillLocal, _fill)
+                    Using rrFillLocal As SKRoundRect = BuildOverlayRoundRect(rFill, rFillRadius, spec.Shape)
+                        canvas.DrawRoundRect(rrFillLocal, _fill)
+                    End Using
                 End If
             End If
         End If
@@ -624,8 +619,9 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
                     _ring.Color = spec.Ring
                     _ring.BlendMode = SKBlendMode.SrcOver
 
-                    Dim rrRingLocal As SKRoundRect = BuildOverlayRoundRect(rRing, rRingRadius, spec.Shape)
-                    canvas.DrawRoundRect(rrRingLocal, _ring)
+                    Using rrRingLocal As SKRoundRect = BuildOverlayRoundRect(rRing, rRingRadius, spec.Shape)
+                        canvas.DrawRoundRect(rrRingLocal, _ring)
+                    End Using
                 End If
             End If
         End If
@@ -720,8 +716,9 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
             _ring.Color = ColorMath.WithAlpha(rimColor, rimAlpha)
             _ring.BlendMode = SKBlendMode.SrcOver
 
-            Dim rrIdleLocal As SKRoundRect = BuildOverlayRoundRect(rIdle, rIdleRadius, shape)
-            canvas.DrawRoundRect(rrIdleLocal, _ring)
+            Using rrIdleLocal As SKRoundRect = BuildOverlayRoundRect(rIdle, rIdleRadius, shape)
+                canvas.DrawRoundRect(rrIdleLocal, _ring)
+            End Using
         End If
     End Sub
 
@@ -820,6 +817,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
                 ' Uses the supplied metrics as given. Unlike DrawOverlay, it adds no extra fill or
                 ' ring inset and does not cap the radius at half the shorter side.
                 Dim fillRadiusPx As Single = CornerRadii.ResolveInsetRadiusPx(baseRadiusPx, m.FillInsetPx)
+                rrFill.Dispose()
                 rrFill = DRAVOLIOSurfaceInteractionRing.BuildOverlayRoundRect(fillRectPx, fillRadiusPx, shape)
             End If
         End If
@@ -829,13 +827,19 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
             Dim ringRectPx As SKRect = RingRect(baseRectPx, m)
             If PixelSnap.HasArea(ringRectPx, 1.0F) Then
                 Dim ringRadiusPx As Single = CornerRadii.ResolveInsetRadiusPx(baseRadiusPx, m.RingPathInsetPx)
+                rrRing.Dispose()
                 rrRing = DRAVOLIOSurfaceInteractionRing.BuildOverlayRoundRect(ringRectPx, ringRadiusPx, shape)
             End If
         End If
 
         ' Passes RingStrokePx from the metrics, so the 1 px floor in DrawOverlayRoundRects applies
         ' on top of the GetMetrics floor.
-        DrawOverlayRoundRects(canvas, rrFill, rrRing, patchedSpec, m.RingStrokePx)
+        Try
+            DrawOverlayRoundRects(canvas, rrFill, rrRing, patchedSpec, m.RingStrokePx)
+        Finally
+            rrFill.Dispose()
+            rrRing.Dispose()
+        End Try
     End Sub
 
 End Class
