@@ -108,10 +108,10 @@ Namespace ZenleNor.Rendering
         .StrokeWidth = Math.Max(0.5F, spec.GlowStrokePx),
         .Color = glowColor}
                 ' A sigma of 0.01 or less draws the glow unblurred.
-                If spec.GlowBlurSigmaPx > 0.01F Then
-                    p.ImageFilter = SkiaSharp.SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx)
-                End If
-                canvas.DrawRoundRect(gr, glowRadius, glowRadius, p)
+                Using blur As SkiaSharp.SKImageFilter = If(spec.GlowBlurSigmaPx > 0.01F, SkiaSharp.SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx), Nothing)
+                    p.ImageFilter = blur
+                    canvas.DrawRoundRect(gr, glowRadius, glowRadius, p)
+                End Using
             End Using
         End Sub
 
