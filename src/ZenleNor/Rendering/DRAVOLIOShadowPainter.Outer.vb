@@ -269,12 +269,14 @@ Namespace ZenleNor.Rendering
             ' RGB comes from the cleaned tint and alpha from the argument, 12 of 255 by default.
             _haloPaint.Color = New SKColor(haloColor.Red, haloColor.Green, haloColor.Blue, alpha)
             ' The blur sigma is in device pixels, sigmaDip times dpi.
-            _haloPaint.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
+            Using haloBlur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
+                _haloPaint.MaskFilter = haloBlur
 
-            canvas.DrawRoundRect(rr, haloRadiusPx, haloRadiusPx, _haloPaint)
+                canvas.DrawRoundRect(rr, haloRadiusPx, haloRadiusPx, _haloPaint)
 
-            ' Resets the shared paint so the next user does not inherit the blur.
-            _haloPaint.MaskFilter = Nothing
+                ' Resets the shared paint so the next user does not inherit the blur.
+                _haloPaint.MaskFilter = Nothing
+            End Using
             _haloPaint.BlendMode = SKBlendMode.SrcOver
         End Sub
 
