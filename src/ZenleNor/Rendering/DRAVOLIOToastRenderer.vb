@@ -1029,6 +1029,11 @@ Namespace ZenleNor.Rendering
                 ElseIf current.Length > 0 Then
                     lines.Add(current)
                     current = token
+                    ' A word too wide for a line of its own is cut with an ellipsis here too.
+                    If measureSession.Measure(token) > maxWidth Then
+                        lines.Add(FitEllipsis(token, measureSession, maxWidth))
+                        current = String.Empty
+                    End If
                 Else
                     ' A single word wider than the line is cut with an ellipsis and takes a line
                     ' by itself.
