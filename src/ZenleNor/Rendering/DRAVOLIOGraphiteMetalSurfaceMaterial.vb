@@ -78,6 +78,7 @@ Namespace ZenleNor.Rendering
                 End Using
             Finally
                 canvas.Restore()
+                roundRect.Dispose()
             End Try
         End Sub
     End Class
