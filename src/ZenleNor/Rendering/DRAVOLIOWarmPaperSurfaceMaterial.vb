@@ -104,6 +104,7 @@ Namespace ZenleNor.Rendering
                 End Using
             Finally
                 canvas.Restore()
+                rr.Dispose()
             End Try
         End Sub
 
