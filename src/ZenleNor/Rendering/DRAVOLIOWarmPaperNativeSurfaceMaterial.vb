@@ -74,6 +74,7 @@ Namespace ZenleNor.Rendering
             End Using
 
             canvas.Restore()
+            rr.Dispose()
         End Sub
     End Class
 
