@@ -259,29 +259,30 @@ Namespace ZenleNor.Rendering
 
             EnsureSoftChipFxCache(r, dpi, spec)
 
-            DRAVOLIOVisualPrimitivesPainter.WithClipRoundRect(canvas, r, radius,
+            ' The cached shaders start at (0,0), so the passes draw in r's local space.
+            DRAVOLIOVisualPrimitivesPainter.WithTranslatedLocalRect(canvas, r, Sub(lr) DRAVOLIOVisualPrimitivesPainter.WithClipRoundRect(canvas, lr, radius,
                 Sub()
                     ' _chipFx is shared by every pass, so each pass resets it fully. The passes
                     ' run in order: overlay highlight, soft-light sheen, darken shade.
                     PrepareChipFxPaint(SKBlendMode.Overlay)
                     _chipFx.Shader = _edgeHighlightShader
-                    canvas.DrawRoundRect(r, radius, radius, _chipFx)
+                    canvas.DrawRoundRect(lr, radius, radius, _chipFx)
 
                     PrepareChipFxPaint(SKBlendMode.SoftLight)
                     _chipFx.Shader = _sheenShader
                     ' The sheen shader is Nothing when the recipe's SheenA is 0.
                     If _sheenShader IsNot Nothing Then
-                        canvas.DrawRoundRect(r, radius, radius, _chipFx)
+                        canvas.DrawRoundRect(lr, radius, radius, _chipFx)
                     End If
 
                     PrepareChipFxPaint(SKBlendMode.Darken)
                     _chipFx.Shader = _innerShadeShader
-                    canvas.DrawRoundRect(r, radius, radius, _chipFx)
+                    canvas.DrawRoundRect(lr, radius, radius, _chipFx)
 
                     ' This leaves the shared paint neutral for later callers.
                     _chipFx.Shader = Nothing
                     _chipFx.BlendMode = SKBlendMode.SrcOver
-                End Sub)
+                End Sub))
 
 
             DrawSoftChipCustomWashFx(canvas, r, radius, fxSpec)
