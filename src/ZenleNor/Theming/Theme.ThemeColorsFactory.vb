@@ -661,7 +661,7 @@ Namespace ZenleNor.Theming
 
         Private Shared Function DangerFill(neutrals As IMASNeutralTheme, semantics As IMASSemanticTheme, amount As Single) As SKColor
             Return ThemeColorStyling.ConstrainPerceptual(
-                ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#8F1D28"), 0.12F),
+                ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#8F1D28"), amount),
                 0.46F,
                 0.62F,
                 0.055F,
@@ -670,7 +670,7 @@ Namespace ZenleNor.Theming
 
         Private Shared Function DangerRing(neutrals As IMASNeutralTheme, semantics As IMASSemanticTheme, amount As Single) As SKColor
             Return ThemeColorStyling.ConstrainPerceptual(
-                ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#6F111B"), 0.2F),
+                ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#6F111B"), amount),
                 0.34F,
                 0.5F,
                 0.06F,
