@@ -180,6 +180,22 @@ Public Class OverlayTests
         End Using
     End Sub
 
+    ' A path too wide for the toast's text column, after other words, is cut with an ellipsis
+    ' instead of being drawn past the toast's right edge.
+    <Fact>
+    Public Sub ToastCutsAnOverlongWordAtItsEdge()
+        Using w As New TestWindow()
+            Dim t = w.Window.Services.Toasts
+            Using blank = w.Capture()
+                t.Show(DRAVOLIOToastOptions.Info("Saved to C:\Users\someone\Documents\Projects\QuarterlyReport\Final\Version3\Export.pdf just now", "Export").Persistent())
+                Using shown = w.Capture()
+                    Assert.True(Changed(blank, shown, New Rectangle(540, 540, 460, 160)) > 300)
+                    Assert.Equal(0, Changed(blank, shown, New Rectangle(984, 580, 16, 110)))
+                End Using
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TimedToastExpiresWhilePersistentToastStays()
         Using w As New TestWindow()
