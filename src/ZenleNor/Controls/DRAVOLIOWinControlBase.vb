@@ -451,7 +451,9 @@ Namespace ZenleNor.Controls
             If _themeOverride IsNot Nothing Then
                 Return
             End If
+            ' With AutoTheme off and no override, the global theme is used directly.
             If Not _autoTheme Then
+                RefreshResolvedTheme(requestInvalidate:=True)
                 Return
             End If
             ' A control with a parent theme source skips the global change, because the parent
