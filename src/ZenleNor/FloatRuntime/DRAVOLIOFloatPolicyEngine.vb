@@ -101,9 +101,8 @@ Namespace ZenleNor.FloatRuntime
             ' Either flag passes this gate, and CanReplaceSameOwner passes it even when the owners
             ' differ.
             If Not incoming.Descriptor.Capabilities.HasFlag(DRAVOLIOFloatCapabilities.Replaceable) AndAlso Not incoming.Descriptor.CanReplaceSameOwner Then Return DRAVOLIOFloatPolicyDecision.Reject("Incoming Float type is not replaceable.")
-            ' ReplaceCurrent is approved here without an owner comparison; only the Shield and the
-            ' gate above apply to it.
-            If incoming.Request.ShowPolicy = DRAVOLIOFloatShowPolicy.ReplaceCurrent Then Return DRAVOLIOFloatPolicyDecision.Replace("ReplaceCurrent policy approved.")
+            ' ReplaceCurrent follows the same owner rules as the show path.
+            If incoming.Request.ShowPolicy = DRAVOLIOFloatShowPolicy.ReplaceCurrent Then Return CanReplaceCurrentForIncoming(current, incoming)
             ' With a different owner this policy falls through to the next check, which also needs
             ' the same owner, so it ends in rejection.
             If incoming.Request.ShowPolicy = DRAVOLIOFloatShowPolicy.CloseSameOwnerThenShow AndAlso IsSameOwner(current, incoming) Then Return DRAVOLIOFloatPolicyDecision.CloseSameOwnerThenShow("CloseSameOwnerThenShow policy approved.")
