@@ -75,7 +75,7 @@ Namespace ZenleNor.Host
 
             Dim state As Long = DRAVOLIOFrameDiagnostics.BeginFrame(effectiveWidthPx, effectiveHeightPx)
             Try
-                Call RenderSurfaceCore(canvas, e.Info, effectiveWidthPx, effectiveHeightPx)
+                Call RenderSurfaceCore(canvas, e.Info.WithSize(effectiveWidthPx, effectiveHeightPx), effectiveWidthPx, effectiveHeightPx)
             Finally
                 Call DRAVOLIOFrameDiagnostics.EndFrame(state, effectiveWidthPx, effectiveHeightPx)
             End Try
