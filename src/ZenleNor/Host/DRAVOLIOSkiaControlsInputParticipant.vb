@@ -77,10 +77,10 @@ Namespace ZenleNor.Host
 
         Public Overrides Function PointerUp(args As DRAVOLIOSkiaPointerInputArgs) As DRAVOLIOInputRoutingResult
             Dim changed As Boolean = _controls.ProcessMouseUp(args.XPx, args.YPx, CInt(args.Button))
-            ' Releasing any button ends a capture that a left press started. ProcessMouseMove is
-            ' then replayed at the release point so hover reflects what is under the pointer now,
+            ' Releasing the left button ends the capture that a left press started. ProcessMouseMove
+            ' is then replayed at the release point so hover reflects what is under the pointer now,
             ' not the control that was pressed. It sits left of OrElse, so it always runs.
-            If _captured Then
+            If _captured AndAlso args.Button = MouseButtons.Left Then
                 ReleasePointerCapture()
                 changed = _controls.ProcessMouseMove(args.XPx, args.YPx) OrElse changed
             End If
