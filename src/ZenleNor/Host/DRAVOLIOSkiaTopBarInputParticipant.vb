@@ -109,8 +109,8 @@ Namespace ZenleNor.Host
         End Function
 
         Public Overrides Function PointerUp(args As DRAVOLIOSkiaPointerInputArgs) As DRAVOLIOInputRoutingResult
-            ' Only a release that ends a top-bar capture is consumed.
-            If Not HasPointerCapture Then
+            ' Only a left release that ends a top-bar capture is consumed.
+            If Not HasPointerCapture OrElse args.Button <> MouseButtons.Left Then
                 Return DRAVOLIOInputRoutingResult.ContinueRouting()
             End If
 
