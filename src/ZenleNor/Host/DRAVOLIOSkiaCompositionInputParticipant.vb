@@ -79,7 +79,7 @@ Namespace ZenleNor.Host
         End Function
 
         Public Overrides Function PointerUp(args As DRAVOLIOSkiaPointerInputArgs) As DRAVOLIOInputRoutingResult
-            If Not HasPointerCapture Then Return DRAVOLIOInputRoutingResult.ContinueRouting()
+            If Not HasPointerCapture OrElse args.Button <> MouseButtons.Left Then Return DRAVOLIOInputRoutingResult.ContinueRouting()
             ' The bridge sees the up event before control capture is dropped.
             _bridge.PointerUp(args.XPx, args.YPx, args.Button)
             SetMouseCapture(False)
