@@ -39,7 +39,7 @@ Namespace ZenleNor.Input
         Friend Function IsDoubleClick(key As TKey, ptPx As SKPoint) As Boolean
 
             Dim nowTick = Environment.TickCount
-            Dim deltaTime = nowTick - _lastTick
+            Dim deltaTime = CLng(nowTick) - CLng(_lastTick)
             Dim sameKey = _hasLastKey AndAlso _comparer.Equals(_lastKey, key)
             ' A negative delta counts as outside the time window.
             Dim withinTime = deltaTime >= 0 AndAlso deltaTime <= SystemInformation.DoubleClickTime
