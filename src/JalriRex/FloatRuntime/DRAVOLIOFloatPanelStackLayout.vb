@@ -93,16 +93,16 @@ Namespace JalriRex.FloatRuntime
             ' height.
             Dim usableHeight = Math.Max(1.0F, height)
             Dim left = _bounds.Left + _paddingLeft
-            ' PaddingTop is added to every row, not only the first, so it acts as extra space
-            ' before each element. Example: Top 0, PaddingTop 4, Spacing 8: NextRect(20) gives 4
-            ' to 24 and the cursor moves to 32; the next row starts at 36.
+            ' PaddingTop is added once, on top of the cursor. Example: Top 0, PaddingTop 4,
+            ' Spacing 8: NextRect(20) gives 4 to 24 and the cursor moves to 28; the next row starts
+            ' at 32.
             Dim top = _currentY + _paddingTop
             Dim right = _bounds.Right - _paddingRight
             Dim bottom = top + usableHeight
             Dim result As New SKRect(left, top, right, bottom)
 
             ' Nothing limits rows to the bounds, so the cursor can move past _bounds.Bottom.
-            _currentY = bottom + _spacing
+            _currentY = bottom - _paddingTop + _spacing
             Return result
         End Function
 
@@ -117,7 +117,7 @@ Namespace JalriRex.FloatRuntime
             Dim top = _currentY + _paddingTop
             Dim result As New SKRect(left, top, left + usableSize, top + usableSize)
 
-            _currentY = result.Bottom + _spacing
+            _currentY = result.Bottom - _paddingTop + _spacing
             Return result
         End Function
 
