@@ -41,6 +41,7 @@ Namespace ZenleNor.Scroll
             gapPx = Math.Max(0.0F, gapPx)
             Dim railRight As Single = hostRectPx.Right - bandPx
             Dim contentRight As Single = railRight - gapPx
+            If contentRight < hostRectPx.Left Then Return m
             Dim railRect As SKRect = ZenleNor.General.PixelSnap.SnapRectHalf(New SKRect(railRight, hostRectPx.Top, hostRectPx.Right, hostRectPx.Bottom))
             Dim contentRect As SKRect = ZenleNor.General.PixelSnap.SnapRectHalf(New SKRect(hostRectPx.Left, hostRectPx.Top, contentRight, hostRectPx.Bottom))
             m.RailRect = railRect
