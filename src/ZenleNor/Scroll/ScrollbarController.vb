@@ -356,7 +356,7 @@ Namespace ZenleNor.Scroll
             If top < pos Then
                 pos = top
             ElseIf bottom > pos + _viewportHeight Then
-                pos = bottom - _viewportHeight
+                pos = Math.Min(bottom - _viewportHeight, top)
             End If
 
             If pos < 0.0F Then pos = 0.0F
