@@ -48,6 +48,24 @@ Public Class ThemeTests
     End Sub
 
     <Fact>
+    Public Sub CardWithAutoThemeOffFollowsTheThemeSwitch()
+        Using w As New TestWindow()
+            w.Window.Theme.Use(PremiumOffice)
+            Using card As New ZenleNor.Controls.DRAVOLIOCard() With {.AutoTheme = False, .Bounds = New Rectangle(20, 80, 200, 120)}
+                w.Form.Controls.Add(card)
+                TestWindow.Pump()
+                Try
+                    Assert.Same(w.App.Theme.GetById(PremiumOffice), card.ResolvedTheme)
+                    w.Window.Theme.Use(GreenOcean)
+                    Assert.Same(w.App.Theme.GetById(GreenOcean), card.ResolvedTheme)
+                Finally
+                    w.Window.Theme.Use(PremiumOffice)
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RegisteredThemesCanBeUsedAndBadIdsChangeNothing()
         Dim app = DRAVOLIOApplication.Create()
         Dim registered As New List(Of IMASAppTheme)
