@@ -50,30 +50,44 @@ Namespace ZenleNor.Architecture
 		End Sub
 
 		''' <summary>
+		''' A reader keeps the map it got, so a Reset or rebuild on another thread cannot leave it
+		''' with Nothing or a half-filled map.
+		''' </summary>
+		Private Shared Function GetMap() As Dictionary(Of Type, DRAVOLIOComponentDescriptor)
+			Dim map = System.Threading.Volatile.Read(_registeredByType)
+			If map IsNot Nothing Then Return map
+
+			SyncLock _gate
+				EnsureBuilt()
+				Return _registeredByType
+			End SyncLock
+		End Function
+
+		''' <summary>
 		''' The build runs even for a Nothing type, so build errors surface here. A False result
 		''' always leaves descriptor as Nothing.
 		''' </summary>
 		Friend Shared Function TryGetRegistered(componentType As Type, ByRef descriptor As DRAVOLIOComponentDescriptor) As Boolean
-			EnsureBuilt()
+			Dim map = GetMap()
 
 			descriptor = Nothing
 			If componentType Is Nothing Then Return False
 
-			Return _registeredByType.TryGetValue(componentType, descriptor)
+			Return map.TryGetValue(componentType, descriptor)
 		End Function
 
 		''' <summary>
 		''' A miss throws: an unregistered type is a registration error, not a cue to fall back.
 		''' </summary>
 		Friend Shared Function GetRegistered(componentType As Type) As DRAVOLIOComponentDescriptor
-			EnsureBuilt()
+			Dim map = GetMap()
 
 			If componentType Is Nothing Then
 				Throw New ArgumentNullException(NameOf(componentType))
 			End If
 
 			Dim descriptor As DRAVOLIOComponentDescriptor = Nothing
-			If Not _registeredByType.TryGetValue(componentType, descriptor) Then
+			If Not map.TryGetValue(componentType, descriptor) Then
 				Throw New InvalidOperationException(
 			    "Architectural component is not registered in DRAVOLIOComponentRegistry: " &
 			    componentType.FullName)
@@ -83,10 +97,9 @@ Namespace ZenleNor.Architecture
 		End Function
 
 		Friend Shared Function GetAllRegistered() As DRAVOLIOComponentDescriptor()
-			EnsureBuilt()
 			' Dictionary enumeration order is not specified, so this array need not follow
 			' registration order.
-			Return _registeredByType.Values.ToArray()
+			Return GetMap().Values.ToArray()
 		End Function
 
 		Private Shared Sub BuildCore()
@@ -96,20 +109,23 @@ Namespace ZenleNor.Architecture
 			Where(Function(d) d IsNot Nothing AndAlso d.ComponentType IsNot Nothing).
 			ToArray()
 
-			_registeredByType = New Dictionary(Of Type, DRAVOLIOComponentDescriptor)()
+			Dim map = New Dictionary(Of Type, DRAVOLIOComponentDescriptor)()
 
 			For Each descriptor In descriptors
 				' A duplicate throws instead of keeping the last entry, so two providers
 				' registering one type fail the build. _built stays False, so the next call
 				' rebuilds from scratch.
-				If _registeredByType.ContainsKey(descriptor.ComponentType) Then
+				If map.ContainsKey(descriptor.ComponentType) Then
 					Throw New InvalidOperationException(
 				    "Duplicate DRAVOLIO architecture descriptor for type: " &
 				    descriptor.ComponentType.FullName)
 				End If
 
-				_registeredByType.Add(descriptor.ComponentType, descriptor)
+				map.Add(descriptor.ComponentType, descriptor)
 			Next
+
+			' Published only when complete.
+			System.Threading.Volatile.Write(_registeredByType, map)
 		End Sub
 
 	End Class
