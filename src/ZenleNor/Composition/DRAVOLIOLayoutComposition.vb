@@ -237,11 +237,29 @@ Namespace ZenleNor.Composition
 
             Dim availableWidth As Single = SafeSize(context.AvailableSize.Width)
             Dim availableHeight As Single = SafeSize(context.AvailableSize.Height)
-            Dim contentWidth As Single = ResolveContentWidth(availableWidth)
+            ' Measure in the same padded area that Arrange uses.
+            Dim innerLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
+            Dim innerTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
+            Dim innerRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
+            Dim innerBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
+            If innerLeft <= 0.0F AndAlso innerRight <= 0.0F AndAlso innerTop <= 0.0F AndAlso innerBottom <= 0.0F Then
+                innerLeft = 24.0F
+                innerTop = 24.0F
+                innerRight = 24.0F
+                innerBottom = 32.0F
+            End If
+            Dim paddedWidth As Single = SafeSize(availableWidth - innerLeft - innerRight)
+            Dim paddedHeight As Single = SafeSize(availableHeight - innerTop - innerBottom)
+            Dim contentWidth As Single = ResolveContentWidth(paddedWidth)
             Dim contentMeasureSize As New SKSize(contentWidth, Single.PositiveInfinity)
             ' Content is measured with unbounded height so it reports its full natural height. The
             ' result is stored because Arrange has no other way to learn it.
             _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(contentMeasureSize, context.IntegrationContext, context.Diagnostics))
+            ' When the content overflows, Arrange reserves 13 units for the scrollbar, so measure again at that width.
+            If SafeSize(_lastMeasuredContentSize.Height) > paddedHeight + 0.5F Then
+                contentMeasureSize = New SKSize(ResolveContentWidth(Math.Max(0.0F, paddedWidth - 13.0F)), Single.PositiveInfinity)
+                _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(contentMeasureSize, context.IntegrationContext, context.Diagnostics))
+            End If
             _hasMeasuredContent = True
             ' The scroll node always asks for the whole available size, whatever the content size
             ' is. Invalid or negative sizes become 0.
@@ -311,8 +329,7 @@ Namespace ZenleNor.Composition
             End If
 
             ' Width is taken from the narrowed rect, so content is arranged narrower once a scroll
-            ' range exists. Measure used the full available width, so wrapped content can grow
-            ' taller here than it measured.
+            ' range exists, at the same width that Measure used.
             Dim contentWidth As Single = ResolveContentWidth(contentViewportRect.Width)
             ' The scroll request never reports content shorter than the viewport, and the content
             ' rect always fills at least the viewport height.
