@@ -76,10 +76,11 @@ Namespace JalriRex.Composition
             Dim fixedHeight As Single = 0.0F
             Dim totalFillWeight As Single = 0.0F
             ' First pass: non-fill children use their resolved height plus margins, and fill
-            ' children contribute only their weight.
+            ' children add weight and their margins.
             For Each item In visible
                 If item.HeightPolicy.Kind = DRAVOLIOSizePolicyKind.Fill Then
                     totalFillWeight += item.HeightPolicy.SafeWeight()
+                    fixedHeight += item.Margin.Vertical
                 Else
                     Dim preferred = ChildPreferredSize(item, New SKSize(content.Width, content.Height), New DRAVOLIOLayoutMeasureContext(New SKSize(content.Width, content.Height), context.ThemeContext, context.Diagnostics))
                     fixedHeight += ResolveLength(item.HeightPolicy, preferred.Height, content.Height) + item.Margin.Vertical
