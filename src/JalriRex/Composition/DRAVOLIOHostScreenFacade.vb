@@ -95,9 +95,9 @@ Namespace JalriRex.Composition
         End Sub
 
         ''' <summary>
-        ''' Measure mirrors the docking rules. Top and Bottom add their heights and widen to the
-        ''' widest item. Left and Right add their widths and take the tallest height. Everything
-        ''' else only widens to the largest item.
+        ''' Measure mirrors the docking rules. Edge items take their slices in item order: Top and
+        ''' Bottom sit beside the width that earlier Left and Right items used, and Left and Right
+        ''' below the height that earlier Top and Bottom items used. Center items get what is left.
         ''' </summary>
         Public Overrides Function Measure(context As DRAVOLIOLayoutMeasureContext) As SkiaSharp.SKSize
             ' A null context is replaced with a zero-size one so that ValidateCommon still runs.
@@ -115,22 +115,28 @@ Namespace JalriRex.Composition
                 Math.Max(0.0F, FiniteOrZero(context.AvailableSize.Height) - Padding.Vertical))
             Dim width As Single = 0.0F
             Dim height As Single = 0.0F
+            Dim usedWidth As Single = 0.0F
+            Dim usedHeight As Single = 0.0F
+            Dim centerWidth As Single = 0.0F
+            Dim centerHeight As Single = 0.0F
 
             For Each item In Items
                 If item Is Nothing OrElse Not item.IsVisibleForLayout Then Continue For
                 Dim preferred = ChildPreferredSize(item, available, context)
                 Select Case item.Dock
                     Case DRAVOLIOLayoutDock.Top, DRAVOLIOLayoutDock.Bottom
-                        width = Math.Max(width, preferred.Width + item.Margin.Horizontal)
-                        height += preferred.Height + item.Margin.Vertical
+                        width = Math.Max(width, usedWidth + preferred.Width + item.Margin.Horizontal)
+                        usedHeight += preferred.Height + item.Margin.Vertical
                     Case DRAVOLIOLayoutDock.Left, DRAVOLIOLayoutDock.Right
-                        width += preferred.Width + item.Margin.Horizontal
-                        height = Math.Max(height, preferred.Height + item.Margin.Vertical)
+                        height = Math.Max(height, usedHeight + preferred.Height + item.Margin.Vertical)
+                        usedWidth += preferred.Width + item.Margin.Horizontal
                     Case Else
-                        width = Math.Max(width, preferred.Width + item.Margin.Horizontal)
-                        height = Math.Max(height, preferred.Height + item.Margin.Vertical)
+                        centerWidth = Math.Max(centerWidth, preferred.Width + item.Margin.Horizontal)
+                        centerHeight = Math.Max(centerHeight, preferred.Height + item.Margin.Vertical)
                 End Select
             Next
+            width = Math.Max(width, usedWidth + centerWidth)
+            height = Math.Max(height, usedHeight + centerHeight)
 
             ' Padding is taken off once before children are measured and added back once here, so
             ' the reported size includes it.
