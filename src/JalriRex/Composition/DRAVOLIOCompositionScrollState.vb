@@ -204,13 +204,14 @@ Namespace JalriRex.Composition
                 Dim handled As Boolean = False
                 If Not String.IsNullOrEmpty(_capturedKey) Then
                     Dim capturedRecord As ScrollRecord = Nothing
+                    If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso Not IsOwnedKey(_capturedKey, ownerKeyPrefix) Then Return False
                     If _records.TryGetValue(_capturedKey, capturedRecord) AndAlso capturedRecord IsNot Nothing AndAlso capturedRecord.Adapter IsNot Nothing AndAlso IsOwnedKey(_capturedKey, ownerKeyPrefix) Then
                         handled = capturedRecord.Adapter.MouseUp()
                         capturedRecord.IsCaptured = False
                     End If
                 End If
-                ' Capture is cleared on every call, even when the captured record belongs to
-                ' another prefix or no longer exists.
+                ' Capture is cleared unless another prefix's record holds it, also when the
+                ' captured record no longer exists.
                 _capturedKey = Nothing
                 Return handled
             End SyncLock
