@@ -375,8 +375,11 @@ Namespace ZenleNor.Components
             ' This is cached for use between renders. Paging, wheel scrolling and
             ' EnsureVisibleIndex in the selection code all read the count from the most recent
             ' draw, not a fresh measurement.
+            Dim previousVisibleCount = _lastVisibleCount
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, Math.Min(fittingCount, _items.Count))
-            _topIndex = DRAVOLIONavigationRailPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            ' Only a changed visible count brings the selection back into view, so a wheel scroll
+            ' past the selection is kept.
+            If _lastVisibleCount <> previousVisibleCount Then _topIndex = DRAVOLIONavigationRailPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
 
             For local = 0 To _lastVisibleCount - 1
                 Dim itemIndex = _topIndex + local
@@ -684,7 +687,7 @@ Namespace ZenleNor.Components
 
         Private Sub NormalizeSelection()
             _selectedIndex = DRAVOLIONavigationRailPolicy.ClampIndex(_selectedIndex, _items.Count)
-            _topIndex = DRAVOLIONavigationRailPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveItemViewportMaxTop()))
         End Sub
 
         Private Sub SetSelectedIndex(index As Integer, shouldRaiseSelectionEvent As Boolean)
