@@ -354,6 +354,24 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub DataGridDropsAnOpenEditWhenItsViewIsReplaced()
+        Using w As New TestWindow()
+            Dim grid = w.Window.Controls.AddDataGrid(Sub(g) g.AddColumn("Name", "Name"))
+            grid.AddRow("Pear")
+            Dim other As New DRAVOLIODataView()
+            other.AddColumn("Name", "Name")
+            other.AddRow("Fig")
+            Show(w, grid)
+
+            ' An edit begun on the old rows must not write into the new view's row.
+            Assert.True(grid.BeginCellEdit(0, 0))
+            grid.SetDataView(other)
+            Assert.False(grid.CommitCellEdit("Quince"))
+            Assert.Equal("Fig", other.GetVisibleRow(0).GetValue("Name"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ListViewRenameRules()
         Using w As New TestWindow()
             Dim list = w.Window.Controls.AddListView({"a.txt", "b.txt"})
