@@ -286,7 +286,7 @@ Namespace ZenleNor.Components
             End If
 
             ' Nodes are added in order, and invalid entries are skipped one by one as in AddChild.
-            For Each node In nodes
+            For Each node In New List(Of DRAVOLIOTreeNode)(nodes)
                 AddChild(node)
             Next
 
