@@ -224,6 +224,26 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub TreeNodeAddChildrenTakesOverAnotherNodesChildren()
+        Using w As New TestWindow()
+            Dim tree = w.Window.Controls.AddTreeView()
+            Dim inbox = tree.AddRoot("Inbox")
+            inbox.AddChild("Mail 1")
+            inbox.AddChild("Mail 2")
+            Dim archive = tree.AddRoot("Archive")
+            Show(w, tree)
+            archive.AddChildren(inbox.Children)
+            Assert.Empty(inbox.Children)
+            tree.SelectedNode = archive
+            w.Window.Controls.Focus(tree)
+            Key(w, Keys.Down)
+            Assert.Equal("Mail 1", tree.SelectedNode.Text)
+            Key(w, Keys.Down)
+            Assert.Equal("Mail 2", tree.SelectedNode.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TreeGridCollapsesRowsAndRevealsASelectedChild()
         Using w As New TestWindow()
             Dim grid = w.Window.Controls.AddTreeGrid("Files", Sub(g)
