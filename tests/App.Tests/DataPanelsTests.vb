@@ -99,6 +99,23 @@ Public Class DataPanelsTests
     End Sub
 
     <Fact>
+    Public Sub TileBoxReplaceItemsKeepsTheTilesAndPicturesItIsGiven()
+        Using w As New TestWindow()
+            Dim tiles = w.Window.Controls.AddTileBox(Sub(t)
+                                                         For Each name In {"One", "Two", "Three"}
+                                                             t.AddItem(name, "tile", New SKBitmap(32, 32), takeOwnership:=True)
+                                                         Next
+                                                     End Sub)
+            DataTests.Show(w, tiles)
+            tiles.ReplaceItems(tiles.Items.Where(Function(i) i.Title <> "Two"))
+            Assert.Equal({"One", "Three"}, tiles.Items.Select(Function(i) i.Title))
+            Assert.NotNull(tiles.Items(0).GetBitmap())
+            DataTests.Click(w, 60, 60)
+            Assert.Equal("One", tiles.SelectedItem.Title)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImageViewerExportsTheRotatedImageAsPngJpegAndWebp()
         Dim dir = Path.Combine(Path.GetTempPath(), "datatests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
