@@ -106,15 +106,7 @@ Namespace JalriRex.Icons
             ' A null list is stored as empty, so drawing that kind falls back to the circle.
             Colored(kind) = If(layers, New List(Of ColoredPath)())
             Dim old As IconCache = Nothing
-            If _cache.TryGetValue(kind, old) AndAlso old IsNot Nothing AndAlso old.Parsed IsNot Nothing Then
-                For Each p In old.Parsed
-                    Try
-                        p?.Dispose()
-                    Catch ex As Exception
-                        Diagnostics.DRAVOLIOExceptionSilencer.Swallow(ex)
-                    End Try
-                Next
-            End If
+            If _cache.TryGetValue(kind, old) Then DisposeParsed(old)
             _cache.Remove(kind)
         End Sub
 
@@ -129,18 +121,20 @@ Namespace JalriRex.Icons
         ''' </summary>
         Public Shared Sub ClearCache()
             For Each pair In _cache
-                Dim c = pair.Value
-                If c IsNot Nothing AndAlso c.Parsed IsNot Nothing Then
-                    For Each p In c.Parsed
-                        Try
-                            p?.Dispose()
-                        Catch ex As Exception
-                            Diagnostics.DRAVOLIOExceptionSilencer.Swallow(ex)
-                        End Try
-                    Next
-                End If
+                DisposeParsed(pair.Value)
             Next
             _cache.Clear()
+        End Sub
+
+        Private Shared Sub DisposeParsed(c As IconCache)
+            If c Is Nothing OrElse c.Parsed Is Nothing Then Return
+            For Each p In c.Parsed
+                Try
+                    p?.Dispose()
+                Catch ex As Exception
+                    Diagnostics.DRAVOLIOExceptionSilencer.Swallow(ex)
+                End Try
+            Next
         End Sub
 
 #End Region
