@@ -79,10 +79,10 @@ Namespace ZenleNor.Controls
             _primitives.DrawCardSurface(canvas, ctx, bounds, dpi, _contract, ZenleNor.Theming.DRAVOLIOCardVisualStyle.Secondary)
             DrawHeader(canvas, ctx, bounds, metricDpi)
             Dim content As SKRect = layout.ContentRectPx
-            If content.Width <= 1.0F OrElse content.Height <= 1.0F Then Return
             ' Hit rects are rebuilt on each painted frame from the rows drawn below. The empty
             ' state adds none, so clicks there hit nothing.
             _hits.Clear()
+            If content.Width <= 1.0F OrElse content.Height <= 1.0F Then Return
 
             If _items.Count = 0 Then
                 DrawEmptyState(canvas, ctx, content, metricDpi)
