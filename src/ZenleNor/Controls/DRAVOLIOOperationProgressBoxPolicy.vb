@@ -89,10 +89,10 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxPolicy
         ' 18..30 range.
         Dim progressHeight As Single = content.Height - titleHeight - statusHeight - titleStatusGap - statusBarGap
         If progressHeight < 18.0F Then
-            ' The gaps shrink only by the part of the shortfall the title gap can absorb. With
-            ' content 70 the raw bar is 6, both gaps become 0, and the bar is recomputed as 28.
-            titleStatusGap = Math.Min(titleStatusGap, Math.Max(0.0F, titleStatusGap + progressHeight - 18.0F) * 0.5F)
-            statusBarGap = Math.Min(statusBarGap, titleStatusGap)
+            ' The gaps shrink by the shortfall, title gap first, then the status gap. With
+            ' content 70 the raw bar is 6, the title gap becomes 0, and the bar is recomputed as 18.
+            statusBarGap = Math.Max(0.0F, statusBarGap + Math.Min(0.0F, titleStatusGap + progressHeight - 18.0F))
+            titleStatusGap = Math.Max(0.0F, titleStatusGap + progressHeight - 18.0F)
             progressHeight = content.Height - titleHeight - statusHeight - titleStatusGap - statusBarGap
         End If
 
