@@ -304,6 +304,10 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Sub EnsureContent()
+            If _content IsNot Nothing Then
+                _content.Dispose()
+                _content = Nothing
+            End If
             _callout = DRAVOLIOCallout.Create(DRAVOLIOCalloutVisualPolicy.ResolveTitleText(_title), DRAVOLIOCalloutVisualPolicy.ResolveBodyText(_text)) _
                 .WithPlacement(_placement)
             _callout.WithSize(DRAVOLIOSize.Default)
