@@ -501,9 +501,9 @@ Namespace ZenleNor.Controls
 
             surface.Bounds = snappedBounds
             surface.Radius = PixelSnap.SafeRadius(DRAVOLIOVisualPrimitivesPainter.ResolveSurfaceRadiusPx(_contract, snappedBounds, surface.Dpi))
-            ' HasValue is true only for a positive radius. When the radius resolves to zero,
-            ' Render draws only the card surface.
-            surface.HasValue = surface.Radius > 0.0F
+            ' HasValue is true once the snapped bounds are usable. When the radius resolves to
+            ' zero, the banner is drawn with square corners.
+            surface.HasValue = True
 
             Return surface
         End Function
