@@ -608,9 +608,17 @@ Namespace ZenleNor.Controls
                                               Replace(vbLf, " ").
                                               Trim()
 
-            ' This compares lengths only. Line breaks in the source count as spaces, matching the
-            ' spaces used to join the wrapped lines.
-            Return normalizedSource.Length > wrappedText.Length
+            ' This compares counts of non-whitespace characters only, because wrapping collapses
+            ' runs of spaces, tabs and blank lines.
+            Return CountNonWhitespace(normalizedSource) > CountNonWhitespace(wrappedText)
+        End Function
+
+        Private Shared Function CountNonWhitespace(value As String) As Integer
+            Dim count = 0
+            For Each c In value
+                If Not Char.IsWhiteSpace(c) Then count += 1
+            Next
+            Return count
         End Function
 
         Private Shared Function ResolveLineHeightPx(p As SKPaint) As Single
