@@ -77,6 +77,8 @@ Public NotInheritable Class DRAVOLIOValidationMessage
             If _state = normalized Then Return
 
             _state = normalized
+            ' Moving to or from None adds or removes the icon slot, which changes the measured width.
+            RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOValidationMessage.State")
             InvalidateVisual()
         End Set
     End Property
