@@ -306,6 +306,7 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Protected Overrides Sub OnCreateControl()
             MyBase.OnCreateControl()
+            SyncParentThemeSource()
             RefreshResolvedTheme(requestInvalidate:=False)
         End Sub
 
@@ -361,6 +362,7 @@ Namespace ZenleNor.Controls
 
             ' The theme is re-resolved on every paint without requesting invalidation, since
             ' invalidating from inside a paint would schedule paints endlessly.
+            SyncParentThemeSource()
             RefreshResolvedTheme(requestInvalidate:=False)
             EnsureThemeSnapshot()
 
@@ -414,6 +416,17 @@ Namespace ZenleNor.Controls
                 RemoveHandler _parentThemeSource.ResolvedThemeChanged, AddressOf OnParentResolvedThemeChanged
                 _parentThemeSource = Nothing
             End If
+        End Sub
+
+        ''' <summary>
+        ''' Reattaches when the nearest theme source has changed through an ancestor's parent.
+        ''' </summary>
+        Private Sub SyncParentThemeSource()
+            If ReferenceEquals(_parentThemeSource, FindNearestParentThemeSource()) Then
+                Return
+            End If
+            DetachFromParentThemeSource()
+            AttachToNearestParentThemeSource()
         End Sub
 
         ''' <summary>
