@@ -279,6 +279,7 @@ Namespace ZenleNor.Controls
                 ' second Click on its mouse up.
                 _isPressed = False
                 _isHovered = False
+                InvalidateVisual()
                 Activate()
                 Return True
             End If
