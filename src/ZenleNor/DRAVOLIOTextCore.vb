@@ -78,6 +78,8 @@ Friend NotInheritable Class DRAVOLIOTextCore
             End If
         End While
 
+        If best > 0 AndAlso best < value.Length AndAlso Char.IsHighSurrogate(value(best - 1)) AndAlso Char.IsLowSurrogate(value(best)) Then best -= 1
+
         ' Not even one character fits beside the ellipsis.
         If best <= 0 Then Return "…"
         Return value.Substring(0, best) & "…"
