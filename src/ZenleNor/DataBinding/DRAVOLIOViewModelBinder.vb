@@ -372,8 +372,8 @@ Friend NotInheritable Class DRAVOLIOViewModelBinder
     End Sub
 
     Private Function TryEnterPush() As Boolean
-        ' Only a nested push is refused. A push started during a refresh is allowed.
-        If _pushDepth > 0 Then
+        ' A push is refused when nested in another push or started during a refresh.
+        If _pushDepth > 0 OrElse _refreshDepth > 0 Then
             _blockedReentrantPushCount += 1
             _lifecycleRecords.Add(New DRAVOLIOViewModelBindingLifecycleRecord(DRAVOLIOViewModelBindingLifecycleStatus.ReentrantPushBlocked, "A nested target-to-source push was blocked.", String.Empty, False, False, True, False))
             Return False
