@@ -314,7 +314,13 @@ Friend NotInheritable Class DRAVOLIOViewModelBindingSource
                 Return False
             End If
 
-            owner = stepProperty.GetValue(owner, Nothing)
+            Try
+                owner = stepProperty.GetValue(owner, Nothing)
+            Catch ex As Exception
+                prop = Nothing
+                failureMessage = ex.Message
+                Return False
+            End Try
         Next
 
         If owner Is Nothing Then
@@ -426,9 +432,9 @@ Friend NotInheritable Class DRAVOLIOViewModelBindingSource
         End If
 
         If value Is Nothing Then
-            ' Nothing becomes the default of a value type, such as 0 for Integer, rather than
-            ' Nothing.
-            Return If(effectiveType.IsValueType, Activator.CreateInstance(effectiveType), Nothing)
+            ' Nothing becomes the default of a non-nullable value type, such as 0 for Integer,
+            ' rather than Nothing. A Nullable(Of T) target keeps Nothing.
+            Return If(effectiveType.IsValueType AndAlso effectiveType Is targetType, Activator.CreateInstance(effectiveType), Nothing)
         End If
 
         If effectiveType.IsInstanceOfType(value) Then
