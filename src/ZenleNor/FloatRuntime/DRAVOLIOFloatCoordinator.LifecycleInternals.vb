@@ -417,11 +417,12 @@ Namespace ZenleNor.FloatRuntime
                 _focusManager.CaptureForOpening(work.Record, Nothing)
             End SyncLock
             ' The completion can run after a close has begun. The record becomes Open only if it
-            ' is still registered and not Closed or Disposed. The opened callback runs outside the
-            ' lock.
+            ' is still registered and not Closing, Closed or Disposed. The opened callback runs
+            ' outside the lock.
             _transitionEngine.RunOpenTransition(work.Record, Sub()
                                                              SyncLock _state.SyncRoot
-                                                                 If Not IsRecordActiveLocked(work.Record) Then
+                                                                 If Not IsRecordActiveLocked(work.Record) OrElse
+                                                                    work.Record.State = DRAVOLIOFloatLifecycleState.Closing Then
                                                                      Return
                                                                  End If
 
@@ -430,7 +431,7 @@ Namespace ZenleNor.FloatRuntime
 
                                                              ' Rechecked because a close can happen between
                                                              ' releasing the lock and this line.
-                                                             If IsRecordActive(work.Record) Then
+                                                             If IsOpen(work.Record.Handle) Then
                                                                  InvokeOpenedCallback(work.Record)
                                                              End If
                                                          End Sub)
