@@ -165,7 +165,7 @@ Namespace ZenleNor.Foundation
             Return New List(Of String) From {
                 "README.md",
                 "docs/QUALITY.md",
-                "README.md",
+                "DRAVOLIO_PUBLIC_API_FINAL_LOCKDOWN_2026_06_20.md",
                 "README.md",
                 "README.md",
                 "ZenleNor.nuspec",
