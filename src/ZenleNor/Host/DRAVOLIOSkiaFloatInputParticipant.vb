@@ -128,12 +128,17 @@ Namespace ZenleNor.Host
                 ReleasePointerCapture()
                 Return DRAVOLIOInputRoutingResult.ContinueRouting()
             End If
-            If _bridge.RoutePointerUp(ToSurfacePointPx(args.XPx, args.YPx), args.Button) Then
+            Dim handledUp As Boolean
+            Try
+                handledUp = _bridge.RoutePointerUp(ToSurfacePointPx(args.XPx, args.YPx), args.Button)
+            Finally
                 ' Capture ends only on a left release, which matches capture starting only on a
                 ' left press.
                 If args.Button = MouseButtons.Left Then
                     ReleasePointerCapture()
                 End If
+            End Try
+            If handledUp Then
                 Return OwnsSurfaceResult()
             End If
             If HasBlockingInput Then Return OwnsSurfaceResult()
