@@ -269,27 +269,29 @@ Namespace ZenleNor.Icons
                 Return
             End If
 
-            If _disposed Then
-                DisposeResult(result)
-                Return
-            End If
+            SyncLock _disposeLock
+                If _disposed Then
+                    DisposeResult(result)
+                    Return
+                End If
 
-            If String.IsNullOrWhiteSpace(key) Then
-                DisposeResult(result)
-                Return
-            End If
+                If String.IsNullOrWhiteSpace(key) Then
+                    DisposeResult(result)
+                    Return
+                End If
 
-            ' Eviction is not least-recently-used. Whichever entry the dictionary enumerates first
-            ' is removed.
-            If _cache.Count >= _maxCacheCount Then
-                RemoveOneFromCache()
-            End If
+                ' Eviction is not least-recently-used. Whichever entry the dictionary enumerates first
+                ' is removed.
+                If _cache.Count >= _maxCacheCount Then
+                    RemoveOneFromCache()
+                End If
 
-            ' Another load already stored this key. The duplicate's image is freed so only the
-            ' cached copy remains.
-            If Not _cache.TryAdd(key, result) Then
-                DisposeResult(result)
-            End If
+                ' Another load already stored this key. The duplicate's image is freed so only the
+                ' cached copy remains.
+                If Not _cache.TryAdd(key, result) Then
+                    DisposeResult(result)
+                End If
+            End SyncLock
 
         End Sub
 
