@@ -521,7 +521,7 @@ Friend NotInheritable Class DRAVOLIOIconPainter
         ' The two rotate glyphs use the same 265° sweep and place the arrowhead 22% in from the
         ' outer side and 30% down, with the head strokes pointing in opposite directions.
         Dim arcBox As SKRect = DRAVOLIOIconMetrics.Shrink(box, 2.0F)
-        DRAVOLIOIconPrimitivePainter.DrawArc(ctx, arcBox, 132.0F, 265.0F, 1.0F)
+        DRAVOLIOIconPrimitivePainter.DrawArc(ctx, arcBox, -49.0F, 265.0F, 1.0F)
         Dim x As Single = arcBox.Left + arcBox.Width * 0.22F
         Dim y As Single = arcBox.Top + arcBox.Height * 0.3F
         DRAVOLIOIconPrimitivePainter.DrawLine(ctx, x, y, x + 3.2F, y - 0.2F, 1.0F)
