@@ -13,12 +13,14 @@ Namespace ZenleNor.Layout
 Friend NotInheritable Class DRAVOLIOLayoutMeasureEngine
     ''' <summary>
     ''' Cache key for one node measured against one available size. Nodes and controls are
-    ''' identified by RuntimeHelpers identity hashes, so Equals or GetHashCode overrides on them do
-    ''' not affect lookups.
+    ''' compared by reference and hashed with RuntimeHelpers identity hashes, so Equals or
+    ''' GetHashCode overrides on them do not affect lookups.
     ''' </summary>
     Private Structure DRAVOLIOLayoutMeasureCacheKey
         Implements IEquatable(Of DRAVOLIOLayoutMeasureCacheKey)
 
+        Private ReadOnly _node As DRAVOLIOLayoutNode
+        Private ReadOnly _control As Object
         Private ReadOnly _nodeKey As Integer
         Private ReadOnly _controlKey As Integer
         Private ReadOnly _widthKind As Integer
@@ -29,9 +31,11 @@ Friend NotInheritable Class DRAVOLIOLayoutMeasureEngine
         ''' <summary>
         ''' All-zero key, held while caching is off; it is never looked up in that state.
         ''' </summary>
-        Friend Shared ReadOnly Empty As DRAVOLIOLayoutMeasureCacheKey = New DRAVOLIOLayoutMeasureCacheKey(0, 0, 0, 0, 0, 0)
+        Friend Shared ReadOnly Empty As DRAVOLIOLayoutMeasureCacheKey = New DRAVOLIOLayoutMeasureCacheKey(Nothing, Nothing, 0, 0, 0, 0, 0, 0)
 
-        Private Sub New(nodeKey As Integer, controlKey As Integer, widthKind As Integer, widthUnits As Integer, heightKind As Integer, heightUnits As Integer)
+        Private Sub New(node As DRAVOLIOLayoutNode, control As Object, nodeKey As Integer, controlKey As Integer, widthKind As Integer, widthUnits As Integer, heightKind As Integer, heightUnits As Integer)
+            _node = node
+            _control = control
             _nodeKey = nodeKey
             _controlKey = controlKey
             _widthKind = widthKind
@@ -46,18 +50,22 @@ Friend NotInheritable Class DRAVOLIOLayoutMeasureEngine
         Friend Shared Function FromNode(node As DRAVOLIOLayoutNode, availableSize As SKSize) As DRAVOLIOLayoutMeasureCacheKey
             Dim nodeKey As Integer = 0
             Dim controlKey As Integer = 0
+            Dim control As Object = Nothing
             If node IsNot Nothing Then
+                control = node.Control
                 nodeKey = RuntimeHelpers.GetHashCode(node)
                 If node.Control IsNot Nothing Then
                     controlKey = RuntimeHelpers.GetHashCode(node.Control)
                 End If
             End If
 
-            Return New DRAVOLIOLayoutMeasureCacheKey(nodeKey, controlKey, LengthKind(availableSize.Width), LengthUnits(availableSize.Width), LengthKind(availableSize.Height), LengthUnits(availableSize.Height))
+            Return New DRAVOLIOLayoutMeasureCacheKey(node, control, nodeKey, controlKey, LengthKind(availableSize.Width), LengthUnits(availableSize.Width), LengthKind(availableSize.Height), LengthUnits(availableSize.Height))
         End Function
 
         Public Overloads Function Equals(other As DRAVOLIOLayoutMeasureCacheKey) As Boolean Implements IEquatable(Of DRAVOLIOLayoutMeasureCacheKey).Equals
-            Return _nodeKey = other._nodeKey AndAlso
+            Return ReferenceEquals(_node, other._node) AndAlso
+                   ReferenceEquals(_control, other._control) AndAlso
+                   _nodeKey = other._nodeKey AndAlso
                    _controlKey = other._controlKey AndAlso
                    _widthKind = other._widthKind AndAlso
                    _widthUnits = other._widthUnits AndAlso
