@@ -156,7 +156,7 @@ Friend NotInheritable Class DRAVOLIOTileGridLayout
         End If
 
         result = fitColumns
-        If fitColumns >= minColumns Then result = Math.Max(result, minColumns)
+        result = Math.Max(result, minColumns)
         If maxColumns > 0 Then result = Math.Min(result, maxColumns)
         result = Math.Min(result, count)
         Return Math.Max(1, result)
