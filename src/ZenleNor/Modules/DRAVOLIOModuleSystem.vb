@@ -284,16 +284,6 @@ Namespace ZenleNor.Modules
                 Throw New ArgumentNullException(NameOf(commandRegistry))
             End If
 
-            ' The lambdas capture command, so running the registered entry calls Execute and
-            ' CanExecute on this same definition instance.
-            commandRegistry.Register(command.CommandId,
-                                     command.Text,
-                                     Sub(context) command.Execute(context),
-                                     Function(context) command.CanExecute(context),
-                                     command.Shortcut,
-                                     command.Category,
-                                     command.Description)
-
             ' Example: a sourceName of " Plugins " gives "DRAVOLIOCommandRegistry:Plugins"; a blank
             ' sourceName leaves "DRAVOLIOCommandRegistry".
             Dim routeSource As String = "DRAVOLIOCommandRegistry"
@@ -301,12 +291,31 @@ Namespace ZenleNor.Modules
                 routeSource &= ":" & sourceName.Trim()
             End If
 
-            Return RegisterContribution(moduleId,
-                                        DRAVOLIOModuleContributionKind.Command,
-                                        command.CommandId,
-                                        command.Text,
-                                        "CommandActionSystem",
-                                        routeSource)
+            RegisterContribution(moduleId,
+                                 DRAVOLIOModuleContributionKind.Command,
+                                 command.CommandId,
+                                 command.Text,
+                                 "CommandActionSystem",
+                                 routeSource)
+
+            ' The lambdas capture command, so running the registered entry calls Execute and
+            ' CanExecute on this same definition instance.
+            Try
+                commandRegistry.Register(command.CommandId,
+                                         command.Text,
+                                         Sub(context) command.Execute(context),
+                                         Function(context) command.CanExecute(context),
+                                         command.Shortcut,
+                                         command.Category,
+                                         command.Description)
+            Catch
+                _contributions.Remove(DRAVOLIOModuleContribution.NormalizeId(moduleId) & "|" &
+                                      DRAVOLIOModuleContributionKind.Command.ToString() & "|" &
+                                      DRAVOLIOModuleContribution.NormalizeId(command.CommandId))
+                Throw
+            End Try
+
+            Return Me
         End Function
 
         Friend Function RegisterContribution(moduleId As String,
