@@ -111,8 +111,8 @@ Namespace ZenleNor.Motion
                     ' unregistered or re-registered that owner. The frame is requested through the
                     ' current entry's callback.
                     Dim current = FindConsumerLocked(consumer.Owner)
-                    If Not keepRunning Then
-                        If current IsNot Nothing Then RemoveConsumerLocked(consumer.Owner)
+                    If Not keepRunning AndAlso ReferenceEquals(current, consumer) Then
+                        RemoveConsumerLocked(consumer.Owner)
                         Continue For
                     End If
 
