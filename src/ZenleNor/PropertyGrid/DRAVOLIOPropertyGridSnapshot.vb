@@ -65,8 +65,8 @@ Friend NotInheritable Class DRAVOLIOPropertyGridSnapshot
     ' a class yet; that bridge is intentionally not completed in this step.
     Friend ReadOnly Property ReadyForObjectPropertyEditing As Boolean
         Get
-            ' Only counts are checked: at least one row, one editable row and one category.
-            Return PropertyCount > 0 AndAlso EditablePropertyCount > 0 AndAlso CategoryCount > 0
+            ' At least one row, one editable row and one category, plus editable text and Boolean rows.
+            Return PropertyCount > 0 AndAlso EditablePropertyCount > 0 AndAlso CategoryCount > 0 AndAlso HasTextEditing AndAlso HasBooleanEditing
         End Get
     End Property
 
