@@ -48,7 +48,7 @@ Namespace ZenleNor.PropertyGrid
             ' Nullable types are unwrapped, and the declared type wins over the runtime type of
             ' value. The runtime type is used only when valueType is Nothing, and with neither the
             ' kind is Text.
-            Dim type As Type = Nullable.GetUnderlyingType(valueType)
+            Dim type As Type = If(valueType Is Nothing, Nothing, Nullable.GetUnderlyingType(valueType))
 
             If type Is Nothing Then
                 type = valueType
