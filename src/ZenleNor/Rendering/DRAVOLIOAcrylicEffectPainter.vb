@@ -1215,6 +1215,7 @@ Namespace ZenleNor.Rendering
 
             _fill.Shader = Nothing
             _fill.BlendMode = SKBlendMode.SrcOver
+            _fill.Color = SKColors.White
         End Sub)
         End Sub
 
