@@ -125,7 +125,7 @@ Friend NotInheritable Class DRAVOLIOPublicSurfaceMaterialGatewayManifest
         Get
             ' The self-check compares EntryCount against this exact value, so it must move with
             ' the entry list.
-            Return 20
+            Return 23
         End Get
     End Property
 
