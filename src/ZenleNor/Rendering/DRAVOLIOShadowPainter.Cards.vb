@@ -127,7 +127,8 @@ Namespace ZenleNor.Rendering
                 If spec.AlphaA <> 0 AndAlso sigA > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, spec.AlphaA)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigA)
+                    Dim mfA As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigA)
+                    _tmpFill.MaskFilter = mfA
 
                     Dim rrA As SKRect = PixelSnap.SnapRectHalf(
                         New SKRect(padPx, padPx + offA,
@@ -135,12 +136,14 @@ Namespace ZenleNor.Rendering
 
                     c.DrawRoundRect(rrA, radiusPx, radiusPx, _tmpFill)
                     _tmpFill.MaskFilter = Nothing
+                    mfA.Dispose()
                 End If
 
                 If spec.AlphaB <> 0 AndAlso sigB > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, spec.AlphaB)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigB)
+                    Dim mfB As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigB)
+                    _tmpFill.MaskFilter = mfB
 
                     Dim rrB As SKRect = PixelSnap.SnapRectHalf(
                         New SKRect(padPx, padPx + offB,
@@ -148,6 +151,7 @@ Namespace ZenleNor.Rendering
 
                     c.DrawRoundRect(rrB, radiusPx, radiusPx, _tmpFill)
                     _tmpFill.MaskFilter = Nothing
+                    mfB.Dispose()
                 End If
 
                 _tmpFill.BlendMode = SKBlendMode.SrcOver
