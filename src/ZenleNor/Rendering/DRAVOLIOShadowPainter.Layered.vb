@@ -198,7 +198,8 @@ Namespace ZenleNor.Rendering
                 If s.AlphaA <> 0 AndAlso sigA > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, s.AlphaA)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigA)
+                    Dim mfA As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigA)
+                    _tmpFill.MaskFilter = mfA
 
                     Dim rrA As SKRect = PixelSnap.SnapRectHalf(
                         New SKRect(padPx, padPx + offA,
@@ -208,12 +209,14 @@ Namespace ZenleNor.Rendering
                     ' The filter is cleared after each layer so the shared paint carries no blur
                     ' into the next use.
                     _tmpFill.MaskFilter = Nothing
+                    mfA.Dispose()
                 End If
 
                 If s.AlphaB <> 0 AndAlso sigB > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, s.AlphaB)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigB)
+                    Dim mfB As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigB)
+                    _tmpFill.MaskFilter = mfB
 
                     Dim rrB As SKRect = PixelSnap.SnapRectHalf(
                         New SKRect(padPx, padPx + offB,
@@ -221,6 +224,7 @@ Namespace ZenleNor.Rendering
 
                     c.DrawRoundRect(rrB, radiusPx, radiusPx, _tmpFill)
                     _tmpFill.MaskFilter = Nothing
+                    mfB.Dispose()
                 End If
 
                 _tmpFill.BlendMode = SKBlendMode.SrcOver
