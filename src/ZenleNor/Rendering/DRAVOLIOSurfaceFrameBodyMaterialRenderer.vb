@@ -39,7 +39,7 @@ Namespace ZenleNor.Rendering
                 .Style = SKPaintStyle.Fill
             }
                 ' The mid stop sits at 46% of the height, not at the centre.
-                bodyPaint.Shader = SKShader.CreateLinearGradient(
+                Using bodyShader As SKShader = SKShader.CreateLinearGradient(
                     New SKPoint(r.Left, r.Top),
                     New SKPoint(r.Left, r.Bottom),
                     New SKColor() {
@@ -54,13 +54,15 @@ Namespace ZenleNor.Rendering
                     },
                     SKShaderTileMode.Clamp
                 )
+                    bodyPaint.Shader = bodyShader
 
-                canvas.DrawRoundRect(
-                    r,
-                    radius,
-                    radius,
-                    bodyPaint
-                )
+                    canvas.DrawRoundRect(
+                        r,
+                        radius,
+                        radius,
+                        bodyPaint
+                    )
+                End Using
             End Using
 
             ' A fully transparent wash is skipped, since it would fade from transparent to
@@ -72,7 +74,7 @@ Namespace ZenleNor.Rendering
                     .Style = SKPaintStyle.Fill,
                     .BlendMode = SKBlendMode.SoftLight
                 }
-                    washPaint.Shader = SKShader.CreateLinearGradient(
+                    Using washShader As SKShader = SKShader.CreateLinearGradient(
                         New SKPoint(r.Left, r.Top),
                         New SKPoint(r.Right, r.Bottom),
                         New SKColor() {
@@ -85,13 +87,15 @@ Namespace ZenleNor.Rendering
                         },
                         SKShaderTileMode.Clamp
                     )
+                        washPaint.Shader = washShader
 
-                    canvas.DrawRoundRect(
-                        r,
-                        radius,
-                        radius,
-                        washPaint
-                    )
+                        canvas.DrawRoundRect(
+                            r,
+                            radius,
+                            radius,
+                            washPaint
+                        )
+                    End Using
                 End Using
             End If
 
@@ -211,7 +215,7 @@ Namespace ZenleNor.Rendering
                 .IsDither = True,
                 .Style = SKPaintStyle.Fill
             }
-                liftPaint.Shader = SKShader.CreateLinearGradient(
+                Using liftShader As SKShader = SKShader.CreateLinearGradient(
                     New SKPoint(liftRect.Left, liftRect.Top),
                     New SKPoint(liftRect.Left, liftRect.Bottom),
                     New SKColor() {
@@ -226,29 +230,31 @@ Namespace ZenleNor.Rendering
                     },
                     SKShaderTileMode.Clamp
                 )
+                    liftPaint.Shader = liftShader
 
-                canvas.Save()
+                    canvas.Save()
 
-                Using clipPath As New SKPath()
-                    clipPath.AddRoundRect(r, radius, radius, SKPathDirection.Clockwise)
-                    canvas.ClipPath(clipPath, SKClipOperation.Intersect, True)
+                    Using clipPath As New SKPath()
+                        clipPath.AddRoundRect(r, radius, radius, SKPathDirection.Clockwise)
+                        canvas.ClipPath(clipPath, SKClipOperation.Intersect, True)
 
-                    ' The lift radius is 72% of the body radius, capped at 45% of the lift height,
-                    ' and at least 1.
-                    Dim liftRadius As Single = Math.Max(
-                        1.0F,
-                        Math.Min(radius * 0.72F, liftRect.Height * 0.45F)
-                    )
+                        ' The lift radius is 72% of the body radius, capped at 45% of the lift height,
+                        ' and at least 1.
+                        Dim liftRadius As Single = Math.Max(
+                            1.0F,
+                            Math.Min(radius * 0.72F, liftRect.Height * 0.45F)
+                        )
 
-                    canvas.DrawRoundRect(
-                        liftRect,
-                        liftRadius,
-                        liftRadius,
-                        liftPaint
-                    )
+                        canvas.DrawRoundRect(
+                            liftRect,
+                            liftRadius,
+                            liftRadius,
+                            liftPaint
+                        )
+                    End Using
+
+                    canvas.Restore()
                 End Using
-
-                canvas.Restore()
             End Using
         End Sub
 
