@@ -232,7 +232,8 @@ Namespace ZenleNor.Rendering
                     Return False
                 End If
 
-                If ContainsElementSpecificTerm(profile.Id) OrElse
+                ' The canonical prefix itself contains "file", so only the part after it is checked.
+                If ContainsElementSpecificTerm(profile.Id.Trim().Substring("surface.material-profile.".Length)) OrElse
                    ContainsElementSpecificTerm(profile.DisplayName) Then
                     Return False
                 End If
