@@ -65,14 +65,15 @@ Namespace ZenleNor.Rendering
             Dim status As DRAVOLIOSurfaceTreatmentScopeBoundaryStatus =
             DRAVOLIOSurfaceTreatmentScopeBoundaryStatus.SurfaceOnlyScopeLocked
 
-            ' These checks run in order and each failing one overwrites the status. The last
-            ' failing check decides the reported blocker, so a parallel material or frame path
-            ' takes precedence over the interactive-control statuses.
+            ' These checks run in order and each failing one overwrites the status. The path
+            ' check applies only when the exclusion flag holds. The last failing check decides
+            ' the reported blocker, so a parallel material or frame path takes precedence over
+            ' the interactive-control statuses.
             If Not keepsInteractiveControlsOutOfSurfaceTreatment Then
                 status = DRAVOLIOSurfaceTreatmentScopeBoundaryStatus.BlockedByInteractiveControlConsumer
             End If
 
-            If Not hasNoInteractiveControlSurfaceTreatmentPath Then
+            If keepsInteractiveControlsOutOfSurfaceTreatment AndAlso Not hasNoInteractiveControlSurfaceTreatmentPath Then
                 status = DRAVOLIOSurfaceTreatmentScopeBoundaryStatus.BlockedByInteractiveControlSurfaceTreatmentPath
             End If
 
