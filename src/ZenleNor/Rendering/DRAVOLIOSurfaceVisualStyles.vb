@@ -116,8 +116,8 @@ Namespace ZenleNor.Rendering
         Friend Function Matches(ownerTypeName As String, memberName As String) As Boolean
             ' Both arguments are trimmed the same way, so " Owner " matches "Owner". The
             ' comparison is case-sensitive, so "owner" does not match.
-            Return String.Equals(OwnerTypeName, Normalize(ownerTypeName), StringComparison.Ordinal) AndAlso
-                   String.Equals(MemberName, Normalize(memberName), StringComparison.Ordinal)
+            Return String.Equals(Me.OwnerTypeName, Normalize(ownerTypeName), StringComparison.Ordinal) AndAlso
+                   String.Equals(Me.MemberName, Normalize(memberName), StringComparison.Ordinal)
         End Function
 
         Private Shared Function Normalize(value As String) As String
