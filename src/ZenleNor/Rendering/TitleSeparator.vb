@@ -154,6 +154,7 @@ Namespace ZenleNor.Rendering
                     SKShaderTileMode.Clamp
                 )
 
+                    _stroke.Color = SKColors.White
                     _stroke.Shader = shader
                     canvas.DrawLine(startX, separatorY, endX, separatorY, _stroke)
                     _stroke.Shader = Nothing
