@@ -102,11 +102,7 @@ Friend NotInheritable Class DRAVOLIOTextInputNavigator
             target = state.Text.Length
         End If
 
-        ' A negative anchor means none is recorded, so the caret acts as the anchor.
-        Dim anchor As Integer =
-            If(state.SelectionAnchor >= 0,
-               state.SelectionAnchor,
-               state.CaretIndex)
+        Dim anchor As Integer = ResolveAnchor(state, target)
 
         state.ApplySelectionFromAnchor(anchor, target)
         Return beforeVersion <> state.Version
@@ -183,8 +179,8 @@ Friend NotInheritable Class DRAVOLIOTextInputNavigator
 #Region " Private Methods "
 
     ''' <summary>
-    ''' A recorded anchor wins. Otherwise, with a selection, the anchor is the end the move leaves
-    ''' behind. Example: for start 2, length 3 and caret 5, a target of 1 gives anchor 5.
+    ''' A recorded anchor wins. Otherwise, with a selection, the anchor is the end away from the
+    ''' caret. Example: for start 2, length 3 and caret 5, a target of 1 gives anchor 2.
     ''' </summary>
     Private Shared Function ResolveAnchor(state As DRAVOLIOTextInputState,
                                           target As Integer) As Integer
@@ -194,7 +190,7 @@ Friend NotInheritable Class DRAVOLIOTextInputNavigator
         End If
 
         If state.SelectionLength > 0 Then
-            If target < state.CaretIndex Then
+            If state.CaretIndex = state.SelectionStart Then
                 Return state.SelectionStart + state.SelectionLength
             End If
 
