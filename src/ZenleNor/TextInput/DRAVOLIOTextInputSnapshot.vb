@@ -1,7 +1,7 @@
 Namespace ZenleNor.TextInput
     ''' <summary>
     ''' Immutable copy of editor state. Equality compares text ordinally, indices exactly, and
-    ''' scroll offset within 0.01 px.
+    ''' scroll offset at 0.01 px resolution.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOTextInputSnapshot
         Implements IEquatable(Of DRAVOLIOTextInputSnapshot)
@@ -31,14 +31,14 @@ Namespace ZenleNor.TextInput
         Public Overloads Function Equals(other As DRAVOLIOTextInputSnapshot) As Boolean Implements IEquatable(Of DRAVOLIOTextInputSnapshot).Equals
             If other Is Nothing Then Return False
 
-            ' Scroll offsets closer than 0.01 px count as equal, so float drift alone does not
-            ' make two snapshots differ.
+            ' Scroll offsets are compared at 0.01 px resolution, rounded the same way as in
+            ' GetHashCode, so small float drift does not usually make two snapshots differ.
             Return String.Equals(Text, other.Text, StringComparison.Ordinal) AndAlso
                    CaretIndex = other.CaretIndex AndAlso
                    SelectionStart = other.SelectionStart AndAlso
                    SelectionLength = other.SelectionLength AndAlso
                    SelectionAnchor = other.SelectionAnchor AndAlso
-                   Math.Abs(ScrollOffsetPx - other.ScrollOffsetPx) < 0.01F
+                   CInt(ScrollOffsetPx * 100.0F) = CInt(other.ScrollOffsetPx * 100.0F)
         End Function
 
         Public Overrides Function Equals(obj As Object) As Boolean
