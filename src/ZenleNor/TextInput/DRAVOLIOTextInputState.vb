@@ -206,7 +206,7 @@ Namespace ZenleNor.TextInput
             Dim safeStart = ClampIndex(start)
             Dim safeLength = Math.Max(0, length)
 
-            If safeStart + safeLength > _text.Length Then
+            If safeLength > _text.Length - safeStart Then
                 safeLength = Math.Max(0, _text.Length - safeStart)
             End If
 
@@ -271,7 +271,7 @@ Namespace ZenleNor.TextInput
             Dim safeStart = ClampIndex(start)
             Dim safeLength = Math.Max(0, length)
 
-            If safeStart + safeLength > _text.Length Then
+            If safeLength > _text.Length - safeStart Then
                 safeLength = Math.Max(0, _text.Length - safeStart)
             End If
 
@@ -464,7 +464,7 @@ Namespace ZenleNor.TextInput
                                      anchor As Integer)
             Dim normalizedStart = Math.Max(0, Math.Min(start, _text.Length))
             Dim normalizedLength = Math.Max(0, length)
-            If normalizedStart + normalizedLength > _text.Length Then
+            If normalizedLength > _text.Length - normalizedStart Then
                 normalizedLength = Math.Max(0, _text.Length - normalizedStart)
             End If
 
