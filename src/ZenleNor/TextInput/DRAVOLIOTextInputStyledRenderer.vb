@@ -72,7 +72,7 @@ Namespace ZenleNor.TextInput
 
             ' Sorting a copy leaves the highlighter's list untouched.
             Dim ordered = New List(Of DRAVOLIOTextSyntaxSpan)(spans)
-            ordered.Sort(Function(a, b) a.Start.CompareTo(b.Start))
+            ordered.Sort(Function(a, b) If(a Is Nothing OrElse b Is Nothing, If(a Is Nothing, If(b Is Nothing, 0, -1), 1), a.Start.CompareTo(b.Start)))
 
             ' cursor is the first index not yet drawn. Gaps between spans are drawn unstyled.
             ' Overlapping spans redraw the overlap. With spans (0,5) and (3,4), characters 3–4 are
