@@ -110,7 +110,7 @@ Namespace ZenleNor.TextInput
                 ' DrawStyledLine relies on ascending Start order to walk spans left to right and
                 ' stop early.
                 sortedSpans = New List(Of DRAVOLIOTextSyntaxSpan)(spans)
-                sortedSpans.Sort(Function(a, b) a.Start.CompareTo(b.Start))
+                sortedSpans.Sort(Function(a, b) If(a Is Nothing OrElse b Is Nothing, If(a Is Nothing, If(b Is Nothing, 0, -1), 1), a.Start.CompareTo(b.Start)))
             End If
 
             For lineIndex As Integer = 0 To paragraphLayout.LineCount - 1
@@ -121,9 +121,9 @@ Namespace ZenleNor.TextInput
                 ' Lines wholly outside the vertical content range are culled.
                 If line.Bounds.Bottom < snap.ContentRect.Top OrElse line.Bounds.Top > snap.ContentRect.Bottom Then Continue For
 
-                ' Right-to-left lines are shaped as a single run in the base colour; syntax
-                ' colouring is applied only to left-to-right lines.
-                If line.IsRtl OrElse sortedSpans Is Nothing OrElse sortedSpans.Count = 0 Then
+                ' Right-to-left lines, and lines without an inline layout, are shaped as a single
+                ' run in the base colour; syntax colouring is applied only to left-to-right lines.
+                If line.IsRtl OrElse line.InlineLayout Is Nothing OrElse sortedSpans Is Nothing OrElse sortedSpans.Count = 0 Then
                     DRAVOLIOTextMultilineStyledRenderer.DrawPlainLine(canvas, snap, line, fontProfile)
                 Else
                     DRAVOLIOTextMultilineStyledRenderer.DrawStyledLine(canvas, snap, line, sortedSpans, fontProfile)
