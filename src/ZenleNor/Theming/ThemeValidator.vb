@@ -364,6 +364,8 @@ Namespace ZenleNor.Theming
             Dim neutrals As IMASNeutralTheme = bundle.Neutrals
             Dim interaction As IMelneZaTheme = bundle.Interaction
             Dim surface As IMASFoundationSurfaceTheme = bundle.Surface
+            ' A missing section has already been recorded by its own check.
+            If textColors Is Nothing OrElse brand Is Nothing OrElse neutrals Is Nothing OrElse interaction Is Nothing OrElse surface Is Nothing Then Return
 
             ' PrimaryText is checked on Surface0..Surface2 only, and SecondaryText on Surface0 and
             ' Surface1 only. Surface3 has no text contrast requirement.
