@@ -433,6 +433,10 @@ Namespace ZenleNor.Values
             Dim la As OklchColor = ToOklch(a)
             Dim lb As OklchColor = ToOklch(b)
 
+            ' An achromatic endpoint has no meaningful hue, so it takes the other endpoint's hue.
+            If la.C <= 0.00001F Then la.H = lb.H
+            If lb.C <= 0.00001F Then lb.H = la.H
+
             ' Interpolación de matiz por el camino más corto (circular)
             Dim dh As Single = lb.H - la.H
             If dh > 180S Then dh -= 360S
