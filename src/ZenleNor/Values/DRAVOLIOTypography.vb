@@ -140,6 +140,7 @@ Namespace ZenleNor.Values
             ThrowIfDisposed()
 
             SyncLock _gate
+                ThrowIfDisposed()
                 ' Typefaces are resolved on the first paint request, not in the constructor.
                 EnsureTypefaces_NoLock()
 
