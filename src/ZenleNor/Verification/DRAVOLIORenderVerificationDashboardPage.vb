@@ -720,6 +720,7 @@ Namespace ZenleNor.Verification
                         _inventoryGrid.DataView.Refresh()
                     End If
                 End Try
+                UpdateProductStory()
                 ClearImageViewers()
 
                 If _status IsNot Nothing Then
