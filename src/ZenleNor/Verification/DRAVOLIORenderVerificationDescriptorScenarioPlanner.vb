@@ -58,13 +58,13 @@ Friend NotInheritable Class DRAVOLIORenderVerificationDescriptorScenarioPlanner
         ' Matching is a case-insensitive substring test, checked top to bottom. A name containing
         ' fragments from several lists takes the earliest branch, so moving a branch changes
         ' routes for existing types.
-        If ContainsAny(typeName, "Button", "SplitButton", "GlyphButton") Then
+        If ContainsAny(typeName, "Button", "SplitButton", "GlyphButton") AndAlso Not ContainsAny(typeName, "RadioButton") Then
             visualComponentKey = "DRAVOLIOButton" : visualStateKey = "variants" : routeKey = "ButtonFamily" : defaultWidth = 900 : defaultHeight = 380
 
         ElseIf ContainsAny(typeName, "CheckBox", "RadioButton", "ToggleSwitch") Then
             visualComponentKey = "DRAVOLIOChoiceControls" : visualStateKey = "choice" : routeKey = "ChoiceFamily" : defaultWidth = 900 : defaultHeight = 380
 
-        ElseIf ContainsAny(typeName, "TextBox", "PasswordTextBox", "SearchTextBox", "NumericTextBox", "MultilineTextBox") Then
+        ElseIf ContainsAny(typeName, "TextBox", "PasswordTextBox", "SearchTextBox", "NumericTextBox", "MultilineTextBox") AndAlso Not ContainsAny(typeName, "PathTextBox") Then
             visualComponentKey = "DRAVOLIOTextInputs" : visualStateKey = "inputs" : routeKey = "TextInputFamily" : defaultWidth = 900 : defaultHeight = 420
 
         ElseIf ContainsAny(typeName, "PathTextBox", "ColorPicker", "Validation", "DatePicker", "TimePicker", "Calendar") Then
