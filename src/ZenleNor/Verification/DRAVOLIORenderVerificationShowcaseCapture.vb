@@ -140,7 +140,7 @@ Namespace ZenleNor.Verification
             toolbar.AddToolButton("settings", DRAVOLIOToolbarToolKind.Settings, 0.0F, DRAVOLIOToolbarItemAlignment.Right)
             layer.Add(toolbar)
 
-            layer.Add(DRAVOLIOPathDisplayBox.Create("C:\\Users\\me\\AppData\\Local\\DRAVOLIO\\RenderVerification").WithBounds(44.0F, 204.0F, 620.0F, 42.0F))
+            layer.Add(DRAVOLIOPathDisplayBox.Create("C:\Users\me\AppData\Local\DRAVOLIO\RenderVerification").WithBounds(44.0F, 204.0F, 620.0F, 42.0F))
         End Sub
 
         Private Shared Sub BuildButtonScene(layer As ControlsLayer)
