@@ -118,8 +118,8 @@ Friend NotInheritable Class DRAVOLIOPerformanceGovernanceClosureManifest
 
     Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
         Return New ObjectModel.ReadOnlyCollection(Of String)(New List(Of String) From {
-            "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1",
-            "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1", "tools/quality/Run-ZenleNorQuality.ps1"
+            "tools/quality/Run-ZenleNorQuality.ps1 :: SystemStabilizationObservability", "tools/quality/Run-ZenleNorQuality.ps1 :: ConsumerPressureLockdown", "tools/quality/Run-ZenleNorQuality.ps1 :: BudgetMatrixScenarioHarness", "tools/quality/Run-ZenleNorQuality.ps1 :: RuntimeProofScenesRegressionGate",
+            "tools/quality/Run-ZenleNorQuality.ps1 :: BaselineEvidenceTargetedRemediationGate", "tools/quality/Run-ZenleNorQuality.ps1 :: CommercialReadinessRegressionGovernance", "tools/quality/Run-ZenleNorQuality.ps1 :: ReleaseCertificationEvidenceManifest", "tools/quality/Run-ZenleNorQuality.ps1 :: FinalClosureAuditDeadPathLockdown"
         })
     End Function
 
