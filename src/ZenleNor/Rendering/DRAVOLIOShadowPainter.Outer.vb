@@ -334,18 +334,20 @@ Namespace ZenleNor.Rendering
 
                 _buildFill.BlendMode = SKBlendMode.SrcOver
                 _buildFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, shadowA)
-                _buildFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaPx)
+                Using buildBlur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaPx)
+                    _buildFill.MaskFilter = buildBlur
 
-                ' The shape sits pad pixels in and is shifted down by the offset inside the image.
-                ' That shift is why the draw position needs no Y offset.
-                Dim rr As SKRect = PixelSnap.SnapRectHalf(
-                    New SKRect(padPx, padPx + offYPx,
-                               padPx + w, padPx + offYPx + h))
+                    ' The shape sits pad pixels in and is shifted down by the offset inside the image.
+                    ' That shift is why the draw position needs no Y offset.
+                    Dim rr As SKRect = PixelSnap.SnapRectHalf(
+                        New SKRect(padPx, padPx + offYPx,
+                                   padPx + w, padPx + offYPx + h))
 
-                c.DrawRoundRect(rr, radiusPx, radiusPx, _buildFill)
+                    c.DrawRoundRect(rr, radiusPx, radiusPx, _buildFill)
 
-                ' Clears the mask filter so later users of the shared paint do not inherit it.
-                _buildFill.MaskFilter = Nothing
+                    ' Clears the mask filter so later users of the shared paint do not inherit it.
+                    _buildFill.MaskFilter = Nothing
+                End Using
                 _buildFill.BlendMode = SKBlendMode.SrcOver
 
                 _img = ss.Snapshot()
