@@ -156,7 +156,7 @@ Namespace ZenleNor.Rendering
                 .EdgeFadeStop = Math.Max(0.1F, Math.Min(0.32F, 0.15F + profile.TopBandEmphasis * 0.07F)),
                 .SheenMid0 = 0.08F,
                 .SheenMid1 = Math.Max(0.22F, Math.Min(0.46F, 0.28F + (profile.SheenHeightMul - 0.78F) * 0.12F)),
-                .SheenMid2 = 0.0F,
+                .SheenMid2 = 0.56F,
                 .ShadeStart = Math.Max(0.68F, Math.Min(0.9F, 0.81F - profile.BottomAnchorStrength * 0.07F)),
                 .VignetteCenterYMul = 0.48F,
                 .VignetteRadiusMul = 0.8F
