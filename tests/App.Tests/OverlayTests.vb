@@ -279,6 +279,21 @@ Public Class OverlayTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ProgressBoxJustBelowItsMinimumHeightKeepsItsBar()
+        Using w As New TestWindow()
+            ' 114 is the box's minimum height; one pixel less must not give a taller bar.
+            Dim full = w.Window.Controls.AddOperationProgressBox("Copying", "file 1", Sub(b) b.BoundsLogical = New SKRect(20, 20, 420, 134))
+            Dim shorter = w.Window.Controls.AddOperationProgressBox("Copying", "file 1", Sub(b) b.BoundsLogical = New SKRect(20, 200, 420, 313))
+            full.Value = 50
+            shorter.Value = 50
+            Using bmp = w.Capture()
+                Dim barHeight = Function(box As DRAVOLIOOperationProgressBox) Enumerable.Range(CInt(box.BoundsLogical.Top), CInt(box.BoundsLogical.Height)).Count(Function(y) IsBlue(bmp.GetPixel(120, y)))
+                Assert.Equal(barHeight(full), barHeight(shorter))
+            End Using
+        End Using
+    End Sub
+
     Private Shared Function Count(bmp As Bitmap, colour As Func(Of Color, Boolean)) As Integer
         Dim n As Integer = 0
         For y As Integer = 0 To bmp.Height - 1 Step 2
