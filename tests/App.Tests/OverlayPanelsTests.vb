@@ -185,6 +185,20 @@ Public Class OverlayPanelsTests
     End Sub
 
     <Fact>
+    Public Sub NotificationCentreTooShortForRowsIgnoresClicks()
+        Using w As New TestWindow()
+            Dim panel = w.Window.Controls.AddNotificationPanel("Inbox", Sub(x) x.BoundsLogical = New SKRect(660, 20, 980, 420))
+            panel.AddNotification("Backup", "Finished")
+            w.Capture().Dispose()
+            ' Shrunk to little more than its header, the panel draws no rows: a click where the first row was reads nothing.
+            panel.BoundsLogical = New SKRect(660, 20, 980, 90)
+            w.Capture().Dispose()
+            OverlayTests.Click(w, New Point(820, 85))
+            Assert.Equal(1, panel.UnreadCount)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NotificationCentreRejectsBadIndexesAndSkipsNoOps()
         Using w As New TestWindow()
             Dim panel = w.Window.Controls.AddNotificationPanel("Inbox")
