@@ -299,6 +299,25 @@ Public Class InputTests
             Assert.Equal("secret", pw.Text)
         End Using
     End Sub
+
+    ' After a drag selection is released, Shift+Left shrinks it from the caret's end and keeps the far end.
+    <Fact>
+    Public Sub ShiftArrowAfterADragShrinksTheSelectionFromTheCaret()
+        Using w As New TestWindow()
+            Dim tb = w.Window.Controls.AddTextBox()
+            tb.BoundsLogical = New SKRect(20, 60, 320, 96)
+            w.Capture().Dispose()
+            InputDriver.Click(w, tb)
+            InputDriver.Type(w, "hello world")
+            InputDriver.Press(w, New Point(22, 78))
+            InputDriver.MoveTo(w, New Point(200, 78), MouseButtons.Left)
+            InputDriver.MoveTo(w, New Point(315, 78), MouseButtons.Left)
+            InputDriver.Release(w, New Point(315, 78))
+            Assert.Equal("hello world", tb.SelectedText)
+            InputDriver.Chord(w, Keys.Shift, Keys.Left)
+            Assert.Equal("hello worl", tb.SelectedText)
+        End Using
+    End Sub
 End Class
 
 ''' <summary>Drives the SDK surface the way a user does: WinForms mouse and key events on the host control.</summary>
