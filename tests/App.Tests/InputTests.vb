@@ -318,6 +318,19 @@ Public Class InputTests
             Assert.Equal("hello worl", tb.SelectedText)
         End Using
     End Sub
+
+    ' A selection length past the text, such as Integer.MaxValue for "to the end", is cut to the text.
+    <Fact>
+    Public Sub SelectionLengthPastTheEndSelectsToTheEnd()
+        Using w As New TestWindow()
+            Dim tb = w.Window.Controls.AddTextBox("hello world")
+            tb.BoundsLogical = New SKRect(20, 60, 320, 96)
+            w.Capture().Dispose()
+            tb.SelectionStart = 6
+            tb.SelectionLength = Integer.MaxValue
+            Assert.Equal("world", tb.SelectedText)
+        End Using
+    End Sub
 End Class
 
 ''' <summary>Drives the SDK surface the way a user does: WinForms mouse and key events on the host control.</summary>
