@@ -226,6 +226,16 @@ Public Class NavigationTests
         End Using
     End Sub
 
+    ' A gallery with Columns(3) keeps three columns even where its width fits fewer.
+    <Fact>
+    Public Sub GalleryKeepsItsFixedColumnCountWhenNarrow()
+        Using w As New TestWindow(400, 600)
+            Dim a = DRAVOLIOLabel.Create("A"), b = DRAVOLIOLabel.Create("B")
+            w.Window.Controls.LayoutPage(Sub(p) p.Gallery(Sub(g) g.LargeTiles().Columns(3).AddRange(a, b, DRAVOLIOLabel.Create("C"))))
+            Assert.Equal(w.Window.Geometry.ControlOuterBoundsLogical(a).Top, w.Window.Geometry.ControlOuterBoundsLogical(b).Top)
+        End Using
+    End Sub
+
     ' Job 55: manual placement, geometry, pointer events, focus and removal.
     <Fact>
     Public Sub PlacedControlsTakeClicksAndFocusThroughTheSurface()
