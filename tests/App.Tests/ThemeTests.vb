@@ -66,6 +66,22 @@ Public Class ThemeTests
     End Sub
 
     <Fact>
+    Public Sub CardInAPlainPanelTakesTheThemeOfTheCardAroundIt()
+        Using w As New TestWindow()
+            w.Window.Theme.Use(PremiumOffice)
+            Using outer As New ZenleNor.Controls.DRAVOLIOCard() With {.ThemeOverride = w.App.Theme.GetById(GreenOcean), .Bounds = New Rectangle(20, 80, 300, 200)},
+                  inner As New ZenleNor.Controls.DRAVOLIOCard() With {.Bounds = New Rectangle(10, 10, 120, 80)},
+                  plain As New Panel() With {.Bounds = New Rectangle(10, 10, 200, 150)}
+                plain.Controls.Add(inner)
+                outer.Controls.Add(plain)
+                w.Form.Controls.Add(outer)
+                TestWindow.Pump()
+                Assert.Same(w.App.Theme.GetById(GreenOcean), inner.ResolvedTheme)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RegisteredThemesCanBeUsedAndBadIdsChangeNothing()
         Dim app = DRAVOLIOApplication.Create()
         Dim registered As New List(Of IMASAppTheme)
