@@ -589,6 +589,7 @@ Namespace ZenleNor.Controls
             ' are trimmed. If nothing fits, only "…" is returned.
             Do While trimmed.Length > 0
                 trimmed = trimmed.Substring(0, trimmed.Length - 1).TrimEnd()
+                If trimmed.Length > 0 AndAlso Char.IsHighSurrogate(trimmed(trimmed.Length - 1)) Then trimmed = trimmed.Substring(0, trimmed.Length - 1)
                 If measureSession.Measure(trimmed & "…") <= maxWidth Then
                     Return trimmed & "…"
                 End If
