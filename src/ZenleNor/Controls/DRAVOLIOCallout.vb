@@ -647,6 +647,7 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
 
         While line.Length > 0 AndAlso DRAVOLIOShapedText.MeasureWidth(line & ellipsis, paint) > maxWidthPx
             line = line.Substring(0, line.Length - 1).TrimEnd()
+            If line.Length > 0 AndAlso Char.IsHighSurrogate(line(line.Length - 1)) Then line = line.Substring(0, line.Length - 1)
         End While
 
         Return If(line.Length = 0, ellipsis, line & ellipsis)
