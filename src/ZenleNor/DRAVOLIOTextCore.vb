@@ -78,11 +78,20 @@ Friend NotInheritable Class DRAVOLIOTextCore
             End If
         End While
 
-        If best > 0 AndAlso best < value.Length AndAlso Char.IsHighSurrogate(value(best - 1)) AndAlso Char.IsLowSurrogate(value(best)) Then best -= 1
+        best = KeepSurrogatePairWhole(value, best)
 
         ' Not even one character fits beside the ellipsis.
         If best <= 0 Then Return "…"
         Return value.Substring(0, best) & "…"
+    End Function
+
+    ''' <summary>
+    ''' A cut at length that would end between the two halves of a surrogate pair (an emoji) moves
+    ''' back by one, so the kept prefix never ends in half a character.
+    ''' </summary>
+    Friend Shared Function KeepSurrogatePairWhole(ByVal value As String, ByVal length As Integer) As Integer
+        If length > 0 AndAlso length < value.Length AndAlso Char.IsHighSurrogate(value(length - 1)) AndAlso Char.IsLowSurrogate(value(length)) Then Return length - 1
+        Return length
     End Function
 
     Private Shared Function MakePaintKey(ByVal paint As SKPaint) As String

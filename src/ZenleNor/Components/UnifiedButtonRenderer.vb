@@ -233,7 +233,7 @@ Friend NotInheritable Class UnifiedButtonRenderer
                 high = mid - 1
             End If
         End While
-        If low > 0 AndAlso low < value.Length AndAlso Char.IsHighSurrogate(value(low - 1)) AndAlso Char.IsLowSurrogate(value(low)) Then low -= 1
+        low = DRAVOLIOTextCore.KeepSurrogatePairWhole(value, low)
         ' low 0 means not even one character fits beside the ellipsis, while the ellipsis alone
         ' was already shown to fit.
         If low <= 0 Then Return "…"

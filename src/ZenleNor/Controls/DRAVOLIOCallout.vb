@@ -646,8 +646,7 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
         End If
 
         While line.Length > 0 AndAlso DRAVOLIOShapedText.MeasureWidth(line & ellipsis, paint) > maxWidthPx
-            line = line.Substring(0, line.Length - 1).TrimEnd()
-            If line.Length > 0 AndAlso Char.IsHighSurrogate(line(line.Length - 1)) Then line = line.Substring(0, line.Length - 1)
+            line = line.Substring(0, DRAVOLIOTextCore.KeepSurrogatePairWhole(line, line.Length - 1)).TrimEnd()
         End While
 
         Return If(line.Length = 0, ellipsis, line & ellipsis)

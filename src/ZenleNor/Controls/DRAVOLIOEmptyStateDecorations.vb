@@ -282,8 +282,7 @@ Friend NotInheritable Class DRAVOLIOEmptyStateContentPolicy
         While trimmed.Length > 0 AndAlso
           paint.MeasureText(trimmed & EllipsisText) > maxWidthPx
 
-            trimmed = trimmed.Substring(0, trimmed.Length - 1).TrimEnd()
-            If trimmed.Length > 0 AndAlso Char.IsHighSurrogate(trimmed(trimmed.Length - 1)) Then trimmed = trimmed.Substring(0, trimmed.Length - 1)
+            trimmed = trimmed.Substring(0, DRAVOLIOTextCore.KeepSurrogatePairWhole(trimmed, trimmed.Length - 1)).TrimEnd()
         End While
 
         ' Nothing of the text fits beside the ellipsis. The ellipsis alone is known to fit because

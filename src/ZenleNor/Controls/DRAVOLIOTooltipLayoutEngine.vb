@@ -588,8 +588,7 @@ Namespace ZenleNor.Controls
             ' Characters are removed one at a time from the end, and the trailing spaces exposed
             ' are trimmed. If nothing fits, only "…" is returned.
             Do While trimmed.Length > 0
-                trimmed = trimmed.Substring(0, trimmed.Length - 1).TrimEnd()
-                If trimmed.Length > 0 AndAlso Char.IsHighSurrogate(trimmed(trimmed.Length - 1)) Then trimmed = trimmed.Substring(0, trimmed.Length - 1)
+                trimmed = trimmed.Substring(0, DRAVOLIOTextCore.KeepSurrogatePairWhole(trimmed, trimmed.Length - 1)).TrimEnd()
                 If measureSession.Measure(trimmed & "…") <= maxWidth Then
                     Return trimmed & "…"
                 End If

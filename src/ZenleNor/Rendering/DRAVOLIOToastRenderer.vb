@@ -1082,7 +1082,7 @@ Namespace ZenleNor.Rendering
                     high = mid - 1
                 End If
             End While
-            If low > 0 AndAlso low < normalized.Length AndAlso Char.IsHighSurrogate(normalized(low - 1)) AndAlso Char.IsLowSurrogate(normalized(low)) Then low -= 1
+            low = DRAVOLIOTextCore.KeepSurrogatePairWhole(normalized, low)
 
             Return normalized.Substring(0, low) & "…"
         End Function
