@@ -72,7 +72,7 @@ Namespace ZenleNor.TextInput
 
             ' Sorting a copy leaves the highlighter's list untouched.
             Dim ordered = New List(Of DRAVOLIOTextSyntaxSpan)(spans)
-            ordered.Sort(Function(a, b) If(a Is Nothing OrElse b Is Nothing, If(a Is Nothing, If(b Is Nothing, 0, -1), 1), a.Start.CompareTo(b.Start)))
+            ordered.Sort(AddressOf CompareSpanStart)
 
             ' cursor is the first index not yet drawn. Gaps between spans are drawn unstyled.
             ' Overlapping spans redraw the overlap. With spans (0,5) and (3,4), characters 3–4 are
@@ -212,6 +212,14 @@ Namespace ZenleNor.TextInput
                 canvas.DrawRect(New SKRect(caretX, caretTop, caretX + 1.0F, caretBottom), caretPaint)
             End Using
         End Sub
+
+        ''' <summary>
+        ''' Orders spans by Start, with null spans first; the drawing loops skip them.
+        ''' </summary>
+        Friend Shared Function CompareSpanStart(a As DRAVOLIOTextSyntaxSpan, b As DRAVOLIOTextSyntaxSpan) As Integer
+            If a Is Nothing OrElse b Is Nothing Then Return If(a Is Nothing, If(b Is Nothing, 0, -1), 1)
+            Return a.Start.CompareTo(b.Start)
+        End Function
 
     End Class
 

@@ -110,7 +110,7 @@ Namespace ZenleNor.TextInput
                 ' DrawStyledLine relies on ascending Start order to walk spans left to right and
                 ' stop early.
                 sortedSpans = New List(Of DRAVOLIOTextSyntaxSpan)(spans)
-                sortedSpans.Sort(Function(a, b) If(a Is Nothing OrElse b Is Nothing, If(a Is Nothing, If(b Is Nothing, 0, -1), 1), a.Start.CompareTo(b.Start)))
+                sortedSpans.Sort(AddressOf DRAVOLIOTextInputStyledRenderer.CompareSpanStart)
             End If
 
             For lineIndex As Integer = 0 To paragraphLayout.LineCount - 1
