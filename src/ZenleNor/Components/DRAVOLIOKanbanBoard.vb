@@ -437,14 +437,14 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         Next i
     End Sub
 
-    Private Shared Function ResolveColumnMaxTop(column As KanbanColumnState) As Integer
+    Private Function ResolveColumnMaxTop(column As KanbanColumnState) As Integer
         If column Is Nothing Then
             Return 0
         End If
 
-        ' Assumes 5 visible cards when no layout plan is available. For example, 8 cards gives a
-        ' max top of 3, and 4 cards gives 0.
-        Return Math.Max(0, column.Cards.Count - 5)
+        ' Leaves the last layout plan's visible cards, or 5 when no layout plan is available. For
+        ' example, 8 cards with 5 visible gives a max top of 3, and 4 cards gives 0.
+        Return Math.Max(0, column.Cards.Count - If(_lastLayoutPlan Is Nothing, 5, _lastLayoutPlan.MaxVisibleCardsPerColumn))
     End Function
 
 #End Region
@@ -1105,10 +1105,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
             ' Negative delta scrolls toward later cards and positive delta toward earlier ones,
             ' one card per event, clamped to 0 and the max top.
             If delta < 0 Then
-                column.TopCardIndex = Math.Min(If(_lastLayoutPlan Is Nothing,
-                                                  ResolveColumnMaxTop(column),
-                                                  Math.Max(0, column.Cards.Count - _lastLayoutPlan.MaxVisibleCardsPerColumn)),
-                                               column.TopCardIndex + 1)
+                column.TopCardIndex = Math.Min(ResolveColumnMaxTop(column), column.TopCardIndex + 1)
             ElseIf delta > 0 Then
                 column.TopCardIndex = Math.Max(0, column.TopCardIndex - 1)
             End If
@@ -1282,9 +1279,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
 
         ' The maximum top index leaves a full page visible. For example, 8 cards with 5 visible
         ' gives a max top of 3.
-        Dim maxTopCardIndex As Integer = If(_lastLayoutPlan Is Nothing,
-                                            ResolveColumnMaxTop(column),
-                                            Math.Max(0, column.Cards.Count - _lastLayoutPlan.MaxVisibleCardsPerColumn))
+        Dim maxTopCardIndex As Integer = ResolveColumnMaxTop(column)
         If delta < 0 Then
             Return column.TopCardIndex < maxTopCardIndex
         End If
