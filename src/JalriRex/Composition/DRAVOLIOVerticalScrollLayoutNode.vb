@@ -53,16 +53,8 @@ Namespace JalriRex.Composition
             Dim viewportWidth As Single = SafeSize(context.AvailableSize.Width)
             Dim viewportHeight As Single = SafeSize(context.AvailableSize.Height)
             ' Measure in the same padded area that Arrange uses.
-            Dim padLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
-            Dim padTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
-            Dim padRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
-            Dim padBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
-            If padLeft <= 0.0F AndAlso padRight <= 0.0F AndAlso padTop <= 0.0F AndAlso padBottom <= 0.0F Then
-                padLeft = 24.0F
-                padTop = 24.0F
-                padRight = 24.0F
-                padBottom = 32.0F
-            End If
+            Dim padLeft, padTop, padRight, padBottom As Single
+            ResolvePadding(padLeft, padTop, padRight, padBottom)
             Dim paddedWidth As Single = SafeSize(viewportWidth - padLeft - padRight)
             Dim paddedHeight As Single = SafeSize(viewportHeight - padTop - padBottom)
             Dim contentWidth As Single = ResolveContentWidth(paddedWidth)
@@ -82,6 +74,23 @@ Namespace JalriRex.Composition
             Return New SKSize(viewportWidth, viewportHeight)
         End Function
 
+        Private Sub ResolvePadding(ByRef padLeft As Single, ByRef padTop As Single, ByRef padRight As Single, ByRef padBottom As Single)
+            ' Viewport content padding. Enforce a safe baseline when the caller
+            ' passes the default thickness (all zeros).
+            padLeft = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
+            padTop = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
+            padRight = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
+            padBottom = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
+            ' The baseline applies only when every side is zero or less. Any single positive side,
+            ' such as left 4, disables it and leaves the other sides at 0.
+            If padLeft <= 0.0F AndAlso padRight <= 0.0F AndAlso padTop <= 0.0F AndAlso padBottom <= 0.0F Then
+                padLeft = 24.0F
+                padTop = 24.0F
+                padRight = 24.0F
+                padBottom = 32.0F
+            End If
+        End Sub
+
         Public Function Arrange(context As DRAVOLIOLayoutArrangeContext) As DRAVOLIOLayoutArrangeResult Implements IMASLayoutNode.Arrange
             Dim result As New DRAVOLIOLayoutArrangeResult()
             If context Is Nothing Then Return result
@@ -93,20 +102,8 @@ Namespace JalriRex.Composition
                 Return result
             End If
 
-            ' Viewport content padding. Enforce a safe baseline when the caller
-            ' passes the default thickness (all zeros).
-            Dim padLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
-            Dim padTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
-            Dim padRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
-            Dim padBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
-            ' The baseline applies only when every side is zero or less. Any single positive side,
-            ' such as left 4, disables it and leaves the other sides at 0.
-            If padLeft <= 0.0F AndAlso padRight <= 0.0F AndAlso padTop <= 0.0F AndAlso padBottom <= 0.0F Then
-                padLeft = 24.0F
-                padTop = 24.0F
-                padRight = 24.0F
-                padBottom = 32.0F
-            End If
+            Dim padLeft, padTop, padRight, padBottom As Single
+            ResolvePadding(padLeft, padTop, padRight, padBottom)
 
             Dim paddedViewport As New SKRect(
                 viewport.Left + padLeft,

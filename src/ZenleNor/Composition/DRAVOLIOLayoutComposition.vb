@@ -238,16 +238,8 @@ Namespace ZenleNor.Composition
             Dim availableWidth As Single = SafeSize(context.AvailableSize.Width)
             Dim availableHeight As Single = SafeSize(context.AvailableSize.Height)
             ' Measure in the same padded area that Arrange uses.
-            Dim innerLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
-            Dim innerTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
-            Dim innerRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
-            Dim innerBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
-            If innerLeft <= 0.0F AndAlso innerRight <= 0.0F AndAlso innerTop <= 0.0F AndAlso innerBottom <= 0.0F Then
-                innerLeft = 24.0F
-                innerTop = 24.0F
-                innerRight = 24.0F
-                innerBottom = 32.0F
-            End If
+            Dim innerLeft, innerTop, innerRight, innerBottom As Single
+            ResolvePadding(innerLeft, innerTop, innerRight, innerBottom)
             Dim paddedWidth As Single = SafeSize(availableWidth - innerLeft - innerRight)
             Dim paddedHeight As Single = SafeSize(availableHeight - innerTop - innerBottom)
             Dim contentWidth As Single = ResolveContentWidth(paddedWidth)
@@ -266,6 +258,22 @@ Namespace ZenleNor.Composition
             Return New SKSize(availableWidth, availableHeight)
         End Function
 
+        Private Sub ResolvePadding(ByRef innerLeft As Single, ByRef innerTop As Single, ByRef innerRight As Single, ByRef innerBottom As Single)
+            innerLeft = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
+            innerTop = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
+            innerRight = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
+            innerBottom = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
+            ' Padding of zero or less on all four sides is read as unset and replaced with 24
+            ' left, top and right and 32 at the bottom. To get a real zero inset, at least one
+            ' side must be positive.
+            If innerLeft <= 0.0F AndAlso innerRight <= 0.0F AndAlso innerTop <= 0.0F AndAlso innerBottom <= 0.0F Then
+                innerLeft = 24.0F
+                innerTop = 24.0F
+                innerRight = 24.0F
+                innerBottom = 32.0F
+            End If
+        End Sub
+
         Public Function Arrange(context As DRAVOLIOLayoutArrangeContext) As DRAVOLIOLayoutArrangeResult Implements IMASLayoutNode.Arrange
             Dim result As New DRAVOLIOLayoutArrangeResult()
             If context Is Nothing Then
@@ -280,19 +288,8 @@ Namespace ZenleNor.Composition
                 Return result
             End If
 
-            Dim innerLeft As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Left)
-            Dim innerTop As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Top)
-            Dim innerRight As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Right)
-            Dim innerBottom As Single = DRAVOLIOLayoutThickness.SafeValue(_padding.Bottom)
-            ' Padding of zero or less on all four sides is read as unset and replaced with 24
-            ' left, top and right and 32 at the bottom. To get a real zero inset, at least one
-            ' side must be positive.
-            If innerLeft <= 0.0F AndAlso innerRight <= 0.0F AndAlso innerTop <= 0.0F AndAlso innerBottom <= 0.0F Then
-                innerLeft = 24.0F
-                innerTop = 24.0F
-                innerRight = 24.0F
-                innerBottom = 32.0F
-            End If
+            Dim innerLeft, innerTop, innerRight, innerBottom As Single
+            ResolvePadding(innerLeft, innerTop, innerRight, innerBottom)
 
             Dim viewportRect As New SKRect(bounds.Left + innerLeft,
                                            bounds.Top + innerTop,
