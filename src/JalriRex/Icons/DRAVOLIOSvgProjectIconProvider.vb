@@ -106,7 +106,7 @@ Namespace JalriRex.Icons
             ' A null list is stored as empty, so drawing that kind falls back to the circle.
             Colored(kind) = If(layers, New List(Of ColoredPath)())
             Dim old As IconCache = Nothing
-            If _cache.TryGetValue(kind, old) Then DisposeParsed(old)
+            If _cache.TryGetValue(kind, old) Then DisposeParsed(old?.Parsed)
             _cache.Remove(kind)
         End Sub
 
@@ -121,14 +121,14 @@ Namespace JalriRex.Icons
         ''' </summary>
         Public Shared Sub ClearCache()
             For Each pair In _cache
-                DisposeParsed(pair.Value)
+                DisposeParsed(pair.Value?.Parsed)
             Next
             _cache.Clear()
         End Sub
 
-        Private Shared Sub DisposeParsed(c As IconCache)
-            If c Is Nothing OrElse c.Parsed Is Nothing Then Return
-            For Each p In c.Parsed
+        Private Shared Sub DisposeParsed(parsed As List(Of SKPath))
+            If parsed Is Nothing Then Return
+            For Each p In parsed
                 Try
                     p?.Dispose()
                 Catch ex As Exception
@@ -261,13 +261,7 @@ Namespace JalriRex.Icons
             ' When no layer has area, for example an icon made only of dots, the parsed paths are
             ' disposed and Nothing makes the drawing fall back to the circle.
             If Not hasUnion Then
-                For Each p In parsed
-                    Try
-                        p?.Dispose()
-                    Catch ex As Exception
-                        Diagnostics.DRAVOLIOExceptionSilencer.Swallow(ex)
-                    End Try
-                Next
+                DisposeParsed(parsed)
                 Return Nothing
             End If
 
