@@ -21,7 +21,7 @@ Imports ZenleNor.Values
 Namespace ZenleNor.Components
 
 ''' <summary>
-''' 头像组 Production v1。
+''' 头像组。
 ''' - 面向单一鼠标 + 键盘真实宿主；
 ''' - 自己负责 selection / hover / pressed 与 overflow popover 外部 FloatHandle 生命周期；
 ''' - 不把交互态外泄为公共状态机，也不接入数据源；
