@@ -461,8 +461,8 @@ Namespace ZenleNor.Components.ListPopup
             ' offset.
             Dim rowsRenderCompensation As Single = Math.Max(0.0F, 3.0F * dpi)
             rowsRenderCompensation = Math.Min(rowsRenderCompensation, innerDip)
-            Dim listTopOffset As Single = Math.Max(6.0F, CSng(innerDip * 0.75F))
-            Dim listBottomOffset As Single = Math.Max(0.0F, CSng(innerDip * 0.55F + rowsRenderCompensation))
+            Dim listTopOffset As Single = Math.Max(6.0F, innerDip * 0.75F)
+            Dim listBottomOffset As Single = Math.Max(0.0F, innerDip * 0.55F + rowsRenderCompensation)
             m.RowsArea.Top += listTopOffset
             m.RowsArea.Bottom -= listBottomOffset
             ' The left gutter uses the scrollbar width even without a scrollbar, so the row start
@@ -564,7 +564,7 @@ Namespace ZenleNor.Components.ListPopup
             ' These terms must track Build's Inner and RowsArea offsets; at dpi 1 they total 8 +
             ' 11.8 = 19.8 px.
             Dim rowsTopChrome As Single = Math.Max(1.0F, outerPad * 0.25F) + Math.Max(6.0F, innerPad * 0.75F)
-            Dim rowsBottomChrome As Single = Math.Max(1.0F, outerPad * 0.55F) + Math.Max(0.0F, CSng(innerPad * 0.55F + rowsRenderCompensation))
+            Dim rowsBottomChrome As Single = Math.Max(1.0F, outerPad * 0.55F) + Math.Max(0.0F, innerPad * 0.55F + rowsRenderCompensation)
 
             Dim preferred As Single = CSng(visibleRows) * Math.Max(1.0F, rowHeight) +
                                       rowsTopChrome +
@@ -615,7 +615,7 @@ Namespace ZenleNor.Components.ListPopup
             rowsRenderCompensation = Math.Min(rowsRenderCompensation, innerPad)
 
             Dim rowsTopChrome As Single = Math.Max(1.0F, outerPad * 0.25F) + Math.Max(6.0F, innerPad * 0.75F)
-            Dim rowsBottomChrome As Single = Math.Max(1.0F, outerPad * 0.55F) + Math.Max(0.0F, CSng(innerPad * 0.55F + rowsRenderCompensation))
+            Dim rowsBottomChrome As Single = Math.Max(1.0F, outerPad * 0.55F) + Math.Max(0.0F, innerPad * 0.55F + rowsRenderCompensation)
 
             Dim preferred As Single = CSng(visibleRows) * Math.Max(1.0F, rowHeight) +
                                       rowsTopChrome +
