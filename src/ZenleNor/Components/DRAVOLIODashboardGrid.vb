@@ -274,14 +274,14 @@ Namespace ZenleNor.Components
             End If
 
             Dim headerRect As New SKRect(content.Left, content.Top, content.Right, content.Top + plan.HeaderHeightPx)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, headerRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Title, DRAVOLIODashboardGridPolicy.ResolvePrimaryTextColor(ctx), CType(If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left), TypographyTextPrimitives.TextAlign), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, headerRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Title, DRAVOLIODashboardGridPolicy.ResolvePrimaryTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             If plan.ShowSummary Then
                 ' The summary takes 280 logical px or 48% of the header, whichever is smaller.
                 ' Example: an 800 px header at scale 1 gives min(280, 384) = 280. It is drawn over
                 ' the same band as the title, on the opposite side.
                 Dim summaryWidth As Single = Math.Min(280.0F * plan.Dpi, headerRect.Width * 0.48F)
                 Dim summaryRect As SKRect = If(isRtl, New SKRect(headerRect.Left, headerRect.Top, headerRect.Left + summaryWidth, headerRect.Bottom), New SKRect(headerRect.Right - summaryWidth, headerRect.Top, headerRect.Right, headerRect.Bottom))
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, SummaryText, summaryRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx), CType(If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right), TypographyTextPrimitives.TextAlign), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, SummaryText, summaryRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             End If
         End Sub
 
@@ -411,7 +411,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim content As SKRect = Inset(rect, plan.WidgetPaddingPx)
-            Dim align As TypographyTextPrimitives.TextAlign = CType(If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left), TypographyTextPrimitives.TextAlign)
+            Dim align As TypographyTextPrimitives.TextAlign = If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left)
             Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + (22.0F * plan.Dpi * plan.ResponsiveProfile.ContentScale))
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Title, titleRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx), align, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             Dim valueRect As New SKRect(content.Left, titleRect.Bottom + (4.0F * plan.Dpi), content.Right, titleRect.Bottom + (36.0F * plan.Dpi * plan.ResponsiveProfile.ContentScale))
@@ -441,7 +441,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim footerRect As New SKRect(content.Left, content.Bottom - plan.FooterHeightPx, content.Right, content.Bottom)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Visual dashboard grid only • application owns data and refresh", footerRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx), CType(If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left), TypographyTextPrimitives.TextAlign), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Visual dashboard grid only • application owns data and refresh", footerRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left), False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
         End Sub
 
         Protected Overrides Sub OnMouseMove(ctx As JalriRexContext, ptPx As SKPoint)
