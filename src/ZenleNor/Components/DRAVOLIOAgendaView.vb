@@ -496,7 +496,7 @@ Namespace ZenleNor.Components
             ' sits at mid-body. Rows are stacked by list position, not by time, so the marker does
             ' not line up with event rows.
             Dim ratio As Single = CSng(now - startMinutes) / CSng(endMinutes - startMinutes)
-            Dim y As Single = body.Top + CSng(Math.Max(0.0F, Math.Min(1.0F, ratio))) * body.Height
+            Dim y As Single = body.Top + Math.Max(0.0F, Math.Min(1.0F, ratio)) * body.Height
             Dim accent As SKColor = DRAVOLIOAgendaViewPolicy.ResolveAccentColor(ctx)
 
             Using line As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(70)}
