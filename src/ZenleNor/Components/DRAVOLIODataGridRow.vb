@@ -17,7 +17,7 @@ Namespace ZenleNor.Components
             Get
                 ' Each call wraps the live dictionary in a new read-only view. Later SetValue
                 ' calls show through it, but callers cannot write through it.
-                Return New Global.System.Collections.ObjectModel.ReadOnlyDictionary(Of String, Object)(DirectCast(_values, Global.System.Collections.Generic.IDictionary(Of String, Object)))
+                Return New Global.System.Collections.ObjectModel.ReadOnlyDictionary(Of String, Object)(_values)
             End Get
         End Property
 
