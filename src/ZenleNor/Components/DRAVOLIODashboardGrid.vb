@@ -356,11 +356,11 @@ Namespace ZenleNor.Components
                 ' at 0, span 2 gives draw column 2, so the card sits at the right edge.
                 Dim drawColumn As Integer = If(isRtl, columns - occupiedColumn - spanColumns, occupiedColumn)
                 Dim left As Single = _widgetsRect.Left + (drawColumn * (cellWidth + gap))
-                Dim top2 As Single = _widgetsRect.Top + (occupiedRow * (cellHeight + gap))
+                Dim cardTop As Single = _widgetsRect.Top + (occupiedRow * (cellHeight + gap))
                 Dim width As Single = (spanColumns * cellWidth) + ((spanColumns - 1) * gap)
                 Dim height As Single = (item.SpanRows * cellHeight) + ((item.SpanRows - 1) * gap)
                 ' Cards are clipped to the card area, so a tall or wide card never paints past it.
-                Dim rect As SKRect = PixelSnap.SnapRect(New SKRect(left, top2, Math.Min(_widgetsRect.Right, left + width), Math.Min(_widgetsRect.Bottom, top2 + height)), plan.Dpi)
+                Dim rect As SKRect = PixelSnap.SnapRect(New SKRect(left, cardTop, Math.Min(_widgetsRect.Right, left + width), Math.Min(_widgetsRect.Bottom, cardTop + height)), plan.Dpi)
                 ' A card clipped to 8 logical px of height or less is not drawn and so cannot be
                 ' clicked. It still advances the layout cursor.
                 If rect.Height > (8.0F * plan.Dpi) Then
