@@ -270,29 +270,29 @@ Namespace ZenleNor.Components
             Dim gapXMax As Single = If(layoutPlan IsNot Nothing, layoutPlan.MaxGapXPx, 28.0F * dpi)
             Dim gx0 As Single = gapXMin
 
-            Dim tempCols As Integer = CInt(Math.Floor((fitWork.Width + gx0) / (footprint + gx0)))
-            tempCols = ClampInt(tempCols, 1, maxCols)
+            Dim columns As Integer = CInt(Math.Floor((fitWork.Width + gx0) / (footprint + gx0)))
+            columns = ClampInt(columns, 1, maxCols)
 
             ' The floor estimate counts only the gaps between tiles, but the fit rule also needs a
             ' gap at each edge. Example: width 400, footprint 92, gap 10 gives floor(410/102) = 4,
             ' but 4*92 + 5*10 = 418 > 400, so this drops to 3.
-            Do While tempCols > 1 AndAlso (tempCols * footprint + (tempCols + 1) * gx0) > fitWork.Width
-                tempCols -= 1
+            Do While columns > 1 AndAlso (columns * footprint + (columns + 1) * gx0) > fitWork.Width
+                columns -= 1
             Loop
 
-            If tempCols < 1 Then tempCols = 1
-            m.Cols = tempCols
+            If columns < 1 Then columns = 1
+            m.Cols = columns
 
             ' Example: 7 items in 3 columns need 3 rows.
-            Dim rows As Integer = CInt(Math.Ceiling(CSng(total) / CSng(tempCols)))
+            Dim rows As Integer = CInt(Math.Ceiling(CSng(total) / CSng(columns)))
             rows = Math.Max(1, rows)
             m.Rows = rows
 
             ' The surplus is split over cols+1 gaps, edges included. Example: 400 - 3*92 = 124,
             ' and 124/4 = 31, which is capped to 28 at dpi 1.
-            Dim surplusW As Single = fitWork.Width - (tempCols * footprint)
+            Dim surplusW As Single = fitWork.Width - (columns * footprint)
             Dim gapCandidate As Single = If(surplusW > 0,
-                                            surplusW / (tempCols + 1),
+                                            surplusW / (columns + 1),
                                             0.0F)
 
             Dim gapX As Single = gapCandidate
