@@ -268,15 +268,14 @@ Namespace ZenleNor.Components
             Dim maxCols As Integer = Math.Max(1, 10)
             Dim gapXMin As Single = If(layoutPlan IsNot Nothing, layoutPlan.MinGapXPx, 10.0F * dpi)
             Dim gapXMax As Single = If(layoutPlan IsNot Nothing, layoutPlan.MaxGapXPx, 28.0F * dpi)
-            Dim gx0 As Single = gapXMin
 
-            Dim columns As Integer = CInt(Math.Floor((fitWork.Width + gx0) / (footprint + gx0)))
+            Dim columns As Integer = CInt(Math.Floor((fitWork.Width + gapXMin) / (footprint + gapXMin)))
             columns = ClampInt(columns, 1, maxCols)
 
             ' The floor estimate counts only the gaps between tiles, but the fit rule also needs a
             ' gap at each edge. Example: width 400, footprint 92, gap 10 gives floor(410/102) = 4,
             ' but 4*92 + 5*10 = 418 > 400, so this drops to 3.
-            Do While columns > 1 AndAlso (columns * footprint + (columns + 1) * gx0) > fitWork.Width
+            Do While columns > 1 AndAlso (columns * footprint + (columns + 1) * gapXMin) > fitWork.Width
                 columns -= 1
             Loop
 
