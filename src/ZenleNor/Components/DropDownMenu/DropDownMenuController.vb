@@ -405,7 +405,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 Return -1
             End If
 
-            Dim tempY As Single = 0.0F
+            Dim rowTop As Single = 0.0F
             Dim i As Integer
 
             ' Separators count as rows here, so their index can be returned.
@@ -413,11 +413,11 @@ Namespace ZenleNor.Components.DropDownMenu
 
                 Dim rowH = GetRowHeightPx(rows(i), dpi)
 
-                If yLocal >= tempY AndAlso yLocal < tempY + rowH Then
+                If yLocal >= rowTop AndAlso yLocal < rowTop + rowH Then
                     Return i
                 End If
 
-                tempY += rowH
+                rowTop += rowH
 
             Next
 
