@@ -25,8 +25,8 @@ Friend NotInheritable Class DRAVOLIOCalendarViewPolicy
     End Function
 
     Friend Shared Function FirstOfMonth(value As Date) As Date
-        Dim date0 = NormalizeDate(value)
-        Return New Date(date0.Year, date0.Month, 1)
+        Dim day = NormalizeDate(value)
+        Return New Date(day.Year, day.Month, 1)
     End Function
 
     Friend Shared Function NormalizeNullableDate(value As Date?) As Date?
@@ -51,16 +51,16 @@ Friend NotInheritable Class DRAVOLIOCalendarViewPolicy
     End Function
 
     Friend Shared Function ClampToRange(value As Date, minimumDate As Date?, maximumDate As Date?) As Date
-        Dim date0 = NormalizeDate(value)
-        If minimumDate.HasValue AndAlso date0 < minimumDate.Value Then Return minimumDate.Value
-        If maximumDate.HasValue AndAlso date0 > maximumDate.Value Then Return maximumDate.Value
-        Return date0
+        Dim day = NormalizeDate(value)
+        If minimumDate.HasValue AndAlso day < minimumDate.Value Then Return minimumDate.Value
+        If maximumDate.HasValue AndAlso day > maximumDate.Value Then Return maximumDate.Value
+        Return day
     End Function
 
     Friend Shared Function IsDateEnabled(value As Date, minimumDate As Date?, maximumDate As Date?) As Boolean
-        Dim date0 = NormalizeDate(value)
-        If minimumDate.HasValue AndAlso date0 < minimumDate.Value Then Return False
-        If maximumDate.HasValue AndAlso date0 > maximumDate.Value Then Return False
+        Dim day = NormalizeDate(value)
+        If minimumDate.HasValue AndAlso day < minimumDate.Value Then Return False
+        If maximumDate.HasValue AndAlso day > maximumDate.Value Then Return False
         Return True
     End Function
 
