@@ -190,9 +190,9 @@ Namespace ZenleNor.Components
 
                     ' TrySetAttr swallows failures, so an attribute that is not supported cannot
                     ' stop the class shadow from being set on the next line.
-                    Dim on1 As Integer = 1
-                    TrySetAttr(hwnd, 1029, on1)
-                    TrySetAttr(hwnd, 1030, on1)
+                    Dim enabled As Integer = 1
+                    TrySetAttr(hwnd, 1029, enabled)
+                    TrySetAttr(hwnd, 1030, enabled)
                     EnableClassicClassShadow(hwnd)
             End Select
 
