@@ -1154,13 +1154,13 @@ Namespace ZenleNor.Components
         Private Sub DrawText(canvas As SKCanvas, ctx As JalriRexContext, rBase As SKRect, dpi As Single, metricDpi As Single)
             If canvas Is Nothing OrElse ctx Is Nothing Then Return
 
-            Dim beh = ctx.InputTheme
-            If beh Is Nothing Then Return
+            Dim theme = ctx.InputTheme
+            If theme Is Nothing Then Return
 
             Dim textBounds = ResolveTextContentBoundsPx(rBase, dpi, metricDpi)
             Dim txt = SelectedText
             Dim shown = If(String.IsNullOrEmpty(txt), "Select...", txt)
-            Dim textColor = Values.TypographyTextPrimitives.ResolveInputLikeTextColor(beh, Not Enabled, txt)
+            Dim textColor = Values.TypographyTextPrimitives.ResolveInputLikeTextColor(theme, Not Enabled, txt)
             Dim align = Values.TypographyTextPrimitives.TextAlign.Left
 
             Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, shown, textBounds, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.SelectionText, textColor, align,
