@@ -439,7 +439,7 @@ ByVal bounds As SKRect)
             Dim x2 As Single = panelRect.Right - 10.0F * dpi
             ' The separator is drawn as a hairline at the middle of its band, snapped to a half
             ' pixel. Antialiasing is off so it stays a single crisp line.
-            Dim yy As Single = PixelSnap.SnapHalf(y + 1.0F * dpi * 0.5F)
+            Dim lineY As Single = PixelSnap.SnapHalf(y + 1.0F * dpi * 0.5F)
 
             Using p As New SKPaint() With {
         .IsAntialias = False,
@@ -447,7 +447,7 @@ ByVal bounds As SKRect)
         .Style = SKPaintStyle.Stroke,
         .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
         .Color = menuTheme.Surface.BorderOuter.WithAlpha(40)}
-                canvas.DrawLine(x1, yy, x2, yy, p)
+                canvas.DrawLine(x1, lineY, x2, lineY, p)
             End Using
         End Sub
 
