@@ -27,8 +27,7 @@ Namespace ZenleNor.Components
 ''' - scroll state
 ''' - delegates drawing to DRAVOLIODataGridRenderer
 ''' 
-''' This component no longer relies on DRAVOLIO.IO for clipboard operations.
-''' Do not reintroduce DRAVOLIOClipboard or DRAVOLIO.IO dependency here.
+''' Clipboard operations use neither DRAVOLIO.IO nor DRAVOLIOClipboard.
 ''' </summary>
 Public NotInheritable Class DRAVOLIODataGrid
     Inherits DRAVOLIOControlBase
