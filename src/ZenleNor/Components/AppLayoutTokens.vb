@@ -40,8 +40,8 @@ Namespace ZenleNor.Components
         Friend Const CompactRailHeightDip As Single = 56.0F
         Friend Const DetailWidthDip As Single = 260.0F
         ''' <summary>
-        ''' 720 and 1040 also appear literally in LayoutPlan.Thresholds; change both places
-        ''' together, or the resolver's profile mode and the mode label can disagree.
+        ''' LayoutPlan.Thresholds uses these as its dense and full widths, so the resolver's
+        ''' profile mode and the mode label change together.
         ''' </summary>
         Friend Const MediumBreakpointDip As Single = 720.0F
         Friend Const WideBreakpointDip As Single = 1040.0F

@@ -10,9 +10,9 @@ Namespace ZenleNor.Components
     Friend NotInheritable Class DRAVOLIOAppLayoutLayoutPlan
 
         Friend Shared ReadOnly Thresholds As New DRAVOLIOResponsiveLayoutThresholds(
-            1040.0F,
+            AppLayoutTokens.WideBreakpointDip,
             520.0F,
-            720.0F,
+            AppLayoutTokens.MediumBreakpointDip,
             320.0F,
             540.0F,
             210.0F,
