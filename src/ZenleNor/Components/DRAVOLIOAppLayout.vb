@@ -191,7 +191,7 @@ Namespace ZenleNor.Components
             Get
                 ' The summary is built for a fixed 980-unit width, the preferred width from
                 ' MeasureIntrinsicSize, not the current size.
-                Return DRAVOLIOAppLayoutPolicy.BuildSummary(980F, _showNavigation, _showDetails, _showStatusBar)
+                Return DRAVOLIOAppLayoutPolicy.BuildSummary(AppLayoutTokens.PreferredWidthDip, _showNavigation, _showDetails, _showStatusBar)
             End Get
         End Property
 
@@ -246,14 +246,14 @@ Namespace ZenleNor.Components
             ' The preferred size is 980 by 520 and the minimum is 540 by 320. Width is capped at
             ' 1500 and height is unbounded, with an 18-unit inset on every side.
             Return DRAVOLIOSizeResolver.FromMeasured(
-                New SKSize(980F, 520F),
-                New SKSize(540F, 320F),
-                New SKSize(1500F, Single.PositiveInfinity),
+                New SKSize(AppLayoutTokens.PreferredWidthDip, AppLayoutTokens.PreferredHeightDip),
+                New SKSize(AppLayoutTokens.MinWidthDip, AppLayoutTokens.MinHeightDip),
+                New SKSize(AppLayoutTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 resolvedContext,
                 True,
                 True,
-                New DRAVOLIOLayoutInset(18F, 18F, 18F, 18F),
+                New DRAVOLIOLayoutInset(AppLayoutTokens.PaddingDip, AppLayoutTokens.PaddingDip, AppLayoutTokens.PaddingDip, AppLayoutTokens.PaddingDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
