@@ -305,7 +305,7 @@ Namespace ZenleNor.Components
                                dpi As Single,
                                accent As SKColor,
                                isRtl As Boolean)
-            Dim headerRect = New SKRect(content.Left, content.Top, content.Right, content.Top + (52.0F * dpi))
+            Dim headerRect = New SKRect(content.Left, content.Top, content.Right, content.Top + (AppLayoutTokens.HeaderHeightDip * dpi))
             Using pillPaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
@@ -397,15 +397,14 @@ Namespace ZenleNor.Components
                              mode As String,
                              plan As DRAVOLIOAppLayoutLayoutPlan)
             Dim gap = 12.0F * dpi
-            ' The 52 here must match the header height in DrawHeader, or the body will overlap the
-            ' header or leave a gap under it. With dpi 1 and content from 0 to 400, the body
-            ' starts at 64. The status bar takes 366 to 400, and the body ends at 354 after the 12
-            ' gap above the bar.
-            Dim topY = content.Top + (52.0F * dpi) + gap
+            ' The body starts below the header, which DrawHeader draws with the same height. With
+            ' dpi 1 and content from 0 to 400, the body starts at 64. The status bar takes 366 to
+            ' 400, and the body ends at 354 after the 12 gap above the bar.
+            Dim topY = content.Top + (AppLayoutTokens.HeaderHeightDip * dpi) + gap
             Dim bottomY = content.Bottom
 
             If plan.ShowStatusBar Then
-                bottomY -= 34.0F * dpi
+                bottomY -= AppLayoutTokens.StatusHeightDip * dpi
             End If
 
             ' The gap is subtracted only when a status bar is reserved, so without one the body
@@ -424,9 +423,9 @@ Namespace ZenleNor.Components
             End If
 
             If plan.ShowStatusBar Then
-                ' This rectangle is rebuilt from content.Bottom with the same 34 height that was
-                ' reserved above. Both numbers must change together.
-                DrawStatusBar(canvas, ctx, New SKRect(content.Left, content.Bottom - (34.0F * dpi), content.Right, content.Bottom), dpi, accent, isRtl)
+                ' This rectangle is rebuilt from content.Bottom with the same height that was
+                ' reserved above.
+                DrawStatusBar(canvas, ctx, New SKRect(content.Left, content.Bottom - (AppLayoutTokens.StatusHeightDip * dpi), content.Right, content.Bottom), dpi, accent, isRtl)
             End If
         End Sub
 
