@@ -396,7 +396,7 @@ Namespace ZenleNor.Components
                              isRtl As Boolean,
                              mode As String,
                              plan As DRAVOLIOAppLayoutLayoutPlan)
-            Dim gap = 12.0F * dpi
+            Dim gap = AppLayoutTokens.GapDip * dpi
             ' The body starts below the header, which DrawHeader draws with the same height. With
             ' dpi 1 and content from 0 to 400, the body starts at 64. The status bar takes 366 to
             ' 400, and the body ends at 354 after the 12 gap above the bar.
@@ -441,9 +441,9 @@ Namespace ZenleNor.Components
             ' Compact stacks a 56-unit navigation strip above the workspace. The workspace takes
             ' the rest of the body height.
             If plan.ShowNavigation Then
-                Dim navRect = New SKRect(body.Left, y, body.Right, y + (56.0F * dpi))
+                Dim navRect = New SKRect(body.Left, y, body.Right, y + (AppLayoutTokens.CompactRailHeightDip * dpi))
                 DrawSection(canvas, ctx, navRect, _navigationTitle, _navigationText, dpi, accent, isRtl, False)
-                y = navRect.Bottom + (12.0F * dpi)
+                y = navRect.Bottom + (AppLayoutTokens.GapDip * dpi)
             End If
 
             Dim contentRect = New SKRect(body.Left, y, body.Right, body.Bottom)
@@ -463,10 +463,10 @@ Namespace ZenleNor.Components
                 Return
             End If
 
-            Dim spacing = 12.0F * dpi
+            Dim spacing = AppLayoutTokens.GapDip * dpi
             ' Balanced mode gives navigation 36% of the body, capped at 190 units. A 400-wide body
             ' at dpi 1 gets a 144 rail and a 244 workspace.
-            Dim navWidth = Math.Min(190.0F * dpi, body.Width * 0.36F)
+            Dim navWidth = Math.Min(AppLayoutTokens.RailWidthDip * dpi, body.Width * 0.36F)
             Dim navRect = If(
                 isRtl,
                 New SKRect(body.Right - navWidth, body.Top, body.Right, body.Bottom),
@@ -488,12 +488,12 @@ Namespace ZenleNor.Components
                              accent As SKColor,
                              isRtl As Boolean,
                              plan As DRAVOLIOAppLayoutLayoutPlan)
-            Dim spacing = 12.0F * dpi
+            Dim spacing = AppLayoutTokens.GapDip * dpi
             ' Nav takes 24% of the body, capped at 190 units, and details take 30%, capped at 260.
             ' For a 900-wide body at dpi 1 that gives nav 190, details 260, and a workspace of 900
             ' - 190 - 260 - 2*12 = 426.
-            Dim navWidth = If(plan.ShowNavigation, Math.Min(190.0F * dpi, body.Width * 0.24F), 0.0F)
-            Dim detailWidth = If(plan.ShowDetails, Math.Min(260.0F * dpi, body.Width * 0.3F), 0.0F)
+            Dim navWidth = If(plan.ShowNavigation, Math.Min(AppLayoutTokens.RailWidthDip * dpi, body.Width * 0.24F), 0.0F)
+            Dim detailWidth = If(plan.ShowDetails, Math.Min(AppLayoutTokens.DetailWidthDip * dpi, body.Width * 0.3F), 0.0F)
             Dim left = body.Left
             Dim right = body.Right
             Dim navRect = SKRect.Empty
