@@ -309,7 +309,7 @@ Namespace ZenleNor.Components
             Using pillPaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(34)
+                    .Color = accent.WithAlpha(AppLayoutTokens.HeaderFillAlpha)
                 }
                 canvas.DrawRoundRect(headerRect, 18.0F * dpi, 18.0F * dpi, pillPaint)
             End Using
@@ -325,7 +325,7 @@ Namespace ZenleNor.Components
 
             ' The badge is 96 units wide but never more than 32% of the header. A 240-wide header
             ' at dpi 1 gets a 76.8 badge.
-            Dim badgeWidth = Math.Min(96.0F * dpi, headerRect.Width * 0.32F)
+            Dim badgeWidth = Math.Min(AppLayoutTokens.ModeChipWidthDip * dpi, headerRect.Width * 0.32F)
             Dim badgeHeight = 24.0F * dpi
             ' The badge sits at the trailing edge: on the right for left-to-right layouts and on
             ' the left for right-to-left layouts. It is inset 12 units and centred vertically.
