@@ -560,23 +560,23 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(If(isStatus, CByte(26), CByte(26)))
+                    .Color = accent.WithAlpha(If(isStatus, AppLayoutTokens.StatusFillAlpha, AppLayoutTokens.SectionFillAlpha))
                 }
-                canvas.DrawRoundRect(snapped, 18.0F * dpi, 18.0F * dpi, fillPaint)
+                canvas.DrawRoundRect(snapped, AppLayoutTokens.SectionRadiusDip * dpi, AppLayoutTokens.SectionRadiusDip * dpi, fillPaint)
             End Using
 
             Using strokePaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = Math.Max(1.0F, dpi),
-                    .Color = accent.WithAlpha(52)
+                    .Color = accent.WithAlpha(AppLayoutTokens.SectionStrokeAlpha)
                 }
-                canvas.DrawRoundRect(snapped, 18.0F * dpi, 18.0F * dpi, strokePaint)
+                canvas.DrawRoundRect(snapped, AppLayoutTokens.SectionRadiusDip * dpi, AppLayoutTokens.SectionRadiusDip * dpi, strokePaint)
             End Using
 
             ' The title band is 26 units tall and the body text starts 30 units below the inner
             ' top, leaving a 4-unit gap between them.
-            Dim inner = Inset(snapped, 14.0F * dpi)
+            Dim inner = Inset(snapped, AppLayoutTokens.SectionPaddingDip * dpi)
             Values.TypographyTextPrimitives.DrawSingleLineText(
                 canvas,
                 ctx,
