@@ -631,18 +631,18 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(26)
+                    .Color = accent.WithAlpha(AppLayoutTokens.StatusFillAlpha)
                 }
-                canvas.DrawRoundRect(snapped, 14.0F * dpi, 14.0F * dpi, fillPaint)
+                canvas.DrawRoundRect(snapped, AppLayoutTokens.StatusRadiusDip * dpi, AppLayoutTokens.StatusRadiusDip * dpi, fillPaint)
             End Using
 
             Using strokePaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = Math.Max(1.0F, dpi),
-                    .Color = accent.WithAlpha(42)
+                    .Color = accent.WithAlpha(AppLayoutTokens.StatusStrokeAlpha)
                 }
-                canvas.DrawRoundRect(snapped, 14.0F * dpi, 14.0F * dpi, strokePaint)
+                canvas.DrawRoundRect(snapped, AppLayoutTokens.StatusRadiusDip * dpi, AppLayoutTokens.StatusRadiusDip * dpi, strokePaint)
             End Using
 
             Dim inner = InsetHorizontal(snapped, 12.0F * dpi)
@@ -683,7 +683,7 @@ Namespace ZenleNor.Components
                 valueRect,
                 dpi,
                 Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                DRAVOLIOAppLayoutPolicy.ResolveMutedTextColor(ctx).WithAlpha(140),
+                DRAVOLIOAppLayoutPolicy.ResolveMutedTextColor(ctx).WithAlpha(AppLayoutTokens.BoundaryTextAlpha),
                 If(isRtl, Values.TypographyTextPrimitives.TextAlign.Left, Values.TypographyTextPrimitives.TextAlign.Right),
                 False,
                 Nothing,
