@@ -712,13 +712,13 @@ Namespace ZenleNor.Components
             ' The primary bar starts 42 units above the bottom and is 10 tall. The secondary bar
             ' follows 8 units lower and is also 10 tall, so its bottom sits at bottom - 14,
             ' matching the section's 14-unit inner inset.
-            Dim primaryRect = New SKRect(baseLeft, baseBottom, baseLeft + Math.Min((baseRight - baseLeft) * 0.54F, 190.0F * dpi), baseBottom + (10.0F * dpi))
-            Dim secondaryRect = New SKRect(baseLeft, primaryRect.Bottom + (8.0F * dpi), baseLeft + Math.Min((baseRight - baseLeft) * 0.38F, 140.0F * dpi), primaryRect.Bottom + (8.0F * dpi) + (10.0F * dpi))
+            Dim primaryRect = New SKRect(baseLeft, baseBottom, baseLeft + Math.Min((baseRight - baseLeft) * 0.54F, 190.0F * dpi), baseBottom + (AppLayoutTokens.SlotHintHeightDip * dpi))
+            Dim secondaryRect = New SKRect(baseLeft, primaryRect.Bottom + (8.0F * dpi), baseLeft + Math.Min((baseRight - baseLeft) * 0.38F, 140.0F * dpi), primaryRect.Bottom + (8.0F * dpi) + (AppLayoutTokens.SlotHintHeightDip * dpi))
 
             Using paint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(44)
+                    .Color = accent.WithAlpha(AppLayoutTokens.SlotHintStrongAlpha)
                 }
                 canvas.DrawRoundRect(primaryRect, 999.0F, 999.0F, paint)
             End Using
@@ -726,7 +726,7 @@ Namespace ZenleNor.Components
             Using softPaint As New SKPaint With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(28)
+                    .Color = accent.WithAlpha(AppLayoutTokens.SlotHintAlpha)
                 }
                 canvas.DrawRoundRect(secondaryRect, 999.0F, 999.0F, softPaint)
             End Using
