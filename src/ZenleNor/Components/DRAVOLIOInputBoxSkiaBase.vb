@@ -791,7 +791,7 @@ Namespace ZenleNor.Components
         End Property
 
         ''' <summary>
-        ''' Internal Phase-2 injection point for non-public composite/test consumers.
+        ''' Internal injection point for non-public composite/test consumers.
         ''' Public app-facing API for clipboard is exposed from DRAVOLIOControlBase.
         ''' </summary>
         Friend Property ClipboardService As ZenleNor.Services.IMASClipboardService
