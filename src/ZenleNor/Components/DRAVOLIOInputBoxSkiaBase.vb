@@ -1911,8 +1911,8 @@ Namespace ZenleNor.Components
         slotContentLogical.Right * dpi,
         slotContentLogical.Bottom * dpi)
 
-            Dim ringMetrics2 = ZenleNor.General.DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi)
-            Dim focusInset = Math.Max(0.0F, ringMetrics2.RingPathInsetPx)
+            Dim ringMetrics = ZenleNor.General.DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi)
+            Dim focusInset = Math.Max(0.0F, ringMetrics.RingPathInsetPx)
             Dim contentMinusRing = New SKRect(
         slotContentPx.Left + focusInset,
         slotContentPx.Top + focusInset,
@@ -1933,9 +1933,9 @@ Namespace ZenleNor.Components
         ''' </summary>
         Private Function ResolveLegacyContentRectPx(ctx As ZenleNor.Theming.JalriRexContext, dpi As Single) As SKRect
             Dim legacyRect = GetPixelBounds(ctx)
-            Dim ringMetrics1 = ZenleNor.General.DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi)
+            Dim ringMetrics = ZenleNor.General.DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi)
             Return InputLayoutPrimitives.ComputeInputContentRect(
-        ZenleNor.General.DRAVOLIOSurfaceInteractionRing.SnapBaseRect(legacyRect, ringMetrics1), dpi,
+        ZenleNor.General.DRAVOLIOSurfaceInteractionRing.SnapBaseRect(legacyRect, ringMetrics), dpi,
         HasLeftIcon, RightReservedWidthDip)
         End Function
 
