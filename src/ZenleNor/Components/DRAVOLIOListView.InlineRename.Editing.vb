@@ -566,11 +566,11 @@ Partial Public NotInheritable Class DRAVOLIOListView
             Return False
         End If
 
-        Dim name0 As SKRect = columnRects(0)
+        Dim nameColumnRect As SKRect = columnRects(0)
         Dim rowMetrics As ListRowLayout.RowMetrics =
             ListRowLayout.BuildRowMetrics(_rowContract, _lastRowsViewportPx, rowRect.Top, rowRect.Height, dpi, index, _items.Count)
         Dim body As SKRect = rowMetrics.BodyRect
-        Dim cellRect As New SKRect(name0.Left + 8.0F * dpi, body.Top, name0.Right - 8.0F * dpi, body.Bottom)
+        Dim cellRect As New SKRect(nameColumnRect.Left + 8.0F * dpi, body.Top, nameColumnRect.Right - 8.0F * dpi, body.Bottom)
         Dim iconRect As SKRect = ResolveItemIconRect(cellRect, dpi)
 
         If iconRect.Width > 1.0F AndAlso iconRect.Height > 1.0F Then
