@@ -201,7 +201,7 @@ Namespace ZenleNor.Components
                     Return FileSystem.FileSystemEntryType.FileItem
             End Select
 
-            Return CType(If(item.IsFolder, FileSystem.FileSystemEntryType.Folder, FileSystem.FileSystemEntryType.FileItem), FileSystem.FileSystemEntryType)
+            Return If(item.IsFolder, FileSystem.FileSystemEntryType.Folder, FileSystem.FileSystemEntryType.FileItem)
         End Function
 
         Private Shared Function ResolveLastWriteTime(ByVal entry As FileSystem.FileSystemEntry) As DateTime?
