@@ -395,7 +395,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
             Finally
                 If pp IsNot Nothing Then
-                    DirectCast(pp, IDisposable).Dispose()
+                    pp.Dispose()
                 End If
             End Try
         End If
@@ -421,7 +421,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
         ' IndexOf is a linear scan, so each painted row costs O(n) in the item count.
         Dim idx As Integer = _items.IndexOf(item)
-        Dim state As DRAVOLIOVisualInteractionState = If(idx >= 0, CType(ResolveRowState(idx), DRAVOLIOVisualInteractionState), DRAVOLIOVisualInteractionState.Normal)
+        Dim state As DRAVOLIOVisualInteractionState = If(idx >= 0, ResolveRowState(idx), DRAVOLIOVisualInteractionState.Normal)
         Dim textColor As SKColor = ResolveTextColor(rowText, appTheme, state)
 
         For ci As Integer = 0 To columnsPx.Count - 1
