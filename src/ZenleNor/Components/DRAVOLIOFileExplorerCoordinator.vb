@@ -1309,7 +1309,7 @@ Namespace ZenleNor.Components
                 Return String.Empty
             End If
 
-            Dim size As Double = CDbl(sizeBytes)
+            Dim size As Double = sizeBytes
             Dim units() As String = {"B", "KB", "MB", "GB", "TB"}
             Dim unitIndex As Integer = 0
 
