@@ -239,9 +239,7 @@ Namespace ZenleNor.Components
             ' with at least five slots. Example: 100 pages and window 5 give 9 slots: 16 + 9*32 +
             ' 8*5 = 344 DIP.
             Dim pageCount As Integer = Math.Max(5, Math.Min(_totalPages, _pageWindow + 4))
-            Dim value As Single = previousWidth + (pageCount * pageWidth) + (Math.Max(0, pageCount - 1) * gapWidth)
-
-            Return value
+            Return previousWidth + (pageCount * pageWidth) + (Math.Max(0, pageCount - 1) * gapWidth)
         End Function
 
         Private Shared Function CreateSizeContext(ByVal context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
