@@ -151,7 +151,7 @@ Namespace ZenleNor.Components
             Dim splitterWidth As Single = DRAVOLIOFileExplorerLayoutCalculator.ResolveSplitterGripWidthPx(_splitGapDip,
                                                                                                       dpi,
                                                                                                       layoutScale)
-            Dim splitterM As Single = splitterWidth * 0.5F
+            Dim splitterHalfWidth As Single = splitterWidth * 0.5F
             Dim usableWidth As Single = g.Width - splitterWidth
             ' Example: dpi 1.5 with layout scale 1 gives a minimum of 264 px on each side of the
             ' grip.
@@ -160,7 +160,7 @@ Namespace ZenleNor.Components
 
             ' Example: host left 0, width 1000, grip 12 px, so usable is 988. Pointer at 400 with
             ' offset 2 gives 400 - 2 - 0 - 6 = 392, ratio about 0.397.
-            Dim treeWidth As Single = ptPx.X - _dragOffsetPx - g.Left - splitterM
+            Dim treeWidth As Single = ptPx.X - _dragOffsetPx - g.Left - splitterHalfWidth
             treeWidth = Math.Max(minTreeW, treeWidth)
             ' Max runs before Min. If usable width is under twice the minimum, the upper bound
             ' wins and ClampTreeRatio then keeps the ratio at 0.18 or more.
