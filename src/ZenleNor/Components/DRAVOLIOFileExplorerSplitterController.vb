@@ -155,7 +155,7 @@ Namespace ZenleNor.Components
             Dim usableWidth As Single = g.Width - splitterWidth
             ' Example: dpi 1.5 with layout scale 1 gives a minimum of 264 px on each side of the
             ' grip.
-            Dim minTreeW As Single = 176.0F * scaledDpi
+            Dim minTreeW As Single = DRAVOLIOFileExplorerLayoutCalculator.MinPaneWidthDip * scaledDpi
             If usableWidth <= 1.0F Then Return False
 
             ' Example: host left 0, width 1000, grip 12 px, so usable is 988. Pointer at 400 with
