@@ -3,7 +3,7 @@ Option Explicit On
 
 Namespace ZenleNor.Components
     ''' <summary>
-    '''     Stage 1 readiness manifest for the official <see cref="DRAVOLIOKanbanBoard"/> control.
+    '''     Readiness manifest for the official <see cref="DRAVOLIOKanbanBoard"/> control.
     '''     The manifest records that the board remains a reusable Runtime component with
     '''     ViewModel-owned task choices and no persistence, workflow, provider, or legacy
     '''     collection-control dependency. Platform-level OS drag/drop defaults to disabled.
@@ -89,7 +89,7 @@ Namespace ZenleNor.Components
         ''' Every check here comes from a fixed value, so the default manifest always reports Ready.
         ''' </summary>
         Friend Shared Function CreateDefault() As DRAVOLIOKanbanBoardReadinessManifest
-            ' Default Stage 1 posture: component-owned drawing, focus, and board
+            ' Default posture: component-owned drawing, focus, and board
             ' behavior are represented as explicit booleans.
             Dim hasOfficialControlSurface As Boolean = True
             Dim hasNoTaskPersistencePath As Boolean = DRAVOLIOKanbanBoardPolicy.HasNoTaskPersistencePath()
