@@ -51,8 +51,8 @@ Namespace ZenleNor.Components
             End If
 
             result.ContentRect = New SKRect(titleLeft, titleTop, titleRight, titleBottom)
-            ' Zero Living Logic: il titolo è stato declassato dalla Superficie Base
-            ' al contenuto del Picker.
+            ' The title belongs to the picker's content, not to the base surface, so the title
+            ' bar rect stays empty.
             result.TitleBarRect = SKRect.Empty
 
             'Navigation bar e footer classico.
