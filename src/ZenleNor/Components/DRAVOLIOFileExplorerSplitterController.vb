@@ -141,9 +141,6 @@ Namespace ZenleNor.Components
             If Not _isDragging Then Return False
             If paneHostRectPx.Width <= 1.0F OrElse paneHostRectPx.Height <= 1.0F Then Return False
 
-            Dim g As SKRect = paneHostRectPx
-            If g.Width <= 1.0F Then Return False
-
             dpi = DRAVOLIOResizeInteractionPolicy.SafeDpi(dpi)
             ' The layout scale is clamped to 0.62 to 1.22, and an invalid scale counts as 1. This
             ' scaled value only sizes the minimum tree width.
@@ -152,7 +149,7 @@ Namespace ZenleNor.Components
                                                                                                       dpi,
                                                                                                       layoutScale)
             Dim splitterHalfWidth As Single = splitterWidth * 0.5F
-            Dim usableWidth As Single = g.Width - splitterWidth
+            Dim usableWidth As Single = paneHostRectPx.Width - splitterWidth
             ' Example: dpi 1.5 with layout scale 1 gives a minimum of 264 px on each side of the
             ' grip.
             Dim minTreeW As Single = DRAVOLIOFileExplorerLayoutCalculator.MinPaneWidthDip * scaledDpi
@@ -160,7 +157,7 @@ Namespace ZenleNor.Components
 
             ' Example: host left 0, width 1000, grip 12 px, so usable is 988. Pointer at 400 with
             ' offset 2 gives 400 - 2 - 0 - 6 = 392, ratio about 0.397.
-            Dim treeWidth As Single = ptPx.X - _dragOffsetPx - g.Left - splitterHalfWidth
+            Dim treeWidth As Single = ptPx.X - _dragOffsetPx - paneHostRectPx.Left - splitterHalfWidth
             treeWidth = Math.Max(minTreeW, treeWidth)
             ' Max runs before Min. If usable width is under twice the minimum, the upper bound
             ' wins and ClampTreeRatio then keeps the ratio at 0.18 or more.
