@@ -193,8 +193,6 @@ Namespace ZenleNor.Components
 
             ' The glow, the line and the dots all centre on this one snapped x.
             Dim cx As Single = PixelSnap.SnapHalf(splitterCenterX)
-            Dim top As Single = clipTopPx
-            Dim bottom As Single = clipBottomPx
 
             Dim foundation As IJalriRexFoundation = DRAVOLIOAppThemeContracts.Foundation(ctx.Theme)
             Dim hlColor As SKColor = ColorMath.WithAlpha(foundation.Brand.BrandHighlight, 165.0F)
@@ -211,7 +209,7 @@ Namespace ZenleNor.Components
 
             If _isHover OrElse _isDragging Then
                 Dim glowW = If(_isDragging, 7.0F * dpi, 5.0F * dpi)
-                Dim glowRect = New SKRect(cx - glowW * 0.5F, top, cx + glowW * 0.5F, bottom)
+                Dim glowRect = New SKRect(cx - glowW * 0.5F, clipTopPx, cx + glowW * 0.5F, clipBottomPx)
                 Using glowPaint As New SKPaint With {.IsAntialias = True, .IsDither = True, .Style = SKPaintStyle.Fill}
                     glowPaint.Color = hlColor.WithAlpha(If(_isDragging, CByte(42), CByte(26)))
                     canvas.DrawRoundRect(glowRect, glowW * 0.5F, glowW * 0.5F, glowPaint)
@@ -226,7 +224,7 @@ Namespace ZenleNor.Components
                     .StrokeWidth = lineW,
                     .Color = lineColor
             }
-                canvas.DrawLine(cx, top, cx, bottom, linePaint)
+                canvas.DrawLine(cx, clipTopPx, cx, clipBottomPx, linePaint)
             End Using
 
             If _isHover OrElse _isDragging Then
