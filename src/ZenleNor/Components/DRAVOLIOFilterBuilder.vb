@@ -71,10 +71,9 @@ Namespace ZenleNor.Components
                 Return _Title
             End Get
             Set(value As String)
-                Dim normalizedTitle = value
                 ' The comparison is made after normalization, so input that normalizes to the
                 ' current title causes no layout refresh.
-                normalizedTitle = DRAVOLIOFilterBuilderPolicy.NormalizeTitle(normalizedTitle)
+                Dim normalizedTitle = DRAVOLIOFilterBuilderPolicy.NormalizeTitle(value)
                 If String.Equals(_Title, normalizedTitle, StringComparison.Ordinal) Then Return
                 _Title = normalizedTitle
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOFilterBuilder.Title")
