@@ -84,12 +84,10 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
 
         Dim toolbarHeight As Single = Math.Max(24.0F * scale, ToolbarHeightDip * scale)
         Dim toolbarGap As Single = Math.Max(0.0F, ToolbarGapDip * scale)
-        Dim resolvedToolbarHeight As Single = toolbarHeight
-        Dim resolvedToolbarGap As Single = toolbarGap
 
         ' The toolbar is dropped when the height cannot fit the toolbar, the gap and 4 more
         ' pixels. The panes then take the whole content area.
-        If contentBounds.Height <= resolvedToolbarHeight + resolvedToolbarGap + 4.0F Then
+        If contentBounds.Height <= toolbarHeight + toolbarGap + 4.0F Then
             layout.ToolbarRectPx = SKRect.Empty
             layout.PaneHostRectPx = contentBounds
             Return layout
@@ -99,11 +97,11 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
             contentBounds.Left,
             contentBounds.Top,
             contentBounds.Right,
-            contentBounds.Top + resolvedToolbarHeight))
+            contentBounds.Top + toolbarHeight))
 
         layout.PaneHostRectPx = PixelSnap.SnapRectHalf(New SKRect(
             contentBounds.Left,
-            layout.ToolbarRectPx.Bottom + resolvedToolbarGap,
+            layout.ToolbarRectPx.Bottom + toolbarGap,
             contentBounds.Right,
             contentBounds.Bottom))
 
