@@ -134,13 +134,6 @@ Namespace ZenleNor.Components
                 Return Me
             End If
 
-            Dim safeItemText As String = itemText
-            Dim safeCommandId As String = commandId
-            Dim safeHandler As Action = handler
-            Dim safeEnabled As Boolean = enabled
-            Dim safeShortcutText As String = shortcutText
-            Dim safeIntent As DRAVOLIODropDownMenuItemIntent = intent
-
             ' Lookup is ordinal and case-insensitive and takes the first match. AddMenu does not
             ' deduplicate, so with two menus of the same name, actions go to the earlier one.
             Dim menu As MenuEntry = FindMenuEntry(safeMenuText)
@@ -158,19 +151,19 @@ Namespace ZenleNor.Components
             End If
 
             ' Each AddAction wraps the previous configure delegate, so items appear in call order.
-            ' The captured locals keep each item's own values.
+            ' The captured parameters keep each item's own values.
             Dim previous As Action(Of DRAVOLIODropDownMenuBuilder) = menu.Configure
 
             menu.Configure =
             Sub(m)
                 If previous IsNot Nothing Then previous(m)
                 m.AddAction(
-                safeItemText,
-                safeCommandId,
-                safeHandler,
-                safeEnabled,
-                safeShortcutText,
-                safeIntent
+                itemText,
+                commandId,
+                handler,
+                enabled,
+                shortcutText,
+                intent
             )
             End Sub
 
