@@ -25,7 +25,7 @@ Namespace ZenleNor.Components
             ' The initializer order matters: the LocationKind setter rewrites Kind,
             ' CanHaveChildren and ChildrenLoaded, so the two flags set after it are the values
             ' that stick.
-            Dim item As New DRAVOLIOFileExplorerItem(If(entry.Name, String.Empty), If(entry.IsFolderLike, DRAVOLIOFileExplorerItemKind.Folder, DRAVOLIOFileExplorerItemKind.FileItem)) With {
+            Return New DRAVOLIOFileExplorerItem(If(entry.Name, String.Empty), If(entry.IsFolderLike, DRAVOLIOFileExplorerItemKind.Folder, DRAVOLIOFileExplorerItemKind.FileItem)) With {
                 .DisplayName = If(entry.Name, String.Empty),
                 .FullPath = If(entry.FullPath, String.Empty),
                 .ParsingPath = If(entry.FullPath, String.Empty),
@@ -37,8 +37,6 @@ Namespace ZenleNor.Components
                 .LastWriteTime = ResolveLastWriteTime(entry),
                 .FileExtension = If(entry.Extension, String.Empty)
             }
-
-            Return item
 
         End Function
 
