@@ -380,7 +380,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
         End If
 
         If border.Alpha > 0 Then
-            Dim pp As SKPaint = New SKPaint With {
+            Dim borderPaint As SKPaint = New SKPaint With {
             .IsAntialias = True,
             .IsDither = False,
             .Style = SKPaintStyle.Stroke,
@@ -391,11 +391,11 @@ Partial Public NotInheritable Class DRAVOLIOListView
             }
 
             Try
-                canvas.DrawRoundRect(metrics.BodyRect, metrics.RadiusPx, metrics.RadiusPx, pp)
+                canvas.DrawRoundRect(metrics.BodyRect, metrics.RadiusPx, metrics.RadiusPx, borderPaint)
 
             Finally
-                If pp IsNot Nothing Then
-                    pp.Dispose()
+                If borderPaint IsNot Nothing Then
+                    borderPaint.Dispose()
                 End If
             End Try
         End If
