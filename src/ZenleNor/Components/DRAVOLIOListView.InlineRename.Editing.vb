@@ -734,7 +734,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
             End If
 
             ' Rows for a run round up: 4 items in 3 columns take 2 rows.
-            Dim itemRows As Integer = CInt(Math.Ceiling(count / CDbl(cols)))
+            Dim itemRows As Integer = CInt(Math.Ceiling(count / cols))
             y += itemRows * tileSize.Height
         End While
 

@@ -1074,7 +1074,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
             End While
 
             If itemCount > 0 Then
-                Dim itemRows As Integer = CInt(Math.Ceiling(itemCount / CDbl(cols)))
+                Dim itemRows As Integer = CInt(Math.Ceiling(itemCount / cols))
                 total += itemRows * tileSize.Height
             End If
         End While
@@ -1140,7 +1140,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                     Return True
                 End If
 
-                Dim rowsTotal As Integer = CInt(Math.Ceiling(itemCount / CDbl(cols)))
+                Dim rowsTotal As Integer = CInt(Math.Ceiling(itemCount / cols))
                 cursorY += rowsTotal * tileSize.Height
             End If
         End While

@@ -162,7 +162,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                     columnCount = Math.Max(1, CInt(Math.Floor(viewportSize.Width / tileWidth)))
                 End If
 
-                Return CInt(Math.Ceiling(_items.Count / CDbl(columnCount))) * tileHeight
+                Return CInt(Math.Ceiling(_items.Count / columnCount)) * tileHeight
 
             Case DRAVOLIOListViewMode.Tiles
                 Dim tileRowHeight As Single = If(plan Is Nothing,
