@@ -279,7 +279,7 @@ Namespace ZenleNor.Components
 
             ' Rows are rounded up for a partial last row. For example, 10 items in 4 columns gives
             ' 3 rows.
-            Dim rowCount As Integer = CInt(Math.Ceiling(items.Count / CDbl(columnCount)))
+            Dim rowCount As Integer = CInt(Math.Ceiling(items.Count / columnCount))
 
             ' Only the visible rows are tested. StartY is the pixel top of row FirstIndex.
             Dim visibleRange As ZenleNor.SkiaScroll.SkiaScrollAdapter.VisibleRange =
