@@ -3,9 +3,6 @@ Option Explicit On
 Imports SkiaSharp
 Imports ZenleNor.General
 Imports ZenleNor.Theming
-REM ActionChrome namespace removed — DRAVOLIOActionChromePainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Families namespace removed — DRAVOLIOAcrylicPainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Composite namespace removed — DRAVOLIOElevatedSurfaceFillPainter and DRAVOLIOCardFramePainter are now in the ZenleNor.Rendering namespace (sub-namespaces removed in Phase 19).
 Imports ZenleNor.Architecture
 Imports ZenleNor.Diagnostics
 Imports ZenleNor.Values
@@ -15,9 +12,8 @@ Namespace ZenleNor.Rendering
 REM ════════════════════════════════════════════════════════════════════════════════
 REM Base layer edge (public stroke class also depends on this source)
 REM ════════════════════════════════════════════════════════════════════════════════
-REM Private canonical ring boundary: no longer trace state / DRAVOLIOVisualGeometryDebugger.
 REM Private canonical ring boundary: no dedicated surface-only logic. Geometry and shape resolver boundary:
-REM no longer depend on private surface pixel alignment.
+REM do not depend on private surface pixel alignment.
 REM ════════════════════════════════════════════════════════════════════════════════
 
         Friend Structure StrokeRoundRectInfo
@@ -142,7 +138,7 @@ REM Canonical ring border ownership. Shared locals only
         End Sub
 
 REM Local after coordinate boundary
-REM Caches use compact structured keys; this no longer depends on string signature concatenation.
+REM Caches use compact structured keys, not string signature concatenation.
         Friend Shared Sub WithTranslatedLocalRect(canvas As SKCanvas, baseRect As SKRect, drawAction As Action(Of SKRect))
 
             If canvas Is Nothing OrElse drawAction Is Nothing Then Return
@@ -198,8 +194,8 @@ REM Private canonical ring boundary
             ' delegating to DRAVOLIORadiusResolver.
             If contract Is Nothing Then Throw New ArgumentNullException(NameOf(contract))
             contract.AssertConsumable()
-            REM surface/acrylic solid shell has been handed off to the owning DRAVOLIOSurfaceInteractionRing.
-            REM The current boundary only acts as a light wrapper: Contract -> Radius Resolver.
+            REM The surface/acrylic solid shell is owned by DRAVOLIOSurfaceInteractionRing.
+            REM This boundary only acts as a light wrapper: Contract -> Radius Resolver.
             Return DRAVOLIORadiusResolver.ResolveSurfacePx(contract, rBase, dpi)
         End Function
 

@@ -3,9 +3,6 @@ Option Explicit On
 Imports SkiaSharp
 Imports ZenleNor.General
 Imports ZenleNor.Theming
-REM ActionChrome namespace removed — DRAVOLIOActionChromePainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Families namespace removed — DRAVOLIOAcrylicPainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Composite namespace removed — DRAVOLIOElevatedSurfaceFillPainter and DRAVOLIOCardFramePainter are now in the ZenleNor.Rendering namespace (sub-namespaces removed in Phase 19).
 Imports ZenleNor.Architecture
 Imports ZenleNor.Diagnostics
 Imports ZenleNor.Values
@@ -403,7 +400,7 @@ REM Safe stroke help boundary
             radius = PixelSnap.SafeRadius(radius)
 
 REM ── Route through Material Surface Runtime (App routing level) ─────────
-REM V2: Material surfaces use BodyVisual + BorderVisual (2 slots, not 8+ tokens).
+REM Material surfaces use BodyVisual + BorderVisual (2 slots, not 8+ tokens).
 REM Falls back to legacy per-family rendering when Material route not selected.
             Dim cardBorderStrength As DRAVOLIOSurfaceFrameStrength =
                 If(v = DRAVOLIOCardVisualStyle.Secondary,
@@ -423,7 +420,7 @@ REM Falls back to legacy per-family rendering when Material route not selected.
                 If(v = DRAVOLIOCardVisualStyle.Secondary, 3, 4),
                 cardBorderStrength,
                 False, True) Then
-REM Material surface rendered via V2 consumer path.
+REM Material surface rendered via the runtime consumer path.
             Else
 REM Default card surface remains Elevated; Crystal Ice is only a selectable coexisting surface treatment.
 REM ── Legacy fallback: Elevated fill + card frame ────────────────────
@@ -578,7 +575,6 @@ REM Radius and ring boundary resolve from the same rect.
 REM Safe stroke help boundary
             radius = PixelSnap.SafeRadius(radius)
 REM Family token resolve consumer
-REM Color token intensity tower is removed; direct semantic colors remain.
             Dim fillTop As SKColor = st.SurfaceTop
             Dim fillMid As SKColor = st.SurfaceMid
             Dim fillBot As SKColor = st.SurfaceBot

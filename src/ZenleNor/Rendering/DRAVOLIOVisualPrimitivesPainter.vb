@@ -3,9 +3,6 @@ Option Explicit On
 Imports SkiaSharp
 Imports ZenleNor.General
 Imports ZenleNor.Theming
-REM ActionChrome namespace removed — DRAVOLIOActionChromePainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Families namespace removed — DRAVOLIOAcrylicPainter is now in the ZenleNor.Rendering namespace (sub-namespaces removed).
-REM Composite namespace removed — DRAVOLIOElevatedSurfaceFillPainter and DRAVOLIOCardFramePainter are now in the ZenleNor.Rendering namespace (sub-namespaces removed in Phase 19).
 Imports ZenleNor.Architecture
 Imports ZenleNor.Diagnostics
 Imports ZenleNor.Values
