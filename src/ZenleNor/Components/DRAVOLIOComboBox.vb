@@ -1091,7 +1091,7 @@ Namespace ZenleNor.Components
             DrawInteractionOverlay(canvas, app, rBase, dpi)
 
             Dim iconRect = DRAVOLIOVisualPrimitivesPainter.ComputeChevronDownGlyphRect(rBase, dpi)
-            _primitives.DrawChevronDown_Nice(canvas, ctx, iconRect, dpi, Not Enabled)
+            _primitives.DrawChevronDown(canvas, ctx, iconRect, dpi, Not Enabled)
 
             DrawText(canvas, ctx, rBase, dpi, metricDpi)
         End Sub

@@ -486,7 +486,7 @@ REM Chevron glyph rect: fixed-width zone at the right edge, glyph centered in it
 REM DRAW: public local (canvas, ctx, glyphRect, dpi) with no surface-local semantic coupling.
 REM glyphRect is already decided by the owner/caller. It is the final local rect
     REM for this glyph. This painter only renders the glyph on that rect.
-        Friend Sub DrawChevronDown_Nice(canvas As SKCanvas,
+        Friend Sub DrawChevronDown(canvas As SKCanvas,
                                         ctx As JalriRexContext,
                                         glyphRect As SKRect,
                                         dpi As Single,
