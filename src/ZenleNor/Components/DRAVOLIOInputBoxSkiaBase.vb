@@ -1501,7 +1501,7 @@ Namespace ZenleNor.Components
 
             ' Draw order matters: shadow, surface, validation bar, left icon, right adornment,
             ' then text. Each layer paints over the ones before it.
-            _renderResources.Surface.DrawInputSurface_SSOT(
+            _renderResources.Surface.DrawInputSurface(
         canvas, ctx, baseRect, dpi,
         _selectionController.Hover, _selectionController.Pressed, hasFocus, isDisabled,
         inputContract, IsReadOnlyBox)

@@ -450,7 +450,7 @@ REM Input field chrome, flat variant.
         End Sub
 
 REM Input field chrome with hover / pressed / focus / disabled / read-only states.
-        Friend Sub DrawInputSurface_SSOT(canvas As SKCanvas,
+        Friend Sub DrawInputSurface(canvas As SKCanvas,
                                          ctx As JalriRexContext,
                                          r As SKRect,
                                          dpi As Single,
