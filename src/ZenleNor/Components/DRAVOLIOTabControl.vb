@@ -78,7 +78,7 @@ Namespace ZenleNor.Components
                 }
 
             _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, stripR, radiusPx, env.Dpi, baseSpec)
-            _p.DrawChipFxSSOT(canvas, stripR, radiusPx, env.Dpi, baseSpec, fxSpec)
+            _p.DrawChipFx(canvas, stripR, radiusPx, env.Dpi, baseSpec, fxSpec)
             General.DRAVOLIOSurfaceInteractionRing.DrawIdleRim(
                 canvas,
                 stripR,
@@ -133,7 +133,7 @@ Namespace ZenleNor.Components
             End If
 
             _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, itemVisualR, radiusPx, env.Dpi, baseSpec)
-            _p.DrawChipFxSSOT(canvas, itemVisualR, radiusPx, env.Dpi, baseSpec, fxSpec)
+            _p.DrawChipFx(canvas, itemVisualR, radiusPx, env.Dpi, baseSpec, fxSpec)
 
             DrawStateOverlay(canvas, itemVisualR, st, env)
             DrawBorderHierarchy(canvas, lay, itemVisualR, radiusPx, st, env)

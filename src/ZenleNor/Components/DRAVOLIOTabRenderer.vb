@@ -895,7 +895,7 @@ Namespace ZenleNor.Components
         }
 
             _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, plateR, plateRad, env.Dpi, baseSpec)
-            _p.DrawChipFxSSOT(canvas, plateR, plateRad, env.Dpi, baseSpec, fxSpec)
+            _p.DrawChipFx(canvas, plateR, plateRad, env.Dpi, baseSpec, fxSpec)
             ZenleNor.General.DRAVOLIOSurfaceInteractionRing.DrawIdleRim(
                 canvas,
                 plateR,

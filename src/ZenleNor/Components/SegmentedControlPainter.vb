@@ -236,7 +236,7 @@ Friend NotInheritable Class SegmentedControlPainter
             dpi,
             pillSpec)
 
-        _p.DrawChipFxSSOT(
+        _p.DrawChipFx(
             canvas,
             pillRS,
             radBase,

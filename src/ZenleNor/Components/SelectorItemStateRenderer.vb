@@ -79,7 +79,7 @@ Friend NotInheritable Class SelectorItemStateRenderer
                                 chip)
 
         Dim chipFx As DRAVOLIOVisualPrimitivesPainter.ChipFxSpec = BuildChipFxSpec(env, st)
-        _p.DrawChipFxSSOT(canvas,
+        _p.DrawChipFx(canvas,
                           baseR,
                           radiusPx,
                           env.Dpi,

@@ -208,7 +208,7 @@ Public NotInheritable Class DRAVOLIOBadge
         ' Paint order is base, effects overlay, border, then text. Moving a layer later would
         ' cover the layers drawn after it.
         _primitives.DrawChipBaseNoShadow(canvas, bounds, radius, dpi, baseSpec)
-        _primitives.DrawChipFxSSOT(canvas, bounds, radius, dpi, baseSpec, fxSpec)
+        _primitives.DrawChipFx(canvas, bounds, radius, dpi, baseSpec, fxSpec)
         DrawBorder(canvas, bounds, radius, fill, dpi)
         ' The text color is chosen from the fill actually used, including its disabled variant.
         DrawText(canvas, ctx, bounds, ResolveTextColor(ctx, fill), dpi)

@@ -738,7 +738,7 @@ REM ═════════════════════════�
 
 REM ── SSOT Rendering Core（依 Geometry Core 的 radius / ring boundary）──
 
-        Friend Sub DrawChipFxSSOT(canvas As SKCanvas,
+        Friend Sub DrawChipFx(canvas As SKCanvas,
                           r As SKRect,
                           radius As Single,
                           dpi As Single,
@@ -758,7 +758,7 @@ REM ── SSOT Rendering Core（依 Geometry Core 的 radius / ring boundary）
                     .BotAlpha = spec.BotAlpha})
         End Sub
 
-        Friend Sub DrawChipFxSSOT(canvas As SKCanvas,
+        Friend Sub DrawChipFx(canvas As SKCanvas,
                           r As SKRect,
                           radius As Single,
                           dpi As Single,

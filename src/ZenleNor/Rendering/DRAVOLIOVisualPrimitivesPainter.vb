@@ -111,7 +111,7 @@ REM Chrome and family render specs
 
         Friend Structure ChipFxSpec
             ''' <summary>
-            ''' Mirrors DRAVOLIOSoftChipChromeFxSpec. Only the DrawChipFxSSOT overload that takes an fx
+            ''' Mirrors DRAVOLIOSoftChipChromeFxSpec. Only the DrawChipFx overload that takes an fx
             ''' spec reads it.
             ''' </summary>
             Friend WashColor As SKColor
