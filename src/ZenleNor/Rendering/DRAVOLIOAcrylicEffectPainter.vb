@@ -946,7 +946,7 @@ Namespace ZenleNor.Rendering
             ' body's, with a floor of 2.
             Dim shineR2 As Single = Math.Max(2.0F, radius - intRad)
 
-            canvas.DrawRoundRect(shineR, CSng(shineR2), CSng(shineR2), _shine)
+            canvas.DrawRoundRect(shineR, shineR2, shineR2, _shine)
 
             _shine.Shader = Nothing
             _shine.BlendMode = SKBlendMode.SrcOver
