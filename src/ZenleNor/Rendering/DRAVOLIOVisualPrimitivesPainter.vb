@@ -15,7 +15,7 @@ REM  - operable chrome: button, segmented-control chip, bar-like chrome
 REM  - acrylic family routing and cached shader/resource sharing
     ''' <summary>
     ''' Internal rendering backend for DRAVOLIO primitive surfaces, chrome, acrylic, and small visual helpers.
-    ''' Consolidated visual resources extracted from inline SKPaint/SKPath/SKShader construction.
+    ''' Shares its visual resources (SKPaint/SKPath/SKShader) instead of building them inline.
     ''' Family palette extraction, gradient/shader caching, ChipBaseSpec tuple normalization, etc.
     ''' </summary>
     Partial Friend NotInheritable Class DRAVOLIOVisualPrimitivesPainter
