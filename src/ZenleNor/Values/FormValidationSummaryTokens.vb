@@ -75,10 +75,9 @@ Friend NotInheritable Class FormValidationSummaryTokens
 
     Friend Shared Function ResolveDesiredHeightDip(messageCount As Integer) As Single
         Dim rows As Single = ResolveRowsHeightDip(ResolveVisibleMessageRows(messageCount))
-        ' 8.0F equals MessagesFooterGapDip but is a literal, so changing that constant alone
-        ' leaves this height unchanged. With one row the result is 24 + 34 + 32 + 6 + 28 + 8 + 20
-        ' = 152 dip; with four rows it is 251 dip.
-        Return CSng(PaddingDip * 2.0F + HeaderHeightDip + MetricsHeightDip + MessagesTopGapDip + rows + 8.0F + FooterHeightDip)
+        ' With one row the result is 24 + 34 + 32 + 6 + 28 + 8 + 20 = 152 dip; with four rows it
+        ' is 251 dip.
+        Return CSng(PaddingDip * 2.0F + HeaderHeightDip + MetricsHeightDip + MessagesTopGapDip + rows + MessagesFooterGapDip + FooterHeightDip)
     End Function
 End Class
 End Namespace
