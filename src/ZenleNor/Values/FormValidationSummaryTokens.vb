@@ -70,14 +70,14 @@ Friend NotInheritable Class FormValidationSummaryTokens
     ''' </summary>
     Friend Shared Function ResolveRowsHeightDip(visibleRows As Integer) As Single
         Dim safeRows As Integer = Math.Max(1, visibleRows)
-        Return CSng(safeRows * RowHeightDip + Math.Max(0, safeRows - 1) * RowGapDip)
+        Return safeRows * RowHeightDip + Math.Max(0, safeRows - 1) * RowGapDip
     End Function
 
     Friend Shared Function ResolveDesiredHeightDip(messageCount As Integer) As Single
         Dim rows As Single = ResolveRowsHeightDip(ResolveVisibleMessageRows(messageCount))
         ' With one row the result is 24 + 34 + 32 + 6 + 28 + 8 + 20 = 152 dip; with four rows it
         ' is 251 dip.
-        Return CSng(PaddingDip * 2.0F + HeaderHeightDip + MetricsHeightDip + MessagesTopGapDip + rows + MessagesFooterGapDip + FooterHeightDip)
+        Return PaddingDip * 2.0F + HeaderHeightDip + MetricsHeightDip + MessagesTopGapDip + rows + MessagesFooterGapDip + FooterHeightDip
     End Function
 End Class
 End Namespace
