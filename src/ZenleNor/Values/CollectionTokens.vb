@@ -62,11 +62,6 @@ Namespace ZenleNor.Values
         Friend Const ScrollDragFriction As Single = 0.90F
         Friend Const ContentLiftDip As Single = 3.0F
 
-        ''' <summary>
-        ''' SmallRowHeightDip and SmallIconSizeDip hold the same values that RowHeightDip and
-        ''' IconSizeDip return as literals for Small. Editing only the constant leaves those methods
-        ''' unchanged.
-        ''' </summary>
         Friend Const SmallRowHeightDip As Single = 32.0F
         Friend Const MediumRowHeightDip As Single = 40.0F
         Friend Const LargeRowHeightDip As Single = 46.0F
@@ -162,7 +157,7 @@ Namespace ZenleNor.Values
             ' Normalizing first means an unknown mode gets the Medium height of 40.
             Select Case NormalizeMode(mode)
                 Case DRAVOLIOListTreeIconSizeMode.Small
-                    Return 32.0F
+                    Return SmallRowHeightDip
 
                 Case DRAVOLIOListTreeIconSizeMode.Medium
                     Return MediumRowHeightDip
@@ -226,7 +221,7 @@ Namespace ZenleNor.Values
         Friend Shared Function IconSizeDip(mode As DRAVOLIOListTreeIconSizeMode) As Single
             Select Case NormalizeMode(mode)
                 Case DRAVOLIOListTreeIconSizeMode.Small
-                    Return 16.0F
+                    Return SmallIconSizeDip
 
                 Case DRAVOLIOListTreeIconSizeMode.Medium
                     Return MediumIconSizeDip
