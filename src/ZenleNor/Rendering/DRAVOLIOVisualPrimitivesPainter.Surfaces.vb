@@ -181,9 +181,8 @@ REM Shared surface runtime entry and shape carriers.
 REM Registry boundary
 REM ════════════════════════════════════════════════════════════════════════════════
 REM Draw implementation members without family-specific wrappers are listed after this block.
-REM DRAVOLIOSurfaceInteractionRing still owns radius address, dpi100, and snap-step
-REM DTOs. DPI icon size-key helpers remain owned by their existing icon entry so
-REM surface-only cleanup preserves current behavior exactly.
+REM DRAVOLIOSurfaceInteractionRing owns radius address, dpi100, and snap-step
+REM DTOs. DPI icon size-key helpers are owned by their icon entry.
 REM ════════════════════════════════════════════════════════════════════════════════
 REM Runtime surface shape — lifetime-backed composite, not leaf primitive
         Friend Sub DrawCrystalIceSurfaceComposite(canvas As SKCanvas,
