@@ -39,7 +39,7 @@ Namespace ZenleNor.Animation.Lottie
         Implements IDisposable
 
         Private _anim As SkiaSharp.Skottie.Animation
-        Private _t As TimeSpan = TimeSpan.Zero
+        Private _position As TimeSpan = TimeSpan.Zero
         Private _playing As Boolean
         Private _loop As Boolean
 
@@ -99,7 +99,7 @@ Namespace ZenleNor.Animation.Lottie
 
             ' A load always leaves the player stopped at time zero and not looping. Play must be
             ' called to start.
-            _t = TimeSpan.Zero
+            _position = TimeSpan.Zero
             _playing = False
             _loop = False
 
@@ -125,7 +125,7 @@ Namespace ZenleNor.Animation.Lottie
         ''' </summary>
         Friend Sub Restart()
             ' Pipeline-safe: only moves time pointer, no rendering/dispose.
-            _t = TimeSpan.Zero
+            _position = TimeSpan.Zero
             SeekCurrentFrame()
         End Sub
 
@@ -140,7 +140,7 @@ Namespace ZenleNor.Animation.Lottie
                 deltaSeconds = 0
             End If
 
-            _t += TimeSpan.FromSeconds(deltaSeconds)
+            _position += TimeSpan.FromSeconds(deltaSeconds)
 
             Dim d As TimeSpan = _anim.Duration
             ' A zero-length animation stops at once and stays on its single frame.
@@ -150,15 +150,15 @@ Namespace ZenleNor.Animation.Lottie
                 Return True
             End If
 
-            If _t >= d Then
+            If _position >= d Then
                 If _loop Then
                     ' Wraps by remainder, so one large delta spanning several cycles still lands
-                    ' inside. For example, duration 2s with t 5.5s gives 1.5s. Landing exactly on
+                    ' inside. For example, duration 2s with position 5.5s gives 1.5s. Landing exactly on
                     ' the duration gives 0.
-                    Dim r As Long = _t.Ticks Mod d.Ticks
-                    _t = TimeSpan.FromTicks(r)
+                    Dim r As Long = _position.Ticks Mod d.Ticks
+                    _position = TimeSpan.FromTicks(r)
                 Else
-                    _t = d ' hold last frame
+                    _position = d ' hold last frame
                     _playing = False
                 End If
             End If
@@ -176,7 +176,7 @@ Namespace ZenleNor.Animation.Lottie
 
             Dim d As TimeSpan = _anim.Duration
             If d <= TimeSpan.Zero Then
-                _t = TimeSpan.Zero
+                _position = TimeSpan.Zero
                 SeekCurrentFrame()
                 Return
             End If
@@ -187,7 +187,7 @@ Namespace ZenleNor.Animation.Lottie
             If ticks < 0 Then ticks = 0
             If ticks > d.Ticks Then ticks = d.Ticks
 
-            _t = TimeSpan.FromTicks(ticks)
+            _position = TimeSpan.FromTicks(ticks)
             SeekCurrentFrame()
         End Sub
 
@@ -213,7 +213,7 @@ Namespace ZenleNor.Animation.Lottie
 
         Private Sub SeekCurrentFrame()
             If _anim Is Nothing Then Return
-            _anim.SeekFrameTime(_t, Nothing)
+            _anim.SeekFrameTime(_position, Nothing)
         End Sub
 
         Private Sub DisposeAnimation()
