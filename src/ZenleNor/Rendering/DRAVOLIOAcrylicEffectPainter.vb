@@ -491,11 +491,10 @@ Namespace ZenleNor.Rendering
 
             _grainBmp = bmp
 
-            Dim tilePx2 As Single = tilePx
             ' The 64 px bitmap is scaled so one tile covers tilePx. Example: a 32 dip tile at dpi
             ' 1.5 gives 48 px, so sx = 0.75.
-            Dim sx As Single = tilePx2 / CSng(w)
-            Dim sy As Single = tilePx2 / CSng(h)
+            Dim sx As Single = tilePx / CSng(w)
+            Dim sy As Single = tilePx / CSng(h)
             ' The scale is floored at 0.2, so a tile never shrinks below about 12.8 px however
             ' small tilePx gets.
             If sx < 0.2F Then sx = 0.2F
