@@ -71,7 +71,7 @@ Namespace ZenleNor.Theming
             ' NaN or infinite hue maps to 0. Mod keeps the sign of its input, so negatives need
             ' the added 360.
             If Single.IsNaN(h) OrElse Single.IsInfinity(h) Then Return 0.0F
-            Dim hue = CSng(h Mod 360.0F)
+            Dim hue = h Mod 360.0F
             If hue < 0.0F Then hue += 360.0F
             Return hue
         End Function
