@@ -263,7 +263,7 @@ Namespace ZenleNor.Values
                 ' box center relative to the baseline. Subtracting it puts that center on MidY.
                 ' The × 2, round, ÷ 2 snaps the result to half pixels: MidY 20, Ascent -11.3 and
                 ' Descent 3.1 give 24.1, which snaps to 24.0.
-                Return CSng(Math.Round(CDbl((CSng(r.MidY) - (m.Ascent + m.Descent) / 2.0F) * 2.0F), MidpointRounding.AwayFromZero) / 2.0)
+                Return CSng(Math.Round(CDbl((r.MidY - (m.Ascent + m.Descent) / 2.0F) * 2.0F), MidpointRounding.AwayFromZero) / 2.0)
             End Using
         End Function
 #End Region
