@@ -862,8 +862,7 @@ Namespace ZenleNor.TextRendering
                 Me.Text = If(text, String.Empty)
                 Dim t As SKTypeface = paint?.Typeface
                 If t Is Nothing Then t = Nothing
-                Dim tf = t
-                TypefaceHandle = If(tf Is Nothing, 0L, tf.Handle.ToInt64())
+                TypefaceHandle = If(t Is Nothing, 0L, t.Handle.ToInt64())
                 Dim ts As Single = If(paint Is Nothing, 0F, paint.TextSize)
                 Size1000 = CInt(ts * 1000F)
             End Sub
