@@ -861,7 +861,6 @@ Namespace ZenleNor.TextRendering
             Friend Sub New(text As String, paint As SKPaint)
                 Me.Text = If(text, String.Empty)
                 Dim t As SKTypeface = paint?.Typeface
-                If t Is Nothing Then t = Nothing
                 TypefaceHandle = If(t Is Nothing, 0L, t.Handle.ToInt64())
                 Dim ts As Single = If(paint Is Nothing, 0F, paint.TextSize)
                 Size1000 = CInt(ts * 1000F)
