@@ -471,10 +471,7 @@ Namespace ZenleNor.Values
             }
 
             Select Case fam
-                ' These cases match SurfaceFamily by numeric value 10 and 11, so renumbering the
-                ' enum changes which families get Mm. Select Case takes the first match, so if a
-                ' named family below has value 10 or 11, this case wins for it.
-                Case CType(10, SurfaceFamily), CType(11, SurfaceFamily)
+                Case SurfaceFamily.Input, SurfaceFamily.ComboBox
                     profile.Surface = RadiusScale.Mm
                     profile.Interaction = RadiusScale.Mm
                     profile.Shadow = RadiusScale.Mm
