@@ -72,10 +72,8 @@ Namespace ZenleNor.Rendering
         ''' </summary>
         Friend Shared Function ResolveLayeredTier(fam As CommonEnums.SurfaceFamily) As ElevationTier
             Select Case fam
-                ' The first two cases match by raw numeric value, so renumbering SurfaceFamily
-                ' changes which families get Compact without any compile error.
-                Case CType(10, CommonEnums.SurfaceFamily),
-                     CType(11, CommonEnums.SurfaceFamily),
+                Case CommonEnums.SurfaceFamily.Input,
+                     CommonEnums.SurfaceFamily.ComboBox,
                      CommonEnums.SurfaceFamily.Chip,
                      CommonEnums.SurfaceFamily.ButtonDravolio,
                      CommonEnums.SurfaceFamily.ButtonTal,
@@ -138,8 +136,8 @@ Namespace ZenleNor.Rendering
         ''' </summary>
         Friend Shared Function ResolveOuterTier(fam As CommonEnums.SurfaceFamily) As ElevationTier
             Select Case fam
-                Case CType(10, CommonEnums.SurfaceFamily),
-                     CType(11, CommonEnums.SurfaceFamily),
+                Case CommonEnums.SurfaceFamily.Input,
+                     CommonEnums.SurfaceFamily.ComboBox,
                      CommonEnums.SurfaceFamily.Chip,
                      CommonEnums.SurfaceFamily.ButtonDravolio,
                      CommonEnums.SurfaceFamily.ButtonTal,
