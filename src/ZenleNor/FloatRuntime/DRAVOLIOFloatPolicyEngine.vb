@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 Namespace ZenleNor.FloatRuntime
-    ' Phase 4 修正版本：
     ' 1. Policy 在 Runtime lock 內被呼叫，這裡不可再鎖任何 Runtime / Registry lock。
     ' 2. Policy 只做同步判斷，不等待使用者輸入，所以不會造成 UI Deadlock。
     Friend NotInheritable Class DRAVOLIOFloatPolicyEngine
