@@ -19,7 +19,6 @@ Namespace ZenleNor.FloatRuntime
 ''' 说明：
 ''' - DRAVOLIOFloatHandle 是对外暴露的稳定句柄；
 ''' - DRAVOLIOFloatLifecycleRecord 是内部完整状态对象；
-''' - 本轮只落地基础生命周期字段，后续轮次继续增加布局、几何和输入信息。
 '''
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOFloatLifecycleRecord
@@ -130,7 +129,7 @@ Friend NotInheritable Class DRAVOLIOFloatLifecycleRecord
 
     ''' <summary>
     ''' 设置当前生命周期状态。
-    ''' 本轮不直接操作 Slot，只同步更新 Handle 与关键时间字段。
+    ''' 不直接操作 Slot，只同步更新 Handle 与关键时间字段。
     ''' </summary>
     Friend Sub SetState(state As DRAVOLIOFloatLifecycleState)
 
