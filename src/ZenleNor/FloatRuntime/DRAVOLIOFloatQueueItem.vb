@@ -20,7 +20,7 @@ Namespace ZenleNor.FloatRuntime
 ''' - 本类型位于 Models 层，不依赖 UI 控件；
 ''' - 本类型不直接管理队列，只保存排队所需的数据；
 ''' - 排队顺序由 Sequence 与 CreatedUtc 共同辅助表达；
-''' - 本轮不处理优先级队列与跨槽调度。
+''' - 不处理优先级队列与跨槽调度。
 '''
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOFloatQueueItem
