@@ -14,15 +14,15 @@ Namespace ZenleNor.FloatRuntime
 '''
 ''' 职责：
 ''' 1. 为单个槽位保存当前生命周期实例；
-''' 2. 为后续阶段保留单槽排队容器入口；
+''' 2. 保留单槽排队容器入口；
 ''' 3. 作为 Coordinator / RuntimeState 使用的最小槽位状态壳；
-''' 4. 保持槽位状态可扩展，但本轮不操作 Host 与控件表现。
+''' 4. 保持槽位状态可扩展，但不操作 Host 与控件表现。
 '''
 ''' 说明：
 ''' - 本类型位于 Runtime 层，不依赖 UI 控件；
 ''' - 本类型只表达状态，不负责排队业务；
 ''' - 本类型不直接操作窗口；
-''' - 本类型不判断策略，策略由后续 PolicyEngine 实现。
+''' - 本类型不判断策略，策略由 PolicyEngine 实现。
 '''
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOFloatSlotState
