@@ -16,12 +16,12 @@ Namespace ZenleNor.FloatRuntime
 ''' 1. 统一保存所有槽位的运行期状态；
 ''' 2. 为 Coordinator 提供唯一状态容器，避免散落实例字段；
 ''' 3. 为生成句柄、generation 与 queue sequence 提供统一入口；
-''' 4. 保持运行期状态结构稳定，为后续策略、输入和布局阶段复用。
+''' 4. 保持运行期状态结构稳定，供策略、输入和布局复用。
 '''
 ''' 说明：
 ''' - 本类型属于 Runtime 层，仅供 DRAVOLIOFloatCoordinator 与少量运行期组件使用；
 ''' - 本类型不直接操作窗口和控件；
-''' - 本类型不判断策略是否允许，策略交给后续 PolicyEngine；
+''' - 本类型不判断策略是否允许，策略交给 PolicyEngine；
 ''' - 本类型只负责共享状态、槽位容器和编号分配。
 '''
 ''' </summary>
