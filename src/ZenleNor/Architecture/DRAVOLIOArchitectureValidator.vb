@@ -619,8 +619,8 @@ Namespace ZenleNor.Architecture
                 )
             End If
 
-            ' None and NotFocusable are treated as "no focus" in the same way here, at 611, and at
-            ' 234.
+            ' None and NotFocusable are treated as "no focus" in the same way here, in
+            ' ValidateCapabilityConsumption and in ValidateOverlayInputFocus.
             If d.FocusRole <> DRAVOLIOFocusRole.None AndAlso
                d.FocusRole <> DRAVOLIOFocusRole.NotFocusable AndAlso
                Not resolved.HasLayer(DRAVOLIORenderLayer.Focus) Then
