@@ -1,4 +1,3 @@
-' File Path: Application/Facade/DRAVOLIOApplicationSurfaceMaterialScope.vb
 Imports ZenleNor.Components
 Imports ZenleNor.Controls
 

@@ -1,4 +1,3 @@
-' File Path: Application/Facade/DRAVOLIOApplicationWindowShell.vb
 Imports ZenleNor.Components
 Imports ZenleNor.Components.DropDownMenu
 Imports ZenleNor.Host

@@ -1,4 +1,3 @@
-' File Path: Application/Facade/DRAVOLIOApplicationWindowSizing.vb
 Imports ZenleNor.Host
 Imports ZenleNor.Layout
 

@@ -1,4 +1,3 @@
-' File Path: Application/Facade/DRAVOLIOApplicationWindowTheme.vb
 Imports ZenleNor.Diagnostics
 Imports ZenleNor.Host
 Imports ZenleNor.Theming
