@@ -186,8 +186,8 @@ Namespace ZenleNor.FloatRuntime
             End If
 
             ' Fixed metrics are logical sizes: FixedPanelWidth 400 at dpi 1.5 gives 600 px.
-            Dim panelWidthPx As Single = If(IsUsableRect(contractBoundsPx), contractBoundsPx.Width, CSng(Math.Max(1F, metrics.FixedPanelWidth * dpi)))
-            Dim panelHeightPx As Single = If(IsUsableRect(contractBoundsPx), contractBoundsPx.Height, CSng(Math.Max(1F, metrics.FixedPanelHeight * dpi)))
+            Dim panelWidthPx As Single = If(IsUsableRect(contractBoundsPx), contractBoundsPx.Width, Math.Max(1F, metrics.FixedPanelWidth * dpi))
+            Dim panelHeightPx As Single = If(IsUsableRect(contractBoundsPx), contractBoundsPx.Height, Math.Max(1F, metrics.FixedPanelHeight * dpi))
 
             If context IsNot Nothing Then
                 Dim measured As MessageBoxMeasureResult = MessageBoxMeasureEngine.Measure(dpi, messageBox, context, metrics)
@@ -201,9 +201,9 @@ Namespace ZenleNor.FloatRuntime
 
             ' The margin is never below 12 scaled units. At dpi 1.25 with ViewportEdgeMargin 8 it
             ' is max(15, 10) = 15 px, so a 1000 px viewport caps the width at 970 px.
-            Dim edgeMarginPx As Single = CSng(Math.Max(12F * dpi, metrics.ViewportEdgeMargin * dpi))
-            Dim maxWidthPx As Single = CSng(Math.Max(1F, availablePx.Width - edgeMarginPx * 2F))
-            Dim maxHeightPx As Single = CSng(Math.Max(1F, availablePx.Height - edgeMarginPx * 2F))
+            Dim edgeMarginPx As Single = Math.Max(12F * dpi, metrics.ViewportEdgeMargin * dpi)
+            Dim maxWidthPx As Single = Math.Max(1F, availablePx.Width - edgeMarginPx * 2F)
+            Dim maxHeightPx As Single = Math.Max(1F, availablePx.Height - edgeMarginPx * 2F)
             ' Each side is at least 1 px. When the viewport is narrower than both margins, the cap
             ' falls to 1 px.
             panelWidthPx = Math.Min(Math.Max(1F, panelWidthPx), maxWidthPx)
