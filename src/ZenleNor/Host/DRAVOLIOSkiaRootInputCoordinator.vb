@@ -528,7 +528,7 @@ Friend NotInheritable Class DRAVOLIOSkiaRootInputCoordinator
         If _disposed Then
             Return False
         End If
-        Return _floatInput.IsPointerOwnedByFloat(New SKPoint(CSng(clientX), CSng(clientY)))
+        Return _floatInput.IsPointerOwnedByFloat(New SKPoint(clientX, clientY))
     End Function
 
     Friend Property UseMouseCaptureForTopBar As Boolean
