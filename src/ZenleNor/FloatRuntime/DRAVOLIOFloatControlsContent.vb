@@ -349,7 +349,7 @@ Namespace ZenleNor.FloatRuntime
             Dim snapshot() As DRAVOLIOControlBase = _layer.GetSnapshot()
             For Each control As DRAVOLIOControlBase In snapshot
                 If control Is Nothing Then Continue For
-                scrollable = TryCast(CObj(control), IMASPanelShellScrollableHostedContent)
+                scrollable = TryCast(control, IMASPanelShellScrollableHostedContent)
                 If scrollable IsNot Nothing Then Return True
             Next
             Return False
@@ -364,7 +364,7 @@ Namespace ZenleNor.FloatRuntime
             Dim snapshot() As DRAVOLIOControlBase = _layer.GetSnapshot()
             For Each control As DRAVOLIOControlBase In snapshot
                 If control Is Nothing Then Continue For
-                hosted = TryCast(CObj(control), IMASPanelShellHostedContent)
+                hosted = TryCast(control, IMASPanelShellHostedContent)
                 If hosted IsNot Nothing Then Return True
             Next
             Return False
