@@ -201,7 +201,7 @@ Namespace ZenleNor.FloatRuntime
 
             ' The margin is never below 12 scaled units. At dpi 1.25 with ViewportEdgeMargin 8 it
             ' is max(15, 10) = 15 px, so a 1000 px viewport caps the width at 970 px.
-            Dim edgeMarginPx As Single = Math.Max(12F * dpi, metrics.ViewportEdgeMargin * dpi)
+            Dim edgeMarginPx As Single = Math.Max(ZenleNor.Values.MessageBoxTokens.ViewportEdgeMarginMinDip * dpi, metrics.ViewportEdgeMargin * dpi)
             Dim maxWidthPx As Single = Math.Max(1F, availablePx.Width - edgeMarginPx * 2F)
             Dim maxHeightPx As Single = Math.Max(1F, availablePx.Height - edgeMarginPx * 2F)
             ' Each side is at least 1 px. When the viewport is narrower than both margins, the cap
