@@ -418,7 +418,7 @@ Namespace ZenleNor.Certification
             For Each pathValue As String In paths
                 Dim normalized As String = NormalizeRelativePath(pathValue)
                 ' Empty paths are skipped. The set ignores case, so "DRAVOLIOSystem/A.vb" matches
-                ' "massystem/a.vb".
+                ' "dravoliosystem/a.vb".
                 If normalized.Length > 0 AndAlso Not result.Contains(normalized) Then
                     result.Add(normalized)
                 End If
