@@ -171,13 +171,13 @@ Namespace ZenleNor.Application
             Dim rowHeight = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelRowHeight()
             Dim rowGap = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelRowGap()
             Dim scrollRailbarWidth = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelEstimatedScrollRailWidth()
-            Dim contentleftpad = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelContentLeftPad()
+            Dim contentLeftPad = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelContentLeftPad()
 
             Dim checkAreaWidth As Single = Math.Max(1.0F, viewportWidth - scrollRailbarWidth)
             ' Example: viewport 500 minus rail 12 gives 488. With pad 16, 2 columns and gap 12,
             ' (488 - 16 - 12) / 2 = 230. The minimum width takes priority, so columns can extend
             ' past the check area.
-            Dim columnWidth As Single = Math.Max(DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelMinimumColumnWidth(), (checkAreaWidth - contentleftpad - columnGap * (columnCount - 1)) / columnCount)
+            Dim columnWidth As Single = Math.Max(DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelMinimumColumnWidth(), (checkAreaWidth - contentLeftPad - columnGap * (columnCount - 1)) / columnCount)
 
             ' Counts only visible, non-null items, so hidden items leave no gaps. With 2 columns,
             ' index 5 is placed at column 1, row 2.
@@ -200,7 +200,7 @@ Namespace ZenleNor.Application
 
                 Dim col As Integer = declaredIndex Mod columnCount
                 Dim rowIndex As Integer = declaredIndex \ columnCount
-                Dim x As Single = contentleftpad + col * (columnWidth + columnGap)
+                Dim x As Single = contentLeftPad + col * (columnWidth + columnGap)
                 Dim y As Single = rowIndex * (rowHeight + rowGap)
 
                 host.AddScrollable(checkBox, New SKRect(x, y, x + columnWidth, y + rowHeight))
