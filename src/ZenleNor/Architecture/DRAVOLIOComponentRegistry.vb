@@ -6,8 +6,8 @@ Imports System.Linq
 Namespace ZenleNor.Architecture
 
 	''' <summary>
-	''' Initial internal architectural registry.
-	''' Static component-list assembly is delegated to DRAVOLIOComponentRegistrationProviders.
+	''' Internal architectural registry.
+	''' Static component-list assembly is delegated to the IMASComponentRegistrationProvider implementations.
 	''' </summary>
 	Friend NotInheritable Class DRAVOLIOComponentRegistry
 
