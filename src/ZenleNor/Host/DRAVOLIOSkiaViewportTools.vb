@@ -9,9 +9,7 @@ Namespace ZenleNor.Host
     ''' operates on <see cref="SkiaSharp.SKRect"/> / <see cref="SkiaSharp.SKSizeI"/> /
     ''' <see cref="SkiaSharp.SKPoint"/> values that <c>DRAVOLIORect</c> deliberately does not
     ''' reference.  Keeping it off <see cref="ZenleNor.General.DRAVOLIORect"/> avoids an
-    ''' architecture direction violation in the General reference map, and it also
-    ''' mirrors other host-local tools (for example <c>DRAVOLIOWinFormsDpi</c> and
-    ''' <c>DRAVOLIOWinFormsTooltipOriginResolver</c>) that already live in this folder.
+    ''' architecture direction violation in the General reference map.
     ''' </summary>
     <EditorBrowsable(EditorBrowsableState.Advanced)>
     Friend NotInheritable Class DRAVOLIOSkiaViewportTools
