@@ -10,7 +10,7 @@ Imports ZenleNor.Motion
 
 Namespace ZenleNor.Foundation
     ''' <summary>
-    ''' Phase 4 flow-closure audit for core system paths consumed by real controls.
+    ''' Flow-closure audit for core system paths consumed by real controls.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOControlSystemFlowClosureAudit
         Friend Const OfficialReportName As String = "ZenleNor Systems With Controls Flow Closure"

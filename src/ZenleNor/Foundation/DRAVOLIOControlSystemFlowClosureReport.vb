@@ -4,7 +4,7 @@ Imports System.Linq
 
 Namespace ZenleNor.Foundation
     ''' <summary>
-    ''' Internal aggregate report for the Phase 4 system-to-control flow closure audit.
+    ''' Internal aggregate report for the system-to-control flow closure audit.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOControlSystemFlowClosureReport
         Private ReadOnly _entries As IReadOnlyList(Of DRAVOLIOControlSystemFlowClosureEntry)
