@@ -5,7 +5,7 @@ Imports System.Linq
 Namespace ZenleNor.Reporting
 
 ''' <summary>
-''' Simple document report definition used by Phase 20 Print Preview and PDF foundation.
+''' Simple document report definition used by the print preview and PDF foundation.
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOReportDocument
 

@@ -7,7 +7,7 @@ Imports System
 Namespace ZenleNor.Reporting
 
 ''' <summary>
-''' Phase 20 page setup descriptor for DRAVOLIO report print preview foundation.
+''' Page setup descriptor for DRAVOLIO report print preview foundation.
 ''' A4 portrait is the default policy; units are device-independent pixels (DIP).
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOReportPageSettings
