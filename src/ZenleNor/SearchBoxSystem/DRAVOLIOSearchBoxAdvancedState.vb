@@ -9,7 +9,7 @@ Imports System.Linq
 
 Namespace ZenleNor.SearchBoxSystem
 ''' <summary>
-''' Phase 19 advanced SearchBox state.
+''' Advanced SearchBox state.
 ''' Stores Suggestion/RecentSearch/Filter readiness records and derives
 ''' safe effective search text / popup items without owning a second search path.
 ''' </summary>
@@ -291,7 +291,7 @@ End Namespace
 
 Namespace ZenleNor.SearchBoxSystem
 ''' <summary>
-''' Phase 19 advanced SearchBox readiness evidence.
+''' Advanced SearchBox readiness evidence.
 ''' Marks when future DataGrid/ViewModel layers are allowed to bind into the existing SearchBox route.
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOSearchBoxAdvancedReadinessManifest
