@@ -1,7 +1,7 @@
 Namespace ZenleNor.Reporting
 
 ''' <summary>
-''' One positioned drawing instruction produced by the report layout engine.
+''' One positioned drawing instruction produced by the report print plan builder.
 ''' Coordinates are relative to printable page content.
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOReportPrintElement
