@@ -233,7 +233,7 @@ Namespace ZenleNor.Foundation
             ' read from a culture that failed to resolve.
             Dim arabic As DRAVOLIOLocalizationCultureEntry = DRAVOLIOLocalization.ResolveCulture("ar-SA")
             Dim ready As Boolean =
-                readiness.ReadyForPhase6Foundation AndAlso
+                readiness.ReadyForFoundation AndAlso
                 arabic IsNot Nothing AndAlso
                 arabic.IsRightToLeft AndAlso
                 arabic.UsesMirroredLayout

@@ -99,7 +99,7 @@ Namespace ZenleNor.Localization
         ''' change together. Only this property demands three expansion samples; the gate raises no
         ''' finding for that, so a report can show zero errors and still not be ready.
         ''' </summary>
-        Friend ReadOnly Property ReadyForPhase6Foundation As Boolean
+        Friend ReadOnly Property ReadyForFoundation As Boolean
             Get
                 Return ErrorCount = 0 AndAlso
                        CultureCount >= 3 AndAlso

@@ -62,7 +62,7 @@ Friend NotInheritable Class DRAVOLIOLocalizationRuntimeOwnershipAudit
             Return
         End If
 
-        If Not report.ReadyForPhase6Foundation Then
+        If Not report.ReadyForFoundation Then
             findings.Add(DRAVOLIOLocalizationRuntimeOwnershipFinding.Error(
                 "DRAVOLIOLocalizationRuntimeOwnership.ReadinessBlocked",
                 "DRAVOLIOLocalizationReadinessGate",

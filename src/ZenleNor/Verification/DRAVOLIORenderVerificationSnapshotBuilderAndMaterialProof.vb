@@ -53,7 +53,7 @@ Namespace ZenleNor.Verification
             Dim registeredSceneCount As Integer = DRAVOLIORenderVerificationShowcaseCapture.RegisteredSceneCount
 
             Dim themeStatus As String = If(themeReadiness.ReadyForPhase5Foundation, "Ready", "Review")
-            Dim localizationStatus As String = If(localizationReadiness.ReadyForPhase6Foundation, "Ready", "Review")
+            Dim localizationStatus As String = If(localizationReadiness.ReadyForFoundation, "Ready", "Review")
             Dim motionStatus As String = If(motionReadiness.ReadyForCommercialFoundation, "Ready", "Review")
             ' Only the counts are compared, not which components have scenes. With no targets,
             ' Components is 0, so any scene count of zero or more gives Ready.
