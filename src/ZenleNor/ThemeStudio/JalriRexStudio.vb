@@ -177,7 +177,7 @@ Friend NotInheritable Class JalriRexStudioReadinessReport
     ''' both together. The checks there on contract version, current theme and native profiles only
     ''' affect this through ErrorCount.
     ''' </summary>
-    Friend ReadOnly Property ReadyForPhase5Foundation As Boolean
+    Friend ReadOnly Property ReadyForFoundation As Boolean
         Get
             Return ErrorCount = 0 AndAlso
                    ThemeCount >= 3 AndAlso
@@ -201,7 +201,7 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
         Dim findings As New List(Of JalriRexStudioReadinessFinding)()
         Dim snapshot As JalriRexStudioSnapshot = JalriRexStudioSnapshotBuilder.Build()
 
-        ' An all-zero report with one error keeps ReadyForPhase5Foundation false.
+        ' An all-zero report with one error keeps ReadyForFoundation false.
         If snapshot Is Nothing Then
             findings.Add(New JalriRexStudioReadinessFinding(
                 "JalriRexStudio.MissingSnapshot",
@@ -310,7 +310,7 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
                 JalriRexStudioReadinessSeverity.Error))
         End If
 
-        ' The report takes the snapshot's counts, so ReadyForPhase5Foundation re-applies the same
+        ' The report takes the snapshot's counts, so ReadyForFoundation re-applies the same
         ' thresholds to them.
         Return New JalriRexStudioReadinessReport(
             snapshot.ThemeCount,

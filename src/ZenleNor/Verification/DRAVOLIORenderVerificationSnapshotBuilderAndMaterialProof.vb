@@ -52,7 +52,7 @@ Namespace ZenleNor.Verification
             Dim motionReadiness As ZenleNor.Motion.DRAVOLIOMotionReadinessReport = ZenleNor.Motion.DRAVOLIOMotionSystem.EvaluateReadiness()
             Dim registeredSceneCount As Integer = DRAVOLIORenderVerificationShowcaseCapture.RegisteredSceneCount
 
-            Dim themeStatus As String = If(themeReadiness.ReadyForPhase5Foundation, "Ready", "Review")
+            Dim themeStatus As String = If(themeReadiness.ReadyForFoundation, "Ready", "Review")
             Dim localizationStatus As String = If(localizationReadiness.ReadyForFoundation, "Ready", "Review")
             Dim motionStatus As String = If(motionReadiness.ReadyForCommercialFoundation, "Ready", "Review")
             ' Only the counts are compared, not which components have scenes. With no targets,
