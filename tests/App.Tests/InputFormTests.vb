@@ -4,9 +4,9 @@ Imports ZenleNor.Components
 Imports ZenleNor.Controls
 Imports ZenleNor.TextInput
 
-''' <summary>Jobs 34-37 and issue 7: colour picker, property grid, validation display and summary, data-entry form.</summary>
+''' <summary>Colour picker, property grid, validation display and summary, data-entry form, common controls beside a chart.</summary>
 Public Class InputFormTests
-    ' Job 34: a click on the hue ring below its centre turns red to hue 90; dragging in the saturation/brightness
+    ' A click on the hue ring below its centre turns red to hue 90; dragging in the saturation/brightness
     ' disc down to its bottom takes the colour to black, with editing start/end and a final (non-preview) change;
     ' a click on the secondary slot makes it the active one.
     <Fact>
@@ -50,7 +50,7 @@ Public Class InputFormTests
         <ComponentModel.Category("Details")> Public ReadOnly Property Id As Integer = 7
     End Class
 
-    ' Job 35: the grid lists the object's public properties under one header per category; a text edit writes the
+    ' The grid lists the object's public properties under one header per category; a text edit writes the
     ' parsed value into the object and reports the change; Space on the selected boolean row toggles it in the object.
     <Fact>
     Public Sub PropertyGridEditsTheObjectByReflection()
@@ -95,7 +95,7 @@ Public Class InputFormTests
         End Using
     End Sub
 
-    ' Job 36: a field's validation state and a validation message are drawn in the state's colours (an error in
+    ' A field's validation state and a validation message are drawn in the state's colours (an error in
     ' red where a success was green); the summary counts errors and warnings, lists each message in its state's
     ' colour in the order added, reports each change, and once focused (it never takes focus from a click) its
     ' message list follows Down and End.
@@ -207,7 +207,7 @@ Public Class InputFormTests
         End Using
     End Sub
 
-    ' Job 37: a form built with DRAVOLIOFormBuilder shows its fields with their values (a toggle as On/Off); a click
+    ' A form built with DRAVOLIOFormBuilder shows its fields with their values (a toggle as On/Off); a click
     ' on a row and Down move the highlighted field, which shows on the rendered surface.
     <Fact>
     Public Sub DataFormShowsBuiltFieldsAndMovesFocusByPointerAndKeys()
@@ -257,10 +257,10 @@ Public Class InputFormTests
         End Using
     End Sub
 
-    ' Issue 7: a button, a checkbox, a combo box, a text box and a chart on a window made by DRAVOLIOApplication
+    ' A button, a checkbox, a combo box, a text box and a chart on a window made by DRAVOLIOApplication
     ' render a frame without an exception.
     <Fact>
-    Public Sub Issue7CommonControlsAndAChartRenderAFrame()
+    Public Sub CommonControlsAndAChartRenderAFrame()
         Using w As New TestWindow()
             w.Window.Controls.AddButton("OK").BoundsLogical = New SKRect(20, 20, 140, 56)
             w.Window.Controls.AddCheckBox("Remember me", True).BoundsLogical = New SKRect(20, 70, 220, 100)
