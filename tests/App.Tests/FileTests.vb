@@ -7,7 +7,7 @@ Imports ZenleNor.FileSystem
 Imports ZenleNor.FloatRuntime
 Imports ZenleNor.Host
 
-''' <summary>Jobs 18-23: file pickers, file explorer, embedded explorer/picker and the drop zone, on a temp folder tree.</summary>
+''' <summary>File pickers, file explorer, embedded explorer/picker and the drop zone, on a temp folder tree.</summary>
 Public Class FileTests
     Implements IDisposable
 
@@ -138,7 +138,7 @@ Public Class FileTests
         Return New DRAVOLIOFileExplorerItem("root", DRAVOLIOFileExplorerItemKind.Folder) With {.FullPath = _root}
     End Function
 
-    ' ---- job 18: open-file picker ----
+    ' ---- open-file picker ----
 
     <Fact>
     Public Sub OpenFilePickerReturnsTheChosenFileThroughOnAccepted()
@@ -157,7 +157,7 @@ Public Class FileTests
         End Using
     End Sub
 
-    ' ---- job 19: save-file picker with overwrite confirmation ----
+    ' ---- save-file picker with overwrite confirmation ----
 
     <Fact>
     Public Sub SaveFilePickerAsksBeforeReplacingAnExistingFile()
@@ -177,7 +177,7 @@ Public Class FileTests
         End Using
     End Sub
 
-    ' ---- job 20: folder, drive and mixed-target pickers ----
+    ' ---- folder, drive and mixed-target pickers ----
 
     <Fact>
     Public Sub FolderDriveAndTargetPickersReturnWhatWasChosen()
@@ -217,7 +217,7 @@ Public Class FileTests
         End Using
     End Sub
 
-    ' ---- job 21: file explorer window ----
+    ' ---- file explorer window ----
 
     <Fact>
     Public Sub FileExplorerWindowBrowsesSearchesSwitchesViewsAndCopiesThroughItsMenu()
@@ -304,7 +304,7 @@ Public Class FileTests
         End Using
     End Sub
 
-    ' ---- job 22: embedded explorer and picker ----
+    ' ---- embedded explorer and picker ----
 
     <Fact>
     Public Sub EmbeddedExplorerAndPickerWorkInsideTheWindow()
@@ -336,7 +336,7 @@ Public Class FileTests
         End Using
     End Sub
 
-    ' ---- job 23: file drop zone ----
+    ' ---- file drop zone ----
 
     <Fact>
     Public Sub FileDropZoneTakesThePathsTheProgramFeedsIt()
