@@ -4,9 +4,9 @@ Imports ZenleNor.Components
 Imports ZenleNor.Controls
 Imports ZenleNor.TextInput
 
-''' <summary>Jobs 24-28: buttons, checks, choices, combo and list boxes, text boxes, driven through the host's pointer and key routes.</summary>
+''' <summary>Buttons, checks, choices, combo and list boxes, text boxes, driven through the host's pointer and key routes.</summary>
 Public Class InputTests
-    ' Job 24: a press and release on the button raises Click; on the split button's arrow it opens the menu, and the
+    ' A press and release on the button raises Click; on the split button's arrow it opens the menu, and the
     ' keyboard then picks a command that reaches the handler with its id.
     <Fact>
     Public Sub ButtonAndSplitButtonRespondToThePointer()
@@ -70,7 +70,7 @@ Public Class InputTests
         End Using
     End Sub
 
-    ' Job 25: a click on the checkbox toggles it; Space on the focused checkbox toggles it back; a click on the switch
+    ' A click on the checkbox toggles it; Space on the focused checkbox toggles it back; a click on the switch
     ' turns it on and the Left arrow forces it off.
     <Fact>
     Public Sub CheckBoxAndToggleSwitchFollowPointerAndKeys()
@@ -111,7 +111,7 @@ Public Class InputTests
         End Using
     End Sub
 
-    ' Job 26: radios of one group exclude each other (another group keeps its own), arrow keys move the check; a
+    ' Radios of one group exclude each other (another group keeps its own), arrow keys move the check; a
     ' segment click reports old and new index; a click on a selector row selects that entry.
     <Fact>
     Public Sub RadioSegmentedAndSelectorListSelectByPointer()
@@ -166,7 +166,7 @@ Public Class InputTests
         End Using
     End Sub
 
-    ' Job 27: a click opens the combo's drop-down list and a click on its second row selects it; a click on a list
+    ' A click opens the combo's drop-down list and a click on its second row selects it; a click on a list
     ' box row selects that row and Down moves to the next.
     <Fact>
     Public Sub ComboBoxAndListBoxSelectByPointer()
@@ -213,7 +213,7 @@ Public Class InputTests
         End Using
     End Sub
 
-    ' Job 28: typed characters land at the caret; arrows move it, Shift+Home selects, Ctrl+C/V copy and paste through
+    ' Typed characters land at the caret; arrows move it, Shift+Home selects, Ctrl+C/V copy and paste through
     ' the SDK's clipboard route (the WinForms clipboard, which works in-process under Mono/X11), Ctrl+Z undoes; the
     ' multi-line box takes Enter as a line break and Up moves a line; the password box keeps its text from Ctrl+C
     ' and its eye button reveals it.
