@@ -4,9 +4,9 @@ Imports ZenleNor.Components
 Imports ZenleNor.Controls
 Imports ZenleNor.TextInput
 
-''' <summary>Jobs 29-33: numeric and path boxes, search box, tag input, slider and rating, date and time pickers.</summary>
+''' <summary>Numeric and path boxes, search box, tag input, slider and rating, date and time pickers.</summary>
 Public Class InputValueTests
-    ' Job 29: the numeric box keeps only the characters its mode allows and Up/PageDown step the value; the path
+    ' The numeric box keeps only the characters its mode allows and Up/PageDown step the value; the path
     ' box rewrites typed slashes and drops wildcards, and a click on its browse button asks the program to browse.
     <Fact>
     Public Sub NumericAndPathBoxesFilterTypingAndStep()
@@ -86,7 +86,7 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ' Job 30: typing in a search box bound to a grid filters the grid's rows and refreshes the list of matching
+    ' Typing in a search box bound to a grid filters the grid's rows and refreshes the list of matching
     ' suggestions; a click on a suggestion takes it as the text, commits the search and narrows the grid to it.
     <Fact>
     Public Sub SearchBoxSuggestsAndFiltersItsGrid()
@@ -125,7 +125,7 @@ Public Class InputValueTests
         Return CType(service.CurrentContent.GetType().GetField("_items", flags).GetValue(service.CurrentContent), IList(Of String)).ToArray()
     End Function
 
-    ' Job 31: typed text becomes tags at a comma or Enter, each chip showing its whole text; a click on a chip
+    ' Typed text becomes tags at a comma or Enter, each chip showing its whole text; a click on a chip
     ' selects it and Delete removes it.
     <Fact>
     Public Sub TagInputCommitsTypedTagsAndRemovesTheClickedOne()
@@ -198,7 +198,7 @@ Public Class InputValueTests
         End Using
     End Sub
 
-    ' Job 32: pressing the slider at its left end and dragging past its right end takes it from minimum to maximum,
+    ' Pressing the slider at its left end and dragging past its right end takes it from minimum to maximum,
     ' and Left steps it back; a click on the right half of the fourth star rates 4 and End rates the maximum.
     <Fact>
     Public Sub SliderDragsAndRatingTakesTheClickedStar()
@@ -264,7 +264,7 @@ Public Class InputValueTests
         Return New Point(CInt(rects(index).Left + rects(index).Width * across), CInt(rects(index).MidY))
     End Function
 
-    ' Job 33: each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
+    ' Each picker opens its popup on a click and takes the user's pick there (a day cell of the calendar
     ' popup; four digits typed into the clock, the fourth committing); the calendar view selects the clicked day
     ' and Right moves on.
     <Fact>
