@@ -5,10 +5,10 @@ Imports ZenleNor.Controls
 Imports ZenleNor.Layout
 Imports ZenleNor.Theming
 
-''' <summary>Jobs 52-58: pages, navigation widgets, layout, placement and input, containers, command palette, labels.</summary>
+''' <summary>Pages, navigation widgets, layout, placement and input, containers, command palette, labels.</summary>
 Public Class NavigationTests
 
-    ' Job 52: pages registered on the window, a bound rail driven by the keyboard switches the page.
+    ' Pages registered on the window, a bound rail driven by the keyboard switches the page.
     <Fact>
     Public Sub BoundRailNavigatesPagesAndBuildsTheChosenPage()
         Using w As New TestWindow()
@@ -73,7 +73,7 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' Job 53: rail, breadcrumb, pagination, tabs, menu bar and stepper follow the keyboard once focused; the wizard shows its current step.
+    ' Rail, breadcrumb, pagination, tabs, menu bar and stepper follow the keyboard once focused; the wizard shows its current step.
     <Fact>
     Public Sub NavigationWidgetsMoveTheirSelectionFromTheKeyboard()
         Using w As New TestWindow(1000, 760)
@@ -176,7 +176,7 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' Job 54: a declarative page stacks its rows; an application surface puts navigation beside the workspace.
+    ' A declarative page stacks its rows; an application surface puts navigation beside the workspace.
     <Fact>
     Public Sub LayoutPageAndApplicationSurfacePlaceTheirRegions()
         Using w As New TestWindow()
@@ -236,7 +236,7 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' Job 55: manual placement, geometry, pointer events, focus and removal.
+    ' Manual placement, geometry, pointer events, focus and removal.
     <Fact>
     Public Sub PlacedControlsTakeClicksAndFocusThroughTheSurface()
         Using w As New TestWindow()
@@ -271,7 +271,7 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' Job 56: group box, expander, accordion, toolbar, command bar and card.
+    ' Group box, expander, accordion, toolbar, command bar and card.
     <Fact>
     Public Sub ContainersHostChildrenAndReportTheirCommands()
         Using w As New TestWindow(1000, 800)
@@ -356,7 +356,7 @@ Public Class NavigationTests
         Return Enumerable.Range(area.Left, area.Width).Sum(Function(x) Enumerable.Range(area.Top, area.Height).Count(Function(y) test(bmp.GetPixel(x, y))))
     End Function
 
-    ' Job 57: the command palette filters what is typed and runs the chosen command on Enter.
+    ' The command palette filters what is typed and runs the chosen command on Enter.
     <Fact>
     Public Sub CommandPaletteFiltersTypedTextAndRunsTheSelectedCommand()
         Using w As New TestWindow()
@@ -386,7 +386,7 @@ Public Class NavigationTests
         End Using
     End Sub
 
-    ' Job 58: a label and a title draw their text, and a new text redraws them.
+    ' A label and a title draw their text, and a new text redraws them.
     <Fact>
     Public Sub LabelsAndTitlesDrawTheirText()
         Using w As New TestWindow()
