@@ -9,10 +9,10 @@ Imports ZenleNor.Localization
 Imports ZenleNor.Output
 Imports ZenleNor.Verification
 
-''' <summary>Jobs 59-64: the screens the SDK attaches to a window, application output, and the settings window.</summary>
+''' <summary>The screens the SDK attaches to a window, application output, and the settings window.</summary>
 Public Class ScreenTests
 
-    ' Job 59: the localization page lists the cultures; picking Arabic in the opened picker previews right-to-left,
+    ' The localization page lists the cultures; picking Arabic in the opened picker previews right-to-left,
     ' mirrored text, and Refresh goes back to the first culture.
     <Fact>
     Public Sub LocalizationPageShowsCultureFactsAndPreviewsTheChosenCulture()
@@ -39,7 +39,7 @@ Public Class ScreenTests
         End Using
     End Sub
 
-    ' Job 60: the dashboard lists the components, steps to the next one and starts a capture; a snapshot writes
+    ' The dashboard lists the components, steps to the next one and starts a capture; a snapshot writes
     ' baseline images, a second one compares against them and reports a changed baseline as failed.
     <Fact>
     Public Sub RenderVerificationDashboardAndSnapshotWriteAndCompareImages()
@@ -82,7 +82,7 @@ Public Class ScreenTests
         End Try
     End Sub
 
-    ' Job 61: the diagnostics dashboard fills its metric rows and describes the selected one.
+    ' The diagnostics dashboard fills its metric rows and describes the selected one.
     <Fact>
     Public Sub DiagnosticsDashboardListsMetricsAndDescribesTheSelectedOne()
         Using w As New TestWindow()
@@ -100,7 +100,7 @@ Public Class ScreenTests
         End Using
     End Sub
 
-    ' Job 62: the certification centre states the readiness that its areas' audits compute, lists the areas, describes
+    ' The certification centre states the readiness that its areas' audits compute, lists the areas, describes
     ' the selected one, and Refresh lists them anew.
     <Fact>
     Public Sub CertificationCenterStatesReadinessAndDescribesTheSelectedArea()
@@ -125,7 +125,7 @@ Public Class ScreenTests
         End Using
     End Sub
 
-    ' Job 63: manifests and a visual-capture PNG are exported to files; PDF and printer are reported as not available.
+    ' Manifests and a visual-capture PNG are exported to files; PDF and printer are reported as not available.
     <Fact>
     Public Sub OutputExportsManifestsAndVisualCaptureAndRefusesPdfAndPrinter()
         Dim dir = NewTempDir()
@@ -181,7 +181,7 @@ Public Class ScreenTests
         End Try
     End Sub
 
-    ' Job 64: the settings window's size-profile section applies the chosen profile, saves it and closes.
+    ' The settings window's size-profile section applies the chosen profile, saves it and closes.
     <Fact>
     Public Sub SettingsWindowAppliesAndSavesTheChosenSizeProfile()
         Dim file = DRAVOLIOSizeProfilePersistenceStore.ResolveSettingsFilePath()
