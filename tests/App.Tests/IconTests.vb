@@ -1,7 +1,7 @@
 Imports System.Linq
 Imports ZenleNor.Icons
 
-''' <summary>Issue 5: every icon kind draws something, by both routes the SDK paints icons with.</summary>
+''' <summary>Every icon kind draws something, by both routes the SDK paints icons with.</summary>
 Public Class IconTests
     Private Shared Function Ink(bmp As SKBitmap) As Integer
         Dim n = 0
