@@ -1,7 +1,7 @@
 Imports System.IO
 Imports ZenleNor.Components
 
-''' <summary>Data display jobs: filters, transfer list, tiles and carousel, image viewer, avatars, master-detail.</summary>
+''' <summary>Data display: filters, transfer list, tiles and carousel, image viewer, avatars, master-detail.</summary>
 Public Class DataPanelsTests
     <Fact>
     Public Sub FilterBuilderEditsRulesByKeyboardAndAppliedFiltersBarRemovesAClickedChip()

@@ -1,6 +1,6 @@
 Imports ZenleNor.Components
 
-''' <summary>Data display jobs: data grid, list view, tree view and tree grid, pivot table.</summary>
+''' <summary>Data display: data grid, list view, tree view and tree grid, pivot table.</summary>
 Public Class DataTests
     ' Raises the surface control's own input events, as WinForms does when a user types or clicks.
     Friend Shared Sub Raise(w As TestWindow, onName As String, e As EventArgs)

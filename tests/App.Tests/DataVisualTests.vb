@@ -1,6 +1,6 @@
 Imports ZenleNor.Components
 
-''' <summary>Data display jobs: charts and legend, metric cards and dashboard grid, kanban, agenda and timeline.</summary>
+''' <summary>Data display: charts and legend, metric cards and dashboard grid, kanban, agenda and timeline.</summary>
 Public Class DataVisualTests
     ''' <summary>The rectangle holding the pixels of the area that differ between two captures.</summary>
     Private Shared Function Changed(before As Bitmap, after As Bitmap, area As SKRect) As Rectangle
