@@ -168,10 +168,10 @@ Namespace ZenleNor.ThemeStudio
         End Function
 
         Private Shared Function CopyAssignments(items As IEnumerable(Of DRAVOLIOSurfaceDesignerMaterialProfileAssignmentEntry)) As IReadOnlyList(Of DRAVOLIOSurfaceDesignerMaterialProfileAssignmentEntry)
-            Dim _entries As New List(Of DRAVOLIOSurfaceDesignerMaterialProfileAssignmentEntry)()
+            Dim copy As New List(Of DRAVOLIOSurfaceDesignerMaterialProfileAssignmentEntry)()
             ' Null items inside the sequence are kept. Only a null sequence is treated as empty.
-            If items IsNot Nothing Then _entries.AddRange(items)
-            Return _entries.AsReadOnly()
+            If items IsNot Nothing Then copy.AddRange(items)
+            Return copy.AsReadOnly()
         End Function
     End Class
 
