@@ -394,19 +394,17 @@ Namespace ZenleNor.Scroll
             ' corner curve. A channel shorter than 2 × rad puts both joins at t + rad.
             yJoinTop = Math.Max(t + rad, Math.Min(b - rad, yJoinTop))
             yJoinBot = Math.Max(t + rad, Math.Min(b - rad, yJoinBot))
-            Dim pinchSpan2 = pinchSpan
-            Dim pinchDepth2 = pinchDepth
             Dim p As New SKPath()
             p.MoveTo(l + rad, t)
             p.LineTo(r - rad, t)
             p.QuadTo(r, t, r, t + rad)
-            p.LineTo(r, yJoinTop - pinchSpan2)
-            p.QuadTo(r, yJoinTop, r - pinchDepth2, yJoinTop)
-            p.QuadTo(r, yJoinTop, r, yJoinTop + pinchSpan2)
+            p.LineTo(r, yJoinTop - pinchSpan)
+            p.QuadTo(r, yJoinTop, r - pinchDepth, yJoinTop)
+            p.QuadTo(r, yJoinTop, r, yJoinTop + pinchSpan)
 
-            p.LineTo(r, yJoinBot - pinchSpan2)
-            p.QuadTo(r, yJoinBot, r - pinchDepth2, yJoinBot)
-            p.QuadTo(r, yJoinBot, r, yJoinBot + pinchSpan2)
+            p.LineTo(r, yJoinBot - pinchSpan)
+            p.QuadTo(r, yJoinBot, r - pinchDepth, yJoinBot)
+            p.QuadTo(r, yJoinBot, r, yJoinBot + pinchSpan)
 
             p.LineTo(r, b - rad)
             p.QuadTo(r, b, r - rad, b)
@@ -415,13 +413,13 @@ Namespace ZenleNor.Scroll
 
             p.QuadTo(l, b, l, b - rad)
 
-            p.LineTo(l, yJoinBot + pinchSpan2)
-            p.QuadTo(l, yJoinBot, l + pinchDepth2, yJoinBot)
-            p.QuadTo(l, yJoinBot, l, yJoinBot - pinchSpan2)
+            p.LineTo(l, yJoinBot + pinchSpan)
+            p.QuadTo(l, yJoinBot, l + pinchDepth, yJoinBot)
+            p.QuadTo(l, yJoinBot, l, yJoinBot - pinchSpan)
 
-            p.LineTo(l, yJoinTop + pinchSpan2)
-            p.QuadTo(l, yJoinTop, l + pinchDepth2, yJoinTop)
-            p.QuadTo(l, yJoinTop, l, yJoinTop - pinchSpan2)
+            p.LineTo(l, yJoinTop + pinchSpan)
+            p.QuadTo(l, yJoinTop, l + pinchDepth, yJoinTop)
+            p.QuadTo(l, yJoinTop, l, yJoinTop - pinchSpan)
 
             p.LineTo(l, t + rad)
             p.QuadTo(l, t, l + rad, t)
