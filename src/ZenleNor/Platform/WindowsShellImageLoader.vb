@@ -704,8 +704,7 @@ Namespace ZenleNor.Platform
                         CopyMemory(destinationRow, sourceRow, CType(copyRowBytes, UIntPtr))
                     Next
 
-                    Dim image = SKImage.FromBitmap(bitmap)
-                    Return image
+                    Return SKImage.FromBitmap(bitmap)
                 End Using
 
             Catch ex As Exception
@@ -729,9 +728,7 @@ Namespace ZenleNor.Platform
 
                         Using skData As SKData = SKData.Create(stream)
                             If skData Is Nothing Then Return Nothing
-                            Dim image = SKImage.FromEncodedData(skData)
-
-                            Return image
+                            Return SKImage.FromEncodedData(skData)
                         End Using
                     End Using
                 End Using
