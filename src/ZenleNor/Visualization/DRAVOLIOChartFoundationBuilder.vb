@@ -247,7 +247,7 @@ Namespace ZenleNor.Visualization
             Dim kind As DRAVOLIOChartVisualPrimitiveKind = If(donut, DRAVOLIOChartVisualPrimitiveKind.DonutSlice, DRAVOLIOChartVisualPrimitiveKind.PieSlice)
 
             For Each pointItem As DRAVOLIOChartDataPoint In points
-                Dim sweep As Double = CDbl(pointItem.Value / total * 360.0R)
+                Dim sweep As Double = pointItem.Value / total * 360.0R
                 ' The final flag is True only for the first slice.
                 primitives.Add(New DRAVOLIOChartVisualPrimitive(kind, seriesItem.SeriesKey, pointItem.Key, pointItem.Label, pointItem.Value, centerX, centerY, viewport.Width, viewport.Height, centerX, centerY, start, sweep, innerRadius, outerRadius, primitives.Count = 0))
                 start += sweep
