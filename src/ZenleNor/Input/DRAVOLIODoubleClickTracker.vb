@@ -48,8 +48,8 @@ Namespace ZenleNor.Input
             ' or Reset is never a double click.
             Dim withinBounds = False
             If Not Single.IsNaN(_lastPointPx.X) AndAlso Not Single.IsNaN(_lastPointPx.Y) Then
-                Dim deltaX = CSng(Math.Abs(ptPx.X - _lastPointPx.X))
-                Dim deltaY = CSng(Math.Abs(ptPx.Y - _lastPointPx.Y))
+                Dim deltaX = Math.Abs(ptPx.X - _lastPointPx.X)
+                Dim deltaY = Math.Abs(ptPx.Y - _lastPointPx.Y)
                 ' The allowed box is at least 4 px on each axis, even if the system reports less.
                 Dim allowedX = CSng(Math.Max(4, SystemInformation.DoubleClickSize.Width))
                 Dim allowedY = CSng(Math.Max(4, SystemInformation.DoubleClickSize.Height))
