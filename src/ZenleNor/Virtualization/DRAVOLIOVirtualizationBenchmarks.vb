@@ -9,7 +9,7 @@ Namespace ZenleNor.Virtualization
             ' A null sequence is treated as empty, and null entries are dropped, so every count
             ' below reflects only non-null results.
             Dim resultArray As DRAVOLIOVirtualizationBenchmarkResult() = (If(results, Enumerable.Empty(Of DRAVOLIOVirtualizationBenchmarkResult)())).Where(Function(result) result IsNot Nothing).ToArray()
-            _results = New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkResult)(CType(resultArray, IList(Of DRAVOLIOVirtualizationBenchmarkResult)))
+            _results = New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkResult)(resultArray)
             ScenarioCount = resultArray.Length
             PassedScenarioCount = resultArray.Count(Function(result) result.Passed)
             FailedScenarioCount = ScenarioCount - PassedScenarioCount
@@ -143,7 +143,7 @@ Namespace ZenleNor.Virtualization
                 results.Add(RunOne(scenario))
             Next
 
-            Return New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkResult)(CType(results, IList(Of DRAVOLIOVirtualizationBenchmarkResult)))
+            Return New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkResult)(results)
         End Function
 
         Private Shared Function RunOne(scenario As DRAVOLIOVirtualizationBenchmarkScenario) As DRAVOLIOVirtualizationBenchmarkResult
