@@ -44,7 +44,7 @@ Namespace ZenleNor.Virtualization
 
         Friend ReadOnly Property RequiredBenchmarkScenarioCount As Integer
             Get
-                Return 7
+                Return RequiredBenchmarkScenarioCountValue
             End Get
         End Property
 
@@ -56,19 +56,19 @@ Namespace ZenleNor.Virtualization
 
         Friend ReadOnly Property RequiredActiveSharedControllerConsumers As Integer
             Get
-                Return 6
+                Return RequiredActiveSharedControllerConsumersValue
             End Get
         End Property
 
         Friend ReadOnly Property RequiredComposedSharedControllerConsumers As Integer
             Get
-                Return 1
+                Return RequiredComposedSharedControllerConsumersValue
             End Get
         End Property
 
         Friend ReadOnly Property RequiredSharedControllerConsumers As Integer
             Get
-                Return 7
+                Return RequiredSharedControllerConsumersValue
             End Get
         End Property
 
