@@ -341,7 +341,7 @@ Namespace ZenleNor.Scroll
         ''' height 12.6 and thickness 10 give drop min(7.3, 5) = 5, so the arc rises 2.5 px. Drop is
         ''' never below 2 × dpi, even in short caps.
         ''' </summary>
-        Private Shared Sub DrawArcCapConcave(canvas As SKCanvas, capRect As SKRect, isTop As Boolean, dpi As Single, thickness As Single, topA As SKColor, botB As SKColor)
+        Private Shared Sub DrawArcCapConcave(canvas As SKCanvas, capRect As SKRect, isTop As Boolean, dpi As Single, thickness As Single, topColor As SKColor, bottomColor As SKColor)
             If capRect.IsEmpty Then Return
             Dim drop As Single = Math.Min(capRect.Height * 0.58F, thickness * 0.5F)
             drop = Math.Max(drop, 2.0F * dpi)
@@ -368,7 +368,7 @@ Namespace ZenleNor.Scroll
 
                 Using pp As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
 
-                    Using gr As SKShader = SKShader.CreateLinearGradient(New SKPoint(capRect.Left, capRect.Top), New SKPoint(capRect.Left, capRect.Bottom), New SKColor() {topA, botB}, New Single() {0.0F, 1.0F}, SKShaderTileMode.Clamp)
+                    Using gr As SKShader = SKShader.CreateLinearGradient(New SKPoint(capRect.Left, capRect.Top), New SKPoint(capRect.Left, capRect.Bottom), New SKColor() {topColor, bottomColor}, New Single() {0.0F, 1.0F}, SKShaderTileMode.Clamp)
 
                         pp.Shader = gr
                         canvas.DrawPath(p, pp)
