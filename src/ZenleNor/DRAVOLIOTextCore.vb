@@ -117,18 +117,18 @@ Friend NotInheritable Class DRAVOLIOTextCore
         Implements IEquatable(Of FitKey)
 
         Friend ReadOnly Value As String
-        Friend ReadOnly MaxW10 As Integer
+        Friend ReadOnly MaxWidthTenths As Integer
         Friend ReadOnly PaintKey As String
 
         Friend Sub New(ByVal value As String, ByVal maxWidth As Single, ByVal paint As SKPaint)
             Me.Value = If(value, String.Empty)
             ' Width is keyed in tenths: 120.31 and 120.34 both become 1203 and share an entry.
-            Me.MaxW10 = CInt(Math.Max(0.0F, maxWidth) * 10.0F)
+            Me.MaxWidthTenths = CInt(Math.Max(0.0F, maxWidth) * 10.0F)
             Me.PaintKey = DRAVOLIOTextCore.MakePaintKey(paint)
         End Sub
 
         Public Overloads Function Equals(ByVal other As FitKey) As Boolean Implements IEquatable(Of FitKey).Equals
-            Return Me.MaxW10 = other.MaxW10 AndAlso String.Equals(Me.Value, other.Value, StringComparison.Ordinal) AndAlso String.Equals(Me.PaintKey, other.PaintKey, StringComparison.Ordinal)
+            Return Me.MaxWidthTenths = other.MaxWidthTenths AndAlso String.Equals(Me.Value, other.Value, StringComparison.Ordinal) AndAlso String.Equals(Me.PaintKey, other.PaintKey, StringComparison.Ordinal)
         End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
@@ -137,7 +137,7 @@ Friend NotInheritable Class DRAVOLIOTextCore
 
         Public Overrides Function GetHashCode() As Integer
             Dim h As Long = 17
-            h = (h * 31) Xor Me.MaxW10
+            h = (h * 31) Xor Me.MaxWidthTenths
             If Me.Value IsNot Nothing Then h = (h * 31) Xor Me.Value.GetHashCode()
             If Me.PaintKey IsNot Nothing Then h = (h * 31) Xor Me.PaintKey.GetHashCode()
             ' Folds the 64-bit accumulator and masks the sign bit, so the hash is never negative.
