@@ -150,7 +150,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
         Dim m As New Metrics()
 
         ' Snap first.
-        ' No odd-pixel guard here anymore: flat geometry should stay token-true.
+        ' No odd-pixel guard here: flat geometry should stay token-true.
         m.SnapStepPx = 0.5F
 
         ' SnapStepPx is the constant 0.5 set just above, so this check cannot throw as written. It
@@ -464,9 +464,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
     ''' <summary>
     ''' Draws the tokenized rest-state rim.
     '''
-    ''' The contract remains the single source of truth. The old duplicated rim
-    ''' DIP/alpha arrays were removed after MelneZaOverlayLayer alignment
-    ''' proved they were no longer needed.
+    ''' The contract remains the single source of truth.
     ''' </summary>
     Friend Shared Sub DrawOverlay(canvas As SKCanvas,
                                   baseRectPx As SKRect,
@@ -510,8 +508,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
         dpi = PixelSnap.SafeDpi(dpi)
         If Not PixelSnap.HasArea(baseRectPx, 1.0F) Then Exit Sub
 
-        ' Resolve metrics from canonical overlay tokens. Custom screen-space
-        ' metrics have been removed; shape is the only legal variation.
+        ' Resolve metrics from canonical overlay tokens; shape is the only legal variation.
         Dim metrics As Metrics = GetMetrics(dpi,
                                             fillInsetDipOverride,
                                             ringInsetDipOverride,
