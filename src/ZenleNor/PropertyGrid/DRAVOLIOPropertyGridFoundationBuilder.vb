@@ -17,7 +17,7 @@ Friend NotInheritable Class DRAVOLIOPropertyGridFoundationBuilder
         Return New DRAVOLIOPropertyGridSnapshot(DRAVOLIOPropertyGridObjectInspector.Inspect(source))
     End Function
 
-    ' Sample state gives the development plan a concrete tool/project target.
+    ' Sample state for a concrete tool/project target.
     ' It is not a runtime data source and not a visible tool panel.
     Friend Shared Function BuildSampleDeveloperToolSnapshot() As DRAVOLIOPropertyGridSnapshot
         ' Every call builds new states. The value types set each row's kind: Width and Height are
