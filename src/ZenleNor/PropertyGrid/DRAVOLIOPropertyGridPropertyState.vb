@@ -42,9 +42,8 @@ Friend NotInheritable Class DRAVOLIOPropertyGridPropertyState
         _valueText = DRAVOLIOPropertyGridText.FormatValue(value)
     End Sub
 
-    ' Object-bound rows still read like the old public DRAVOLIO Item. Keeping these
-    ' properties here avoids forcing PublicPropertyGrid/debug wording to change
-    ' just because the state has moved behind foundation APIs.
+    ' Object-bound rows read like the public DRAVOLIO Item, so PublicPropertyGrid/debug wording
+    ' can use these properties as they are.
     Friend ReadOnly Property Category As String
     Friend ReadOnly Property Name As String
     Friend ReadOnly Property DisplayName As String
