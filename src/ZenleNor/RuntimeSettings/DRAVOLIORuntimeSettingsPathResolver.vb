@@ -21,12 +21,12 @@ Friend NotInheritable Class DRAVOLIORuntimeSettingsPathResolver
     End Function
 
     Friend Shared Function ResolveApplicationSettingsFolderPath(Optional ByVal subFolderName As String = Nothing) As String
-        Dim roamingRoot As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        Dim localAppDataRoot As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         ' An unresolvable base folder yields String.Empty, which the file-path resolver passes on.
-        If String.IsNullOrWhiteSpace(roamingRoot) Then Return String.Empty
+        If String.IsNullOrWhiteSpace(localAppDataRoot) Then Return String.Empty
 
         Dim appName As String = ResolveApplicationStorageName()
-        Dim settingsFolder As String = Path.Combine(roamingRoot, "ZenleNor", "RuntimeSettings", appName)
+        Dim settingsFolder As String = Path.Combine(localAppDataRoot, "ZenleNor", "RuntimeSettings", appName)
         Dim subFolder As String = SanitizePathSegment(subFolderName, String.Empty)
         ' A blank or whitespace subfolder name is ignored rather than adding an empty segment.
         If Not String.IsNullOrWhiteSpace(subFolder) Then
