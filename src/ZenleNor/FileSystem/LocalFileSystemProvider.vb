@@ -57,16 +57,16 @@ Namespace ZenleNor.FileSystem
             Try
                 cancellationToken.ThrowIfCancellationRequested()
 
-                Dim DirectoryInfo As New DirectoryInfo(path)
+                Dim folder As New DirectoryInfo(path)
 
-                If Not DirectoryInfo.Exists Then
+                If Not folder.Exists Then
                     Return ResultItems
                 End If
 
                 ' Folders are added before files, so callers receive folders first. Enumeration is
                 ' lazy, and an access error partway through keeps the items gathered so far.
                 ' Hidden entries are included; the IsHidden flag is set for callers to filter on.
-                For Each SubDirectory In DirectoryInfo.EnumerateDirectories()
+                For Each SubDirectory In folder.EnumerateDirectories()
                     cancellationToken.ThrowIfCancellationRequested()
 
                     ResultItems.Add(New FileSystemEntry With {
@@ -80,7 +80,7 @@ Namespace ZenleNor.FileSystem
                     })
                 Next
 
-                For Each FileItem In DirectoryInfo.EnumerateFiles()
+                For Each FileItem In folder.EnumerateFiles()
                     cancellationToken.ThrowIfCancellationRequested()
 
                     ResultItems.Add(New FileSystemEntry With {
