@@ -56,9 +56,9 @@ Namespace ZenleNor.Scroll
             If geo.TrackRect.IsEmpty OrElse geo.ThumbRect.IsEmpty Then Return
             _scope.RequireAnyLayer(DRAVOLIORenderLayer.Surface, DRAVOLIORenderLayer.Hover, DRAVOLIORenderLayer.Pressed)
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim ThemeContext = _ctx.Theme
-            If ThemeContext Is Nothing Then Return
-            Dim families = DRAVOLIOAppThemeContracts.Families(ThemeContext)
+            Dim theme = _ctx.Theme
+            If theme Is Nothing Then Return
+            Dim families = DRAVOLIOAppThemeContracts.Families(theme)
             Dim scrollTheme = families.Scroll
             If scrollTheme Is Nothing Then Return
             Dim thickness As Single = geo.Thickness
@@ -77,8 +77,8 @@ Namespace ZenleNor.Scroll
             ' The overlay comes from the component contract. Its fill and ring RGB are then
             ' replaced with the app interaction theme's colours, while the overlay keeps its own
             ' alphas.
-            Dim thumbOverlay = MelneZaResolver.Build(_contract, thumbState, ThemeContext, DRAVOLIOVisualInteractionIntent.Normal)
-            ApplyThumbInteractionColors(thumbOverlay, DRAVOLIOAppThemeContracts.Foundation(ThemeContext).Interaction, thumbState)
+            Dim thumbOverlay = MelneZaResolver.Build(_contract, thumbState, theme, DRAVOLIOVisualInteractionIntent.Normal)
+            ApplyThumbInteractionColors(thumbOverlay, DRAVOLIOAppThemeContracts.Foundation(theme).Interaction, thumbState)
             Dim upState = PartState(ScrollbarController.Part.UpArrow, state, isHover)
             Dim downState = PartState(ScrollbarController.Part.DownArrow, state, isHover)
             Dim upRect As SKRect = PixelSnap.SnapRectHalf(geo.UpRect)
@@ -118,7 +118,7 @@ Namespace ZenleNor.Scroll
 
                 ' Caps and arrows are clipped to the channel path so they follow its rounded ends.
                 ' The restore comes before the thumb, so the thumb is not clipped.
-                Dim chSaveFinal As Integer = canvas.Save()
+                Dim channelSaveCount As Integer = canvas.Save()
 
                 canvas.ClipPath(chPath, SKClipOperation.Intersect, True)
 
@@ -133,7 +133,7 @@ Namespace ZenleNor.Scroll
 
                 DrawArrowGlyph(canvas, downRect, False, dpi, downState, baseInk)
 
-                canvas.RestoreToCount(chSaveFinal)
+                canvas.RestoreToCount(channelSaveCount)
 
             End Using
 
