@@ -1,7 +1,7 @@
 #Region "Header"
 ' ============================================================
 ' ZenleNor — MI (Framework)
-' File: Core/Framework/Bindings/DRAVOLIOControlBinderBase.vb
+' File: src/ZenleNor/Bindings/DRAVOLIOControlBinderBase.vb
 ' ------------------------------------------------------------
 ' Contract:
 '   - Internal binder base for DRAVOLIO
