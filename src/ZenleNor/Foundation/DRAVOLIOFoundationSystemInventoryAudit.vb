@@ -3,8 +3,8 @@ Option Explicit On
 
 Namespace ZenleNor.Foundation
     ''' <summary>
-    ''' Friend-only inventory that closes the Foundation drift-audit phase
-    ''' and pins the minimum route for future hardening stages.
+    ''' Friend-only inventory of the Foundation systems that pins the minimum route for
+    ''' future hardening stages.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOFoundationSystemInventoryAudit
         ''' <summary>
