@@ -56,7 +56,7 @@ Public Class ShellTests
         End Function
     End Class
 
-    ' ── 1. Start the SDK on a Form ────────────────────────────────────────────────────────────────
+    ' ── Start the SDK on a Form ────────────────────────────────────────────────────────────────
     <Fact>
     Public Sub AttachWindowConfiguresTheWindowAndClosingTheFormEndsIt()
         Using form As New Form() With {.ClientSize = New Size(800, 500), .StartPosition = FormStartPosition.Manual}
@@ -118,7 +118,7 @@ Public Class ShellTests
         End Using
     End Sub
 
-    ' ── 2. Standard top bar ───────────────────────────────────────────────────────────────────────
+    ' ── Standard top bar ───────────────────────────────────────────────────────────────────────
     <Fact>
     Public Sub StandardTopBarPaintsTitleAndMenuButtonUntilDetached()
         Using w As New TestWindow()
@@ -179,7 +179,7 @@ Public Class ShellTests
         End Using
     End Sub
 
-    ' ── 3. Menu button and drop-down menus ────────────────────────────────────────────────────────
+    ' ── Menu button and drop-down menus ────────────────────────────────────────────────────────
     <Fact>
     Public Sub MenuButtonOpensItsMenuAndReportsTheChosenCommand()
         Using w As New TestWindow()
@@ -295,7 +295,7 @@ Public Class ShellTests
         Assert.Equal({"fallback save_as___", "export handler"}, calls)
     End Sub
 
-    ' ── 4. Presentation profiles and remembered bounds ────────────────────────────────────────────
+    ' ── Presentation profiles and remembered bounds ────────────────────────────────────────────
     Private Shared Function PresentationFile(key As String) As String
         Dim folder = DRAVOLIORuntimeSettingsPathResolver.ResolveApplicationSettingsFolderPath("WindowPresentation")
         Assert.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), folder)
@@ -369,7 +369,7 @@ Public Class ShellTests
         End Try
     End Sub
 
-    ' ── 5. Soft shadow and borderless resize ──────────────────────────────────────────────────────
+    ' ── Soft shadow and borderless resize ──────────────────────────────────────────────────────
     <Fact>
     Public Sub SoftShadowStateFollowsUseClearAndCloseWhileTheNativeCallsFail()
         Using w As New TestWindow()
@@ -394,7 +394,7 @@ Public Class ShellTests
         End Using
     End Sub
 
-    ' ── 6. Size profiles ──────────────────────────────────────────────────────────────────────────
+    ' ── Size profiles ──────────────────────────────────────────────────────────────────────────
     Private Shared Function BarRows(bmp As Bitmap) As Integer
         Return Enumerable.Range(0, 100).Count(Function(y) ShellSurface.IsBarTinted(bmp.GetPixel(300, y)))
     End Function
@@ -460,7 +460,7 @@ Public Class ShellTests
         End Try
     End Sub
 
-    ' ── 8. Surface material ───────────────────────────────────────────────────────────────────────
+    ' ── Surface material ───────────────────────────────────────────────────────────────────────
     <Fact>
     Public Sub WindowSurfaceMaterialRepaintsTheMenuSurface()
         Using w As New TestWindow()
