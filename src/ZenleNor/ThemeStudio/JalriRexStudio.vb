@@ -37,9 +37,9 @@ Friend NotInheritable Class JalriRexStudioSnapshotBuilder
             contrastChecks.AddRange(JalriRexStudioContrastAnalyzer.Analyze(theme))
         Next
 
-        ' The leading 1 is the contract version. The gate reports an error for any other value.
+        ' The leading argument is the contract version. The gate reports an error for any other value.
         Return New JalriRexStudioSnapshot(
-            1,
+            JalriRexStudioContractVersion.Current,
             If(currentTheme Is Nothing, String.Empty, currentTheme.Id),
             themeEntries,
             DRAVOLIOSurfaceDesignerCatalog.CreateMaterialEntries(),
@@ -211,9 +211,9 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
             Return New JalriRexStudioReadinessReport(0, 0, 0, 0, 0, 0, 0, findings)
         End If
 
-        ' This must match the contract version literal that
+        ' This must match the contract version that
         ' JalriRexStudioSnapshotBuilder.Build passes to the snapshot.
-        If snapshot.ContractVersion <> 1 Then
+        If snapshot.ContractVersion <> JalriRexStudioContractVersion.Current Then
             findings.Add(New JalriRexStudioReadinessFinding(
                 "JalriRexStudio.ContractVersionMismatch",
                 "Theme Studio snapshot contract version is not current.",

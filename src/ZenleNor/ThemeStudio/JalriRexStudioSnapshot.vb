@@ -163,7 +163,7 @@ Namespace ZenleNor.ThemeStudio
                 ' Passes on each check is never consulted, so a contrast below its minimum does
                 ' not block the preview. Null elements kept by the copies are rejected by the
                 ' IsNot Nothing tests.
-                Return Me.ContractVersion = 1 AndAlso
+                Return Me.ContractVersion = JalriRexStudioContractVersion.Current AndAlso
                        Me.CurrentThemeId.Length > 0 AndAlso
                        Me.ThemeCount >= 3 AndAlso
                        Me.MaterialCount >= 8 AndAlso
