@@ -73,7 +73,7 @@ Namespace ZenleNor.Localization
                 ' one mirrored-layout culture; and every string and format sample non-null and
                 ' complete. The ratios of the expansion samples are not checked here. A single
                 ' null string or format sample makes the whole snapshot not ready.
-                Return ContractVersion = 1 AndAlso
+                Return ContractVersion = DRAVOLIOLocalizationContractVersion.Current AndAlso
                        CultureCount >= 3 AndAlso
                        LocalizedStringCount >= 3 AndAlso
                        FormatSampleCount >= CultureCount AndAlso

@@ -20,7 +20,7 @@ Namespace ZenleNor.Localization
             Dim samples As IReadOnlyList(Of DRAVOLIOLocalizationFormatSample) = DRAVOLIOLocalizationFormatPreviewBuilder.CreateSamples(cultures)
             Dim expansionSamples As IReadOnlyList(Of DRAVOLIOLocalizationExpansionSample) = DRAVOLIOLocalizationStringCatalog.CreateExpansionSamples()
 
-            Return New DRAVOLIOLocalizationSnapshot(1, cultures, strings, samples, expansionSamples)
+            Return New DRAVOLIOLocalizationSnapshot(DRAVOLIOLocalizationContractVersion.Current, cultures, strings, samples, expansionSamples)
         End Function
 
     End Class
