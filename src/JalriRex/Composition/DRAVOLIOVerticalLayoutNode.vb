@@ -3,9 +3,8 @@ Imports SkiaSharp
 Namespace JalriRex.Composition
 
     ''' <summary>
-    ''' MVP vertical flow and stack layout for controls and generic child layout nodes.
-    ''' V1 supports linear ordering, MarginSpacing, and fixed/auto/fill sizing.
-    ''' Wrap remains deferred.
+    ''' Vertical flow and stack layout for controls and generic child layout nodes. It supports linear
+    ''' ordering, MarginSpacing, and fixed/auto/fill sizing, and does not wrap.
     ''' </summary>
     Public NotInheritable Class DRAVOLIOVerticalLayoutNode
         Inherits DRAVOLIOLayoutNodeBase
