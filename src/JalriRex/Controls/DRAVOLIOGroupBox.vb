@@ -282,7 +282,7 @@ Namespace JalriRex.Controls
         End Sub
 
         '' =========================
-        ''  Child Layer (V1 Core content)
+        ''  Child Layer (core content)
         '' =========================
         Public Sub AddChild(child As ControlsBase)
             If child Is Nothing Then
