@@ -15,16 +15,16 @@ Namespace JalriRex.Components
     ''' - Top anchor: when there's free space (filtered list / large height), the first row starts closer
     '''   to the title (smaller gap) for a premium "docked" look, without forcing bottom alignment.
     ''' 
-    ''' What’s new in THIS revision:
-    ''' - Adds the SAME robust sizing knobs used by Category version (min/pref/max row height,
+    ''' Sizing knobs:
+    ''' - The same sizing knobs as the category popup (min/pref/max row height,
     '''   content side padding, plus "top anchor" knobs).
-    ''' - Exposes all tunables as Properties (PascalCase), consistent with SelectorItem.
+    ''' - All tunables are Properties (PascalCase), consistent with SelectorItem.
     ''' </summary>
     Friend NotInheritable Class SelectorItemLayout
 
         ' ============================================================
-        ' Tunables (same "last batch" spirit as Category version)
-        ' IMPORTANT: make these PROPERTIES so SelectorItem can set them.
+        ' Tunables
+        ' These are PROPERTIES so SelectorItem can set them.
         ' ============================================================
 
         ''' <summary>Outer padding inside the card (px). 0 disables it.</summary>
@@ -58,7 +58,7 @@ Namespace JalriRex.Components
 
         ''' <summary>
         ''' Minimum pixel spacer for top anchor (dp).
-        ''' In the old version this was a fixed 3dp; now it becomes an adaptive floor.
+        ''' It is an adaptive floor.
         ''' </summary>
         Public Property TopAnchorMinDp As Single = 2.0F
 
