@@ -195,10 +195,10 @@ Namespace JalriRex.Components.DropDownMenu
 
             ' For example, at dpi 1 with a 100px label and no shortcut: 18 + 8 + 100 + 0 + 22 + 12
             ' = 160, which is then raised to the 180 minimum.
-            Dim w2 = (padX * 2.0F) + iconGap + maxLabelW + shortcutBlockW + chevronW + gap
-            If w2 < minW Then w2 = minW
-            If w2 > maxW Then w2 = maxW
-            Return General.PixelSnap.SnapHalf(w2)
+            Dim panelW = (padX * 2.0F) + iconGap + maxLabelW + shortcutBlockW + chevronW + gap
+            If panelW < minW Then panelW = minW
+            If panelW > maxW Then panelW = maxW
+            Return General.PixelSnap.SnapHalf(panelW)
         End Function
 
         Public Function HitTestLevel(m As DropDownMenuState, ptPx As SKPoint) As Integer
