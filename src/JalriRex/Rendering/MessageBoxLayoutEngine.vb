@@ -134,9 +134,9 @@ Namespace JalriRex.Rendering
             ' When content scrolls, the rail is carved out of the clip, and the text width comes
             ' from what remains.
             If measure.HasScrollableContent Then
-                Dim mxr = JalriRex.Scroll.ScrollRailPolicy.Build(clipRect, dpi)
-                contentTextClip = mxr.ContentRect
-                layoutResult.ContentScrollRailRect = mxr.RailRect
+                Dim railMetrics = JalriRex.Scroll.ScrollRailPolicy.Build(clipRect, dpi)
+                contentTextClip = railMetrics.ContentRect
+                layoutResult.ContentScrollRailRect = railMetrics.RailRect
             End If
 
             Dim contentTextWidth As Single = System.Math.Max(0.0F, contentTextClip.Width)
