@@ -174,12 +174,12 @@ Friend NotInheritable Class ScrollbarController
             ' pageFactor is clamped to [0.1, 1]. For example, viewport 400 with factor 0.9 pages
             ' by 360.
             Dim pf As Single = Math.Max(0.1F, Math.Min(1.0F, pageFactor))
-            Dim step2 As Integer = CInt(_viewportHeight * pf)
+            Dim pageStep As Integer = CInt(_viewportHeight * pf)
             ' A point exactly on a thumb edge inside the track scrolls nothing.
             If pt.Y < g.ThumbRect.Top Then
-                _model.ScrollBy(-step2)
+                _model.ScrollBy(-pageStep)
             ElseIf pt.Y > g.ThumbRect.Bottom Then
-                _model.ScrollBy(step2)
+                _model.ScrollBy(pageStep)
             End If
             Return _model.Position <> oldPos
         End If
