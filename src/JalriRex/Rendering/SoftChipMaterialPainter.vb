@@ -269,12 +269,12 @@ Friend NotInheritable Class SoftChipMaterialPainter
         Dim cM As SKColor = SurfacePrimitivesPainter.WithAlphaByte(midColor, spec.MidAlpha)
         Dim c1 As SKColor = SurfacePrimitivesPainter.WithAlphaByte(spec.Bot, spec.BotAlpha)
 
-        Dim pts = New SKPoint(0, 0)
-        Dim pts2 = New SKPoint(0, CSng(key.H))
+        Dim gradientStart = New SKPoint(0, 0)
+        Dim gradientEnd = New SKPoint(0, CSng(key.H))
 
         _chipBodyShader = SKShader.CreateLinearGradient(
-        pts,
-        pts2,
+        gradientStart,
+        gradientEnd,
         New SKColor() {c0, cM, c1},
         New Single() {0.0F, midT, 1.0F},
         SKShaderTileMode.Clamp
