@@ -84,7 +84,7 @@ Namespace JalriRex.Rendering
                 reserveScrollRail:=False,
                 contract:=contract)
 
-            Dim result2 As MessageBoxMeasureResult = first
+            Dim measuredResult As MessageBoxMeasureResult = first
 
             ' The 0.5 px tolerance skips a second pass when the only headroom is sub-pixel.
             If first.HasScrollableContent AndAlso maxHeight > fixedHeight + 0.5F Then
@@ -96,7 +96,7 @@ Namespace JalriRex.Rendering
                 If expandedHeight < fixedHeight Then expandedHeight = fixedHeight
                 If expandedHeight > maxHeight Then expandedHeight = maxHeight
 
-                result2 = MeasureFixedSize(
+                measuredResult = MeasureFixedSize(
                     fixedWidth,
                     expandedHeight,
                     dpi,
@@ -112,10 +112,10 @@ Namespace JalriRex.Rendering
 
             ' Only content that still overflows after growing pays for the rail. The height is
             ' kept, so the rail pass only narrows the text.
-            If result2.HasScrollableContent Then
-                result2 = MeasureFixedSize(
+            If measuredResult.HasScrollableContent Then
+                measuredResult = MeasureFixedSize(
                     fixedWidth,
-                    result2.PanelHeight,
+                    measuredResult.PanelHeight,
                     dpi,
                     request,
                     buttons,
@@ -127,7 +127,7 @@ Namespace JalriRex.Rendering
                     contract:=contract)
             End If
 
-            Return result2
+            Return measuredResult
         End Function
 
         Private Shared Function ResolveMetrics(request As MessageBoxRequest, metrics As MessageBoxMetrics) As MessageBoxMetrics
