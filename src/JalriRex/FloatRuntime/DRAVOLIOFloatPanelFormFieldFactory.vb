@@ -86,7 +86,7 @@ Namespace JalriRex.FloatRuntime
         Public Shared Function AddLabel(group As DRAVOLIOGroupBox,
                                         layout As DRAVOLIOFloatPanelStackLayout,
                                         labelText As String,
-                                        Optional height As Single = 22.0F) As DRAVOLIOLabel
+                                        Optional height As Single = DefaultLabelHeight) As DRAVOLIOLabel
             If group Is Nothing Then Return Nothing
             If layout Is Nothing Then Return Nothing
 
