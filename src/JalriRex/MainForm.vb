@@ -1,9 +1,5 @@
 Imports SkiaSharp
-Imports JalriRex.Backdrop
-Imports JalriRex.Diagnostics
 Imports JalriRex.FloatRuntime
-Imports JalriRex.Localization
-Imports JalriRex.UIModel
 
 Namespace JalriRex
 Partial Public Class MainForm
