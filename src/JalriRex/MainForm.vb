@@ -10,9 +10,5 @@ Partial Public Class MainForm
         ZenleNor.Application.DRAVOLIOApplication.AttachWindow(Me, configure:=Sub(window) window.Shell.AttachStandardTopBar())
     End Sub
 
-#Enable Warning BC42105 ' 函数并非所有路径都返回值
-#Enable Warning BC42105 ' 函数并非所有路径都返回值
-#Enable Warning BC42105 ' 函数并非所有路径都返回值
-
 End Class
 End Namespace
