@@ -5,10 +5,9 @@ Namespace JalriRex.Rendering
 
     ''' <summary>
     ''' 负责绘制 【表单窗口】 的基础材质。
-    ''' 改进：
-    ''' 1. 修复顶部高光过强的问题，采用更柔和的渐变。
-    ''' 2. 增加玻璃反射光泽 (Gloss)。
-    ''' 3. 更温和的过渡。
+    ''' 1. 顶部高光采用柔和的渐变。
+    ''' 2. 玻璃反射光泽 (Gloss)。
+    ''' 3. 温和的过渡。
     ''' </summary>
     Friend NotInheritable Class CoolDialogShellMaterialPainter
         Implements IDisposable
@@ -40,7 +39,7 @@ Namespace JalriRex.Rendering
             ' 2. 主体背景 (Glass Body)
             DrawBaseBody(canvas, rectPx, radiusPx)
 
-            ' 3. 顶部高光 (修复过白问题：拉长过渡，降低透明度)
+            ' 3. 顶部高光 (过渡拉长，透明度较低，不致过白)
             DrawTopBloom(canvas, rectPx, radiusPx, dpi)
 
             ' 4. 内部白雾
