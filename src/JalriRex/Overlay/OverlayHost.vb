@@ -261,13 +261,13 @@ Namespace JalriRex.Overlay
             slot.AnimStartStamp = System.Diagnostics.Stopwatch.GetTimestamp()
         End Sub
 
-        '' 保留的立即关闭接口语义，仅供宿主生命周期和非动画清理调用，不会执行过渡动画
+        '' 立即关闭接口，仅供宿主生命周期和非动画清理调用，不会执行过渡动画
         Friend Sub CloseOverlayImmediate()
             CloseChildPopupImmediate()
             ClosePrimaryImmediate()
         End Sub
 
-        '' 保留的立即关闭接口语义，仅供宿主生命周期和非动画清理调用，不会执行过渡动画
+        '' 立即关闭接口，仅供宿主生命周期和非动画清理调用，不会执行过渡动画
         Friend Sub CloseChildPopupImmediate()
             ' The field is cleared before CloseLayer runs, so anything re-entering the host from
             ' the layer's close sees no child popup.
