@@ -277,17 +277,17 @@ Public NotInheritable Class DRAVOLIOPreviewCard
                           Optional subtitle As String = Nothing,
                           Optional resetView As Boolean = True,
                           Optional takeOwnership As Boolean = True)
-        Dim tt As String = If(title, String.Empty)
-        Dim ss As String = If(subtitle, String.Empty)
+        Dim titleText As String = If(title, String.Empty)
+        Dim subtitleText As String = If(subtitle, String.Empty)
 
         ' Same bitmap reference: nothing is disposed, and the view is reset only if the title,
         ' subtitle or ownership changed. An unchanged call does nothing, even with resetView set.
         If ReferenceEquals(_bitmap, bitmap) Then
-            If Not String.Equals(_title, tt, StringComparison.Ordinal) _
-                OrElse Not String.Equals(_subtitle, ss, StringComparison.Ordinal) _
+            If Not String.Equals(_title, titleText, StringComparison.Ordinal) _
+                OrElse Not String.Equals(_subtitle, subtitleText, StringComparison.Ordinal) _
                 OrElse _ownsBitmap <> takeOwnership Then
-                _title = tt
-                _subtitle = ss
+                _title = titleText
+                _subtitle = subtitleText
                 _ownsBitmap = takeOwnership
                 If resetView Then ResetViewCore()
                 InvalidateVisual()
@@ -300,8 +300,8 @@ Public NotInheritable Class DRAVOLIOPreviewCard
         DisposeCurrentBitmap()
         _bitmap = bitmap
         _ownsBitmap = takeOwnership
-        _title = tt
-        _subtitle = ss
+        _title = titleText
+        _subtitle = subtitleText
         ' Clears the old viewport so ZoomAtPoint cannot use the previous bitmap's bounds before
         ' the next paint.
         _lastViewportBoundsPx = SKRect.Empty
