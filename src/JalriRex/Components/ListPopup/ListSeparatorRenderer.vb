@@ -108,8 +108,8 @@ Namespace JalriRex.Components.ListPopup
 
                             ' The line sits on the bottom edge of the current row, between it and
                             ' the next row.
-                            Dim legacyY = PixelSnap.SnapHalf(y + rowH)
-                            canvas.DrawLine(x1, legacyY, x2, legacyY, paint)
+                            Dim lineY = PixelSnap.SnapHalf(y + rowH)
+                            canvas.DrawLine(x1, lineY, x2, lineY, paint)
                         End If
                     End If
 
