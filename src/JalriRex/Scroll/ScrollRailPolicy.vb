@@ -43,8 +43,8 @@ Namespace JalriRex.Scroll
             dpi = PixelSnap.SafeDpi(dpi)
 
             ' Width for the placeholder rail (10 DIP scaled by DPI).
-            Dim railWidth = CSng(10.0F * dpi)
-            Dim gapPx = CSng(3.0F * dpi) ' Empty gap between content and rail
+            Dim railWidth = 10.0F * dpi
+            Dim gapPx = 3.0F * dpi ' Empty gap between content and rail
             railWidth = Math.Max(4.0F * dpi, railWidth)
             gapPx = Math.Max(0.0F, gapPx)
 
