@@ -373,7 +373,7 @@ Namespace JalriRex.Controls
         Private Function GetDpiScale() As Single
             If DeviceDpi > 0 Then
                 ' 96 DPI is scale 1.0; 144 DPI gives 1.5.
-                Return CSng(DeviceDpi / 96.0F)
+                Return DeviceDpi / 96.0F
             End If
 
             Return 1.0F
