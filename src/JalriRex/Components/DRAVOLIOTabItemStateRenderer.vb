@@ -335,28 +335,28 @@ Friend NotInheritable Class DRAVOLIOTabItemStateRenderer
 
         Dim baseRim As SKColor = env.Tabs.Item.BaseRim
         Dim innerRim As SKColor = ColorMath.Mix(env.Tabs.Item.BaseRim, env.Surface.BorderInner, 0.42F)
-        Dim baseAlpha As Byte = CByte(54)
-        Dim innerAlpha As Byte = CByte(22)
+        Dim baseAlpha As Byte = 54
+        Dim innerAlpha As Byte = 22
 
         Select Case st
             Case InteractionState.Selected
                 baseRim = ColorMath.Mix(baseRim, env.AppTheme.Brand.BrandHighlight, 0.26F)
                 innerRim = ColorMath.Mix(innerRim, env.AppTheme.Brand.BrandSilverSoft, 0.18F)
-                baseAlpha = CByte(78)
-                innerAlpha = CByte(30)
+                baseAlpha = 78
+                innerAlpha = 30
 
             Case InteractionState.Hover
                 baseRim = ColorMath.Mix(baseRim, env.AppTheme.Brand.BrandHighlight, 0.14F)
-                baseAlpha = CByte(58)
-                innerAlpha = CByte(24)
+                baseAlpha = 58
+                innerAlpha = 24
 
             Case InteractionState.Pressed
-                baseAlpha = CByte(38)
-                innerAlpha = CByte(12)
+                baseAlpha = 38
+                innerAlpha = 12
 
             Case InteractionState.Disabled
-                baseAlpha = CByte(24)
-                innerAlpha = CByte(8)
+                baseAlpha = 24
+                innerAlpha = 8
         End Select
 
         SurfaceRing.DrawIdleRim(
