@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 
 Namespace ZenleNor.Components
     ''' <summary>
-    ''' Minimum keyboard-navigation helper for DRAVOLIOTreeView V1.1.
+    ''' Minimum keyboard-navigation helper for DRAVOLIOTreeView.
     ''' Works on the latest visible flatten projection to keep navigation aligned with rendered rows.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOTreeKeyboardNavigator
