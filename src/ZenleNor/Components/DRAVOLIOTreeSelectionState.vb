@@ -5,7 +5,7 @@ Imports System.Collections.Generic
 
 Namespace ZenleNor.Components
     ''' <summary>
-    ''' Single-selection state helper for DRAVOLIOTreeView (V1.1).
+    ''' Single-selection state helper for DRAVOLIOTreeView.
     ''' Keeps selected-node logic separated from control-level rendering/input orchestration.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOTreeSelectionState
