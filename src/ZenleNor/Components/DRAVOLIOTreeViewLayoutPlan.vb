@@ -8,8 +8,8 @@ Imports ZenleNor.Values
 
 Namespace ZenleNor.Components
     ''' <summary>
-    ''' Resolved Tree layout coordinator for V1.1.
-    ''' Consumes V1.0 responsive layout contracts and keeps Tree row decisions deterministic.
+    ''' Resolved Tree layout coordinator.
+    ''' Consumes the responsive layout contracts and keeps Tree row decisions deterministic.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOTreeViewLayoutPlan
         ''' <summary>
