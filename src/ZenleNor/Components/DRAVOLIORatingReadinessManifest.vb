@@ -1,6 +1,6 @@
 Namespace ZenleNor.Components
     ''' <summary>
-    ''' Manifest readiness cho DRAVOLIORating theo scope hiện tại của Wave 59.
+    ''' Manifest readiness cho DRAVOLIORating.
     ''' Mục tiêu của file này là gộp trạng thái readiness và persistence rule
     ''' thành một contract đọc được để audit/regression dùng chung.
     ''' </summary>
