@@ -212,7 +212,7 @@ Namespace ZenleNor.Components
         End Function
 
         ''' <summary>
-        ''' Annotation guard cho Scope Rating trong wave hiện tại.
+        ''' Annotation guard cho Scope Rating.
         ''' Hàm luôn trả <see langword="True"/>; nếu sau này cần đổi anchor, chỉ cần sửa
         ''' điểm policy kiểm tra này thay vì phải sửa mọi lời gọi trong control.
         ''' </summary>
