@@ -122,9 +122,9 @@ Namespace ZenleNor.Components
         ''' just been created.
         ''' </summary>
         Public Shared Function Create(Optional ByVal availableItems As IEnumerable(Of String) = Nothing, Optional ByVal selectedItems As IEnumerable(Of String) = Nothing) As DRAVOLIOTransferList
-            Dim _TransferList As New DRAVOLIOTransferList()
-            _TransferList.SetItemsInternal(availableItems, selectedItems, shouldRaise:=False)
-            Return _TransferList
+            Dim transferList As New DRAVOLIOTransferList()
+            transferList.SetItemsInternal(availableItems, selectedItems, shouldRaise:=False)
+            Return transferList
         End Function
 
         Public Event SelectionChanged As EventHandler
@@ -137,9 +137,9 @@ Namespace ZenleNor.Components
             Set(ByVal value As String)
                 ' Empty input falls back to the default title, and an ordinal equality check skips
                 ' layout requests when nothing changed.
-                Dim _normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Transfer list")
-                If String.Equals(_title, _normalized, StringComparison.Ordinal) Then Return
-                _title = _normalized
+                Dim normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Transfer list")
+                If String.Equals(_title, normalized, StringComparison.Ordinal) Then Return
+                _title = normalized
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTransferList.Title")
                 InvalidateVisual()
             End Set
@@ -150,9 +150,9 @@ Namespace ZenleNor.Components
                 Return _availableTitle
             End Get
             Set(ByVal value As String)
-                Dim _normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Available")
-                If String.Equals(_availableTitle, _normalized, StringComparison.Ordinal) Then Return
-                _availableTitle = _normalized
+                Dim normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Available")
+                If String.Equals(_availableTitle, normalized, StringComparison.Ordinal) Then Return
+                _availableTitle = normalized
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTransferList.AvailableTitle")
                 InvalidateVisual()
             End Set
@@ -163,9 +163,9 @@ Namespace ZenleNor.Components
                 Return _selectedTitle
             End Get
             Set(ByVal value As String)
-                Dim _normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Selected")
-                If String.Equals(_selectedTitle, _normalized, StringComparison.Ordinal) Then Return
-                _selectedTitle = _normalized
+                Dim normalized As String = DRAVOLIOTransferListPolicy.NormalizeTitle(value, "Selected")
+                If String.Equals(_selectedTitle, normalized, StringComparison.Ordinal) Then Return
+                _selectedTitle = normalized
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTransferList.SelectedTitle")
                 InvalidateVisual()
             End Set
@@ -179,9 +179,9 @@ Namespace ZenleNor.Components
                 ' The filter text is normalized like an item. The scroll position is reset because
                 ' the old top may exceed the new match count. The layout is not refreshed because
                 ' the filter does not change the measured size.
-                Dim _normalized As String = DRAVOLIOTransferListPolicy.NormalizeItem(value)
-                If String.Equals(_availableFilterText, _normalized, StringComparison.Ordinal) Then Return
-                _availableFilterText = _normalized
+                Dim normalized As String = DRAVOLIOTransferListPolicy.NormalizeItem(value)
+                If String.Equals(_availableFilterText, normalized, StringComparison.Ordinal) Then Return
+                _availableFilterText = normalized
                 _availableTopIndex = 0
                 InvalidateVisual()
             End Set
@@ -192,9 +192,9 @@ Namespace ZenleNor.Components
                 Return _selectedFilterText
             End Get
             Set(ByVal value As String)
-                Dim _normalized As String = DRAVOLIOTransferListPolicy.NormalizeItem(value)
-                If String.Equals(_selectedFilterText, _normalized, StringComparison.Ordinal) Then Return
-                _selectedFilterText = _normalized
+                Dim normalized As String = DRAVOLIOTransferListPolicy.NormalizeItem(value)
+                If String.Equals(_selectedFilterText, normalized, StringComparison.Ordinal) Then Return
+                _selectedFilterText = normalized
                 _selectedTopIndex = 0
                 InvalidateVisual()
             End Set
@@ -274,11 +274,11 @@ Namespace ZenleNor.Components
         End Function
 
         Public Function AddAvailableItem(ByVal text As String) As DRAVOLIOTransferList
-            Dim _item As String = DRAVOLIOTransferListPolicy.NormalizeItem(text)
+            Dim item As String = DRAVOLIOTransferListPolicy.NormalizeItem(text)
             ' Items that normalize to empty are dropped, and so is anything past 512 entries.
             ' Neither case raises an event or reports the rejection.
-            If _item.Length = 0 OrElse _available.Count >= 512 Then Return Me
-            _available.Add(_item)
+            If item.Length = 0 OrElse _available.Count >= 512 Then Return Me
+            _available.Add(item)
             NormalizeSelectionAfterCollectionChange()
             RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTransferList.AddAvailableItem")
             InvalidateVisual()
@@ -287,10 +287,10 @@ Namespace ZenleNor.Components
 
         Public Function AddAvailableItems(ByVal items As IEnumerable(Of String)) As DRAVOLIOTransferList
             If items Is Nothing Then Return Me
-            For Each _Item As String In items
+            For Each item As String In items
                 ' Every item passes the same checks, so a long input is truncated at 512 without
                 ' an error.
-                AddAvailableItem(_Item)
+                AddAvailableItem(item)
             Next
 
             Return Me
@@ -393,17 +393,17 @@ Namespace ZenleNor.Components
         End Function
 
         Friend Function MeasureIntrinsicSize(ByVal context As DRAVOLIOSizeContext, ByVal intent As DRAVOLIOSize) As DRAVOLIOSizeResult Implements IMASIntrinsicSizeContract.MeasureIntrinsicSize
-            Dim _context As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
+            Dim safeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' The preferred size is 760×360 and the minimum is 260×220. Width is capped at 1180
             ' and height is unbounded, with a 16 px inset on every side.
-            Dim _desired As New SKSize(760.0F, 360.0F)
-            Dim _min As New SKSize(260.0F, 220.0F)
+            Dim desired As New SKSize(760.0F, 360.0F)
+            Dim min As New SKSize(260.0F, 220.0F)
             Return DRAVOLIOSizeResolver.FromMeasured(
-                _desired,
-                _min,
+                desired,
+                min,
                 New SKSize(1180.0F, Single.PositiveInfinity),
                 intent,
-                _context,
+                safeContext,
                 True,
                 True,
                 New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
@@ -415,39 +415,39 @@ Namespace ZenleNor.Components
         Protected Overrides Sub Render(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal pixelBounds As SKRect)
             If canvas Is Nothing OrElse ctx Is Nothing OrElse pixelBounds.Width <= 1.0F OrElse pixelBounds.Height <= 1.0F Then Return
 
-            Dim _dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
+            Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
             ' The DPI is kept for pointer hit-testing, which runs outside Render and has no theme
             ' context.
-            _lastDpi = _dpi
-            Dim _bounds As SKRect = PixelSnap.SnapRect(pixelBounds, _dpi)
-            If _bounds.Width <= 1.0F OrElse _bounds.Height <= 1.0F Then Return
+            _lastDpi = dpi
+            Dim bounds As SKRect = PixelSnap.SnapRect(pixelBounds, dpi)
+            If bounds.Width <= 1.0F OrElse bounds.Height <= 1.0F Then Return
 
             ' The plan is rebuilt each frame from the snapped bounds and kept so that hit-testing
             ' uses the same metrics as the frame on screen.
-            Dim plan As DRAVOLIOTransferListLayoutPlan = DRAVOLIOTransferListLayoutPlan.Create(DRAVOLIOResponsiveLayoutResolver.FromTheme(ctx, _bounds, SizeIntent, DRAVOLIOTransferListLayoutPlan.Thresholds))
+            Dim plan As DRAVOLIOTransferListLayoutPlan = DRAVOLIOTransferListLayoutPlan.Create(DRAVOLIOResponsiveLayoutResolver.FromTheme(ctx, bounds, SizeIntent, DRAVOLIOTransferListLayoutPlan.Thresholds))
             _lastLayoutPlan = plan
 
-            _primitives.DrawCardSurface(canvas, ctx, _bounds, _dpi, _contract, DRAVOLIOCardVisualStyle.Secondary)
+            _primitives.DrawCardSurface(canvas, ctx, bounds, dpi, _contract, DRAVOLIOCardVisualStyle.Secondary)
 
-            Dim content As SKRect = PixelSnap.SnapRect(Inset(_bounds, plan.ContentInsetPx), _dpi)
+            Dim content As SKRect = PixelSnap.SnapRect(Inset(bounds, plan.ContentInsetPx), dpi)
             If content.Width <= 1.0F OrElse content.Height <= 1.0F Then Return
 
-            DrawTitle(canvas, ctx, content, _dpi, plan)
+            DrawTitle(canvas, ctx, content, dpi, plan)
             ' The header gap is added only when a header is shown, so a hidden title leaves no
             ' empty band.
             Dim body As New SKRect(content.Left, content.Top + plan.HeaderHeightPx + If(plan.HeaderHeightPx > 0.0F, plan.HeaderGapPx, 0.0F), content.Right, content.Bottom)
             ' The rects must be resolved before DrawPanel and DrawRail, because both read the
             ' rects this call stores. Hit-testing between frames also reads them.
-            ResolveRects(body, _dpi, plan, DRAVOLIOTransferListPolicy.ResolveRightToLeft())
-            DrawPanel(canvas, ctx, _availablePanelRect, _dpi, plan, True)
-            DrawPanel(canvas, ctx, _selectedPanelRect, _dpi, plan, False)
-            DrawRail(canvas, ctx, body, _dpi, plan)
+            ResolveRects(body, dpi, plan, DRAVOLIOTransferListPolicy.ResolveRightToLeft())
+            DrawPanel(canvas, ctx, _availablePanelRect, dpi, plan, True)
+            DrawPanel(canvas, ctx, _selectedPanelRect, dpi, plan, False)
+            DrawRail(canvas, ctx, body, dpi, plan)
         End Sub
 
         Private Sub DrawTitle(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan)
             If plan Is Nothing OrElse Not plan.ShowTitle OrElse plan.HeaderHeightPx <= 1.0F Then Return
-            Dim _titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + plan.HeaderHeightPx)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, _titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOTransferListPolicy.ResolvePrimaryTextColor(ctx), TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + plan.HeaderHeightPx)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOTransferListPolicy.ResolvePrimaryTextColor(ctx), TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
         End Sub
 
         Private Sub ResolveRects(ByVal body As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan, ByVal isRtl As Boolean)
@@ -464,89 +464,89 @@ Namespace ZenleNor.Components
             _removeAllRect = SKRect.Empty
             If body.Width <= 1.0F OrElse body.Height <= 1.0F OrElse plan Is Nothing Then Return
 
-            Dim _gap As Single = plan.GapPx
+            Dim gap As Single = plan.GapPx
 
             If plan.IsStacked Then
-                Dim _railHeight As Single = Math.Max(24.0F * dpi, plan.RailHeightPx)
+                Dim railHeight As Single = Math.Max(24.0F * dpi, plan.RailHeightPx)
                 ' The stacked panels split the height left after the rail and two gaps. For
                 ' example, body 400, rail 40 and gap 8 give (400−40−16)/2 = 172 each, with a floor
                 ' of 24 px.
-                Dim _panelHeight As Single = Math.Max(24.0F * dpi, (body.Height - _railHeight - (_gap * 2.0F)) * 0.5F)
-                Dim _top As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, body.Top, body.Right, Math.Min(body.Bottom, body.Top + _panelHeight)), dpi)
-                Dim _railTop As Single = _top.Bottom + _gap
-                _railRect = PixelSnap.SnapRect(New SKRect(body.Left, _railTop, body.Right, Math.Min(body.Bottom, _railTop + _railHeight)), dpi)
-                Dim _bottom As Single = _railRect.Bottom + _gap
-                Dim _bottomRect As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, _bottom, body.Right, body.Bottom), dpi)
-                _leftPanelRect = _top
-                _rightPanelRect = _bottomRect
-                _availablePanelRect = _top
-                _selectedPanelRect = _bottomRect
+                Dim panelHeight As Single = Math.Max(24.0F * dpi, (body.Height - railHeight - (gap * 2.0F)) * 0.5F)
+                Dim top As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, body.Top, body.Right, Math.Min(body.Bottom, body.Top + panelHeight)), dpi)
+                Dim railTop As Single = top.Bottom + gap
+                _railRect = PixelSnap.SnapRect(New SKRect(body.Left, railTop, body.Right, Math.Min(body.Bottom, railTop + railHeight)), dpi)
+                Dim bottom As Single = _railRect.Bottom + gap
+                Dim bottomRect As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, bottom, body.Right, body.Bottom), dpi)
+                _leftPanelRect = top
+                _rightPanelRect = bottomRect
+                _availablePanelRect = top
+                _selectedPanelRect = bottomRect
             Else
-                Dim _railWidth As Single = Math.Max(28.0F * dpi, plan.RailWidthPx)
+                Dim railWidth As Single = Math.Max(28.0F * dpi, plan.RailWidthPx)
                 ' Each panel gets half of what remains after the rail and two gaps. For example,
                 ' body 600, rail 28 and gap 8 give (600−28−16)/2 = 278.
-                Dim _panelWidth As Single = Math.Max(80.0F * dpi, (body.Width - _railWidth - (_gap * 2.0F)) * 0.5F)
+                Dim panelWidth As Single = Math.Max(80.0F * dpi, (body.Width - railWidth - (gap * 2.0F)) * 0.5F)
                 ' If the 80 px floor would overflow the body, the width is recomputed with a 24 px
                 ' floor. For example, at body 150, rail 28 and gap 8: (150−28−16)/2 = 53, which is
                 ' raised to 80, and 80·2+28+16 = 204 > 150, so the width falls back to 53.
-                If _panelWidth * 2.0F + _railWidth + _gap * 2.0F > body.Width Then
-                    _panelWidth = Math.Max(24.0F * dpi, (body.Width - _railWidth - (_gap * 2.0F)) * 0.5F)
+                If panelWidth * 2.0F + railWidth + gap * 2.0F > body.Width Then
+                    panelWidth = Math.Max(24.0F * dpi, (body.Width - railWidth - (gap * 2.0F)) * 0.5F)
                 End If
 
-                Dim _leftRect As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, body.Top, body.Left + _panelWidth, body.Bottom), dpi)
-                Dim _railLeft As Single = _leftRect.Right + _gap
-                _railRect = PixelSnap.SnapRect(New SKRect(_railLeft, body.Top, Math.Min(body.Right, _railLeft + _railWidth), body.Bottom), dpi)
+                Dim leftRect As SKRect = PixelSnap.SnapRect(New SKRect(body.Left, body.Top, body.Left + panelWidth, body.Bottom), dpi)
+                Dim railLeft As Single = leftRect.Right + gap
+                _railRect = PixelSnap.SnapRect(New SKRect(railLeft, body.Top, Math.Min(body.Right, railLeft + railWidth), body.Bottom), dpi)
                 ' The right panel runs to body.Right, so snapping remainders go into it rather
                 ' than leaving a sliver.
-                Dim _rightRect As SKRect = PixelSnap.SnapRect(New SKRect(_railRect.Right + _gap, body.Top, body.Right, body.Bottom), dpi)
-                _leftPanelRect = _leftRect
-                _rightPanelRect = _rightRect
+                Dim rightRect As SKRect = PixelSnap.SnapRect(New SKRect(_railRect.Right + gap, body.Top, body.Right, body.Bottom), dpi)
+                _leftPanelRect = leftRect
+                _rightPanelRect = rightRect
                 ' In a right-to-left side-by-side layout, the available list is drawn in the right
                 ' panel and the selected list in the left. The stacked branch above always puts
                 ' the available list on top.
-                _availablePanelRect = If(isRtl, _rightRect, _leftRect)
-                _selectedPanelRect = If(isRtl, _leftRect, _rightRect)
+                _availablePanelRect = If(isRtl, rightRect, leftRect)
+                _selectedPanelRect = If(isRtl, leftRect, rightRect)
             End If
         End Sub
 
         Private Sub DrawPanel(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan, ByVal availablePanel As Boolean)
             If rect.Width <= 1.0F OrElse rect.Height <= 1.0F OrElse plan Is Nothing Then Return
-            Dim _accent As SKColor = DRAVOLIOTransferListPolicy.ResolveAccentColor(ctx)
-            Dim _primary As SKColor = DRAVOLIOTransferListPolicy.ResolvePrimaryTextColor(ctx)
-            Dim _muted As SKColor = DRAVOLIOTransferListPolicy.ResolveMutedTextColor(ctx)
-            Dim _radius As Single = plan.PanelRadiusPx
+            Dim accent As SKColor = DRAVOLIOTransferListPolicy.ResolveAccentColor(ctx)
+            Dim primary As SKColor = DRAVOLIOTransferListPolicy.ResolvePrimaryTextColor(ctx)
+            Dim muted As SKColor = DRAVOLIOTransferListPolicy.ResolveMutedTextColor(ctx)
+            Dim radius As Single = plan.PanelRadiusPx
 
-            Using _panelFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = _accent.WithAlpha(30)}
-                canvas.DrawRoundRect(rect, _radius, _radius, _panelFill)
+            Using panelFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(30)}
+                canvas.DrawRoundRect(rect, radius, radius, panelFill)
             End Using
 
-            Using _panelStroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = _muted.WithAlpha(62)}
-                canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(2.0F * dpi, _radius - 0.5F * dpi), Math.Max(2.0F * dpi, _radius - 0.5F * dpi), _panelStroke)
+            Using panelStroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = muted.WithAlpha(62)}
+                canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(2.0F * dpi, radius - 0.5F * dpi), Math.Max(2.0F * dpi, radius - 0.5F * dpi), panelStroke)
             End Using
 
-            Dim _padding As Single = plan.PanelPaddingPx
+            Dim padding As Single = plan.PanelPaddingPx
             ' The header is 30 logical px scaled by DPI and ChromeScale. HitTestRows repeats this
             ' formula.
-            Dim _headerRect As New SKRect(rect.Left + _padding, rect.Top + _padding, rect.Right - _padding, rect.Top + _padding + (30.0F * dpi * plan.ResponsiveProfile.ChromeScale))
-            Dim _panelTitle As String = If(availablePanel, _availableTitle, _selectedTitle)
+            Dim headerRect As New SKRect(rect.Left + padding, rect.Top + padding, rect.Right - padding, rect.Top + padding + (30.0F * dpi * plan.ResponsiveProfile.ChromeScale))
+            Dim panelTitle As String = If(availablePanel, _availableTitle, _selectedTitle)
             ' The panel count reads as filtered/total, for example "3 / 10" while a filter is
             ' active.
-            Dim _visibleCount As Integer = BuildVisibleIndexes(If(availablePanel, _available, _selected), If(availablePanel, _availableFilterText, _selectedFilterText)).Count
-            Dim _count As String = _visibleCount.ToString(CultureInfo.CurrentCulture) & " / " & If(availablePanel, _available.Count, _selected.Count).ToString(CultureInfo.CurrentCulture)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _panelTitle, _headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, _primary, TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
-            If plan.ShowPanelCounts Then TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _count, _headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, _muted.WithAlpha(150), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            Dim visibleCount As Integer = BuildVisibleIndexes(If(availablePanel, _available, _selected), If(availablePanel, _availableFilterText, _selectedFilterText)).Count
+            Dim count As String = visibleCount.ToString(CultureInfo.CurrentCulture) & " / " & If(availablePanel, _available.Count, _selected.Count).ToString(CultureInfo.CurrentCulture)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, panelTitle, headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, primary, TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            If plan.ShowPanelCounts Then TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, count, headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, muted.WithAlpha(150), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
 
-            Dim _cursorY As Single = _headerRect.Bottom + plan.RowGapPx
+            Dim cursorY As Single = headerRect.Bottom + plan.RowGapPx
 
             If plan.ShowSearch AndAlso plan.SearchHeightPx > 1.0F Then
-                Dim _searchRect As SKRect = PixelSnap.SnapRect(New SKRect(rect.Left + _padding, _cursorY, rect.Right - _padding, _cursorY + plan.SearchHeightPx), dpi)
+                Dim searchRect As SKRect = PixelSnap.SnapRect(New SKRect(rect.Left + padding, cursorY, rect.Right - padding, cursorY + plan.SearchHeightPx), dpi)
                 If availablePanel Then
-                    _availableSearchRect = _searchRect
+                    _availableSearchRect = searchRect
                 Else
-                    _selectedSearchRect = _searchRect
+                    _selectedSearchRect = searchRect
                 End If
-                DrawSearchBox(canvas, ctx, _searchRect, dpi, plan, _accent, _muted, If(availablePanel, _availableFilterText, _selectedFilterText), availablePanel)
-                _cursorY = _searchRect.Bottom + plan.RowGapPx
+                DrawSearchBox(canvas, ctx, searchRect, dpi, plan, accent, muted, If(availablePanel, _availableFilterText, _selectedFilterText), availablePanel)
+                cursorY = searchRect.Bottom + plan.RowGapPx
             Else
                 If availablePanel Then
                     _availableSearchRect = SKRect.Empty
@@ -558,16 +558,16 @@ Namespace ZenleNor.Components
             ' The rows start where HitTestRows expects them: padding, header, RowGapPx, and then
             ' the search box plus RowGapPx when search is shown. Any change here needs the same
             ' change there.
-            Dim _rowsRect As New SKRect(rect.Left + _padding, _cursorY, rect.Right - _padding, rect.Bottom - _padding)
-            DrawRows(canvas, ctx, _rowsRect, dpi, plan, availablePanel, _primary, _muted, _accent)
+            Dim rowsRect As New SKRect(rect.Left + padding, cursorY, rect.Right - padding, rect.Bottom - padding)
+            DrawRows(canvas, ctx, rowsRect, dpi, plan, availablePanel, primary, muted, accent)
         End Sub
 
         Private Sub DrawSearchBox(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan, ByVal accent As SKColor, ByVal muted As SKColor, ByVal filterText As String, ByVal availablePanel As Boolean)
-            Dim _isActivePanel As Boolean = (_activeAvailablePanel = availablePanel)
+            Dim isActivePanel As Boolean = (_activeAvailablePanel = availablePanel)
             ' The active panel's search box gets a stronger fill (alpha 34 against 22) to show
             ' where typing will go.
-            Using _search As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(If(_isActivePanel, CByte(34), CByte(22)))}
-                canvas.DrawRoundRect(rect, rect.Height * 0.5F, rect.Height * 0.5F, _search)
+            Using search As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(If(isActivePanel, CByte(34), CByte(22)))}
+                canvas.DrawRoundRect(rect, rect.Height * 0.5F, rect.Height * 0.5F, search)
             End Using
             ' An empty filter shows the placeholder "Search" in the muted color.
             Dim displayText As String = If(String.IsNullOrEmpty(filterText), "Search", filterText)
@@ -576,15 +576,15 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub DrawRows(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rowsRect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan, ByVal availablePanel As Boolean, ByVal primary As SKColor, ByVal muted As SKColor, ByVal accent As SKColor)
-            Dim _source As List(Of String) = If(availablePanel, _available, _selected)
-            Dim _selectedIndex As Integer = If(availablePanel, _availableSelectedIndex, _selectedSelectedIndex)
-            Dim _topIndex As Integer = If(availablePanel, _availableTopIndex, _selectedTopIndex)
-            Dim _filterText As String = If(availablePanel, _availableFilterText, _selectedFilterText)
-            Dim _emptyText As String = If(availablePanel, "No available items", "No selected items")
-            Dim _visibleIndexes As List(Of Integer) = BuildVisibleIndexes(_source, _filterText)
-            If _visibleIndexes.Count <= 0 Then
-                Dim _message As String = If(_source.Count = 0, _emptyText, "No matches")
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _message, rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, muted.WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            Dim source As List(Of String) = If(availablePanel, _available, _selected)
+            Dim selectedIndex As Integer = If(availablePanel, _availableSelectedIndex, _selectedSelectedIndex)
+            Dim topIndex As Integer = If(availablePanel, _availableTopIndex, _selectedTopIndex)
+            Dim filterText As String = If(availablePanel, _availableFilterText, _selectedFilterText)
+            Dim emptyText As String = If(availablePanel, "No available items", "No selected items")
+            Dim visibleIndexes As List(Of Integer) = BuildVisibleIndexes(source, filterText)
+            If visibleIndexes.Count <= 0 Then
+                Dim message As String = If(source.Count = 0, emptyText, "No matches")
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, message, rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, muted.WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
                 Return
             End If
 
@@ -593,17 +593,17 @@ Namespace ZenleNor.Components
             ' The scroll position counts filtered positions and is clamped to the last one. For
             ' example, a top index of 7 with only 3 matches draws from position 2, so filtering
             ' never leaves the panel blank.
-            Dim safeTop As Integer = Math.Max(0, Math.Min(_topIndex, Math.Max(0, _visibleIndexes.Count - 1)))
+            Dim safeTop As Integer = Math.Max(0, Math.Min(topIndex, Math.Max(0, visibleIndexes.Count - 1)))
             ' Adding one gap to the height lets the last row fit without its trailing gap. For
             ' example, height 200, row 32 and gap 4 give floor(204/36) = 5 rows. At least one row
             ' is always attempted.
             Dim fittingRows As Integer = Math.Max(1, CInt(Math.Floor((rowsRect.Height + gap) / Math.Max(1.0F, rowHeight + gap))))
             ' The row count is limited by the plan's MaxVisibleRows, by the rows that fit, and by
-            ' the matches remaining after safeTop, so indexing into _visibleIndexes stays in
+            ' the matches remaining after safeTop, so indexing into visibleIndexes stays in
             ' range.
-            Dim maxRows As Integer = Math.Min(Math.Min(plan.MaxVisibleRows, fittingRows), _visibleIndexes.Count - safeTop)
+            Dim maxRows As Integer = Math.Min(Math.Min(plan.MaxVisibleRows, fittingRows), visibleIndexes.Count - safeTop)
             For visualIndex As Integer = 0 To maxRows - 1
-                Dim actualIndex As Integer = _visibleIndexes(safeTop + visualIndex)
+                Dim actualIndex As Integer = visibleIndexes(safeTop + visualIndex)
                 Dim rowTop As Single = rowsRect.Top + (visualIndex * (rowHeight + gap))
                 ' A half-pixel tolerance absorbs snapping error, so a row that ends a fraction
                 ' past the bottom is still drawn.
@@ -611,7 +611,7 @@ Namespace ZenleNor.Components
                 Dim rowRect As SKRect = PixelSnap.SnapRect(New SKRect(rowsRect.Left, rowTop, rowsRect.Right, rowTop + rowHeight), dpi)
                 ' The selection is compared by raw source index, because selection indexes count
                 ' positions in the full list, not the filtered view.
-                DrawRow(canvas, ctx, rowRect, dpi, plan, availablePanel, actualIndex, _source(actualIndex), actualIndex = _selectedIndex, primary, muted, accent)
+                DrawRow(canvas, ctx, rowRect, dpi, plan, availablePanel, actualIndex, source(actualIndex), actualIndex = selectedIndex, primary, muted, accent)
             Next
         End Sub
 
@@ -704,8 +704,8 @@ Namespace ZenleNor.Components
             ' pressed (84) takes precedence over hovered (58), which takes precedence over resting
             ' (36).
             Dim alpha As Byte = If(Not enabledAction, CByte(28), If(_pressedAction = action, CByte(84), If(_hoverAction = action, CByte(58), CByte(36))))
-            Using _buttonFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(alpha)}
-                canvas.DrawRoundRect(rect, plan.ButtonRadiusPx, plan.ButtonRadiusPx, _buttonFill)
+            Using buttonFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(alpha)}
+                canvas.DrawRoundRect(rect, plan.ButtonRadiusPx, plan.ButtonRadiusPx, buttonFill)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, glyph, rect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, If(enabledAction, primary, muted), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
         End Sub
@@ -983,7 +983,7 @@ Namespace ZenleNor.Components
             ' 500 and a source of 20 moves 12 and leaves 8 behind.
             Dim remainingCapacity As Integer = Math.Max(0, 512 - target.Count)
             If remainingCapacity <= 0 Then Return
-            For _Index As Integer = 0 To Math.Min(remainingCapacity, source.Count) - 1
+            For index As Integer = 0 To Math.Min(remainingCapacity, source.Count) - 1
                 ' Items are taken from the front, so the source order is kept in the target, after
                 ' the target's existing items.
                 target.Add(source(0))
@@ -1051,8 +1051,8 @@ Namespace ZenleNor.Components
         Private Function HitTestRow(ByVal pt As SKPoint) As RowHit
             ' The available panel is tested first, and a miss there falls through to the selected
             ' panel.
-            Dim _leftHit As RowHit = HitTestRows(pt, True, _availablePanelRect, _available, _availableTopIndex)
-            If _leftHit.Index >= 0 Then Return _leftHit
+            Dim leftHit As RowHit = HitTestRows(pt, True, _availablePanelRect, _available, _availableTopIndex)
+            If leftHit.Index >= 0 Then Return leftHit
             Return HitTestRows(pt, False, _selectedPanelRect, _selected, _selectedTopIndex)
         End Function
 
