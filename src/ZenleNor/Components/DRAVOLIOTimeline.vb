@@ -632,7 +632,7 @@ Namespace ZenleNor.Components
 
         Protected Overrides Function OnMouseDown(ctx As JalriRexContext, ptPx As SKPoint, button As Integer) As Boolean
             ' Only the left button is handled. Other buttons return False so they stay unconsumed.
-            If Not CBool(CInt(button) = CInt(MouseButtons.Left)) Then Return False
+            If button <> CInt(MouseButtons.Left) Then Return False
             _pressedIndex = HitTest(ptPx)
             If _pressedIndex >= 0 Then
                 InvalidateVisual()
@@ -643,7 +643,7 @@ Namespace ZenleNor.Components
         End Function
 
         Protected Overrides Function OnMouseUp(ctx As JalriRexContext, ptPx As SKPoint, button As Integer) As Boolean
-            If Not CBool(CInt(button) = CInt(MouseButtons.Left)) Then Return False
+            If button <> CInt(MouseButtons.Left) Then Return False
             Dim index As Integer = HitTest(ptPx)
             ' A click needs the press and the release on the same row. Dragging off the row and
             ' releasing elsewhere selects nothing.
