@@ -204,7 +204,7 @@ Namespace ZenleNor.Components
                 ' Width reserved left of the logo runs from the bar's left edge to the button's
                 ' right edge plus a 3 px * dpi gap. Example: bar left 0, height 48, dpi 1.5 gives
                 ' button x 12, side 30, right 42, so 42 + 4.5 = 46.5 before any snapping.
-                logoReservedW = CSng(_menuButtonRectPx.Right - barRectPx.Left + 3.0F * _dpi)
+                logoReservedW = _menuButtonRectPx.Right - barRectPx.Left + 3.0F * _dpi
             End If
 
             _controller.UpdateLayout(_item, barRectPx, _dpi, logoReservedW)
