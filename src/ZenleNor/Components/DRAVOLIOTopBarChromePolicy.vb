@@ -50,10 +50,10 @@ Namespace ZenleNor.Components
             Dim safeDpi As Single = NormalizeDpi(dpi)
             If barRectPx.Width <= 1.0F OrElse barRectPx.Height <= 1.0F Then Return SKRect.Empty
 
-            Dim safeLeft As Single = CSng(Math.Min(0.0F, barRectPx.Left))
-            Dim safeTop As Single = CSng(Math.Min(0.0F, barRectPx.Top))
-            Dim safeRight As Single = CSng(Math.Max(barRectPx.Right, barRectPx.Left + 4000.0F * safeDpi))
-            Dim safeBottom As Single = CSng(Math.Max(barRectPx.Bottom, barRectPx.Top + 4000.0F * safeDpi))
+            Dim safeLeft As Single = Math.Min(0.0F, barRectPx.Left)
+            Dim safeTop As Single = Math.Min(0.0F, barRectPx.Top)
+            Dim safeRight As Single = Math.Max(barRectPx.Right, barRectPx.Left + 4000.0F * safeDpi)
+            Dim safeBottom As Single = Math.Max(barRectPx.Bottom, barRectPx.Top + 4000.0F * safeDpi)
             Return New SKRect(safeLeft, safeTop, safeRight, safeBottom)
         End Function
 
