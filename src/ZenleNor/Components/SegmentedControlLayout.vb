@@ -41,7 +41,7 @@ Namespace ZenleNor.Components
             m.HostR = hostRect
 
             dpi = ZenleNor.General.PixelSnap.SafeDpi(dpi)
-            m.HairW = CSng(Math.Max(1.0F, 1.0F * dpi))
+            m.HairW = Math.Max(1.0F, 1.0F * dpi)
 
             ' Early exits still return HairW, but PillR, Segments and IndicatorR stay empty.
             If hostRect.IsEmpty OrElse hostRect.Width <= 1.0F OrElse hostRect.Height <= 1.0F Then Return m
@@ -52,7 +52,7 @@ Namespace ZenleNor.Components
             Dim snapStep = metrics.SnapStepPx
 
             ' HostR is expected to be already snapped by callers.
-            Dim height = CSng(Math.Max(1.0F, hostRect.Height))
+            Dim height = Math.Max(1.0F, hostRect.Height)
             m.HeightPx = height
 
             ' Insets scale from the shorter side, e.g. a 200x40 host gives insetX 4.4 and insetY
@@ -93,10 +93,10 @@ Namespace ZenleNor.Components
 
             Dim j As Integer
             For j = 0 To n - 1
-                Dim left = CSng(m.PillR.Left + segW * j)
+                Dim left = m.PillR.Left + segW * j
                 ' The last slot ends exactly at the pill's right edge, so rounding in segW * j
                 ' cannot leave a gap.
-                Dim right = CSng(If(j = n - 1, m.PillR.Right, left + segW))
+                Dim right = If(j = n - 1, m.PillR.Right, left + segW)
                 Dim sr = New SKRect(left, m.PillR.Top, right, m.PillR.Bottom)
                 m.Segments(j) = ZenleNor.General.PixelSnap.SnapRect(sr, snapStep)
             Next
