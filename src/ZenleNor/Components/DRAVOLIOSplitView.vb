@@ -69,8 +69,8 @@ Public NotInheritable Class DRAVOLIOSplitView
     ''' <summary>
     ''' The default side ratios leave roughly 46% of the body for content before gaps and dividers.
     ''' </summary>
-    Private _leftPaneRatio As Single = 0.26F
-    Private _rightPaneRatio As Single = 0.28F
+    Private _leftPaneRatio As Single = SplitViewTokens.DefaultLeftRatio
+    Private _rightPaneRatio As Single = SplitViewTokens.DefaultRightRatio
     Private _leftPaneCollapsed As Boolean
     Private _rightPaneCollapsed As Boolean
     ''' <summary>
@@ -377,14 +377,14 @@ Public NotInheritable Class DRAVOLIOSplitView
         ' Desired size 900x460, minimum 520x280, and width capped at 1400 with unbounded height,
         ' all with an 18 px inset on every side.
         Return DRAVOLIOSizeResolver.FromMeasured(
-            New SKSize(900.0F, 460.0F),
-            New SKSize(520.0F, 280.0F),
-            New SKSize(1400.0F, Single.PositiveInfinity),
+            New SKSize(SplitViewTokens.PreferredWidthDip, SplitViewTokens.PreferredHeightDip),
+            New SKSize(SplitViewTokens.MinWidthDip, SplitViewTokens.MinHeightDip),
+            New SKSize(SplitViewTokens.MaxWidthDip, Single.PositiveInfinity),
             intent,
             ctx,
             True,
             True,
-            New DRAVOLIOLayoutInset(18.0F, 18.0F, 18.0F, 18.0F),
+            New DRAVOLIOLayoutInset(SplitViewTokens.PaddingDip, SplitViewTokens.PaddingDip, SplitViewTokens.PaddingDip, SplitViewTokens.PaddingDip),
             DRAVOLIOLayoutInset.Empty,
             DRAVOLIOLayoutInset.Empty,
             False)
@@ -445,7 +445,7 @@ Public NotInheritable Class DRAVOLIOSplitView
             content.Left,
             content.Top,
             content.Right,
-            content.Top + (38.0F * dpi))
+            content.Top + (SplitViewTokens.HeaderHeightDip * dpi))
 
         ' The summary pill takes 44% of the header, capped at 320 logical px. Example: a 600 px
         ' header at dpi 1 gives min(320, 264) = 264.
@@ -505,8 +505,8 @@ Public NotInheritable Class DRAVOLIOSplitView
                           isRtl As Boolean)
         ' The body sits between the 38 px header and the 30 px footer drawn by DrawHeader and
         ' DrawFooter, with a 12 px gap on each side, all scaled by DPI.
-        Dim bodyTop As Single = content.Top + (38.0F * dpi) + (12.0F * dpi)
-        Dim bodyBottom As Single = content.Bottom - (30.0F * dpi) - (12.0F * dpi)
+        Dim bodyTop As Single = content.Top + (SplitViewTokens.HeaderHeightDip * dpi) + (12.0F * dpi)
+        Dim bodyBottom As Single = content.Bottom - (SplitViewTokens.FooterHeightDip * dpi) - (12.0F * dpi)
         _bodyRect = PixelSnap.SnapRect(New SKRect(content.Left, bodyTop, content.Right, bodyBottom), dpi)
 
         If _bodyRect.Width <= 1.0F OrElse _bodyRect.Height <= 1.0F Then Return
@@ -514,7 +514,7 @@ Public NotInheritable Class DRAVOLIOSplitView
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(34)
+            .Color = accent.WithAlpha(SplitViewTokens.SurfaceFillAlpha)
         }
             canvas.DrawRoundRect(_bodyRect, 18.0F * dpi, 18.0F * dpi, fill)
         End Using
@@ -523,7 +523,7 @@ Public NotInheritable Class DRAVOLIOSplitView
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = accent.WithAlpha(44)
+            .Color = accent.WithAlpha(SplitViewTokens.SurfaceStrokeAlpha)
         }
             canvas.DrawRoundRect(_bodyRect, 18.0F * dpi, 18.0F * dpi, stroke)
         End Using
@@ -592,21 +592,21 @@ Public NotInheritable Class DRAVOLIOSplitView
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(If(collapsed, CByte(34), CByte(24)))
+            .Color = accent.WithAlpha(If(collapsed, CByte(34), SplitViewTokens.PaneFillAlpha))
         }
-            canvas.DrawRoundRect(snapped, 18.0F * dpi, 18.0F * dpi, fill)
+            canvas.DrawRoundRect(snapped, SplitViewTokens.PaneRadiusDip * dpi, SplitViewTokens.PaneRadiusDip * dpi, fill)
         End Using
 
         Using stroke As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = accent.WithAlpha(46)
+            .Color = accent.WithAlpha(SplitViewTokens.PaneStrokeAlpha)
         }
-            canvas.DrawRoundRect(snapped, 18.0F * dpi, 18.0F * dpi, stroke)
+            canvas.DrawRoundRect(snapped, SplitViewTokens.PaneRadiusDip * dpi, SplitViewTokens.PaneRadiusDip * dpi, stroke)
         End Using
 
-        Dim padding As Single = 14.0F * dpi
+        Dim padding As Single = SplitViewTokens.PanePaddingDip * dpi
         Dim inner As SKRect = Inset(snapped, padding)
         If inner.Width <= 1.0F OrElse inner.Height <= 1.0F Then Return
 
@@ -620,12 +620,12 @@ Public NotInheritable Class DRAVOLIOSplitView
                 inner.Left,
                 inner.Top,
                 inner.Right,
-                Math.Min(inner.Bottom, inner.Top + (22.0F * dpi)))
+                Math.Min(inner.Bottom, inner.Top + (SplitViewTokens.ChipHeightDip * dpi)))
 
             Using glyphFill As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = accent.WithAlpha(28)
+                .Color = accent.WithAlpha(SplitViewTokens.ChipFillAlpha)
             }
                 ' A radius far larger than the rectangle gives fully rounded pill ends.
                 canvas.DrawRoundRect(collapsedGlyphRect, 999.0F, 999.0F, glyphFill)
@@ -758,7 +758,7 @@ Public NotInheritable Class DRAVOLIOSplitView
                             side As SplitDividerSide)
         If rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then Return
 
-        Dim gripWidth As Single = 5.0F * dpi
+        Dim gripWidth As Single = SplitViewTokens.DividerVisualWidthDip * dpi
         Dim x As Single = rect.MidX
 
         Dim lineRect As New SKRect(
@@ -770,7 +770,7 @@ Public NotInheritable Class DRAVOLIOSplitView
         Using line As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(34)
+            .Color = accent.WithAlpha(SplitViewTokens.DividerTrackAlpha)
         }
             canvas.DrawRoundRect(lineRect, 999.0F, 999.0F, line)
         End Using
@@ -784,9 +784,9 @@ Public NotInheritable Class DRAVOLIOSplitView
             rect.MidY + Math.Min(rect.Height * 0.38F, 120.0F * dpi))
 
         ' Active beats hover, which beats idle, so the dragged divider stays brightest.
-        Dim alpha As Byte = 105
-        If _hoverDivider = side Then alpha = 160
-        If _activeDivider = side Then alpha = 210
+        Dim alpha As Byte = SplitViewTokens.DividerAlpha
+        If _hoverDivider = side Then alpha = SplitViewTokens.DividerHoverAlpha
+        If _activeDivider = side Then alpha = SplitViewTokens.DividerActiveAlpha
 
         Using grip As New SKPaint() With {
             .IsAntialias = True,
@@ -805,7 +805,7 @@ Public NotInheritable Class DRAVOLIOSplitView
         Dim footerRect As SKRect = PixelSnap.SnapRect(
             New SKRect(
                 content.Left,
-                content.Bottom - (30.0F * dpi),
+                content.Bottom - (SplitViewTokens.FooterHeightDip * dpi),
                 content.Right,
                 content.Bottom),
             dpi)
@@ -815,7 +815,7 @@ Public NotInheritable Class DRAVOLIOSplitView
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(18)
+            .Color = accent.WithAlpha(SplitViewTokens.FooterFillAlpha)
         }
             canvas.DrawRoundRect(footerRect, 12.0F * dpi, 12.0F * dpi, fill)
         End Using
@@ -824,7 +824,7 @@ Public NotInheritable Class DRAVOLIOSplitView
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = accent.WithAlpha(34)
+            .Color = accent.WithAlpha(SplitViewTokens.FooterStrokeAlpha)
         }
             canvas.DrawRoundRect(footerRect, 12.0F * dpi, 12.0F * dpi, stroke)
         End Using
@@ -842,7 +842,7 @@ Public NotInheritable Class DRAVOLIOSplitView
             inner,
             dpi,
             DRAVOLIOTextStyle.Label,
-            DRAVOLIOSplitViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(150),
+            DRAVOLIOSplitViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(SplitViewTokens.FooterTextAlpha),
             If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
             False,
             Nothing,
@@ -1034,9 +1034,9 @@ Public NotInheritable Class DRAVOLIOSplitView
     Private Function BuildGeometry(body As SKRect,
                                    dpi As Single,
                                    isRtl As Boolean) As SplitViewGeometry
-        Dim gap As Single = 12.0F * dpi
-        Dim dividerWidth As Single = 16.0F * dpi
-        Dim collapsedWidth As Single = 46.0F * dpi
+        Dim gap As Single = SplitViewTokens.PaneGapDip * dpi
+        Dim dividerWidth As Single = SplitViewTokens.DividerHitWidthDip * dpi
+        Dim collapsedWidth As Single = SplitViewTokens.CollapseStripWidthDip * dpi
 
         Dim leftWidth As Single = If(_leftPaneCollapsed,
                                      collapsedWidth,
@@ -1161,7 +1161,7 @@ Public NotInheritable Class DRAVOLIOSplitView
 
         ' The grip is wider while its divider is already hovered (8.5 vs 7 logical px). The hover
         ' state then does not flicker when the pointer rests on the grip edge.
-        Dim gripHalfWidthLogical As Single = If(retainExistingHover, 8.5F, 7.0F)
+        Dim gripHalfWidthLogical As Single = If(retainExistingHover, SplitViewTokens.DividerGripRetainHalfWidthDip, SplitViewTokens.DividerGripHalfWidthDip)
         Dim gripRect As SKRect = DRAVOLIOResizeInteractionPolicy.ResolveVerticalGripRect(
             dividerRect.MidX,
             dividerRect.Top,

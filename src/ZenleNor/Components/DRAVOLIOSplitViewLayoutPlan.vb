@@ -46,7 +46,7 @@ Namespace ZenleNor.Components
             ' Example: DpiScale 1.5 with ContentScale 2.0 clamps to 1.24, which gives a metric DPI
             ' of 1.86.
             Dim metricDpi = profile.DpiScale * ClampScale(profile.ContentScale, 0.66F, 1.24F)
-            Dim paddingPx = 18.0F * profile.DpiScale * ClampScale(profile.ChromeScale, 0.62F, 1.22F)
+            Dim paddingPx = SplitViewTokens.PaddingDip * profile.DpiScale * ClampScale(profile.ChromeScale, 0.62F, 1.22F)
             ' A collapsed profile caps padding at 4 DIP. Example: DpiScale 2 gives 18 × 2 = 36 px,
             ' which is cut to 8 px.
             If profile.IsCollapsed Then paddingPx = Math.Min(paddingPx, 4.0F * profile.DpiScale)

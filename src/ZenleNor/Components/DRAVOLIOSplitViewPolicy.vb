@@ -62,9 +62,8 @@ Namespace ZenleNor.Components
         Friend Shared Function ClampRatio(value As Single) As Single
             ' NaN and infinity fall back to 0.26 for either side, not only the left side.
             If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 0.26F
-            ' The bounds 0.14 and 0.42 mirror SplitViewTokens.MinPaneRatio and MaxPaneRatio.
-            If value < 0.14F Then Return 0.14F
-            If value > 0.42F Then Return 0.42F
+            If value < SplitViewTokens.MinPaneRatio Then Return SplitViewTokens.MinPaneRatio
+            If value > SplitViewTokens.MaxPaneRatio Then Return SplitViewTokens.MaxPaneRatio
             Return value
         End Function
 
@@ -76,9 +75,9 @@ Namespace ZenleNor.Components
             Dim combined = leftRatio + rightRatio
             ' Scaling runs only when the sides exceed 0.7 together, and it keeps their proportion.
             ' Example: 0.42 + 0.42 = 0.84 scales by about 0.833, giving 0.35 + 0.35.
-            If combined <= 0.7F Then Return
+            If combined <= SplitViewTokens.MaxCombinedSideRatio Then Return
 
-            Dim scale = 0.7F / combined
+            Dim scale = SplitViewTokens.MaxCombinedSideRatio / combined
             ' Clamping again cannot lift a side back above the cap here. A side below 0.14 after
             ' scaling would need left < right / 4, which is impossible within 0.14–0.42.
             leftRatio = ClampRatio(leftRatio * scale)
@@ -119,18 +118,16 @@ Namespace ZenleNor.Components
 
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                ' Alpha 236 here and 172 below match TextAlpha and MutedTextAlpha in
-                ' SplitViewTokens.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(236)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(SplitViewTokens.TextAlpha)
             End If
-            Return Values.Color.Text.Primary.WithAlpha(236)
+            Return Values.Color.Text.Primary.WithAlpha(SplitViewTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(172)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(SplitViewTokens.MutedTextAlpha)
             End If
-            Return Values.Color.Text.Secondary.WithAlpha(172)
+            Return Values.Color.Text.Secondary.WithAlpha(SplitViewTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>

@@ -3,9 +3,9 @@ Option Explicit On
 
 Namespace ZenleNor.Components
     ''' <summary>
-    ''' Shared split-view constants. Several values are repeated as literals in
-    ''' DRAVOLIOSplitViewPolicy and DRAVOLIOSplitViewLayoutPlan, such as the title, ratio bounds, 18
-    ''' DIP padding and text alphas, so changing one here does not change those.
+    ''' Shared split-view constants. The default titles and pane texts, and the 0.26 ratio fallback
+    ''' in DRAVOLIOSplitViewPolicy.ClampRatio, are repeated as literals, so changing one here does
+    ''' not change those.
     ''' </summary>
     Friend NotInheritable Class SplitViewTokens
         Friend Const DefaultTitle As String = "Split view"
