@@ -614,11 +614,11 @@ Namespace ZenleNor.Components
 
             Dim currentY As Single = gridRect.Top - scrollOffsetPx
             Dim currentCategory As String = Nothing
-            Dim categoryRowHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(25.0F, dpi)
-            Dim entryRowHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(29.0F, dpi)
+            Dim categoryRowHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.CategoryHeightDip, dpi)
+            Dim entryRowHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.RowHeightDip, dpi)
             ' The name column is 145 DIP, capped at 55% of the grid width. A 200 px wide grid caps
             ' it at 110 px.
-            Dim nameWidth As Single = Math.Min(DRAVOLIOPropertyGridTokens.ToPx(145.0F, dpi), gridRect.Width * 0.55F)
+            Dim nameWidth As Single = Math.Min(DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.NameColumnWidthDip, dpi), gridRect.Width * 0.55F)
 
             For index As Integer = 0 To _properties.Count - 1
                 Dim entry As DRAVOLIOPropertyGridPropertyState = _properties(index)
@@ -684,8 +684,8 @@ Namespace ZenleNor.Components
                 End If
             Next
 
-            Dim categoryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(25.0F, dpi)
-            Dim entryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(29.0F, dpi)
+            Dim categoryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.CategoryHeightDip, dpi)
+            Dim entryHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.RowHeightDip, dpi)
             Return (headerCount * categoryHeight) + (visibleEntryCount * entryHeight)
         End Function
 
