@@ -212,8 +212,8 @@ Namespace ZenleNor.Components
                                             valueRect As SKRect, mutedText As SKColor, accent As SKColor, dpi As Single)
             Dim switchWidth As Single = DRAVOLIOPropertyGridTokens.ToPx(42.0F, dpi)
             Dim switchHeight As Single = DRAVOLIOPropertyGridTokens.ToPx(20.0F, dpi)
-            Dim switchRect As New SKRect(valueRect.Right - switchWidth - DRAVOLIOPropertyGridTokens.ToPx(8.0F, dpi), valueRect.MidY - switchHeight * 0.5F,
-                                         valueRect.Right - DRAVOLIOPropertyGridTokens.ToPx(8.0F, dpi), valueRect.MidY + switchHeight * 0.5F)
+            Dim switchRect As New SKRect(valueRect.Right - switchWidth - DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.CellInsetDip, dpi), valueRect.MidY - switchHeight * 0.5F,
+                                         valueRect.Right - DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.CellInsetDip, dpi), valueRect.MidY + switchHeight * 0.5F)
             ' Only "True", in any case, counts as on. Everything else, including empty, shows as
             ' off.
             Dim enabled As Boolean = String.Equals(row.ValueText, "True", StringComparison.OrdinalIgnoreCase)
@@ -276,7 +276,7 @@ Namespace ZenleNor.Components
             ' This per-cell clip nests inside the grid clip. Restore must always follow Save.
             canvas.Save()
             canvas.ClipRect(rect, SKClipOperation.Intersect, False)
-            DRAVOLIOShapedText.Draw(canvas, value, rect.Left + DRAVOLIOPropertyGridTokens.ToPx(8.0F, dpi), baseline, paint)
+            DRAVOLIOShapedText.Draw(canvas, value, rect.Left + DRAVOLIOPropertyGridTokens.ToPx(DRAVOLIOPropertyGridTokens.CellInsetDip, dpi), baseline, paint)
             canvas.Restore()
         End Sub
 
