@@ -15,7 +15,7 @@ Namespace ZenleNor.Components
         ' FIELDS
         ' ─────────────────────────────────────────────────────────────────
 
-        Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+        Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
         Private ReadOnly _shadow As DRAVOLIOShadowPainter
         ''' <summary>
         ''' Resolved once per type and shared by all instances, so the lookup is not repeated on
@@ -34,7 +34,7 @@ Namespace ZenleNor.Components
             ' here.
             If primitives Is Nothing Then Throw New ArgumentNullException(NameOf(primitives))
             If shadow Is Nothing Then Throw New ArgumentNullException(NameOf(shadow))
-            _p = primitives
+            _primitives = primitives
             _shadow = shadow
         End Sub
 
@@ -77,8 +77,8 @@ Namespace ZenleNor.Components
                     .InnerRadMul = env.Tabs.Strip.InnerRadMul
                 }
 
-            _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, stripR, radiusPx, env.Dpi, baseSpec)
-            _p.DrawChipFx(canvas, stripR, radiusPx, env.Dpi, baseSpec, fxSpec)
+            _primitives.DrawChipBaseNoShadow(canvas, env.ThemeContext, stripR, radiusPx, env.Dpi, baseSpec)
+            _primitives.DrawChipFx(canvas, stripR, radiusPx, env.Dpi, baseSpec, fxSpec)
             General.DRAVOLIOSurfaceInteractionRing.DrawIdleRim(
                 canvas,
                 stripR,
@@ -132,8 +132,8 @@ Namespace ZenleNor.Components
                 _shadow.DrawLayeredShadow(canvas, itemVisualR, _tabItemContract, env.Dpi, env.Surface)
             End If
 
-            _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, itemVisualR, radiusPx, env.Dpi, baseSpec)
-            _p.DrawChipFx(canvas, itemVisualR, radiusPx, env.Dpi, baseSpec, fxSpec)
+            _primitives.DrawChipBaseNoShadow(canvas, env.ThemeContext, itemVisualR, radiusPx, env.Dpi, baseSpec)
+            _primitives.DrawChipFx(canvas, itemVisualR, radiusPx, env.Dpi, baseSpec, fxSpec)
 
             DrawStateOverlay(canvas, itemVisualR, st, env)
             DrawBorderHierarchy(canvas, lay, itemVisualR, radiusPx, st, env)
