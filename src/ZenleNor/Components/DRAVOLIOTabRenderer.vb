@@ -12,7 +12,7 @@ Namespace ZenleNor.Components
     Friend NotInheritable Class DRAVOLIOTabRenderer
         Implements IDisposable
 
-        Private ReadOnly _p As ZenleNor.Rendering.DRAVOLIOVisualPrimitivesPainter
+        Private ReadOnly _primitives As ZenleNor.Rendering.DRAVOLIOVisualPrimitivesPainter
         Private ReadOnly _shadow As New ZenleNor.Rendering.DRAVOLIOShadowPainter()
         Private ReadOnly _state As DRAVOLIOTabItemStateRenderer
 
@@ -75,8 +75,8 @@ Namespace ZenleNor.Components
                 Throw New ArgumentNullException(NameOf(primitives))
             End If
 
-            _p = primitives
-            _state = New DRAVOLIOTabItemStateRenderer(_p, _shadow)
+            _primitives = primitives
+            _state = New DRAVOLIOTabItemStateRenderer(_primitives, _shadow)
         End Sub
 
         ''' <summary>
@@ -894,8 +894,8 @@ Namespace ZenleNor.Components
             .InnerRadMul = 0.98F
         }
 
-            _p.DrawChipBaseNoShadow(canvas, env.ThemeContext, plateR, plateRad, env.Dpi, baseSpec)
-            _p.DrawChipFx(canvas, plateR, plateRad, env.Dpi, baseSpec, fxSpec)
+            _primitives.DrawChipBaseNoShadow(canvas, env.ThemeContext, plateR, plateRad, env.Dpi, baseSpec)
+            _primitives.DrawChipFx(canvas, plateR, plateRad, env.Dpi, baseSpec, fxSpec)
             ZenleNor.General.DRAVOLIOSurfaceInteractionRing.DrawIdleRim(
                 canvas,
                 plateR,
