@@ -17,7 +17,7 @@ Namespace ZenleNor.Components
 Friend NotInheritable Class DRAVOLIOTileVisualPainter
     Implements IDisposable
 
-    Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+    Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
     Private ReadOnly _shadow As DRAVOLIOShadowPainter
 
     Private ReadOnly _pIcon As New SKPaint() With {.IsAntialias = True, .IsDither = True, .FilterQuality = SKFilterQuality.High}
@@ -29,7 +29,7 @@ Friend NotInheritable Class DRAVOLIOTileVisualPainter
     Friend Sub New(primitives As DRAVOLIOVisualPrimitivesPainter, shadow As DRAVOLIOShadowPainter)
         If primitives Is Nothing Then Throw New ArgumentNullException(NameOf(primitives))
         If shadow Is Nothing Then Throw New ArgumentNullException(NameOf(shadow))
-        _p = primitives
+        _primitives = primitives
         _shadow = shadow
     End Sub
 
@@ -95,7 +95,7 @@ Friend NotInheritable Class DRAVOLIOTileVisualPainter
         Dim save = canvas.Save()
         Try
             Dim baseStyle = BuildTileBaseSpec(spec.Surface)
-            _p.DrawChipBaseNoShadow(canvas, baseR, radiusPx, dpi, baseStyle)
+            _primitives.DrawChipBaseNoShadow(canvas, baseR, radiusPx, dpi, baseStyle)
 
             DrawTileInnerLift(canvas, baseR, radiusPx, dpi, spec.Surface.InnerHighlight)
             DrawTileIdleRim(canvas, baseR, radiusPx, dpi, spec.Surface.BorderHairline)
