@@ -22,7 +22,7 @@ Friend NotInheritable Class SegmentedControlPainter
         Friend LabelBaselineNudgeDip As Single = 0.0F ' 允许 0.2~0.6dip
     End Class
 
-    Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+    Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
     Private ReadOnly _shadow As DRAVOLIOShadowPainter
     Private _disposed As Boolean
     ''' <summary>
@@ -42,7 +42,7 @@ Friend NotInheritable Class SegmentedControlPainter
     Friend Sub New(ByVal primitives As DRAVOLIOVisualPrimitivesPainter, ByVal shadow As DRAVOLIOShadowPainter)
         If primitives Is Nothing Then Throw New ArgumentNullException(NameOf(primitives))
         If shadow Is Nothing Then Throw New ArgumentNullException(NameOf(shadow))
-        _p = primitives
+        _primitives = primitives
         _shadow = shadow
     End Sub
 
@@ -228,7 +228,7 @@ Friend NotInheritable Class SegmentedControlPainter
         Dim pillFxSpec = BuildSegmentedControlPillFxSpec(sw.Track)
 
         ' Base first, then effects, then rim. Reordering would let the fills cover the rim.
-        _p.DrawChipBaseNoShadow(
+        _primitives.DrawChipBaseNoShadow(
             canvas,
             ctx,
             pillRS,
@@ -236,7 +236,7 @@ Friend NotInheritable Class SegmentedControlPainter
             dpi,
             pillSpec)
 
-        _p.DrawChipFx(
+        _primitives.DrawChipFx(
             canvas,
             pillRS,
             radBase,
