@@ -53,7 +53,7 @@ Namespace ZenleNor.Components
                     DRAVOLIORenderLayer.Pressed
                 })
 
-        Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+        Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
         Private ReadOnly _shadow As New DRAVOLIOShadowPainter()
         Private ReadOnly _chipState As SelectorItemStateRenderer
         Private _disposed As Boolean
@@ -87,8 +87,8 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Sub New(primitives As DRAVOLIOVisualPrimitivesPainter)
             If primitives Is Nothing Then Throw New ArgumentNullException(NameOf(primitives))
-            _p = primitives
-            _chipState = New SelectorItemStateRenderer(_p, _shadow)
+            _primitives = primitives
+            _chipState = New SelectorItemStateRenderer(_primitives, _shadow)
         End Sub
 
         ''' <summary>
