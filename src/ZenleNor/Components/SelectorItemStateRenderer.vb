@@ -22,7 +22,7 @@ Friend NotInheritable Class SelectorItemStateRenderer
         Friend RingStrength As Single
     End Structure
 
-    Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+    Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
     Private ReadOnly _shadow As DRAVOLIOShadowPainter
     ''' <summary>
     ''' Both shared fields are initialised once, when the type is first used. If the contract cannot
@@ -45,7 +45,7 @@ Friend NotInheritable Class SelectorItemStateRenderer
         If primitives Is Nothing Then Throw New ArgumentNullException(NameOf(primitives))
         If shadow Is Nothing Then Throw New ArgumentNullException(NameOf(shadow))
 
-        _p = primitives
+        _primitives = primitives
         _shadow = shadow
     End Sub
 
@@ -71,7 +71,7 @@ Friend NotInheritable Class SelectorItemStateRenderer
         Dim chip As DRAVOLIOVisualPrimitivesPainter.ChipBaseSpec = BuildChipBaseSpec(env, st)
         ' The layers are painted back to front: base, gloss and wash, halo, rims, and finally the
         ' interaction overlay on top. Reordering these calls changes what covers what.
-        _p.DrawChipBaseNoShadow(canvas,
+        _primitives.DrawChipBaseNoShadow(canvas,
                                 env.ThemeContext,
                                 baseR,
                                 radiusPx,
@@ -79,7 +79,7 @@ Friend NotInheritable Class SelectorItemStateRenderer
                                 chip)
 
         Dim chipFx As DRAVOLIOVisualPrimitivesPainter.ChipFxSpec = BuildChipFxSpec(env, st)
-        _p.DrawChipFx(canvas,
+        _primitives.DrawChipFx(canvas,
                           baseR,
                           radiusPx,
                           env.Dpi,
