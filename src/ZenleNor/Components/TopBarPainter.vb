@@ -24,7 +24,7 @@ Namespace ZenleNor.Components
 Friend NotInheritable Class TopBarPainter
     Implements IDisposable
 
-    Private ReadOnly _p As DRAVOLIOVisualPrimitivesPainter
+    Private ReadOnly _primitives As DRAVOLIOVisualPrimitivesPainter
     Private ReadOnly _shadow As New DRAVOLIOShadowPainter()
     Private ReadOnly _logo As New DravolioFalconLogoPainter()
 
@@ -64,7 +64,7 @@ Friend NotInheritable Class TopBarPainter
             Throw New ArgumentNullException(NameOf(primitives))
         End If
 
-        _p = primitives
+        _primitives = primitives
     End Sub
 
     Friend Sub Render(
@@ -399,7 +399,7 @@ Friend NotInheritable Class TopBarPainter
             dpi,
             cornerRadiusPx:=0.0F,
             opacity:=1.0F) = False Then
-            _p.DrawBarChromeFx(
+            _primitives.DrawBarChromeFx(
                 canvas,
                 barRect,
                 dpi,
