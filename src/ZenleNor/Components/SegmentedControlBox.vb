@@ -32,7 +32,7 @@ Implements IDisposable
     ''' itself after the inner control.
     ''' </summary>
     Private ReadOnly _shadow As DRAVOLIOShadowPainter
-    Private ReadOnly _sw As SegmentedControl
+    Private ReadOnly _segmentedControl As SegmentedControl
 
     Private _dpi As Single = 1.0F
     Private _hostRect As SKRect = SKRect.Empty
@@ -52,9 +52,9 @@ Implements IDisposable
 
         _primitives = New DRAVOLIOVisualPrimitivesPainter()
         _shadow = New DRAVOLIOShadowPainter()
-        _sw = New SegmentedControl(_primitives, _shadow)
+        _segmentedControl = New SegmentedControl(_primitives, _shadow)
 
-        AddHandler _sw.SelectedChanged, AddressOf OnInnerSelectedChanged
+        AddHandler _segmentedControl.SelectedChanged, AddressOf OnInnerSelectedChanged
 
     End Sub
 
@@ -62,17 +62,17 @@ Implements IDisposable
     Friend Property SelectedIndex As Integer
         Get
             If _disposed Then Return 0
-            Return _sw.SelectedIndex
+            Return _segmentedControl.SelectedIndex
         End Get
         Set(value As Integer)
 
             If _disposed Then Return
-            Dim before As Integer = _sw.SelectedIndex
-            _sw.SelectedIndex = value
+            Dim before As Integer = _segmentedControl.SelectedIndex
+            _segmentedControl.SelectedIndex = value
 
             ' The inner setter already raised SelectedChanged, and that handler started a motion
             ' runner. This call disposes that runner and starts another.
-            If _sw.SelectedIndex <> before Then
+            If _segmentedControl.SelectedIndex <> before Then
                 StartAnimIfNeeded()
                 SafeInvalidate()
             End If
@@ -84,7 +84,7 @@ Implements IDisposable
     Friend ReadOnly Property ItemsCount As Integer
         Get
             If _disposed Then Return 0
-            Dim v As IReadOnlyList(Of String) = _sw.Items
+            Dim v As IReadOnlyList(Of String) = _segmentedControl.Items
             Return If(v Is Nothing, 0, v.Count)
         End Get
     End Property
@@ -92,7 +92,7 @@ Implements IDisposable
     Friend ReadOnly Property Items As IReadOnlyList(Of String)
         Get
             If _disposed Then Return Array.Empty(Of String)()
-            Return _sw.Items
+            Return _segmentedControl.Items
         End Get
     End Property
 
@@ -101,7 +101,7 @@ Implements IDisposable
         ' The runner is stopped before the list changes, because the inner SetItems ends the
         ' animation it would drive.
         StopSelectionMotion()
-        _sw.SetItems(labels)
+        _segmentedControl.SetItems(labels)
         SafeInvalidate()
     End Sub
 
@@ -112,7 +112,7 @@ Implements IDisposable
         If Math.Abs(Me._dpi - d) < 0.0001F Then Return
         Me._dpi = d
 
-        _sw.SetDpi(Me._dpi)
+        _segmentedControl.SetDpi(Me._dpi)
         SafeInvalidate()
 
     End Sub
@@ -121,7 +121,7 @@ Implements IDisposable
     Friend Function PreferredHeightPx(baseRowHeightPx As Single) As Single
 
         If _disposed Then Return 0F
-        Return Me._sw.PreferredHeightPx(baseRowHeightPx)
+        Return Me._segmentedControl.PreferredHeightPx(baseRowHeightPx)
     End Function
 
     Friend Sub SetHostRect(hostRect As SKRect)
@@ -135,7 +135,7 @@ Implements IDisposable
 
         Me._hostRect = snapped
 
-        _sw.SetHostRect(Me._hostRect)
+        _segmentedControl.SetHostRect(Me._hostRect)
         SafeInvalidate()
 
     End Sub
@@ -154,7 +154,7 @@ Implements IDisposable
         If canvas Is Nothing Then Return
         If ctx Is Nothing Then Return
 
-        _sw.Draw(canvas, ctx)
+        _segmentedControl.Draw(canvas, ctx)
 
     End Sub
 
@@ -162,7 +162,7 @@ Implements IDisposable
     Friend Function HitTest(x As Single, y As Single) As Boolean
 
         If _disposed Then Return False
-        Return Me._sw.HitTest(x, y)
+        Return Me._segmentedControl.HitTest(x, y)
     End Function
 
     Friend Sub PointerMove(x As Single, y As Single)
@@ -170,14 +170,14 @@ Implements IDisposable
         If _disposed Then Return
         If Not Enabled Then Return
 
-        Dim changed As Boolean = Me._sw.PointerMove(x, y)
+        Dim changed As Boolean = Me._segmentedControl.PointerMove(x, y)
         If changed Then SafeInvalidate()
     End Sub
 
     Friend Sub PointerLeave()
 
         If _disposed Then Exit Sub
-        Dim changed As Boolean = Me._sw.PointerLeave()
+        Dim changed As Boolean = Me._segmentedControl.PointerLeave()
         If changed Then SafeInvalidate()
 
     End Sub
@@ -186,7 +186,7 @@ Implements IDisposable
 
         If _disposed Then Return False
         If Not Enabled Then Return False
-        Dim changed As Boolean = Me._sw.PointerDown(x, y)
+        Dim changed As Boolean = Me._segmentedControl.PointerDown(x, y)
         If changed Then SafeInvalidate()
         Return changed
     End Function
@@ -195,7 +195,7 @@ Implements IDisposable
 
         If _disposed Then Return False
         If Not Enabled Then Return False
-        Dim clicked As Boolean = Me._sw.PointerUp(x, y)
+        Dim clicked As Boolean = Me._segmentedControl.PointerUp(x, y)
         ' True for any release of an active press. A runner that is already gliding is left to
         ' finish; otherwise StartAnimIfNeeded starts one only when the inner control is animating.
         If clicked Then
@@ -223,7 +223,7 @@ Implements IDisposable
 
         If _disposed Then Exit Sub
         ' An idle inner control needs no runner, so any leftover one is dropped.
-        If Not Me._sw.IsAnimating Then
+        If Not Me._segmentedControl.IsAnimating Then
             StopSelectionMotion()
             Return
         End If
@@ -236,7 +236,7 @@ Implements IDisposable
         ' When the plan declines to animate, the indicator jumps to its final segment and shape at
         ' once.
         If Not transitionPlan.ShouldAnimate Then
-            Me._sw.CompleteAnimation()
+            Me._segmentedControl.CompleteAnimation()
             SafeInvalidate()
             Exit Sub
         End If
@@ -257,7 +257,7 @@ Implements IDisposable
 
         If _disposed OrElse frame Is Nothing Then Exit Sub
         ' The plan runs from 0 to 1, so the frame value is used directly as glide progress.
-        Me._sw.SetAnimationProgress(frame.Value)
+        Me._segmentedControl.SetAnimationProgress(frame.Value)
         SafeInvalidate()
 
     End Sub
@@ -267,7 +267,7 @@ Implements IDisposable
         If _disposed Then Exit Sub
         ' The inner animation is completed only when a final frame arrives. The runner reference
         ' is cleared either way.
-        If frame IsNot Nothing Then Me._sw.CompleteAnimation()
+        If frame IsNot Nothing Then Me._segmentedControl.CompleteAnimation()
         _selectionMotionRunner = Nothing
         SafeInvalidate()
 
@@ -305,9 +305,9 @@ Implements IDisposable
         ' before the inner control is disposed. Frame callbacks also check _disposed.
         StopSelectionMotion()
 
-        If _sw IsNot Nothing Then
-            RemoveHandler _sw.SelectedChanged, AddressOf OnInnerSelectedChanged
-            _sw.Dispose()
+        If _segmentedControl IsNot Nothing Then
+            RemoveHandler _segmentedControl.SelectedChanged, AddressOf OnInnerSelectedChanged
+            _segmentedControl.Dispose()
         End If
 
         If _shadow IsNot Nothing Then _shadow.Dispose()
