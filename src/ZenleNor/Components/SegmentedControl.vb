@@ -60,7 +60,7 @@ Friend NotInheritable Class SegmentedControl
     ''' Nothing while the host rect is empty or there are no labels. Draw, HitTest and the pointer
     ''' methods recompute it on demand.
     ''' </summary>
-    Private _m As SegmentedControlLayout.Metrics = Nothing
+    Private _metrics As SegmentedControlLayout.Metrics = Nothing
 
     ' =========================================================================
     '  STATE (selection / hover / press)
@@ -191,7 +191,7 @@ Friend NotInheritable Class SegmentedControl
                 _shapeIndex = _selectedIndex
             End If
 
-            ' The event fires before Recompute. Handlers see the new index while _m still holds
+            ' The event fires before Recompute. Handlers see the new index while _metrics still holds
             ' the layout for the previous selection.
             RaiseEvent SelectedChanged(_selectedIndex)
             Recompute()
@@ -260,11 +260,11 @@ Friend NotInheritable Class SegmentedControl
     Private Sub Recompute()
 
         If Me._hostRect.IsEmpty OrElse Me._labels.Count <= 0 Then
-            Me._m = Nothing
+            Me._metrics = Nothing
             Return
         End If
 
-        Me._m = Me._layout.Compute(Me._hostRect,
+        Me._metrics = Me._layout.Compute(Me._hostRect,
                                    Me._labels.Count,
                                    Me._selectedIndex,
                                    Me._dpi)
@@ -281,8 +281,8 @@ Friend NotInheritable Class SegmentedControl
         If ctx Is Nothing Then Return
         If Me._hostRect.IsEmpty Then Return
 
-        If Me._m Is Nothing Then Recompute()
-        If Me._m Is Nothing Then Return
+        If Me._metrics Is Nothing Then Recompute()
+        If Me._metrics Is Nothing Then Return
 
         ' ---------------------------------------------------------------------
         ' Indicator geometry (pill should glide between segments)
@@ -293,7 +293,7 @@ Friend NotInheritable Class SegmentedControl
         Me._painter.Draw(canvas,
                      ctx,
                      _contract,
-                     Me._m,
+                     Me._metrics,
                      indicatorRectLogical,
                      Me._labels,
                      Me._selectedIndex,
@@ -310,17 +310,17 @@ Friend NotInheritable Class SegmentedControl
     Friend Function HitTest(x As Single, y As Single) As Boolean
 
         If _disposed Then Return False
-        If Me._m Is Nothing Then Recompute()
+        If Me._metrics Is Nothing Then Recompute()
 
         ' No layout or an empty pill means nothing is hit.
-        If Me._m Is Nothing OrElse Me._m.PillR.IsEmpty Then Return False
+        If Me._metrics Is Nothing OrElse Me._metrics.PillR.IsEmpty Then Return False
 
         Dim InteractionMetrics As DRAVOLIOSurfaceInteractionRing.Metrics =
             DRAVOLIOSurfaceInteractionRing.GetMetrics(Me._dpi, -1.0F, -1.0F, -1.0F, -1.0F)
 
         ' The pill is snapped the same way HitSegmentIndex snaps it, so this test and the
         ' per-segment hits agree on the edges.
-        Dim r As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(Me._m.PillR, InteractionMetrics)
+        Dim r As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(Me._metrics.PillR, InteractionMetrics)
         If r.IsEmpty Then Return False
 
         Return r.Contains(x, y)
@@ -332,7 +332,7 @@ Friend NotInheritable Class SegmentedControl
     Friend Function PointerMove(x As Single, y As Single) As Boolean
 
         If _disposed Then Return False
-        If Me._m Is Nothing Then Recompute()
+        If Me._metrics Is Nothing Then Recompute()
 
         Dim h As Integer = Me._hoverIndex
         Me._hoverIndex = HitSegmentIndex(x, y)
@@ -355,8 +355,8 @@ Friend NotInheritable Class SegmentedControl
     Friend Function PointerDown(x As Single, y As Single) As Boolean
         If _disposed Then Return False
 
-        If Me._m Is Nothing Then Recompute()
-        If Me._m Is Nothing Then Return False
+        If Me._metrics Is Nothing Then Recompute()
+        If Me._metrics Is Nothing Then Return False
 
         Dim hit As Integer = HitSegmentIndex(x, y)
         ' A press outside every segment cancels any earlier press. It reports a change only if one
@@ -420,17 +420,17 @@ Friend NotInheritable Class SegmentedControl
 
     Private Function HitSegmentIndex(x As Single, y As Single) As Integer
 
-        If _m Is Nothing OrElse _m.Segments Is Nothing OrElse _m.Segments.Length = 0 Then Return -1
+        If _metrics Is Nothing OrElse _metrics.Segments Is Nothing OrElse _metrics.Segments.Length = 0 Then Return -1
 
         Dim InteractionMetrics As DRAVOLIOSurfaceInteractionRing.Metrics =
             DRAVOLIOSurfaceInteractionRing.GetMetrics(Me._dpi, -1.0F, -1.0F, -1.0F, -1.0F)
 
-        Dim pill As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(Me._m.PillR, InteractionMetrics)
+        Dim pill As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(Me._metrics.PillR, InteractionMetrics)
         ' A point outside the snapped pill gives -1 even if it lies inside a snapped segment.
         If pill.IsEmpty OrElse Not pill.Contains(x, y) Then Return -1
 
-        For i As Integer = 0 To _m.Segments.Length - 1
-            Dim r As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(_m.Segments(i), InteractionMetrics)
+        For i As Integer = 0 To _metrics.Segments.Length - 1
+            Dim r As SKRect = DRAVOLIOSurfaceInteractionRing.SnapBaseRect(_metrics.Segments(i), InteractionMetrics)
             If r.Contains(x, y) Then Return i
         Next
 
@@ -498,7 +498,7 @@ Friend NotInheritable Class SegmentedControl
 
         ' Without metrics, for example before the first host rect, or with out-of-range indices,
         ' nothing animates. The shape jumps straight to the target.
-        If _m Is Nothing OrElse _m.Segments Is Nothing Then
+        If _metrics Is Nothing OrElse _metrics.Segments Is Nothing Then
             _animActive = False
             _shapeIndex = ClampIndex(toIdx)
             Return
@@ -510,7 +510,7 @@ Friend NotInheritable Class SegmentedControl
             Return
         End If
 
-        If fromIdx >= _m.Segments.Length OrElse toIdx >= _m.Segments.Length Then
+        If fromIdx >= _metrics.Segments.Length OrElse toIdx >= _metrics.Segments.Length Then
             _animActive = False
             _shapeIndex = ClampIndex(toIdx)
             Return
@@ -533,22 +533,22 @@ Friend NotInheritable Class SegmentedControl
     Private Function GetAnimatedIndicatorRect() As SKRect
 
         ' With fewer than two segments there is no indicator, and an empty rect is returned.
-        If _m Is Nothing OrElse _m.Segments Is Nothing OrElse _m.Segments.Length < 2 Then
+        If _metrics Is Nothing OrElse _metrics.Segments Is Nothing OrElse _metrics.Segments.Length < 2 Then
             Return SKRect.Empty
         End If
 
-        If Not _animActive Then Return _m.IndicatorR
+        If Not _animActive Then Return _metrics.IndicatorR
 
         Dim t As Single = Clamp01(_animProgress)
         ' Drawing can also end the animation. The shape switches to the destination here too.
         If t >= 1.0F Then
             _animActive = False
             _shapeIndex = _animToIdx
-            Return _m.IndicatorR
+            Return _metrics.IndicatorR
         End If
 
-        Dim fromSeg As SKRect = _m.Segments(_animFromIdx)
-        Dim toSeg As SKRect = _m.Segments(_animToIdx)
+        Dim fromSeg As SKRect = _metrics.Segments(_animFromIdx)
+        Dim toSeg As SKRect = _metrics.Segments(_animToIdx)
 
         ' Left and right edges are interpolated linearly, and top and bottom come from IndicatorR.
         ' Going from 0..100 to 100..200 at t = 0.25 gives 25..125.
@@ -556,9 +556,9 @@ Friend NotInheritable Class SegmentedControl
         Dim right As Single = fromSeg.Right + ((toSeg.Right - fromSeg.Right) * t)
 
         Return New SKRect(left,
-                          _m.IndicatorR.Top,
+                          _metrics.IndicatorR.Top,
                           right,
-                          _m.IndicatorR.Bottom)
+                          _metrics.IndicatorR.Bottom)
     End Function
 
     ' =========================================================================
