@@ -40,7 +40,7 @@ Namespace ZenleNor.Components
         ''' Without an invalidator, state changes request no repaint and the host must redraw on its
         ''' own.
         ''' </summary>
-        Private ReadOnly _inv As ITopBarInvalidator  ' 可為 Nothing
+        Private ReadOnly _invalidator As ITopBarInvalidator  ' 可為 Nothing
 
         Private _dpi As Single = 1.0F
         Private _disposed As Boolean
@@ -66,7 +66,7 @@ Namespace ZenleNor.Components
 
             _painter = New TopBarPainter(primitives)
             _host = host
-            _inv = invalidator
+            _invalidator = invalidator
 
             Try
                 ' A failed load is swallowed, and the engine then draws the themed fallback. Clip
@@ -457,7 +457,7 @@ Namespace ZenleNor.Components
             Try
                 ' The invalidator is optional, and its exceptions are swallowed so a repaint
                 ' failure cannot break input handling.
-                _inv?.Invalidate()
+                _invalidator?.Invalidate()
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, Nothing, NameOf(SafeInvalidate), "D:\My Work Space\Visual Basic\DRAVOLIO\ZenleNor\Component\Navigation\TopBar\TopBarEngine.vb", 384)
             End Try
