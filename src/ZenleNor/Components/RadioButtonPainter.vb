@@ -116,7 +116,7 @@ Namespace ZenleNor.Components
                                               rbTheme As IMASRadioButtonTheme,
                                               isEnabled As Boolean)
 
-            ' EXE Black Screen Fix: Boş Tema ve Pasif Renk Koruması
+            ' Boş Tema ve Pasif Renk Koruması
             If canvas Is Nothing Then Return
             If contract Is Nothing Then Throw New ArgumentNullException(NameOf(contract))
 
@@ -126,7 +126,7 @@ Namespace ZenleNor.Components
             Dim renderScope = DRAVOLIOArchitectureRuntime.CreateRenderScopeForComponent(Of DRAVOLIORadioButton)(NameOf(RadioButtonPainter), contract, DRAVOLIORenderLayer.Surface, DRAVOLIORenderLayer.Border)
             renderScope.RequireAnyLayer(DRAVOLIORenderLayer.Surface, DRAVOLIORenderLayer.Border)
 
-            ' Selection rengini baseline artık prefill değil; belirgin ama patlamaya kaçmayan selected base'i kuruyoruz
+            ' Selection renginden belirgin ama patlamaya kaçmayan selected base'i kuruyoruz
             Dim baseColor As SKColor = ColorMath.Mix(rbTheme.Selection.FillBase, SKColors.White, 0.14F)
             Dim baseAlpha As Byte = 52
             ' When disabled, 52 - 20 = 32 is raised to the floor of 40, so a disabled base is
