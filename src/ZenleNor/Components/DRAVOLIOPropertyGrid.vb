@@ -451,7 +451,7 @@ Namespace ZenleNor.Components
             If entryIndex >= 0 AndAlso entryIndex = _selectedIndex Then
                 Dim entry As DRAVOLIOPropertyGridPropertyState = _properties(entryIndex)
                 If entry.Kind = DRAVOLIOPropertyGridValueKind.BooleanValue AndAlso entry.IsEditable Then
-                    Return ApplyEdit(entry, entry.TrySetValue(CType(Not CBool(entry.Value), Object)))
+                    Return ApplyEdit(entry, entry.TrySetValue(Not CBool(entry.Value)))
                 End If
             End If
 
@@ -882,7 +882,7 @@ Namespace ZenleNor.Components
                 Return False
             End If
 
-            Return ApplyEdit(selectedEntry, selectedEntry.TrySetValue(CType(Not CBool(selectedEntry.Value), Object)))
+            Return ApplyEdit(selectedEntry, selectedEntry.TrySetValue(Not CBool(selectedEntry.Value)))
         End Function
 
         ''' <summary>
