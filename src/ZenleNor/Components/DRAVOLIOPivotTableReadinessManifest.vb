@@ -3,7 +3,7 @@ Option Explicit On
 
 Namespace ZenleNor.Components
 
-    ''' <summary>Readiness gate summary for the first local DRAVOLIOPivotTable vertical.</summary>
+    ''' <summary>Readiness gate summary for DRAVOLIOPivotTable.</summary>
     Friend NotInheritable Class DRAVOLIOPivotTableReadinessManifest
 
         #Region "State"
