@@ -284,13 +284,13 @@ Friend NotInheritable Class UnifiedButtonRenderer
         Dim iconSize = 17.0F * dpi
         Dim gap = 9.0F * dpi
         Dim renderText = If(text, String.Empty)
-        'S02: consume DRAVOLIOTypography as the single text style resolver.
+        'Consume DRAVOLIOTypography as the single text style resolver.
         'UnifiedButtonRenderer must not call GetFont(...) or Controls.DRAVOLIOButton.GetFont(...).
         Dim paintEntry = GetPaintEntry(ctx, DRAVOLIOTypography.DRAVOLIOTextStyle.Button, textColor, dpi, res)
         Dim paint = If(paintEntry Is Nothing, Nothing, paintEntry.Paint)
         If paint Is Nothing Then Return
         Dim metrics = If(paintEntry.HasMetrics, paintEntry.Metrics, CacheMetrics(paintEntry))
-        'S04: mandatory icon+text metric cache.
+        'Mandatory icon+text metric cache.
         'icon sizing, gap, text fit and final total width all use the same cached SKPaint metrics.
         Dim hasIcon = drawIcon IsNot Nothing OrElse drawIconEmphasis IsNot Nothing
         ' iconAtStart is true for both side-by-side placements, IconAndText and Right. Every other
