@@ -636,7 +636,7 @@ Friend NotInheritable Class SegmentedControlPainter
             canvas.DrawRoundRect(rr, _indicatorStrokePaint)
 
             Dim highlightRim = ColorMath.Mix(rimColor, SKColors.White, 0.22F)
-            Dim highlightAlphaSeg As Byte = CByte(Math.Min(255, 72))
+            Dim highlightAlphaSeg As Byte = CByte(72)
             Dim highlightWidthSeg = Math.Max(hairW * 0.75F, 1.0F)
             PrepareIndicatorStrokePaint(highlightWidthSeg, highlightRim.WithAlpha(highlightAlphaSeg))
             canvas.DrawRoundRect(rr, _indicatorStrokePaint)
