@@ -623,7 +623,7 @@ Namespace ZenleNor.Components
                                   dpi As Single,
                                   accent As SKColor,
                                   isRtl As Boolean)
-            Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(CByte(Math.Min(255, 50)))}
+            Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(CByte(50))}
                 canvas.DrawRoundRect(rect, 12.0F * dpi, 12.0F * dpi, fillPaint)
             End Using
 
