@@ -892,7 +892,7 @@ Public NotInheritable Class DRAVOLIOSplitView
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(CByte(Math.Max(12, 18)))
+            .Color = accent.WithAlpha(CByte(18))
         }
             canvas.DrawRoundRect(line2, 999.0F, 999.0F, fill)
         End Using
