@@ -264,13 +264,13 @@ Namespace ZenleNor.Components
                     maxVisibleRows = 9
                     maxVisibleColumns = 5
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    maxVisibleRows = Math.Min(8, 9)
-                    maxVisibleColumns = Math.Min(4, 5)
+                    maxVisibleRows = 8
+                    maxVisibleColumns = 4
                 Case DRAVOLIOResponsiveLayoutMode.Compact
-                    maxVisibleRows = Math.Min(6, 9)
-                    maxVisibleColumns = Math.Min(3, 5)
+                    maxVisibleRows = 6
+                    maxVisibleColumns = 3
                 Case Else
-                    maxVisibleRows = Math.Min(4, 9)
+                    maxVisibleRows = 4
                     maxVisibleColumns = 1
             End Select
 
