@@ -135,7 +135,7 @@ Namespace ZenleNor.Components
                 Case DRAVOLIOResponsiveLayoutMode.Full
                     maxVisibleRows = 8
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    maxVisibleRows = Math.Min(7, 8)
+                    maxVisibleRows = 7
                 Case DRAVOLIOResponsiveLayoutMode.Compact
                     maxVisibleRows = 5
                 Case Else
