@@ -133,13 +133,13 @@ Friend NotInheritable Class DRAVOLIOTreeGridLayoutPlan
                 maxVisibleRows = 9
                 maxVisibleValueColumns = 4
             Case DRAVOLIOResponsiveLayoutMode.Dense
-                maxVisibleRows = Math.Min(8, 9)
-                maxVisibleValueColumns = Math.Min(3, 4)
+                maxVisibleRows = 8
+                maxVisibleValueColumns = 3
             Case DRAVOLIOResponsiveLayoutMode.Compact
-                maxVisibleRows = Math.Min(6, 9)
-                maxVisibleValueColumns = Math.Min(2, 4)
+                maxVisibleRows = 6
+                maxVisibleValueColumns = 2
             Case Else
-                maxVisibleRows = Math.Min(4, 9)
+                maxVisibleRows = 4
                 maxVisibleValueColumns = 1
         End Select
 
