@@ -488,7 +488,7 @@ Namespace ZenleNor.Components
             Dim minWidth As Single = Math.Max(132.0F, textWidth + iconInset + 28.0F + 36.0F)
             ' Height is text plus 9.8 of padding, never below 42. Example: a 20 px line gives
             ' 29.8, raised to 42. A 36 px line gives 45.8.
-            Dim minHeight As Single = Math.Max(42.0F, textHeight + Math.Max(8.0F, 9.8F))
+            Dim minHeight As Single = Math.Max(42.0F, textHeight + 9.8F)
             ' The result is never smaller than 132 × 42.
             Return New SKSize(Math.Max(minWidth, 92.0F), Math.Max(minHeight, 35.7F))
         End Function
