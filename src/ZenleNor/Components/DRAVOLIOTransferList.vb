@@ -50,16 +50,16 @@ Namespace ZenleNor.Components
         End Enum
 
         ''' <summary>
-        ''' Index -1 means no row was hit. LeftList = True means the available list, which sits on
-        ''' the right in right-to-left layouts. Index is a raw index into the list, not a visual
-        ''' slot.
+        ''' Index -1 means no row was hit. AvailableList = True means the available list, which
+        ''' sits on the right in right-to-left layouts. Index is a raw index into the list, not a
+        ''' visual slot.
         ''' </summary>
         Private Structure RowHit
-            Friend LeftList As Boolean
+            Friend AvailableList As Boolean
             Friend Index As Integer
 
-            Friend Sub New(ByVal leftList As Boolean, ByVal index As Integer)
-                Me.LeftList = leftList
+            Friend Sub New(ByVal availableList As Boolean, ByVal index As Integer)
+                Me.AvailableList = availableList
                 Me.Index = index
             End Sub
         End Structure
@@ -616,8 +616,8 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub DrawRow(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rowRect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOTransferListLayoutPlan, ByVal availablePanel As Boolean, ByVal index As Integer, ByVal text As String, ByVal selected As Boolean, ByVal primary As SKColor, ByVal muted As SKColor, ByVal accent As SKColor)
-            Dim hovered As Boolean = (_hoverRow.Index = index AndAlso _hoverRow.LeftList = availablePanel)
-            Dim pressed As Boolean = (_pressedRow.Index = index AndAlso _pressedRow.LeftList = availablePanel)
+            Dim hovered As Boolean = (_hoverRow.Index = index AndAlso _hoverRow.AvailableList = availablePanel)
+            Dim pressed As Boolean = (_pressedRow.Index = index AndAlso _pressedRow.AvailableList = availablePanel)
             Dim cornerRadius As Single = Math.Max(6.0F * dpi, rowRect.Height * 0.34F)
 
             If selected OrElse hovered OrElse pressed Then
@@ -717,7 +717,7 @@ Namespace ZenleNor.Components
             _hoverRow = HitTestRow(ptPx)
             ' The control repaints only when the hovered button or row actually changes, not on
             ' every move.
-            If previousAction <> _hoverAction OrElse previousHover.LeftList <> _hoverRow.LeftList OrElse previousHover.Index <> _hoverRow.Index Then InvalidateVisual()
+            If previousAction <> _hoverAction OrElse previousHover.AvailableList <> _hoverRow.AvailableList OrElse previousHover.Index <> _hoverRow.Index Then InvalidateVisual()
         End Sub
 
         Protected Overrides Function OnMouseDown(ByVal ctx As JalriRexContext, ByVal ptPx As SKPoint, ByVal button As Integer) As Boolean
@@ -760,8 +760,8 @@ Namespace ZenleNor.Components
             Dim row As RowHit = HitTestRow(ptPx)
             ' A row is selected on release, and only when the press and the release hit the same
             ' row in the same list.
-            If pressedRow.Index >= 0 AndAlso pressedRow.LeftList = row.LeftList AndAlso pressedRow.Index = row.Index Then
-                If pressedRow.LeftList Then
+            If pressedRow.Index >= 0 AndAlso pressedRow.AvailableList = row.AvailableList AndAlso pressedRow.Index = row.Index Then
+                If pressedRow.AvailableList Then
                     SetAvailableSelection(pressedRow.Index, shouldRaise:=True)
                 Else
                     SetSelectedSelection(pressedRow.Index, shouldRaise:=True)
@@ -1051,8 +1051,8 @@ Namespace ZenleNor.Components
         Private Function HitTestRow(ByVal pt As SKPoint) As RowHit
             ' The available panel is tested first, and a miss there falls through to the selected
             ' panel.
-            Dim leftHit As RowHit = HitTestRows(pt, True, _availablePanelRect, _available, _availableTopIndex)
-            If leftHit.Index >= 0 Then Return leftHit
+            Dim availableHit As RowHit = HitTestRows(pt, True, _availablePanelRect, _available, _availableTopIndex)
+            If availableHit.Index >= 0 Then Return availableHit
             Return HitTestRows(pt, False, _selectedPanelRect, _selected, _selectedTopIndex)
         End Function
 
