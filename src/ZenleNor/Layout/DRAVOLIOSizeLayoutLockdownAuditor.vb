@@ -207,7 +207,7 @@ Namespace ZenleNor.Layout
             ' A ready report gives Info with the detail "Total=" and the count, for example
             ' "Total=42". Otherwise the result is an Error whose detail is the pending count, for
             ' example "Pending=3".
-            If report.IsReadyForPhase7Lockdown Then
+            If report.IsReadyForLockdown Then
                 AddInfo(findings, DRAVOLIOSizeLayoutLockdownSurface.ControlMigration, "DRAVOLIOSizeLayout.MigrationClosed", "Final control migration audit has no pending controls.", "Total=" & report.TotalItems.ToString())
             Else
                 AddError(findings, DRAVOLIOSizeLayoutLockdownSurface.ControlMigration, "DRAVOLIOSizeLayout.PendingControls", "Some controls are still pending DRAVOLIOSize/DRAVOLIOLayout migration.", "Pending=" & report.PendingItems.ToString())

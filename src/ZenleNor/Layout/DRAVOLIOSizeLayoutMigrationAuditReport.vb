@@ -57,7 +57,7 @@ Namespace ZenleNor.Layout
         ''' <summary>
         ''' Only PendingMigration items block this flag. An empty report also reads as ready.
         ''' </summary>
-        Friend ReadOnly Property IsReadyForPhase7Lockdown As Boolean
+        Friend ReadOnly Property IsReadyForLockdown As Boolean
             Get
                 Return PendingItems = 0
             End Get

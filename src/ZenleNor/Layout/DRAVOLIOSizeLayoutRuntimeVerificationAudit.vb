@@ -366,7 +366,7 @@ Namespace ZenleNor.Layout
             Dim migrationReport As DRAVOLIOSizeLayoutMigrationAuditReport =
                 DRAVOLIOSizeLayoutMigrationAuditor.AuditFinalControlMigration()
 
-            If migrationReport Is Nothing OrElse Not migrationReport.IsReadyForPhase7Lockdown Then
+            If migrationReport Is Nothing OrElse Not migrationReport.IsReadyForLockdown Then
                 AddError(findings,
                          DRAVOLIOSizeLayoutRuntimeVerificationFindingKind.MigrationClosure,
                          "DRAVOLIOSizeLayout.Runtime.Migration",
