@@ -7,7 +7,7 @@ Namespace ZenleNor.Layout
 
     '''<summary>
     '''Verifies that every registered DRAVOLIO element is represented by the responsive-consumption
-    '''closure evidence used by Size/Layout Phase 2.
+    '''closure evidence used by Size/Layout.
     '''</summary>
     Friend NotInheritable Class DRAVOLIOSizeLayoutElementClosureAudit
         ''' <summary>
@@ -31,7 +31,7 @@ Namespace ZenleNor.Layout
 
         ''' <summary>
         ''' Checks descriptor -> responsive item closure and visual-control Size/Measure contracts.
-        ''' This is the Phase 2 guard for "every element consumes responsive Size/Layout for its
+        ''' This is the guard for "every element consumes responsive Size/Layout for its
         ''' own measurement behavior".
         ''' </summary>
         Friend Shared Function VerifyCurrent() As DRAVOLIOSizeLayoutElementClosureReport
