@@ -57,7 +57,7 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxPolicy
     ''' <summary>
     ''' Future real Operation Progress Box must use this same passive layout
     ''' plan whether or not the visible box is mounted as a standalone surface
-    ''' or a Toast child.  Stage 3F keeps this file passive: it prepares the
+    ''' or a Toast child.  This file stays passive: it prepares the
     ''' shared owner but does not create a runtime route from DRAVOLIOProgress to
     ''' Toast / child construction or levitate registration.
     '''
@@ -116,9 +116,9 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxPolicy
     End Function
 
     ''' <summary>
-    ''' Stage 3F keeps the common owners as helpers instead of a runtime
+    ''' The common owners stay helpers instead of a runtime
     ''' progress-box-specific child-mounting or levitate route.  The explicit
-    ''' methods below make the final Stage 3F manifest readable and give later
+    ''' methods below make the final manifest readable and give later
     ''' real-box validation one small place to check the passive ownership rule.
     ''' </summary>
     Friend Shared Function HasChildConstructionPolicy() As Boolean
@@ -182,7 +182,7 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxLayoutPlan
 End Class
 
 ''' <summary>
-''' Stage 3F passive readiness pin for the current common owners.  This is not
+''' Passive readiness pin for the current common owners.  This is not
 ''' a new renderer and does not create a new visual module; it only records that
 ''' the future real Operation Progress Box must consume the existing common
 ''' owners instead of splitting layout / percent text / lifetime source rules.
