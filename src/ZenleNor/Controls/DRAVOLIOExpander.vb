@@ -13,7 +13,7 @@ Imports ZenleNor.Theming
 Namespace ZenleNor.Controls
 
     ''' <summary>
-    ''' DRAVOLIOExpander v1:
+    ''' DRAVOLIOExpander:
     ''' - Disclosure container with logical layout bounds and single retained child layer.
     ''' - Header toggles expanded state and children become visible/layout-eligible.
     ''' - No parallel section registry, runtime animation clock, or popup/flyout.
