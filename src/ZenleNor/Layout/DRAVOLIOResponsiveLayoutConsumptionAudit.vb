@@ -1,10 +1,10 @@
 Namespace ZenleNor.Layout
 
     ''' <summary>
-    ''' v10.8B responsive layout consumption audit.
+    ''' Responsive layout consumption audit.
     ''' 
-    ''' v10.8A proved that MASUIRuntimeProfile changes LayoutContext AvailableSize,
-    ''' while component cache keys include runtime profile hashes. v10.8B verifies
+    ''' MASUIRuntimeProfile changes LayoutContext AvailableSize,
+    ''' while component cache keys include runtime profile hashes. This audit verifies
     ''' real consumption inside components: each component should either own a
     ''' component-specific LayoutPlan, be a proof-only component, or be explicitly
     ''' marked as a future consumer that must receive a LayoutPlan.
@@ -59,12 +59,12 @@ Namespace ZenleNor.Layout
             AddLocked(items, "DRAVOLIOAppliedFiltersBar", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, True, "AppliedFiltersBarLayoutPlan drives header, saved-view pill, clear action, chip rows, footer, close hit rectangles, and tiny row capacity from runtime profile.")
             AddProfileProof(items, "DRAVOLIODateRangePicker", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, "Endpoint layout consumes responsive profile for horizontal-to-stacked transition.")
 
-            ' v10.8D picker host-layout consumption. The public generic picker now
+            ' Picker host-layout consumption. The public generic picker now
             ' delegates measurable popup geometry to the specialized locked module.
             AddLocked(items, "DRAVOLIODatePicker", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, True, "Popup host delegates to DatePickerCalendarLayoutPlan for popup calendar metrics.")
             AddLocked(items, "DRAVOLIOTimePicker", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, True, "Popup host delegates to TimePickerClockLayoutPlan for popup clock metrics.")
 
-            ' v10.8K inner date/time picker surfaces. These locked modules now
+            ' Inner date/time picker surfaces. These locked modules now
             ' consume runtime-injected LayoutPlans for calendar and clock geometry.
             AddLocked(items, "DRAVOLIODatePickerCalendarView", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, True, "DatePickerCalendarLayoutPlan drives outer pad, header, nav buttons, weekdays, cell gaps, and day hit cells from runtime profile.")
             AddLocked(items, "DRAVOLIOTimePickerClockView", DRAVOLIOResponsiveLayoutConsumerKind.DateAndForm, True, "TimePickerClockLayoutPlan drives header, display, steppers, footer buttons, and compact metadata visibility from runtime profile.")
@@ -77,7 +77,7 @@ Namespace ZenleNor.Layout
 
             ' Navigation/container widgets with profile-aware layout.
             AddLocked(items, "DRAVOLIONavigationRail", DRAVOLIOResponsiveLayoutConsumerKind.Navigation, True, "Label/badge/header/footer collapse decisions through responsive LayoutPlan.")
-            ' v10.8M container runtime layout consumption. DRAVOLIOAccordion and
+            ' Container runtime layout consumption. DRAVOLIOAccordion and
             ' DRAVOLIOExpander now consume injected LayoutPlans for vertical section/header
             ' measurement and expander header geometry.
             AddLocked(items, "DRAVOLIOAccordion", DRAVOLIOResponsiveLayoutConsumerKind.Container, True, "AccordionLayoutPlan drives section gap/header minimum and child section measurement from runtime profile.")
@@ -85,7 +85,7 @@ Namespace ZenleNor.Layout
             AddProfileProof(items, "DRAVOLIOPanelShell", DRAVOLIOResponsiveLayoutConsumerKind.Container, "PanelShell layout engine owns header/footer/content slots and never hard-codes hosted component internals.")
             AddProfileProof(items, "DRAVOLIOPanelShellDialog", DRAVOLIOResponsiveLayoutConsumerKind.Container, "Dialog host delegates responsive content to PanelShell and hosted controls.")
 
-            ' v10.8L editor runtime layout consumption. ColorPicker resolves its
+            ' Editor runtime layout consumption. ColorPicker resolves its
             ' injected LayoutPlan from a responsive runtime profile before wheel/SV/apply
             ' metrics are computed; PropertyGrid consumes its own LayoutPlan.
             AddLocked(items, "DRAVOLIOColorPicker", DRAVOLIOResponsiveLayoutConsumerKind.Editor, True, "ColorPicker layout engine now resolves a responsive profile before circular wheel, SV, role arc, and apply-toggle metrics are computed.")
@@ -137,7 +137,7 @@ Namespace ZenleNor.Layout
             AddLocked(items, "DRAVOLIOContextMenu", DRAVOLIOResponsiveLayoutConsumerKind.Menu, True, "ContextMenu delegates to DropDownMenuLayoutPlan so row/chrome metrics, scrolling, bridges and hit-testing share one responsive metric DPI.")
             AddLocked(items, "DRAVOLIODropDownMenu", DRAVOLIOResponsiveLayoutConsumerKind.Menu, True, "DropDownMenuLayoutPlan adapts menu row, panel, gap and scroll metrics through a shared responsive metric DPI used by render and input.")
 
-            ' v10.8N navigation child runtime layout consumption. Breadcrumb and
+            ' Navigation child runtime layout consumption. Breadcrumb and
             ' CommandPalette are concrete child controls with additional LayoutPlans;
             ' their render and hit geometry now consume responsive runtime metric DPI.
             AddLocked(items, "DRAVOLIOBreadcrumb", DRAVOLIOResponsiveLayoutConsumerKind.Navigation, True, "BreadcrumbLayoutPlan drives padding, separator gap, ellipsis, tail collapse, render entries, and hit rectangles.")
