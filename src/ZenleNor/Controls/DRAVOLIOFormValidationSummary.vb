@@ -268,7 +268,7 @@ Namespace ZenleNor.Controls
             Return MeasureIntrinsicSize(CreateSizeContext(context), SizeIntent).DesiredSize
         End Function
 
-        Private Function GetPreferredLayoutSizeV2(ByVal context As DRAVOLIOLayoutMeasureContext) As SKSize Implements IMASLayoutParticipant.GetPreferredLayoutSize
+        Private Function IMASLayoutParticipant_GetPreferredLayoutSize(ByVal context As DRAVOLIOLayoutMeasureContext) As SKSize Implements IMASLayoutParticipant.GetPreferredLayoutSize
             Return GetPreferredLayoutSize(context)
         End Function
 
@@ -276,7 +276,7 @@ Namespace ZenleNor.Controls
             Return MeasureIntrinsicSize(CreateSizeContext(context), SizeIntent).MinSize
         End Function
 
-        Private Function GetMinLayoutSizeV2(ByVal context As DRAVOLIOLayoutMeasureContext) As SKSize Implements IMASLayoutParticipant.GetMinLayoutSize
+        Private Function IMASLayoutParticipant_GetMinLayoutSize(ByVal context As DRAVOLIOLayoutMeasureContext) As SKSize Implements IMASLayoutParticipant.GetMinLayoutSize
             Return GetMinLayoutSize(context)
         End Function
 
