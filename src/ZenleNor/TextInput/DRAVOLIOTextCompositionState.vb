@@ -124,8 +124,7 @@ Namespace ZenleNor.TextInput
         ''' separate step. A Nothing override falls back to the current text.
         ''' </summary>
         Friend Function TakeCommitText(Optional ByVal overrideText As String = Nothing) As String
-            Dim committed As String = If(overrideText, _text)
-            Return committed
+            Return If(overrideText, _text)
         End Function
 
         ''' <summary>
