@@ -285,7 +285,7 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Private Shared Function NormalizeDpi(dpi As Single) As Single
             If dpi <= 0 OrElse Single.IsNaN(dpi) OrElse Single.IsInfinity(dpi) Then Return 1.0F
-            Return CSng(Math.Round(CDbl(dpi), 2))
+            Return CSng(Math.Round(dpi, 2))
         End Function
 
         ''' <summary>
