@@ -999,14 +999,14 @@ Namespace ZenleNor.Controls
             ' from zero to 27, so 13.5.
             If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 12.0F
             If value <= 0F Then Return 1.0F
-            Return CType(Math.Round(CDbl(value * 2.0F), MidpointRounding.AwayFromZero) / 2.0R, Single)
+            Return CType(Math.Round(value * 2.0F, MidpointRounding.AwayFromZero) / 2.0R, Single)
         End Function
 
         Private Shared Function SnapLabelTextCoordinate(value As Single) As Single
             If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 0.0F
             ' Rounds to a whole pixel, away from zero at .5: 2.5 gives 3 and -0.5 gives -1. NaN or
             ' infinity gives 0.
-            Return CType(Math.Round(CDbl(value), MidpointRounding.AwayFromZero), Single)
+            Return CType(Math.Round(value, MidpointRounding.AwayFromZero), Single)
         End Function
 
         ''' <summary>
