@@ -102,7 +102,7 @@ Namespace ZenleNor.Controls
         Friend Shared Function ResolvePercentText(minimum As Double, maximum As Double, value As Double) As String
             ' The Single fraction is scaled and rounded half away from zero, so 0.125 gives 13%.
             ' Invariant culture keeps the digits the same in every locale.
-            Dim percent As Integer = CInt(Math.Round(CDbl(ResolveProgressFraction(minimum, maximum, value) * 100.0F), MidpointRounding.AwayFromZero))
+            Dim percent As Integer = CInt(Math.Round(ResolveProgressFraction(minimum, maximum, value) * 100.0F, MidpointRounding.AwayFromZero))
             If percent < 0 Then
                 percent = 0
             End If
