@@ -138,7 +138,7 @@ Namespace ZenleNor.Controls
             Dim frameNorm = DRAVOLIOMotionSystem.NormalizeFrameDeltaMs(deltaMs)
             ' Elapsed time is at least 1 ms, so a zero or negative delta still advances timers
             ' (deltaMs 0 gives 1.0). The raw delta is normalized separately for motion.
-            Dim elapsed = Math.Max(1.0#, CDbl(deltaMs))
+            Dim elapsed = Math.Max(1.0#, deltaMs)
 
             Dim motionAdvanced = _state.Tick(frameNorm, elapsed, _maxVisible)
             ' Closed toasts are purged on every frame, even when no motion advanced.
