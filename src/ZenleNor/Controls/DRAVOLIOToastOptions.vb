@@ -273,7 +273,7 @@ Namespace ZenleNor.Controls
             If item Is Nothing OrElse item.DurationMs <= 0 Then Return 0.0F
             ' The fraction is RemainingMs over DurationMs, clamped to 0..1: 2100 of 4200 gives
             ' 0.5, a negative remainder gives 0, and NaN or infinite results give 0.
-            Dim fraction As Double = item.RemainingMs / Math.Max(1.0R, CDbl(item.DurationMs))
+            Dim fraction As Double = item.RemainingMs / Math.Max(1.0R, item.DurationMs)
             If Double.IsNaN(fraction) OrElse Double.IsInfinity(fraction) Then Return 0.0F
             Return CSng(Math.Max(0.0R, Math.Min(1.0R, fraction)))
         End Function
