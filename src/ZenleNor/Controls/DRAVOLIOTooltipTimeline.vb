@@ -113,8 +113,8 @@ Namespace ZenleNor.Controls
             If Abs(dOpacity) > 0.01F Then
                 Dim k = DRAVOLIOMotionSystem.ResolveFrameProgress(
                             If(s.TargetOpacity >= s.Opacity,
-                               CType(DRAVOLIOMotionTokenId.MenuOpen, DRAVOLIOMotionTokenId),
-                               CType(DRAVOLIOMotionTokenId.MenuClose, DRAVOLIOMotionTokenId)),
+                               DRAVOLIOMotionTokenId.MenuOpen,
+                               DRAVOLIOMotionTokenId.MenuClose),
                             normalizedDeltaMs)
                 s.Opacity += dOpacity * k
                 changed = True
