@@ -317,7 +317,7 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Private Shared Function ScaleAlpha(c As SKColor, factor As Single) As SKColor
             factor = Clamp01(factor)
-            Dim scaledAlpha As Integer = CInt(CDbl(c.Alpha * factor))
+            Dim scaledAlpha As Integer = CInt(c.Alpha * factor)
             scaledAlpha = Math.Max(0, Math.Min(255, scaledAlpha))
             Return c.WithAlpha(CByte(scaledAlpha))
         End Function
