@@ -54,7 +54,7 @@ Friend NotInheritable Class DRAVOLIOGridLayout
 
         ' Rows count only children that measured non-empty: 7 of them in 3 columns give 3 rows,
         ' and the last row holds one.
-        Dim rows As Integer = CInt(Math.Ceiling(CDbl(desiredSizes.Count) / CDbl(columns)))
+        Dim rows As Integer = CInt(Math.Ceiling(desiredSizes.Count / columns))
         Dim rowHeights(rows - 1) As Single
         For i As Integer = 0 To desiredSizes.Count - 1
             ' Positions are counted among the kept children, so skipped ones leave no hole in the
@@ -141,7 +141,7 @@ Friend NotInheritable Class DRAVOLIOGridLayout
             Return
         End If
 
-        Dim rows As Integer = CInt(Math.Ceiling(CDbl(children.Count) / CDbl(columns)))
+        Dim rows As Integer = CInt(Math.Ceiling(children.Count / columns))
         Dim rowHeights(rows - 1) As Single
         Dim rowMins(rows - 1) As Single
         Dim rowGrowth(rows - 1) As Boolean
