@@ -25,7 +25,7 @@ Friend NotInheritable Class DRAVOLIOTileGridLayout
         Dim tileSize = ResolveTileSize(node, measuredSizes)
         Dim columns = ResolveColumns(node, available.Width, tileSize.Width, measuredChildren.Count)
         ' Rows round up. For example, 7 children in 3 columns give 3 rows.
-        Dim rows = CInt(Math.Ceiling(CDbl(measuredChildren.Count) / CDbl(Math.Max(1, columns))))
+        Dim rows = CInt(Math.Ceiling(measuredChildren.Count / Math.Max(1, columns)))
         Dim gridWidth = ResolveGridWidth(columns, tileSize.Width, node.Spacing)
         Dim gridHeight = ResolveGridHeight(rows, tileSize.Height, node.Spacing)
         Return New SkiaSharp.SKSize(gridWidth + node.Padding.Horizontal, gridHeight + node.Padding.Vertical)
