@@ -240,11 +240,11 @@ Public NotInheritable Class DRAVOLIOCallout
         Dim bodyRect As SKRect = New SKRect(inset.Left, titleRect.Bottom + 5.0F * dpi, inset.Right, inset.Bottom)
         Dim rtlText As Boolean = DRAVOLIOCalloutVisualPolicy.ResolveTextIsRtl(titleText, bodyText)
 
-        Dim titleBottom As Single = DrawWrappedText(canvas, ctx, titleText, titleRect, dpi, DRAVOLIOTextStyle.Small, titleColor, 2, rtlText)
+        Dim titleBottom As Single = DrawWrappedText(canvas, ctx, titleText, titleRect, dpi, DRAVOLIOTextStyle.Small, titleColor, DRAVOLIOCalloutVisualPolicy.MaxTitleLines, rtlText)
         ' The body starts 5 dp below where the title actually ended, so a one-line title moves it
         ' up. Min keeps the top from passing the bottom.
         bodyRect.Top = System.Math.Min(bodyRect.Bottom, titleBottom + 5.0F * dpi)
-        DrawWrappedText(canvas, ctx, bodyText, bodyRect, dpi, DRAVOLIOTextStyle.Body, messageColor, 4, rtlText)
+        DrawWrappedText(canvas, ctx, bodyText, bodyRect, dpi, DRAVOLIOTextStyle.Body, messageColor, DRAVOLIOCalloutVisualPolicy.MaxBodyLines, rtlText)
     End Sub
 
     Private Function DrawWrappedText(
