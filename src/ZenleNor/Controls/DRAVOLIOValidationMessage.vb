@@ -156,12 +156,12 @@ Public NotInheritable Class DRAVOLIOValidationMessage
     ''' unbounded width, or one of 1 or less, gives 420.
     ''' </summary>
     Private Function ResolveMeasureTextWidth(context As DRAVOLIOSizeContext) As Single
-        Dim fallback As Single = 420.0F
+        Dim fallback As Single = DRAVOLIOValidationMessagePolicy.MaxWrappedWidthDip
         If context IsNot Nothing AndAlso Not Single.IsPositiveInfinity(context.AvailableSize.Width) AndAlso context.AvailableSize.Width > 1.0F Then
             fallback = context.AvailableSize.Width - 2 - ResolveIconSlotWidth() - 2
         End If
 
-        Return Math.Max(12.0F, Math.Min(420.0F, fallback))
+        Return Math.Max(12.0F, Math.Min(DRAVOLIOValidationMessagePolicy.MaxWrappedWidthDip, fallback))
     End Function
 
     Private Function ResolveIconSlotWidth() As Single
@@ -227,7 +227,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         If paint Is Nothing Then Return
 
         ' At most three lines are produced, wrapped to the pixel width.
-        Dim lines = DRAVOLIOValidationMessagePolicy.BuildWrappedLines(text, paint, bounds.Width, 3)
+        Dim lines = DRAVOLIOValidationMessagePolicy.BuildWrappedLines(text, paint, bounds.Width, DRAVOLIOValidationMessagePolicy.MaxWrappedLines)
         If lines Is Nothing OrElse lines.Count = 0 Then Return
 
         ' Lines are spaced at 1.25 × text size, so a 12 px text size gives 15 px lines.
@@ -282,7 +282,7 @@ End Class
 Friend NotInheritable Class DRAVOLIOValidationMessagePolicy
 
     ''' <summary>
-    ''' These match the 420 and 3 literals used by the control and Render. Change them together.
+    ''' The control's text width and Render's wrapping read these.
     ''' </summary>
     Friend Const MaxWrappedWidthDip As Single = 420.0F
     Friend Const MaxWrappedLines As Integer = 3
