@@ -34,15 +34,15 @@ Namespace ZenleNor.Composition
         ''' Creates a semantic screen dock from typed screen regions.
         ''' </summary>
         Friend Shared Function Regions(
-            ByVal aregions As IEnumerable(Of DRAVOLIOScreenRegion),
+            ByVal screenRegions As IEnumerable(Of DRAVOLIOScreenRegion),
             Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
 
             ' Nothing entries are skipped. The remaining regions keep their input order in the
             ' dock item list.
             Dim items As New List(Of DRAVOLIOLayoutItem)()
 
-            If aregions IsNot Nothing Then
-                For Each currentRegion As DRAVOLIOScreenRegion In aregions
+            If screenRegions IsNot Nothing Then
+                For Each currentRegion As DRAVOLIOScreenRegion In screenRegions
                     If currentRegion Is Nothing Then Continue For
                     items.Add(currentRegion.ToLayoutItem())
                 Next
@@ -55,12 +55,12 @@ Namespace ZenleNor.Composition
         ''' Creates a screen region layout node from typed screen regions.
         ''' </summary>
         Friend Shared Function RegionLayout(
-            ByVal aregions As IEnumerable(Of DRAVOLIOScreenRegion),
+            ByVal screenRegions As IEnumerable(Of DRAVOLIOScreenRegion),
             Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
 
             ' Unlike Regions, this hands the sequence to the region layout node as given, without
             ' filtering or converting it here.
-            Return New DRAVOLIOScreenRegionLayoutNode(aregions, padding)
+            Return New DRAVOLIOScreenRegionLayoutNode(screenRegions, padding)
         End Function
 
         ''' <summary>
@@ -151,15 +151,15 @@ Namespace ZenleNor.Composition
 
             ' Absent controls add no region. Regions are added in header, command, navigation,
             ' content, inspector, footer order, which is the order the dock receives them in.
-            Dim aregions As New List(Of DRAVOLIOScreenRegion)()
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Header, header)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Command, command)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Navigation, navigation)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Content, content)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Inspector, inspector)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Footer, footer)
+            Dim screenRegions As New List(Of DRAVOLIOScreenRegion)()
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Header, header)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Command, command)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Navigation, navigation)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Content, content)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Inspector, inspector)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Footer, footer)
 
-            Return Regions(aregions.ToArray(), padding)
+            Return Regions(screenRegions.ToArray(), padding)
         End Function
 
         ''' <summary>
@@ -176,15 +176,15 @@ Namespace ZenleNor.Composition
 
             ' This uses the same region order as Application but returns a region layout node
             ' instead of a plain dock.
-            Dim aregions As New List(Of DRAVOLIOScreenRegion)()
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Header, header)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Command, command)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Navigation, navigation)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Content, content)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Inspector, inspector)
-            AddRegionControl(aregions, DRAVOLIOScreenRegionRole.Footer, footer)
+            Dim screenRegions As New List(Of DRAVOLIOScreenRegion)()
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Header, header)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Command, command)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Navigation, navigation)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Content, content)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Inspector, inspector)
+            AddRegionControl(screenRegions, DRAVOLIOScreenRegionRole.Footer, footer)
 
-            Return RegionLayout(aregions.ToArray(), padding)
+            Return RegionLayout(screenRegions.ToArray(), padding)
         End Function
 
         ''' <summary>
@@ -200,15 +200,15 @@ Namespace ZenleNor.Composition
             Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
 
             ' Node-based counterpart of Application. Nothing nodes are skipped the same way.
-            Dim aregions As New List(Of DRAVOLIOScreenRegion)()
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Header, header)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Command, command)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Navigation, navigation)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Content, content)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Inspector, inspector)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Footer, footer)
+            Dim screenRegions As New List(Of DRAVOLIOScreenRegion)()
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Header, header)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Command, command)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Navigation, navigation)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Content, content)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Inspector, inspector)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Footer, footer)
 
-            Return Regions(aregions.ToArray(), padding)
+            Return Regions(screenRegions.ToArray(), padding)
         End Function
 
         ''' <summary>
@@ -223,15 +223,15 @@ Namespace ZenleNor.Composition
             Optional footer As IMASLayoutNode = Nothing,
             Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
 
-            Dim aregions As New List(Of DRAVOLIOScreenRegion)()
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Header, header)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Command, command)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Navigation, navigation)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Content, content)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Inspector, inspector)
-            AddRegionNode(aregions, DRAVOLIOScreenRegionRole.Footer, footer)
+            Dim screenRegions As New List(Of DRAVOLIOScreenRegion)()
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Header, header)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Command, command)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Navigation, navigation)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Content, content)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Inspector, inspector)
+            AddRegionNode(screenRegions, DRAVOLIOScreenRegionRole.Footer, footer)
 
-            Return RegionLayout(aregions.ToArray(), padding)
+            Return RegionLayout(screenRegions.ToArray(), padding)
         End Function
 
         ''' <summary>
