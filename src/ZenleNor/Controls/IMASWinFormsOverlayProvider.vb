@@ -23,7 +23,7 @@ Namespace ZenleNor.Controls
     ''' The theme context is passed on every layout update, not cached by the interface.
     ''' </summary>
     Sub UpdateOverlayLayout(ctx As ZenleNor.Theming.JalriRexContext,
-                            sk As Control)
+                            hostSurface As Control)
 
   End Interface
 
