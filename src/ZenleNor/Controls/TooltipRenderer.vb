@@ -174,41 +174,41 @@ Namespace ZenleNor.Controls
                 Case DRAVOLIOTooltip.TooltipPlacement.Top
                     ' The base starts 0.5 px inside the panel edge so no gap shows between the
                     ' arrow and the border.
-                    Dim point1Y As Single = panelRect.Bottom - 0.5F
+                    Dim baseY As Single = panelRect.Bottom - 0.5F
                     ' Keeps the arrow 12 px from the panel ends so it stays off the rounded
                     ' corners. On a panel under 24 px wide the bounds cross and one bound is
                     ' returned.
                     Dim arrowX As Single = Clamp(anchorPx.X, panelRect.Left + 12.0F, panelRect.Right - 12.0F)
-                    path.MoveTo(arrowX - arrowHalfBase, point1Y)
+                    path.MoveTo(arrowX - arrowHalfBase, baseY)
                     ' Both curves use a control point at 55% of the depth on the centre line,
                     ' which gives concave sides meeting at the tip. A depth of 6.3 puts it 3.47 px
                     ' out.
-                    path.QuadTo(arrowX, point1Y + (arrowDepth * 0.55F), arrowX, point1Y + arrowDepth)
-                    path.QuadTo(arrowX, point1Y + (arrowDepth * 0.55F), arrowX + arrowHalfBase, point1Y)
+                    path.QuadTo(arrowX, baseY + (arrowDepth * 0.55F), arrowX, baseY + arrowDepth)
+                    path.QuadTo(arrowX, baseY + (arrowDepth * 0.55F), arrowX + arrowHalfBase, baseY)
                     path.Close()
 
                 Case DRAVOLIOTooltip.TooltipPlacement.Bottom
-                    Dim point1Y As Single = panelRect.Top + 0.5F
+                    Dim baseY As Single = panelRect.Top + 0.5F
                     Dim arrowX As Single = Clamp(anchorPx.X, panelRect.Left + 12.0F, panelRect.Right - 12.0F)
-                    path.MoveTo(arrowX - arrowHalfBase, point1Y)
-                    path.QuadTo(arrowX, point1Y - (arrowDepth * 0.55F), arrowX, point1Y - arrowDepth)
-                    path.QuadTo(arrowX, point1Y - (arrowDepth * 0.55F), arrowX + arrowHalfBase, point1Y)
+                    path.MoveTo(arrowX - arrowHalfBase, baseY)
+                    path.QuadTo(arrowX, baseY - (arrowDepth * 0.55F), arrowX, baseY - arrowDepth)
+                    path.QuadTo(arrowX, baseY - (arrowDepth * 0.55F), arrowX + arrowHalfBase, baseY)
                     path.Close()
 
                 Case DRAVOLIOTooltip.TooltipPlacement.Right
-                    Dim point1X As Single = panelRect.Left + 0.5F
+                    Dim baseX As Single = panelRect.Left + 0.5F
                     Dim arrowY As Single = Clamp(anchorPx.Y, panelRect.Top + 12.0F, panelRect.Bottom - 12.0F)
-                    path.MoveTo(point1X, arrowY - arrowHalfBase)
-                    path.QuadTo(point1X - (arrowDepth * 0.55F), arrowY, point1X - arrowDepth, arrowY)
-                    path.QuadTo(point1X - (arrowDepth * 0.55F), arrowY, point1X, arrowY + arrowHalfBase)
+                    path.MoveTo(baseX, arrowY - arrowHalfBase)
+                    path.QuadTo(baseX - (arrowDepth * 0.55F), arrowY, baseX - arrowDepth, arrowY)
+                    path.QuadTo(baseX - (arrowDepth * 0.55F), arrowY, baseX, arrowY + arrowHalfBase)
                     path.Close()
 
                 Case Else
-                    Dim point1X As Single = panelRect.Right - 0.5F
+                    Dim baseX As Single = panelRect.Right - 0.5F
                     Dim arrowY As Single = Clamp(anchorPx.Y, panelRect.Top + 12.0F, panelRect.Bottom - 12.0F)
-                    path.MoveTo(point1X, arrowY - arrowHalfBase)
-                    path.QuadTo(point1X + (arrowDepth * 0.55F), arrowY, point1X + arrowDepth, arrowY)
-                    path.QuadTo(point1X + (arrowDepth * 0.55F), arrowY, point1X, arrowY + arrowHalfBase)
+                    path.MoveTo(baseX, arrowY - arrowHalfBase)
+                    path.QuadTo(baseX + (arrowDepth * 0.55F), arrowY, baseX + arrowDepth, arrowY)
+                    path.QuadTo(baseX + (arrowDepth * 0.55F), arrowY, baseX, arrowY + arrowHalfBase)
                     path.Close()
             End Select
 
