@@ -61,10 +61,9 @@ Namespace ZenleNor.Controls
         ''' Sets the field directly, so construction raises no change events or invalidations.
         ''' </summary>
         Public Shared Function Create(Optional title As String = Nothing) As DRAVOLIOCommandPalette
-            Dim _palette = New DRAVOLIOCommandPalette() With {
+            Return New DRAVOLIOCommandPalette() With {
                 ._title = NormalizeText(title, "Command Palette")
             }
-            Return _palette
         End Function
 
         Public Property Title As String
