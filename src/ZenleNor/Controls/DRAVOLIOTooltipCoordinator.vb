@@ -198,7 +198,7 @@ Namespace ZenleNor.Controls
             Dim point = New SKPoint(clientX, clientY)
             ' Walk from the most recently added target down to the first, so when hover rects
             ' overlap the later registration wins.
-            Dim i = CInt(_targets.Count - 1)
+            Dim i = _targets.Count - 1
             Do While i >= 0
                 ' Rect and text providers run inside this loop and may call RemoveTarget, which
                 ' shrinks the list. This bound check skips indexes that no longer exist instead of
