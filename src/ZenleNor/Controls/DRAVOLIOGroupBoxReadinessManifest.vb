@@ -35,9 +35,9 @@ Friend NotInheritable Class DRAVOLIOGroupBoxReadinessManifest
 
     Friend ReadOnly Property IsReady As Boolean
         Get
-            ' Ready only when the status converts to zero and every flag is True. A single False
+            ' Ready only when the status is Ready and every flag is True. A single False
             ' flag makes the whole manifest not ready.
-            Return CInt(Status) = 0 _
+            Return Status = DRAVOLIOGroupBoxReadinessStatus.Ready _
                 AndAlso HasSurfacePolicy _
                 AndAlso HasSurfaceMaterialRoute _
                 AndAlso HasChildSlotPolicy _
