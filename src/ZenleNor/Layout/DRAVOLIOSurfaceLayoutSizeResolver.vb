@@ -43,8 +43,8 @@ Namespace ZenleNor.Layout
                     ' Unlisted kinds may shrink and expand, carry no insets, and cap at 0.8 of the
                     ' space.
                     Return DRAVOLIOSizeResolver.FromMeasured(
-                        ClampPreferred(New SKSize(240.0F, 160.0F), resolvedAvailableSize, 0.8F, 0.8F),
-                        New SKSize(120.0F, 96.0F),
+                        ClampPreferred(New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.FallbackPreferredWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.FallbackPreferredHeightDip), resolvedAvailableSize, DRAVOLIOSurfaceLayoutSizeTokens.FallbackWidthRatio, DRAVOLIOSurfaceLayoutSizeTokens.FallbackHeightRatio),
+                        New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.FallbackMinWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.FallbackMinHeightDip),
                         New SKSize(Single.PositiveInfinity, Single.PositiveInfinity),
                         intent,
                         resolvedContext,
@@ -98,12 +98,12 @@ Namespace ZenleNor.Layout
             Dim headerHeight = If(characteristics.HasHeader, ResolvePanelShellHeaderHeight(context.Density), 0.0F)
 
             Dim preferred = ClampPreferred(
-                New SKSize(420.0F, 260.0F + headerHeight),
+                New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.PanelShellPreferredWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.PanelShellPreferredBodyHeightDip + headerHeight),
                 available,
-                widthRatio:=0.86F,
-                heightRatio:=0.86F)
+                widthRatio:=DRAVOLIOSurfaceLayoutSizeTokens.PanelShellWidthRatio,
+                heightRatio:=DRAVOLIOSurfaceLayoutSizeTokens.PanelShellHeightRatio)
 
-            Dim minimum = New SKSize(240.0F, 120.0F + headerHeight)
+            Dim minimum = New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.PanelShellMinWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.PanelShellMinBodyHeightDip + headerHeight)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferred,
@@ -128,8 +128,8 @@ Namespace ZenleNor.Layout
             Dim metrics = DRAVOLIOLayoutSurfaceResolver.Resolve(DRAVOLIOLayoutSurfaceRole.Card, context.Density)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
-                ClampPreferred(New SKSize(280.0F, 180.0F), available, 0.78F, 0.78F),
-                New SKSize(140.0F, 96.0F),
+                ClampPreferred(New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.CardPreferredWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.CardPreferredHeightDip), available, DRAVOLIOSurfaceLayoutSizeTokens.CardWidthRatio, DRAVOLIOSurfaceLayoutSizeTokens.CardHeightRatio),
+                New SKSize(DRAVOLIOSurfaceLayoutSizeTokens.CardMinWidthDip, DRAVOLIOSurfaceLayoutSizeTokens.CardMinHeightDip),
                 New SKSize(Single.PositiveInfinity, Single.PositiveInfinity),
                 intent,
                 context,
@@ -172,8 +172,8 @@ Namespace ZenleNor.Layout
             Dim preferred = ClampPreferred(
                 New SKSize(preferredWidth, preferredHeight),
                 available,
-                widthRatio:=0.82F,
-                heightRatio:=0.82F)
+                widthRatio:=DRAVOLIOSurfaceLayoutSizeTokens.GroupBoxWidthRatio,
+                heightRatio:=DRAVOLIOSurfaceLayoutSizeTokens.GroupBoxHeightRatio)
 
             ' The minimum height keeps 24 units inside the vertical inset and is never under 72.
             Dim minimumHeight = Math.Max(72.0F, contentInset.Top + contentInset.Bottom + 24.0F)
@@ -212,8 +212,8 @@ Namespace ZenleNor.Layout
             Dim preferred = ClampPreferred(
                 New SKSize(300.0F, 334.0F + applyHeight),
                 available,
-                widthRatio:=0.72F,
-                heightRatio:=0.86F)
+                widthRatio:=DRAVOLIOSurfaceLayoutSizeTokens.ColorPickerWidthRatio,
+                heightRatio:=DRAVOLIOSurfaceLayoutSizeTokens.ColorPickerHeightRatio)
 
             Dim minimum = New SKSize(
                 Math.Max(300.0F, 150.0F),
