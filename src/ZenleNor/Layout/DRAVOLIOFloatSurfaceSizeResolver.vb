@@ -35,7 +35,7 @@ Namespace ZenleNor.Layout
             Dim contentInset As DRAVOLIOLayoutInset = DRAVOLIOLayoutInset.Empty
             ' Default overflow edge of 6 units. Tooltip, ToastStack, MessageBox, FilePicker and
             ' FileExplorer replace it; the menu, list and unlisted kinds keep it.
-            Dim edgeInset As DRAVOLIOLayoutInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(6F)
+            Dim edgeInset As DRAVOLIOLayoutInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.DefaultVisualOverflowDip)
             Dim canShrink = False
             Dim canExpand = False
 
@@ -46,65 +46,65 @@ Namespace ZenleNor.Layout
                     ' With 300 x 300 available, 0.72 caps both axes at 216, so 260 x 280 becomes
                     ' 216 x 216. The cap ignores minimumSize, so on small spaces preferred can end
                     ' below 180 x 80.
-                    preferredSize = ClampPreferred(New SKSize(260F, 280F), resolvedAvailableSize, 0.72F, 0.72F)
-                    minimumSize = New SKSize(180.0F, 80.0F)
-                    maximumSize = New SKSize(Single.PositiveInfinity, 420.0F)
-                    contentInset = New DRAVOLIOLayoutInset(8.0F)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuPreferredWidthDip, DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuPreferredHeightDip), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuHeightRatio)
+                    minimumSize = New SKSize(180.0F, DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuMinHeightDip)
+                    maximumSize = New SKSize(Single.PositiveInfinity, DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuMaxHeightDip)
+                    contentInset = New DRAVOLIOLayoutInset(DRAVOLIOFloatSurfaceSizeTokens.DropDownMenuContentInsetDip)
                     canShrink = True
 
                 Case DRAVOLIOFloatSurfaceKind.DropDownList
 
-                    preferredSize = ClampPreferred(New SKSize(260F, 260F), resolvedAvailableSize, 0.72F, 0.64F)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.DropDownListPreferredWidthDip, 260F), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.DropDownListWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.DropDownListHeightRatio)
                     minimumSize = New SKSize(120.0F, 80.0F)
                     maximumSize = New SKSize(Single.PositiveInfinity, 260.0F)
-                    contentInset = New DRAVOLIOLayoutInset(6.0F)
+                    contentInset = New DRAVOLIOLayoutInset(DRAVOLIOFloatSurfaceSizeTokens.DropDownListContentInsetDip)
                     canShrink = True
 
                 Case DRAVOLIOFloatSurfaceKind.Tooltip
 
-                    preferredSize = ClampPreferred(New SKSize(320.0F, 36.0F), resolvedAvailableSize, 0.52F, 0.3F)
+                    preferredSize = ClampPreferred(New SKSize(320.0F, 36.0F), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.TooltipWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.TooltipHeightRatio)
                     minimumSize = New SKSize(46.0F, 24.0F)
                     maximumSize = New SKSize(320.0F, Single.PositiveInfinity)
                     contentInset = New DRAVOLIOLayoutInset(10.0F, 6.0F, 10.0F, 6.0F)
-                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(4.0F)
+                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.TooltipVisualOverflowDip)
 
                 Case DRAVOLIOFloatSurfaceKind.ToastStack
 
-                    preferredSize = ClampPreferred(New SKSize(420.0F, 76.0F), resolvedAvailableSize, 0.42F, 0.7F)
+                    preferredSize = ClampPreferred(New SKSize(420.0F, 76.0F), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.ToastStackWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.ToastStackHeightRatio)
                     minimumSize = New SKSize(280.0F, 76.0F)
                     maximumSize = New SKSize(420.0F, Single.PositiveInfinity)
                     contentInset = New DRAVOLIOLayoutInset(14.0F, 12.0F, 14.0F, 12.0F)
-                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(10.0F)
+                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.ToastStackVisualOverflowDip)
 
                 Case DRAVOLIOFloatSurfaceKind.MessageBox
 
-                    preferredSize = ClampPreferred(New SKSize(520.0F, 260.0F), resolvedAvailableSize, 0.72F, 0.72F)
-                    minimumSize = New SKSize(360.0F, 170.0F)
-                    maximumSize = New SKSize(720.0F, Single.PositiveInfinity)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.MessageBoxPreferredWidthDip, DRAVOLIOFloatSurfaceSizeTokens.MessageBoxPreferredHeightDip), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.MessageBoxWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.MessageBoxHeightRatio)
+                    minimumSize = New SKSize(DRAVOLIOFloatSurfaceSizeTokens.MessageBoxMinWidthDip, DRAVOLIOFloatSurfaceSizeTokens.MessageBoxMinHeightDip)
+                    maximumSize = New SKSize(DRAVOLIOFloatSurfaceSizeTokens.MessageBoxMaxWidthDip, Single.PositiveInfinity)
                     ' The inset comes from the Dialog surface role at the context density, so it
                     ' follows density while the sizes here do not.
                     contentInset = DRAVOLIOLayoutSurfaceResolver.Resolve(DRAVOLIOLayoutSurfaceRole.Dialog, resolvedContext.Density).ContentInset
-                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(12.0F)
+                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.MessageBoxVisualOverflowDip)
                     canShrink = True
                     canExpand = True
 
                 Case DRAVOLIOFloatSurfaceKind.FilePicker
 
-                    preferredSize = ClampPreferred(New SKSize(620.0F, 720.0F), resolvedAvailableSize, 0.42F, 0.82F)
-                    minimumSize = New SKSize(460.0F, 520.0F)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FilePickerPreferredWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FilePickerPreferredHeightDip), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.FilePickerWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.FilePickerHeightRatio)
+                    minimumSize = New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FilePickerMinWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FilePickerMinHeightDip)
                     maximumSize = New SKSize(Single.PositiveInfinity, Single.PositiveInfinity)
                     contentInset = DRAVOLIOLayoutSurfaceResolver.Resolve(DRAVOLIOLayoutSurfaceRole.FilePicker, resolvedContext.Density).ContentInset
-                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(14.0F)
+                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.FilePickerVisualOverflowDip)
                     canShrink = True
                     canExpand = True
 
                 Case DRAVOLIOFloatSurfaceKind.FileExplorer
 
-                    preferredSize = ClampPreferred(New SKSize(1040.0F, 620.0F), resolvedAvailableSize, 0.78F, 0.82F)
-                    minimumSize = New SKSize(760.0F, 480.0F)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FileExplorerPreferredWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FileExplorerPreferredHeightDip), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.FileExplorerWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.FileExplorerHeightRatio)
+                    minimumSize = New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FileExplorerMinWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FileExplorerMinHeightDip)
                     maximumSize = New SKSize(Single.PositiveInfinity, Single.PositiveInfinity)
                     contentInset = DRAVOLIOLayoutSurfaceResolver.Resolve(DRAVOLIOLayoutSurfaceRole.PanelShell, resolvedContext.Density).ContentInset
-                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(16.0F)
+                    edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.FileExplorerVisualOverflowDip)
                     canShrink = True
                     canExpand = True
 
@@ -112,8 +112,8 @@ Namespace ZenleNor.Layout
                 ' expand, and keeps the default edge inset.
                 Case Else
 
-                    preferredSize = ClampPreferred(New SKSize(240.0F, 160.0F), resolvedAvailableSize, 0.6F, 0.6F)
-                    minimumSize = New SKSize(120.0F, 80.0F)
+                    preferredSize = ClampPreferred(New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FallbackPreferredWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FallbackPreferredHeightDip), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.FallbackWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.FallbackHeightRatio)
+                    minimumSize = New SKSize(DRAVOLIOFloatSurfaceSizeTokens.FallbackMinWidthDip, DRAVOLIOFloatSurfaceSizeTokens.FallbackMinHeightDip)
 
             End Select
 
