@@ -776,7 +776,7 @@ Namespace ZenleNor.Controls
             ' The title is wrapped to one line and the message to at most two. If wrapping yields
             ' no lines, the raw text is kept so that one line is still reserved.
             Dim titleLines = DRAVOLIOStatusBannerVisualPolicy.BuildWrappedLines(titleText, titlePaint, bounds.Width, 1)
-            Dim messageLines = DRAVOLIOStatusBannerVisualPolicy.BuildWrappedLines(messageText, messagePaint, bounds.Width, 2)
+            Dim messageLines = DRAVOLIOStatusBannerVisualPolicy.BuildWrappedLines(messageText, messagePaint, bounds.Width, DRAVOLIOStatusBannerVisualPolicy.MaxMessageLines)
 
             If titleLines.Count = 0 Then
                 titleLines.Add(titleText)
