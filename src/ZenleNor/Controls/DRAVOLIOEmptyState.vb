@@ -243,7 +243,7 @@ Namespace ZenleNor.Controls
 
             Dim wrapWidth As Single = Math.Min(contentRect.Width, 420.0F * dpi)
             Dim titleLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(title, titlePaint, wrapWidth, 2)
-            Dim descriptionLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(description, descriptionPaint, wrapWidth, 3)
+            Dim descriptionLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(description, descriptionPaint, wrapWidth, DRAVOLIOEmptyStateContentPolicy.MaxDescriptionLines)
             ' Resolved once from both texts so the title and description always align the same
             ' way.
             Dim isRtl As Boolean = DRAVOLIOEmptyStateContentPolicy.ResolveTextIsRtl(title, description)
