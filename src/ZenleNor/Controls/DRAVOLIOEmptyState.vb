@@ -242,7 +242,7 @@ Namespace ZenleNor.Controls
             End Select
 
             Dim wrapWidth As Single = Math.Min(contentRect.Width, 420.0F * dpi)
-            Dim titleLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(title, titlePaint, wrapWidth, 2)
+            Dim titleLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(title, titlePaint, wrapWidth, DRAVOLIOEmptyStateContentPolicy.MaxTitleLines)
             Dim descriptionLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(description, descriptionPaint, wrapWidth, DRAVOLIOEmptyStateContentPolicy.MaxDescriptionLines)
             ' Resolved once from both texts so the title and description always align the same
             ' way.
