@@ -419,7 +419,7 @@ Namespace ZenleNor.Composition
                   ' right side gets only what the left side leaves.
                   If Not hasContent Then Return Math.Min(desiredWidth, available)
 
-                  Dim maxRatio As Single = If(role = DRAVOLIOScreenRegionRole.Inspector, 0.3F, 0.36F)
+                  Dim maxRatio As Single = If(role = DRAVOLIOScreenRegionRole.Inspector, DRAVOLIOScreenRegionLayoutTokens.InspectorMaxShareWithContent, DRAVOLIOScreenRegionLayoutTokens.NavigationMaxShareWithContent)
                   Return Math.Min(desiredWidth, available * maxRatio)
             End Function
 
@@ -434,7 +434,7 @@ Namespace ZenleNor.Composition
                         Return
                   End If
 
-                  Dim maxTotal = available * 0.5F
+                  Dim maxTotal = available * DRAVOLIOScreenRegionLayoutTokens.SideCombinedMaxShareWithContent
                   Dim total = Math.Max(0.0F, navigationAllocated) + Math.Max(0.0F, inspectorAllocated)
                   ' The total <= 0 check also guards the division below.
                   If total <= maxTotal OrElse total <= 0.0F Then Return
