@@ -272,7 +272,7 @@ Namespace ZenleNor.Controls
 
             ' Moving more than 10 px restarts the show delay, while small jitter does not. For
             ' example, a 6 px move keeps the original start time.
-            If _state.PendingShow AndAlso dist > 10.0F Then _state.PendingShowStartedUtc = DateTime.UtcNow
+            If _state.PendingShow AndAlso dist > DRAVOLIOTooltipTimeline.StickyMoveToleranceClientPx Then _state.PendingShowStartedUtc = DateTime.UtcNow
 
             ' The frame loop is only started when something is open, pending or targeted to show.
             If _state.IsOpen OrElse _state.TargetOpacity > 0F OrElse _state.PendingShow OrElse _state.PendingHide Then
