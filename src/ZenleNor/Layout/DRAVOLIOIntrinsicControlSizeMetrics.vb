@@ -168,8 +168,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' Single-line available 150 gives 150; available 500 gives 184. The height is fixed.
     ''' </summary>
     Friend Shared Function ResolveTextInputDesiredSize(ByVal availableSize As SkiaSharp.SKSize, ByVal multiline As Boolean) As SkiaSharp.SKSize
-        Dim preferredWidth As Single = If(multiline, 240.0F, 184.0F)
-        Dim preferredHeight As Single = If(multiline, 120.0F, 34.0F)
+        Dim preferredWidth As Single = If(multiline, 240.0F, DRAVOLIOComponentSizeContractTokens.TextInputDefaultWidth)
+        Dim preferredHeight As Single = If(multiline, 120.0F, DRAVOLIOComponentSizeContractTokens.TextInputHeight)
         Dim availableWidth As Single = ResolveAvailableLength(availableSize.Width, preferredWidth, False)
         If availableWidth <= 0.0F Then availableWidth = preferredWidth
         availableWidth = Math.Min(preferredWidth, availableWidth)
@@ -180,7 +180,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         If multiline Then
             Return New SkiaSharp.SKSize(120.0F, 80.0F)
         End If
-        Return New SkiaSharp.SKSize(111.99999F, 34.0F)
+        Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.TextInputMinWidth, DRAVOLIOComponentSizeContractTokens.TextInputHeight)
     End Function
 
     ''' <summary>
@@ -368,14 +368,14 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                       ByVal minimumHeight As Single) As SkiaSharp.SKSize
         Dim standardWidth As Single = SanitizeLength(fallbackWidth)
         Dim standardHeight As Single = SanitizeLength(fallbackHeight)
-        If standardWidth <= 0.0F Then standardWidth = 76.0F
-        If standardHeight <= 0.0F Then standardHeight = 42.0F
+        If standardWidth <= 0.0F Then standardWidth = DRAVOLIOComponentSizeContractTokens.ButtonDefaultWidth
+        If standardHeight <= 0.0F Then standardHeight = DRAVOLIOComponentSizeContractTokens.ButtonDefaultHeight
 
         Dim desiredWidth As Single = If(SanitizeLength(preferredWidth) > 0.0F, SanitizeLength(preferredWidth), standardWidth)
         Dim desiredHeight As Single = If(SanitizeLength(preferredHeight) > 0.0F, SanitizeLength(preferredHeight), standardHeight)
         Return New SkiaSharp.SKSize(
-            Math.Max(desiredWidth, Math.Max(58.0F, SanitizeLength(minimumWidth))),
-            Math.Max(desiredHeight, Math.Max(35.7F, SanitizeLength(minimumHeight))))
+            Math.Max(desiredWidth, Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonMinWidth, SanitizeLength(minimumWidth))),
+            Math.Max(desiredHeight, Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonMinHeight, SanitizeLength(minimumHeight))))
     End Function
 
     Friend Shared Function ResolveButtonDesiredSize(ByVal measuredTextSize As SkiaSharp.SKSize,
@@ -389,7 +389,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         ' A positive preferred length on either axis skips text and icon measurement entirely. The
         ' other axis then takes the 76 x 42 standard.
         If SanitizeLength(preferredWidth) > 0.0F OrElse SanitizeLength(preferredHeight) > 0.0F Then
-            Return ResolveButtonPreferredSize(preferredWidth, preferredHeight, 76.0F, 42.0F, minimumWidth, minimumHeight)
+            Return ResolveButtonPreferredSize(preferredWidth, preferredHeight, DRAVOLIOComponentSizeContractTokens.ButtonDefaultWidth, DRAVOLIOComponentSizeContractTokens.ButtonDefaultHeight, minimumWidth, minimumHeight)
         End If
 
         Dim textWidth As Single = SanitizeLength(measuredTextSize.Width)
@@ -413,14 +413,14 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim desiredWidth As Single = contentWidth + 28.0F
         Dim desiredHeight As Single = contentHeight + Math.Max(8.0F, 9.8F)
         Return New SkiaSharp.SKSize(
-            Math.Max(Math.Max(76.0F, desiredWidth), SanitizeLength(minimumWidth)),
-            Math.Max(Math.Max(42.0F, desiredHeight), SanitizeLength(minimumHeight)))
+            Math.Max(Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonDefaultWidth, desiredWidth), SanitizeLength(minimumWidth)),
+            Math.Max(Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonDefaultHeight, desiredHeight), SanitizeLength(minimumHeight)))
     End Function
 
     Friend Shared Function ResolveButtonMinimumSize(ByVal minimumWidth As Single, ByVal minimumHeight As Single) As SkiaSharp.SKSize
         Return New SkiaSharp.SKSize(
-            Math.Max(58.0F, SanitizeLength(minimumWidth)),
-            Math.Max(35.7F, SanitizeLength(minimumHeight)))
+            Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonMinWidth, SanitizeLength(minimumWidth)),
+            Math.Max(DRAVOLIOComponentSizeContractTokens.ButtonMinHeight, SanitizeLength(minimumHeight)))
     End Function
 
     Friend Shared Function CreateButtonContentInset() As DRAVOLIOLayoutInset
@@ -499,12 +499,12 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     Friend Shared Function ResolveComboBoxDesiredSize(ByVal desiredTextWidth As Single) As SkiaSharp.SKSize
         Dim safeDesiredTextWidth As Single = SanitizeLength(desiredTextWidth)
         Const glyphWidth As Single = 64.0F
-        Dim desiredWidth As Single = Math.Max(192.0F, safeDesiredTextWidth + glyphWidth)
+        Dim desiredWidth As Single = Math.Max(DRAVOLIOComponentSizeContractTokens.ComboBoxDefaultWidth, safeDesiredTextWidth + glyphWidth)
         Return New SkiaSharp.SKSize(desiredWidth, 34.0F)
     End Function
 
     Friend Shared Function ResolveComboBoxMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(111.99999F, 34.0F)
+        Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.ComboBoxMinWidth, 34.0F)
     End Function
 
     Friend Shared Function CreateComboBoxContentInset() As DRAVOLIOLayoutInset
