@@ -109,7 +109,7 @@ Namespace ZenleNor.Composition
                        Optional ByVal editorWidth As DRAVOLIOSizePolicy = Nothing,
                        Optional ByVal editorHeight As DRAVOLIOSizePolicy = Nothing,
                        Optional ByVal rowHeight As DRAVOLIOSizePolicy = Nothing,
-                       Optional ByVal spacing As Single = 18.0F,
+                       Optional ByVal spacing As Single = DRAVOLIOCompositionPageSizeTokens.SettingsRowSpacing,
                        Optional ByVal padding As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal margin As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal key As String = "",
