@@ -599,7 +599,7 @@ Namespace ZenleNor.Composition
                        Optional valueWidth As DRAVOLIOSizePolicy = Nothing,
                        Optional valueHeight As DRAVOLIOSizePolicy = Nothing,
                        Optional rowHeight As DRAVOLIOSizePolicy = Nothing,
-                       Optional spacing As Single = 18.0F,
+                       Optional spacing As Single = DRAVOLIOCompositionPageSizeTokens.DetailsRowSpacing,
                        Optional padding As DRAVOLIOLayoutThickness = Nothing,
                        Optional margin As DRAVOLIOLayoutThickness = Nothing,
                        Optional key As String = "",
