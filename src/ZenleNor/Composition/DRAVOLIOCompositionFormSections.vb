@@ -87,7 +87,7 @@ Namespace ZenleNor.Composition
                        Optional ByVal fieldWidth As DRAVOLIOSizePolicy = Nothing,
                        Optional ByVal fieldHeight As DRAVOLIOSizePolicy = Nothing,
                        Optional ByVal rowHeight As DRAVOLIOSizePolicy = Nothing,
-                       Optional ByVal spacing As Single = 14.0F,
+                       Optional ByVal spacing As Single = DRAVOLIOCompositionPageSizeTokens.FormFieldSpacing,
                        Optional ByVal margin As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal key As String = "")
             ' Both checks run before any field is assigned, so a failed call leaves no partly
@@ -217,7 +217,7 @@ Namespace ZenleNor.Composition
         Friend Sub New(ByVal title As DRAVOLIOControlBase,
                        ByVal fields As IEnumerable(Of DRAVOLIOFormField),
                        Optional ByVal description As DRAVOLIOControlBase = Nothing,
-                       Optional ByVal spacing As Single = 10.0F,
+                       Optional ByVal spacing As Single = DRAVOLIOCompositionSectionSizeTokens.FormSpacing,
                        Optional ByVal padding As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal margin As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal key As String = "",
