@@ -76,7 +76,7 @@ Namespace ZenleNor.Composition
         Friend Sub New(ByVal title As DRAVOLIOControlBase,
                        ByVal rows As IEnumerable(Of DRAVOLIODetailsRow),
                        Optional ByVal description As DRAVOLIOControlBase = Nothing,
-                       Optional ByVal spacing As Single = 12.0F,
+                       Optional ByVal spacing As Single = DRAVOLIOCompositionSectionSizeTokens.DetailsSpacing,
                        Optional ByVal padding As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal margin As DRAVOLIOLayoutThickness = Nothing,
                        Optional ByVal key As String = "",
