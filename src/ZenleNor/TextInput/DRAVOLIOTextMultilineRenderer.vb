@@ -108,7 +108,7 @@ Friend NotInheritable Class DRAVOLIOTextMultilineRenderer
         Dim caretX = caretPoint.X
         ' On RTL lines the one-pixel bar is moved to the left of the caret point instead of the
         ' right.
-        If caretLine.IsRtl Then caretX -= 1.0F
+        If caretLine.IsRtl Then caretX -= CARET_WIDTH_PX
         ' Keeps the whole bar inside the content rectangle. A content area narrower than the bar
         ' pins it to the left edge.
         caretX = ClampCaretX(caretX, snap.ContentRect, CARET_WIDTH_PX)
@@ -132,9 +132,7 @@ Friend NotInheritable Class DRAVOLIOTextMultilineRenderer
                 .Color = snap.Paint.Color.WithAlpha(235)
             }
 
-            ' The width here matches CARET_WIDTH_PX used by ClampCaretX, so both values must
-            ' change together.
-            canvas.DrawRect(New SKRect(caretX, caretTop, caretX + 1.0F, caretBottom), caretPaint)
+            canvas.DrawRect(New SKRect(caretX, caretTop, caretX + CARET_WIDTH_PX, caretBottom), caretPaint)
 
         End Using
 
