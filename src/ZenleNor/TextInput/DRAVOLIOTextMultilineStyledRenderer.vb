@@ -274,9 +274,9 @@ Namespace ZenleNor.TextInput
             Dim caretX As Single = pt.X
             ' The bar is drawn from caretX to caretX + 1. Shifting it one pixel left on
             ' right-to-left lines makes it occupy the pixel before the caret position.
-            If owner.IsRtl Then caretX -= 1.0F
+            If owner.IsRtl Then caretX -= CARET_WIDTH_PX
             ' The clamp to Right - 1 keeps the whole 1 px bar inside the content area.
-            caretX = Math.Max(snap.ContentRect.Left, Math.Min(snap.ContentRect.Right - 1.0F, caretX))
+            caretX = Math.Max(snap.ContentRect.Left, Math.Min(snap.ContentRect.Right - CARET_WIDTH_PX, caretX))
             ' The caret X is snapped to a whole pixel, so the non-antialiased bar lands on a
             ' single column.
             caretX = If(snap.CrispRendering, DRAVOLIOTextCrispRendering.SnapCaretX(caretX), CSng(Math.Round(caretX, MidpointRounding.AwayFromZero)))
