@@ -148,7 +148,7 @@ Namespace ZenleNor.TextInput
                 .Style = SKPaintStyle.Fill,
                 .Color = snap.Paint.Color.WithAlpha(235)
             }
-                canvas.DrawRect(New SKRect(caretX, caretTop, caretX + 1.0F, caretBottom), caretPaint)
+                canvas.DrawRect(New SKRect(caretX, caretTop, caretX + CARET_WIDTH_PX, caretBottom), caretPaint)
             End Using
         End Sub
 
