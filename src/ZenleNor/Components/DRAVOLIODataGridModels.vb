@@ -133,14 +133,14 @@ Namespace ZenleNor.Components
 
         Default Public ReadOnly Property Item(rowIndex As Integer) As Object
             Get
-                Dim _DataGrid As DRAVOLIODataGrid
+                Dim grid As DRAVOLIODataGrid
 
-                _DataGrid = Me.DataGrid
+                grid = Me.DataGrid
 
                 ' DRAVOLIODataGridColumn의 collection property Access pattern을 위한 member
                 ' column["column name"][row index]로 접근 가능
-                If _DataGrid IsNot Nothing Then
-                    Return _DataGrid.Rows(rowIndex).Item(m_key)
+                If grid IsNot Nothing Then
+                    Return grid.Rows(rowIndex).Item(m_key)
                 End If
 
                 ' A column that is not hosted in a DRAVOLIODataGrid has no row data, so every
@@ -219,15 +219,15 @@ Namespace ZenleNor.Components
         <Browsable(False)>
         Friend ReadOnly Property [Index] As Integer
             Get
-                Dim _DataGrid As DRAVOLIODataGrid
+                Dim grid As DRAVOLIODataGrid
 
-                _DataGrid = Me.DataGrid
+                grid = Me.DataGrid
 
-                If _DataGrid Is Nothing Then
+                If grid Is Nothing Then
                     Return -1
                 End If
 
-                Return _DataGrid.Columns.IndexOf(Me)
+                Return grid.Columns.IndexOf(Me)
 
             End Get
         End Property
@@ -358,12 +358,12 @@ Namespace ZenleNor.Components
                 ' current maximum, if one is set. With a maximum of 80, a request for 120 stores
                 ' 80. Setting a smaller maximum later does not re-clamp the stored value;
                 ' EffectiveMinimumWidth does that when it is read.
-                Dim _MinimumWidth As Single = Math.Max(LAYOUT_MINIMUM_SIZE, Math.Min(value, If(m_maximumWidth > 0, m_maximumWidth, Single.MaxValue)))
+                Dim newMinimum As Single = Math.Max(LAYOUT_MINIMUM_SIZE, Math.Min(value, If(m_maximumWidth > 0, m_maximumWidth, Single.MaxValue)))
                 ' The projection is only flagged for non-Fixed columns whose new bound is more
                 ' than 0.5 away from the current effective width.
-                Dim _AffectsProjection As Boolean = Me.WidthMode <> DRAVOLIODataGridColumnWidthMode.Fixed AndAlso Not DesiredWidthMatchesSize(_MinimumWidth)
+                Dim affectsProjection As Boolean = Me.WidthMode <> DRAVOLIODataGridColumnWidthMode.Fixed AndAlso Not DesiredWidthMatchesSize(newMinimum)
 
-                SetField(m_minimumWidth, _MinimumWidth, _AffectsProjection)
+                SetField(m_minimumWidth, newMinimum, affectsProjection)
                 ApplyWidthToParentLayout()
             End Set
         End Property
@@ -378,10 +378,10 @@ Namespace ZenleNor.Components
             Set(value As Single)
                 ' 0 means unbounded and negative values become 0. The stored minimum is left
                 ' alone; the two are reconciled when read.
-                Dim _MaximumWidth As Single = Math.Max(0, value)
-                Dim _AffectsProjection As Boolean = Me.WidthMode <> DRAVOLIODataGridColumnWidthMode.Fixed AndAlso Not DesiredWidthMatchesSize(_MaximumWidth)
+                Dim newMaximum As Single = Math.Max(0, value)
+                Dim affectsProjection As Boolean = Me.WidthMode <> DRAVOLIODataGridColumnWidthMode.Fixed AndAlso Not DesiredWidthMatchesSize(newMaximum)
 
-                SetField(m_maximumWidth, _MaximumWidth, _AffectsProjection)
+                SetField(m_maximumWidth, newMaximum, affectsProjection)
                 ApplyWidthToParentLayout()
             End Set
         End Property
@@ -471,17 +471,17 @@ Namespace ZenleNor.Components
         End Property
 
         Friend Sub SetEffectiveWidthMode(mode As DRAVOLIODataGridColumnWidthMode)
-            Dim _WidthMode As DRAVOLIODataGridColumnWidthMode = mode
+            Dim resolvedMode As DRAVOLIODataGridColumnWidthMode = mode
 
             ' Integers cast to the enum outside the defined range are replaced by Auto.
-            If _WidthMode < DRAVOLIODataGridColumnWidthMode.Auto OrElse _WidthMode > DRAVOLIODataGridColumnWidthMode.Last Then
-                _WidthMode = DRAVOLIODataGridColumnWidthMode.Auto
+            If resolvedMode < DRAVOLIODataGridColumnWidthMode.Auto OrElse resolvedMode > DRAVOLIODataGridColumnWidthMode.Last Then
+                resolvedMode = DRAVOLIODataGridColumnWidthMode.Auto
             End If
 
             ' Unlike the WidthMode setter, this raises a layout change, does not mark the
             ' projection, and does not call ApplyWidthToParentLayout.
-            If m_widthMode <> _WidthMode Then
-                m_widthMode = _WidthMode
+            If m_widthMode <> resolvedMode Then
+                m_widthMode = resolvedMode
                 NotifyChanged(affectsLayout:=True, affectsRendering:=True, affectsProjection:=False)
             End If
         End Sub
@@ -493,17 +493,17 @@ Namespace ZenleNor.Components
         End Function
 
         Private Sub ApplyWidthToParentLayout()
-            Dim _DataGrid As DRAVOLIODataGrid
+            Dim grid As DRAVOLIODataGrid
 
-            _DataGrid = Me.DataGrid
+            grid = Me.DataGrid
 
             ' Width changes only reach the grid while it is tracking column widths. Otherwise they
             ' are just stored.
-            If _DataGrid Is Nothing OrElse Not _DataGrid.IsTrackingColumnWidth Then
+            If grid Is Nothing OrElse Not grid.IsTrackingColumnWidth Then
                 Return
             End If
 
-            _DataGrid.ApplySingleColumnWidthPolicy(Me)
+            grid.ApplySingleColumnWidthPolicy(Me)
         End Sub
 
         <Browsable(True)>
@@ -590,15 +590,15 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub SetResolvedKey(value As String, notifyChange As Boolean)
-            Dim _Key As String = NormalizeKey(value)
+            Dim normalizedKey As String = NormalizeKey(value)
 
             ' The comparison is ordinal, so a case-only rename still notifies, although the view
             ' looks keys up case-insensitively.
-            If String.Equals(m_key, _Key, StringComparison.Ordinal) Then
+            If String.Equals(m_key, normalizedKey, StringComparison.Ordinal) Then
                 Return
             End If
 
-            m_key = _Key
+            m_key = normalizedKey
 
             If notifyChange Then
                 NotifyChanged(affectsLayout:=True, affectsRendering:=True, affectsProjection:=True, affectsSummary:=True)
@@ -607,9 +607,9 @@ Namespace ZenleNor.Components
 
         Friend Shared Function NormalizeKey(value As String) As String
             ' "  Price " becomes "Price", and null or whitespace becomes "Column".
-            Dim _Key As String = If(value, String.Empty).Trim()
+            Dim trimmed As String = If(value, String.Empty).Trim()
 
-            Return If(_Key.Length = 0, "Column", _Key)
+            Return If(trimmed.Length = 0, "Column", trimmed)
         End Function
 
         Private Sub SetField(Of T)(ByRef field As T, newValue As T, Optional affectsProjection As Boolean = False, Optional affectsSummary As Boolean = False)
