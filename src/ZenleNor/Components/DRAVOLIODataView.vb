@@ -142,22 +142,22 @@ Namespace ZenleNor.Components
         Friend Function HasActiveGroupingForColumn(columnKey As String) As Boolean
             ' A null key normalizes to "Column", and the comparison ignores case like every other
             ' key lookup in this view.
-            Dim _ColumnKey As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
+            Dim normalizedKey As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
 
             Return _groupColumnKey.Length > 0 AndAlso
-                   String.Equals(_groupColumnKey, _ColumnKey, StringComparison.OrdinalIgnoreCase)
+                   String.Equals(_groupColumnKey, normalizedKey, StringComparison.OrdinalIgnoreCase)
         End Function
 
         Public Function AddColumn(key As String, headerText As String) As DRAVOLIODataGridColumn
             ' The key is made unique before the column exists, so it never raises a key change.
-            Dim _Column As New DRAVOLIODataGridColumn(CreateUniqueColumnKey(key), headerText)
+            Dim column As New DRAVOLIODataGridColumn(CreateUniqueColumnKey(key), headerText)
 
-            AttachColumn(_Column)
-            _columns.Add(_Column)
-            _columnMembership.Add(_Column)
+            AttachColumn(column)
+            _columns.Add(column)
+            _columnMembership.Add(column)
             ScheduleChanged(True, True)
 
-            Return _Column
+            Return column
 
         End Function
 
@@ -184,9 +184,9 @@ Namespace ZenleNor.Components
         Public Function AddRow(ParamArray values() As Object) As DRAVOLIODataGridRow
             ' Values are matched to the columns present at this moment; a null array is treated as
             ' empty.
-            Dim _Row As DRAVOLIODataGridRow = DRAVOLIODataGridRow.FromColumnValues(_columns, If(values, Array.Empty(Of Object)()))
+            Dim row As DRAVOLIODataGridRow = DRAVOLIODataGridRow.FromColumnValues(_columns, If(values, Array.Empty(Of Object)()))
 
-            Return AddRow(_Row)
+            Return AddRow(row)
 
         End Function
 
@@ -212,8 +212,8 @@ Namespace ZenleNor.Components
             End If
 
             ' Handlers are removed first so cleared rows stop dirtying this view.
-            For Each _Row As DRAVOLIODataGridRow In _rows
-                DetachRow(_Row)
+            For Each row As DRAVOLIODataGridRow In _rows
+                DetachRow(row)
             Next
 
             _rows.Clear()
@@ -227,8 +227,8 @@ Namespace ZenleNor.Components
                 Return
             End If
 
-            For Each _Column As DRAVOLIODataGridColumn In _columns
-                DetachColumn(_Column)
+            For Each column As DRAVOLIODataGridColumn In _columns
+                DetachColumn(column)
             Next
 
             _columns.Clear()
@@ -263,14 +263,14 @@ Namespace ZenleNor.Components
                 Return Nothing
             End If
 
-            Dim _SourceIndex As Integer = _visibleRowIndexes(visibleIndex)
+            Dim sourceIndex As Integer = _visibleRowIndexes(visibleIndex)
 
             ' This second bounds check keeps a stale index from throwing.
-            If _SourceIndex < 0 OrElse _SourceIndex >= _rows.Count Then
+            If sourceIndex < 0 OrElse sourceIndex >= _rows.Count Then
                 Return Nothing
             End If
 
-            Return _rows(_SourceIndex)
+            Return _rows(sourceIndex)
 
         End Function
 
@@ -325,14 +325,14 @@ Namespace ZenleNor.Components
         Public Sub SetFilterText(filterText As String)
             ' The text is trimmed and compared ordinally, so a case-only change still re-parses
             ' and raises Changed.
-            Dim _NewFilterText As String = If(filterText, String.Empty).Trim()
+            Dim newFilterText As String = If(filterText, String.Empty).Trim()
 
-            If String.Equals(_filterText, _NewFilterText, StringComparison.Ordinal) Then
+            If String.Equals(_filterText, newFilterText, StringComparison.Ordinal) Then
                 Return
             End If
 
-            _filterText = _NewFilterText
-            _filterPlan = DRAVOLIODataViewFilterParser.Parse(_NewFilterText)
+            _filterText = newFilterText
+            _filterPlan = DRAVOLIODataViewFilterParser.Parse(newFilterText)
             ScheduleChanged(True, True)
 
         End Sub
@@ -342,55 +342,55 @@ Namespace ZenleNor.Components
                                            valueText As String) As Boolean
             ' The column is resolved case-insensitively to its stored key. An unknown column
             ' returns False without changing anything.
-            Dim _ColumnKey As String = ResolveExistingColumnKey(columnKey)
-            Dim _ValueText As String
-            Dim _NewFilterText As String
+            Dim resolvedKey As String = ResolveExistingColumnKey(columnKey)
+            Dim trimmedValue As String
+            Dim newFilterText As String
 
-            If _ColumnKey.Length = 0 Then
+            If resolvedKey.Length = 0 Then
                 Return False
             End If
 
-            _ValueText = If(valueText, String.Empty).Trim()
+            trimmedValue = If(valueText, String.Empty).Trim()
             ' An empty value is rejected. Use ClearColumnMenuFilter to remove a column's filter.
-            If _ValueText.Length = 0 Then
+            If trimmedValue.Length = 0 Then
                 Return False
             End If
 
             ' Other tokens are kept, this column's tokens are dropped, and the new expression is
             ' appended. With "abc Price>5", setting Price <= 10 gives "abc Price<=10".
-            _NewFilterText = BuildFilterTextWithReplacement(_ColumnKey, CreateColumnFilterExpression(_ColumnKey, operatorKind, _ValueText))
+            newFilterText = BuildFilterTextWithReplacement(resolvedKey, CreateColumnFilterExpression(resolvedKey, operatorKind, trimmedValue))
             ' Rebuilding can produce the same text, in which case no event is raised.
-            If String.Equals(_filterText, _NewFilterText, StringComparison.Ordinal) Then
+            If String.Equals(_filterText, newFilterText, StringComparison.Ordinal) Then
                 Return False
             End If
 
-            _filterText = _NewFilterText
-            _filterPlan = DRAVOLIODataViewFilterParser.Parse(_NewFilterText)
+            _filterText = newFilterText
+            _filterPlan = DRAVOLIODataViewFilterParser.Parse(newFilterText)
             ScheduleChanged(affectsProjection:=True, affectsSummary:=True)
             Return True
 
         End Function
 
         Friend Function ClearColumnMenuFilter(columnKey As String) As Boolean
-            Dim _ColumnKey As String = ResolveExistingColumnKey(columnKey)
-            Dim _NewFilterText As String
+            Dim resolvedKey As String = ResolveExistingColumnKey(columnKey)
+            Dim newFilterText As String
 
-            If _ColumnKey.Length = 0 Then
+            If resolvedKey.Length = 0 Then
                 Return False
             End If
 
             ' This only acts when the parsed plan actually holds a token for the column.
-            If _filterPlan Is Nothing OrElse Not _filterPlan.HasColumnToken(_ColumnKey) Then
+            If _filterPlan Is Nothing OrElse Not _filterPlan.HasColumnToken(resolvedKey) Then
                 Return False
             End If
 
-            _NewFilterText = BuildFilterTextWithReplacement(_ColumnKey, String.Empty)
-            If String.Equals(_filterText, _NewFilterText, StringComparison.Ordinal) Then
+            newFilterText = BuildFilterTextWithReplacement(resolvedKey, String.Empty)
+            If String.Equals(_filterText, newFilterText, StringComparison.Ordinal) Then
                 Return False
             End If
 
-            _filterText = _NewFilterText
-            _filterPlan = DRAVOLIODataViewFilterParser.Parse(_NewFilterText)
+            _filterText = newFilterText
+            _filterPlan = DRAVOLIODataViewFilterParser.Parse(newFilterText)
             ScheduleChanged(affectsProjection:=True, affectsSummary:=True)
             Return True
 
@@ -411,17 +411,17 @@ Namespace ZenleNor.Components
         End Function
 
         Friend Function SetColumnMenuGrouping(columnKey As String) As Boolean
-            Dim _ColumnKey As String = ResolveExistingColumnKey(columnKey)
+            Dim resolvedKey As String = ResolveExistingColumnKey(columnKey)
 
-            If _ColumnKey.Length = 0 Then
+            If resolvedKey.Length = 0 Then
                 Return False
             End If
 
-            If String.Equals(_groupColumnKey, _ColumnKey, StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(_groupColumnKey, resolvedKey, StringComparison.OrdinalIgnoreCase) Then
                 Return False
             End If
 
-            _groupColumnKey = _ColumnKey
+            _groupColumnKey = resolvedKey
             _groupingSnapshot = DRAVOLIODataViewGroupingSnapshot.Empty
             ' Grouping changes the projection but leaves the summary cache valid.
             ScheduleChanged(True, False)
@@ -449,15 +449,15 @@ Namespace ZenleNor.Components
             End If
 
             ' Unknown or non-sortable columns are ignored and the current sort is kept.
-            Dim _ColumnKey As String = ResolveExistingSortableColumnKey(columnKey)
+            Dim resolvedKey As String = ResolveExistingSortableColumnKey(columnKey)
 
-            If _ColumnKey.Length = 0 Then
+            If resolvedKey.Length = 0 Then
                 Return
             End If
 
             ' Changed is only raised when the column or the direction actually differs.
-            If Not String.Equals(_sortColumnKey, _ColumnKey, StringComparison.OrdinalIgnoreCase) OrElse _sortDirection <> direction Then
-                _sortColumnKey = _ColumnKey
+            If Not String.Equals(_sortColumnKey, resolvedKey, StringComparison.OrdinalIgnoreCase) OrElse _sortDirection <> direction Then
+                _sortColumnKey = resolvedKey
                 _sortDirection = direction
                 ScheduleChanged(True, True)
             End If
@@ -478,9 +478,9 @@ Namespace ZenleNor.Components
         Friend Function TrySetCellValue(visibleRowIndex As Integer, columnIndex As Integer, value As Object) As Boolean
             ' visibleRowIndex is a position in the projected order. columnIndex indexes all
             ' columns, hidden ones included.
-            Dim _Row As DRAVOLIODataGridRow = GetVisibleRow(visibleRowIndex)
+            Dim row As DRAVOLIODataGridRow = GetVisibleRow(visibleRowIndex)
 
-            If _Row Is Nothing Then
+            If row Is Nothing Then
                 Return False
             End If
 
@@ -488,27 +488,27 @@ Namespace ZenleNor.Components
                 Return False
             End If
 
-            Dim _Column As DRAVOLIODataGridColumn = _columns(columnIndex)
+            Dim column As DRAVOLIODataGridColumn = _columns(columnIndex)
 
-            If _Column Is Nothing OrElse _Column.IsReadOnly Then
+            If column Is Nothing OrElse column.IsReadOnly Then
                 Return False
             End If
 
             ' An equal value still returns True, but nothing is marked modified and no event is
             ' raised.
-            If Not Equals(_Row.GetValue(_Column.Key), value) Then
+            If Not Equals(row.GetValue(column.Key), value) Then
                 ' The row's own Changed events are muted while it is updated. The single
                 ' ScheduleChanged below stands in for them and always invalidates the summary.
                 _suppressItemNotifications += 1
                 Try
-                    _Row.SetValue(_Column.Key, value)
-                    _Row.MarkCellModified(_Column.Key)
+                    row.SetValue(column.Key, value)
+                    row.MarkCellModified(column.Key)
                 Finally
                     _suppressItemNotifications -= 1
                 End Try
                 ' The projection is only dirtied when a filter is active or this column drives the
                 ' sort or the grouping.
-                ScheduleChanged(DoesCellValueChangeAffectProjection(_Column))
+                ScheduleChanged(DoesCellValueChangeAffectProjection(column))
             End If
 
             Return True
@@ -520,34 +520,34 @@ Namespace ZenleNor.Components
         ''' from what was typed.
         ''' </summary>
         Private Function BuildFilterTextWithReplacement(replaceColumnKey As String, replacementToken As String) As String
-            Dim _Parts As New List(Of String)
-            Dim _ReplaceColumnKey As String = DRAVOLIODataGridColumn.NormalizeKey(replaceColumnKey)
+            Dim parts As New List(Of String)
+            Dim normalizedKey As String = DRAVOLIODataGridColumn.NormalizeKey(replaceColumnKey)
 
             If _filterPlan IsNot Nothing Then
-                For Each _Token As DRAVOLIODataViewFilterToken In _filterPlan.Tokens
-                    If _Token Is Nothing Then
+                For Each token As DRAVOLIODataViewFilterToken In _filterPlan.Tokens
+                    If token Is Nothing Then
                         Continue For
                     End If
 
                     ' Every token scoped to this column is dropped, so afterwards each column has
                     ' at most one column-scoped token.
-                    If _Token.IsColumnScoped AndAlso
-                       String.Equals(_Token.ColumnKey, _ReplaceColumnKey, StringComparison.OrdinalIgnoreCase) Then
+                    If token.IsColumnScoped AndAlso
+                       String.Equals(token.ColumnKey, normalizedKey, StringComparison.OrdinalIgnoreCase) Then
                         Continue For
                     End If
 
-                    _Parts.Add(CreateFilterExpression(_Token))
+                    parts.Add(CreateFilterExpression(token))
                 Next
             End If
 
-            Dim _ReplacementToken As String = If(replacementToken, String.Empty).Trim()
-            If _ReplacementToken.Length > 0 Then
-                _Parts.Add(_ReplacementToken)
+            Dim trimmedReplacement As String = If(replacementToken, String.Empty).Trim()
+            If trimmedReplacement.Length > 0 Then
+                parts.Add(trimmedReplacement)
             End If
 
             ' Parts are joined with single spaces and blank ones are skipped, so removing the last
             ' token gives "".
-            Return String.Join(" ", _Parts.Where(Function(part) Not String.IsNullOrWhiteSpace(part)))
+            Return String.Join(" ", parts.Where(Function(part) Not String.IsNullOrWhiteSpace(part)))
 
         End Function
 
@@ -568,20 +568,20 @@ Namespace ZenleNor.Components
         Private Shared Function CreateColumnFilterExpression(columnKey As String,
                                                             operatorKind As DRAVOLIODataViewFilterOperator,
                                                             valueText As String) As String
-            Dim _ColumnKey As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
+            Dim normalizedKey As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
 
-            If _ColumnKey.Length = 0 Then
+            If normalizedKey.Length = 0 Then
                 Return String.Empty
             End If
 
-            Dim _ValueText As String = QuoteFilterValue(valueText)
+            Dim quotedValue As String = QuoteFilterValue(valueText)
 
-            If _ValueText.Length = 0 Then
+            If quotedValue.Length = 0 Then
                 Return String.Empty
             End If
 
             ' For example "Price", GreaterThanOrEqual and "10" give "Price>=10".
-            Return _ColumnKey & ResolveFilterOperatorText(operatorKind) & _ValueText
+            Return normalizedKey & ResolveFilterOperatorText(operatorKind) & quotedValue
 
         End Function
 
@@ -612,29 +612,29 @@ Namespace ZenleNor.Components
         End Function
 
         Private Shared Function QuoteFilterValue(valueText As String) As String
-            Dim _ValueText As String = If(valueText, String.Empty).Trim()
-            Dim _NeedsQuotes As Boolean
+            Dim trimmedValue As String = If(valueText, String.Empty).Trim()
+            Dim needsQuotes As Boolean
 
-            If _ValueText.Length = 0 Then
+            If trimmedValue.Length = 0 Then
                 Return String.Empty
             End If
 
-            _NeedsQuotes = False
+            needsQuotes = False
 
-            For Each _Ch As Char In _ValueText
+            For Each ch As Char In trimmedValue
                 ' Quotes are only added when the value contains whitespace or a quote character.
-                If Char.IsWhiteSpace(_Ch) OrElse _Ch = ControlChars.Quote Then
-                    _NeedsQuotes = True
+                If Char.IsWhiteSpace(ch) OrElse ch = ControlChars.Quote Then
+                    needsQuotes = True
                     Exit For
                 End If
             Next
 
-            If Not _NeedsQuotes Then
-                Return _ValueText
+            If Not needsQuotes Then
+                Return trimmedValue
             End If
 
             ' Embedded quotes are removed, not escaped: say "hi" becomes "say hi" in quotes.
-            Return """" & _ValueText.Replace("""", String.Empty) & """"
+            Return """" & trimmedValue.Replace("""", String.Empty) & """"
 
         End Function
 
@@ -646,29 +646,29 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub RebuildVisibleProjection()
-            Dim _FilterContext As DRAVOLIODataViewFilterEvaluationContext
-            Dim _SortColumn As DRAVOLIODataGridColumn
+            Dim filterContext As DRAVOLIODataViewFilterEvaluationContext
+            Dim sortColumn As DRAVOLIODataGridColumn
 
             _visibleRowIndexes.Clear()
             ' No more rows than _rows can be visible, so this size avoids regrowth while adding.
             EnsureVisibleProjectionCapacity()
-            _FilterContext = Nothing
+            filterContext = Nothing
 
             ' Without an active plan no context is created, and every non-null row passes.
             If _filterPlan IsNot Nothing AndAlso _filterPlan.IsActive Then
-                _FilterContext = DRAVOLIODataViewFilterEvaluationContext.Create(_columns)
+                filterContext = DRAVOLIODataViewFilterEvaluationContext.Create(_columns)
             End If
 
             ' Null rows are skipped and never appear in the projection.
             For i As Integer = 0 To _rows.Count - 1
-                Dim _Row As DRAVOLIODataGridRow = _rows(i)
+                Dim row As DRAVOLIODataGridRow = _rows(i)
 
-                If _Row Is Nothing Then
+                If row Is Nothing Then
                     Continue For
                 End If
 
-                If _FilterContext Is Nothing OrElse
-                   DRAVOLIODataViewFilterEvaluator.Matches(_Row, _FilterContext, _filterPlan) Then
+                If filterContext Is Nothing OrElse
+                   DRAVOLIODataViewFilterEvaluator.Matches(row, filterContext, _filterPlan) Then
                     _visibleRowIndexes.Add(i)
                 End If
             Next
@@ -676,10 +676,10 @@ Namespace ZenleNor.Components
             ' Sorting runs after filtering, so only visible indexes are ordered. A sort key whose
             ' column has gone leaves the rows unsorted but is kept.
             If _sortDirection <> DRAVOLIODataGridSortDirection.None AndAlso _sortColumnKey.Length > 0 Then
-                _SortColumn = ResolveExistingColumn(_sortColumnKey)
+                sortColumn = ResolveExistingColumn(_sortColumnKey)
 
-                If _SortColumn IsNot Nothing Then
-                    _visibleRowIndexes.Sort(New DRAVOLIODataViewVisibleRowIndexComparer(_rows, _SortColumn, _sortDirection))
+                If sortColumn IsNot Nothing Then
+                    _visibleRowIndexes.Sort(New DRAVOLIODataViewVisibleRowIndexComparer(_rows, sortColumn, _sortDirection))
                 End If
             End If
 
@@ -687,16 +687,16 @@ Namespace ZenleNor.Components
             _groupingSnapshot = DRAVOLIODataViewGroupingSnapshot.Empty
 
             If _groupColumnKey.Length > 0 Then
-                Dim _GroupColumn As DRAVOLIODataGridColumn = ResolveExistingColumn(_groupColumnKey)
+                Dim groupColumn As DRAVOLIODataGridColumn = ResolveExistingColumn(_groupColumnKey)
 
-                If _GroupColumn Is Nothing Then
+                If groupColumn Is Nothing Then
                     ' A grouping key whose column has gone is cleared, unlike the sort key above.
                     _groupColumnKey = String.Empty
                 Else
                     _groupingSnapshot = DRAVOLIODataViewGroupingBuilder.ApplyGrouping(_rows,
                                                                                  _columns,
                                                                                  _visibleRowIndexes,
-                                                                                 _GroupColumn.Key)
+                                                                                 groupColumn.Key)
                 End If
             End If
 
@@ -721,15 +721,15 @@ Namespace ZenleNor.Components
         End Function
 
         Private Function DoesCellValueChangeAffectProjection(columnKey As String) As Boolean
-            Dim _RawKey As String = If(columnKey, String.Empty).Trim()
+            Dim rawKey As String = If(columnKey, String.Empty).Trim()
 
-            If _RawKey.Length = 0 Then
+            If rawKey.Length = 0 Then
                 ' A change with no column key may touch any column, so it is treated as affecting
                 ' the projection.
                 Return True
             End If
 
-            Dim _ColumnKey As String = DRAVOLIODataGridColumn.NormalizeKey(_RawKey)
+            Dim normalizedKey As String = DRAVOLIODataGridColumn.NormalizeKey(rawKey)
 
             ' Any active filter may match on the changed cell, so visibility has to be recomputed.
             If IsFilterActive Then
@@ -737,13 +737,13 @@ Namespace ZenleNor.Components
             End If
 
             If _groupColumnKey.Length > 0 AndAlso
-               String.Equals(_groupColumnKey, _ColumnKey, StringComparison.OrdinalIgnoreCase) Then
+               String.Equals(_groupColumnKey, normalizedKey, StringComparison.OrdinalIgnoreCase) Then
                 Return True
             End If
 
             ' Without a filter or grouping on this column, only the sort column can move rows.
             Return _sortDirection <> DRAVOLIODataGridSortDirection.None AndAlso
-                   String.Equals(_sortColumnKey, _ColumnKey, StringComparison.OrdinalIgnoreCase)
+                   String.Equals(_sortColumnKey, normalizedKey, StringComparison.OrdinalIgnoreCase)
 
         End Function
 
@@ -755,50 +755,50 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Function CreateUniqueColumnKey(proposedKey As String) As String
-            Dim _BaseKey As String = DRAVOLIODataGridColumn.NormalizeKey(proposedKey)
+            Dim baseKey As String = DRAVOLIODataGridColumn.NormalizeKey(proposedKey)
 
             ' A default key is numbered by position: with two columns present it becomes
             ' "Column3". If that is taken, suffixes follow, as in "Column32".
-            If String.Equals(_BaseKey, "Column", StringComparison.OrdinalIgnoreCase) Then
-                _BaseKey = "Column" & (_columns.Count + 1).ToString(Globalization.CultureInfo.InvariantCulture)
+            If String.Equals(baseKey, "Column", StringComparison.OrdinalIgnoreCase) Then
+                baseKey = "Column" & (_columns.Count + 1).ToString(Globalization.CultureInfo.InvariantCulture)
             End If
 
-            Dim _Key As String = _BaseKey
-            Dim _Suffix As Integer = 2
+            Dim key As String = baseKey
+            Dim suffix As Integer = 2
 
             ' Uniqueness ignores case, matching how keys are resolved.
-            While _columns.Any(Function(column) column IsNot Nothing AndAlso String.Equals(column.Key, _Key, StringComparison.OrdinalIgnoreCase))
-                _Key = _BaseKey & _Suffix.ToString(Globalization.CultureInfo.InvariantCulture)
-                _Suffix += 1
+            While _columns.Any(Function(column) column IsNot Nothing AndAlso String.Equals(column.Key, key, StringComparison.OrdinalIgnoreCase))
+                key = baseKey & suffix.ToString(Globalization.CultureInfo.InvariantCulture)
+                suffix += 1
             End While
 
-            Return _Key
+            Return key
 
         End Function
 
         Private Function ResolveExistingColumnKey(columnKey As String) As String
-            Dim _Column As DRAVOLIODataGridColumn = ResolveExistingColumn(columnKey)
+            Dim column As DRAVOLIODataGridColumn = ResolveExistingColumn(columnKey)
 
-            Return If(_Column Is Nothing, String.Empty, _Column.Key)
+            Return If(column Is Nothing, String.Empty, column.Key)
 
         End Function
 
         Private Function ResolveExistingSortableColumnKey(columnKey As String) As String
-            Dim _Column As DRAVOLIODataGridColumn = ResolveExistingColumn(columnKey)
+            Dim column As DRAVOLIODataGridColumn = ResolveExistingColumn(columnKey)
 
-            If _Column Is Nothing OrElse Not _Column.CanSort Then
+            If column Is Nothing OrElse Not column.CanSort Then
                 Return String.Empty
             End If
 
-            Return _Column.Key
+            Return column.Key
 
         End Function
 
         Private Function ResolveExistingColumn(columnKey As String) As DRAVOLIODataGridColumn
-            Dim _Key As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
+            Dim normalizedKey As String = DRAVOLIODataGridColumn.NormalizeKey(columnKey)
 
             ' The first case-insensitive match wins if a key setter has created duplicates.
-            Return _columns.FirstOrDefault(Function(column) column IsNot Nothing AndAlso String.Equals(column.Key, _Key, StringComparison.OrdinalIgnoreCase))
+            Return _columns.FirstOrDefault(Function(column) column IsNot Nothing AndAlso String.Equals(column.Key, normalizedKey, StringComparison.OrdinalIgnoreCase))
 
         End Function
 
@@ -838,26 +838,26 @@ Namespace ZenleNor.Components
                 Return
             End If
 
-            Dim _Column As DRAVOLIODataGridColumn
-            Dim _AffectsProjection As Boolean
-            Dim _AffectsSummary As Boolean
+            Dim column As DRAVOLIODataGridColumn
+            Dim affectsProjection As Boolean
+            Dim affectsSummary As Boolean
 
-            _Column = TryCast(sender, DRAVOLIODataGridColumn)
-            _AffectsProjection = e IsNot Nothing AndAlso e.AffectsProjection
+            column = TryCast(sender, DRAVOLIODataGridColumn)
+            affectsProjection = e IsNot Nothing AndAlso e.AffectsProjection
             ' Missing args are treated as affecting the summary but not the projection.
-            _AffectsSummary = e Is Nothing OrElse e.AffectsSummary
+            affectsSummary = e Is Nothing OrElse e.AffectsSummary
 
             ' The view was sorted by a column that can no longer sort, so the sort is dropped and
             ' the rows reordered.
-            If _Column IsNot Nothing AndAlso
-               Not _Column.CanSort AndAlso
-               String.Equals(_sortColumnKey, _Column.Key, StringComparison.OrdinalIgnoreCase) Then
+            If column IsNot Nothing AndAlso
+               Not column.CanSort AndAlso
+               String.Equals(_sortColumnKey, column.Key, StringComparison.OrdinalIgnoreCase) Then
                 _sortColumnKey = String.Empty
                 _sortDirection = DRAVOLIODataGridSortDirection.None
-                _AffectsProjection = True
+                affectsProjection = True
             End If
 
-            ScheduleChanged(_AffectsProjection, _AffectsSummary)
+            ScheduleChanged(affectsProjection, affectsSummary)
 
         End Sub
 
@@ -945,13 +945,13 @@ Namespace ZenleNor.Components
             End Sub
 
             Public Sub Dispose() Implements IDisposable.Dispose
-                Dim _CurrentOwner As DRAVOLIODataView = _owner
+                Dim currentOwner As DRAVOLIODataView = _owner
 
-                If _CurrentOwner IsNot Nothing Then
+                If currentOwner IsNot Nothing Then
                     ' Clearing the owner first makes a second Dispose a no-op, so the depth is
                     ' only decremented once per scope.
                     _owner = Nothing
-                    _CurrentOwner.CompleteDeferredRefresh()
+                    currentOwner.CompleteDeferredRefresh()
                 End If
             End Sub
 
