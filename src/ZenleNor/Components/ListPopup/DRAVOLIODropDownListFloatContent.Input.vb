@@ -297,8 +297,7 @@ Namespace ZenleNor.Components.ListPopup
 
             ' The virtualizer accounts for the scroll offset, so this is already the item index,
             ' not a position among the visible rows.
-            Dim visibleRow As Integer = ResolveVirtualizedHitIndex(localPt)
-            Dim clickedIndex As Integer = visibleRow
+            Dim clickedIndex As Integer = ResolveVirtualizedHitIndex(localPt)
 
             ' A miss (-1) or an index past the end is not a choice.
             If clickedIndex < 0 OrElse clickedIndex >= ItemCount() Then Return False
