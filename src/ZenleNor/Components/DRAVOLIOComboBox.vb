@@ -1127,12 +1127,11 @@ Namespace ZenleNor.Components
                                                     metricDpi As Single) As SKRect
             Dim layoutContentLogical = GetLayoutContentBoundsLogicalInternal()
             If layoutContentLogical.Width > 1.0F AndAlso layoutContentLogical.Height > 1.0F Then
-                Dim scale = dpi
                 Dim layoutContentPx = New SKRect(
-                    layoutContentLogical.Left * scale,
-                    layoutContentLogical.Top * scale,
-                    layoutContentLogical.Right * scale,
-                    layoutContentLogical.Bottom * scale)
+                    layoutContentLogical.Left * dpi,
+                    layoutContentLogical.Top * dpi,
+                    layoutContentLogical.Right * dpi,
+                    layoutContentLogical.Bottom * dpi)
                 Dim ringM = General.DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi, -1.0F, -1.0F, -1.0F, -1.0F)
                 Dim inset = Math.Max(0.0F, ringM.RingPathInsetPx)
                 Dim innerContent = New SKRect(
