@@ -184,12 +184,10 @@ Namespace ZenleNor.Components.ContextMenu
             If context Is Nothing Then Return
 
             ' The anchor is a small square at the pointer, at least 2 px: at DPI scale 1.5 it is 3
-            ' x 3 px, from (x, y) to (x + 3, y + 3).
+            ' x 3 px, from (clientX, clientY) to (clientX + 3, clientY + 3).
             Dim scale = PixelSnap.SafeDpi(context.Dpi)
-            Dim x = clientX
-            Dim y = clientY
             Dim size = Math.Max(2.0F, 2.0F * scale)
-            Dim rect As New SKRect(x, y, x + size, y + size)
+            Dim rect As New SKRect(clientX, clientY, clientX + size, clientY + size)
 
             ' Any open menu is closed first, so only one menu is shown at a time.
             If _menuService.IsOpen Then _menuService.Close()
