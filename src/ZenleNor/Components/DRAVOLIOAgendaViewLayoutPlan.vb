@@ -95,9 +95,9 @@ Friend NotInheritable Class DRAVOLIOAgendaViewLayoutPlan
         ' Full shows 6 rows, Dense 5, Compact 4 and every other mode 3.
         Select Case resolvedProfile.Mode
             Case DRAVOLIOResponsiveLayoutMode.Full
-                visibleRows = 6
+                visibleRows = Values.AgendaViewTokens.MaxVisibleEvents
             Case DRAVOLIOResponsiveLayoutMode.Dense
-                visibleRows = Math.Min(5, 6)
+                visibleRows = Math.Min(5, Values.AgendaViewTokens.MaxVisibleEvents)
             Case DRAVOLIOResponsiveLayoutMode.Compact
                 visibleRows = 4
             Case Else
@@ -107,16 +107,16 @@ Friend NotInheritable Class DRAVOLIOAgendaViewLayoutPlan
         ' button sizes are always computed.
         Return New DRAVOLIOAgendaViewLayoutPlan(
             resolvedProfile,
-            16.0F * gapScale,
-            If(headerVisible, 54.0F * chromeScale, 0.0F),
-            If(footerVisible, 26.0F * chromeScale, 0.0F),
-            58.0F * contentScale,
-            8.0F * gapScale,
-            14.0F * chromeScale,
-            If(timeRailVisible, 86.0F * chromeScale, 0.0F),
-            72.0F * chromeScale,
-            24.0F * chromeScale,
-            30.0F * chromeScale,
+            Values.AgendaViewTokens.PaddingDip * gapScale,
+            If(headerVisible, Values.AgendaViewTokens.HeaderHeightDip * chromeScale, 0.0F),
+            If(footerVisible, Values.AgendaViewTokens.FooterHeightDip * chromeScale, 0.0F),
+            Values.AgendaViewTokens.RowHeightDip * contentScale,
+            Values.AgendaViewTokens.RowGapDip * gapScale,
+            Values.AgendaViewTokens.EventRadiusDip * chromeScale,
+            If(timeRailVisible, Values.AgendaViewTokens.TimeRailWidthDip * chromeScale, 0.0F),
+            Values.AgendaViewTokens.TimePillWidthDip * chromeScale,
+            Values.AgendaViewTokens.TimePillHeightDip * chromeScale,
+            Values.AgendaViewTokens.NavButtonSizeDip * chromeScale,
             visibleRows,
             headerVisible,
             headerSubtitleVisible,
