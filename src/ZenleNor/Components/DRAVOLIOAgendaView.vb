@@ -171,7 +171,7 @@ Namespace ZenleNor.Components
 
         Public Function AddEvent(eventKey As String, title As String, startTime As Date, endTime As Date, Optional detail As String = Nothing) As DRAVOLIOAgendaView
             ' Adds past 128 events are dropped silently: nothing changes and no event is raised.
-            If _events.Count >= 128 Then Return Me
+            If _events.Count >= AgendaViewTokens.MaxEvents Then Return Me
             ' A blank key is resolved by the policy, using the "event" prefix and the next
             ' ordinal.
             Dim key As String = DRAVOLIOAgendaViewPolicy.NormalizeKey(eventKey, "event", _events.Count + 1)
@@ -520,17 +520,17 @@ Namespace ZenleNor.Components
             Dim accent As SKColor = DRAVOLIOAgendaViewPolicy.ResolveAccentColor(ctx)
             ' Later checks override earlier ones, so pressed beats hover, and hover beats
             ' selected. A hovered selected row shows alpha 50, not 92.
-            Dim fillAlpha As Byte = 28
-            If selected Then fillAlpha = 92
-            If hover Then fillAlpha = 50
-            If pressed Then fillAlpha = 74
+            Dim fillAlpha As Byte = AgendaViewTokens.EventFillAlpha
+            If selected Then fillAlpha = AgendaViewTokens.EventSelectedAlpha
+            If hover Then fillAlpha = AgendaViewTokens.EventHoverAlpha
+            If pressed Then fillAlpha = AgendaViewTokens.EventPressedAlpha
 
-            Dim radius As Single = If(plan Is Nothing, 14.0F * dpi, plan.EventRadiusPx)
+            Dim radius As Single = If(plan Is Nothing, AgendaViewTokens.EventRadiusDip * dpi, plan.EventRadiusPx)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(fillAlpha)}
                 canvas.DrawRoundRect(rect, radius, radius, fill)
             End Using
 
-            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(54)}
+            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(AgendaViewTokens.EventStrokeAlpha)}
                 ' The stroke is inset by half a pixel so it stays inside the fill.
                 canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), radius, radius, stroke)
             End Using
@@ -544,8 +544,8 @@ Namespace ZenleNor.Components
             End If
 
             Dim inner As SKRect = Inset(rect, If(plan Is Nothing, 8.0F * dpi, Math.Max(4.0F * dpi, plan.RowGapPx)))
-            Dim pillWidth As Single = If(plan Is Nothing, 72.0F * dpi, plan.TimePillWidthPx)
-            Dim pillHeight As Single = If(plan Is Nothing, 24.0F * dpi, plan.TimePillHeightPx)
+            Dim pillWidth As Single = If(plan Is Nothing, AgendaViewTokens.TimePillWidthDip * dpi, plan.TimePillWidthPx)
+            Dim pillHeight As Single = If(plan Is Nothing, AgendaViewTokens.TimePillHeightDip * dpi, plan.TimePillHeightPx)
             Dim timePillRect As SKRect
             If isRtl Then
                 timePillRect = New SKRect(inner.Right - pillWidth, inner.Top, inner.Right, inner.Top + pillHeight)
@@ -569,8 +569,8 @@ Namespace ZenleNor.Components
 
         Private Sub DrawTimePill(canvas As SKCanvas, ctx As JalriRexContext, rect As SKRect, dpi As Single, item As AgendaEventState)
             Dim accent As SKColor = DRAVOLIOAgendaViewPolicy.ResolveAccentColor(ctx)
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(38)}
-                canvas.DrawRoundRect(rect, 12.0F * dpi, 12.0F * dpi, fill)
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(AgendaViewTokens.TimePillFillAlpha)}
+                canvas.DrawRoundRect(rect, AgendaViewTokens.TimePillRadiusDip * dpi, AgendaViewTokens.TimePillRadiusDip * dpi, fill)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, DRAVOLIOAgendaViewPolicy.BuildTimeText(item.StartMinute, item.EndMinute), Inset(rect, 3.0F * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOAgendaViewPolicy.ResolvePrimaryTextColor(ctx), TypographyTextPrimitives.TextAlign.Center)
         End Sub
