@@ -133,12 +133,12 @@ Friend NotInheritable Class DRAVOLIOAgendaViewPolicy
     ''' </summary>
     Friend Shared Function EnsureVisibleEventIndex(selectedIndex As Integer, currentTopIndex As Integer, eventCount As Integer) As Integer
         If eventCount <= 0 Then Return 0
-        Dim maxVisibleStart = Math.Max(0, eventCount - 6)
+        Dim maxVisibleStart = Math.Max(0, eventCount - AgendaViewTokens.MaxVisibleEvents)
         Dim resolvedTop = Math.Max(0, Math.Min(currentTopIndex, maxVisibleStart))
         If selectedIndex < 0 Then Return resolvedTop
         If selectedIndex < resolvedTop Then Return Math.Max(0, selectedIndex)
-        If selectedIndex >= resolvedTop + 6 Then
-            Return Math.Max(0, Math.Min(maxVisibleStart, selectedIndex - 6 + 1))
+        If selectedIndex >= resolvedTop + AgendaViewTokens.MaxVisibleEvents Then
+            Return Math.Max(0, Math.Min(maxVisibleStart, selectedIndex - AgendaViewTokens.MaxVisibleEvents + 1))
         End If
         Return resolvedTop
     End Function
