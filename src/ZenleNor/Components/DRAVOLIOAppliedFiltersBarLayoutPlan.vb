@@ -81,35 +81,35 @@ Friend NotInheritable Class DRAVOLIOAppliedFiltersBarLayoutPlan
         ' 0.9 gives 1.5 * 0.7 = 1.05.
         MetricDpi = safeDpi * ClampScale(Math.Min(safeChromeScale, safeContentScale), 0.64F, 1.28F)
 
-        PaddingDip = Math.Max(6.0F, 16.0F * safeChromeScale)
+        PaddingDip = Math.Max(6.0F, Values.AppliedFiltersBarTokens.PaddingDip * safeChromeScale)
 
         ' The content scale is held to 0.82..1.12 here. Example: content 0.7 becomes 0.82, giving
         ' 590.4 DIP.
-        PreferredWidthDip = Math.Max(180.0F, 720.0F * Math.Min(Math.Max(safeContentScale, 0.82F), 1.12F))
-        PreferredHeightDip = Math.Max(72.0F, 196.0F * Math.Min(Math.Max(safeContentScale, 0.78F), 1.14F))
-        MinWidthDip = Math.Max(120.0F, 360.0F * Math.Min(safeContentScale, 1.0F))
-        MinHeightDip = Math.Max(42.0F, 138.0F * Math.Min(safeContentScale, 1.0F))
+        PreferredWidthDip = Math.Max(180.0F, Values.AppliedFiltersBarTokens.PreferredWidthDip * Math.Min(Math.Max(safeContentScale, 0.82F), 1.12F))
+        PreferredHeightDip = Math.Max(72.0F, Values.AppliedFiltersBarTokens.PreferredHeightDip * Math.Min(Math.Max(safeContentScale, 0.78F), 1.14F))
+        MinWidthDip = Math.Max(120.0F, Values.AppliedFiltersBarTokens.MinWidthDip * Math.Min(safeContentScale, 1.0F))
+        MinHeightDip = Math.Max(42.0F, Values.AppliedFiltersBarTokens.MinHeightDip * Math.Min(safeContentScale, 1.0F))
         ' MaxWidthDip is never below PreferredWidthDip.
-        MaxWidthDip = Math.Max(PreferredWidthDip, 1100.0F * Math.Min(Math.Max(safeContentScale, 0.9F), 1.12F))
+        MaxWidthDip = Math.Max(PreferredWidthDip, Values.AppliedFiltersBarTokens.MaxWidthDip * Math.Min(Math.Max(safeContentScale, 0.9F), 1.12F))
 
         PaddingPx = PaddingDip * safeDpi
 
-        HeaderHeightPx = Math.Max(20.0F * safeDpi, 40.0F * safeDpi * safeChromeScale)
-        FooterHeightPx = Math.Max(0.0F, 24.0F * safeDpi * safeChromeScale)
+        HeaderHeightPx = Math.Max(20.0F * safeDpi, Values.AppliedFiltersBarTokens.HeaderHeightDip * safeDpi * safeChromeScale)
+        FooterHeightPx = Math.Max(0.0F, Values.AppliedFiltersBarTokens.FooterHeightDip * safeDpi * safeChromeScale)
         HeaderGapPx = Math.Max(2.0F * safeDpi, 8.0F * safeDpi * safeGapScale)
         FooterGapPx = Math.Max(2.0F * safeDpi, 6.0F * safeDpi * safeGapScale)
 
-        ChipHeightPx = Math.Max(18.0F * safeDpi, 32.0F * safeDpi * safeContentScale)
-        ChipGapPx = Math.Max(2.0F * safeDpi, 8.0F * safeDpi * safeGapScale)
-        ChipRadiusPx = Math.Max(1.0F, 14.0F * safeDpi * safeChromeScale)
-        ChipCloseBoxPx = Math.Max(12.0F * safeDpi, 18.0F * safeDpi * safeChromeScale)
-        ChipCloseGapPx = Math.Max(2.0F * safeDpi, 6.0F * safeDpi * safeGapScale)
+        ChipHeightPx = Math.Max(18.0F * safeDpi, Values.AppliedFiltersBarTokens.ChipHeightDip * safeDpi * safeContentScale)
+        ChipGapPx = Math.Max(2.0F * safeDpi, Values.AppliedFiltersBarTokens.ChipGapDip * safeDpi * safeGapScale)
+        ChipRadiusPx = Math.Max(1.0F, Values.AppliedFiltersBarTokens.ChipRadiusDip * safeDpi * safeChromeScale)
+        ChipCloseBoxPx = Math.Max(12.0F * safeDpi, Values.AppliedFiltersBarTokens.ChipCloseBoxDip * safeDpi * safeChromeScale)
+        ChipCloseGapPx = Math.Max(2.0F * safeDpi, Values.AppliedFiltersBarTokens.ChipCloseGapDip * safeDpi * safeGapScale)
         ChipTextInsetPx = Math.Max(6.0F * safeDpi, 12.0F * safeDpi * safeChromeScale)
 
         ' The pill and clear-all widths have no floor and follow only the content scale. Example:
         ' dpi 1.25 and content 0.8 give 180 px and 78 px.
-        SavedViewPillWidthPx = 180.0F * safeDpi * safeContentScale
-        SavedViewPillHeightPx = Math.Max(18.0F * safeDpi, 28.0F * safeDpi * safeChromeScale)
+        SavedViewPillWidthPx = Values.AppliedFiltersBarTokens.SavedViewPillWidthDip * safeDpi * safeContentScale
+        SavedViewPillHeightPx = Math.Max(18.0F * safeDpi, Values.AppliedFiltersBarTokens.SavedViewPillHeightDip * safeDpi * safeChromeScale)
         SavedViewTextInsetPx = Math.Max(6.0F * safeDpi, 12.0F * safeDpi * safeChromeScale)
         ClearAllWidthPx = 78.0F * safeDpi * safeContentScale
         ClearAllTextInsetPx = Math.Max(4.0F * safeDpi, 8.0F * safeDpi * safeChromeScale)
