@@ -249,7 +249,7 @@ Namespace ZenleNor.Components
                                   ByVal valueText As String) As DRAVOLIOAppliedFiltersBar
             ' At most 32 filters are kept. Further adds are ignored silently, with no layout
             ' request or event.
-            If _filters.Count >= 32 Then
+            If _filters.Count >= AppliedFiltersBarTokens.MaxFilters Then
                 Return Me
             End If
 
@@ -514,7 +514,7 @@ Namespace ZenleNor.Components
                 Using savedBgPaint As New SKPaint()
                     savedBgPaint.IsAntialias = True
                     savedBgPaint.Style = SKPaintStyle.Fill
-                    savedBgPaint.Color = accent.WithAlpha(36)
+                    savedBgPaint.Color = accent.WithAlpha(AppliedFiltersBarTokens.SavedViewFillAlpha)
                     ' The saved-view pill uses the chip radius so it matches the chips.
                     canvas.DrawRoundRect(savedViewRect, plan.ChipRadiusPx, plan.ChipRadiusPx, savedBgPaint)
                 End Using
@@ -524,7 +524,7 @@ Namespace ZenleNor.Components
                     savedStrokePaint.Style = SKPaintStyle.Stroke
                     ' The stroke scales with DPI but never drops below one pixel.
                     savedStrokePaint.StrokeWidth = Math.Max(1.0F, dpi)
-                    savedStrokePaint.Color = accent.WithAlpha(62)
+                    savedStrokePaint.Color = accent.WithAlpha(AppliedFiltersBarTokens.SavedViewStrokeAlpha)
                     canvas.DrawRoundRect(savedViewRect, plan.ChipRadiusPx, plan.ChipRadiusPx, savedStrokePaint)
                 End Using
 
@@ -598,7 +598,7 @@ Namespace ZenleNor.Components
                     chipBand,
                     plan.MetricDpi,
                     DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                    DRAVOLIOAppliedFiltersBarPolicy.ResolveMutedTextColor(ctx).WithAlpha(132),
+                    DRAVOLIOAppliedFiltersBarPolicy.ResolveMutedTextColor(ctx).WithAlpha(AppliedFiltersBarTokens.EmptyTextAlpha),
                     TypographyTextPrimitives.TextAlign.Center)
                 Return
             End If
@@ -701,7 +701,7 @@ Namespace ZenleNor.Components
                              ByVal accent As SKColor,
                              ByVal isRtl As Boolean)
             Dim dpi As Single = plan.Dpi
-            Dim alpha As Byte = CByte(30)
+            Dim alpha As Byte = AppliedFiltersBarTokens.ChipFillAlpha
             ' The removable check matters because the "+N more" chip uses index -1. That equals
             ' the resting value of _hoverRemoveIndex, so without the check it would always be
             ' drawn as hovered.
@@ -722,7 +722,7 @@ Namespace ZenleNor.Components
                 strokePaint.IsAntialias = True
                 strokePaint.Style = SKPaintStyle.Stroke
                 strokePaint.StrokeWidth = Math.Max(1.0F, dpi)
-                strokePaint.Color = accent.WithAlpha(58)
+                strokePaint.Color = accent.WithAlpha(AppliedFiltersBarTokens.ChipStrokeAlpha)
                 canvas.DrawRoundRect(rect, plan.ChipRadiusPx, plan.ChipRadiusPx, strokePaint)
             End Using
 
