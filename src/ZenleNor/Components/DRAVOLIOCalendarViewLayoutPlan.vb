@@ -114,12 +114,12 @@ Namespace ZenleNor.Components
             ' Hidden rows get a height of 0, so the layout reserves no space for them.
             Return New DRAVOLIOCalendarViewLayoutPlan(
             safeProfile,
-            paddingPx:=18.0F * gapScale,
-            headerHeightPx:=If(showHeader, 46.0F * chromeScale, 0.0F),
-            weekdayHeightPx:=If(showWeekdays, 26.0F * contentScale, 0.0F),
-            gridGapPx:=6.0F * gapScale,
-            cellRadiusPx:=12.0F * chromeScale,
-            navButtonSizePx:=30.0F * chromeScale,
+            paddingPx:=Values.CalendarViewTokens.PaddingDip * gapScale,
+            headerHeightPx:=If(showHeader, Values.CalendarViewTokens.HeaderHeightDip * chromeScale, 0.0F),
+            weekdayHeightPx:=If(showWeekdays, Values.CalendarViewTokens.WeekdayHeightDip * contentScale, 0.0F),
+            gridGapPx:=Values.CalendarViewTokens.GridGapDip * gapScale,
+            cellRadiusPx:=Values.CalendarViewTokens.CellRadiusDip * chromeScale,
+            navButtonSizePx:=Values.CalendarViewTokens.NavButtonSizeDip * chromeScale,
             showHeader:=showHeader,
             showHeaderTitle:=showHeaderTitle,
             showWeekdays:=showWeekdays,
