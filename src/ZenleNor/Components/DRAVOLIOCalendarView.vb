@@ -385,7 +385,7 @@ Namespace ZenleNor.Components
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, dpi),
-                .Color = DRAVOLIOCalendarViewPolicy.ResolveSecondaryTextColor(ctx).WithAlpha(52)
+                .Color = DRAVOLIOCalendarViewPolicy.ResolveSecondaryTextColor(ctx).WithAlpha(CalendarViewTokens.HeaderDividerAlpha)
             }
                 canvas.DrawLine(headerRect.Left, headerRect.Bottom, headerRect.Right, headerRect.Bottom, divider)
             End Using
@@ -559,7 +559,7 @@ Namespace ZenleNor.Components
                     Using weekendFill As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(15)
+                    .Color = accent.WithAlpha(CalendarViewTokens.WeekendWashAlpha)
                 }
                         canvas.DrawRoundRect(rect, radius, radius, weekendFill)
                     End Using
@@ -572,7 +572,7 @@ Namespace ZenleNor.Components
                 Using fill As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = accent.WithAlpha(210)
+                .Color = accent.WithAlpha(CalendarViewTokens.SelectedFillAlpha)
             }
                     canvas.DrawRoundRect(rect, radius, radius, fill)
                 End Using
@@ -580,7 +580,7 @@ Namespace ZenleNor.Components
                 Using fill As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = accent.WithAlpha(If(pressed, CByte(54), CByte(32)))
+                .Color = accent.WithAlpha(If(pressed, CalendarViewTokens.CellPressedAlpha, CalendarViewTokens.CellHoverAlpha))
             }
                     canvas.DrawRoundRect(rect, radius, radius, fill)
                 End Using
@@ -591,7 +591,7 @@ Namespace ZenleNor.Components
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, dpi),
-                .Color = accent.WithAlpha(180)
+                .Color = accent.WithAlpha(CalendarViewTokens.TodayStrokeAlpha)
             }
                     ' The ring is inset 1.5*dpi so the stroke stays inside the cell. The radius
                     ' shrinks by the same amount but never below 2*dpi.
@@ -609,7 +609,7 @@ Namespace ZenleNor.Components
             ElseIf inMonth Then
                 textColor = textPrimary
             Else
-                textColor = textSecondary.WithAlpha(96)
+                textColor = textSecondary.WithAlpha(CalendarViewTokens.OutsideDayTextAlpha)
             End If
 
             Dim dayText As String = value.Day.ToString(CultureInfo.CurrentCulture)
