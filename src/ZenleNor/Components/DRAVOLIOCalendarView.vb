@@ -399,7 +399,7 @@ Namespace ZenleNor.Components
             Dim accent As SKColor = DRAVOLIOCalendarViewPolicy.ResolveAccentColor(ctx)
             Dim corner As Single = rect.Height * 0.42F
             ' Pressed (64) takes priority over hover (36). At 0, no background is drawn.
-            Dim alpha As Byte = If(pressed, CByte(64), If(hover, CByte(36), CByte(0)))
+            Dim alpha As Byte = If(pressed, CalendarViewTokens.NavPressedAlpha, If(hover, CalendarViewTokens.NavHoverAlpha, CByte(0)))
 
             If alpha > 0 Then
                 Using fill As New SKPaint() With {
