@@ -127,19 +127,19 @@ Friend NotInheritable Class DRAVOLIOCalendarViewPolicy
     End Function
 
     Friend Shared Function ResolvePrimaryTextColor(ctx As ZenleNor.Theming.JalriRexContext) As SkiaSharp.SKColor
-        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(&HE8)
-        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(&HE8)
+        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(ZenleNor.Values.CalendarViewTokens.PrimaryTextAlpha)
+        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(ZenleNor.Values.CalendarViewTokens.PrimaryTextAlpha)
     End Function
 
     Friend Shared Function ResolveSecondaryTextColor(ctx As ZenleNor.Theming.JalriRexContext) As SkiaSharp.SKColor
-        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(&HA6)
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(&HA6)
+        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(ZenleNor.Values.CalendarViewTokens.SecondaryTextAlpha)
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(ZenleNor.Values.CalendarViewTokens.SecondaryTextAlpha)
     End Function
 
     Friend Shared Function ResolveDisabledTextColor(ctx As ZenleNor.Theming.JalriRexContext) As SkiaSharp.SKColor
         ' Disabled text reuses the secondary colour with a lower alpha than secondary text.
-        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(&H52)
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(&H52)
+        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(ZenleNor.Values.CalendarViewTokens.DisabledTextAlpha)
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(ZenleNor.Values.CalendarViewTokens.DisabledTextAlpha)
     End Function
 
     ''' <summary>
