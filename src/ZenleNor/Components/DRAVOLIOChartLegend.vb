@@ -319,10 +319,10 @@ Namespace ZenleNor.Components
             ' Later checks overwrite earlier ones, so pressed (52) beats hover (34), which beats
             ' selected (70). A selected row under the mouse therefore gets the lighter hover fill
             ' and is still marked by the outline drawn below.
-            Dim fill = accent.WithAlpha(14)
-            If isSelected Then fill = accent.WithAlpha(70)
-            If isHover Then fill = accent.WithAlpha(34)
-            If isPressed Then fill = accent.WithAlpha(52)
+            Dim fill = accent.WithAlpha(ChartLegendTokens.RowFillAlpha)
+            If isSelected Then fill = accent.WithAlpha(ChartLegendTokens.RowSelectedAlpha)
+            If isHover Then fill = accent.WithAlpha(ChartLegendTokens.RowHoverAlpha)
+            If isPressed Then fill = accent.WithAlpha(ChartLegendTokens.RowPressedAlpha)
             Using p As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
@@ -336,7 +336,7 @@ Namespace ZenleNor.Components
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = Math.Max(1.0F, plan.Dpi),
-                    .Color = accent.WithAlpha(116)
+                    .Color = accent.WithAlpha(ChartLegendTokens.RowSelectedStrokeAlpha)
                 }
                     canvas.DrawRoundRect(rect, plan.RowRadiusPx, plan.RowRadiusPx, p)
                 End Using
@@ -361,7 +361,7 @@ Namespace ZenleNor.Components
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, plan.Dpi),
-                .Color = swatchColor.WithAlpha(120)
+                .Color = swatchColor.WithAlpha(ChartLegendTokens.SwatchStrokeAlpha)
             }
                 canvas.DrawRoundRect(swatchRect, plan.SwatchRadiusPx, plan.SwatchRadiusPx, p)
             End Using
