@@ -172,18 +172,18 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
                 ' These alphas are fixed and replace any alpha the theme colour carries.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(ChartLegendTokens.TextAlpha)
             End If
 
-            Return Color.Text.Primary.WithAlpha(232)
+            Return Color.Text.Primary.WithAlpha(ChartLegendTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(158)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(ChartLegendTokens.MutedTextAlpha)
             End If
 
-            Return Color.Text.Secondary.WithAlpha(158)
+            Return Color.Text.Secondary.WithAlpha(ChartLegendTokens.MutedTextAlpha)
         End Function
 
         Friend Shared Function ResolveSwatchColor(colorArgb As UInteger,
