@@ -274,7 +274,7 @@ Namespace ZenleNor.Components
             If itemViewport.Width <= 1.0F OrElse itemViewport.Height <= 1.0F Then Exit Sub
 
             If _items.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No legend items yet", itemViewport, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption, DRAVOLIOChartLegendPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No legend items yet", itemViewport, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption, DRAVOLIOChartLegendPolicy.ResolveMutedTextColor(ctx).WithAlpha(ChartLegendTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center, False)
                 Exit Sub
             End If
 
