@@ -85,7 +85,7 @@ Namespace ZenleNor.Components
                 resolvedProfile,
                 dpi,
                 metricScale,
-                resolvedProfile.GapDipToPx(6.0F),
+                resolvedProfile.GapDipToPx(Values.ComboBoxTokens.DropGapDip),
                 resolvedProfile.ContentDipToPx(popupMaxDip),
                 resolvedProfile.ContentDipToPx(popupMinDip),
                 resolvedProfile.Mode = Layout.DRAVOLIOResponsiveLayoutMode.Collapsed)
@@ -105,21 +105,21 @@ Namespace ZenleNor.Components
         End Function
 
         Private Shared Function ResolvePopupMaxHeightDip(profile As Layout.DRAVOLIOResponsiveLayoutProfile) As Single
-            If profile Is Nothing Then Return 260.0F
+            If profile Is Nothing Then Return Values.ComboBoxTokens.DropMaxHeightDip
 
             ' Max height shrinks with density. Full gives 260, Dense 224, Compact 176 and Minimal
             ' 124 DIP. Any other mode, including Collapsed, gives 76.
             Select Case profile.Mode
                 Case Layout.DRAVOLIOResponsiveLayoutMode.Full
-                    Return 260.0F
+                    Return Values.ComboBoxTokens.DropMaxHeightDip
                 Case Layout.DRAVOLIOResponsiveLayoutMode.Dense
-                    Return Math.Min(224.0F, 260.0F)
+                    Return Math.Min(224.0F, Values.ComboBoxTokens.DropMaxHeightDip)
                 Case Layout.DRAVOLIOResponsiveLayoutMode.Compact
-                    Return Math.Min(176.0F, 260.0F)
+                    Return Math.Min(176.0F, Values.ComboBoxTokens.DropMaxHeightDip)
                 Case Layout.DRAVOLIOResponsiveLayoutMode.Minimal
-                    Return Math.Min(124.0F, 260.0F)
+                    Return Math.Min(124.0F, Values.ComboBoxTokens.DropMaxHeightDip)
                 Case Else
-                    Return Math.Min(76.0F, 260.0F)
+                    Return Math.Min(76.0F, Values.ComboBoxTokens.DropMaxHeightDip)
             End Select
         End Function
 
@@ -128,14 +128,14 @@ Namespace ZenleNor.Components
         ''' stays below its 76 DIP maximum.
         ''' </summary>
         Private Shared Function ResolvePopupMinHeightDip(profile As Layout.DRAVOLIOResponsiveLayoutProfile) As Single
-            If profile Is Nothing Then Return 80.0F
+            If profile Is Nothing Then Return Values.ComboBoxTokens.DropMinHeightDip
             If profile.Mode = Layout.DRAVOLIOResponsiveLayoutMode.Collapsed Then
-                Return Math.Min(42.0F, 80.0F)
+                Return Math.Min(42.0F, Values.ComboBoxTokens.DropMinHeightDip)
             End If
             If profile.Mode = Layout.DRAVOLIOResponsiveLayoutMode.Minimal Then
-                Return Math.Min(56.0F, 80.0F)
+                Return Math.Min(56.0F, Values.ComboBoxTokens.DropMinHeightDip)
             End If
-            Return 80.0F
+            Return Values.ComboBoxTokens.DropMinHeightDip
         End Function
 
         Private Shared Function SanitizeScale(value As Single, fallback As Single) As Single
