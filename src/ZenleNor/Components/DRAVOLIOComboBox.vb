@@ -337,7 +337,7 @@ Namespace ZenleNor.Components
                 safeDropdownAnchorBoundsPx,
                 popupSizePx,
                 dpi,
-                If(plan Is Nothing, 6.0F * dpi, plan.DropGapPx),
+                If(plan Is Nothing, ComboBoxTokens.DropGapDip * dpi, plan.DropGapPx),
                 ResolveSurfaceSizeProvider())
             Try
                 _ddService.ShowOwned(Me, content, dropdownBoundsPx)
@@ -590,7 +590,7 @@ Namespace ZenleNor.Components
             dpi = General.PixelSnap.SafeDpi(dpi)
             Dim anchorWidthPx = If(anchorBoundsPx.Width > 1.0F, anchorBoundsPx.Width, _lastPixelBounds.Width)
             Dim plan = DRAVOLIOComboBoxLayoutPlan.Create(ctx, anchorBoundsPx, SizeIntent)
-            Dim maxHeightPx = If(plan Is Nothing, 260.0F * dpi, plan.PopupMaxHeightPx)
+            Dim maxHeightPx = If(plan Is Nothing, ComboBoxTokens.DropMaxHeightDip * dpi, plan.PopupMaxHeightPx)
             Dim metricScale = If(plan Is Nothing, dpi, plan.MetricDpi)
             Dim width = Layout.DRAVOLIOIntrinsicControlSizeMetrics.ResolveComboBoxDropdownPreferredWidthPx(
                 anchorWidthPx,
@@ -600,7 +600,7 @@ Namespace ZenleNor.Components
             Dim height = ListPopup.ListPopupLayout.EstimatePreferredHeightPx(dpi,
                                                                             _items.Count,
                                                                             maxHeightPx,
-                                                                            If(plan Is Nothing, 80.0F * dpi, plan.PopupMinHeightPx),
+                                                                            If(plan Is Nothing, ComboBoxTokens.DropMinHeightDip * dpi, plan.PopupMinHeightPx),
                                                                             metricScale)
             Return New SKSize(Math.Max(1.0F, width), Math.Max(1.0F, height))
         End Function
@@ -620,7 +620,7 @@ Namespace ZenleNor.Components
                 For Each item In _items
                     maximumWidth = Math.Max(maximumWidth, TextRendering.DRAVOLIOShapedText.MeasureWidth(If(item, String.Empty), paint))
                     inspected += 1
-                    If inspected >= 250 Then Exit For
+                    If inspected >= ComboBoxTokens.DropdownMaxMeasuredItems Then Exit For
                 Next
                 Return maximumWidth
             End Using
@@ -705,7 +705,7 @@ Namespace ZenleNor.Components
             If _items.Count <= 0 Then Return True
 
             Dim now = DateTime.UtcNow
-            If (now - _keyboardSearchLastUtc).TotalMilliseconds > 900 Then
+            If (now - _keyboardSearchLastUtc).TotalMilliseconds > ComboBoxTokens.KeyboardSearchResetMilliseconds Then
                 _keyboardSearchPrefix = String.Empty
             End If
             _keyboardSearchLastUtc = now
@@ -1147,7 +1147,7 @@ Namespace ZenleNor.Components
             Dim safeMetricDpi = General.PixelSnap.SafeDpi(metricDpi)
 
             Dim contentRect = Layout.InputLayoutPrimitives.ComputeInputContentRect(rBase, safeMetricDpi, False, 0.0F)
-            Return Layout.InputLayoutPrimitives.ComputeTextBoundsForRightIcon(contentRect, safeMetricDpi, 32.0F, 0.0F, 4.0F)
+            Return Layout.InputLayoutPrimitives.ComputeTextBoundsForRightIcon(contentRect, safeMetricDpi, 32.0F, 0.0F, ComboBoxTokens.TextRightPadDip)
         End Function
 
         Private Sub DrawText(canvas As SKCanvas, ctx As JalriRexContext, rBase As SKRect, dpi As Single, metricDpi As Single)
