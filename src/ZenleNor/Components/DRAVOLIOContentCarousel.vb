@@ -163,7 +163,7 @@ Namespace ZenleNor.Components
             ' Once 64 items exist, further adds are ignored without error. Duplicate keys are also
             ' ignored. FindItemIndex matches keys trimmed and case-insensitively, so keys that
             ' differ only in case or surrounding spaces count as duplicates.
-            If _items.Count >= 64 Then Return Me
+            If _items.Count >= Values.ContentCarouselTokens.MaxItems Then Return Me
             Dim key As String = DRAVOLIOContentCarouselPolicy.NormalizeKey(itemKey, "item", _items.Count + 1)
             If FindItemIndex(key) >= 0 Then Return Me
             _items.Add(New CarouselItemState(key, DRAVOLIOContentCarouselPolicy.NormalizeItemTitle(title), DRAVOLIOContentCarouselPolicy.NormalizeSubtitle(subtitle), DRAVOLIOContentCarouselPolicy.NormalizeDetail(detail)))
@@ -314,7 +314,7 @@ Namespace ZenleNor.Components
             _stageRect = General.PixelSnap.SnapRect(New SkiaSharp.SKRect(content.Left, top, content.Right, bottom), dpi)
             If _stageRect.Width <= 1.0F OrElse _stageRect.Height <= 1.0F Then Return
 
-            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(24)}
+            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(Values.ContentCarouselTokens.StageFillAlpha)}
                 canvas.DrawRoundRect(_stageRect, plan.CardRadiusPx, plan.CardRadiusPx, fill)
             End Using
             Using stroke As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(64)}
@@ -322,7 +322,7 @@ Namespace ZenleNor.Components
             End Using
 
             If _items.Count = 0 Then
-                Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No carousel items yet", _stageRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), Values.TypographyTextPrimitives.TextAlign.Center)
+                Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No carousel items yet", _stageRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx).WithAlpha(Values.ContentCarouselTokens.EmptyTextAlpha), Values.TypographyTextPrimitives.TextAlign.Center)
                 Return
             End If
 
@@ -365,10 +365,10 @@ Namespace ZenleNor.Components
 
         Private Sub DrawAdjacentSlideCard(ByVal canvas As SkiaSharp.SKCanvas, ByVal ctx As Theming.JalriRexContext, ByVal rect As SkiaSharp.SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOContentCarouselLayoutPlan, ByVal accent As SkiaSharp.SKColor, ByVal index As Integer)
             If index < 0 OrElse index >= _items.Count Then Return
-            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(56)}
+            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(Values.ContentCarouselTokens.SideCardAlpha)}
                 canvas.DrawRoundRect(rect, plan.CardRadiusPx, plan.CardRadiusPx, fill)
             End Using
-            Using stroke As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(40)}
+            Using stroke As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(Values.ContentCarouselTokens.SideCardStrokeAlpha)}
                 canvas.DrawRoundRect(rect, plan.CardRadiusPx, plan.CardRadiusPx, stroke)
             End Using
             ' Side-card padding is capped at 12 px, scaled by dpi and ChromeScale, to keep text
@@ -377,7 +377,7 @@ Namespace ZenleNor.Components
             Dim item As CarouselItemState = _items(index)
             Dim titleRect As New SkiaSharp.SKRect(slideContentRect.Left, slideContentRect.MidY - 18.0F * dpi, slideContentRect.Right, slideContentRect.MidY + 2.0F * dpi)
             Dim subtitleRect As New SkiaSharp.SKRect(slideContentRect.Left, titleRect.Bottom + 3.0F * dpi, slideContentRect.Right, titleRect.Bottom + 22.0F * dpi)
-            Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Title, titleRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Label, DRAVOLIOContentCarouselPolicy.ResolvePrimaryTextColor(ctx).WithAlpha(176), Values.TypographyTextPrimitives.TextAlign.Center)
+            Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Title, titleRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Label, DRAVOLIOContentCarouselPolicy.ResolvePrimaryTextColor(ctx).WithAlpha(Values.ContentCarouselTokens.SideCardTextAlpha), Values.TypographyTextPrimitives.TextAlign.Center)
             If item.Subtitle.Length > 0 Then Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Subtitle, subtitleRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx).WithAlpha(150), Values.TypographyTextPrimitives.TextAlign.Center)
             ' Side cards record their own item index, so clicking one selects that neighbour.
             _hits.Add(New CarouselHit(CarouselHitKind.Item, index, rect))
@@ -416,10 +416,10 @@ Namespace ZenleNor.Components
             Dim centerHeight As Single = Math.Min(stage.Height - 30.0F * dpi * plan.ResponsiveProfile.GapScale, plan.CenterCardMaxHeightPx)
             Dim centerRect As New SkiaSharp.SKRect(stage.MidX - centerWidth / 2.0F + offsetX, stage.MidY - centerHeight / 2.0F, stage.MidX + centerWidth / 2.0F + offsetX, stage.MidY + centerHeight / 2.0F)
             centerRect = General.PixelSnap.SnapRect(centerRect, dpi)
-            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = WithOpacity(accent.WithAlpha(36), progress)}
+            Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = WithOpacity(accent.WithAlpha(Values.ContentCarouselTokens.CenterCardAlpha), progress)}
                 canvas.DrawRoundRect(centerRect, plan.CardRadiusPx, plan.CardRadiusPx, fill)
             End Using
-            Using stroke As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, 1.4F * dpi), .Color = WithOpacity(accent.WithAlpha(150), progress)}
+            Using stroke As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, 1.4F * dpi), .Color = WithOpacity(accent.WithAlpha(Values.ContentCarouselTokens.CardSelectedStrokeAlpha), progress)}
                 canvas.DrawRoundRect(centerRect, plan.CardRadiusPx, plan.CardRadiusPx, stroke)
             End Using
 
@@ -431,7 +431,7 @@ Namespace ZenleNor.Components
             Dim detailRect As New SkiaSharp.SKRect(contentRect.Left, subtitleRect.Bottom + 8.0F * dpi, contentRect.Right, contentRect.Bottom)
             Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Title, titleRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Title, WithOpacity(DRAVOLIOContentCarouselPolicy.ResolvePrimaryTextColor(ctx), progress), align)
             If plan.ShowSubtitle AndAlso item.Subtitle.Length > 0 Then Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Subtitle, subtitleRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Label, WithOpacity(DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx), progress), align)
-            If plan.ShowDetail AndAlso item.Detail.Length > 0 Then Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Detail, detailRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Body, WithOpacity(DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx).WithAlpha(150), progress), align)
+            If plan.ShowDetail AndAlso item.Detail.Length > 0 Then Values.TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Detail, detailRect, dpi, Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Body, WithOpacity(DRAVOLIOContentCarouselPolicy.ResolveMutedTextColor(ctx).WithAlpha(Values.ContentCarouselTokens.DetailTextAlpha), progress), align)
             If addHit Then _hits.Add(New CarouselHit(CarouselHitKind.Item, itemIndex, centerRect))
         End Sub
 
@@ -454,9 +454,9 @@ Namespace ZenleNor.Components
         ''' hover. Alpha goes 34 at rest, 62 on hover and 90 when pressed.
         ''' </summary>
         Private Sub DrawNavButton(ByVal canvas As SkiaSharp.SKCanvas, ByVal ctx As Theming.JalriRexContext, ByVal rect As SkiaSharp.SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOContentCarouselLayoutPlan, ByVal accent As SkiaSharp.SKColor, ByVal kind As CarouselHitKind, ByVal text As String)
-            Dim alpha As Byte = 34
-            If _hoverKind = kind Then alpha = 62
-            If _pressedKind = kind Then alpha = 90
+            Dim alpha As Byte = Values.ContentCarouselTokens.NavButtonAlpha
+            If _hoverKind = kind Then alpha = Values.ContentCarouselTokens.NavButtonHoverAlpha
+            If _pressedKind = kind Then alpha = Values.ContentCarouselTokens.NavButtonPressedAlpha
             Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(alpha)}
                 canvas.DrawRoundRect(rect, plan.NavButtonRadiusPx, plan.NavButtonRadiusPx, fill)
             End Using
@@ -497,7 +497,7 @@ Namespace ZenleNor.Components
                 Dim selected As Boolean = i = _selectedIndex
                 Dim width As Single = If(selected, plan.IndicatorSelectedWidthPx, plan.IndicatorSizePx)
                 Dim rect As New SkiaSharp.SKRect(x, y, x + width, y + plan.IndicatorSizePx)
-                Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(If(selected, CByte(180), CByte(76)))}
+                Using fill As New SkiaSharp.SKPaint() With {.IsAntialias = True, .Style = SkiaSharp.SKPaintStyle.Fill, .Color = accent.WithAlpha(If(selected, Values.ContentCarouselTokens.IndicatorSelectedAlpha, Values.ContentCarouselTokens.IndicatorAlpha))}
                     canvas.DrawRoundRect(rect, plan.IndicatorSizePx / 2.0F, plan.IndicatorSizePx / 2.0F, fill)
                 End Using
                 ' Hit rectangles grow by 5 px times dpi and GapScale to make small dots easier to
