@@ -191,18 +191,18 @@ Friend NotInheritable Class DRAVOLIOContentCarouselPolicy
     ''' </summary>
     Friend Shared Function ResolvePrimaryTextColor(ctx As Theming.JalriRexContext) As SkiaSharp.SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(Values.ContentCarouselTokens.TextAlpha)
         End If
 
-        Return Values.Color.Text.Primary.WithAlpha(232)
+        Return Values.Color.Text.Primary.WithAlpha(Values.ContentCarouselTokens.TextAlpha)
     End Function
 
     Friend Shared Function ResolveMutedTextColor(ctx As Theming.JalriRexContext) As SkiaSharp.SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(Values.ContentCarouselTokens.MutedTextAlpha)
         End If
 
-        Return Values.Color.Text.Secondary.WithAlpha(164)
+        Return Values.Color.Text.Secondary.WithAlpha(Values.ContentCarouselTokens.MutedTextAlpha)
     End Function
 
     ''' <summary>
