@@ -88,9 +88,9 @@ Namespace ZenleNor.Components
             ' mode.
             Select Case resolvedProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    columnLimit = 4
+                    columnLimit = Values.DashboardGridTokens.MaxColumns
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    columnLimit = Math.Min(3, 4)
+                    columnLimit = Math.Min(3, Values.DashboardGridTokens.MaxColumns)
                 Case DRAVOLIOResponsiveLayoutMode.Compact
                     columnLimit = 2
                 Case Else
@@ -101,17 +101,17 @@ Namespace ZenleNor.Components
             ' is 1.
             Return New DRAVOLIODashboardGridLayoutPlan(
                 profile:=resolvedProfile,
-                paddingPx:=16.0F * gapDpi,
-                headerHeightPx:=If(resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed, 0.0F, 46.0F * chromeDpi),
-                footerHeightPx:=If(resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense, 28.0F * chromeDpi, 0.0F),
-                cellHeightPx:=104.0F * contentDpi,
-                cellGapPx:=10.0F * gapDpi,
-                widgetRadiusPx:=18.0F * chromeDpi,
-                widgetPaddingPx:=12.0F * gapDpi,
-                accentRailWidthPx:=3.0F * chromeDpi,
-                maxVisibleWidgets:=If(resolvedProfile.IsCompactOrSmaller, 8, 12),
+                paddingPx:=Values.DashboardGridTokens.PaddingDip * gapDpi,
+                headerHeightPx:=If(resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed, 0.0F, Values.DashboardGridTokens.HeaderHeightDip * chromeDpi),
+                footerHeightPx:=If(resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense, Values.DashboardGridTokens.FooterHeightDip * chromeDpi, 0.0F),
+                cellHeightPx:=Values.DashboardGridTokens.CellHeightDip * contentDpi,
+                cellGapPx:=Values.DashboardGridTokens.CellGapDip * gapDpi,
+                widgetRadiusPx:=Values.DashboardGridTokens.WidgetRadiusDip * chromeDpi,
+                widgetPaddingPx:=Values.DashboardGridTokens.WidgetPaddingDip * gapDpi,
+                accentRailWidthPx:=Values.DashboardGridTokens.AccentRailWidthDip * chromeDpi,
+                maxVisibleWidgets:=If(resolvedProfile.IsCompactOrSmaller, 8, Values.DashboardGridTokens.MaxVisibleWidgets),
                 maxColumns:=columnLimit,
-                minColumns:=If(columnLimit = 1, 1, 2),
+                minColumns:=If(columnLimit = 1, 1, Values.DashboardGridTokens.MinColumns),
                 showHeader:=resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed,
                 showSummary:=resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full AndAlso resolvedProfile.AvailableSizeDip.Width >= 520.0F,
                 showFooter:=resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense,
@@ -127,7 +127,7 @@ Namespace ZenleNor.Components
             ' Zero, negative or near-zero widths give a single column before any division.
             If widthPx <= 1.0F Then Return 1
 
-            Dim value = CInt(Math.Floor(widthPx / Math.Max(0.64F, Me.Dpi) / 160.0F))
+            Dim value = CInt(Math.Floor(widthPx / Math.Max(0.64F, Me.Dpi) / Values.DashboardGridTokens.CellMinWidthDip))
             If value < Me.MinColumns Then value = Me.MinColumns
             If value > Me.MaxColumns Then value = Me.MaxColumns
             Return Math.Max(1, value)
