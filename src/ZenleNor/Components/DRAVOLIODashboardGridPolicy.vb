@@ -94,9 +94,9 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared Function ResolveColumnCount(widthPx As Single, dpi As Single) As Integer
             Dim scale = If(dpi <= 0.01F, 1.0F, dpi)
-            Dim value = CInt(Math.Floor(widthPx / scale / 160.0F))
-            If value < 2 Then Return 2
-            If value > 4 Then Return 4
+            Dim value = CInt(Math.Floor(widthPx / scale / Values.DashboardGridTokens.CellMinWidthDip))
+            If value < Values.DashboardGridTokens.MinColumns Then Return Values.DashboardGridTokens.MinColumns
+            If value > Values.DashboardGridTokens.MaxColumns Then Return Values.DashboardGridTokens.MaxColumns
             Return value
         End Function
 
