@@ -123,7 +123,7 @@ Namespace ZenleNor.Components
 
         Public Function AddWidget(widgetKey As String, title As String, valueText As String, Optional caption As String = Nothing, Optional spanColumns As Integer = 1, Optional spanRows As Integer = 1) As DRAVOLIODashboardGrid
             ' Widgets beyond 64 are ignored without an event, and the call still returns the grid.
-            If _widgets.Count >= 64 Then
+            If _widgets.Count >= DashboardGridTokens.MaxWidgets Then
                 Return Me
             End If
 
@@ -136,7 +136,7 @@ Namespace ZenleNor.Components
 
             ' The position is recorded before Add, so it equals the new item's index.
             _widgetIndexByKey.Add(key, _widgets.Count)
-            _widgets.Add(New DashboardWidgetState(key, DRAVOLIODashboardGridPolicy.NormalizeWidgetTitle(title), DRAVOLIODashboardGridPolicy.NormalizeValue(valueText), DRAVOLIODashboardGridPolicy.NormalizeCaption(caption), DRAVOLIODashboardGridPolicy.ClampSpan(spanColumns, 2), DRAVOLIODashboardGridPolicy.ClampSpan(spanRows, 2)))
+            _widgets.Add(New DashboardWidgetState(key, DRAVOLIODashboardGridPolicy.NormalizeWidgetTitle(title), DRAVOLIODashboardGridPolicy.NormalizeValue(valueText), DRAVOLIODashboardGridPolicy.NormalizeCaption(caption), DRAVOLIODashboardGridPolicy.ClampSpan(spanColumns, DashboardGridTokens.MaxSpanColumns), DRAVOLIODashboardGridPolicy.ClampSpan(spanRows, DashboardGridTokens.MaxSpanRows)))
             ' The first widget added becomes selected without raising SelectedWidgetChanged.
             If _selectedIndex < 0 Then
                 _selectedIndex = 0
@@ -385,24 +385,24 @@ Namespace ZenleNor.Components
             Dim selected As Boolean = index = _selectedIndex
             Dim hovered As Boolean = index = _hoverIndex
             Dim pressed As Boolean = index = _pressedIndex
-            Dim background As SKColor = accent.WithAlpha(CByte(26))
+            Dim background As SKColor = accent.WithAlpha(DashboardGridTokens.WidgetFillAlpha)
             If selected Then
-                background = accent.WithAlpha(CByte(72))
+                background = accent.WithAlpha(DashboardGridTokens.WidgetSelectedAlpha)
             End If
 
             If hovered Then
-                background = accent.WithAlpha(CByte(38))
+                background = accent.WithAlpha(DashboardGridTokens.WidgetHoverAlpha)
             End If
 
             If pressed Then
-                background = accent.WithAlpha(CByte(56))
+                background = accent.WithAlpha(DashboardGridTokens.WidgetPressedAlpha)
             End If
 
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = background}
                 canvas.DrawRoundRect(rect, plan.WidgetRadiusPx, plan.WidgetRadiusPx, fill)
             End Using
 
-            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, plan.Dpi), .Color = accent.WithAlpha(CByte(48))}
+            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, plan.Dpi), .Color = accent.WithAlpha(DashboardGridTokens.WidgetStrokeAlpha)}
                 canvas.DrawRoundRect(rect, plan.WidgetRadiusPx, plan.WidgetRadiusPx, stroke)
             End Using
 
@@ -429,7 +429,7 @@ Namespace ZenleNor.Components
             ' In right-to-left layouts the rail moves to the right edge. It is inset 12 logical px
             ' from the card's top and bottom.
             Dim railRect As SKRect = If(isRtl, New SKRect(rect.Right - railWidth, rect.Top + (12.0F * plan.Dpi), rect.Right, rect.Bottom - (12.0F * plan.Dpi)), New SKRect(rect.Left, rect.Top + (12.0F * plan.Dpi), rect.Left + railWidth, rect.Bottom - (12.0F * plan.Dpi)))
-            Using paint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(CByte(104))}
+            Using paint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(DashboardGridTokens.AccentFillAlpha)}
                 ' A corner radius equal to the rail width makes both ends fully rounded.
                 canvas.DrawRoundRect(railRect, railWidth, railWidth, paint)
             End Using
