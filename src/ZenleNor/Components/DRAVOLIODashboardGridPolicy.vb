@@ -150,13 +150,13 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolvePrimaryTextColor(ctx As Theming.JalriRexContext) As SKColor
             ' Alpha 232 of 255 for primary text and 158 for muted text keep the contrast between
             ' them the same with or without a theme.
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
-            Return Values.Color.Text.Primary.WithAlpha(232)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(Values.DashboardGridTokens.TextAlpha)
+            Return Values.Color.Text.Primary.WithAlpha(Values.DashboardGridTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As Theming.JalriRexContext) As SKColor
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(158)
-            Return Values.Color.Text.Secondary.WithAlpha(158)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(Values.DashboardGridTokens.MutedTextAlpha)
+            Return Values.Color.Text.Secondary.WithAlpha(Values.DashboardGridTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>
