@@ -296,7 +296,7 @@ Namespace ZenleNor.Components
             End If
 
             If _widgets.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No dashboard widgets yet", _widgetsRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx).WithAlpha(CByte(132)), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No dashboard widgets yet", _widgetsRect, plan.Dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIODashboardGridPolicy.ResolveMutedTextColor(ctx).WithAlpha(DashboardGridTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
                 Return
             End If
 
