@@ -131,29 +131,29 @@ Namespace ZenleNor.Components
             Dim helperTextVisible As Boolean = Not compactOverride AndAlso resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Minimal AndAlso resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
             ' The 48 base applies only to Expanded mode without compactOverride. Every other case
             ' starts at 40.
-            Dim rowHeight As Single = If(compactOverride OrElse resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Expanded, 40.0F, 48.0F)
+            Dim rowHeight As Single = If(compactOverride OrElse resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Expanded, Values.DataFormTokens.DenseRowHeightDip, Values.DataFormTokens.RowHeightDip)
             ' Stacked rows get at least 58 before scaling. For example, Expanded at a width under
             ' 420 with contentScale 1.5 gives 58 * 1.5 = 87 px.
             If labelStacked Then rowHeight = Math.Max(rowHeight, 58.0F)
 
             Return New DRAVOLIODataFormLayoutPlan(
                 profile:=resolvedProfile,
-                paddingHorizontalPx:=18.0F * gapScale,
-                paddingVerticalPx:=16.0F * gapScale,
-                radiusPx:=16.0F * chromeScale,
+                paddingHorizontalPx:=Values.DataFormTokens.PaddingHorizontalDip * gapScale,
+                paddingVerticalPx:=Values.DataFormTokens.PaddingVerticalDip * gapScale,
+                radiusPx:=Values.DataFormTokens.RadiusDip * chromeScale,
                 headerTitleHeightPx:=26.0F * chromeScale,
                 headerDescriptionHeightPx:=If(descriptionVisible, 20.0F * contentScale, 0.0F),
-                headerGapPx:=5.0F * gapScale,
-                headerBottomGapPx:=14.0F * gapScale,
-                summaryHeightPx:=If(summaryVisible, 16.0F * contentScale, 0.0F),
-                summaryGapPx:=If(summaryVisible, 6.0F * gapScale, 0.0F),
+                headerGapPx:=Values.DataFormTokens.HeaderGapDip * gapScale,
+                headerBottomGapPx:=Values.DataFormTokens.HeaderBottomGapDip * gapScale,
+                summaryHeightPx:=If(summaryVisible, Values.DataFormTokens.SummaryHeightDip * contentScale, 0.0F),
+                summaryGapPx:=If(summaryVisible, Values.DataFormTokens.SummaryGapDip * gapScale, 0.0F),
                 rowHeightPx:=rowHeight * contentScale,
-                rowGapPx:=8.0F * gapScale,
-                rowRadiusPx:=12.0F * chromeScale,
-                rowPaddingHorizontalPx:=12.0F * gapScale,
-                rowPaddingVerticalPx:=7.0F * gapScale,
-                labelColumnWidthPx:=190.0F * contentScale,
-                helperHeightPx:=If(helperTextVisible, 17.0F * contentScale, 0.0F),
+                rowGapPx:=Values.DataFormTokens.RowGapDip * gapScale,
+                rowRadiusPx:=Values.DataFormTokens.RowRadiusDip * chromeScale,
+                rowPaddingHorizontalPx:=Values.DataFormTokens.RowPaddingHorizontalDip * gapScale,
+                rowPaddingVerticalPx:=Values.DataFormTokens.RowPaddingVerticalDip * gapScale,
+                labelColumnWidthPx:=Values.DataFormTokens.LabelColumnWidthDip * contentScale,
+                helperHeightPx:=If(helperTextVisible, Values.DataFormTokens.HelperHeightDip * contentScale, 0.0F),
                 showDescription:=descriptionVisible,
                 showSummary:=summaryVisible,
                 showHelperText:=helperTextVisible,
