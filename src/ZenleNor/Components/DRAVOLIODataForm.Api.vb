@@ -137,7 +137,7 @@ Namespace ZenleNor.Components
                 For Each field In builder.Snapshot()
                     ' The cap is checked before adding, so at most 80 fields are kept and the rest
                     ' of the snapshot is silently ignored.
-                    If _fields.Count >= 80 Then
+                    If _fields.Count >= DataFormTokens.MaxFields Then
                         Exit For
                     End If
 
@@ -172,7 +172,7 @@ Namespace ZenleNor.Components
 
             ' At the 80-field cap the call does nothing: no field is added, no event is raised and
             ' no layout refresh happens.
-            If _fields.Count >= 80 Then
+            If _fields.Count >= DataFormTokens.MaxFields Then
                 Return Me
             End If
 
@@ -394,7 +394,7 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = ResolveSurfaceColor(ctx).WithAlpha(30)
+            .Color = ResolveSurfaceColor(ctx).WithAlpha(DataFormTokens.SurfaceAlpha)
         }
 
                 canvas.DrawRoundRect(bounds, radius, radius, fillPaint)
@@ -404,8 +404,8 @@ Namespace ZenleNor.Components
             Using strokePaint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-            .Color = ResolveAccentColor(ctx).WithAlpha(42)
+            .StrokeWidth = Math.Max(1.0F, DataFormTokens.BorderStrokeDip * dpi),
+            .Color = ResolveAccentColor(ctx).WithAlpha(DataFormTokens.BorderAlpha)
         }
 
                 canvas.DrawRoundRect(bounds, radius, radius, strokePaint)
@@ -525,7 +525,7 @@ Namespace ZenleNor.Components
             Dim isFocused = field IsNot Nothing AndAlso rowIndex = _focusedFieldIndex AndAlso HasKeyboardFocus
             ' Rows alternate between alpha 20 and 28 by index. A focused row raises its fill to at
             ' least 42.
-            Dim rowFillAlpha As Byte = If((rowIndex Mod 2) = 0, CByte(20), CByte(28))
+            Dim rowFillAlpha As Byte = If((rowIndex Mod 2) = 0, DataFormTokens.RowFillAlpha, DataFormTokens.RowAltFillAlpha)
             If isFocused Then
                 rowFillAlpha = CByte(Math.Max(CInt(rowFillAlpha), 42))
             End If
@@ -542,8 +542,8 @@ Namespace ZenleNor.Components
                 Using focusStroke As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.4F * dpi),
-                .Color = ResolveAccentColor(ctx).WithAlpha(132)
+                .StrokeWidth = Math.Max(1.0F, DataFormTokens.RowFocusStrokeDip * dpi),
+                .Color = ResolveAccentColor(ctx).WithAlpha(DataFormTokens.RowFocusAlpha)
             }
 
                     canvas.DrawRoundRect(snappedRect, radius, radius, focusStroke)
@@ -565,8 +565,8 @@ Namespace ZenleNor.Components
                 accent = New SKRect(snappedRect.Left + 1.5F * dpi, snappedRect.Top + 9.0F * dpi, snappedRect.Left + 4.0F * dpi, snappedRect.Bottom - 9.0F * dpi)
             End If
 
-            Using accentPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(205)}
-                canvas.DrawRoundRect(PixelSnap.SnapRect(accent, dpi), 4.0F * dpi, 4.0F * dpi, accentPaint)
+            Using accentPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(DataFormTokens.StatusAlpha)}
+                canvas.DrawRoundRect(PixelSnap.SnapRect(accent, dpi), DataFormTokens.StatusRadiusDip * dpi, DataFormTokens.StatusRadiusDip * dpi, accentPaint)
             End Using
 
             Dim contentRect = New SKRect(
