@@ -431,7 +431,7 @@ Namespace ZenleNor.Components
             titleRect,
             dpi,
             DRAVOLIOTypography.DRAVOLIOTextStyle.BodyStrong,
-            ResolvePrimaryTextColor(ctx).WithAlpha(226),
+            ResolvePrimaryTextColor(ctx).WithAlpha(DataFormTokens.TextAlpha),
             align)
 
             yPx = titleRect.Bottom
@@ -448,7 +448,7 @@ Namespace ZenleNor.Components
                 descriptionRect,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                ResolveMutedTextColor(ctx).WithAlpha(160),
+                ResolveMutedTextColor(ctx).WithAlpha(DataFormTokens.MutedTextAlpha),
                 align)
                 yPx = descriptionRect.Bottom
             End If
@@ -463,7 +463,7 @@ Namespace ZenleNor.Components
                 summaryRect,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.CaptionStrong,
-                ResolveMutedTextColor(ctx).WithAlpha(160),
+                ResolveMutedTextColor(ctx).WithAlpha(DataFormTokens.MutedTextAlpha),
                 align)
                 yPx = summaryRect.Bottom
             End If
@@ -648,7 +648,7 @@ Namespace ZenleNor.Components
             rowRect,
             dpi,
             DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
-            ResolveMutedTextColor(ctx).WithAlpha(160),
+            ResolveMutedTextColor(ctx).WithAlpha(DataFormTokens.MutedTextAlpha),
             TypographyTextPrimitives.TextAlign.Center)
         End Sub
 
@@ -906,10 +906,10 @@ Namespace ZenleNor.Components
         Private Shared Function ResolveValueColor(ctx As JalriRexContext, state As DRAVOLIODataFormFieldState) As SKColor
             ' Disabled values use alpha 110, the same dimming the disabled label gets.
             If state = DRAVOLIODataFormFieldState.Disabled Then
-                Return ResolveMutedTextColor(ctx).WithAlpha(110)
+                Return ResolveMutedTextColor(ctx).WithAlpha(DataFormTokens.DisabledTextAlpha)
             End If
 
-            Return ResolvePrimaryTextColor(ctx).WithAlpha(226)
+            Return ResolvePrimaryTextColor(ctx).WithAlpha(DataFormTokens.TextAlpha)
         End Function
 
     End Class
