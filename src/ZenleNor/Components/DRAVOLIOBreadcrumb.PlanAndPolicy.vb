@@ -111,20 +111,20 @@ Namespace ZenleNor.Components
             ' Only the content part is bounded. For example, DpiScale 1.5 with ContentScale 2.0
             ' gives 1.5 * 1.24 = 1.86, and with ContentScale 0 gives 1.5 * 1.0 = 1.5.
             _MetricDpi = activeProfile.DpiScale * Clamp(activeProfile.ContentScale, 0.64F, 1.24F)
-            _PaddingHorizontalPx = activeProfile.ChromeDipToPx(8.0F)
-            _PaddingVerticalPx = activeProfile.ChromeDipToPx(4.0F)
-            _ItemPaddingHorizontalPx = activeProfile.ChromeDipToPx(9.0F)
-            _SeparatorWidthPx = activeProfile.ContentDipToPx(12.0F)
-            _SeparatorGapPx = activeProfile.GapDipToPx(3.5F)
+            _PaddingHorizontalPx = activeProfile.ChromeDipToPx(Values.BreadcrumbTokens.PaddingHorizontalDip)
+            _PaddingVerticalPx = activeProfile.ChromeDipToPx(Values.BreadcrumbTokens.PaddingVerticalDip)
+            _ItemPaddingHorizontalPx = activeProfile.ChromeDipToPx(Values.BreadcrumbTokens.ItemPaddingHorizontalDip)
+            _SeparatorWidthPx = activeProfile.ContentDipToPx(Values.BreadcrumbTokens.SeparatorWidthDip)
+            _SeparatorGapPx = activeProfile.GapDipToPx(Values.BreadcrumbTokens.SeparatorGapDip)
             ' The corner radius never falls below 3 px per unit of DPI scale, whatever the chrome
             ' scaling returns.
-            _ItemRadiusPx = Math.Max(3.0F * activeProfile.DpiScale, activeProfile.ChromeDipToPx(9.0F))
+            _ItemRadiusPx = Math.Max(3.0F * activeProfile.DpiScale, activeProfile.ChromeDipToPx(Values.BreadcrumbTokens.ItemRadiusDip))
             ' The focus inflation keeps a floor of half a pixel per unit of DPI scale, so the
             ' outline stays outside the item at small gap scales.
             _FocusInflatePx = Math.Max(0.5F * activeProfile.DpiScale, activeProfile.GapDipToPx(1.0F))
             ' The stroke keeps an absolute 1 px floor, so the focus outline stays visible at any
             ' scale.
-            _FocusStrokePx = Math.Max(1.0F, activeProfile.ChromeDipToPx(1.2F))
+            _FocusStrokePx = Math.Max(1.0F, activeProfile.ChromeDipToPx(Values.BreadcrumbTokens.FocusStrokeDip))
             _CollapseToTailOnly = activeProfile.IsCollapsed
         End Sub
 
