@@ -148,7 +148,7 @@ Namespace ZenleNor.Components
 
                     ' At most 16 items are kept. Further items are dropped without notice, and
                     ' entries that normalize to empty are skipped without using a slot.
-                    If _items.Count >= 16 Then
+                    If _items.Count >= BreadcrumbTokens.MaxItems Then
                         Exit For
                     End If
                 Next
@@ -169,7 +169,7 @@ Namespace ZenleNor.Components
             If resolved.Length = 0 Then Return Me
             ' The same 16-item cap as SetItems applies, so surplus additions are ignored and still
             ' return Me for chaining.
-            If _items.Count >= 16 Then Return Me
+            If _items.Count >= BreadcrumbTokens.MaxItems Then Return Me
 
             _items.Add(resolved)
             NormalizeSelectionAfterCollectionChange()
@@ -235,16 +235,16 @@ Namespace ZenleNor.Components
             Dim textWidth As Single = MeasureItemsWidthDip(ctx)
             ' The desired width is clamped to 260..520. A text width of 180 gives 260, and a text
             ' width of 700 gives 520.
-            Dim desiredWidth As Single = Math.Max(260.0F, Math.Min(520.0F, textWidth))
-            Dim desiredHeight As Single = 36.0F
+            Dim desiredWidth As Single = Math.Max(BreadcrumbTokens.PreferredMinWidthDip, Math.Min(BreadcrumbTokens.PreferredMaxWidthDip, textWidth))
+            Dim desiredHeight As Single = BreadcrumbTokens.HeightDip
             Dim desired As New SKSize(desiredWidth, desiredHeight)
-            Dim min As New SKSize(140.0F, 28.0F)
-            Dim decorationInset As New DRAVOLIOLayoutInset(8.0F, 4.0F, 8.0F, 4.0F)
+            Dim min As New SKSize(BreadcrumbTokens.MinWidthDip, BreadcrumbTokens.MinHeightDip)
+            Dim decorationInset As New DRAVOLIOLayoutInset(BreadcrumbTokens.PaddingHorizontalDip, BreadcrumbTokens.PaddingVerticalDip, BreadcrumbTokens.PaddingHorizontalDip, BreadcrumbTokens.PaddingVerticalDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
                 min,
-                New SKSize(Single.PositiveInfinity, 36.0F),
+                New SKSize(Single.PositiveInfinity, BreadcrumbTokens.HeightDip),
                 intent,
                 ctx,
                 True,
@@ -523,11 +523,11 @@ Namespace ZenleNor.Components
 
             Dim bgAlpha As Byte = 0
             If pressed Then
-                bgAlpha = 42
+                bgAlpha = BreadcrumbTokens.ItemPressedAlpha
             ElseIf active Then
-                bgAlpha = 34
+                bgAlpha = BreadcrumbTokens.ItemSelectedAlpha
             ElseIf hovered Then
-                bgAlpha = 28
+                bgAlpha = BreadcrumbTokens.ItemHoverAlpha
             End If
 
             If bgAlpha > 0 Then
@@ -628,7 +628,7 @@ Namespace ZenleNor.Components
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = plan.FocusStrokePx,
-                    .Color = ResolveAccentColor(ctx).WithAlpha(150)
+                    .Color = ResolveAccentColor(ctx).WithAlpha(BreadcrumbTokens.FocusAlpha)
                 }
                     canvas.DrawRoundRect(focusRect, focusRadius, focusRadius, ring)
                 End Using
@@ -896,14 +896,14 @@ Namespace ZenleNor.Components
         ''' </summary>
         Private Shared Function ResolveTextColor(ctx As JalriRexContext, active As Boolean, overflow As Boolean, enabled As Boolean) As SKColor
             If ctx Is Nothing Then Return SKColors.Gray
-            If Not enabled Then Return ResolveMutedTextColor(ctx).WithAlpha(115)
-            If overflow Then Return ResolveMutedTextColor(ctx).WithAlpha(150)
-            If active Then Return ResolveAccentColor(ctx).WithAlpha(218)
-            Return ResolvePrimaryTextColor(ctx).WithAlpha(218)
+            If Not enabled Then Return ResolveMutedTextColor(ctx).WithAlpha(BreadcrumbTokens.DisabledTextAlpha)
+            If overflow Then Return ResolveMutedTextColor(ctx).WithAlpha(BreadcrumbTokens.OverflowTextAlpha)
+            If active Then Return ResolveAccentColor(ctx).WithAlpha(BreadcrumbTokens.TextAlpha)
+            Return ResolvePrimaryTextColor(ctx).WithAlpha(BreadcrumbTokens.TextAlpha)
         End Function
 
         Private Shared Function ResolveSeparatorColor(ctx As JalriRexContext) As SKColor
-            Return ResolveMutedTextColor(ctx).WithAlpha(135)
+            Return ResolveMutedTextColor(ctx).WithAlpha(BreadcrumbTokens.SeparatorAlpha)
         End Function
 
 #End Region
