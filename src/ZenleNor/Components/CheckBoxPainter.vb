@@ -159,7 +159,7 @@ Namespace ZenleNor.Components
             ' Fill is the selection base colour mixed 16% toward white. Its alpha is 54, or 40
             ' when disabled: 54 - 20 = 34, which is raised to the floor of 40.
             Dim pressedFillColor As SKColor = ColorMath.Mix(cbTheme.Selection.FillBase, SKColors.White, 0.16F)
-            Dim pressedFillAlpha As Byte = CByte(54)
+            Dim pressedFillAlpha As Byte = CheckBoxTokens.CheckedFillAlpha
             If Not isEnabled Then
                 pressedFillAlpha = CByte(Math.Max(40, CInt(pressedFillAlpha) - 20))
             End If
@@ -185,7 +185,7 @@ Namespace ZenleNor.Components
                 .FillEnabled = False,
                 .RingEnabled = True,
                 .Fill = SKColors.Transparent,
-                .Ring = pressedRingColor.WithAlpha(CByte(92)),
+                .Ring = pressedRingColor.WithAlpha(CheckBoxTokens.CheckedRingAlpha),
                 .FillBlendMode = SKBlendMode.SrcOver,
                 .ExtraFillInsetPx = 0.0F,
                 .ExtraRingInsetPx = 1.0F * dpi,
@@ -204,12 +204,12 @@ Namespace ZenleNor.Components
 
             Dim glyphColor As SKColor = cbTheme.Selection.GlyphColor
             If Not isEnabled Then
-                glyphColor = glyphColor.WithAlpha(CByte(120))
+                glyphColor = glyphColor.WithAlpha(CheckBoxTokens.DisabledGlyphAlpha)
             End If
 
             _glyph.Color = glyphColor
             ' Stroke is 2 px × dpi with a floor of 1.15. At dpi 0.5 this gives 1.15, not 1.0.
-            _glyph.StrokeWidth = Math.Max(1.15F, 2.0F * dpi)
+            _glyph.StrokeWidth = Math.Max(1.15F, CheckBoxTokens.GlyphStroke * dpi)
 
             ' The path is disposed after drawing. Nothing comes back when the box is too small for
             ' a mark.
@@ -233,7 +233,7 @@ Namespace ZenleNor.Components
                 Return Nothing
             End If
 
-            Dim inset As Single = 4.0F * dpi
+            Dim inset As Single = CheckBoxTokens.GlyphInset * dpi
             Dim rect As New SKRect(boxRect.Left + inset, boxRect.Top + inset, boxRect.Right - inset, boxRect.Bottom - inset)
             ' A box no larger than 8 px × dpi + 1 on either side gets no mark.
             If rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then
