@@ -188,10 +188,10 @@ Namespace ZenleNor.Components
             ' Whitespace-only text is still measured, but it counts as having no label for the
             ' desired and minimum sizes.
             Dim hasLabel As Boolean = Not String.IsNullOrWhiteSpace(_text)
-            Dim labelWidthBudget As Single = DRAVOLIOIntrinsicControlSizeMetrics.ResolveSelectionLabelAvailableWidth(resolvedContext.AvailableSize.Width, 18.0F, 8.0F, 4.0F)
+            Dim labelWidthBudget As Single = DRAVOLIOIntrinsicControlSizeMetrics.ResolveSelectionLabelAvailableWidth(resolvedContext.AvailableSize.Width, CheckBoxTokens.BoxSize, CheckBoxTokens.LabelGap, CheckBoxTokens.TextPadRight)
             Dim labelSize As SKSize = DRAVOLIOLayoutTextMeasureGateway.Measure(resolvedContext.IntegrationContext, _text, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, labelWidthBudget, False).Size
-            Dim desired As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlDesiredSize(18.0F, 18.0F, 24.0F, 8.0F, 4.0F, 4.0F, labelSize, hasLabel, resolvedContext.AvailableSize.Width)
-            Dim minSize As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlMinimumSize(18.0F, 18.0F, 24.0F, 8.0F, 4.0F, 18.0F, 4.0F, labelSize, hasLabel)
+            Dim desired As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlDesiredSize(CheckBoxTokens.BoxSize, CheckBoxTokens.BoxSize, CheckBoxTokens.MinHeight, CheckBoxTokens.LabelGap, CheckBoxTokens.TextPadRight, CheckBoxTokens.VerticalTextSafetyPad, labelSize, hasLabel, resolvedContext.AvailableSize.Width)
+            Dim minSize As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlMinimumSize(CheckBoxTokens.BoxSize, CheckBoxTokens.BoxSize, CheckBoxTokens.MinHeight, CheckBoxTokens.LabelGap, CheckBoxTokens.TextPadRight, CheckBoxTokens.MinLabelWidth, CheckBoxTokens.VerticalTextSafetyPad, labelSize, hasLabel)
             Return DRAVOLIOSizeResolver.FromMeasured(desired, minSize, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), intent, resolvedContext, True, False, DRAVOLIOLayoutInset.Empty, DRAVOLIOIntrinsicControlSizeMetrics.DefaultVisualOverflowInset, DRAVOLIOIntrinsicControlSizeMetrics.CreateTouchHitOverflowInset(desired, resolvedContext.Density), False)
         End Function
 #End Region
