@@ -32,8 +32,8 @@ Namespace ZenleNor.Components
 
 			' sizes are device-independent values scaled by dpi. At dpi 1.5 the box is 27, the gap
 			' 12, the inset 6 and minSafeGap 9.
-			Dim boxSize As Single = 18.0F * dpi
-			Dim gap As Single = 8.0F * dpi
+			Dim boxSize As Single = CheckBoxTokens.BoxSize * dpi
+			Dim gap As Single = CheckBoxTokens.LabelGap * dpi
 			Dim textInset As Single = 4.0F * dpi
 			Dim minSafeGap As Single = System.Math.Max(6.0F * dpi, textInset)
 			Dim boxTop As Single = boundsPx.MidY - (boxSize * 0.5F)
