@@ -123,7 +123,7 @@ Namespace ZenleNor.Components
 
             Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
             _boundsPx = PixelSnap.SnapRect(boundsPx, dpi)
-            Dim radius As Single = 16.0F * dpi
+            Dim radius As Single = AvatarTokens.OverflowPopupRadiusDip * dpi
 
             DrawSurface(canvas, ctx, _boundsPx, radius, dpi)
             DrawHeader(canvas, ctx, _boundsPx, dpi)
@@ -136,22 +136,22 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = surface.WithAlpha(246)}
+                    .Color = surface.WithAlpha(AvatarTokens.OverflowPopupSurfaceAlpha)}
                 canvas.DrawRoundRect(bounds, radius, radius, fill)
             End Using
 
             Using ring As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
-                    .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveRingColor(ctx).WithAlpha(116)}
+                    .StrokeWidth = Math.Max(1.0F, AvatarTokens.OverflowPopupStrokeDip * dpi),
+                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveRingColor(ctx).WithAlpha(AvatarTokens.OverflowPopupStrokeAlpha)}
                 canvas.DrawRoundRect(bounds, radius, radius, ring)
             End Using
         End Sub
 
         Private Sub DrawHeader(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim padding As Single = 10.0F * dpi
-            Dim headerHeight As Single = 22.0F * dpi
+            Dim padding As Single = AvatarTokens.OverflowPopupPaddingDip * dpi
+            Dim headerHeight As Single = AvatarTokens.OverflowPopupHeaderHeightDip * dpi
             Dim headerBounds As New SKRect(bounds.Left + padding, bounds.Top + padding, bounds.Right - padding, bounds.Top + padding + headerHeight)
             Dim rtl As Boolean = ResolveRightToLeft()
 
@@ -193,18 +193,18 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub DrawRows(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim padding As Single = 10.0F * dpi
-            Dim headerHeight As Single = 22.0F * dpi
-            Dim rowHeight As Single = 42.0F * dpi
+            Dim padding As Single = AvatarTokens.OverflowPopupPaddingDip * dpi
+            Dim headerHeight As Single = AvatarTokens.OverflowPopupHeaderHeightDip * dpi
+            Dim rowHeight As Single = AvatarTokens.OverflowPopupRowHeightDip * dpi
             Dim visibleRows As Integer = DRAVOLIOAvatarOverflowPopoverPolicy.ResolveVisibleRows(_items.Count)
             ' The rows area sits below the padding, the header and a 4 px gap, and holds exactly
             ' visibleRows rows. For example, at dpi 1.5 with 3 visible rows the top is 54 px below
             ' the popup top and the height is 189 px.
             _rowsAreaPx = PixelSnap.SnapRect(New SKRect(
                 bounds.Left + padding,
-                bounds.Top + padding + headerHeight + (4.0F * dpi),
+                bounds.Top + padding + headerHeight + (AvatarTokens.OverflowPopupHeaderGapDip * dpi),
                 bounds.Right - padding,
-                bounds.Top + padding + headerHeight + (4.0F * dpi) + (visibleRows * rowHeight)), dpi)
+                bounds.Top + padding + headerHeight + (AvatarTokens.OverflowPopupHeaderGapDip * dpi) + (visibleRows * rowHeight)), dpi)
 
             ' The clip keeps a partly scrolled row or its highlight inside the rows area. It is
             ' restored before the scroll bar is drawn, because the thumb lies outside that area
@@ -236,14 +236,14 @@ Namespace ZenleNor.Components
             If sourceRow < 0 OrElse sourceRow >= _items.Count Then Return
 
             Dim item As DRAVOLIOAvatarOverflowItem = _items(sourceRow)
-            Dim radius As Single = 12.0F * dpi
+            Dim radius As Single = AvatarTokens.OverflowPopupRowRadiusDip * dpi
             Dim pressed As Boolean = sourceRow = _pressedRow
             Dim hover As Boolean = sourceRow = _hoverRow
 
             If pressed OrElse hover Then
                 ' A pressed row uses a stronger tint (alpha 64) than a hovered row (alpha 38).
                 ' Press takes priority when both apply.
-                Dim alpha As Byte = If(pressed, CByte(64), CByte(38))
+                Dim alpha As Byte = If(pressed, AvatarTokens.PressedAlpha, AvatarTokens.HoverAlpha)
                 Using rowFill As New SKPaint() With {
                         .IsAntialias = True,
                         .Style = SKPaintStyle.Fill,
@@ -253,16 +253,16 @@ Namespace ZenleNor.Components
             End If
 
             Dim rtl As Boolean = ResolveRightToLeft()
-            Dim avatarSize As Single = 30.0F * dpi
+            Dim avatarSize As Single = AvatarTokens.OverflowPopupAvatarSizeDip * dpi
             ' In right-to-left layout the avatar moves to the right edge and the text column sits
             ' to its left.
-            Dim avatarLeft As Single = If(rtl, row.Right - (8.0F * dpi) - avatarSize, row.Left + (8.0F * dpi))
+            Dim avatarLeft As Single = If(rtl, row.Right - (AvatarTokens.OverflowPopupRowPaddingDip * dpi) - avatarSize, row.Left + (AvatarTokens.OverflowPopupRowPaddingDip * dpi))
             Dim avatarTop As Single = row.MidY - (avatarSize / 2.0F)
             Dim avatarBounds As New SKRect(avatarLeft, avatarTop, avatarLeft + avatarSize, avatarTop + avatarSize)
             DrawMiniAvatar(canvas, ctx, avatarBounds, dpi, item)
 
-            Dim textLeft As Single = If(rtl, row.Left + (8.0F * dpi), avatarBounds.Right + (10.0F * dpi))
-            Dim textRight As Single = If(rtl, avatarBounds.Left - (10.0F * dpi), row.Right - (8.0F * dpi))
+            Dim textLeft As Single = If(rtl, row.Left + (AvatarTokens.OverflowPopupRowPaddingDip * dpi), avatarBounds.Right + (AvatarTokens.OverflowPopupTextGapDip * dpi))
+            Dim textRight As Single = If(rtl, avatarBounds.Left - (AvatarTokens.OverflowPopupTextGapDip * dpi), row.Right - (AvatarTokens.OverflowPopupRowPaddingDip * dpi))
             ' The title and detail boxes overlap by 2 px around the row's middle, so the two lines
             ' sit close together.
             Dim titleBounds As New SKRect(textLeft, row.Top + (4.0F * dpi), textRight, row.MidY + (1.0F * dpi))
@@ -378,7 +378,7 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub DrawScrollHint(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim trackWidth As Single = Math.Max(2.0F, 3.0F * dpi)
+            Dim trackWidth As Single = Math.Max(2.0F, AvatarTokens.OverflowPopupScrollTrackWidthDip * dpi)
             Dim trackMargin As Single = 10.0F * dpi
             Dim trackBounds As New SKRect(bounds.Right - (trackMargin * 0.5F) - trackWidth, _rowsAreaPx.Top, bounds.Right - (trackMargin * 0.5F), _rowsAreaPx.Bottom)
             ' Math.Max avoids dividing by zero when the list is empty.
@@ -386,7 +386,7 @@ Namespace ZenleNor.Components
             Dim visibleItems As Integer = DRAVOLIOAvatarOverflowPopoverPolicy.ResolveVisibleRows(_items.Count)
             ' Thumb height is proportional to the visible share of the list, with a minimum of 18
             ' px. For example, a 126 px track showing 3 of 9 items gives a 42 px thumb.
-            Dim thumbHeight As Single = Math.Max(18.0F * dpi, trackBounds.Height * (CSng(visibleItems) / CSng(totalItems)))
+            Dim thumbHeight As Single = Math.Max(AvatarTokens.OverflowPopupScrollMinThumbDip * dpi, trackBounds.Height * (CSng(visibleItems) / CSng(totalItems)))
             Dim maxOffset As Integer = DRAVOLIOAvatarOverflowPopoverPolicy.ResolveMaxScrollOffset(_items.Count)
             Dim maxTop As Single = Math.Max(0.0F, trackBounds.Height - thumbHeight)
             ' The thumb moves from the track top (offset 0) to its lowest position (maximum
@@ -397,7 +397,7 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(92)}
+                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(AvatarTokens.OverflowPopupScrollAlpha)}
                 canvas.DrawRoundRect(thumbBounds, trackWidth / 2.0F, trackWidth / 2.0F, fill)
             End Using
         End Sub
@@ -511,8 +511,8 @@ Namespace ZenleNor.Components
             If Not _rowsAreaPx.Contains(ptPx.X, ptPx.Y) Then Return -1
 
             ' Row height is rebuilt from a scale estimated from the rows area, because no theme
-            ' context is passed in. The 42 must match the row height in DrawRows.
-            Dim rowHeight As Single = Math.Max(1.0F, 42.0F * ResolveDpiFromBounds())
+            ' context is passed in.
+            Dim rowHeight As Single = Math.Max(1.0F, AvatarTokens.OverflowPopupRowHeightDip * ResolveDpiFromBounds())
             ' Contains has already ruled out points above the area, so visibleRow is never
             ' negative.
             Dim visibleRow As Integer = CInt(Math.Floor((ptPx.Y - _rowsAreaPx.Top) / rowHeight))
@@ -527,7 +527,7 @@ Namespace ZenleNor.Components
             ' The scale is the drawn rows height divided by the unscaled height. For example, 189
             ' / (3 × 42) = 1.5. Snapping the rows area can make this slightly inexact. Max(1)
             ' avoids dividing by zero when there are no visible rows.
-            Dim estimatedContentHeight As Single = Math.Max(1.0F, visibleRows * 42.0F)
+            Dim estimatedContentHeight As Single = Math.Max(1.0F, visibleRows * AvatarTokens.OverflowPopupRowHeightDip)
             If _rowsAreaPx.Height <= 0.0F Then Return 1.0F
             Return PixelSnap.SafeDpi(_rowsAreaPx.Height / estimatedContentHeight)
         End Function
