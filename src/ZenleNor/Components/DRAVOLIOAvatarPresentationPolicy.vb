@@ -491,11 +491,11 @@ Namespace ZenleNor.Components
         Friend Shared Function MeasurePopupSizePx(itemCount As Integer, dpi As Single) As SKSize
             dpi = PixelSnap.SafeDpi(dpi)
             Dim visibleRows As Integer = ResolveVisibleRows(Math.Max(0, itemCount))
-            Dim width As Single = 248F * dpi
+            Dim width As Single = Values.AvatarTokens.OverflowPopupWidthDip * dpi
             ' The popup height is 46 fixed logical px plus 42 per visible row. For example, 10
             ' items at dpi 1.5 give 6 rows, 372 px wide and (46 + 252) × 1.5 = 447 px tall. Zero
             ' items still reserve one row.
-            Dim height As Single = (46F + Math.Max(1, visibleRows) * 42F) * dpi
+            Dim height As Single = (46F + Math.Max(1, visibleRows) * Values.AvatarTokens.OverflowPopupRowHeightDip) * dpi
             Return New SKSize(Math.Max(1F, width), Math.Max(1F, height))
         End Function
 
@@ -503,13 +503,13 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim size As SKSize = MeasurePopupSizePx(itemCount, dpi)
             ' Both the size and the 8 logical px value are scaled by dpi before positioning.
-            Return DropDownPositionPolicy.Calculate(anchorPx, size, dpi, 8F * dpi, surfaceSizeProvider)
+            Return DropDownPositionPolicy.Calculate(anchorPx, size, dpi, Values.AvatarTokens.OverflowPopupGapDip * dpi, surfaceSizeProvider)
         End Function
 
         Friend Shared Function ResolveVisibleRows(itemCount As Integer) As Integer
             If itemCount <= 0 Then Return 1
             ' At most 6 rows are shown, and longer lists scroll.
-            Return Math.Max(1, Math.Min(itemCount, 6))
+            Return Math.Max(1, Math.Min(itemCount, Values.AvatarTokens.OverflowPopupMaxVisibleRows))
         End Function
 
         Friend Shared Function ResolveMaxScrollOffset(itemCount As Integer) As Integer
