@@ -17,7 +17,7 @@ Namespace ZenleNor.Components
             Dim result As String = If(value, String.Empty)
             result = result.Trim()
             ' Display names are capped at 96 characters after trimming.
-            If result.Length > 96 Then result = result.Substring(0, 96)
+            If result.Length > Values.AvatarTokens.MaxDisplayNameLength Then result = result.Substring(0, Values.AvatarTokens.MaxDisplayNameLength)
             Return result
         End Function
 
@@ -36,7 +36,7 @@ Namespace ZenleNor.Components
             If result.Length = 0 Then result = "?"
             ' Explicit initials are capped at 3 text elements, while built ones stop at 2.
             ' Counting text elements keeps surrogate pairs and combining marks whole.
-            result = LimitTextElements(result, 3)
+            result = LimitTextElements(result, Values.AvatarTokens.MaxInitialsLength)
             ' Upper-casing uses the current UI culture, so the result can vary with the UI
             ' language.
             Return result.ToUpper(CultureInfo.CurrentUICulture)
@@ -101,7 +101,7 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolvePresenceDiameter(bounds As SKRect, dpi As Single) As Single
             ' The dot diameter is 28% of the shorter side but never under 7 logical px. For
             ' example, 40 px bounds at dpi 1 give 11.2, and 20 px bounds at dpi 2 give 14.
-            Return Math.Max(7F * dpi, Math.Min(bounds.Width, bounds.Height) * 0.28F)
+            Return Math.Max(7F * dpi, Math.Min(bounds.Width, bounds.Height) * Values.AvatarTokens.PresenceSizeRatio)
         End Function
 
         Friend Shared Function ContainsAvatarVisualPoint(bounds As SKRect, ptPx As SKPoint, dpi As Single) As Boolean
