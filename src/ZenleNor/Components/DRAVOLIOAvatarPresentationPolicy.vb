@@ -221,10 +221,10 @@ Namespace ZenleNor.Components
         Friend Shared Function MeasureDesiredWidth(avatarCount As Integer, maxVisible As Integer) As Single
             Dim visibleCount As Integer = ResolveVisibleAvatarCount(avatarCount, maxVisible)
             Dim hiddenCount As Integer = ResolveHiddenAvatarCount(avatarCount, visibleCount)
-            Dim itemSize As Single = 44F
+            Dim itemSize As Single = Values.AvatarTokens.DefaultSizeDip
             ' In this measure [step] is the overlap, so each further slot adds 44 − 12 = 32
             ' logical px. BuildLayoutPlan's step is the advance instead.
-            Dim [step] As Single = 12F
+            Dim [step] As Single = Values.AvatarTokens.GroupOverlapDip
             Dim desired As Single = 12F
             ' Example: 5 avatars with a maximum of 3 give 3 visible and 2 hidden, so the width is
             ' 12 + 44 + 2 × 32 + 32 = 152.
