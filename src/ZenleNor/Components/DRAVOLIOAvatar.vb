@@ -224,10 +224,10 @@ Namespace ZenleNor.Components
             Dim sizeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Fixed sizes. Name and initials never change the measured result, only intent and
             ' context do.
-            Dim minSize As New SKSize(44.0F, 44.0F)
-            Dim baseSize As New SKSize(32.0F, 32.0F)
+            Dim desiredSize As New SKSize(44.0F, 44.0F)
+            Dim minSize As New SKSize(32.0F, 32.0F)
             Dim maxSize As New SKSize(56.0F, 56.0F)
-            Return DRAVOLIOSizeResolver.FromMeasured(minSize, baseSize, maxSize, intent, sizeContext)
+            Return DRAVOLIOSizeResolver.FromMeasured(desiredSize, minSize, maxSize, intent, sizeContext)
         End Function
 
         Private Shared Function CreateSizeContext(context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
