@@ -224,9 +224,9 @@ Namespace ZenleNor.Components
             Dim sizeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Fixed sizes. Name and initials never change the measured result, only intent and
             ' context do.
-            Dim desiredSize As New SKSize(44.0F, 44.0F)
-            Dim minSize As New SKSize(32.0F, 32.0F)
-            Dim maxSize As New SKSize(56.0F, 56.0F)
+            Dim desiredSize As New SKSize(AvatarTokens.DefaultSizeDip, AvatarTokens.DefaultSizeDip)
+            Dim minSize As New SKSize(AvatarTokens.MinSizeDip, AvatarTokens.MinSizeDip)
+            Dim maxSize As New SKSize(AvatarTokens.LargeSizeDip, AvatarTokens.LargeSizeDip)
             Return DRAVOLIOSizeResolver.FromMeasured(desiredSize, minSize, maxSize, intent, sizeContext)
         End Function
 
