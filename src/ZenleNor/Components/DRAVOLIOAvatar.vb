@@ -302,8 +302,8 @@ Namespace ZenleNor.Components
             Dim accentBase As SKColor = If(Enabled, _accentColor, ResolveMutedColor(ctx))
             ' When disabled, the muted theme colour replaces the accent, and both gradient stops
             ' drop to alpha 88.
-            Dim gradientStart As SKColor = ColorMath.Mix(accentBase, SKColors.White, 0.28F).[WithAlpha](If(Enabled, CByte(235), CByte(88)))
-            Dim gradientEnd As SKColor = ColorMath.Mix(accentBase, SKColors.Black, 0.18F).[WithAlpha](If(Enabled, CByte(215), CByte(88)))
+            Dim gradientStart As SKColor = ColorMath.Mix(accentBase, SKColors.White, 0.28F).[WithAlpha](If(Enabled, AvatarTokens.FillTopAlpha, AvatarTokens.DisabledAlpha))
+            Dim gradientEnd As SKColor = ColorMath.Mix(accentBase, SKColors.Black, 0.18F).[WithAlpha](If(Enabled, AvatarTokens.FillBottomAlpha, AvatarTokens.DisabledAlpha))
 
             Using gradient As SKShader = SKShader.CreateLinearGradient(
                 New SKPoint(snappedBounds.Left, snappedBounds.Top),
@@ -323,11 +323,11 @@ Namespace ZenleNor.Components
             ' overlay, tinted from the avatar's own accent rather than the theme accent.
             Dim liftAlpha As Byte = 0
             If pressed Then
-                liftAlpha = 64
+                liftAlpha = AvatarTokens.PressedAlpha
             ElseIf hovered Then
-                liftAlpha = 38
+                liftAlpha = AvatarTokens.HoverAlpha
             ElseIf selected Then
-                liftAlpha = 96
+                liftAlpha = AvatarTokens.SelectedAlpha
             End If
 
             If liftAlpha > 0 Then
@@ -342,11 +342,11 @@ Namespace ZenleNor.Components
             End If
 
             Dim ringColor As SKColor = If(selected, ColorMath.Mix(accentBase, ResolveRingColor(ctx), 0.35F), ResolveRingColor(ctx))
-            Dim ringAlpha As Byte = If(selected, CByte(190), CByte(128))
+            Dim ringAlpha As Byte = If(selected, AvatarTokens.SelectedIntegratedStrokeAlpha, AvatarTokens.RingAlpha)
             Using ringPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.5F * dpi),
+                .StrokeWidth = Math.Max(1.0F, AvatarTokens.RingStrokeDip * dpi),
                 .Color = ringColor.[WithAlpha](ringAlpha)
             }
                 canvas.DrawOval(snappedBounds, ringPaint)
@@ -385,7 +385,7 @@ Namespace ZenleNor.Components
             }
                 ' Backdrop radius is 2*dpi larger than the dot, which leaves a surface-coloured
                 ' gap around it. For diameter 10 at dpi 1, radii are 7 and 5.
-                canvas.DrawCircle(center, (diameter / 2.0F) + (2.0F * dpi), backdropPaint)
+                canvas.DrawCircle(center, (diameter / 2.0F) + (AvatarTokens.PresenceBorderDip * dpi), backdropPaint)
             End Using
 
             Using presencePaint As New SKPaint() With {
@@ -408,8 +408,8 @@ Namespace ZenleNor.Components
             Using focusPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.6F * dpi),
-                .Color = ResolveAccentColor(ctx).[WithAlpha](176)
+                .StrokeWidth = Math.Max(1.0F, AvatarTokens.FocusStrokeDip * dpi),
+                .Color = ResolveAccentColor(ctx).[WithAlpha](AvatarTokens.FocusAlpha)
             }
                 canvas.DrawOval(focusBounds, focusPaint)
             End Using
