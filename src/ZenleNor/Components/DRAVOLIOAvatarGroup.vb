@@ -39,7 +39,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
 
     Private ReadOnly _avatars As New List(Of DRAVOLIOAvatar)()
     Private _selectedIndex As Integer = -1
-    Private _maxVisible As Integer = 5
+    Private _maxVisible As Integer = AvatarTokens.GroupMaxVisibleDefault
     Private _hoverIndex As Integer = -1
     Private _pressedIndex As Integer = -1
     Private _hoverOverflow As Boolean
@@ -200,14 +200,14 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         ' The height is fixed at 52. The minimum width is 132 and the width is unbounded above.
         ' Only the desired width depends on the avatar count and MaxVisible.
         Return DRAVOLIOSizeResolver.FromMeasured(
-            New SKSize(DRAVOLIOAvatarGroupLayoutPolicy.MeasureDesiredWidth(_avatars.Count, _maxVisible), 52.0F),
-            New SKSize(132.0F, 52.0F),
-            New SKSize(Single.PositiveInfinity, 52.0F),
+            New SKSize(DRAVOLIOAvatarGroupLayoutPolicy.MeasureDesiredWidth(_avatars.Count, _maxVisible), AvatarTokens.GroupDefaultHeightDip),
+            New SKSize(AvatarTokens.GroupMinWidthDip, AvatarTokens.GroupDefaultHeightDip),
+            New SKSize(Single.PositiveInfinity, AvatarTokens.GroupDefaultHeightDip),
             intent,
             resolvedContext,
             True,
             False,
-            New DRAVOLIOLayoutInset(6.0F, 4.0F, 6.0F, 4.0F),
+            New DRAVOLIOLayoutInset(AvatarTokens.GroupPaddingHorizontalDip, AvatarTokens.GroupPaddingVerticalDip, AvatarTokens.GroupPaddingHorizontalDip, AvatarTokens.GroupPaddingVerticalDip),
             DRAVOLIOLayoutInset.Empty,
             DRAVOLIOLayoutInset.Empty,
             False)
@@ -238,10 +238,10 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         ' These insets match the 6/4 layout inset given in MeasureIntrinsicSize, scaled by DPI. At
         ' dpi 1.5 that is 9 px horizontally and 6 px vertically.
         Dim content As New SKRect(
-            safeBounds.Left + 6.0F * dpi,
-            safeBounds.Top + 4.0F * dpi,
-            safeBounds.Right - 6.0F * dpi,
-            safeBounds.Bottom - 4.0F * dpi)
+            safeBounds.Left + AvatarTokens.GroupPaddingHorizontalDip * dpi,
+            safeBounds.Top + AvatarTokens.GroupPaddingVerticalDip * dpi,
+            safeBounds.Right - AvatarTokens.GroupPaddingHorizontalDip * dpi,
+            safeBounds.Bottom - AvatarTokens.GroupPaddingVerticalDip * dpi)
         DrawAvatars(canvas, ctx, content, dpi)
     End Sub
 
