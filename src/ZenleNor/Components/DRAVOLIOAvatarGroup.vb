@@ -256,7 +256,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = ResolveSurfaceColor(ctx).WithAlpha(If(Enabled, CByte(30), CByte(88)))
+            .Color = ResolveSurfaceColor(ctx).WithAlpha(If(Enabled, AvatarTokens.SurfaceAlpha, AvatarTokens.DisabledAlpha))
         }
             canvas.DrawRoundRect(bounds, radius, radius, fill)
         End Using
@@ -339,7 +339,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, alpha, CByte(88)))
+            .Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, alpha, AvatarTokens.DisabledAlpha))
         }
             canvas.DrawOval(plate, fill)
         End Using
@@ -347,8 +347,8 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
         Using line As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.0F, 1.5F * dpi),
-            .Color = ResolveSurfaceColor(ctx).WithAlpha(CByte(128))
+            .StrokeWidth = Math.Max(1.0F, AvatarTokens.RingStrokeDip * dpi),
+            .Color = ResolveSurfaceColor(ctx).WithAlpha(AvatarTokens.RingAlpha)
         }
             canvas.DrawOval(plate, line)
         End Using
@@ -358,7 +358,7 @@ Public NotInheritable Class DRAVOLIOAvatarGroup
                                                     plate,
                                                     dpi,
                                                     DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                                                    ResolveTextColor(ctx).WithAlpha(If(Enabled, CByte(235), CByte(88))),
+                                                    ResolveTextColor(ctx).WithAlpha(If(Enabled, AvatarTokens.TextAlpha, AvatarTokens.DisabledAlpha)),
                                                     TypographyTextPrimitives.TextAlign.Center,
                                                     False,
                                                     Nothing,
