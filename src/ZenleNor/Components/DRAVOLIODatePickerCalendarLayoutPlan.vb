@@ -60,16 +60,16 @@ Friend NotInheritable Class DRAVOLIODatePickerCalendarLayoutPlan
         ' Each floor keeps a size from collapsing at low scales. Some floors are fixed pixels and
         ' others scale with DPI. At DpiScale 1 and chromeScale 0.62, the outer pad is 12 * 0.62 =
         ' 7.44 and the header is max(16, 26.04) = 26.04.
-        Me._OuterPadPx = Math.Max(2.0F, 12.0F * responsive.DpiScale * chromeScale)
-        Me._InnerPadPx = Math.Max(1.0F, 8.0F * responsive.DpiScale * gapScale)
-        Me._HeaderHeightPx = Math.Max(16.0F * responsive.DpiScale, 42.0F * responsive.DpiScale * chromeScale)
-        Me._WeekdayHeightPx = Math.Max(12.0F * responsive.DpiScale, 24.0F * responsive.DpiScale * contentScale)
-        Me._CellGapPx = Math.Max(0.0F, 4.0F * responsive.DpiScale * gapScale)
-        Me._CellMinHeightPx = Math.Max(12.0F * responsive.DpiScale, 30.0F * responsive.DpiScale * contentScale)
-        Me._NavButtonSizePx = Math.Max(16.0F * responsive.DpiScale, 30.0F * responsive.DpiScale * chromeScale)
-        Me._SelectedRadiusPx = Math.Max(3.0F, 9.0F * responsive.DpiScale * chromeScale)
-        Me._RingStrokePx = Math.Max(1.0F, 1.25F * responsive.DpiScale * chromeScale)
-        Me._IconStrokePx = Math.Max(1.0F, 1.45F * responsive.DpiScale * chromeScale)
+        Me._OuterPadPx = Math.Max(2.0F, Values.DatePickerTokens.CalendarOuterPadDip * responsive.DpiScale * chromeScale)
+        Me._InnerPadPx = Math.Max(1.0F, Values.DatePickerTokens.CalendarInnerPadDip * responsive.DpiScale * gapScale)
+        Me._HeaderHeightPx = Math.Max(16.0F * responsive.DpiScale, Values.DatePickerTokens.CalendarHeaderHeightDip * responsive.DpiScale * chromeScale)
+        Me._WeekdayHeightPx = Math.Max(12.0F * responsive.DpiScale, Values.DatePickerTokens.CalendarWeekdayHeightDip * responsive.DpiScale * contentScale)
+        Me._CellGapPx = Math.Max(0.0F, Values.DatePickerTokens.CalendarCellGapDip * responsive.DpiScale * gapScale)
+        Me._CellMinHeightPx = Math.Max(12.0F * responsive.DpiScale, Values.DatePickerTokens.CalendarCellMinHeightDip * responsive.DpiScale * contentScale)
+        Me._NavButtonSizePx = Math.Max(16.0F * responsive.DpiScale, Values.DatePickerTokens.CalendarNavButtonDip * responsive.DpiScale * chromeScale)
+        Me._SelectedRadiusPx = Math.Max(3.0F, Values.DatePickerTokens.CalendarSelectedRadiusDip * responsive.DpiScale * chromeScale)
+        Me._RingStrokePx = Math.Max(1.0F, Values.DatePickerTokens.CalendarTodayRingDip * responsive.DpiScale * chromeScale)
+        Me._IconStrokePx = Math.Max(1.0F, Values.DatePickerTokens.CalendarIconStrokeDip * responsive.DpiScale * chromeScale)
         Me._MonthSelectorHeightPx = Math.Max(52.0F * responsive.DpiScale, 88.0F * responsive.DpiScale * contentScale)
         Me._SelectorLabelHeightPx = Math.Max(10.0F * responsive.DpiScale, 16.0F * responsive.DpiScale * contentScale)
         ' The weekday row is hidden only in Collapsed mode.
