@@ -882,8 +882,8 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         ' A missing context measures at DPI 1.0.
         Dim dpi As Single = PixelSnap.SafeDpi(If(ctx Is Nothing, 1.0F, ctx.Dpi))
         Dim viewportBounds As New SKRect(0.0F, 0.0F,
-                                         Math.Max(anchorBoundsPx.Width, 292.0F * dpi),
-                                         326.0F * dpi)
+                                         Math.Max(anchorBoundsPx.Width, DatePickerTokens.CalendarPopupWidthDip * dpi),
+                                         DatePickerTokens.CalendarPopupHeightDip * dpi)
         Dim plan As DRAVOLIODatePickerCalendarLayoutPlan = DRAVOLIODatePickerCalendarLayoutPlan.Create(
             ctx,
             viewportBounds,
@@ -891,9 +891,9 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         Dim layoutProfile As DRAVOLIOResponsiveLayoutProfile = plan.ResponsiveProfile
         ' Popup width is at least 292 DIP and grows to the trigger width. For example, a 200 px
         ' anchor at DPI 1.0 gives 292 px.
-        Dim width As Single = Math.Max(layoutProfile.ContentDipToPx(248.0F),
-                                       Math.Max(anchorBoundsPx.Width, layoutProfile.ContentDipToPx(292.0F)))
-        Dim calendarHeight As Single = layoutProfile.ContentDipToPx(326.0F)
+        Dim width As Single = Math.Max(layoutProfile.ContentDipToPx(DatePickerTokens.CalendarPopupMinWidthDip),
+                                       Math.Max(anchorBoundsPx.Width, layoutProfile.ContentDipToPx(DatePickerTokens.CalendarPopupWidthDip)))
+        Dim calendarHeight As Single = layoutProfile.ContentDipToPx(DatePickerTokens.CalendarPopupHeightDip)
         ' Collapsed layouts cap the popup height at 267.32 DIP instead of 326.
         If plan.IsCollapsed Then
             calendarHeight = Math.Min(calendarHeight, layoutProfile.ContentDipToPx(267.32F))
@@ -913,7 +913,7 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
                 SizeIntent,
                 DRAVOLIODatePickerCalendarLayoutPlan.Thresholds)
         ' Gap between trigger and popup is 6 DIP, never less than 1 px.
-        Return Math.Max(1.0F, layoutProfile.GapDipToPx(6.0F))
+        Return Math.Max(1.0F, layoutProfile.GapDipToPx(DatePickerTokens.CalendarPopupGapDip))
     End Function
 
     ''' <summary>
