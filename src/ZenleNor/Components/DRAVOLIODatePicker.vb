@@ -452,8 +452,8 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         Dim txt As IMASTextColorTheme = ctx.TextColorTheme
         ' Falls back to gray when the theme has no text colors.
         Dim col As SKColor = If(txt Is Nothing, SKColors.Gray, If(Enabled, txt.SecondaryText, txt.DisabledText))
-        Dim w As Single = 15.0F * dpi
-        Dim h As Single = 16.0F * dpi
+        Dim w As Single = DatePickerTokens.CalendarIconWidthDip * dpi
+        Dim h As Single = DatePickerTokens.CalendarIconHeightDip * dpi
         Dim right As Single = 14.0F * dpi
         ' Icon is 15 x 16 DIP, placed 14 DIP from the right edge and centered vertically. At DPI 2
         ' that is 30 x 32 px, 28 px in.
@@ -465,7 +465,7 @@ Partial Public NotInheritable Class DRAVOLIODatePicker
         Using p As New SKPaint()
             p.IsAntialias = True
             p.Style = SKPaintStyle.Stroke
-            p.StrokeWidth = Math.Max(1.0F, 1.45F * dpi)
+            p.StrokeWidth = Math.Max(1.0F, DatePickerTokens.CalendarIconStrokeDip * dpi)
             p.Color = col
 
             canvas.DrawRoundRect(icon, rr, rr, p)
