@@ -89,8 +89,8 @@ Namespace ZenleNor.Components
             Dim measureContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Fixed sizes that do not depend on the context. The width may shrink to 248 but the
             ' height stays 326, with no upper limit.
-            Dim preferred As New SKSize(292.0F, 326.0F)
-            Dim minimum As New SKSize(248.0F, 326.0F)
+            Dim preferred As New SKSize(DatePickerTokens.CalendarPopupWidthDip, DatePickerTokens.CalendarPopupHeightDip)
+            Dim minimum As New SKSize(DatePickerTokens.CalendarPopupMinWidthDip, DatePickerTokens.CalendarPopupHeightDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferred,
                 minimum,
@@ -99,7 +99,7 @@ Namespace ZenleNor.Components
                 measureContext,
                 False,
                 False,
-                New DRAVOLIOLayoutInset(12.0F, 12.0F, 12.0F, 12.0F),
+                New DRAVOLIOLayoutInset(DatePickerTokens.CalendarOuterPadDip, DatePickerTokens.CalendarOuterPadDip, DatePickerTokens.CalendarOuterPadDip, DatePickerTokens.CalendarOuterPadDip),
                 DRAVOLIOIntrinsicControlSizeMetrics.InputVisualOverflowInset,
                 DRAVOLIOLayoutInset.Empty,
                 False)
