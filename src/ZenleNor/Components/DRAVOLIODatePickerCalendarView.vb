@@ -146,7 +146,7 @@ Namespace ZenleNor.Components
             Dim primary As SKColor = If(textColors Is Nothing, SKColors.Black, textColors.PrimaryText)
             Dim secondary As SKColor = If(textColors Is Nothing, SKColors.DimGray, textColors.SecondaryText)
             Dim muted As SKColor = If(textColors Is Nothing, SKColors.Gray, textColors.MutedText)
-            Dim disabled As SKColor = If(textColors Is Nothing, SKColors.Gray.WithAlpha(96), textColors.DisabledText)
+            Dim disabled As SKColor = If(textColors Is Nothing, SKColors.Gray.WithAlpha(DatePickerTokens.CalendarDisabledAlpha), textColors.DisabledText)
             Dim brandPrimary As SKColor = If(brand Is Nothing, SKColors.DodgerBlue, brand.BrandPrimary)
             Dim onBrand As SKColor = If(textColors Is Nothing, SKColors.White, textColors.OnBrandPrimaryText)
             Dim border As SKColor = If(neutral Is Nothing, SKColors.Gray.WithAlpha(75), neutral.BorderSubtle)
@@ -197,10 +197,10 @@ Namespace ZenleNor.Components
             Dim pressedTitle As Boolean = IsSameHit(_pressedTarget, HitPart.MonthYearTitle, -1)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
                 If pressedTitle Then
-                    fill.Color = secondaryText.WithAlpha(54)
+                    fill.Color = secondaryText.WithAlpha(DatePickerTokens.CalendarPressedAlpha)
                     canvas.DrawRoundRect(_lastTitleRect, _lastTitleRect.Height * 0.36F, _lastTitleRect.Height * 0.36F, fill)
                 ElseIf hoverTitle OrElse _calendarMode = CalendarMode.MonthYear Then
-                    fill.Color = secondaryText.WithAlpha(34)
+                    fill.Color = secondaryText.WithAlpha(DatePickerTokens.CalendarHoverAlpha)
                     canvas.DrawRoundRect(_lastTitleRect, _lastTitleRect.Height * 0.36F, _lastTitleRect.Height * 0.36F, fill)
                 End If
             End Using
@@ -217,10 +217,10 @@ Namespace ZenleNor.Components
                                   color As SKColor, hover As Boolean, pressed As Boolean)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
                 If pressed Then
-                    fill.Color = color.WithAlpha(54)
+                    fill.Color = color.WithAlpha(DatePickerTokens.CalendarPressedAlpha)
                     canvas.DrawRoundRect(rect, rect.Height * 0.35F, rect.Height * 0.35F, fill)
                 ElseIf hover Then
-                    fill.Color = color.WithAlpha(34)
+                    fill.Color = color.WithAlpha(DatePickerTokens.CalendarHoverAlpha)
                     canvas.DrawRoundRect(rect, rect.Height * 0.35F, rect.Height * 0.35F, fill)
                 End If
             End Using
@@ -345,15 +345,15 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {.IsAntialias = True}
                 If selected Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(220)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarSelectedFillAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 ElseIf allowed AndAlso pressed Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(54)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarPressedAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 ElseIf allowed AndAlso hover Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(34)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarHoverAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 End If
 
@@ -448,25 +448,25 @@ Namespace ZenleNor.Components
                                 onBrand As SKColor, border As SKColor)
             ' Falls back to a dpi-based radius if no layout plan has been stored yet. The radius
             ' is never below 4 pixels.
-            Dim radius As Single = Math.Max(4.0F, If(_lastLayoutPlan Is Nothing, 9.0F * dpi, _lastLayoutPlan.SelectedRadiusPx))
+            Dim radius As Single = Math.Max(4.0F, If(_lastLayoutPlan Is Nothing, DatePickerTokens.CalendarSelectedRadiusDip * dpi, _lastLayoutPlan.SelectedRadiusPx))
             Using fill As New SKPaint() With {.IsAntialias = True}
                 If selected Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(220)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarSelectedFillAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 ElseIf allowed AndAlso pressed Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(54)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarPressedAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 ElseIf allowed AndAlso hover Then
                     fill.Style = SKPaintStyle.Fill
-                    fill.Color = brandPrimary.WithAlpha(34)
+                    fill.Color = brandPrimary.WithAlpha(DatePickerTokens.CalendarHoverAlpha)
                     canvas.DrawRoundRect(cell, radius, radius, fill)
                 End If
                 ' The today ring is skipped on the selected day, where the fill already marks it.
                 If isToday AndAlso Not selected Then
                     fill.Style = SKPaintStyle.Stroke
-                    fill.StrokeWidth = Math.Max(1.0F, If(_lastLayoutPlan Is Nothing, 1.25F * dpi, _lastLayoutPlan.RingStrokePx))
+                    fill.StrokeWidth = Math.Max(1.0F, If(_lastLayoutPlan Is Nothing, DatePickerTokens.CalendarTodayRingDip * dpi, _lastLayoutPlan.RingStrokePx))
                     fill.Color = border.WithAlpha(180)
                     canvas.DrawRoundRect(Inset(cell, 1.0F * dpi), radius, radius, fill)
                 End If
@@ -480,7 +480,7 @@ Namespace ZenleNor.Components
             ElseIf selected Then
                 text = onBrand
             ElseIf Not inMonth Then
-                text = mutedText.WithAlpha(138)
+                text = mutedText.WithAlpha(DatePickerTokens.CalendarOutsideMonthAlpha)
             Else
                 text = primaryText
             End If
