@@ -224,10 +224,10 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Function MeasureIntrinsicSize(context As DRAVOLIOSizeContext, intent As DRAVOLIOSize) As DRAVOLIOSizeResult Implements IMASIntrinsicSizeContract.MeasureIntrinsicSize
             Dim resolvedContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
-            Dim singleDesired = DRAVOLIOIntrinsicControlSizeMetrics.ResolveComboBoxDesiredSize(136.0F)
+            Dim singleDesired = DRAVOLIOIntrinsicControlSizeMetrics.ResolveComboBoxDesiredSize(DateRangePickerTokens.EndpointTextDesiredWidthDip)
             Dim singleMinimum = DRAVOLIOIntrinsicControlSizeMetrics.ResolveComboBoxMinimumSize()
-            Dim desiredSize As New SKSize(singleDesired.Width * 2.0F + 18.0F + 16.0F, singleDesired.Height)
-            Dim minimumSize As New SKSize(Math.Min(singleMinimum.Width * 2.0F + 18.0F + 16.0F, 240.0F), singleMinimum.Height)
+            Dim desiredSize As New SKSize(singleDesired.Width * 2.0F + DateRangePickerTokens.SeparatorSlotWidthDip + 16.0F, singleDesired.Height)
+            Dim minimumSize As New SKSize(Math.Min(singleMinimum.Width * 2.0F + DateRangePickerTokens.SeparatorSlotWidthDip + 16.0F, DateRangePickerTokens.ContractMinWidthCapDip), singleMinimum.Height)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desiredSize,
                 minimumSize,
@@ -271,8 +271,8 @@ Namespace ZenleNor.Components
                 New SKSize(bounds.Width, bounds.Height),
                 SizeIntent,
                 Nothing)
-            Dim gap = 8.0F * responsive.GapScale
-            Dim separatorWidth = 18.0F * responsive.ChromeScale
+            Dim gap = DateRangePickerTokens.EndpointGapDip * responsive.GapScale
+            Dim separatorWidth = DateRangePickerTokens.SeparatorSlotWidthDip * responsive.ChromeScale
             Dim minimumControlHeight = DRAVOLIOIntrinsicControlSizeMetrics.ResolveComboBoxMinimumSize().Height
             ' Stacks only when the control is compact or narrower than 360, and only if two
             ' minimum-height rows plus the gap fit. Otherwise it stays side by side even when
@@ -395,8 +395,8 @@ Namespace ZenleNor.Components
                 pixelBounds,
                 SizeIntent,
                 Nothing)
-            Dim gap = 8.0F * dpi * responsive.GapScale
-            Dim separatorWidth = 18.0F * dpi * responsive.ChromeScale
+            Dim gap = DateRangePickerTokens.EndpointGapDip * dpi * responsive.GapScale
+            Dim separatorWidth = DateRangePickerTokens.SeparatorSlotWidthDip * dpi * responsive.ChromeScale
             Dim pickerWidth = Math.Max(1.0F, (pixelBounds.Width - separatorWidth - gap * 2.0F) * 0.5F)
             Dim separatorLeft = pixelBounds.Left + pickerWidth + gap
             Return PixelSnap.SnapRectHalf(New SKRect(separatorLeft, pixelBounds.Top, separatorLeft + separatorWidth, pixelBounds.Bottom))
