@@ -366,10 +366,10 @@ Namespace ZenleNor.Components
             End Using
 
             ' The dot diameter never drops below 2 px, and the circle radius is half of it.
-            Dim iconSize = Math.Max(2.0F, DataGridTokens.ToPx(4.0F, dpi))
+            Dim iconSize = Math.Max(2.0F, DataGridTokens.ToPx(DataGridTokens.RowSelectorHeaderDotSizeDip, dpi))
             Using iconPaint As New SKPaint() With {
                 .IsAntialias = True,
-                .Color = accentColor.WithAlpha(90),
+                .Color = accentColor.WithAlpha(DataGridTokens.RowSelectorHeaderAlpha),
                 .Style = SKPaintStyle.Fill}
                 canvas.DrawCircle(headerRect.MidX, headerRect.MidY, iconSize * 0.5F, iconPaint)
             End Using
@@ -459,19 +459,19 @@ Namespace ZenleNor.Components
                             If isSelectedRow Then
                                 ' The focused row gets a more opaque pill than the other rows in
                                 ' the range.
-                                indicatorPaint.Color = accentColor.WithAlpha(If(isPrimaryRow, CByte(185), CByte(Math.Max(90, 143))))
+                                indicatorPaint.Color = accentColor.WithAlpha(If(isPrimaryRow, DataGridTokens.RowSelectorSelectedAlpha, CByte(Math.Max(90, 143))))
                                 ' Pill size is capped at the row size minus 4 px. Its corner
                                 ' radius is half its width, so its ends are fully rounded.
-                                Dim indicatorWidth = Math.Min(rowRect.Width - 4.0F, DataGridTokens.ToPx(12.0F, dpi))
-                                Dim indicatorHeight = Math.Min(rowRect.Height - 4.0F, DataGridTokens.ToPx(18.0F, dpi))
+                                Dim indicatorWidth = Math.Min(rowRect.Width - 4.0F, DataGridTokens.ToPx(DataGridTokens.RowSelectorSelectedPillWidthDip, dpi))
+                                Dim indicatorHeight = Math.Min(rowRect.Height - 4.0F, DataGridTokens.ToPx(DataGridTokens.RowSelectorSelectedPillHeightDip, dpi))
                                 Dim indicatorRect As New SKRect(rowRect.MidX - indicatorWidth * 0.5F,
                                                                 rowRect.MidY - indicatorHeight * 0.5F,
                                                                 rowRect.MidX + indicatorWidth * 0.5F,
                                                                 rowRect.MidY + indicatorHeight * 0.5F)
                                 canvas.DrawRoundRect(indicatorRect, indicatorWidth * 0.5F, indicatorWidth * 0.5F, indicatorPaint)
                             ElseIf isHoverRow Then
-                                indicatorPaint.Color = accentColor.WithAlpha(58)
-                                Dim hoverSize = Math.Max(2.0F, DataGridTokens.ToPx(5.0F, dpi))
+                                indicatorPaint.Color = accentColor.WithAlpha(DataGridTokens.RowSelectorHoverAlpha)
+                                Dim hoverSize = Math.Max(2.0F, DataGridTokens.ToPx(DataGridTokens.RowSelectorDotSizeDip, dpi))
                                 canvas.DrawCircle(rowRect.MidX, rowRect.MidY, hoverSize * 0.5F, indicatorPaint)
                             End If
 
