@@ -148,11 +148,11 @@ Namespace ZenleNor.Components
                                  New SKColor(70S, 128S, 220S, 255S))
             ' All states share the accent's RGB and differ only in alpha: stripe 8, hover 24, Row
             ' selection 44, Cell band 54, focused cell 86.
-            Dim selectionColor = WithAlpha(accentColor, 44)
-            Dim selectionBandColor = WithAlpha(accentColor, 54)
-            Dim activeSelectionColor = WithAlpha(accentColor, 86)
-            Dim hoverColor = WithAlpha(accentColor, 24)
-            Dim stripeColor = WithAlpha(accentColor, 8)
+            Dim selectionColor = WithAlpha(accentColor, DataGridTokens.SelectedRowAlpha)
+            Dim selectionBandColor = WithAlpha(accentColor, DataGridTokens.SelectedRangeCellAlpha)
+            Dim activeSelectionColor = WithAlpha(accentColor, DataGridTokens.SelectedCellAlpha)
+            Dim hoverColor = WithAlpha(accentColor, DataGridTokens.HoverRowAlpha)
+            Dim stripeColor = WithAlpha(accentColor, DataGridTokens.ZebraRowAlpha)
             Dim normalTextColor = ResolveTextColor(theme, False)
             Dim mutedTextColor = ResolveTextColor(theme, True)
 
@@ -562,7 +562,7 @@ Namespace ZenleNor.Components
 
             Dim valueColor = textColor
             If cellState.IsEmpty Then
-                valueColor = WithAlpha(secondaryText, 150)
+                valueColor = WithAlpha(secondaryText, DataGridTokens.EmptyCellTextAlpha)
             ElseIf cellState.IsReadOnly Then
                 valueColor = secondaryText
             End If
