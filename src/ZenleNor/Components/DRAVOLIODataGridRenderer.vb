@@ -596,13 +596,13 @@ Namespace ZenleNor.Components
                 displayText = If(cellState.BooleanValue, Boolean.TrueString, Boolean.FalseString)
             End If
 
-            Dim horizontalPaddingPx = DataGridTokens.ToPx(10.0F, dpi)
+            Dim horizontalPaddingPx = DataGridTokens.ToPx(DataGridTokens.BooleanChipHorizontalInsetDip, dpi)
             ' The chip width is the measured text plus 10 units of padding on each side, but never
             ' less than 46 units, then capped to the text area. Example, if ToPx leaves values
             ' unchanged: text 30 wide gives max(46, 50) = 50.
-            Dim chipWidthPx = Math.Max(DataGridTokens.ToPx(46.0F, dpi), MeasureEditTextWidth(ctx, displayText, 0, displayText.Length) + horizontalPaddingPx * 2.0F)
+            Dim chipWidthPx = Math.Max(DataGridTokens.ToPx(DataGridTokens.BooleanChipMinWidthDip, dpi), MeasureEditTextWidth(ctx, displayText, 0, displayText.Length) + horizontalPaddingPx * 2.0F)
             Dim chipWidth = Math.Min(textClip.Width, chipWidthPx)
-            Dim chipHeight = Math.Min(textClip.Height, DataGridTokens.ToPx(20.0F, dpi))
+            Dim chipHeight = Math.Min(textClip.Height, DataGridTokens.ToPx(DataGridTokens.BooleanChipHeightDip, dpi))
             If chipWidth <= 1 OrElse chipHeight <= 1 Then Return
 
             Dim chipLeft = ResolveAlignedLeft(textClip, chipWidth, alignment)
@@ -611,14 +611,14 @@ Namespace ZenleNor.Components
             ' True chips use the accent colour. False chips use the muted text colour, so the two
             ' states differ in colour as well as in label.
             Dim chipFill = If(cellState.BooleanValue,
-                              WithAlpha(accent, 42),
-                              WithAlpha(secondaryText, 24))
+                              WithAlpha(accent, DataGridTokens.BooleanTrueChipFillAlpha),
+                              WithAlpha(secondaryText, DataGridTokens.BooleanFalseChipFillAlpha))
             Dim chipBorder = If(cellState.BooleanValue,
-                                WithAlpha(accent, 140),
-                                WithAlpha(secondaryText, 140))
+                                WithAlpha(accent, DataGridTokens.BooleanChipBorderAlpha),
+                                WithAlpha(secondaryText, DataGridTokens.BooleanChipBorderAlpha))
             ' The radius is half the full chip height of 20 units, so a full-height chip has
             ' rounded ends.
-            Dim radiusPx = DataGridTokens.ToPx(10.0F, dpi)
+            Dim radiusPx = DataGridTokens.ToPx(DataGridTokens.BooleanChipCornerRadiusDip, dpi)
 
             paints.BooleanChipFill.Color = chipFill
             canvas.DrawRoundRect(chipRect, radiusPx, radiusPx, paints.BooleanChipFill)
@@ -672,15 +672,15 @@ Namespace ZenleNor.Components
                                                   paints As DataGridCellPaintSet)
             If canvas Is Nothing OrElse rowRect.Width <= 1 OrElse rowRect.Height <= 1 Then Return
 
-            Dim markerWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(3.0F, dpi))
-            Dim verticalInsetPx = Math.Max(0.0F, DataGridTokens.ToPx(5.0F, dpi))
+            Dim markerWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SelectionRowMarkerWidthDip, dpi))
+            Dim verticalInsetPx = Math.Max(0.0F, DataGridTokens.ToPx(DataGridTokens.SelectionRowMarkerVerticalInsetDip, dpi))
             ' The clamps keep the bar's top no lower than its bottom on short rows. Example: an 8
             ' px row with a 5 px inset gives top = Top + 5 and bottom = max(Top + 5, Top + 3), a
             ' zero-height bar.
             Dim markerTop = Math.Min(rowRect.Bottom, rowRect.Top + verticalInsetPx)
             Dim markerBottom = Math.Max(markerTop, rowRect.Bottom - verticalInsetPx)
 
-            paints.ModifiedRowFill.Color = WithAlpha(accent, 205)
+            paints.ModifiedRowFill.Color = WithAlpha(accent, DataGridTokens.SelectionRowMarkerAlpha)
             canvas.DrawRoundRect(New SKRect(rowRect.Left, markerTop, Math.Min(rowRect.Right, rowRect.Left + markerWidthPx), markerBottom),
                                  markerWidthPx * 0.5F,
                                  markerWidthPx * 0.5F,
@@ -697,8 +697,8 @@ Namespace ZenleNor.Components
                                                  paints As DataGridCellPaintSet)
             If canvas Is Nothing OrElse rowRect.Width <= 1 OrElse rowRect.Height <= 1 Then Return
 
-            Dim markerWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(3.0F, dpi))
-            paints.ModifiedRowFill.Color = WithAlpha(accent, 185)
+            Dim markerWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.ModifiedRowMarkerWidthDip, dpi))
+            paints.ModifiedRowFill.Color = WithAlpha(accent, DataGridTokens.ModifiedRowMarkerAlpha)
             canvas.DrawRect(New SKRect(rowRect.Left, rowRect.Top, Math.Min(rowRect.Right, rowRect.Left + markerWidthPx), rowRect.Bottom), paints.ModifiedRowFill)
         End Sub
 
@@ -709,8 +709,8 @@ Namespace ZenleNor.Components
                                                   paints As DataGridCellPaintSet)
             If canvas Is Nothing OrElse cellRect.Width <= 1 OrElse cellRect.Height <= 1 Then Return
 
-            Dim strokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(2.0F, dpi))
-            paints.ModifiedCellStroke.Color = WithAlpha(accent, 210)
+            Dim strokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.ModifiedCellMarkerStrokeDip, dpi))
+            paints.ModifiedCellStroke.Color = WithAlpha(accent, DataGridTokens.ModifiedCellMarkerAlpha)
             paints.ModifiedCellStroke.StrokeWidth = strokeWidth
             ' The line sits half a stroke below the cell top, so the whole stroke falls inside
             ' this cell. Example: with a 2 px stroke the line runs at Top + 1 and covers Top to
