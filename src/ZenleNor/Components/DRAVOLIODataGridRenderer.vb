@@ -737,23 +737,23 @@ Namespace ZenleNor.Components
             Dim theme = ctx.Theme
             Dim frameSurface = If(theme IsNot Nothing, DRAVOLIOAppThemeContracts.Families(theme).FrameSurface, Nothing)
             Dim editRect = cellRect
-            editRect.Inflate(-DataGridTokens.ToPx(2.0F, dpi), -DataGridTokens.ToPx(2.0F, dpi))
+            editRect.Inflate(-DataGridTokens.ToPx(DataGridTokens.EditSurfaceInsetDip, dpi), -DataGridTokens.ToPx(DataGridTokens.EditSurfaceInsetDip, dpi))
             ' A cell too small for the inset draws no editor at all.
             If editRect.Width <= 2 OrElse editRect.Height <= 2 Then Return
 
             Dim validationColor = ResolveValidationColor(theme)
             ' The fill is nearly opaque (235) so the value underneath, and the grid lines, do not
             ' show through the editor.
-            Dim surfaceFill = If(frameSurface IsNot Nothing, frameSurface.SurfaceTop, New SKColor(255S, 255S, 255S, 255S)).WithAlpha(235)
+            Dim surfaceFill = If(frameSurface IsNot Nothing, frameSurface.SurfaceTop, New SKColor(255S, 255S, 255S, 255S)).WithAlpha(DataGridTokens.EditSurfaceFillAlpha)
             If editPresentation.HasValidationError Then
-                surfaceFill = validationColor.WithAlpha(30)
+                surfaceFill = validationColor.WithAlpha(DataGridTokens.EditValidationFillAlpha)
             End If
-            Dim borderColor = accent.WithAlpha(If(editPresentation.IsDirty, CByte(170), CByte(210)))
+            Dim borderColor = accent.WithAlpha(If(editPresentation.IsDirty, DataGridTokens.EditDirtyBorderAlpha, DataGridTokens.EditSurfaceBorderAlpha))
             If editPresentation.HasValidationError Then
-                borderColor = validationColor.WithAlpha(230)
+                borderColor = validationColor.WithAlpha(DataGridTokens.EditValidationBorderAlpha)
             End If
-            Dim radiusPx = DataGridTokens.ToPx(6.0F, dpi)
-            Dim borderWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(1.0F, dpi))
+            Dim radiusPx = DataGridTokens.ToPx(DataGridTokens.EditSurfaceCornerRadiusDip, dpi)
+            Dim borderWidthPx = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.EditSurfaceBorderStrokeDip, dpi))
 
             paints.EditSurfaceFill.Color = surfaceFill
             canvas.DrawRoundRect(editRect, radiusPx, radiusPx, paints.EditSurfaceFill)
@@ -836,7 +836,7 @@ Namespace ZenleNor.Components
                 textRect,
                 dpi,
                 ZenleNor.Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Micro,
-                validationColor.WithAlpha(230),
+                validationColor.WithAlpha(DataGridTokens.EditValidationMessageAlpha),
                 ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left,
                 False,
                 Nothing,
@@ -873,7 +873,7 @@ Namespace ZenleNor.Components
             ' an empty span here and draws nothing.
             If selectionEndX <= selectionStartX Then Return
 
-            paints.EditSelectionFill.Color = accent.WithAlpha(72)
+            paints.EditSelectionFill.Color = accent.WithAlpha(DataGridTokens.EditSelectionAlpha)
             canvas.DrawRect(New SKRect(selectionStartX, clip.Top, selectionEndX, clip.Bottom), paints.EditSelectionFill)
         End Sub
 
@@ -893,15 +893,15 @@ Namespace ZenleNor.Components
 
             ' The caret is inset 5 units top and bottom. When the clip is too short for that, for
             ' example 8 px high, it uses the full clip height instead.
-            Dim top = clip.Top + DataGridTokens.ToPx(5.0F, dpi)
-            Dim bottom = clip.Bottom - DataGridTokens.ToPx(5.0F, dpi)
+            Dim top = clip.Top + DataGridTokens.ToPx(DataGridTokens.EditCaretVerticalInsetDip, dpi)
+            Dim bottom = clip.Bottom - DataGridTokens.ToPx(DataGridTokens.EditCaretVerticalInsetDip, dpi)
             If bottom <= top Then
                 top = clip.Top
                 bottom = clip.Bottom
             End If
 
             paints.EditCaretStroke.Color = accent
-            paints.EditCaretStroke.StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.2F, dpi))
+            paints.EditCaretStroke.StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.EditCaretStrokeDip, dpi))
             canvas.DrawLine(caretX, top, caretX, bottom, paints.EditCaretStroke)
         End Sub
 
