@@ -932,14 +932,14 @@ Namespace ZenleNor.Components
         End Function
 
         ''' <summary>
-        ''' These paddings (8 left, 8 right, 1 top and bottom) match DrawTextClipped. Chips, edit
-        ''' text and plain values share one text inset only while the two stay equal. The result can
+        ''' These paddings (8 left, 8 right, 1 top and bottom) are the cell text insets DrawTextClipped
+        ''' also uses, so chips, edit text and plain values share one text inset. The result can
         ''' have zero or negative width, so callers check it.
         ''' </summary>
         Private Shared Function ResolveTextClip(rect As SKRect, dpi As Single) As SKRect
-            Dim horizontalPaddingPx = DataGridTokens.ToPx(8.0F, dpi)
-            Dim rightPaddingPx = DataGridTokens.ToPx(8.0F, dpi)
-            Dim verticalPaddingPx = DataGridTokens.ToPx(1.0F, dpi)
+            Dim horizontalPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetLeftDip, dpi)
+            Dim rightPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetRightDip, dpi)
+            Dim verticalPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetVerticalDip, dpi)
             Return New SKRect(rect.Left + horizontalPaddingPx,
                               rect.Top + verticalPaddingPx,
                               rect.Right - rightPaddingPx,
@@ -1062,9 +1062,9 @@ Namespace ZenleNor.Components
             If canvas Is Nothing OrElse ctx Is Nothing OrElse rect.Width <= 2 OrElse rect.Height <= 2 Then Return
 
             Dim dpi = SafeDpi(ctx)
-            Dim horizontalPaddingPx = DataGridTokens.ToPx(8.0F, dpi)
-            Dim rightPaddingPx = DataGridTokens.ToPx(8.0F, dpi)
-            Dim verticalPaddingPx = DataGridTokens.ToPx(1.0F, dpi)
+            Dim horizontalPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetLeftDip, dpi)
+            Dim rightPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetRightDip, dpi)
+            Dim verticalPaddingPx = DataGridTokens.ToPx(DataGridTokens.CellTextInsetVerticalDip, dpi)
             Dim textRect As New SKRect(rect.Left + horizontalPaddingPx,
                                        rect.Top + verticalPaddingPx,
                                        rect.Right - rightPaddingPx,
