@@ -521,11 +521,11 @@ Namespace ZenleNor.Components
 
             Using accentPaint As New SKPaint() With {
                 .IsAntialias = False,
-                .Color = WithAlpha(accentColor, 135),
+                .Color = WithAlpha(accentColor, DataGridTokens.SummaryFooterAccentAlpha),
                 .Style = SKPaintStyle.Fill}
                 ' The accent band along the top is at least 1 px high, so it also shows at small
                 ' scales.
-                canvas.DrawRect(New SKRect(footerRect.Left, footerRect.Top, footerRect.Right, footerRect.Top + Math.Max(1.0F, DataGridTokens.ToPx(2.0F, dpi))), accentPaint)
+                canvas.DrawRect(New SKRect(footerRect.Left, footerRect.Top, footerRect.Right, footerRect.Top + Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SummaryFooterTopStrokeDip, dpi))), accentPaint)
             End Using
 
             Using separators As New SKPaint() With {
@@ -991,12 +991,12 @@ Namespace ZenleNor.Components
 
                 Using accentPaint As New SKPaint() With {
                     .IsAntialias = False,
-                    .Color = WithAlpha(accentColor, 135),
+                    .Color = WithAlpha(accentColor, DataGridTokens.SummaryFooterAccentAlpha),
                     .Style = SKPaintStyle.Fill}
                     Dim accentRect As New SKRect(footerRect.Left,
                                                  footerRect.Top,
                                                  footerRect.Right,
-                                                 footerRect.Top + Math.Max(1.0F, DataGridTokens.ToPx(2.0F, dpi)))
+                                                 footerRect.Top + Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SummaryFooterTopStrokeDip, dpi)))
                     canvas.DrawRect(accentRect, accentPaint)
                 End Using
 
@@ -1024,8 +1024,8 @@ Namespace ZenleNor.Components
                             Dim cell = summaryRow.GetCell(columnIndex)
                             If cell IsNot Nothing AndAlso cell.HasText Then
                                 anchorPaint.Color = If(cell.IsPrimary,
-                                                       WithAlpha(accentColor, 24),
-                                                       WithAlpha(accentColor, 12))
+                                                       WithAlpha(accentColor, DataGridTokens.SummaryFooterPrimaryCellAlpha),
+                                                       WithAlpha(accentColor, DataGridTokens.SummaryFooterCellAlpha))
                                 canvas.DrawRect(clippedCellRect, anchorPaint)
 
                                 Dim summaryTextBrush = If(cell.IsPrimary, summaryTextColor, mutedTextColor)
