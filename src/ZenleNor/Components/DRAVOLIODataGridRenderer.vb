@@ -1187,7 +1187,7 @@ Namespace ZenleNor.Components
                     ' An active general filter shows as a thin accent strip across the full header
                     ' top, at least 1 px high.
                     If view.HasGeneralFilter Then
-                        accentPaint.Color = WithAlpha(accentColor, 72)
+                        accentPaint.Color = WithAlpha(accentColor, DataGridTokens.HeaderGeneralFilterAlpha)
                         Dim generalFilterRect As New SKRect(headerRect.Left,
                                                             headerRect.Top,
                                                             headerRect.Right,
@@ -1208,7 +1208,7 @@ Namespace ZenleNor.Components
                         If clippedCellRect.Width <= 0 OrElse clippedCellRect.Height <= 0 Then Continue For
 
                         If columnIndex >= selectedColumnRangeStart AndAlso columnIndex <= selectedColumnRangeEnd Then
-                            accentPaint.Color = WithAlpha(accentColor, 26)
+                            accentPaint.Color = WithAlpha(accentColor, DataGridTokens.HeaderSelectionAlpha)
                             canvas.DrawRect(clippedCellRect, accentPaint)
                         End If
 
@@ -1216,7 +1216,7 @@ Namespace ZenleNor.Components
                         ' each). A column that is hovered, sorted and has its menu open gets all
                         ' three layers.
                         If columnIndex = hoveredHeaderColumnIndex Then
-                            accentPaint.Color = WithAlpha(accentColor, 18)
+                            accentPaint.Color = WithAlpha(accentColor, DataGridTokens.HeaderHoverAlpha)
                             canvas.DrawRect(clippedCellRect, accentPaint)
                         End If
 
@@ -1230,7 +1230,7 @@ Namespace ZenleNor.Components
                         ' the two equal.
                         If sortDirection <> DRAVOLIODataGridSortDirection.None AndAlso
                            String.Equals(column.Key, sortColumnKey, StringComparison.OrdinalIgnoreCase) Then
-                            accentPaint.Color = WithAlpha(accentColor, 18)
+                            accentPaint.Color = WithAlpha(accentColor, DataGridTokens.SortedHeaderAlpha)
                             canvas.DrawRect(clippedCellRect, accentPaint)
                         End If
                     Next
