@@ -1332,7 +1332,7 @@ Namespace ZenleNor.Components
 
             DrawTextClipped(canvas, ctx, text, textColor, DRAVOLIOTypography.DRAVOLIOTextStyle.Button, textRect, alignment)
 
-            Dim indicatorRight = rect.Right - DataGridTokens.ToPx(9.0F, dpi)
+            Dim indicatorRight = rect.Right - DataGridTokens.ToPx(DataGridTokens.HeaderIndicatorRightInsetDip, dpi)
             Dim centerY = rect.MidY
 
             If isSorted Then
@@ -1358,7 +1358,7 @@ Namespace ZenleNor.Components
                                              dpi As Single)
             If canvas Is Nothing OrElse direction = DRAVOLIODataGridSortDirection.None Then Return
 
-            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(7.0F, dpi))
+            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(DataGridTokens.HeaderIndicatorSizeDip, dpi))
             Dim triangleLeft = rightPx - indicatorSize
             Dim indicatorPath As New SKPath()
             ' Ascending points up, with the apex above centre; descending points down. The
@@ -1390,11 +1390,11 @@ Namespace ZenleNor.Components
                                                dpi As Single)
             If canvas Is Nothing Then Return
 
-            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(7.0F, dpi))
+            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(DataGridTokens.HeaderIndicatorSizeDip, dpi))
             Dim dotSize = indicatorSize * 0.42F
             Using indicatorPaint As New SKPaint() With {
                 .IsAntialias = True,
-                .Color = WithAlpha(accent, 210),
+                .Color = WithAlpha(accent, DataGridTokens.HeaderFilterIndicatorAlpha),
                 .Style = SKPaintStyle.Fill}
                 ' The dot is centred half an indicator width left of rightPx, with radius 0.42 ×
                 ' size. Its diameter (0.84 × size) stays within the 12 unit slot.
@@ -1409,14 +1409,14 @@ Namespace ZenleNor.Components
                                               dpi As Single)
             If canvas Is Nothing Then Return
 
-            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(7.0F, dpi))
+            Dim indicatorSize = Math.Max(3.0F, DataGridTokens.ToPx(DataGridTokens.HeaderIndicatorSizeDip, dpi))
             Dim left = rightPx - indicatorSize
             Dim radius = Math.Max(1.0F, indicatorSize * 0.22F)
             ' A square of indicatorSize with rounded corners, the radius never below 1 px.
             Dim indicatorRect As New SKRect(left, centerY - indicatorSize * 0.5F, rightPx, centerY + indicatorSize * 0.5F)
             Using indicatorPaint As New SKPaint() With {
                 .IsAntialias = True,
-                .Color = WithAlpha(accent, 220),
+                .Color = WithAlpha(accent, DataGridTokens.HeaderGroupingIndicatorAlpha),
                 .Style = SKPaintStyle.Fill}
                 canvas.DrawRoundRect(indicatorRect, radius, radius, indicatorPaint)
             End Using
