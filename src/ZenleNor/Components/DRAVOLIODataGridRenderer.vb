@@ -1442,14 +1442,14 @@ Namespace ZenleNor.Components
             Dim clippedCellRect = layout.ResolveViewportClippedRect(resizeCueColumnIndex, cellRect, headerRect)
             If clippedCellRect.Width <= 0 Then Return
 
-            Dim cueWidth = Math.Max(1.0F, DataGridTokens.ToPx(2.0F, dpi))
+            Dim cueWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.HeaderResizeCueWidthDip, dpi))
             Dim cueRect As New SKRect(clippedCellRect.Right - cueWidth * 0.5F,
                                       headerRect.Top,
                                       clippedCellRect.Right + cueWidth * 0.5F,
                                       headerRect.Bottom)
             Using cuePaint As New SKPaint() With {
                 .IsAntialias = False,
-                .Color = WithAlpha(accent, 180),
+                .Color = WithAlpha(accent, DataGridTokens.HeaderResizeCueAlpha),
                 .Style = SKPaintStyle.Fill}
                 canvas.DrawRect(cueRect, cuePaint)
             End Using
@@ -1473,9 +1473,9 @@ Namespace ZenleNor.Components
             Dim accentColor = If(frameSurface IsNot Nothing, frameSurface.BorderAccent, New SKColor(70S, 128S, 220S, 255S))
             Using guidePaint As New SKPaint() With {
                 .IsAntialias = True,
-                .Color = WithAlpha(accentColor, 210),
+                .Color = WithAlpha(accentColor, DataGridTokens.ResizeGuideAlpha),
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.5F, dpi))}
+                .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.ResizeGuideStrokeDip, dpi))}
                 canvas.DrawLine(guideXPx, bounds.Top, guideXPx, bounds.Bottom, guidePaint)
             End Using
         End Sub
@@ -1493,18 +1493,18 @@ Namespace ZenleNor.Components
             Dim dividerX = Math.Max(rect.Left, Math.Min(rect.Right, rect.Left + layout.PinnedWidthPx))
             If dividerX <= rect.Left OrElse dividerX >= rect.Right Then Return
 
-            Dim shadowWidth = Math.Max(1.0F, DataGridTokens.ToPx(7.0F, dpi))
+            Dim shadowWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.PinnedColumnShadowWidthDip, dpi))
             ' The soft band to the right of the divider is drawn before the line, so the line
             ' stays crisp on top of it.
             DRAVOLIOShadowPainter.DrawFlatRectShadow(canvas,
                                                 New SKRect(dividerX, rect.Top, Math.Min(rect.Right, dividerX + shadowWidth), rect.Bottom),
-                                                accent.WithAlpha(28))
+                                                accent.WithAlpha(DataGridTokens.PinnedColumnShadowAlpha))
 
             Using dividerPaint As New SKPaint() With {
                 .IsAntialias = True,
-                .Color = accent.WithAlpha(190),
+                .Color = accent.WithAlpha(DataGridTokens.PinnedColumnDividerAlpha),
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.4F, dpi))}
+                .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.PinnedColumnDividerStrokeDip, dpi))}
                 canvas.DrawLine(dividerX, rect.Top, dividerX, rect.Bottom, dividerPaint)
             End Using
         End Sub
@@ -1520,7 +1520,7 @@ Namespace ZenleNor.Components
             If canvas Is Nothing OrElse cellState Is Nothing OrElse cellRect.Width <= 1 OrElse cellRect.Height <= 1 Then Return
 
             If cellState.IsReadOnly AndAlso paints IsNot Nothing Then
-                paints.ReadOnlyCellFill.Color = WithAlpha(secondaryText, 16)
+                paints.ReadOnlyCellFill.Color = WithAlpha(secondaryText, DataGridTokens.ReadOnlyCellFillAlpha)
                 canvas.DrawRect(cellRect, paints.ReadOnlyCellFill)
             End If
         End Sub
