@@ -1625,22 +1625,22 @@ Namespace ZenleNor.Components
                                  New SKColor(70S, 128S, 220S, 255S))
             Dim cardFill = If(frameSurface IsNot Nothing,
                               frameSurface.SurfaceTop,
-                              New SKColor(255S, 255S, 255S, 255S)).WithAlpha(190)
+                              New SKColor(255S, 255S, 255S, 255S)).WithAlpha(DataGridTokens.EmptyStateCardFillAlpha)
             Dim cardBorder = If(frameSurface IsNot Nothing,
                                 frameSurface.BorderHairline,
-                                New SKColor(190S, 200S, 214S, 160S)).WithAlpha(90)
+                                New SKColor(190S, 200S, 214S, 160S)).WithAlpha(DataGridTokens.EmptyStateCardBorderAlpha)
             Dim titleColor = ResolveTextColor(theme, False)
             Dim bodyColor = ResolveTextColor(theme, True)
             Dim title = If(text, String.Empty)
             Dim body = ResolveEmptyStateBody(title)
-            Dim margin = DataGridTokens.ToPx(18.0F, dpi)
-            Dim maxContentWidth = DataGridTokens.ToPx(360.0F, dpi)
+            Dim margin = DataGridTokens.ToPx(DataGridTokens.EmptyStateCardInsetDip, dpi)
+            Dim maxContentWidth = DataGridTokens.ToPx(DataGridTokens.EmptyStateCardMaxWidthDip, dpi)
             Dim cardWidth = Math.Min(Math.Max(1.0F, rect.Width - margin * 2.0F), maxContentWidth)
             Dim cardHeight = Math.Min(Math.Max(1.0F, rect.Height - margin * 2.0F), DataGridTokens.ToPx(44.0F, dpi) * 2.0F)
             Dim cardLeft = rect.Left + (rect.Width - cardWidth) * 0.5F
             Dim cardTop = rect.Top + (rect.Height - cardHeight) * 0.5F
             Dim cardRect As New SKRect(cardLeft, cardTop, cardLeft + cardWidth, cardTop + cardHeight)
-            Dim radius = DataGridTokens.ToPx(12.0F, dpi)
+            Dim radius = DataGridTokens.ToPx(DataGridTokens.EmptyStateCardCornerRadiusDip, dpi)
 
             Dim saved = canvas.Save()
             Try
@@ -1671,17 +1671,17 @@ Namespace ZenleNor.Components
                     canvas.DrawRect(New SKRect(cardRect.Left, cardRect.Top, cardRect.Left + accentWidth, cardRect.Bottom), accentPaint)
                 End Using
 
-                Dim textInset = DataGridTokens.ToPx(14.0F, dpi)
+                Dim textInset = DataGridTokens.ToPx(DataGridTokens.EmptyStateHorizontalInsetDip, dpi)
                 ' The title takes the top 52% of the card and the hint the rest, each inset 6
                 ' units from the card edge.
                 Dim titleRect As New SKRect(cardRect.Left + textInset,
-                                             cardRect.Top + DataGridTokens.ToPx(6.0F, dpi),
+                                             cardRect.Top + DataGridTokens.ToPx(DataGridTokens.EmptyStateVerticalInsetDip, dpi),
                                              cardRect.Right - textInset,
                                              cardRect.Top + cardRect.Height * 0.52F)
                 Dim bodyRect As New SKRect(titleRect.Left,
                                            titleRect.Bottom,
                                            titleRect.Right,
-                                           cardRect.Bottom - DataGridTokens.ToPx(6.0F, dpi))
+                                           cardRect.Bottom - DataGridTokens.ToPx(DataGridTokens.EmptyStateVerticalInsetDip, dpi))
                 ZenleNor.Values.TypographyTextPrimitives.DrawSingleLineText(
                     canvas,
                     ctx,
