@@ -1599,7 +1599,7 @@ Namespace ZenleNor.Components
                                          dpi As Single)
             If canvas Is Nothing OrElse paint Is Nothing OrElse rect.Width <= 2 OrElse rect.Height <= 2 Then Return
 
-            Dim inset = DataGridTokens.ToPx(1.0F, dpi)
+            Dim inset = DataGridTokens.ToPx(DataGridTokens.FocusRingInsetDip, dpi)
             Dim ringRect = rect
             ringRect.Inflate(-inset, -inset)
             canvas.DrawRect(ringRect, paint)
