@@ -1754,7 +1754,7 @@ Namespace ZenleNor.Components
             Dim unpinnedLeft = Math.Max(rect.Left, Math.Min(rect.Right, rect.Left + Math.Max(0.0F, pinnedWidthPx)))
             Using fadePaint As New SKPaint() With {
                 .IsAntialias = False,
-                .Color = accent.WithAlpha(34),
+                .Color = accent.WithAlpha(DataGridTokens.HorizontalOverflowFadeAlpha),
                 .Style = SKPaintStyle.Fill}
                 If showBefore AndAlso unpinnedLeft < rect.Right Then
                     canvas.DrawRect(New SKRect(unpinnedLeft, rect.Top, Math.Min(rect.Right, unpinnedLeft + fadeWidth), rect.Bottom), fadePaint)
@@ -1793,12 +1793,12 @@ Namespace ZenleNor.Components
                 GridLine = New SKPaint() With {
                     .IsAntialias = False,
                     .Color = separator,
-                    .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.0F, dpi))}
+                    .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.GridLineStrokeDip, dpi))}
                 FocusRing = New SKPaint() With {
                     .IsAntialias = True,
-                    .Color = WithAlpha(accent, 170),
+                    .Color = WithAlpha(accent, DataGridTokens.FocusRingAlpha),
                     .Style = SKPaintStyle.Stroke,
-                    .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.15F, dpi))}
+                    .StrokeWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.FocusRingStrokeDip, dpi))}
                 ReadOnlyCellFill = New SKPaint() With {.IsAntialias = False, .Style = SKPaintStyle.Fill}
                 BooleanChipFill = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
                 BooleanChipBorder = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke}
