@@ -64,7 +64,7 @@ Namespace ZenleNor.Components
                                  New SKColor(190S, 200S, 214S, 160S))
             Dim radiusPx = DRAVOLIORadiusResolver.ResolveSurfacePx(contract, rect, dpi)
             ' Kept at least 1 px so the border does not fade out at small scales.
-            Dim borderWidth = Math.Max(1.0F, DataGridTokens.ToPx(1.0F, dpi))
+            Dim borderWidth = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SurfaceBorderStrokeDip, dpi))
 
             ' The shadow comes first so the surface drawn next covers its inner part. It is drawn
             ' even when the gateway then takes over the surface.
