@@ -660,7 +660,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         If menu Is Nothing Then Return
 
         Dim addedCount As Integer = 0
-        Dim maxActions As Integer = 6
+        Dim maxActions As Integer = DataGridTokens.ColumnChooserHiddenColumnMenuLimit
         For i As Integer = 0 To _view.Columns.Count - 1
             Dim column = _view.Columns(i)
             If column Is Nothing OrElse column.IsVisible Then Continue For
@@ -766,7 +766,7 @@ Public NotInheritable Class DRAVOLIODataGrid
             rect.Bottom = visibleRect.Bottom
             Dim clippedRect = _lastColumnLayout.ResolveViewportClippedRect(columnIndex, rect, visibleRect)
             If clippedRect.Width <= 0.0F Then Continue For
-            If Math.Abs(xPx - clippedRect.Right) <= DataGridTokens.ToPx(5.0F, _lastDpi) Then Return columnIndex
+            If Math.Abs(xPx - clippedRect.Right) <= DataGridTokens.ToPx(DataGridTokens.ResizeHitSlopDip, _lastDpi) Then Return columnIndex
         Next
 
         Return -1
@@ -859,7 +859,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         Dim desiredWidthDip = MeasureColumnTextWidthDip(ctx, column.HeaderText, DRAVOLIOTypography.DRAVOLIOTextStyle.Button)
         ' Sampling only 128 rows keeps the cost fixed on large views; later rows do not affect the
         ' width.
-        For rowIndex As Integer = 0 To Math.Min(_view.VisibleRowCount, 128) - 1
+        For rowIndex As Integer = 0 To Math.Min(_view.VisibleRowCount, DataGridTokens.AutoFitSampleRowLimit) - 1
             Dim row = _view.GetVisibleRow(rowIndex)
             If row Is Nothing Then Continue For
             desiredWidthDip = Math.Max(desiredWidthDip,
@@ -868,7 +868,7 @@ Public NotInheritable Class DRAVOLIODataGrid
 
         desiredWidthDip += 34.0F
         ' Max is applied last, so a MinWidthDip above 360 wins over the cap.
-        desiredWidthDip = Math.Max(column.MinWidthDip, Math.Min(360.0F, desiredWidthDip))
+        desiredWidthDip = Math.Max(column.MinWidthDip, Math.Min(DataGridTokens.AutoFitMaximumWidthDip, desiredWidthDip))
         ' An unchanged width returns False, so callers skip the repaint.
         If Math.Abs(column.WidthDip - desiredWidthDip) < 0.0001F Then Return False
 
@@ -1274,7 +1274,7 @@ Public NotInheritable Class DRAVOLIODataGrid
     End Function
 
     Private Function ResolveKeyboardPageRowStep() As Integer
-        If _lastRowsRect.IsEmpty OrElse _lastRowHeightPx <= 0.0F Then Return 8
+        If _lastRowsRect.IsEmpty OrElse _lastRowHeightPx <= 0.0F Then Return DataGridTokens.KeyboardPageFallbackRowStep
         ' Page size is the number of whole rows that fit, minus one, so one row stays in view
         ' across a page. Example: a 400 px viewport with 36 px rows gives floor(11.1) - 1 = 10.
         ' Before the first render, 8 is used.
@@ -1744,7 +1744,7 @@ Public NotInheritable Class DRAVOLIODataGrid
     ''' </summary>
     Private Shared Function ResolveRowSelectorGutterWidthPx(contentRect As SKRect, dpi As Single) As Single
         If contentRect.Width <= 96.0F OrElse contentRect.Height <= 4.0F Then Return 0.0F
-        Dim preferred = Math.Max(0.0F, DataGridTokens.ToPx(24.0F, dpi))
+        Dim preferred = Math.Max(0.0F, DataGridTokens.ToPx(DataGridTokens.RowSelectorGutterWidthDip, dpi))
         Dim maximum = Math.Max(0.0F, contentRect.Width * 0.12F)
         Return Math.Min(preferred, maximum)
     End Function
@@ -1788,7 +1788,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         If scrollHostRect.Width <= 1.0F OrElse scrollHostRect.Height <= 1.0F Then Return 0.0F
 
         Dim metricDpi = Math.Max(0.0001F, dpi)
-        Dim minimum = Math.Max(1.0F, DataGridTokens.ToPx(30.0F, metricDpi))
+        Dim minimum = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SummaryFooterMinHeightDip, metricDpi))
         Dim preferred = Math.Max(minimum, rowHeightPx)
         Dim maximum = Math.Max(0.0F, scrollHostRect.Height * 0.28F)
         Dim candidate = Math.Min(preferred, maximum)
@@ -2262,7 +2262,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         ' toward the first column. Without overflow, Shift+wheel scrolls rows.
         If HasShiftModifier() AndAlso _horizontalViewport IsNot Nothing AndAlso _horizontalViewport.HasOverflow Then
             Dim horizontalWheelDirection = If(delta > 0, -1.0F, 1.0F)
-            Dim horizontalWheelDeltaPx = horizontalWheelDirection * DataGridTokens.ToPx(48.0F, SafeDpi(ctx))
+            Dim horizontalWheelDeltaPx = horizontalWheelDirection * DataGridTokens.ToPx(DataGridTokens.HorizontalWheelStepDip, SafeDpi(ctx))
             Return _horizontalViewport.CanScrollBy(horizontalWheelDeltaPx)
         End If
         If _scroll Is Nothing Then Return False
@@ -2276,7 +2276,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         ' Shift+wheel is reserved locally for horizontal column scrolling.
         If HasShiftModifier() AndAlso _horizontalViewport IsNot Nothing AndAlso _horizontalViewport.HasOverflow Then
             Dim horizontalDirection = If(delta > 0, -1.0F, 1.0F)
-            If _horizontalViewport.ScrollBy(horizontalDirection * DataGridTokens.ToPx(48.0F, SafeDpi(ctx))) Then
+            If _horizontalViewport.ScrollBy(horizontalDirection * DataGridTokens.ToPx(DataGridTokens.HorizontalWheelStepDip, SafeDpi(ctx))) Then
                 InvalidateVisual()
             End If
             Return
