@@ -47,13 +47,13 @@ Namespace ZenleNor.Components.DropDownMenu
                 Return
             End If
 
-            Dim pad = 6.0F * dpi
-            Dim padX = 9.0F * dpi
-            Dim gap = 4.0F * dpi
+            Dim pad = Values.MenuTokens.DropDownPanelPadY * dpi
+            Dim padX = Values.MenuTokens.DropDownPanelPadX * dpi
+            Dim gap = Values.MenuTokens.DropDownPanelGapY * dpi
             ' For a positive dpi this is 3*dpi. Together with the 2*dpi below, each child panel
             ' starts 1*dpi to the right of its parent's right edge, which is 1 px at dpi 1.
-            Dim overlap = Math.Max(1.0F * dpi, 3.0F * dpi)
-            Dim lv2lv1xOverlap = Math.Max(1.0F * dpi, 2.0F * dpi)
+            Dim overlap = Math.Max(1.0F * dpi, Values.MenuTokens.DropDownPanelGapX * dpi)
+            Dim lv2lv1xOverlap = Math.Max(1.0F * dpi, Values.MenuTokens.DropDownSubMenuOverlap * dpi)
 
             Dim node = m.Model.Root
             Dim parentPanel = SKRect.Empty
@@ -164,13 +164,13 @@ Namespace ZenleNor.Components.DropDownMenu
                 End If
 
                 If top + panelH > maxBottom Then
-                    top = Math.Max(minTop, anchor.Top - panelH - (4.0F * dpi))
+                    top = Math.Max(minTop, anchor.Top - panelH - (Values.MenuTokens.DropDownPanelGapY * dpi))
                 End If
             Else
                 ' A submenu that overflows on the right flips to the left side of its parent
                 ' panel.
                 If left + panelW > maxRight AndAlso Not prevPanel.IsEmpty Then
-                    left = prevPanel.Left - panelW - Math.Max(1.0F, 3.0F * dpi)
+                    left = prevPanel.Left - panelW - Math.Max(1.0F, Values.MenuTokens.DropDownPanelGapX * dpi)
                 End If
             End If
 
@@ -205,8 +205,8 @@ Namespace ZenleNor.Components.DropDownMenu
 
             dpi = PixelSnap.SafeDpi(dpi)
 
-            Dim minContent = 28.0F * dpi
-            Dim innerPad = 6.0F * dpi
+            Dim minContent = Values.MenuTokens.DropDownRowHeight * dpi
+            Dim innerPad = Values.MenuTokens.DropDownPanelPadY * dpi
             Dim margin = ResolveViewportMarginPx(dpi)
             ' For a positive dpi this is 56*dpi, so at least two rows stay visible even in very
             ' short viewports.
@@ -233,8 +233,8 @@ Namespace ZenleNor.Components.DropDownMenu
         ''' </summary>
         Private Shared Function MeasurePanelContentHeightPx(rows As List(Of DRAVOLIODropDownMenuNode), dpi As Single) As Single
 
-            Dim rowH = 28.0F * dpi
-            Dim sepH = 1.0F * dpi
+            Dim rowH = Values.MenuTokens.DropDownRowHeight * dpi
+            Dim sepH = Values.MenuTokens.DropDownSeparatorHeight * dpi
 
             If rows Is Nothing OrElse rows.Count = 0 Then
                 Return rowH
@@ -259,9 +259,9 @@ Namespace ZenleNor.Components.DropDownMenu
         ''' </summary>
         Private Shared Function MeasurePanelWidthPx(rows As List(Of DRAVOLIODropDownMenuNode), dpi As Single, padX As Single) As Single
 
-            Dim minW = 180.0F * dpi
-            Dim maxW = 260.0F * dpi
-            Dim textSize = System.Math.Max(10.5F, 12.0F * dpi)
+            Dim minW = Values.MenuTokens.DropDownPanelMinWidth * dpi
+            Dim maxW = Values.MenuTokens.DropDownPanelMaxWidth * dpi
+            Dim textSize = System.Math.Max(10.5F, Values.MenuTokens.DropDownTextSize * dpi)
             Dim checkColW = 22.0F * dpi
             Dim iconGap = System.Math.Max(0.0F, 8.0F * dpi)
             Dim shortcutGap = System.Math.Max(10.0F, 12.0F * dpi)
@@ -390,7 +390,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 Return -1
             End If
 
-            Dim pad = 6.0F * dpi
+            Dim pad = Values.MenuTokens.DropDownPanelPadY * dpi
             Dim contentTop = r.Top + pad
             Dim contentBottom = r.Bottom - pad
 
@@ -471,7 +471,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 Return False
             End If
 
-            Dim pad = 6.0F * dpi
+            Dim pad = Values.MenuTokens.DropDownPanelPadY * dpi
             Dim viewportH = Math.Max(0.0F, p.Height - pad * 2.0F)
 
             If viewportH <= 1.0F Then
@@ -580,7 +580,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 Return SKRect.Empty
             End If
 
-            Dim pad = 6.0F * dpi
+            Dim pad = Values.MenuTokens.DropDownPanelPadY * dpi
             Dim marginX = Math.Max(6.0F, 8.0F * dpi)
             Dim marginY = Math.Max(8.0F, 10.0F * dpi)
             ' Same on-screen row position as in UpdateLayout, without the pad that was cancelled
@@ -616,7 +616,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 contentH = m.LevelContentHeightsPx(level)
             End If
 
-            Dim pad = 6.0F * PixelSnap.SafeDpi(dpi)
+            Dim pad = Values.MenuTokens.DropDownPanelPadY * PixelSnap.SafeDpi(dpi)
             Dim viewportH = Math.Max(0.0F, panel.Height - pad * 2.0F)
             ' Valid offsets run from 0 to contentH - viewportH. If a level has no recorded height,
             ' its offset is forced to 0.
@@ -649,8 +649,8 @@ Namespace ZenleNor.Components.DropDownMenu
         Friend Shared Function GetRowHeightPx(node As DRAVOLIODropDownMenuNode, dpi As Single) As Single
 
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim rowH = 28.0F * dpi
-            Dim sepH = 1.0F * dpi
+            Dim rowH = Values.MenuTokens.DropDownRowHeight * dpi
+            Dim sepH = Values.MenuTokens.DropDownSeparatorHeight * dpi
 
             If node IsNot Nothing AndAlso node.Kind = DRAVOLIODropDownMenuNodeKind.Separator Then
                 Return sepH
