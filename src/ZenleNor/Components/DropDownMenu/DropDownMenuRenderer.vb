@@ -112,11 +112,11 @@ ByVal m As DropDownMenuState)
             Dim menuTheme = families.Menu
             If menuTheme Is Nothing Then Exit Sub
 
-            Dim padX As Single = 9.0F * dpi
-            Dim padY As Single = 6.0F * dpi
-            Dim rowH As Single = 28.0F * dpi
-            Dim separatorH As Single = 1.0F * dpi
-            Dim subIndicatorW As Single = 22.0F * dpi
+            Dim padX As Single = Values.MenuTokens.DropDownPanelPadX * dpi
+            Dim padY As Single = Values.MenuTokens.DropDownPanelPadY * dpi
+            Dim rowH As Single = Values.MenuTokens.DropDownRowHeight * dpi
+            Dim separatorH As Single = Values.MenuTokens.DropDownSeparatorHeight * dpi
+            Dim subIndicatorW As Single = Values.MenuTokens.DropDownRightGlyphReserve * dpi
 
             Dim renderMetrics = DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi, -1.0F, -1.0F, -1.0F, -1.0F)
 
@@ -446,7 +446,7 @@ ByVal bounds As SKRect)
         .IsDither = False,
         .Style = SKPaintStyle.Stroke,
         .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-        .Color = menuTheme.Surface.BorderOuter.WithAlpha(40)}
+        .Color = menuTheme.Surface.BorderOuter.WithAlpha(Values.MenuTokens.DropDownRowSeparatorAlpha)}
                 canvas.DrawLine(x1, lineY, x2, lineY, p)
             End Using
         End Sub
@@ -477,9 +477,9 @@ ByVal bounds As SKRect)
 
             dpi = PixelSnap.SafeDpi(dpi)
 
-            ' This must match padY in DrawPanels; otherwise the hints no longer line up with the
-            ' visible row band.
-            Dim vPadY As Single = 6.0F * dpi
+            ' DrawPanels uses the same vertical padding, so the hints line up with the visible row
+            ' band.
+            Dim vPadY As Single = Values.MenuTokens.DropDownPanelPadY * dpi
             Dim visibleH As Single = Math.Max(0.0F, panelRect.Height - vPadY * 2.0F)
 
             ' The 0.5 px tolerance keeps rounding from producing hints. For example, with a 300 px
