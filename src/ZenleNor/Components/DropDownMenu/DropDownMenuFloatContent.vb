@@ -356,7 +356,7 @@ Namespace ZenleNor.Components.DropDownMenu
                 ' Scroll distance is three rows per wheel notch of 120, and the row height never
                 ' drops below 12 px. At DPI 1.0, one notch away from the user gives delta +120 and
                 ' scrolls by -84 px. At DPI 1.5 it scrolls by -126 px.
-                Dim rowHeight As Single = Math.Max(12.0F, 28.0F * _dpi)
+                Dim rowHeight As Single = Math.Max(12.0F, Values.MenuTokens.DropDownRowHeight * _dpi)
                 Dim wheelNotches As Single = If(delta = 0, 0.0F, CSng(delta) / 120.0F)
                 Dim rawDelta As Single = -(wheelNotches * rowHeight * 3.0F)
 
