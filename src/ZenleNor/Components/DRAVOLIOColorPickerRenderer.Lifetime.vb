@@ -234,8 +234,8 @@ Namespace ZenleNor.Components
 
         Private Sub DrawSVMarker(canvas As SKCanvas, theme As IMASColorPickerTheme, pt As SKPoint, dpi As Single)
             ' With a positive dpi this is always 5*dpi.
-            Dim radius As Single = Math.Max(4.3F * dpi, 5.0F * dpi)
-            Dim strokeWidth As Single = Math.Max(1.3F, 1.7F * dpi)
+            Dim radius As Single = Math.Max(4.3F * dpi, ColorPickerTokens.MarkerRadius * dpi)
+            Dim strokeWidth As Single = Math.Max(1.3F, ColorPickerTokens.MarkerStroke * dpi)
             ' The black stroke is 1.3 wider and drawn first, so a dark edge shows on both sides of
             ' the white stroke. This keeps the marker visible on light and dark parts of the disc.
             PrepareStrokePaint(theme.Marker.SVBlackStroke, strokeWidth + 1.3F)
@@ -248,18 +248,18 @@ Namespace ZenleNor.Components
         Private Sub DrawHueMarker(canvas As SKCanvas, theme As IMASColorPickerTheme, pt As SKPoint, barHeight As Single, hueColor As SKColor, dpi As Single)
             ' The marker is 44% of the ring width, never less than 4.3*dpi. Example: a ring width
             ' of 24 gives radius 10.56.
-            Dim radius As Single = Math.Max(4.3F * dpi, barHeight * 0.44F)
-            PrepareFillPaint(hueColor.WithAlpha(52I))
+            Dim radius As Single = Math.Max(ColorPickerTokens.HueMarkerRadiusMin * dpi, barHeight * ColorPickerTokens.HueMarkerRadiusHeightRatio)
+            PrepareFillPaint(hueColor.WithAlpha(ColorPickerTokens.HueMarkerGlowAlpha))
             ' A faint halo slightly larger than the marker, drawn before the solid fill.
-            canvas.DrawCircle(pt, radius + 1.25F * dpi, _fillPaint)
+            canvas.DrawCircle(pt, radius + ColorPickerTokens.HueMarkerGlowExtra * dpi, _fillPaint)
 
-            PrepareFillPaint(hueColor.WithAlpha(245I))
-            canvas.DrawCircle(pt, Math.Max(1.0F, radius - 1.1F * dpi), _fillPaint)
+            PrepareFillPaint(hueColor.WithAlpha(ColorPickerTokens.HueMarkerFillAlpha))
+            canvas.DrawCircle(pt, Math.Max(1.0F, radius - ColorPickerTokens.HueMarkerInnerInset * dpi), _fillPaint)
 
-            PrepareStrokePaint(theme.Marker.HueBlackStroke, Math.Max(1.8F, 1.55F * dpi))
+            PrepareStrokePaint(theme.Marker.HueBlackStroke, Math.Max(1.8F, ColorPickerTokens.HueMarkerOuterStroke * dpi))
             canvas.DrawCircle(pt, radius, _strokePaint)
 
-            PrepareStrokePaint(theme.Marker.HueWhiteStroke, Math.Max(1.1F, 0.95F * dpi))
+            PrepareStrokePaint(theme.Marker.HueWhiteStroke, Math.Max(1.1F, ColorPickerTokens.HueMarkerInnerStroke * dpi))
             canvas.DrawCircle(pt, radius, _strokePaint)
         End Sub
 
