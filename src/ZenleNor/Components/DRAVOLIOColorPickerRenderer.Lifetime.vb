@@ -483,12 +483,12 @@ Namespace ZenleNor.Components
 
             ' Angles are in degrees, clockwise from the positive x axis, so both arcs sit in the
             ' lower half. Primary spans 104 to 147 and secondary spans 33 to 76.
-            DrawRoleArc(canvas, layout.PrimaryArcOvalRect, 104.0F, 43.0F, state.PrimaryColor,
+            DrawRoleArc(canvas, layout.PrimaryArcOvalRect, ColorPickerTokens.PrimaryArcStartAngle, ColorPickerTokens.RoleArcSweepAngle, state.PrimaryColor,
                         state.ActiveSlot = DRAVOLIOColorPickerSlot.Primary,
                         state.HoverArea = DRAVOLIOColorPickerState.HitArea.PrimarySlot,
                         state.PressedArea = DRAVOLIOColorPickerState.HitArea.PrimarySlot, dpi, enabled)
 
-            DrawRoleArc(canvas, layout.SecondaryArcOvalRect, 33.0F, 43.0F, state.SecondaryColor,
+            DrawRoleArc(canvas, layout.SecondaryArcOvalRect, ColorPickerTokens.SecondaryArcStartAngle, ColorPickerTokens.RoleArcSweepAngle, state.SecondaryColor,
                         state.ActiveSlot = DRAVOLIOColorPickerSlot.Secondary,
                         state.HoverArea = DRAVOLIOColorPickerState.HitArea.SecondarySlot,
                         state.PressedArea = DRAVOLIOColorPickerState.HitArea.SecondarySlot, dpi, enabled)
@@ -497,10 +497,10 @@ Namespace ZenleNor.Components
             Dim labelColor As SKColor = If(enabled, theme.Text.Normal, theme.Text.Disabled)
             Dim subtleLabelColor As SKColor = labelColor.WithAlpha(CByte(If(enabled, 225, 110)))
             ' Labels run on a circle 13*dpi outside the hue wheel's bounding radius.
-            Dim labelRadius As Single = Math.Min(layout.HueRect.Width, layout.HueRect.Height) * 0.5F + 13.0F * dpi
+            Dim labelRadius As Single = Math.Min(layout.HueRect.Width, layout.HueRect.Height) * 0.5F + ColorPickerTokens.RoleArcLabelRadiusOffset * dpi
             Dim labelCenter As New SKPoint(layout.HueRect.MidX, layout.HueRect.MidY)
-            DrawCurvedRoleLabel(canvas, DRAVOLIOColorPickerPremiumVisualPolicy.ResolveSlotLabel(DRAVOLIOColorPickerSlot.Primary), labelCenter, labelRadius, 126.0F, subtleLabelColor, dpi)
-            DrawCurvedRoleLabel(canvas, DRAVOLIOColorPickerPremiumVisualPolicy.ResolveSlotLabel(DRAVOLIOColorPickerSlot.Secondary), labelCenter, labelRadius, 55.0F, subtleLabelColor, dpi)
+            DrawCurvedRoleLabel(canvas, DRAVOLIOColorPickerPremiumVisualPolicy.ResolveSlotLabel(DRAVOLIOColorPickerSlot.Primary), labelCenter, labelRadius, ColorPickerTokens.PrimaryLabelCenterAngle, subtleLabelColor, dpi)
+            DrawCurvedRoleLabel(canvas, DRAVOLIOColorPickerPremiumVisualPolicy.ResolveSlotLabel(DRAVOLIOColorPickerSlot.Secondary), labelCenter, labelRadius, ColorPickerTokens.SecondaryLabelCenterAngle, subtleLabelColor, dpi)
         End Sub
 
         Private Sub DrawApplyPreviewToggle(canvas As SKCanvas, ctx As JalriRexContext, theme As IMASColorPickerTheme,
@@ -546,19 +546,19 @@ Namespace ZenleNor.Components
             If canvas Is Nothing OrElse oval.Width <= 2.0F OrElse oval.Height <= 2.0F Then Return
 
             ' With a positive dpi this is always 10*dpi.
-            Dim strokeWidth As Single = Math.Max(7.0F * dpi, 10.0F * dpi)
+            Dim strokeWidth As Single = Math.Max(7.0F * dpi, ColorPickerTokens.RoleArcStroke * dpi)
             ' Opacity is 238 when selected and 172 otherwise. A disabled arc is always 88, whether
             ' selected or not.
-            Dim colorAlpha As Byte = CByte(If(selected, 238, 172))
+            Dim colorAlpha As Byte = If(selected, ColorPickerTokens.RoleArcActiveAlpha, ColorPickerTokens.RoleArcInactiveAlpha)
             If Not enabled Then colorAlpha = 88
             Dim displayColor As SKColor = color.WithAlpha(colorAlpha)
 
             ' When both apply, pressed wins over hover.
             Dim stateOverlayAlpha As Byte = 0
             If pressed Then
-                stateOverlayAlpha = 44I
+                stateOverlayAlpha = ColorPickerTokens.RoleArcPressedLiftAlpha
             ElseIf hover Then
-                stateOverlayAlpha = 28I
+                stateOverlayAlpha = ColorPickerTokens.RoleArcHoverLiftAlpha
             End If
 
             ' A white halo 5*dpi wider than the arc, 2.5*dpi on each side, drawn under it.
@@ -617,7 +617,7 @@ Namespace ZenleNor.Components
             _textPaint.Style = SKPaintStyle.Fill
             _textPaint.Typeface = SKTypeface.Default
             _textPaint.TextAlign = SKTextAlign.Center
-            _textPaint.TextSize = Math.Max(10.0F * dpi, 10.1F * dpi)
+            _textPaint.TextSize = Math.Max(10.0F * dpi, ColorPickerTokens.RoleArcLabelTextSize * dpi)
             _textPaint.Color = color
 
             ' The width is floored at 1 so the sweep below is never zero.
@@ -632,7 +632,7 @@ Namespace ZenleNor.Components
 
             Using textPath As New SKPath()
                 textPath.AddArc(bounds, startDegrees, -sweepDegrees)
-                canvas.DrawTextOnPath(text, textPath, 0.0F, -2.0F * dpi, _textPaint)
+                canvas.DrawTextOnPath(text, textPath, 0.0F, ColorPickerTokens.RoleArcLabelPathOffset * dpi, _textPaint)
             End Using
 
             ' Restores the Left alignment shared with the other text draws.
