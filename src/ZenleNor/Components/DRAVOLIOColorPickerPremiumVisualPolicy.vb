@@ -74,16 +74,16 @@ Friend NotInheritable Class DRAVOLIOColorPickerPremiumVisualPolicy
         Dim safe As Single = PixelSnap.SafeDpi(dpi)
         ' The radius is 32% of the height, held within 8-18 * dpi. A height of 40 at dpi 1 gives
         ' 12.8.
-        Dim proportional As Single = previewRect.Height * 0.32F
-        Return Math.Max(8F * safe, Math.Min(18F * safe, proportional))
+        Dim proportional As Single = previewRect.Height * Values.ColorPickerTokens.PreviewPanelRadiusHeightRatio
+        Return Math.Max(Values.ColorPickerTokens.PreviewPanelRadiusMin * safe, Math.Min(Values.ColorPickerTokens.PreviewPanelRadiusMax * safe, proportional))
     End Function
 
     Friend Shared Function ResolveTextSize(rect As SKRect, dpi As Single, headline As Boolean) As Single
         Dim safe As Single = PixelSnap.SafeDpi(dpi)
         If headline Then
-            Return If(rect.Height < 34F * safe, 9.3F * safe, 10.5F * safe)
+            Return If(rect.Height < 34F * safe, Values.ColorPickerTokens.PreviewLabelCompactTextSize * safe, Values.ColorPickerTokens.PreviewLabelTextSize * safe)
         End If
-        Return If(rect.Height < 34F * safe, 8.2F * safe, 9.2F * safe)
+        Return If(rect.Height < 34F * safe, Values.ColorPickerTokens.PreviewHexCompactTextSize * safe, Values.ColorPickerTokens.PreviewHexTextSize * safe)
     End Function
 
     Friend Shared Function ResolveSlotRightInset(dpi As Single) As Single
