@@ -52,17 +52,17 @@ Namespace ZenleNor.Components
 
             ' Widths are in DIP. Name takes the remaining width through its fill weight; Size is
             ' right-aligned so the numbers line up.
-            Dim nameColumn = _list.AddColumn("Name", 260)
-            nameColumn.MinWidthDip = 160
+            Dim nameColumn = _list.AddColumn("Name", Values.FileBrowserTokens.PickerNameColumnWidth)
+            nameColumn.MinWidthDip = Values.FileBrowserTokens.PickerNameColumnMinWidth
             nameColumn.FillWeight = 1.0F
             nameColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Left
 
-            Dim sizeColumn = _list.AddColumn("Size", 96)
-            sizeColumn.MinWidthDip = 70
+            Dim sizeColumn = _list.AddColumn("Size", Values.FileBrowserTokens.PickerSizeColumnWidth)
+            sizeColumn.MinWidthDip = Values.FileBrowserTokens.PickerSizeColumnMinWidth
             sizeColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Right
 
-            Dim typeColumn = _list.AddColumn("Type", 120)
-            typeColumn.MinWidthDip = 80
+            Dim typeColumn = _list.AddColumn("Type", Values.FileBrowserTokens.PickerTypeColumnWidth)
+            typeColumn.MinWidthDip = Values.FileBrowserTokens.PickerTypeColumnMinWidth
             typeColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Left
 
             _list.SetIconResolver(Icons.DRAVOLIOIconResolverFactory.CreateDefault(), True)
