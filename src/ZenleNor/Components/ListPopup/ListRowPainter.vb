@@ -195,7 +195,7 @@ Namespace ZenleNor.Components.ListPopup
             If filmStrength <= 0.0F Then Return
 
             ' The inset uses the same 0.9 scale as the rim width and is never under 1 px.
-            Dim inset As Single = Math.Max(1.0F, General.PixelSnap.ToPx(0.9F, dpi))
+            Dim inset As Single = Math.Max(1.0F, General.PixelSnap.ToPx(Values.CollectionTokens.RowInnerFilmInsetDip, dpi))
             Dim filmRect As SKRect = General.PixelSnap.InsetAll(rowRect, inset)
             If Not General.PixelSnap.HasArea(filmRect, 2.0F) Then Return
 
@@ -244,7 +244,7 @@ Namespace ZenleNor.Components.ListPopup
                 .Style = SKPaintStyle.Stroke,
                 .StrokeJoin = SKStrokeJoin.Round,
                 .StrokeCap = SKStrokeCap.Round,
-                .StrokeWidth = Math.Max(1.0F, General.PixelSnap.ToPx(0.8F, dpi)),
+                .StrokeWidth = Math.Max(1.0F, General.PixelSnap.ToPx(Values.CollectionTokens.RowInnerFilmStrokeDip, dpi)),
                 .Color = filmColor.WithAlpha(CByte(filmAlpha)),
                 .Shader = Nothing,
                 .BlendMode = SKBlendMode.SrcOver
@@ -272,7 +272,7 @@ Namespace ZenleNor.Components.ListPopup
             ' states without a ring get no rim at all.
             If rowState <> Architecture.MelneZaState.Normal AndAlso ringStrength <= 0.0F Then Return
 
-            Dim strokeWidth As Single = Math.Max(1.0F, General.PixelSnap.ToPx(0.9F, dpi))
+            Dim strokeWidth As Single = Math.Max(1.0F, General.PixelSnap.ToPx(Values.CollectionTokens.RowBorderStrokeDip, dpi))
             Dim strokeInfo = Rendering.DRAVOLIOVisualPrimitivesPainter.BuildStrokeRoundRectInfo(
                 rowRect, radiusPx, dpi, 0.0F, strokeWidth)
             ' When no stroke geometry can be built, the rim is skipped.
