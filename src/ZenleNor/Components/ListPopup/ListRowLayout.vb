@@ -79,9 +79,9 @@ Namespace ZenleNor.Components.ListPopup
             Dim radiusPx As Single = DRAVOLIORadiusResolver.ResolveSurfacePx(contract, bodyRect, dpi)
             radiusPx = PixelSnap.SafeRadius(radiusPx)
 
-            Dim textInsetX As Single = 12.0F * dpi
+            Dim textInsetX As Single = Values.CollectionTokens.RowTextPadLeftDip * dpi
             ' Always resolves to 8*dpi, because the larger of the two wins.
-            Dim rightInset As Single = Math.Max(6.0F * dpi, 8.0F * dpi)
+            Dim rightInset As Single = Math.Max(6.0F * dpi, Values.CollectionTokens.RowTextPadRightDip * dpi)
             Dim textRect As SKRect =
                 New SKRect(bodyRect.Left + textInsetX,
                            bodyRect.Top,
