@@ -60,8 +60,8 @@ Namespace ZenleNor.Components.ListPopup
 
                 ' Each line stops 8 × dpi short of both sides of the content, so a dpi of 1.5
                 ' leaves 12 px at each end.
-                Dim insetStart As Single = Math.Max(8.0F * dpi, 8.0F * dpi * 0.9F)
-                Dim insetEnd As Single = Math.Max(8.0F * dpi, 8.0F * dpi * 0.9F)
+                Dim insetStart As Single = Math.Max(Values.CollectionTokens.SeparatorMinInsetDip * dpi, 8.0F * dpi * Values.CollectionTokens.SeparatorInnerInsetMultiplier)
+                Dim insetEnd As Single = Math.Max(Values.CollectionTokens.SeparatorMinInsetDip * dpi, 8.0F * dpi * Values.CollectionTokens.SeparatorInnerInsetMultiplier)
                 Dim xLeft As Single = General.PixelSnap.SnapHalf(contentRect.Left + insetStart)
                 Dim xRight As Single = General.PixelSnap.SnapHalf(contentRect.Right - insetEnd)
                 ' When the content is too narrow to leave room between the insets, no line is
