@@ -127,7 +127,7 @@ Namespace ZenleNor.Components
 
             If w <> _cachedW OrElse h <> _cachedH Then Return True
             ' DPI uses a looser 0.001 tolerance than the 0.0001 default used for theme values.
-            If Not BackgroundThemeSupport.NearlyEqual(dpi, _cachedDpi, 0.001F) Then Return True
+            If Not BackgroundThemeSupport.NearlyEqual(dpi, _cachedDpi, BackgroundTokens.CacheEpsDpi) Then Return True
             If _cachedPalette <> Palette Then Return True
 
             Dim bg = BackgroundThemeSupport.ResolveBackgroundTheme(ctx)
@@ -307,7 +307,7 @@ Namespace ZenleNor.Components
 
                 ' Frequency is floored at 0.2 and octaves at 1. No tile size is passed, so this
                 ' noise is not tiled.
-                Dim f = Math.Max(0.2F, _cachedNoiseFreq)
+                Dim f = Math.Max(BackgroundTokens.NoiseFreqMin, _cachedNoiseFreq)
                 Using sh = SKShader.CreatePerlinNoiseFractalNoise(f, f, Math.Max(1, _cachedNoiseOct), 0.0F)
                     paint.Shader = sh
                     canvas.DrawRect(r, paint)
