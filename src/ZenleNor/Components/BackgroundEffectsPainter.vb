@@ -85,7 +85,7 @@ Namespace ZenleNor.Components
 
             If _noiseShader Is Nothing OrElse
                tw <> _lastTileW OrElse th <> _lastTileH OrElse dpi100 <> _lastDpi100 OrElse
-               Not BackgroundThemeSupport.NearlyEqual(noiseFreq, _lastNoiseFreq, 0.0001F) OrElse
+               Not BackgroundThemeSupport.NearlyEqual(noiseFreq, _lastNoiseFreq, Values.BackgroundTokens.CacheEpsFloat) OrElse
                noiseOct <> _lastNoiseOct Then
 
                 RebuildNoiseShader(tw, th, noiseFreq, noiseOct)
