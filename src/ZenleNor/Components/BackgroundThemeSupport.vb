@@ -56,7 +56,7 @@ Namespace ZenleNor.Components
             Return v
         End Function
 
-        Friend Shared Function NearlyEqual(a As Single, b As Single, Optional eps As Single = 0.0001F) As Boolean
+        Friend Shared Function NearlyEqual(a As Single, b As Single, Optional eps As Single = Values.BackgroundTokens.CacheEpsFloat) As Boolean
             ' NaN never matches, not even NaN, which is what makes the NaN cache sentinels force a
             ' rebuild.
             If Single.IsNaN(a) OrElse Single.IsNaN(b) Then Return False
