@@ -89,14 +89,14 @@ Namespace ZenleNor.Components
             Dim safeDpi = ResolveSafeDpi(dpi)
             ' The pinned column may take at most 42% of the viewport. For example, a 1000 px
             ' viewport allows at most 420 px.
-            Dim maximumAllowedWidth = viewportWidthPx * 0.42F
+            Dim maximumAllowedWidth = viewportWidthPx * DataGridTokens.PinnedColumnMaxViewportRatio
             If firstVisibleColumn.WidthPx > maximumAllowedWidth Then
                 Return 0
             End If
 
             ' Pinning is also refused if less than the token-scaled 160 would remain for the
             ' scrolling columns.
-            Dim minimumScrollableWidth = DataGridTokens.ToPx(160.0F, safeDpi)
+            Dim minimumScrollableWidth = DataGridTokens.ToPx(DataGridTokens.PinnedColumnMinimumScrollableViewportDip, safeDpi)
             If viewportWidthPx - firstVisibleColumn.WidthPx < minimumScrollableWidth Then
                 Return 0
             End If
@@ -151,7 +151,7 @@ Namespace ZenleNor.Components
             Dim scrollableViewportWidth = Math.Max(0.0F, contentRectPx.Width - pinnedWidth)
             ' Overscan of the token-scaled 96 on each side of the scrollable window, in logical
             ' pixels.
-            Dim layoutOverscan = Math.Max(0.0F, DataGridTokens.ToPx(96.0F, safeDpi))
+            Dim layoutOverscan = Math.Max(0.0F, DataGridTokens.ToPx(DataGridTokens.ColumnVirtualizationOverscanDip, safeDpi))
             Dim firstScrollableIndex As Integer = -1
             Dim lastScrollableIndex As Integer = -1
             Dim realizedColumnIndices As New List(Of Integer)()

@@ -44,7 +44,7 @@ Namespace ZenleNor.Components
             End If
 
             ' A pinned leading column remains a compact identity/anchor rail.
-            Dim maximumAllowedWidth = viewportWidthPx * 0.42F
+            Dim maximumAllowedWidth = viewportWidthPx * DataGridTokens.PinnedColumnMaxViewportRatio
             ' For example, a 1000 px viewport allows a pinned column of at most 420 px.
             If firstVisibleColumnWidthPx > maximumAllowedWidth Then
                 Return 0
@@ -52,7 +52,7 @@ Namespace ZenleNor.Components
 
             ' At least the token-scaled 160 must remain beside the pinned column for scrolling
             ' content.
-            Dim minimumScrollableWidth = DataGridTokens.ToPx(160.0F, safeDpi)
+            Dim minimumScrollableWidth = DataGridTokens.ToPx(DataGridTokens.PinnedColumnMinimumScrollableViewportDip, safeDpi)
             If viewportWidthPx - firstVisibleColumnWidthPx < minimumScrollableWidth Then
                 Return 0
             End If
