@@ -1790,7 +1790,7 @@ Public NotInheritable Class DRAVOLIODataGrid
         Dim metricDpi = Math.Max(0.0001F, dpi)
         Dim minimum = Math.Max(1.0F, DataGridTokens.ToPx(DataGridTokens.SummaryFooterMinHeightDip, metricDpi))
         Dim preferred = Math.Max(minimum, rowHeightPx)
-        Dim maximum = Math.Max(0.0F, scrollHostRect.Height * 0.28F)
+        Dim maximum = Math.Max(0.0F, scrollHostRect.Height * DataGridTokens.SummaryFooterMaxViewportRatio)
         Dim candidate = Math.Min(preferred, maximum)
         If candidate < minimum Then Return 0.0F
         If scrollHostRect.Height - candidate < Math.Max(1.0F, rowHeightPx) Then Return 0.0F
