@@ -118,7 +118,7 @@ Namespace ZenleNor.Components
             Dim outerRadius As Single = Math.Min(bounds.Width, bounds.Height) * 0.5F
             ' With a positive dpi the first argument never wins, so the ring is 24*dpi wide.
             ' Example: dpi 1.5 gives 36.
-            Dim wheelWidth As Single = Math.Max(10.0F * dpi, 24.0F * dpi)
+            Dim wheelWidth As Single = Math.Max(10.0F * dpi, ColorPickerTokens.WheelHueThickness * dpi)
             ' A stroke is centred on its path, so pulling the path in by half the width keeps the
             ' ring inside outerRadius. Example: outerRadius 100 and width 24 give a path at 88, so
             ' the ring spans 76 to 100.
