@@ -332,18 +332,18 @@ Namespace ZenleNor.Components
             ' The measured height grows by 18 once any row, accepted or rejected, exists. Width
             ' prefers 620, the minimum is 340x220, and the maximum width is 980 with unbounded
             ' height.
-            Dim headerHeight As Single = If(_rows.Count > 0, 318.0F, 300.0F)
-            Dim minSize As New SKSize(340.0F, 220.0F)
-            Dim maxSize As New SKSize(980.0F, Single.PositiveInfinity)
+            Dim headerHeight As Single = If(_rows.Count > 0, FileDropZoneTokens.PreferredHeightWithFilesDip, FileDropZoneTokens.PreferredHeightDip)
+            Dim minSize As New SKSize(FileDropZoneTokens.MinWidthDip, FileDropZoneTokens.MinHeightDip)
+            Dim maxSize As New SKSize(FileDropZoneTokens.MaxWidthDip, Single.PositiveInfinity)
             Return DRAVOLIOSizeResolver.FromMeasured(
-                New SKSize(620.0F, headerHeight),
+                New SKSize(FileDropZoneTokens.PreferredWidthDip, headerHeight),
                 minSize,
                 maxSize,
                 intent,
                 safeContext,
                 True,
                 False,
-                New DRAVOLIOLayoutInset(18.0F, 18.0F, 18.0F, 18.0F),
+                New DRAVOLIOLayoutInset(FileDropZoneTokens.PaddingDip, FileDropZoneTokens.PaddingDip, FileDropZoneTokens.PaddingDip, FileDropZoneTokens.PaddingDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
@@ -376,20 +376,20 @@ Namespace ZenleNor.Components
             ' Any remembered rejection turns the dashed contour to the rejected color. The contour
             ' returns to the accent only after a successful accept or a clear.
             Dim contourColor As SKColor = If(_lastRejectedReason.Length > 0, rejectedColor, accentColor)
-            Dim contourAlpha As Byte = If(_lastRejectedReason.Length > 0, CByte(142), If(_hoverBrowse OrElse _pressedBrowse, CByte(110), CByte(72)))
+            Dim contourAlpha As Byte = If(_lastRejectedReason.Length > 0, FileDropZoneTokens.BorderRejectedAlpha, If(_hoverBrowse OrElse _pressedBrowse, FileDropZoneTokens.BorderHoverAlpha, FileDropZoneTokens.BorderAlpha))
             ' The corner radius is 5.5% of the shorter side, clamped to 12..24 logical px. For
             ' example, a 200 px tall rect at dpi 1 gives 11, raised to 12.
             Dim radius As Single = Math.Min(_dropRect.Width, _dropRect.Height) * 0.055F
             radius = Math.Max(12.0F * dpi, Math.Min(24.0F * dpi, radius))
 
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accentColor.WithAlpha(38)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accentColor.WithAlpha(FileDropZoneTokens.DropHaloAlpha)}
                 canvas.DrawRoundRect(_dropRect, radius, radius, fill)
             End Using
 
-            Using dash As SKPathEffect = SKPathEffect.CreateDash(New Single() {7.0F * dpi, 5.0F * dpi}, 0.0F), stroke As New SKPaint() With {
+            Using dash As SKPathEffect = SKPathEffect.CreateDash(New Single() {FileDropZoneTokens.DashLengthDip * dpi, FileDropZoneTokens.DashGapDip * dpi}, 0.0F), stroke As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.25F * dpi),
+                .StrokeWidth = Math.Max(1.0F, FileDropZoneTokens.BorderStrokeDip * dpi),
                 .Color = contourColor.WithAlpha(contourAlpha),
                 .PathEffect = dash
             }
@@ -420,13 +420,13 @@ Namespace ZenleNor.Components
             ' 122 tall, the extension policy at 162 tall and 360 wide, and the summary always
             ' without a preview, or at 176 tall with one. Non-compact at dpi 1 with every line
             ' shown, the group is 44+10+22+22+18+10+32+10+18 = 186.
-            Dim gap As Single = If(layout.IsCompact, 6.0F * dpi, 10.0F * dpi)
-            Dim uploadSize As Single = If(layout.IsCompact, 34.0F * dpi, 44.0F * dpi)
+            Dim gap As Single = If(layout.IsCompact, FileDropZoneTokens.CompactContentGapDip * dpi, FileDropZoneTokens.ContentGapDip * dpi)
+            Dim uploadSize As Single = If(layout.IsCompact, FileDropZoneTokens.CompactIconSizeDip * dpi, FileDropZoneTokens.IconSizeDip * dpi)
             Dim titleHeight As Single = 22.0F * dpi
             Dim descriptionHeight As Single = If(layout.PrimaryRect.Height >= 122.0F * dpi, 22.0F * dpi, 0.0F)
             Dim policyHeight As Single = If(layout.PrimaryRect.Height >= 162.0F * dpi AndAlso layout.PrimaryRect.Width >= 360.0F * dpi, 18.0F * dpi, 0.0F)
             Dim summaryHeight As Single = If(Not layout.HasPreview OrElse layout.PrimaryRect.Height >= 176.0F * dpi, 18.0F * dpi, 0.0F)
-            Dim buttonHeight As Single = 32.0F * dpi
+            Dim buttonHeight As Single = FileDropZoneTokens.ButtonHeightDip * dpi
             Dim groupHeight As Single = uploadSize + gap + titleHeight + descriptionHeight + policyHeight + gap + buttonHeight
             If summaryHeight > 0.0F Then groupHeight += gap + summaryHeight
             ' The group is centered vertically. When it is taller than the rect, the top edge wins
@@ -496,17 +496,17 @@ Namespace ZenleNor.Components
             If _browseRect.Width <= 1.0F OrElse _browseRect.Height <= 1.0F Then Return
 
             ' Pressed takes precedence over hover.
-            Dim alpha As Byte = 36
+            Dim alpha As Byte = FileDropZoneTokens.ButtonAlpha
             If _pressedBrowse Then
-                alpha = 82
+                alpha = FileDropZoneTokens.ButtonPressedAlpha
             ElseIf _hoverBrowse Then
-                alpha = 58
+                alpha = FileDropZoneTokens.ButtonHoverAlpha
             End If
 
             Dim accent As SKColor = DRAVOLIOFileDropZonePolicy.ResolveAccentColor(ctx)
             ' Half the height gives a pill shape, capped at 12 logical px. A 32 px button at dpi 1
             ' gets 12 rather than 16.
-            Dim radius As Single = Math.Min(_browseRect.Height * 0.5F, 12.0F * dpi)
+            Dim radius As Single = Math.Min(_browseRect.Height * 0.5F, FileDropZoneTokens.ButtonRadiusDip * dpi)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(alpha)}
                 canvas.DrawRoundRect(_browseRect, radius, radius, fill)
             End Using
@@ -522,8 +522,8 @@ Namespace ZenleNor.Components
             ' Cleared again here so that a preview drawn with no rows leaves no stale hit areas.
             If ctx.Typography Is Nothing OrElse _rows.Count = 0 OrElse rowCapacity <= 0 OrElse previewRect.IsEmpty Then Return
 
-            Dim rowHeight As Single = 24.0F * dpi
-            Dim rowGap As Single = 4.0F * dpi
+            Dim rowHeight As Single = FileDropZoneTokens.RowHeightDip * dpi
+            Dim rowGap As Single = FileDropZoneTokens.RowGapDip * dpi
             Dim visibleCount As Integer = Math.Min(rowCapacity, _rows.Count)
             If visibleCount <= 0 Then Return
 
@@ -560,10 +560,10 @@ Namespace ZenleNor.Components
             ' Invariant culture keeps the count free of locale digit grouping.
             Dim text As String = "+" & hiddenCount.ToString(CultureInfo.InvariantCulture) & " more"
             Dim rowRect As SKRect = PixelSnap.SnapRect(
-                New SKRect(previewRect.Left, y, previewRect.Right, y + (24.0F * dpi)),
+                New SKRect(previewRect.Left, y, previewRect.Right, y + (FileDropZoneTokens.RowHeightDip * dpi)),
                 dpi)
             DrawPreviewRowSurface(canvas, rowRect, DRAVOLIOFileDropZonePolicy.ResolveMutedTextColor(ctx), dpi, hovered:=False)
-            Dim textRect As New SKRect(previewRect.Left + (10.0F * dpi), y, previewRect.Right - (10.0F * dpi), y + (24.0F * dpi))
+            Dim textRect As New SKRect(previewRect.Left + (FileDropZoneTokens.RowInsetDip * dpi), y, previewRect.Right - (FileDropZoneTokens.RowInsetDip * dpi), y + (FileDropZoneTokens.RowHeightDip * dpi))
             TypographyTextPrimitives.DrawSingleLineText(
                 canvas,
                 ctx,
@@ -592,7 +592,7 @@ Namespace ZenleNor.Components
             dpi As Single,
             isRtl As Boolean)
             Dim rowRect As SKRect = PixelSnap.SnapRect(
-                New SKRect(previewRect.Left, y, previewRect.Right, y + (24.0F * dpi)),
+                New SKRect(previewRect.Left, y, previewRect.Right, y + (FileDropZoneTokens.RowHeightDip * dpi)),
                 dpi)
             If rowRect.Width <= 1.0F OrElse rowRect.Height <= 1.0F Then Return
 
@@ -606,9 +606,9 @@ Namespace ZenleNor.Components
             Dim hovered As Boolean = fileIndex >= 0 AndAlso fileIndex = _hoverRemoveIndex
             DrawPreviewRowSurface(canvas, rowRect, statusColor, dpi, hovered:=hovered)
 
-            Dim horizontalPadding As Single = 10.0F * dpi
-            Dim statusIconSize As Single = 16.0F * dpi
-            Dim closeSize As Single = 18.0F * dpi
+            Dim horizontalPadding As Single = FileDropZoneTokens.RowInsetDip * dpi
+            Dim statusIconSize As Single = FileDropZoneTokens.RowIconSizeDip * dpi
+            Dim closeSize As Single = FileDropZoneTokens.RowCloseBoxDip * dpi
             Dim internalGap As Single = 8.0F * dpi
             ' In right-to-left layout the status icon moves to the right edge and the close button
             ' to the left edge. The text fills the space between them.
@@ -679,15 +679,15 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Shared Sub DrawPreviewRowSurface(canvas As SKCanvas, rowRect As SKRect, tone As SKColor, dpi As Single, hovered As Boolean)
-            Dim radius As Single = 9.0F * dpi
+            Dim radius As Single = FileDropZoneTokens.RowRadiusDip * dpi
             ' Hover on an accepted row's close button also raises that row's fill alpha from 26 to
             ' 44.
-            Dim alpha As Byte = If(hovered, CByte(44), CByte(26))
+            Dim alpha As Byte = If(hovered, FileDropZoneTokens.RowHoverFillAlpha, FileDropZoneTokens.RowFillAlpha)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = tone.WithAlpha(alpha)}
                 canvas.DrawRoundRect(rowRect, radius, radius, fill)
             End Using
 
-            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = tone.WithAlpha(54)}
+            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = tone.WithAlpha(FileDropZoneTokens.RowStrokeAlpha)}
                 canvas.DrawRoundRect(rowRect, radius, radius, stroke)
             End Using
         End Sub
@@ -695,7 +695,7 @@ Namespace ZenleNor.Components
         Private Shared Sub DrawCloseGlyph(canvas As SKCanvas, rect As SKRect, dpi As Single, tone As SKColor, pressed As Boolean, hovered As Boolean)
             If rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then Return
 
-            Dim backgroundAlpha As Byte = If(pressed OrElse hovered, CByte(76), CByte(42))
+            Dim backgroundAlpha As Byte = If(pressed OrElse hovered, FileDropZoneTokens.CloseHoverFillAlpha, FileDropZoneTokens.CloseFillAlpha)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = tone.WithAlpha(backgroundAlpha)}
                 canvas.DrawOval(rect, fill)
             End Using
@@ -866,7 +866,7 @@ Namespace ZenleNor.Components
                 Return False
             End If
 
-            If _acceptedPaths.Count >= 64 Then
+            If _acceptedPaths.Count >= FileDropZoneTokens.MaxStoredFiles Then
                 RememberRejected(normalized, "File limit reached")
                 Return False
             End If
