@@ -26,8 +26,8 @@ Friend NotInheritable Class DRAVOLIOFileDropZonePolicy
 
         ' The clamp keeps the thresholds and padding positive when the scale is zero or negative.
         Dim normalizedDpi As Single = Math.Max(0.01F, dpi)
-        Dim compactThreshold As Boolean = dropRect.Width < 300.0F * normalizedDpi OrElse dropRect.Height < 210.0F * normalizedDpi
-        Dim padding As Single = If(compactThreshold, 12.0F * normalizedDpi, 18.0F * normalizedDpi)
+        Dim compactThreshold As Boolean = dropRect.Width < ZenleNor.Values.FileDropZoneTokens.PreviewEnabledMinWidthDip * normalizedDpi OrElse dropRect.Height < ZenleNor.Values.FileDropZoneTokens.PreviewEnabledMinHeightDip * normalizedDpi
+        Dim padding As Single = If(compactThreshold, ZenleNor.Values.FileDropZoneTokens.CompactContentPaddingDip * normalizedDpi, ZenleNor.Values.FileDropZoneTokens.ContentPaddingDip * normalizedDpi)
         ' Inset returns SKRect.Empty when the padding would use up the area. The width and height
         ' checks below then stop the preview from being laid out.
         Dim contentRect As SKRect = Inset(dropRect, padding)
@@ -44,10 +44,10 @@ Friend NotInheritable Class DRAVOLIOFileDropZonePolicy
             Return layout
         End If
 
-        Dim rowHeight As Single = 24.0F * normalizedDpi
-        Dim rowGap As Single = 4.0F * normalizedDpi
-        Dim minimumPrimaryHeight As Single = 136.0F * normalizedDpi
-        Dim previewGap As Single = 12.0F * normalizedDpi
+        Dim rowHeight As Single = ZenleNor.Values.FileDropZoneTokens.RowHeightDip * normalizedDpi
+        Dim rowGap As Single = ZenleNor.Values.FileDropZoneTokens.RowGapDip * normalizedDpi
+        Dim minimumPrimaryHeight As Single = ZenleNor.Values.FileDropZoneTokens.PreviewPrimaryMinimumHeightDip * normalizedDpi
+        Dim previewGap As Single = ZenleNor.Values.FileDropZoneTokens.PreviewGapDip * normalizedDpi
         ' Example at dpi 1 for a 400x300 area: padding 18 gives 364x264 of content, so 264-136-12
         ' = 116 px is available for preview rows.
         Dim availablePreviewHeight As Single = contentRect.Height - minimumPrimaryHeight - previewGap
@@ -60,13 +60,13 @@ Friend NotInheritable Class DRAVOLIOFileDropZonePolicy
         ' floor(120/28) = 4.
         Dim maxRows As Integer = Math.Max(1, CInt(Math.Floor((availablePreviewHeight + rowGap) / (rowHeight + rowGap))))
         ' At most 4 rows are shown, and never more than the files supplied.
-        Dim rowCapacity As Integer = Math.Min(4, Math.Min(rowCount, maxRows))
+        Dim rowCapacity As Integer = Math.Min(ZenleNor.Values.FileDropZoneTokens.MaxPreviewRows, Math.Min(rowCount, maxRows))
         If rowCapacity <= 0 Then
             Return layout
         End If
 
         Dim previewHeight As Single = rowCapacity * rowHeight + Math.Max(0, rowCapacity - 1) * rowGap
-        Dim previewWidth As Single = Math.Min(contentRect.Width, 560.0F * normalizedDpi)
+        Dim previewWidth As Single = Math.Min(contentRect.Width, ZenleNor.Values.FileDropZoneTokens.PreviewMaxWidthDip * normalizedDpi)
         ' The preview is centred and capped at 560*dpi wide. It sits on the content bottom, so the
         ' primary section takes the space above it minus the gap.
         Dim previewLeft As Single = contentRect.MidX - previewWidth * 0.5F
@@ -219,25 +219,25 @@ Friend NotInheritable Class DRAVOLIOFileDropZonePolicy
     Friend Shared Function ResolveTextColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
             ' Alpha 230 of 255 is about 90% opacity.
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(230)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(ZenleNor.Values.FileDropZoneTokens.TextAlpha)
         End If
-        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(230)
+        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(ZenleNor.Values.FileDropZoneTokens.TextAlpha)
     End Function
 
     Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
             ' Alpha 168 is about 66% opacity.
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(168)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(ZenleNor.Values.FileDropZoneTokens.MutedTextAlpha)
         End If
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(168)
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(ZenleNor.Values.FileDropZoneTokens.MutedTextAlpha)
     End Function
 
     Friend Shared Function ResolveRejectedColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.SemanticTheme IsNot Nothing Then
             ' Alpha 214 is about 84% opacity. The fallback red uses the same alpha.
-            Return ctx.SemanticTheme.Danger.WithAlpha(214)
+            Return ctx.SemanticTheme.Danger.WithAlpha(ZenleNor.Values.FileDropZoneTokens.RejectedTextAlpha)
         End If
-        Return New SKColor(234, 86, 86, 214)
+        Return New SKColor(234, 86, 86, ZenleNor.Values.FileDropZoneTokens.RejectedTextAlpha)
     End Function
 
     Friend Shared Function BuildSummaryText(fileCount As Integer, rejectedReason As String) As String
