@@ -34,10 +34,10 @@ Namespace ZenleNor.Components
             Dim scaledDpi As Single = safeDpi * NormalizeScale(layoutScale)
 
             'Titlebar grafica nativa del picker.
-            Dim titleBarHeight As Single = 12.0F * scaledDpi * 0.35F
+            Dim titleBarHeight As Single = ZenleNor.Values.FilePickerTokens.OuterPad * scaledDpi * ZenleNor.Values.FilePickerTokens.ShellOuterPadScale
             ' The inset has a floor of 2*safeDpi. At scaledDpi 1 the title bar is 4.2 and the
             ' inset is max(2, 0.756) = 2.
-            Dim titleInset As Single = Math.Max(2.0F * safeDpi, titleBarHeight * 0.18F)
+            Dim titleInset As Single = Math.Max(ZenleNor.Values.FilePickerTokens.ShellSideInsetMin * safeDpi, titleBarHeight * ZenleNor.Values.FilePickerTokens.ShellSideInsetOuterPadScale)
 
             Dim titleLeft As Single = boundsPx.Left + titleInset
             Dim titleRight As Single = boundsPx.Right - titleInset
@@ -56,8 +56,8 @@ Namespace ZenleNor.Components
             result.TitleBarRect = SKRect.Empty
 
             'Navigation bar e footer classico.
-            Dim navigationBarHeight As Single = 34.0F * scaledDpi
-            Dim browserGap As Single = 8.0F * scaledDpi * 0.45F
+            Dim navigationBarHeight As Single = ZenleNor.Values.FilePickerTokens.NavigationBarHeight * scaledDpi
+            Dim browserGap As Single = ZenleNor.Values.FilePickerTokens.HeaderBottomGap * scaledDpi * ZenleNor.Values.FilePickerTokens.BrowserTopGapScale
             ' The navigation bar is capped at the content bottom, so it never spills past
             ' ContentRect when the space is short.
             result.NavigationBarRect = New SKRect(
@@ -66,11 +66,11 @@ Namespace ZenleNor.Components
                 titleRight,
                 Math.Min(result.ContentRect.Bottom, result.ContentRect.Top + navigationBarHeight))
 
-            Dim footerHeight As Single = 52.0F * scaledDpi
+            Dim footerHeight As Single = ZenleNor.Values.FilePickerTokens.FooterHeight * scaledDpi
             ' The footer outset is 0.42 of the title bar height, which is always less than the
             ' content's bottom inset. The clamp below therefore pulls the footer bottom onto
             ' ContentRect.Bottom.
-            Dim footerOutset As Single = titleBarHeight * 0.42F
+            Dim footerOutset As Single = titleBarHeight * ZenleNor.Values.FilePickerTokens.FooterBottomInsetScale
             Dim footerBottom As Single = boundsPx.Bottom - footerOutset
             Dim footerTop As Single = footerBottom - footerHeight
 
@@ -102,10 +102,10 @@ Namespace ZenleNor.Components
             Dim footerReservedTop As Single = If(result.FooterVisualRect.IsEmpty, result.ContentRect.Bottom, result.FooterVisualRect.Top)
 
             If isSaveMode Then
-                Dim fileNameLabelHeight As Single = 18.0F * scaledDpi
-                Dim fileNameGap As Single = 6.0F * scaledDpi
-                Dim fileNameBoxHeight As Single = 40.0F * scaledDpi
-                Dim actionGap As Single = 8.0F * scaledDpi
+                Dim fileNameLabelHeight As Single = ZenleNor.Values.FilePickerTokens.FileNameLabelHeight * scaledDpi
+                Dim fileNameGap As Single = ZenleNor.Values.FilePickerTokens.FileNameLabelGap * scaledDpi
+                Dim fileNameBoxHeight As Single = ZenleNor.Values.FilePickerTokens.FileNameRowHeight * scaledDpi
+                Dim actionGap As Single = ZenleNor.Values.FilePickerTokens.FileNameRowGap * scaledDpi
 
                 ' At scaledDpi 1 the section is 18 + 6 + 40 = 64. The label top sits 72 above the
                 ' footer, for example 543.8 - 72 = 471.8.
@@ -140,7 +140,7 @@ Namespace ZenleNor.Components
 
             ' The minimum height may push the browser down past its computed bottom. The step
             ' that follows stops it at the file-name section, or at the footer.
-            Dim browserMinimumHeight As Single = 120.0F * scaledDpi
+            Dim browserMinimumHeight As Single = ZenleNor.Values.FilePickerTokens.BodyMinHeight * scaledDpi
             If browserBottom < browserTop + browserMinimumHeight Then
                 browserBottom = browserTop + browserMinimumHeight
             End If
@@ -165,8 +165,8 @@ Namespace ZenleNor.Components
             ' With zero insets, ButtonsBarRect equals FooterVisualRect. With no footer it keeps
             ' its default, empty value.
             If Not result.FooterVisualRect.IsEmpty Then
-                Dim footerActionInsetHorizontal As Single = 0.0F * scaledDpi
-                Dim footerActionInsetVertical As Single = 0.0F * scaledDpi * 0.72F
+                Dim footerActionInsetHorizontal As Single = ZenleNor.Values.FilePickerTokens.FooterInnerPadX * scaledDpi
+                Dim footerActionInsetVertical As Single = ZenleNor.Values.FilePickerTokens.FooterInnerPadY * scaledDpi * ZenleNor.Values.FilePickerTokens.FooterInnerPadYScale
                 Dim actionsLeft As Single = result.FooterVisualRect.Left + footerActionInsetHorizontal
                 Dim actionsTop As Single = result.FooterVisualRect.Top + footerActionInsetVertical
                 Dim actionsRight As Single = result.FooterVisualRect.Right - footerActionInsetHorizontal
@@ -178,7 +178,7 @@ Namespace ZenleNor.Components
             End If
 
             If Not result.ButtonsBarRect.IsEmpty Then
-                Dim footerExtraBottom As Single = 18.0F * scaledDpi
+                Dim footerExtraBottom As Single = ZenleNor.Values.FilePickerTokens.FooterLabelPadX * scaledDpi
                 ' The label needs a bar wider than 276 + 18 + 40 = 334 scaledDpi. On anything
                 ' narrower it is dropped.
                 Dim leftActionsClearance As Single = 276.0F * scaledDpi
@@ -188,7 +188,7 @@ Namespace ZenleNor.Components
                     result.ButtonsBarRect.Right - footerExtraBottom,
                     result.ButtonsBarRect.Bottom)
 
-                If result.FooterLabelRect.Right <= result.FooterLabelRect.Left + 40.0F * scaledDpi Then
+                If result.FooterLabelRect.Right <= result.FooterLabelRect.Left + ZenleNor.Values.FilePickerTokens.FooterLabelMinWidth * scaledDpi Then
                     result.FooterLabelRect = SKRect.Empty
                 End If
             End If
