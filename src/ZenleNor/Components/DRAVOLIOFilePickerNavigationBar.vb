@@ -45,15 +45,15 @@ Namespace ZenleNor.Components
             _canRefresh = True
 
             ' Stile toolbar volutamente compatto per il picker
-            HorizontalPaddingDip = 10.0F
-            VerticalInsetDip = 3.0F
-            GapDip = 8.0F
-            ItemHeightDip = 28.0F
+            HorizontalPaddingDip = ZenleNor.Values.FilePickerTokens.NavigationToolbarHorizontalPadding
+            VerticalInsetDip = ZenleNor.Values.FilePickerTokens.NavigationToolbarVerticalInset
+            GapDip = ZenleNor.Values.FilePickerTokens.NavigationToolbarGap
+            ItemHeightDip = ZenleNor.Values.FilePickerTokens.NavigationToolbarItemHeight
 
             _pathBox = New DRAVOLIOPathDisplayBox() With {
                 .Name = "FilePickerPathBox"
             }
-            Call AddControl("Path", _pathBox, 0, DRAVOLIOToolbarItemSizing.Fill, DRAVOLIOToolbarItemAlignment.Left, 220, 0)
+            Call AddControl("Path", _pathBox, 0, DRAVOLIOToolbarItemSizing.Fill, DRAVOLIOToolbarItemAlignment.Left, ZenleNor.Values.FilePickerTokens.NavigationPathMinWidth, 0)
 
             ' These ids must match the Case labels in OnToolbarButtonClicked, or clicks are
             ' silently ignored.
