@@ -2465,10 +2465,10 @@ Namespace ZenleNor.Components
             ' gives pad 27, gap 15, button height 63 and button width 177 px. A scale of 2.0 is
             ' treated as 1.22.
             Dim uiScale As Single = safeDpi * Math.Max(0.62F, Math.Min(1.22F, layoutScale))
-            Dim pad As Single = 18.0F * uiScale
-            Dim gap As Single = 10.0F * uiScale
-            Dim btnH As Single = 42.0F * uiScale
-            Dim btnW As Single = 118.0F * uiScale
+            Dim pad As Single = FilePickerTokens.FooterButtonOuterInsetX * uiScale
+            Dim gap As Single = FilePickerTokens.FooterButtonGap * uiScale
+            Dim btnH As Single = FilePickerTokens.FooterButtonHeight * uiScale
+            Dim btnW As Single = FilePickerTokens.FooterButtonWidth * uiScale
             Dim startX As Single = buttonsAreaPx.Left + pad
             Dim endX As Single = buttonsAreaPx.Right - pad
             Dim availableW As Single = Math.Max(1.0F, endX - startX)
