@@ -52,9 +52,9 @@ Namespace ZenleNor.Components
         Private _contentRect As SKRect = SKRect.Empty
         Private _ruleListRect As SKRect = SKRect.Empty
         Private _lastDpi As Single = 1.0F
-        Private _lastRuleRowHeightPx As Single = 38.0F
-        Private _lastRuleGapPx As Single = 6.0F
-        Private _lastRuleVisibleRows As Integer = 5
+        Private _lastRuleRowHeightPx As Single = FilterBuilderTokens.RowHeightDip
+        Private _lastRuleGapPx As Single = FilterBuilderTokens.RowGapDip
+        Private _lastRuleVisibleRows As Integer = FilterBuilderTokens.MaxVisibleRows
 
         Public Shared Function Create(Optional rules As IEnumerable(Of DRAVOLIOFilterRule) = Nothing) As DRAVOLIOFilterBuilder
             Dim control As New DRAVOLIOFilterBuilder()
@@ -126,7 +126,7 @@ Namespace ZenleNor.Components
         Public Function AddRule(fieldName As String, filterOperator As DRAVOLIOFilterOperator, Optional valueText As String = Nothing) As DRAVOLIOFilterBuilder
             ' The 64-rule cap is enforced here silently. The Add button and HitTestAction use the
             ' same limit.
-            If _rules.Count >= 64 Then Return Me
+            If _rules.Count >= FilterBuilderTokens.MaxStoredRules Then Return Me
             _rules.Add(New DRAVOLIOFilterRule(fieldName, filterOperator, valueText, True))
             ' The selection moves to the new rule without raising SelectedRuleChanged. Only
             ' RulesChanged fires.
@@ -138,7 +138,7 @@ Namespace ZenleNor.Components
         End Function
 
         Public Function AddRule(rule As DRAVOLIOFilterRule) As DRAVOLIOFilterBuilder
-            If rule Is Nothing OrElse _rules.Count >= 64 Then Return Me
+            If rule Is Nothing OrElse _rules.Count >= FilterBuilderTokens.MaxStoredRules Then Return Me
             ' The list stores the object returned by Clone, not the argument.
             _rules.Add(rule.Clone())
             SetSelectedRuleIndex(_rules.Count - 1, shouldRaiseEvent:=False)
@@ -208,17 +208,17 @@ Namespace ZenleNor.Components
             Dim sizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' The preferred and minimum sizes are fixed. They do not depend on the number of rules
             ' or the title length. Width is capped at 980 and height is unbounded.
-            Dim measured As SKSize = New SKSize(640.0F, 320.0F)
-            Dim minimum As SKSize = New SKSize(240.0F, 150.0F)
+            Dim measured As SKSize = New SKSize(FilterBuilderTokens.PreferredWidthDip, FilterBuilderTokens.PreferredHeightDip)
+            Dim minimum As SKSize = New SKSize(FilterBuilderTokens.ContractMinWidthDip, FilterBuilderTokens.ContractMinHeightDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 measured,
                 minimum,
-                New SKSize(980.0F, Single.PositiveInfinity),
+                New SKSize(FilterBuilderTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 sizeContext,
                 canGrowWidth:=True,
                 canGrowHeight:=True,
-                contentInset:=New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F))
+                contentInset:=New DRAVOLIOLayoutInset(FilterBuilderTokens.PaddingDip, FilterBuilderTokens.PaddingDip, FilterBuilderTokens.PaddingDip, FilterBuilderTokens.PaddingDip))
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As JalriRexContext, pixelBounds As SKRect)
@@ -303,7 +303,7 @@ Namespace ZenleNor.Components
             ' looks disabled can still be clicked, or the reverse.
             If _clearRect.Width > 1.0F Then DrawActionButton(canvas, ctx, _clearRect, dpi, "Clear", FilterAction.ClearRules, accent, _rules.Count > 0)
             If _removeRect.Width > 1.0F Then DrawActionButton(canvas, ctx, _removeRect, dpi, "Remove", FilterAction.RemoveRule, accent, _selectedRuleIndex >= 0)
-            If _addRect.Width > 1.0F Then DrawActionButton(canvas, ctx, _addRect, dpi, "+ Add", FilterAction.AddRule, accent, _rules.Count < 64)
+            If _addRect.Width > 1.0F Then DrawActionButton(canvas, ctx, _addRect, dpi, "+ Add", FilterAction.AddRule, accent, _rules.Count < FilterBuilderTokens.MaxStoredRules)
         End Sub
 
         Private Sub DrawActionButton(
@@ -320,14 +320,14 @@ Namespace ZenleNor.Components
 
             ' Alpha steps: disabled 18, idle 34, hover 58, pressed 84. Hover shows only while
             ' nothing is pressed, so dragging across other buttons does not light them.
-            Dim backgroundAlpha As Byte = If(enabled, CByte(34), CByte(18))
+            Dim backgroundAlpha As Byte = If(enabled, FilterBuilderTokens.ButtonFillAlpha, CByte(18))
             If enabled AndAlso _pressedAction = action Then
-                backgroundAlpha = 84
+                backgroundAlpha = FilterBuilderTokens.ButtonPressedAlpha
             ElseIf enabled AndAlso _hoverAction = action AndAlso _pressedAction = FilterAction.None Then
-                backgroundAlpha = 58
+                backgroundAlpha = FilterBuilderTokens.ButtonHoverAlpha
             End If
 
-            Dim radius = 12.0F * dpi
+            Dim radius = FilterBuilderTokens.ActionButtonRadiusDip * dpi
 
             Using background = New SKPaint() With {
                 .IsAntialias = True,
@@ -364,7 +364,7 @@ Namespace ZenleNor.Components
             _ruleListRect = New SKRect(content.Left, listTop, content.Right, listBottom)
 
             If _rules.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No filters added", _ruleListRect, dpi, DRAVOLIOTextStyle.Label, DRAVOLIOFilterBuilderPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No filters added", _ruleListRect, dpi, DRAVOLIOTextStyle.Label, DRAVOLIOFilterBuilderPolicy.ResolveMutedTextColor(ctx).WithAlpha(FilterBuilderTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center)
                 Return
             End If
 
@@ -396,18 +396,18 @@ Namespace ZenleNor.Components
             Dim selected = index = _selectedRuleIndex
             Dim hovered = index = _hoverRuleIndex
             Dim pressed = index = _pressedRuleIndex
-            Dim backgroundAlpha As Byte = 24
+            Dim backgroundAlpha As Byte = FilterBuilderTokens.RowFillAlpha
             ' Later assignments win, so the order of precedence is pressed, then hovered, then
             ' selected, then idle. A hovered selected row shows 36, not 82.
-            If selected Then backgroundAlpha = 82
-            If hovered Then backgroundAlpha = 36
-            If pressed Then backgroundAlpha = 58
+            If selected Then backgroundAlpha = FilterBuilderTokens.RowSelectedAlpha
+            If hovered Then backgroundAlpha = FilterBuilderTokens.RowHoverAlpha
+            If pressed Then backgroundAlpha = FilterBuilderTokens.RowPressedAlpha
 
             Dim radius = plan.RowRadiusPx
             Using background = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(backgroundAlpha)}
                 canvas.DrawRoundRect(rect, radius, radius, background)
             End Using
-            Using border = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(54)}
+            Using border = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(FilterBuilderTokens.RowStrokeAlpha)}
                 ' The stroke is inset by half its width so it stays inside the row, and the radius
                 ' shrinks by the same amount, to no less than 1 px.
                 canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), border)
@@ -752,7 +752,7 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Function HitTestAction(pt As SKPoint) As FilterAction
-            If _addRect.Contains(pt.X, pt.Y) AndAlso _rules.Count < 64 Then Return FilterAction.AddRule
+            If _addRect.Contains(pt.X, pt.Y) AndAlso _rules.Count < FilterBuilderTokens.MaxStoredRules Then Return FilterAction.AddRule
             If _removeRect.Contains(pt.X, pt.Y) AndAlso _selectedRuleIndex >= 0 Then Return FilterAction.RemoveRule
             If _clearRect.Contains(pt.X, pt.Y) AndAlso _rules.Count > 0 Then Return FilterAction.ClearRules
             Return FilterAction.None
