@@ -115,7 +115,7 @@ Namespace ZenleNor.Components
                     Continue For
                 End If
                 cloned.Add(rule.Clone())
-                If cloned.Count >= 64 Then
+                If cloned.Count >= FilterBuilderTokens.MaxStoredRules Then
                     Exit For
                 End If
             Next
@@ -141,7 +141,7 @@ Namespace ZenleNor.Components
             If itemCount <= 0 Then
                 Return 0
             End If
-            Dim maxTopIndex As Integer = Math.Max(0, itemCount - 5)
+            Dim maxTopIndex As Integer = Math.Max(0, itemCount - FilterBuilderTokens.MaxVisibleRows)
             Dim topIndex As Integer = Math.Max(0, Math.Min(currentTopIndex, maxTopIndex))
             If selectedIndex < 0 Then
                 Return topIndex
@@ -149,8 +149,8 @@ Namespace ZenleNor.Components
             If selectedIndex < topIndex Then
                 Return Math.Max(0, selectedIndex)
             End If
-            If selectedIndex >= topIndex + 5 Then
-                Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - 5 + 1))
+            If selectedIndex >= topIndex + FilterBuilderTokens.MaxVisibleRows Then
+                Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - FilterBuilderTokens.MaxVisibleRows + 1))
             End If
             Return topIndex
         End Function
@@ -210,11 +210,11 @@ Namespace ZenleNor.Components
 
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
             ' Alpha 232 is applied whether the colour comes from the theme or from the default.
-            Return If(ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing, ctx.TextColorTheme.PrimaryText.WithAlpha(232), Color.Text.Primary.WithAlpha(232))
+            Return If(ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing, ctx.TextColorTheme.PrimaryText.WithAlpha(FilterBuilderTokens.TextAlpha), Color.Text.Primary.WithAlpha(FilterBuilderTokens.TextAlpha))
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
-            Return If(ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(164), Color.Text.Secondary.WithAlpha(164))
+            Return If(ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(FilterBuilderTokens.MutedTextAlpha), Color.Text.Secondary.WithAlpha(FilterBuilderTokens.MutedTextAlpha))
         End Function
 
         Friend Shared Function HasNoQueryExecutionPath() As Boolean
