@@ -188,7 +188,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
     Public Function AddColumn(columnKey As String, title As String) As DRAVOLIOKanbanBoard
         ' At most 12 columns; further adds and duplicate keys (case-insensitive) are ignored and
         ' return the board for chaining.
-        If _columns.Count >= 12 Then
+        If _columns.Count >= KanbanBoardTokens.MaxColumns Then
             Return Me
         End If
 
@@ -221,7 +221,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
                             Optional detail As String = Nothing,
                             Optional badgeText As String = Nothing) As DRAVOLIOKanbanBoard
         ' The board holds at most 256 cards in total; extra adds are ignored without an error.
-        If CardCount >= 256 Then
+        If CardCount >= KanbanBoardTokens.MaxCards Then
             Return Me
         End If
 
@@ -444,7 +444,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
 
         ' Leaves the last layout plan's visible cards, or 5 when no layout plan is available. For
         ' example, 8 cards with 5 visible gives a max top of 3, and 4 cards gives 0.
-        Return Math.Max(0, column.Cards.Count - If(_lastLayoutPlan Is Nothing, 5, _lastLayoutPlan.MaxVisibleCardsPerColumn))
+        Return Math.Max(0, column.Cards.Count - If(_lastLayoutPlan Is Nothing, KanbanBoardTokens.MaxVisibleCardsPerColumn, _lastLayoutPlan.MaxVisibleCardsPerColumn))
     End Function
 
 #End Region
@@ -482,17 +482,17 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         Dim resolvedContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         ' Desired size 860×460, minimum 560×320, width capped at 1280, height unbounded, with a 16
         ' px inset on every side.
-        Dim desired As New SKSize(860.0F, 460.0F)
-        Dim min As New SKSize(560.0F, 320.0F)
+        Dim desired As New SKSize(KanbanBoardTokens.PreferredWidthDip, KanbanBoardTokens.PreferredHeightDip)
+        Dim min As New SKSize(KanbanBoardTokens.MinWidthDip, KanbanBoardTokens.MinHeightDip)
         Return DRAVOLIOSizeResolver.FromMeasured(
             desired,
             min,
-            New SKSize(1280.0F, Single.PositiveInfinity),
+            New SKSize(KanbanBoardTokens.MaxWidthDip, Single.PositiveInfinity),
             intent,
             resolvedContext,
             True,
             True,
-            New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
+            New DRAVOLIOLayoutInset(KanbanBoardTokens.PaddingDip, KanbanBoardTokens.PaddingDip, KanbanBoardTokens.PaddingDip, KanbanBoardTokens.PaddingDip),
             DRAVOLIOLayoutInset.Empty,
             DRAVOLIOLayoutInset.Empty,
             False)
@@ -630,7 +630,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
                                                        _boardRect,
                                                        dpi,
                                                        DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
-                                                       DRAVOLIOKanbanBoardPolicy.ResolveMutedTextColor(ctx).WithAlpha(132),
+                                                       DRAVOLIOKanbanBoardPolicy.ResolveMutedTextColor(ctx).WithAlpha(KanbanBoardTokens.EmptyTextAlpha),
                                                        TypographyTextPrimitives.TextAlign.Center,
                                                        False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
             Return
@@ -682,7 +682,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         Dim isDragTarget As Boolean = _draggingCard AndAlso
                                       columnIndex = _dragTargetColumnIndex AndAlso
                                       columnIndex <> _pressedColumnIndex
-        Dim fillAlpha As Byte = If(isSelected, CByte(48), CByte(20))
+        Dim fillAlpha As Byte = If(isSelected, KanbanBoardTokens.ColumnSelectedAlpha, KanbanBoardTokens.ColumnFillAlpha)
         If isDragTarget Then
             fillAlpha = CByte(Math.Min(255, 82))
         End If
@@ -699,7 +699,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = accent.WithAlpha(48)
+            .Color = accent.WithAlpha(KanbanBoardTokens.ColumnStrokeAlpha)
         }
             canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), strokePaint)
         End Using
@@ -750,7 +750,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         If column.Cards.Count = 0 Then
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No cards", listRect, dpi,
                                                        DRAVOLIOTypography.DRAVOLIOTextStyle.Micro,
-                                                       DRAVOLIOKanbanBoardPolicy.ResolveMutedTextColor(ctx).WithAlpha(132),
+                                                       DRAVOLIOKanbanBoardPolicy.ResolveMutedTextColor(ctx).WithAlpha(KanbanBoardTokens.EmptyTextAlpha),
                                                        TypographyTextPrimitives.TextAlign.Center,
                                                        False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
             Return
@@ -803,19 +803,19 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         Dim card As KanbanCardState = _columns(columnIndex).Cards(cardIndex)
         Dim isSelected As Boolean = columnIndex = _selectedColumnIndex AndAlso cardIndex = _selectedCardIndex
         Dim isHover As Boolean = columnIndex = _hoverColumnIndex AndAlso cardIndex = _hoverCardIndex
-        Dim fillAlpha As Byte = 30
+        Dim fillAlpha As Byte = KanbanBoardTokens.CardFillAlpha
         If isSelected Then
-            fillAlpha = 88
+            fillAlpha = KanbanBoardTokens.CardSelectedAlpha
         End If
 
         If isHover Then
-            fillAlpha = 52
+            fillAlpha = KanbanBoardTokens.CardHoverAlpha
         End If
 
         ' Later checks win: pressed (76) beats hover (52), which beats selected (88), which beats
         ' the base (30). A hovered selected card therefore shows the hover fill.
         If columnIndex = _pressedColumnIndex AndAlso cardIndex = _pressedCardIndex Then
-            fillAlpha = 76
+            fillAlpha = KanbanBoardTokens.CardPressedAlpha
         End If
 
         Dim radius As Single = plan.CardRadiusPx
@@ -831,7 +831,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = accent.WithAlpha(54)
+            .Color = accent.WithAlpha(KanbanBoardTokens.CardStrokeAlpha)
         }
             canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), Math.Max(1.0F, radius - 0.5F * dpi), stroke)
         End Using
@@ -912,7 +912,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
         Using fill As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = accent.WithAlpha(38)
+            .Color = accent.WithAlpha(KanbanBoardTokens.BadgeFillAlpha)
         }
             canvas.DrawRoundRect(rect, radius, radius, fill)
         End Using
@@ -1271,7 +1271,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
 
         Dim column As KanbanColumnState = _columns(columnIndex)
         Dim visibleCardCount As Integer = If(_lastLayoutPlan Is Nothing,
-                                             5,
+                                             KanbanBoardTokens.MaxVisibleCardsPerColumn,
                                              _lastLayoutPlan.MaxVisibleCardsPerColumn)
         If column Is Nothing OrElse column.Cards.Count <= visibleCardCount Then
             Return False
@@ -1307,7 +1307,7 @@ Partial Public NotInheritable Class DRAVOLIOKanbanBoard
 
         ' Guards against _leftColumnIndex pointing past the last column, for example after the
         ' board was cleared. The fallback of 4 applies before any layout plan exists.
-        Dim visibleCount As Integer = Math.Min(If(_lastLayoutPlan Is Nothing, 4,
+        Dim visibleCount As Integer = Math.Min(If(_lastLayoutPlan Is Nothing, KanbanBoardTokens.MaxVisibleColumns,
                                                   _lastLayoutPlan.MaxVisibleColumns),
                                                _columns.Count - _leftColumnIndex)
         If visibleCount <= 0 Then
