@@ -112,7 +112,7 @@ Namespace ZenleNor.Components
                                                         ByVal columnCount As Integer) As Integer
             If columnCount <= 0 Then Return 0
 
-            Dim maxLeftIndex As Integer = Math.Max(0, columnCount - 4)
+            Dim maxLeftIndex As Integer = Math.Max(0, columnCount - KanbanBoardTokens.MaxVisibleColumns)
             Dim normalizedLeft As Integer = Math.Max(0, Math.Min(currentLeftIndex, maxLeftIndex))
             If selectedIndex < 0 Then Return normalizedLeft
 
@@ -120,8 +120,8 @@ Namespace ZenleNor.Components
                 Return Math.Max(0, selectedIndex)
             End If
 
-            If selectedIndex >= normalizedLeft + 4 Then
-                Return Math.Max(0, Math.Min(maxLeftIndex, selectedIndex - 4 + 1))
+            If selectedIndex >= normalizedLeft + KanbanBoardTokens.MaxVisibleColumns Then
+                Return Math.Max(0, Math.Min(maxLeftIndex, selectedIndex - KanbanBoardTokens.MaxVisibleColumns + 1))
             End If
 
             Return normalizedLeft
@@ -135,7 +135,7 @@ Namespace ZenleNor.Components
                                                       ByVal cardCount As Integer) As Integer
             If cardCount <= 0 Then Return 0
 
-            Dim maxTopIndex As Integer = Math.Max(0, cardCount - 5)
+            Dim maxTopIndex As Integer = Math.Max(0, cardCount - KanbanBoardTokens.MaxVisibleCardsPerColumn)
             Dim normalizedTop As Integer = Math.Max(0, Math.Min(currentTopIndex, maxTopIndex))
             If selectedIndex < 0 Then Return normalizedTop
 
@@ -143,8 +143,8 @@ Namespace ZenleNor.Components
                 Return Math.Max(0, selectedIndex)
             End If
 
-            If selectedIndex >= normalizedTop + 5 Then
-                Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - 5 + 1))
+            If selectedIndex >= normalizedTop + KanbanBoardTokens.MaxVisibleCardsPerColumn Then
+                Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - KanbanBoardTokens.MaxVisibleCardsPerColumn + 1))
             End If
 
             Return normalizedTop
@@ -202,18 +202,18 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared Function ResolvePrimaryTextColor(ByVal ctx As JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(KanbanBoardTokens.TextAlpha)
             End If
 
-            Return Color.Text.Primary.WithAlpha(232)
+            Return Color.Text.Primary.WithAlpha(KanbanBoardTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ByVal ctx As JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(KanbanBoardTokens.MutedTextAlpha)
             End If
 
-            Return Color.Text.Secondary.WithAlpha(164)
+            Return Color.Text.Secondary.WithAlpha(KanbanBoardTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>
