@@ -374,9 +374,9 @@ Namespace ZenleNor.Components
             ' fall to a single lane.
             Select Case resolvedProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    maxVisibleColumns = 4
+                    maxVisibleColumns = ZenleNor.Values.KanbanBoardTokens.MaxVisibleColumns
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    maxVisibleColumns = Math.Min(3, 4)
+                    maxVisibleColumns = Math.Min(3, ZenleNor.Values.KanbanBoardTokens.MaxVisibleColumns)
                 Case DRAVOLIOResponsiveLayoutMode.Compact
                     maxVisibleColumns = 2
                 Case Else
@@ -387,13 +387,13 @@ Namespace ZenleNor.Components
             ' Full shows 5 cards per lane, Dense 4, Compact 3, and every other mode 2.
             Select Case resolvedProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    maxVisibleCardsPerColumn = 5
+                    maxVisibleCardsPerColumn = ZenleNor.Values.KanbanBoardTokens.MaxVisibleCardsPerColumn
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    maxVisibleCardsPerColumn = Math.Min(4, 5)
+                    maxVisibleCardsPerColumn = Math.Min(4, ZenleNor.Values.KanbanBoardTokens.MaxVisibleCardsPerColumn)
                 Case DRAVOLIOResponsiveLayoutMode.Compact
-                    maxVisibleCardsPerColumn = Math.Min(3, 5)
+                    maxVisibleCardsPerColumn = Math.Min(3, ZenleNor.Values.KanbanBoardTokens.MaxVisibleCardsPerColumn)
                 Case Else
-                    maxVisibleCardsPerColumn = Math.Min(2, 5)
+                    maxVisibleCardsPerColumn = Math.Min(2, ZenleNor.Values.KanbanBoardTokens.MaxVisibleCardsPerColumn)
             End Select
 
             ' Hidden header and footer parts pass zero for both their height and their gap, so
@@ -401,22 +401,22 @@ Namespace ZenleNor.Components
             ' line shows and 48 DIP when it does not, both scaled by the content scale.
             Return New DRAVOLIOKanbanBoardLayoutPlan(
                 profile:=resolvedProfile,
-                paddingPx:=ScaleDip(16.0F, dpi, chromeScale),
-                headerHeightPx:=If(canShowHeader, ScaleDip(42.0F, dpi, chromeScale), 0.0F),
+                paddingPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.PaddingDip, dpi, chromeScale),
+                headerHeightPx:=If(canShowHeader, ScaleDip(ZenleNor.Values.KanbanBoardTokens.HeaderHeightDip, dpi, chromeScale), 0.0F),
                 headerGapPx:=If(canShowHeader, ScaleDip(10.0F, dpi, gapScale), 0.0F),
-                footerHeightPx:=If(canShowFooter, ScaleDip(26.0F, dpi, chromeScale), 0.0F),
+                footerHeightPx:=If(canShowFooter, ScaleDip(ZenleNor.Values.KanbanBoardTokens.FooterHeightDip, dpi, chromeScale), 0.0F),
                 footerGapPx:=If(canShowFooter, ScaleDip(8.0F, dpi, gapScale), 0.0F),
-                columnGapPx:=ScaleDip(12.0F, dpi, gapScale),
-                columnPaddingPx:=ScaleDip(10.0F, dpi, chromeScale),
-                columnHeaderHeightPx:=ScaleDip(34.0F, dpi, chromeScale),
-                columnRadiusPx:=ScaleDip(18.0F, dpi, chromeScale),
-                cardHeightPx:=ScaleDip(If(canShowCardDetail, 62.0F, 48.0F), dpi, contentScale),
-                cardGapPx:=ScaleDip(8.0F, dpi, gapScale),
-                cardRadiusPx:=ScaleDip(14.0F, dpi, chromeScale),
+                columnGapPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.ColumnGapDip, dpi, gapScale),
+                columnPaddingPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.ColumnPaddingDip, dpi, chromeScale),
+                columnHeaderHeightPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.ColumnHeaderHeightDip, dpi, chromeScale),
+                columnRadiusPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.ColumnRadiusDip, dpi, chromeScale),
+                cardHeightPx:=ScaleDip(If(canShowCardDetail, ZenleNor.Values.KanbanBoardTokens.CardHeightDip, 48.0F), dpi, contentScale),
+                cardGapPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.CardGapDip, dpi, gapScale),
+                cardRadiusPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.CardRadiusDip, dpi, chromeScale),
                 cardInnerPaddingPx:=ScaleDip(10.0F, dpi, chromeScale),
-                badgeWidthPx:=ScaleDip(46.0F, dpi, chromeScale),
-                badgeHeightPx:=ScaleDip(20.0F, dpi, chromeScale),
-                badgeRadiusPx:=ScaleDip(10.0F, dpi, chromeScale),
+                badgeWidthPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.BadgeWidthDip, dpi, chromeScale),
+                badgeHeightPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.BadgeHeightDip, dpi, chromeScale),
+                badgeRadiusPx:=ScaleDip(ZenleNor.Values.KanbanBoardTokens.BadgeRadiusDip, dpi, chromeScale),
                 badgeGapPx:=ScaleDip(8.0F, dpi, gapScale),
                 markerWidthPx:=ScaleDip(2.0F, dpi, chromeScale),
                 markerInsetPx:=ScaleDip(10.0F, dpi, gapScale),
