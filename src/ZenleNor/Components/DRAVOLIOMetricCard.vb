@@ -305,10 +305,10 @@ Namespace ZenleNor.Components
             ' The intrinsic size depends only on compact mode: 300 x 102 compact, 300 x 142
             ' otherwise, at least 140 x 72, at most 620 wide. Height is unbounded so the card can
             ' stretch vertically.
-            Dim preferredHeightDip As Single = If(_isCompact, 102.0F, 142.0F)
-            Dim preferred As New SKSize(300.0F, preferredHeightDip)
-            Dim min As New SKSize(140.0F, 72.0F)
-            Dim max As New SKSize(620.0F, Single.PositiveInfinity)
+            Dim preferredHeightDip As Single = If(_isCompact, MetricCardTokens.CompactHeightDip, MetricCardTokens.PreferredHeightDip)
+            Dim preferred As New SKSize(MetricCardTokens.PreferredWidthDip, preferredHeightDip)
+            Dim min As New SKSize(MetricCardTokens.ContractMinWidthDip, MetricCardTokens.ContractMinHeightDip)
+            Dim max As New SKSize(MetricCardTokens.MaxWidthDip, Single.PositiveInfinity)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferred,
@@ -409,7 +409,7 @@ Namespace ZenleNor.Components
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = toneColor.WithAlpha(CByte(218))
+                .Color = toneColor.WithAlpha(MetricCardTokens.AccentAlpha)
             }
                 ' A corner radius of half the width gives the rail fully rounded ends.
                 canvas.DrawRoundRect(
@@ -508,7 +508,7 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = toneColor.WithAlpha(CByte(32))
+                .Color = toneColor.WithAlpha(MetricCardTokens.PillFillAlpha)
             }
                 canvas.DrawRoundRect(rect, radius, radius, fillPaint)
             End Using
@@ -538,7 +538,7 @@ Namespace ZenleNor.Components
                 Inset(rect, 8.0F * plan.Dpi),
                 plan.Dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Micro,
-                toneColor.WithAlpha(CByte(230)),
+                toneColor.WithAlpha(MetricCardTokens.TrendTextAlpha),
                 TypographyTextPrimitives.TextAlign.Center)
         End Sub
 
@@ -679,7 +679,7 @@ Namespace ZenleNor.Components
                 Using fillPaint As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = toneColor.WithAlpha(CByte(22))
+                    .Color = toneColor.WithAlpha(MetricCardTokens.SparklineFillAlpha)
                 }
                     ' The fill is drawn before the line so the stroke stays on top of the shaded
                     ' area.
@@ -692,7 +692,7 @@ Namespace ZenleNor.Components
                     .StrokeWidth = Math.Max(1.35F * plan.Dpi, 1.0F),
                     .StrokeCap = SKStrokeCap.Round,
                     .StrokeJoin = SKStrokeJoin.Round,
-                    .Color = toneColor.WithAlpha(CByte(190))
+                    .Color = toneColor.WithAlpha(MetricCardTokens.SparklineAlpha)
                 }
                     canvas.DrawPath(linePath, linePaint)
                 End Using
@@ -760,7 +760,7 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared ReadOnly Thresholds As DRAVOLIOResponsiveLayoutThresholds =
             New DRAVOLIOResponsiveLayoutThresholds(
-                300.0F, 142.0F,
+                MetricCardTokens.PreferredWidthDip, MetricCardTokens.PreferredHeightDip,
                 240.0F, 116.0F,
                 180.0F, 84.0F,
                 128.0F, 58.0F)
@@ -970,22 +970,22 @@ Namespace ZenleNor.Components
             ' reserved for hidden elements or visible elements get zero height.
             Return New DRAVOLIOMetricCardLayoutPlan(
                 safeProfile,
-                16.0F * gapMultiplier,
+                MetricCardTokens.PaddingDip * gapMultiplier,
                 If(veryCompact, 8.0F, 12.0F) * gapMultiplier,
                 If(safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed, 0.0F,
-                    24.0F * chromeMultiplier),
+                    MetricCardTokens.HeaderHeightDip * chromeMultiplier),
                 If(veryCompact, 3.0F, 8.0F) * gapMultiplier,
-                42.0F * contentMultiplier,
+                MetricCardTokens.ValueHeightDip * contentMultiplier,
                 If(hasSubtitle AndAlso Not veryCompact,
-                    22.0F * contentMultiplier, 0.0F),
+                    MetricCardTokens.SubtitleHeightDip * contentMultiplier, 0.0F),
                 If(
                     sparklineSampleCount >= 2 AndAlso Not compact,
-                    24.0F * contentMultiplier,
+                    MetricCardTokens.SparklineHeightDip * contentMultiplier,
                     0.0F),
-                3.0F * chromeMultiplier,
-                24.0F * chromeMultiplier,
-                56.0F * chromeMultiplier,
-                12.0F * chromeMultiplier,
+                MetricCardTokens.AccentRailWidthDip * chromeMultiplier,
+                MetricCardTokens.TrendPillHeightDip * chromeMultiplier,
+                MetricCardTokens.TrendPillMinWidthDip * chromeMultiplier,
+                MetricCardTokens.TrendPillRadiusDip * chromeMultiplier,
                 Not (safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed),
                 normalizedTrendVisible AndAlso Not compact AndAlso
                     safeProfile.AvailableSizeDip.Width >= 220.0F,
