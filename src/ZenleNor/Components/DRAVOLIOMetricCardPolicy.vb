@@ -170,15 +170,15 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolveTitleColor(ctx As JalriRexContext) As SkiaSharp.SKColor
             ' An alpha of 178 out of 255 is about 70% opacity. Value text uses 238 (about 93%) and
             ' subtitles use 160 (about 63%).
-            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(178), Color.Text.Secondary.WithAlpha(178))
+            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(MetricCardTokens.TitleTextAlpha), Color.Text.Secondary.WithAlpha(MetricCardTokens.TitleTextAlpha))
         End Function
 
         Friend Shared Function ResolveValueColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.PrimaryText.WithAlpha(238), Color.Text.Primary.WithAlpha(238))
+            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.PrimaryText.WithAlpha(MetricCardTokens.ValueTextAlpha), Color.Text.Primary.WithAlpha(MetricCardTokens.ValueTextAlpha))
         End Function
 
         Friend Shared Function ResolveSubtitleColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(160), Color.Text.Secondary.WithAlpha(160))
+            Return If(ctx?.TextColorTheme IsNot Nothing, ctx.TextColorTheme.SecondaryText.WithAlpha(MetricCardTokens.SubtitleTextAlpha), Color.Text.Secondary.WithAlpha(MetricCardTokens.SubtitleTextAlpha))
         End Function
 
         ''' <summary>
