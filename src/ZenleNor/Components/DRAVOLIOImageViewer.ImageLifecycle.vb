@@ -14,7 +14,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
     ''' </summary>
     Public Function ZoomIn() As DRAVOLIOImageViewer
         _fitMode = False
-        SetZoomInternal(_zoom * 1.2F, raiseEvents:=True)
+        SetZoomInternal(_zoom * ZenleNor.Values.ImageViewerTokens.ZoomStep, raiseEvents:=True)
         Return Me
     End Function
 
@@ -23,7 +23,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
     ''' </summary>
     Public Function ZoomOut() As DRAVOLIOImageViewer
         _fitMode = False
-        SetZoomInternal(_zoom / 1.2F, raiseEvents:=True)
+        SetZoomInternal(_zoom / ZenleNor.Values.ImageViewerTokens.ZoomStep, raiseEvents:=True)
         Return Me
     End Function
 
@@ -42,7 +42,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         _fitMode = False
         ' The floor is 0.02 rather than the fit zoom, so 1.0 is allowed below fit. It stays until
         ' a resize raises the fit zoom to or above it, which snaps back to fit.
-        _zoom = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(1.0F, 0.02F, 8.0F)
+        _zoom = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(1.0F, ZenleNor.Values.ImageViewerTokens.MinUsefulScale, ZenleNor.Values.ImageViewerTokens.MaxZoom)
         _panX = 0.0F
         _panY = 0.0F
         ClampPanToViewport()
@@ -78,7 +78,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
     End Function
 
     Private Sub SetZoomInternal(value As Single, raiseEvents As Boolean)
-        Dim normalized As Single = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(value, ResolveFitZoom(), 8.0F)
+        Dim normalized As Single = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(value, ResolveFitZoom(), ZenleNor.Values.ImageViewerTokens.MaxZoom)
         ' Changes under 0.0001 count as no change and raise no event.
         If Math.Abs(_zoom - normalized) < 0.0001F Then Return
 
@@ -99,7 +99,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         ' The old zoom is kept because the anchored pan is computed from the old and new zoom
         ' before _zoom is updated.
         Dim previousZoom As Single = _zoom
-        Dim normalized As Single = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(value, ResolveFitZoom(), 8.0F)
+        Dim normalized As Single = DRAVOLIOImageViewerVisualPolicy.NormalizeZoom(value, ResolveFitZoom(), ZenleNor.Values.ImageViewerTokens.MaxZoom)
         If Math.Abs(_zoom - normalized) < 0.0001F Then Return
 
         _fitMode = False

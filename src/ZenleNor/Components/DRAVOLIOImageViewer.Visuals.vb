@@ -48,11 +48,11 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared Function NormalizeZoom(value As Single, minimum As Single, maximum As Single) As Single
             If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then value = 1.0F
-            Dim low As Single = Math.Max(0.02F, minimum)
+            Dim low As Single = Math.Max(ZenleNor.Values.ImageViewerTokens.MinUsefulScale, minimum)
             ' The upper bound is never above 8 unless the minimum is, and never below the lower
             ' bound. With minimum 0.01 and maximum 20 the range is 0.02..8; with minimum 10 and
             ' maximum 5 both bounds are 10.
-            Dim high As Single = Math.Max(low, Math.Min(maximum, 8.0F))
+            Dim high As Single = Math.Max(low, Math.Min(maximum, ZenleNor.Values.ImageViewerTokens.MaxZoom))
             Return Math.Max(low, Math.Min(high, value))
         End Function
 

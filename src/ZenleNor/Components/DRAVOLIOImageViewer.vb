@@ -862,10 +862,10 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         ' Shadow shifted down by 2 × dpi (3 px at dpi 1.5) in black at alpha 24.
         Dim shadowRect As New SKRect(
             imageRect.Left,
-            imageRect.Top + 2.0F * dpi,
+            imageRect.Top + ImageViewerTokens.ImageShadowOffsetDip * dpi,
             imageRect.Right,
-            imageRect.Bottom + 2.0F * dpi)
-        DRAVOLIOShadowPainter.DrawFlatRoundRectShadow(canvas, shadowRect, radius, SKColors.Black.WithAlpha(24))
+            imageRect.Bottom + ImageViewerTokens.ImageShadowOffsetDip * dpi)
+        DRAVOLIOShadowPainter.DrawFlatRoundRectShadow(canvas, shadowRect, radius, SKColors.Black.WithAlpha(ImageViewerTokens.ImageShadowAlpha))
     End Sub
 
     Private Sub DrawImageBorder(canvas As SKCanvas, ctx As JalriRexContext, stage As SKRect, imageRect As SKRect, dpi As Single)
@@ -877,7 +877,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         Using paint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
+            .StrokeWidth = Math.Max(1.0F, ImageViewerTokens.ImageBorderStrokeDip * dpi),
             .Color = ColorMath.WithAlpha(DRAVOLIOMediaVisualStyleResolver.Resolve(ctx, dpi).Stage.BorderOuter, 58)
         }
             Dim radius As Single = ResolveImageCornerRadius(imageRect, dpi)
@@ -906,7 +906,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
     Private Sub DrawEmptyState(canvas As SKCanvas, ctx As JalriRexContext, rect As SKRect, dpi As Single)
         ' A 48 × dpi picture icon sits just above the vertical centre, with the title and hint
         ' stacked below it.
-        Dim iconSize As Single = 48.0F * dpi
+        Dim iconSize As Single = ImageViewerTokens.EmptyGlyphSizeDip * dpi
         Dim iconRect As New SKRect(rect.MidX - iconSize / 2.0F, rect.MidY - iconSize - 4.0F * dpi, rect.MidX + iconSize / 2.0F, rect.MidY - 4.0F * dpi)
         Using paint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, 2.0F * dpi)}
             paint.Color = ResolveAccentColor(ctx).WithAlpha(184)
@@ -923,7 +923,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             titleRect,
             dpi,
             DRAVOLIOTypography.DRAVOLIOTextStyle.Title,
-            ResolvePrimaryTextColor(ctx).WithAlpha(232),
+            ResolvePrimaryTextColor(ctx).WithAlpha(ImageViewerTokens.TextAlpha),
             TypographyTextPrimitives.TextAlign.Center)
 
         Dim subtitleRect As New SKRect(rect.Left, titleRect.Bottom + 2.0F * dpi, rect.Right, titleRect.Bottom + 22.0F * dpi)
@@ -934,7 +934,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             subtitleRect,
             dpi,
             DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
-            ResolveMutedTextColor(ctx).WithAlpha(184),
+            ResolveMutedTextColor(ctx).WithAlpha(ImageViewerTokens.MutedTextAlpha),
             TypographyTextPrimitives.TextAlign.Center)
     End Sub
 
@@ -1329,9 +1329,9 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         ' Each notch scales zoom by 1.2 about the pointer, so 1.0 becomes 1.2 and then 1.44.
         ' Zooming out divides by the same factor.
         If delta > 0 Then
-            SetZoomAroundPoint(_zoom * 1.2F, ptPx, raiseEvents:=True)
+            SetZoomAroundPoint(_zoom * ImageViewerTokens.ZoomStep, ptPx, raiseEvents:=True)
         ElseIf delta < 0 Then
-            SetZoomAroundPoint(_zoom / 1.2F, ptPx, raiseEvents:=True)
+            SetZoomAroundPoint(_zoom / ImageViewerTokens.ZoomStep, ptPx, raiseEvents:=True)
         End If
     End Sub
 
@@ -1383,13 +1383,13 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             ' Arrow keys pan 22 × dpi per press, for example 33 px at dpi 1.5. Left and right swap
             ' in right-to-left layouts. PanBy does nothing in fit mode.
             Case Keys.Left
-                PanBy(If(DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), 22.0F, -22.0F) * PixelSnap.SafeDpi(ctx.Dpi), 0.0F) : Return True
+                PanBy(If(DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), ImageViewerTokens.PanKeyboardStepDip, -ImageViewerTokens.PanKeyboardStepDip) * PixelSnap.SafeDpi(ctx.Dpi), 0.0F) : Return True
             Case Keys.Right
-                PanBy(If(DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), -22.0F, 22.0F) * PixelSnap.SafeDpi(ctx.Dpi), 0.0F) : Return True
+                PanBy(If(DRAVOLIOImageViewerVisualPolicy.ResolveRightToLeft(), -ImageViewerTokens.PanKeyboardStepDip, ImageViewerTokens.PanKeyboardStepDip) * PixelSnap.SafeDpi(ctx.Dpi), 0.0F) : Return True
             Case Keys.Up
-                PanBy(0.0F, -22.0F * PixelSnap.SafeDpi(ctx.Dpi)) : Return True
+                PanBy(0.0F, -ImageViewerTokens.PanKeyboardStepDip * PixelSnap.SafeDpi(ctx.Dpi)) : Return True
             Case Keys.Down
-                PanBy(0.0F, 22.0F * PixelSnap.SafeDpi(ctx.Dpi)) : Return True
+                PanBy(0.0F, ImageViewerTokens.PanKeyboardStepDip * PixelSnap.SafeDpi(ctx.Dpi)) : Return True
             Case Else
                 Return False
         End Select
