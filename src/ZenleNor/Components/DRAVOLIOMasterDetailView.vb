@@ -50,7 +50,7 @@ Namespace ZenleNor.Components
         ''' Index of the first painted row. Only wheel, selection and normalization change it.
         ''' </summary>
         Private _topIndex As Integer
-        Private _lastVisibleCount As Integer = 7
+        Private _lastVisibleCount As Integer = MasterDetailViewTokens.MaxVisibleItems
 
         ''' <summary>
         ''' Geometry from the last paint. Input handlers read these rects, so they reflect the
@@ -132,7 +132,7 @@ Namespace ZenleNor.Components
 
             ' Beyond 96 items further adds are ignored silently, and the call still returns Me for
             ' chaining.
-            If _items.Count >= 96 Then
+            If _items.Count >= MasterDetailViewTokens.MaxItems Then
                 Return Me
             End If
 
@@ -223,14 +223,14 @@ Namespace ZenleNor.Components
             ' Fixed intrinsic metrics: preferred 820 x 520, minimum 260 x 200, width capped at
             ' 1280 with unbounded height, and a uniform 16 px inset.
             Return DRAVOLIOSizeResolver.FromMeasured(
-                New SKSize(820.0F, 520.0F),
-                New SKSize(260.0F, 200.0F),
-                New SKSize(1280.0F, Single.PositiveInfinity),
+                New SKSize(MasterDetailViewTokens.PreferredWidthDip, MasterDetailViewTokens.PreferredHeightDip),
+                New SKSize(MasterDetailViewTokens.ContractMinWidthDip, MasterDetailViewTokens.ContractMinHeightDip),
+                New SKSize(MasterDetailViewTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 normalizedContext,
                 True,
                 True,
-                New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
+                New DRAVOLIOLayoutInset(MasterDetailViewTokens.PaddingDip, MasterDetailViewTokens.PaddingDip, MasterDetailViewTokens.PaddingDip, MasterDetailViewTokens.PaddingDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
@@ -322,9 +322,9 @@ Namespace ZenleNor.Components
 
         Private Sub DrawMasterPane(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOMasterDetailViewLayoutPlan, ByVal accent As SKColor, ByVal isRtl As Boolean)
             If plan Is Nothing Then Return
-            DrawPaneBackground(canvas, rect, dpi, plan, accent, 18)
+            DrawPaneBackground(canvas, rect, dpi, plan, accent, MasterDetailViewTokens.MasterPaneFillAlpha)
             If _items.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No master items yet", Inset(rect, plan.ItemPaddingPx), dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No master items yet", Inset(rect, plan.ItemPaddingPx), dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(MasterDetailViewTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
                 Return
             End If
 
@@ -367,13 +367,13 @@ Namespace ZenleNor.Components
             Dim isHover As Boolean = index = _hoverIndex
             Dim isPressed As Boolean = index = _pressedIndex
 
-            Dim fillColor As SKColor = accent.WithAlpha(12)
-            If isSelected Then fillColor = accent.WithAlpha(70)
+            Dim fillColor As SKColor = accent.WithAlpha(MasterDetailViewTokens.ItemFillAlpha)
+            If isSelected Then fillColor = accent.WithAlpha(MasterDetailViewTokens.ItemSelectedAlpha)
             ' Fill precedence is pressed over hover over selected over the default tint, because
             ' each later test overwrites the earlier colour; a hovered selected row shows the
             ' hover tint, with the selected stroke and rail still drawn on top.
-            If isHover Then fillColor = accent.WithAlpha(36)
-            If isPressed Then fillColor = accent.WithAlpha(54)
+            If isHover Then fillColor = accent.WithAlpha(MasterDetailViewTokens.ItemHoverAlpha)
+            If isPressed Then fillColor = accent.WithAlpha(MasterDetailViewTokens.ItemPressedAlpha)
 
             Using fill As New SKPaint() With {
                     .IsAntialias = True,
@@ -388,7 +388,7 @@ Namespace ZenleNor.Components
                         .IsAntialias = True,
                         .Style = SKPaintStyle.Stroke,
                         .StrokeWidth = Math.Max(1.0F, dpi),
-                        .Color = accent.WithAlpha(116)
+                        .Color = accent.WithAlpha(MasterDetailViewTokens.ItemSelectedStrokeAlpha)
                     }
                     canvas.DrawRoundRect(rect, plan.ItemRadiusPx, plan.ItemRadiusPx, stroke)
                 End Using
@@ -444,7 +444,7 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(58)
+                    .Color = accent.WithAlpha(MasterDetailViewTokens.BadgeFillAlpha)
                 }
                 canvas.DrawRoundRect(badgeRect, 11.0F * dpi, 11.0F * dpi, fill)
             End Using
@@ -455,11 +455,11 @@ Namespace ZenleNor.Components
             If plan Is Nothing Then Return
             ' Master and detail panes differ only in fill alpha, 18 and 22. The stroke alpha is
             ' shared.
-            DrawPaneBackground(canvas, rect, dpi, plan, accent, 22)
+            DrawPaneBackground(canvas, rect, dpi, plan, accent, MasterDetailViewTokens.DetailPaneFillAlpha)
             Dim bodyRect As SKRect = Inset(rect, plan.DetailPaddingPx)
 
             If _selectedIndex < 0 OrElse _selectedIndex >= _items.Count Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Select an item to see details", bodyRect, dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Select an item to see details", bodyRect, dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(MasterDetailViewTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
                 Return
             End If
 
@@ -557,13 +557,13 @@ Namespace ZenleNor.Components
 
         Private Sub DrawDetailTextLines(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal text As String, ByVal rect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOMasterDetailViewLayoutPlan, ByVal align As TypographyTextPrimitives.TextAlign)
             If rect.Height <= 1.0F Then Return
-            Dim lines As List(Of String) = DRAVOLIOMasterDetailViewPolicy.SplitDetailLines(DRAVOLIOMasterDetailViewPolicy.NormalizeDetailText(text), 78, plan.MaxDetailLines)
+            Dim lines As List(Of String) = DRAVOLIOMasterDetailViewPolicy.SplitDetailLines(DRAVOLIOMasterDetailViewPolicy.NormalizeDetailText(text), MasterDetailViewTokens.DetailLineMaxChars, plan.MaxDetailLines)
             For index As Integer = 0 To lines.Count - 1
                 Dim lineRect As New SKRect(rect.Left, rect.Top + index * plan.DetailLineHeightPx, rect.Right, rect.Top + (index + 1) * plan.DetailLineHeightPx)
                 ' Lines whose top reaches the bottom are dropped. A line that starts above the
                 ' bottom may extend past it.
                 If lineRect.Top >= rect.Bottom Then Exit For
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, lines(index), lineRect, dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolvePrimaryTextColor(ctx).WithAlpha(218), align, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, lines(index), lineRect, dpi, DRAVOLIOTextStyle.Body, DRAVOLIOMasterDetailViewPolicy.ResolvePrimaryTextColor(ctx).WithAlpha(MasterDetailViewTokens.DetailTextAlpha), align, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
             Next
         End Sub
 
@@ -576,7 +576,7 @@ Namespace ZenleNor.Components
         Private Sub DrawPaneBackground(ByVal canvas As SKCanvas, ByVal rect As SKRect, ByVal dpi As Single, ByVal plan As DRAVOLIOMasterDetailViewLayoutPlan, ByVal accent As SKColor, ByVal alpha As Byte)
             If rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then Return
             ' An 18 px times dpi radius is used only when no plan is passed.
-            Dim radius As Single = If(plan Is Nothing, 18.0F * dpi, plan.PaneRadiusPx)
+            Dim radius As Single = If(plan Is Nothing, MasterDetailViewTokens.PaneRadiusDip * dpi, plan.PaneRadiusPx)
             Using fill As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
@@ -588,7 +588,7 @@ Namespace ZenleNor.Components
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = Math.Max(1.0F, dpi),
-                    .Color = accent.WithAlpha(46)
+                    .Color = accent.WithAlpha(MasterDetailViewTokens.PaneStrokeAlpha)
                 }
                 canvas.DrawRoundRect(rect, radius, radius, stroke)
             End Using
