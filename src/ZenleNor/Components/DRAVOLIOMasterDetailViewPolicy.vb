@@ -165,13 +165,13 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
             ' Primary text uses alpha 232 and muted text 158, whichever source the color comes
             ' from.
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
-            Return Color.Text.Primary.WithAlpha(232)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(MasterDetailViewTokens.TextAlpha)
+            Return Color.Text.Primary.WithAlpha(MasterDetailViewTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(158)
-            Return Color.Text.Secondary.WithAlpha(158)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(MasterDetailViewTokens.MutedTextAlpha)
+            Return Color.Text.Secondary.WithAlpha(MasterDetailViewTokens.MutedTextAlpha)
         End Function
 
         Friend Shared Function HasNoDataBindingPath() As Boolean
