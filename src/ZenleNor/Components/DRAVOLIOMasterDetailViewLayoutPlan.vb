@@ -89,8 +89,8 @@ Namespace ZenleNor.Components
             Me.MasterMinWidthPx = PositiveOrZero(masterMinWidthPx)
             ' A non-positive or non-finite ratio falls back to the side-by-side default. Any other
             ' ratio is clamped to [0.05, 1].
-            Me.MasterWidthRatio = ClampRatio(masterWidthRatio, 0.34F)
-            Me.MasterMaxRatio = ClampRatio(masterMaxRatio, 0.44F)
+            Me.MasterWidthRatio = ClampRatio(masterWidthRatio, ZenleNor.Values.MasterDetailViewTokens.MasterWidthRatio)
+            Me.MasterMaxRatio = ClampRatio(masterMaxRatio, ZenleNor.Values.MasterDetailViewTokens.MasterMaxRatio)
             Me.SummaryWidthPx = PositiveOrZero(summaryWidthPx)
             ' At least one item and one detail line are always allowed, even when zero or a
             ' negative count is passed.
@@ -173,11 +173,11 @@ Namespace ZenleNor.Components
             ' 3 for every other mode. Math.Min(6, 7) is 6.
             Select Case safeProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    maxVisibleItems = 7
-                    maxDetailLines = 7
+                    maxVisibleItems = ZenleNor.Values.MasterDetailViewTokens.MaxVisibleItems
+                    maxDetailLines = ZenleNor.Values.MasterDetailViewTokens.MaxDetailLines
                 Case DRAVOLIOResponsiveLayoutMode.Dense
-                    maxVisibleItems = Math.Min(6, 7)
-                    maxDetailLines = Math.Min(6, 7)
+                    maxVisibleItems = Math.Min(6, ZenleNor.Values.MasterDetailViewTokens.MaxVisibleItems)
+                    maxDetailLines = Math.Min(6, ZenleNor.Values.MasterDetailViewTokens.MaxDetailLines)
                 Case DRAVOLIOResponsiveLayoutMode.Compact
                     maxVisibleItems = 4
                     maxDetailLines = 4
@@ -191,27 +191,27 @@ Namespace ZenleNor.Components
             ' px without.
             Return New DRAVOLIOMasterDetailViewLayoutPlan(
                 profile:=safeProfile,
-                contentInsetPx:=16.0F * chromeScale,
-                headerHeightPx:=If(acceptsInput, 46.0F * chromeScale, 0.0F),
+                contentInsetPx:=ZenleNor.Values.MasterDetailViewTokens.PaddingDip * chromeScale,
+                headerHeightPx:=If(acceptsInput, ZenleNor.Values.MasterDetailViewTokens.HeaderHeightDip * chromeScale, 0.0F),
                 headerGapPx:=If(acceptsInput, 12.0F * gapScale, 0.0F),
-                footerHeightPx:=If(showFooter, 28.0F * chromeScale, 0.0F),
+                footerHeightPx:=If(showFooter, ZenleNor.Values.MasterDetailViewTokens.FooterHeightDip * chromeScale, 0.0F),
                 footerGapPx:=If(showFooter, 12.0F * gapScale, 0.0F),
-                paneGapPx:=12.0F * gapScale,
-                panePaddingPx:=10.0F * chromeScale,
-                paneRadiusPx:=18.0F * chromeScale,
-                detailPaddingPx:=18.0F * chromeScale,
-                detailGapPx:=14.0F * gapScale,
-                detailLineHeightPx:=24.0F * contentScale,
+                paneGapPx:=ZenleNor.Values.MasterDetailViewTokens.PaneGapDip * gapScale,
+                panePaddingPx:=ZenleNor.Values.MasterDetailViewTokens.PanePaddingDip * chromeScale,
+                paneRadiusPx:=ZenleNor.Values.MasterDetailViewTokens.PaneRadiusDip * chromeScale,
+                detailPaddingPx:=ZenleNor.Values.MasterDetailViewTokens.DetailPaddingDip * chromeScale,
+                detailGapPx:=ZenleNor.Values.MasterDetailViewTokens.DetailGapDip * gapScale,
+                detailLineHeightPx:=ZenleNor.Values.MasterDetailViewTokens.DetailLineHeightDip * contentScale,
                 detailActionHeightPx:=If(showDetailActions, 34.0F * chromeScale, 0.0F),
-                itemHeightPx:=(If(showItemSubtitle, 64.0F, 48.0F)) * contentScale,
-                itemGapPx:=8.0F * gapScale,
-                itemPaddingPx:=12.0F * chromeScale,
-                itemRadiusPx:=14.0F * chromeScale,
-                badgeMinWidthPx:=40.0F * chromeScale,
-                badgeMaxWidthPx:=86.0F * chromeScale,
-                masterMinWidthPx:=220.0F * chromeScale,
-                masterWidthRatio:=If(isStacked, 1.0F, 0.34F),
-                masterMaxRatio:=If(isStacked, 1.0F, 0.44F),
+                itemHeightPx:=(If(showItemSubtitle, ZenleNor.Values.MasterDetailViewTokens.ItemHeightDip, 48.0F)) * contentScale,
+                itemGapPx:=ZenleNor.Values.MasterDetailViewTokens.ItemGapDip * gapScale,
+                itemPaddingPx:=ZenleNor.Values.MasterDetailViewTokens.ItemPaddingDip * chromeScale,
+                itemRadiusPx:=ZenleNor.Values.MasterDetailViewTokens.ItemRadiusDip * chromeScale,
+                badgeMinWidthPx:=ZenleNor.Values.MasterDetailViewTokens.BadgeMinWidthDip * chromeScale,
+                badgeMaxWidthPx:=ZenleNor.Values.MasterDetailViewTokens.BadgeMaxWidthDip * chromeScale,
+                masterMinWidthPx:=ZenleNor.Values.MasterDetailViewTokens.MasterMinWidthDip * chromeScale,
+                masterWidthRatio:=If(isStacked, 1.0F, ZenleNor.Values.MasterDetailViewTokens.MasterWidthRatio),
+                masterMaxRatio:=If(isStacked, 1.0F, ZenleNor.Values.MasterDetailViewTokens.MasterMaxRatio),
                 summaryWidthPx:=260.0F * chromeScale,
                 maxVisibleItems:=maxVisibleItems,
                 maxDetailLines:=maxDetailLines,
