@@ -76,7 +76,7 @@ Namespace ZenleNor.Components
         ''' <summary>
         ''' Until the first DrawItems pass, paging and scroll clamping use this starting value of 9.
         ''' </summary>
-        Private _lastVisibleCount As Integer = 9
+        Private _lastVisibleCount As Integer = NavigationRailTokens.MaxVisibleItems
         Private _lastDpi As Single = 1.0F
 
         Public Shared Function Create(Optional title As String = Nothing) As DRAVOLIONavigationRail
@@ -159,7 +159,7 @@ Namespace ZenleNor.Components
                                 Optional glyphText As String = Nothing) As DRAVOLIONavigationRail
             ' Past 48 items, adds are ignored silently. The method still returns Me so fluent
             ' chains keep working.
-            If _items.Count >= 48 Then Return Me
+            If _items.Count >= NavigationRailTokens.MaxItems Then Return Me
 
             ' The fallback key ordinal is the 1-based position the new item would take. If the
             ' normalized key already exists, the add is dropped with no event.
@@ -253,17 +253,17 @@ Namespace ZenleNor.Components
             Dim resolvedContext = Layout.DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Only the first component of the first two sizes depends on IsCompact. How the sizes
             ' are treated is decided by FromMeasured.
-            Dim width As Single = If(_isCompact, 84.0F, 276.0F)
-            Dim height As Single = If(_isCompact, 64.0F, 72.0F)
+            Dim width As Single = If(_isCompact, NavigationRailTokens.CompactWidthDip, NavigationRailTokens.PreferredWidthDip)
+            Dim height As Single = If(_isCompact, NavigationRailTokens.ContractCompactMinWidthDip, NavigationRailTokens.ContractExpandedMinWidthDip)
             Return Layout.DRAVOLIOSizeResolver.FromMeasured(
-                New SKSize(width, 560.0F),
-                New SKSize(height, 160.0F),
-                New SKSize(360.0F, Single.PositiveInfinity),
+                New SKSize(width, NavigationRailTokens.PreferredHeightDip),
+                New SKSize(height, NavigationRailTokens.ContractMinHeightDip),
+                New SKSize(NavigationRailTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 resolvedContext,
                 Not _isCompact,
                 True,
-                New Layout.DRAVOLIOLayoutInset(14.0F, 14.0F, 14.0F, 14.0F),
+                New Layout.DRAVOLIOLayoutInset(NavigationRailTokens.PaddingDip, NavigationRailTokens.PaddingDip, NavigationRailTokens.PaddingDip, NavigationRailTokens.PaddingDip),
                 Layout.DRAVOLIOLayoutInset.Empty,
                 Layout.DRAVOLIOLayoutInset.Empty,
                 False)
@@ -321,7 +321,7 @@ Namespace ZenleNor.Components
             Using badgePaint As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(30)}
+                    .Color = accent.WithAlpha(NavigationRailTokens.HeaderChipFillAlpha)}
                 ' A radius far larger than the badge height makes fully rounded pill ends.
                 canvas.DrawRoundRect(badgeRect, 999.0F, 999.0F, badgePaint)
             End Using
@@ -339,7 +339,7 @@ Namespace ZenleNor.Components
                 ' the header is taller than that.
                 Dim noteRect = New SKRect(headerRect.Left, headerRect.Top + 32.0F * plan.Dpi, headerRect.Right, headerRect.Bottom)
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Visual navigation rail only • app owns routing and content", noteRect, plan.Dpi, DRAVOLIOTextStyle.Caption,
-                    DRAVOLIONavigationRailPolicy.ResolveMutedTextColor(ctx).WithAlpha(160), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
+                    DRAVOLIONavigationRailPolicy.ResolveMutedTextColor(ctx).WithAlpha(NavigationRailTokens.MutedTextAlpha), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
             End If
         End Sub
 
@@ -358,7 +358,7 @@ Namespace ZenleNor.Components
 
             If _items.Count = 0 Then
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No navigation items yet", _itemsRect, plan.Dpi, DRAVOLIOTextStyle.Body,
-                    DRAVOLIONavigationRailPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center)
+                    DRAVOLIONavigationRailPolicy.ResolveMutedTextColor(ctx).WithAlpha(NavigationRailTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center)
                 Return
             End If
 
@@ -406,10 +406,10 @@ Namespace ZenleNor.Components
 
             ' Later assignments win: pressed overrides selected, which overrides hover. A pressed
             ' selected row therefore shows alpha 58, lighter than the resting selected alpha 78.
-            Dim background = accent.WithAlpha(20)
-            If hover Then background = accent.WithAlpha(34)
-            If selected Then background = accent.WithAlpha(78)
-            If pressed Then background = accent.WithAlpha(58)
+            Dim background = accent.WithAlpha(NavigationRailTokens.ItemFillAlpha)
+            If hover Then background = accent.WithAlpha(NavigationRailTokens.ItemHoverAlpha)
+            If selected Then background = accent.WithAlpha(NavigationRailTokens.ItemSelectedAlpha)
+            If pressed Then background = accent.WithAlpha(NavigationRailTokens.ItemPressedAlpha)
 
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = background}
                 canvas.DrawRoundRect(rect, plan.ItemRadiusPx, plan.ItemRadiusPx, fill)
@@ -418,7 +418,7 @@ Namespace ZenleNor.Components
             If selected Then
                 Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke,
                         .StrokeWidth = Math.Max(1.0F, plan.Dpi),
-                        .Color = accent.WithAlpha(46)}
+                        .Color = accent.WithAlpha(NavigationRailTokens.ItemStrokeAlpha)}
                     canvas.DrawRoundRect(rect, plan.ItemRadiusPx, plan.ItemRadiusPx, stroke)
                 End Using
                 DrawSelectedRail(canvas, rect, plan, accent, isRtl)
@@ -480,7 +480,7 @@ Namespace ZenleNor.Components
                               accent As SKColor,
                               selected As Boolean)
             Using boxPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
-                boxPaint.Color = accent.WithAlpha(If(selected, CByte(86), CByte(32)))
+                boxPaint.Color = accent.WithAlpha(If(selected, CByte(86), NavigationRailTokens.GlyphFillAlpha))
                 canvas.DrawRoundRect(rect, plan.GlyphRadiusPx, plan.GlyphRadiusPx, boxPaint)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, rect, plan.Dpi, DRAVOLIOTextStyle.Micro,
@@ -505,7 +505,7 @@ Namespace ZenleNor.Components
                               plan As DRAVOLIONavigationRailLayoutPlan,
                               accent As SKColor)
             Using badgePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill,
-                    .Color = accent.WithAlpha(46)}
+                    .Color = accent.WithAlpha(NavigationRailTokens.BadgeFillAlpha)}
                 canvas.DrawRoundRect(rect, plan.BadgeRadiusPx, plan.BadgeRadiusPx, badgePaint)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, rect, plan.Dpi, DRAVOLIOTextStyle.Micro,
@@ -520,7 +520,7 @@ Namespace ZenleNor.Components
             If Not plan.ShowFooter OrElse plan.FooterHeightPx <= 0.0F Then Return
             Dim footerRect = PixelSnap.SnapRect(New SKRect(content.Left, content.Bottom - plan.FooterHeightPx, content.Right, content.Bottom), plan.Dpi)
             Dim accent = DRAVOLIONavigationRailPolicy.ResolveAccentColor(ctx)
-            Using footerPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(14)}
+            Using footerPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(NavigationRailTokens.FooterFillAlpha)}
                 canvas.DrawRoundRect(footerRect, 12.0F * plan.Dpi, 12.0F * plan.Dpi, footerPaint)
             End Using
             Dim text = If(_selectedIndex >= 0 AndAlso _selectedIndex < _items.Count, "Selected • " & _items(_selectedIndex).Label, "Visual navigation rail only • app owns routing and content")
