@@ -218,9 +218,9 @@ Friend NotInheritable Class DRAVOLIONavigationRailPolicy
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
             ' Primary text uses alpha 232 and muted text 160 from either the theme or the default
             ' values, so muted text is always the more translucent.
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(NavigationRailTokens.TextAlpha)
         End If
-        Return Values.Color.Text.Primary.WithAlpha(232)
+        Return Values.Color.Text.Primary.WithAlpha(NavigationRailTokens.TextAlpha)
     End Function
     ''' <summary>
     '''
@@ -236,9 +236,9 @@ Friend NotInheritable Class DRAVOLIONavigationRailPolicy
     ''' <returns>SKColor.</returns>
     Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(160)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(NavigationRailTokens.MutedTextAlpha)
         End If
-        Return Values.Color.Text.Secondary.WithAlpha(160)
+        Return Values.Color.Text.Secondary.WithAlpha(NavigationRailTokens.MutedTextAlpha)
     End Function
 
 #End Region
