@@ -126,7 +126,7 @@ Friend NotInheritable Class DRAVOLIONavigationRailLayoutPlan
         ' compact-or-smaller profile. Compact hides the header, footer, labels and badges.
         Dim isCompact =
             isExplicitCompact OrElse
-            resolvedProfile.AvailableSizeDip.Width <= 84.0F OrElse
+            resolvedProfile.AvailableSizeDip.Width <= ZenleNor.Values.NavigationRailTokens.CompactWidthDip OrElse
             resolvedProfile.IsCompactOrSmaller
 
         Dim headerVisible = Not isCompact AndAlso resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
@@ -139,20 +139,20 @@ Friend NotInheritable Class DRAVOLIONavigationRailLayoutPlan
         ' shows labels without badges. Boundary text needs a visible header in Full mode.
         Return New DRAVOLIONavigationRailLayoutPlan(
             resolvedProfile,
-            paddingPx:=14.0F * gapScale,
-            headerHeightPx:=If(headerVisible, 56.0F * chromeScale, 0.0F),
-            footerHeightPx:=If(footerVisible, 30.0F * chromeScale, 0.0F),
-            itemHeightPx:=46.0F * contentScale,
-            itemGapPx:=7.0F * gapScale,
-            itemRadiusPx:=16.0F * chromeScale,
-            itemPaddingPx:=10.0F * gapScale,
-            glyphBoxSizePx:=30.0F * chromeScale,
-            glyphRadiusPx:=12.0F * chromeScale,
-            badgeMinWidthPx:=26.0F * chromeScale,
-            badgeHeightPx:=20.0F * chromeScale,
-            badgeRadiusPx:=10.0F * chromeScale,
-            selectedRailWidthPx:=3.0F * chromeScale,
-            maxVisibleItems:=If(resolvedProfile.IsCompactOrSmaller, Math.Min(7, 9), 9),
+            paddingPx:=ZenleNor.Values.NavigationRailTokens.PaddingDip * gapScale,
+            headerHeightPx:=If(headerVisible, ZenleNor.Values.NavigationRailTokens.HeaderHeightDip * chromeScale, 0.0F),
+            footerHeightPx:=If(footerVisible, ZenleNor.Values.NavigationRailTokens.FooterHeightDip * chromeScale, 0.0F),
+            itemHeightPx:=ZenleNor.Values.NavigationRailTokens.ItemHeightDip * contentScale,
+            itemGapPx:=ZenleNor.Values.NavigationRailTokens.ItemGapDip * gapScale,
+            itemRadiusPx:=ZenleNor.Values.NavigationRailTokens.ItemRadiusDip * chromeScale,
+            itemPaddingPx:=ZenleNor.Values.NavigationRailTokens.ItemPaddingDip * gapScale,
+            glyphBoxSizePx:=ZenleNor.Values.NavigationRailTokens.GlyphBoxSizeDip * chromeScale,
+            glyphRadiusPx:=ZenleNor.Values.NavigationRailTokens.GlyphRadiusDip * chromeScale,
+            badgeMinWidthPx:=ZenleNor.Values.NavigationRailTokens.BadgeMinWidthDip * chromeScale,
+            badgeHeightPx:=ZenleNor.Values.NavigationRailTokens.BadgeHeightDip * chromeScale,
+            badgeRadiusPx:=ZenleNor.Values.NavigationRailTokens.BadgeRadiusDip * chromeScale,
+            selectedRailWidthPx:=ZenleNor.Values.NavigationRailTokens.SelectedRailWidthDip * chromeScale,
+            maxVisibleItems:=If(resolvedProfile.IsCompactOrSmaller, Math.Min(7, ZenleNor.Values.NavigationRailTokens.MaxVisibleItems), ZenleNor.Values.NavigationRailTokens.MaxVisibleItems),
             showHeader:=headerVisible,
             showFooter:=footerVisible,
             showLabels:=Not isCompact AndAlso resolvedProfile.AvailableSizeDip.Width >= 150.0F,
