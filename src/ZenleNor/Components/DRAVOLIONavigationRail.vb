@@ -254,10 +254,10 @@ Namespace ZenleNor.Components
             ' Only the first component of the first two sizes depends on IsCompact. How the sizes
             ' are treated is decided by FromMeasured.
             Dim width As Single = If(_isCompact, NavigationRailTokens.CompactWidthDip, NavigationRailTokens.PreferredWidthDip)
-            Dim height As Single = If(_isCompact, NavigationRailTokens.ContractCompactMinWidthDip, NavigationRailTokens.ContractExpandedMinWidthDip)
+            Dim minWidth As Single = If(_isCompact, NavigationRailTokens.ContractCompactMinWidthDip, NavigationRailTokens.ContractExpandedMinWidthDip)
             Return Layout.DRAVOLIOSizeResolver.FromMeasured(
                 New SKSize(width, NavigationRailTokens.PreferredHeightDip),
-                New SKSize(height, NavigationRailTokens.ContractMinHeightDip),
+                New SKSize(minWidth, NavigationRailTokens.ContractMinHeightDip),
                 New SKSize(NavigationRailTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 resolvedContext,
