@@ -35,7 +35,7 @@ Namespace ZenleNor.Components
         ''' </summary>
         Private _currentPage As Integer = 1
         Private _totalPages As Integer = 1
-        Private _pageWindow As Integer = 5
+        Private _pageWindow As Integer = PaginationTokens.DefaultPageWindow
         ''' <summary>
         ''' -1 means no node, and these values index into _lastNodes.
         ''' </summary>
@@ -209,17 +209,17 @@ Namespace ZenleNor.Components
             Dim desiredWidthDip As Single = MeasureDesiredWidthDip(resolvedContext)
             ' The estimate is clamped to 320..620 DIP. A single page estimates 196 and is raised
             ' to 320, and 344 stays 344.
-            Dim defaultWidth As Single = Math.Max(320.0F, Math.Min(620.0F, desiredWidthDip))
+            Dim defaultWidth As Single = Math.Max(PaginationTokens.PreferredMinWidthDip, Math.Min(PaginationTokens.PreferredMaxWidthDip, desiredWidthDip))
 
             Return DRAVOLIOSizeResolver.FromMeasured(
-                New SKSize(defaultWidth, 40.0F),
-                New SKSize(220.0F, 32.0F),
-                New SKSize(Single.PositiveInfinity, 40.0F),
+                New SKSize(defaultWidth, PaginationTokens.HeightDip),
+                New SKSize(PaginationTokens.MinWidthDip, PaginationTokens.MinHeightDip),
+                New SKSize(Single.PositiveInfinity, PaginationTokens.HeightDip),
                 intent,
                 resolvedContext,
                 True,
                 False,
-                New DRAVOLIOLayoutInset(8.0F, 4.0F, 8.0F, 4.0F),
+                New DRAVOLIOLayoutInset(PaginationTokens.PaddingHorizontalDip, PaginationTokens.PaddingVerticalDip, PaginationTokens.PaddingHorizontalDip, PaginationTokens.PaddingVerticalDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
@@ -232,8 +232,8 @@ Namespace ZenleNor.Components
         Private Function MeasureDesiredWidthDip(ByVal context As DRAVOLIOSizeContext) As Single
             ' تقدير ثابت بالـ DIP: المعطلة على المنصة أن قياس النمط لا يمر عبر Visual Tree أو Renderer
             Const previousWidth As Single = 16.0F
-            Const pageWidth As Single = 32.0F
-            Const gapWidth As Single = 5.0F
+            Const pageWidth As Single = PaginationTokens.NodeMinWidthDip
+            Const gapWidth As Single = PaginationTokens.NodeGapDip
 
             ' At most the window plus first, last and two ellipses can be shown, hence window + 4,
             ' with at least five slots. Example: 100 pages and window 5 give 9 slots: 16 + 9*32 +
@@ -299,8 +299,8 @@ Namespace ZenleNor.Components
             ' rounded nodes.
             Dim radius As Single = PixelSnap.SafeRadius(plan.NodeRadiusPx + (2.0F * dpi))
 
-            Dim fill As SKColor = ResolvePanelColor(ctx).WithAlpha(18)
-            Dim border As SKColor = ResolveMutedTextColor(ctx).WithAlpha(34)
+            Dim fill As SKColor = ResolvePanelColor(ctx).WithAlpha(PaginationTokens.SurfaceFillAlpha)
+            Dim border As SKColor = ResolveMutedTextColor(ctx).WithAlpha(PaginationTokens.SurfaceBorderAlpha)
 
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
@@ -380,7 +380,7 @@ Namespace ZenleNor.Components
 
             ' The summary gets a minimum width so "page / total" keeps a steady size as digits
             ' change, at 68 DIP when there is no plan.
-            nodes.Add(CreateNode(_currentPage.ToString(CultureInfo.InvariantCulture) & " / " & _totalPages.ToString(CultureInfo.InvariantCulture), PageNodeAction.None, _currentPage, False, ctx, dpi, navigation:=False, plan:=plan, minimumWidthPx:=(If(plan Is Nothing, 68.0F * dpi, plan.SummaryNodeMinWidthPx))))
+            nodes.Add(CreateNode(_currentPage.ToString(CultureInfo.InvariantCulture) & " / " & _totalPages.ToString(CultureInfo.InvariantCulture), PageNodeAction.None, _currentPage, False, ctx, dpi, navigation:=False, plan:=plan, minimumWidthPx:=(If(plan Is Nothing, PaginationTokens.SummaryNodeMinWidthDip * dpi, plan.SummaryNodeMinWidthPx))))
 
             nodes.Add(CreateNode(ResolveNextText(isRtl), PageNodeAction.NextPage, Math.Min(_totalPages, _currentPage + 1), CanMoveNext, ctx, dpi, navigation:=True, plan:=plan))
 
@@ -403,12 +403,12 @@ Namespace ZenleNor.Components
             ' Window example with 20 pages, window 5 and current page 10: half is 2, start 8, end
             ' 12, giving 1, gap, 8 to 12, gap, 20. With current page 1 it gives 1, 2 to 6, gap,
             ' 20.
-            Dim half As Integer = Math.Max(3, _pageWindow) \ 2
+            Dim half As Integer = Math.Max(PaginationTokens.MinimumPageWindow, _pageWindow) \ 2
             Dim start As Integer = Math.Max(2, _currentPage - half)
-            Dim [end] As Integer = Math.Min(_totalPages - 1, start + Math.Max(3, _pageWindow) - 1)
+            Dim [end] As Integer = Math.Min(_totalPages - 1, start + Math.Max(PaginationTokens.MinimumPageWindow, _pageWindow) - 1)
             ' Start is pulled back from the clamped end so the run keeps its full width near the
             ' last page. With current page 20 of 20, end is 19 and start becomes 15, not 18.
-            start = Math.Max(2, [end] - Math.Max(3, _pageWindow) + 1)
+            start = Math.Max(2, [end] - Math.Max(PaginationTokens.MinimumPageWindow, _pageWindow) + 1)
 
             pages.Add(1)
 
@@ -437,10 +437,10 @@ Namespace ZenleNor.Components
                                     ByVal plan As DRAVOLIOPaginationLayoutPlan,
                                     Optional ByVal minimumWidthPx As Single = 0.0F) As PageNode
             Dim width As Single = If(plan Is Nothing,
-                (If(navigation, 34.0F * dpi, 32.0F * dpi)),
+                (If(navigation, PaginationTokens.NavigationNodeWidthDip * dpi, PaginationTokens.NodeMinWidthDip * dpi)),
                 (If(navigation, plan.NavigationNodeWidthPx, plan.NodeMinWidthPx)))
 
-            Dim horizontalPadding As Single = If(plan Is Nothing, 10.0F * dpi, plan.NodePaddingHorizontalPx)
+            Dim horizontalPadding As Single = If(plan Is Nothing, PaginationTokens.NodePaddingHorizontalDip * dpi, plan.NodePaddingHorizontalPx)
             width = Math.Max(width, minimumWidthPx)
             ' Width is the largest of base width, minimum and text plus padding on both sides.
             ' Example at dpi 2 with no plan: a number node has base 64, and text measuring 50 with
@@ -543,11 +543,11 @@ Namespace ZenleNor.Components
             ' Current page outranks pressed, which outranks hover. The current page keeps its
             ' strong fill even while pressed.
             If isCurrent Then
-                fillAlpha = 190
+                fillAlpha = PaginationTokens.NodeSelectedAlpha
             ElseIf isPressed Then
-                fillAlpha = 42
+                fillAlpha = PaginationTokens.NodePressedAlpha
             ElseIf isHovered Then
-                fillAlpha = 28
+                fillAlpha = PaginationTokens.NodeHoverAlpha
             End If
 
             If fillAlpha > 0 Then
@@ -611,7 +611,7 @@ Namespace ZenleNor.Components
                         .IsAntialias = True,
                         .Style = SKPaintStyle.Stroke,
                         .StrokeWidth = plan.FocusStrokePx,
-                        .Color = ResolveAccentColor(ctx).WithAlpha(150)
+                        .Color = ResolveAccentColor(ctx).WithAlpha(PaginationTokens.FocusAlpha)
                     }
                         canvas.DrawRoundRect(rect, radius, radius, paint)
                     End Using
@@ -855,9 +855,9 @@ Namespace ZenleNor.Components
                                                      ByVal isEnabled As Boolean) As SKColor
             If ctx Is Nothing Then Return SKColors.Gray
             ' Disabled is tested first, so a disabled node is muted even if it is the current one.
-            If Not isEnabled Then Return ResolveMutedTextColor(ctx).WithAlpha(92)
-            If active Then Return SKColors.White.WithAlpha(245)
-            Return ResolvePrimaryTextColor(ctx).WithAlpha(218)
+            If Not isEnabled Then Return ResolveMutedTextColor(ctx).WithAlpha(PaginationTokens.DisabledTextAlpha)
+            If active Then Return SKColors.White.WithAlpha(PaginationTokens.NodeSelectedTextAlpha)
+            Return ResolvePrimaryTextColor(ctx).WithAlpha(PaginationTokens.TextAlpha)
         End Function
 
         Private Sub RaisePageChangedSafe()
