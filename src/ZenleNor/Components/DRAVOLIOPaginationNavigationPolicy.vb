@@ -15,7 +15,7 @@ Friend NotInheritable Class DRAVOLIOPaginationNavigationPolicy
     Friend Shared Function NormalizeTotalPages(ByVal value As Integer) As Integer
         ' Zero or negative totals still give one page, and the total is capped at 999999.
         If value < 1 Then Return 1
-        If value > 999999 Then Return 999999
+        If value > ZenleNor.Values.PaginationTokens.MaximumTotalPages Then Return ZenleNor.Values.PaginationTokens.MaximumTotalPages
         Return value
     End Function
 
@@ -30,12 +30,12 @@ Friend NotInheritable Class DRAVOLIOPaginationNavigationPolicy
 
     Friend Shared Function NormalizePageWindow(ByVal value As Integer) As Integer
         Dim [next] As Integer = value
-        If [next] < 3 Then [next] = 3
-        If [next] > 9 Then [next] = 9
+        If [next] < ZenleNor.Values.PaginationTokens.MinimumPageWindow Then [next] = ZenleNor.Values.PaginationTokens.MinimumPageWindow
+        If [next] > ZenleNor.Values.PaginationTokens.MaximumPageWindow Then [next] = ZenleNor.Values.PaginationTokens.MaximumPageWindow
         ' The window is always odd, from 3 to 9, so the current page can sit in the middle. An
         ' even value rises by one: 4 becomes 5 and 8 becomes 9. A value of 10 is cut to 9 first.
         If [next] Mod 2 = 0 Then [next] += 1
-        If [next] > 9 Then [next] = 9
+        If [next] > ZenleNor.Values.PaginationTokens.MaximumPageWindow Then [next] = ZenleNor.Values.PaginationTokens.MaximumPageWindow
         Return [next]
     End Function
 
@@ -57,9 +57,9 @@ Friend NotInheritable Class DRAVOLIOPaginationNavigationPolicy
                 Return NormalizeTotalPages(totalPages)
             Case System.Windows.Forms.Keys.PageUp
                 ' Page keys jump ten pages and clamp. Page 4 with PageUp gives 1.
-                Return NormalizeCurrentPage(currentPage - 10, totalPages)
+                Return NormalizeCurrentPage(currentPage - ZenleNor.Values.PaginationTokens.JumpStep, totalPages)
             Case System.Windows.Forms.Keys.PageDown
-                Return NormalizeCurrentPage(currentPage + 10, totalPages)
+                Return NormalizeCurrentPage(currentPage + ZenleNor.Values.PaginationTokens.JumpStep, totalPages)
             Case Else
                 ' Unhandled keys return currentPage as given, without clamping it to the page
                 ' range.
