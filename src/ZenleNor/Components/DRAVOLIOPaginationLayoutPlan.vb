@@ -147,22 +147,22 @@ Friend NotInheritable Class DRAVOLIOPaginationLayoutPlan
         ' DpiScale 1.5 with ContentScale 2.0 gives 1.5 × 1.26 = 1.89. A NaN, infinite, zero or
         ' negative content scale counts as 1, so the result is 1.5.
         _MetricDpi = resolved.DpiScale * Clamp(resolved.ContentScale, 0.64F, 1.26F)
-        _PaddingHorizontalPx = resolved.ChromeDipToPx(8.0F)
-        _PaddingVerticalPx = resolved.ChromeDipToPx(4.0F)
-        _NodeGapPx = resolved.GapDipToPx(5.0F)
-        _NodePaddingHorizontalPx = resolved.ChromeDipToPx(10.0F)
+        _PaddingHorizontalPx = resolved.ChromeDipToPx(ZenleNor.Values.PaginationTokens.PaddingHorizontalDip)
+        _PaddingVerticalPx = resolved.ChromeDipToPx(ZenleNor.Values.PaginationTokens.PaddingVerticalDip)
+        _NodeGapPx = resolved.GapDipToPx(ZenleNor.Values.PaginationTokens.NodeGapDip)
+        _NodePaddingHorizontalPx = resolved.ChromeDipToPx(ZenleNor.Values.PaginationTokens.NodePaddingHorizontalDip)
         ' Each node width takes the larger of a DPI-only floor and the content-scaled size. At
         ' DpiScale 2 the minimum node width can never drop under 36 px, however small
         ' ContentDipToPx makes it.
-        _NodeMinWidthPx = Math.Max(18.0F * resolved.DpiScale, resolved.ContentDipToPx(32.0F))
-        _NavigationNodeWidthPx = Math.Max(20.0F * resolved.DpiScale, resolved.ContentDipToPx(34.0F))
-        _SummaryNodeMinWidthPx = Math.Max(42.0F * resolved.DpiScale, resolved.ContentDipToPx(68.0F))
-        _NodeRadiusPx = Math.Max(4.0F * resolved.DpiScale, resolved.ChromeDipToPx(10.0F))
+        _NodeMinWidthPx = Math.Max(18.0F * resolved.DpiScale, resolved.ContentDipToPx(ZenleNor.Values.PaginationTokens.NodeMinWidthDip))
+        _NavigationNodeWidthPx = Math.Max(20.0F * resolved.DpiScale, resolved.ContentDipToPx(ZenleNor.Values.PaginationTokens.NavigationNodeWidthDip))
+        _SummaryNodeMinWidthPx = Math.Max(42.0F * resolved.DpiScale, resolved.ContentDipToPx(ZenleNor.Values.PaginationTokens.SummaryNodeMinWidthDip))
+        _NodeRadiusPx = Math.Max(4.0F * resolved.DpiScale, resolved.ChromeDipToPx(ZenleNor.Values.PaginationTokens.NodeRadiusDip))
         ' Focus inflation is at least half a pixel per DPI unit, even when gaps scale down.
         _FocusInflatePx = Math.Max(0.5F * resolved.DpiScale, resolved.GapDipToPx(1.0F))
         ' The focus stroke is never thinner than one device pixel, so the ring stays visible at
         ' low scales.
-        _FocusStrokePx = Math.Max(1.0F, resolved.ChromeDipToPx(1.2F))
+        _FocusStrokePx = Math.Max(1.0F, resolved.ChromeDipToPx(ZenleNor.Values.PaginationTokens.FocusStrokeDip))
         _PreferCompactNodes = resolved.IsCompactOrSmaller
         _CollapseNodes = resolved.IsCollapsed
     End Sub
