@@ -19,7 +19,7 @@ Namespace ZenleNor.Components
             If stage.Width <= 1.0F OrElse stage.Height <= 1.0F Then Return SKRect.Empty
 
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim inset As Single = Math.Max(0.0F, 0.0F * dpi)
+            Dim inset As Single = Math.Max(0.0F, ZenleNor.Values.MediaViewportTokens.StageInsetDip * dpi)
             Dim viewport As New SKRect(stage.Left + inset, stage.Top + inset,
                                        stage.Right - inset, stage.Bottom - inset)
             If viewport.Width <= 1.0F OrElse viewport.Height <= 1.0F Then Return SKRect.Empty
@@ -34,9 +34,9 @@ Namespace ZenleNor.Components
             If viewport.Width <= 1.0F OrElse viewport.Height <= 1.0F Then Return SKRect.Empty
 
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim insetX As Single = 3.0F * dpi
-            Dim insetTop As Single = 3.0F * dpi
-            Dim insetBottom As Single = (3.0F + 4.0F) * dpi
+            Dim insetX As Single = ZenleNor.Values.MediaViewportTokens.ContentInsetSideDip * dpi
+            Dim insetTop As Single = ZenleNor.Values.MediaViewportTokens.ContentInsetTopDip * dpi
+            Dim insetBottom As Single = ZenleNor.Values.MediaViewportTokens.ContentInsetBottomDip * dpi
             Dim frameSafeInset As Single = ResolveFrameSafeInsetPx(dpi)
             Dim contentWidth As New SKRect(viewport.Left + insetX + frameSafeInset,
                                            viewport.Top + insetTop + frameSafeInset,
@@ -51,7 +51,7 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared Function ResolveFrameSafeInsetPx(dpi As Single) As Single
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim safeGap As Single = 1.0F * dpi
+            Dim safeGap As Single = ZenleNor.Values.MediaViewportTokens.FrameSafeInsetDip * dpi
             If Single.IsNaN(safeGap) OrElse Single.IsInfinity(safeGap) OrElse safeGap < 0.0F Then safeGap = 0.0F
             Return Math.Max(1.0F, safeGap)
         End Function
