@@ -38,12 +38,12 @@ Namespace ZenleNor.Components
             Dim insetTop As Single = ZenleNor.Values.MediaViewportTokens.ContentInsetTopDip * dpi
             Dim insetBottom As Single = ZenleNor.Values.MediaViewportTokens.ContentInsetBottomDip * dpi
             Dim frameSafeInset As Single = ResolveFrameSafeInsetPx(dpi)
-            Dim contentWidth As New SKRect(viewport.Left + insetX + frameSafeInset,
+            Dim contentRect As New SKRect(viewport.Left + insetX + frameSafeInset,
                                            viewport.Top + insetTop + frameSafeInset,
                                            viewport.Right - insetX - frameSafeInset,
                                            viewport.Bottom - insetBottom - frameSafeInset)
-            If contentWidth.Width <= 1.0F OrElse contentWidth.Height <= 1.0F Then Return SKRect.Empty
-            Return PixelSnap.SnapRect(contentWidth, dpi)
+            If contentRect.Width <= 1.0F OrElse contentRect.Height <= 1.0F Then Return SKRect.Empty
+            Return PixelSnap.SnapRect(contentRect, dpi)
         End Function
 
         ''' <summary>
