@@ -27,17 +27,17 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = toolbarRect.Width / chromeUnitPx
             Dim remHeight As Single = toolbarRect.Height / chromeUnitPx
-            If remHeight <= 62.0F OrElse remWidth <= 520.0F Then Return SKRect.Empty
+            If remHeight <= ZenleNor.Values.MediaToolbarTokens.TitleCollapseHeightDip OrElse remWidth <= ZenleNor.Values.MediaToolbarTokens.TitleCollapseWidthDip Then Return SKRect.Empty
 
             Dim sideInset As Single = ResolvePinnedSideInsetPx(toolbarRect, dpi, chromeScale)
             Dim buttonAreaWidth As Single = Math.Max(0.0F, toolbarRect.Width - sideInset * 2.0F)
             ' Guarantees the 72-unit minimum title width fits in the button area.
-            If buttonAreaWidth <= 72.0F * chromeUnitPx Then Return SKRect.Empty
+            If buttonAreaWidth <= ZenleNor.Values.MediaToolbarTokens.TitleAdaptiveMinWidthDip * chromeUnitPx Then Return SKRect.Empty
 
-            Dim titleWidth As Single = Math.Min(buttonAreaWidth * 0.2F, 188.0F * chromeUnitPx)
+            Dim titleWidth As Single = Math.Min(buttonAreaWidth * ZenleNor.Values.MediaToolbarTokens.TitleWidthRatio, ZenleNor.Values.MediaToolbarTokens.TitleMaxWidthDip * chromeUnitPx)
             Dim generousTitleWidth As Single = buttonAreaWidth * 0.24F
             titleWidth = Math.Min(titleWidth, generousTitleWidth)
-            titleWidth = Math.Max(72.0F * chromeUnitPx, titleWidth)
+            titleWidth = Math.Max(ZenleNor.Values.MediaToolbarTokens.TitleAdaptiveMinWidthDip * chromeUnitPx, titleWidth)
             titleWidth = Math.Min(titleWidth, buttonAreaWidth)
 
             Dim topInset As Single = ResolveTitleVerticalInsetPx(toolbarRect, dpi, chromeScale, top:=True)
@@ -73,7 +73,7 @@ Namespace ZenleNor.Components
 
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
-            Dim sideInset As Single = If(floating, 12.0F * chromeUnitPx, ResolvePinnedSideInsetPx(toolbarRect, dpi, chromeScale))
+            Dim sideInset As Single = If(floating, ZenleNor.Values.MediaToolbarTokens.FloatingSideInsetDip * chromeUnitPx, ResolvePinnedSideInsetPx(toolbarRect, dpi, chromeScale))
             Dim left As Single = toolbarRect.Left + sideInset
             Dim right As Single = toolbarRect.Right - sideInset
 
@@ -104,22 +104,22 @@ Namespace ZenleNor.Components
 
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
-            If stageRect.Height / chromeUnitPx < 92.0F Then Return SKRect.Empty
+            If stageRect.Height / chromeUnitPx < ZenleNor.Values.MediaToolbarTokens.FloatingMinVisibleHeightDip Then Return SKRect.Empty
 
             Dim count As Integer = Math.Max(0, actionCount)
             If count = 0 Then Return SKRect.Empty
 
-            Dim sideInset As Single = Math.Min(14.0F * chromeUnitPx, Math.Max(0.0F, stageRect.Width * 0.08F))
-            Dim desiredHeight As Single = Math.Min(44.0F * chromeUnitPx, Math.Max(1.0F, stageRect.Height - sideInset * 2.0F))
+            Dim sideInset As Single = Math.Min(ZenleNor.Values.MediaToolbarTokens.FloatingInsetDip * chromeUnitPx, Math.Max(0.0F, stageRect.Width * 0.08F))
+            Dim desiredHeight As Single = Math.Min(ZenleNor.Values.MediaToolbarTokens.FloatingHeightDip * chromeUnitPx, Math.Max(1.0F, stageRect.Height - sideInset * 2.0F))
             If desiredHeight <= 1.0F Then Return SKRect.Empty
 
             ' Same clamping as CreateSizingSpecs, so the group count matches the sizing specs.
             Dim breakCount As Integer = Math.Max(0, Math.Min(Math.Max(0, count - 1), groupBreakCount))
             Dim gapCount As Integer = Math.Max(0, count - 1 - breakCount)
-            Dim paddingX As Single = 12.0F * chromeUnitPx
+            Dim paddingX As Single = ZenleNor.Values.MediaToolbarTokens.FloatingSideInsetDip * chromeUnitPx
             Dim desiredWidth As Single = count * 40.0F * chromeUnitPx + gapCount * 2.0F * chromeUnitPx + breakCount * 9.0F * chromeUnitPx
             Dim minimumWidth As Single = count * 32.0F * chromeUnitPx + gapCount * 1.0F * chromeUnitPx + breakCount * 4.0F * chromeUnitPx
-            Dim availableWidth As Single = Math.Min(640.0F * chromeUnitPx, stageRect.Width - sideInset * 2.0F)
+            Dim availableWidth As Single = Math.Min(ZenleNor.Values.MediaToolbarTokens.FloatingMaxWidthDip * chromeUnitPx, stageRect.Width - sideInset * 2.0F)
             Dim minimumRectWidth As Single = minimumWidth + paddingX * 2.0F
             If availableWidth < minimumRectWidth - 0.5F Then Return SKRect.Empty
 
@@ -144,12 +144,12 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = toolbarRect.Width / chromeUnitPx
-            If remWidth <= 330.0F Then
-                Return 7.0F * chromeUnitPx
-            ElseIf remWidth <= 560.0F Then
-                Return 12.0F * chromeUnitPx
+            If remWidth <= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip Then
+                Return ZenleNor.Values.MediaToolbarTokens.MinimalSideInsetDip * chromeUnitPx
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip Then
+                Return ZenleNor.Values.MediaToolbarTokens.CompactSideInsetDip * chromeUnitPx
             Else
-                Return 28.0F * chromeUnitPx
+                Return ZenleNor.Values.MediaToolbarTokens.SideInsetDip * chromeUnitPx
             End If
         End Function
 
@@ -163,10 +163,10 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             If toolbarRect.Width / chromeUnitPx <= 560.0F Then
-                Return Math.Max(3.0F * chromeUnitPx, 8.0F * chromeUnitPx * 0.55F)
+                Return Math.Max(3.0F * chromeUnitPx, ZenleNor.Values.MediaToolbarTokens.GapDip * chromeUnitPx * 0.55F)
             End If
 
-            Return 8.0F * chromeUnitPx
+            Return ZenleNor.Values.MediaToolbarTokens.GapDip * chromeUnitPx
         End Function
 
         ''' <summary>
@@ -179,7 +179,7 @@ Namespace ZenleNor.Components
                                                              top As Boolean) As Single
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
-            Dim desiredInset As Single = (If(top, 29.0F, 29.0F)) * chromeUnitPx
+            Dim desiredInset As Single = (If(top, ZenleNor.Values.MediaToolbarTokens.TitleTopInsetDip, ZenleNor.Values.MediaToolbarTokens.TitleBottomInsetDip)) * chromeUnitPx
             Dim halfDiff As Single = (toolbarRect.Height - 24.0F * chromeUnitPx) * 0.5F
             Return Math.Min(desiredInset, Math.Max(0.0F, halfDiff))
         End Function
