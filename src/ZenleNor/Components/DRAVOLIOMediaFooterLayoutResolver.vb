@@ -37,46 +37,46 @@ Namespace ZenleNor.Components
             Dim layoutScale As Single = ResolveScale(footerRect, dpi, chromeScale)
             ' Example with 1 px per unit, a 300 px footer and scale 0.78: min(15.6, max(4, 21)) =
             ' 15.6 px padding.
-            Dim pad As Single = Math.Min(20.0F * chromeUnitPx * layoutScale, Math.Max(4.0F * chromeUnitPx, footerRect.Width * 0.07F))
+            Dim pad As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.SideInsetDip * chromeUnitPx * layoutScale, Math.Max(4.0F * chromeUnitPx, footerRect.Width * 0.07F))
             Dim textLeft As Single = footerRect.Left + pad
             Dim textRight As Single = footerRect.Right - pad
-            Dim showIcon As Boolean = widthRem >= 250.0F
-            Dim showMenu As Boolean = widthRem >= 300.0F
-            Dim showZoom As Boolean = widthRem >= 380.0F
+            Dim showIcon As Boolean = widthRem >= ZenleNor.Values.MediaFooterTokens.IconVisibleWidthDip
+            Dim showMenu As Boolean = widthRem >= ZenleNor.Values.MediaFooterTokens.MenuVisibleWidthDip
+            Dim showZoom As Boolean = widthRem >= ZenleNor.Values.MediaFooterTokens.ZoomBadgeVisibleWidthDip
 
             If showIcon Then
                 ' The chip stays within the footer height minus 8 units.
-                Dim chipSize As Single = Math.Min(34.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 8.0F * chromeUnitPx))
+                Dim chipSize As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.IconChipSizeDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 8.0F * chromeUnitPx))
                 If chipSize > 1.0F Then
                     plan.IconChip = PixelSnap.SnapRectHalf(New SKRect(textLeft, footerRect.MidY - chipSize / 2.0F,
                                                                       textLeft + chipSize, footerRect.MidY + chipSize / 2.0F))
-                    Dim glyphInset As Single = Math.Max(3.0F * chromeUnitPx, 6.0F * chromeUnitPx * layoutScale)
+                    Dim glyphInset As Single = Math.Max(3.0F * chromeUnitPx, ZenleNor.Values.MediaFooterTokens.IconInsetDip * chromeUnitPx * layoutScale)
                     plan.IconGlyph = PixelSnap.InsetAll(plan.IconChip, glyphInset)
-                    textLeft = plan.IconChip.Right + 12.0F * chromeUnitPx * layoutScale
+                    textLeft = plan.IconChip.Right + ZenleNor.Values.MediaFooterTokens.TextGapDip * chromeUnitPx * layoutScale
                 End If
             End If
 
             If showMenu Then
-                Dim buttonWidth As Single = Math.Min(54.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Width * 0.18F))
-                Dim buttonHeight As Single = Math.Min(40.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 6.0F * chromeUnitPx))
+                Dim buttonWidth As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.MenuButtonWidthDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Width * 0.18F))
+                Dim buttonHeight As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.MenuButtonHeightDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 6.0F * chromeUnitPx))
                 If buttonWidth > 1.0F AndAlso buttonHeight > 1.0F Then
                     plan.MenuButton = PixelSnap.SnapRectHalf(New SKRect(textRight - buttonWidth, footerRect.MidY - buttonHeight / 2.0F,
                                                                         textRight, footerRect.MidY + buttonHeight / 2.0F))
-                    Dim glyphSize As Single = Math.Min(22.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, plan.MenuButton.Height * 0.58F))
+                    Dim glyphSize As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.MenuGlyphSizeDip * chromeUnitPx * layoutScale, Math.Max(1.0F, plan.MenuButton.Height * 0.58F))
                     plan.MenuGlyph = PixelSnap.SnapRectHalf(New SKRect(plan.MenuButton.MidX - glyphSize / 2.0F, plan.MenuButton.MidY - glyphSize / 2.0F,
                                                                        plan.MenuButton.MidX + glyphSize / 2.0F, plan.MenuButton.MidY + glyphSize / 2.0F))
                     textRight = plan.MenuButton.Left
                     ' A zero-width vertical line on the menu button's left edge, inset 12 scaled
                     ' units from the top and bottom.
-                    plan.MenuSeparator = New SKRect(textRight, footerRect.Top + 12.0F * chromeUnitPx * layoutScale,
-                                                    textRight, footerRect.Bottom - 12.0F * chromeUnitPx * layoutScale)
+                    plan.MenuSeparator = New SKRect(textRight, footerRect.Top + ZenleNor.Values.MediaFooterTokens.SeparatorInsetDip * chromeUnitPx * layoutScale,
+                                                    textRight, footerRect.Bottom - ZenleNor.Values.MediaFooterTokens.SeparatorInsetDip * chromeUnitPx * layoutScale)
                 End If
             End If
 
             If showZoom Then
-                Dim zoomWidth As Single = Math.Min(90.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Width * 0.24F))
-                Dim zoomHeight As Single = Math.Min(34.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 8.0F * chromeUnitPx))
-                Dim gap As Single = 18.0F * chromeUnitPx * layoutScale
+                Dim zoomWidth As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.ZoomBadgeWidthDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Width * 0.24F))
+                Dim zoomHeight As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.ZoomBadgeHeightDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 8.0F * chromeUnitPx))
+                Dim gap As Single = ZenleNor.Values.MediaFooterTokens.ZoomBadgeToMenuGapDip * chromeUnitPx * layoutScale
                 ' The badge is placed only if it still leaves room after textLeft.
                 If zoomWidth > 1.0F AndAlso zoomHeight > 1.0F AndAlso textRight - gap - zoomWidth > textLeft Then
                     plan.ZoomBadge = PixelSnap.SnapRectHalf(New SKRect(textRight - gap - zoomWidth, footerRect.MidY - zoomHeight / 2.0F,
@@ -85,23 +85,23 @@ Namespace ZenleNor.Components
                 End If
             End If
 
-            Dim infoRight As Single = textRight - 12.0F * chromeUnitPx * layoutScale
-            If infoRight <= textLeft + 64.0F * chromeUnitPx Then Return plan
+            Dim infoRight As Single = textRight - ZenleNor.Values.MediaFooterTokens.TextGapDip * chromeUnitPx * layoutScale
+            If infoRight <= textLeft + ZenleNor.Values.MediaFooterTokens.MinimumTextWidthDip * chromeUnitPx Then Return plan
 
-            Dim infoHeight As Single = Math.Min(38.0F * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 6.0F * chromeUnitPx))
+            Dim infoHeight As Single = Math.Min(ZenleNor.Values.MediaFooterTokens.InfoLineHeightDip * chromeUnitPx * layoutScale, Math.Max(1.0F, footerRect.Height - 6.0F * chromeUnitPx))
             plan.InfoLine = PixelSnap.SnapRectHalf(New SKRect(textLeft, footerRect.MidY - infoHeight / 2.0F,
                                                               infoRight, footerRect.MidY + infoHeight / 2.0F))
             ' The title takes 34% to 42% of the info line and at least 96 scaled units; metadata
             ' starts 12 scaled units after it. Example: a 400 px line at scale 1 gives a 136 px
             ' title.
-            If widthRem >= 470.0F AndAlso plan.InfoLine.Width >= 190.0F * chromeUnitPx Then
-                Dim titleWidth As Single = Math.Min(plan.InfoLine.Width * 0.42F, Math.Max(96.0F * chromeUnitPx * layoutScale,
+            If widthRem >= ZenleNor.Values.MediaFooterTokens.MetadataVisibleWidthDip AndAlso plan.InfoLine.Width >= 190.0F * chromeUnitPx Then
+                Dim titleWidth As Single = Math.Min(plan.InfoLine.Width * ZenleNor.Values.MediaFooterTokens.TitleMaxWidthRatio, Math.Max(ZenleNor.Values.MediaFooterTokens.TitleMinWidthDip * chromeUnitPx * layoutScale,
                                                                                              plan.InfoLine.Width * 0.34F))
                 titleWidth = Math.Min(titleWidth, plan.InfoLine.Width)
                 Dim metadataLeft As Single = plan.InfoLine.Left + titleWidth
                 plan.TitleText = New SKRect(plan.InfoLine.Left, plan.InfoLine.Top,
                                             metadataLeft, plan.InfoLine.Bottom)
-                plan.MetadataText = New SKRect(Math.Min(plan.InfoLine.Right, metadataLeft + 12.0F * chromeUnitPx * layoutScale),
+                plan.MetadataText = New SKRect(Math.Min(plan.InfoLine.Right, metadataLeft + ZenleNor.Values.MediaFooterTokens.MetadataGapDip * chromeUnitPx * layoutScale),
                                                plan.InfoLine.Top,
                                                plan.InfoLine.Right,
                                                plan.InfoLine.Bottom)
@@ -146,7 +146,7 @@ Namespace ZenleNor.Components
                                              chromeScale As Single) As Single
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
-            Dim heightScale As Single = footerRect.Height / Math.Max(1.0F, 72.0F * chromeUnitPx)
+            Dim heightScale As Single = footerRect.Height / Math.Max(1.0F, ZenleNor.Values.MediaFooterTokens.HeightDip * chromeUnitPx)
             Dim widthScale As Single = Math.Min(1.0F, Math.Max(0.78F, footerRect.Width / (560.0F * chromeUnitPx)))
             Dim scale As Single = Math.Min(1.0F, Math.Min(heightScale, widthScale))
             If Single.IsNaN(scale) OrElse Single.IsInfinity(scale) OrElse scale <= 0.0F Then scale = 1.0F
