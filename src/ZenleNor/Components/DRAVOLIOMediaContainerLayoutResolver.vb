@@ -80,10 +80,10 @@ Namespace ZenleNor.Components
             ' than the surface, so it can leave the footer under 42 units. Example with 1 px per
             ' unit: content 200 px tall with a 72 px footer gives footer 72 and stage 128; content
             ' 120 px tall limits the footer to 38 px.
-            If footerHeightPx > 1.0F AndAlso previewContent.Height > 82.0F * chromeUnitPx Then
+            If footerHeightPx > 1.0F AndAlso previewContent.Height > ZenleNor.Values.MediaContainerTokens.EmergencyPreviewHeightDip * chromeUnitPx Then
                 Dim footerTop As Single = Math.Max(previewContent.Top,
                                                    previewContent.Bottom - Math.Min(footerHeightPx,
-                                                                                    Math.Max(0.0F, previewContent.Height - 82.0F * chromeUnitPx)))
+                                                                                    Math.Max(0.0F, previewContent.Height - ZenleNor.Values.MediaContainerTokens.EmergencyPreviewHeightDip * chromeUnitPx)))
                 If previewContent.Bottom - footerTop > 1.0F Then
                     plan.Footer = PixelSnap.SnapRectHalf(New SKRect(previewContent.Left, footerTop,
                                                                     previewContent.Right, previewContent.Bottom))
@@ -134,15 +134,15 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
             Dim remHeight As Single = surface.Height / chromeUnitPx
-            If remWidth < 330.0F OrElse remHeight < 260.0F Then Return 0.0F
+            If remWidth < ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip OrElse remHeight < ZenleNor.Values.MediaContainerTokens.MinimalChromeHeightDip Then Return 0.0F
 
             Dim desiredToolbarHeight As Single
-            If remWidth >= 720.0F AndAlso remHeight >= 500.0F Then
-                desiredToolbarHeight = 112.0F
-            ElseIf remWidth >= 560.0F AndAlso remHeight >= 390.0F Then
-                desiredToolbarHeight = 92.0F
+            If remWidth >= ZenleNor.Values.MediaContainerTokens.DenseWidthBreakpointDip AndAlso remHeight >= ZenleNor.Values.MediaContainerTokens.DenseHeightBreakpointDip Then
+                desiredToolbarHeight = ZenleNor.Values.MediaToolbarTokens.HeightDip
+            ElseIf remWidth >= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip AndAlso remHeight >= ZenleNor.Values.MediaContainerTokens.CompactHeightBreakpointDip Then
+                desiredToolbarHeight = ZenleNor.Values.MediaToolbarTokens.DenseHeightDip
             Else
-                desiredToolbarHeight = 56.0F
+                desiredToolbarHeight = ZenleNor.Values.MediaToolbarTokens.CompactHeightDip
             End If
 
             ' Placeholder specs with empty labels are used only to measure whether the strip fits.
@@ -160,7 +160,7 @@ Namespace ZenleNor.Components
                                                                dpi,
                                                                False,
                                                                chromeScale) Then
-                toolbarHeight = 46.0F * chromeUnitPx
+                toolbarHeight = ZenleNor.Values.MediaToolbarTokens.MinimalPinnedHeightDip * chromeUnitPx
                 If Not DRAVOLIOMediaButtonStripLayoutResolver.CanFitAll(specs,
                                                                    buttonAreaWidth,
                                                                    toolbarHeight,
@@ -173,11 +173,11 @@ Namespace ZenleNor.Components
 
             ' Leaves at least 118 units of surface below the toolbar, but the cap never goes below
             ' 46 units.
-            Const minimumVisualSurfaceHeightUnits As Single = 118.0F
-            Dim maxToolbarHeight As Single = Math.Max(46.0F * chromeUnitPx,
+            Const minimumVisualSurfaceHeightUnits As Single = ZenleNor.Values.MediaContainerTokens.MinimalPreviewHeightDip
+            Dim maxToolbarHeight As Single = Math.Max(ZenleNor.Values.MediaToolbarTokens.MinimalPinnedHeightDip * chromeUnitPx,
                                                       surface.Height - minimumVisualSurfaceHeightUnits * chromeUnitPx)
             toolbarHeight = Math.Min(toolbarHeight, maxToolbarHeight)
-            If toolbarHeight < 46.0F * chromeUnitPx Then Return 0.0F
+            If toolbarHeight < ZenleNor.Values.MediaToolbarTokens.MinimalPinnedHeightDip * chromeUnitPx Then Return 0.0F
             Return Math.Max(1.0F, toolbarHeight)
         End Function
 
@@ -197,28 +197,28 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
             Dim remHeight As Single = surface.Height / chromeUnitPx
-            If remWidth < 210.0F OrElse remHeight < 150.0F Then Return 0.0F
+            If remWidth < ZenleNor.Values.MediaFooterTokens.HideWidthThresholdDip OrElse remHeight < ZenleNor.Values.MediaFooterTokens.HideHeightThresholdDip Then Return 0.0F
 
             Dim desiredFooterHeight As Single
-            If remWidth >= 720.0F AndAlso remHeight >= 500.0F Then
-                desiredFooterHeight = 72.0F
-            ElseIf remWidth >= 560.0F AndAlso remHeight >= 390.0F Then
-                desiredFooterHeight = 62.0F
-            ElseIf remWidth >= 330.0F AndAlso remHeight >= 260.0F Then
-                desiredFooterHeight = 50.0F
+            If remWidth >= ZenleNor.Values.MediaContainerTokens.DenseWidthBreakpointDip AndAlso remHeight >= ZenleNor.Values.MediaContainerTokens.DenseHeightBreakpointDip Then
+                desiredFooterHeight = ZenleNor.Values.MediaFooterTokens.HeightDip
+            ElseIf remWidth >= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip AndAlso remHeight >= ZenleNor.Values.MediaContainerTokens.CompactHeightBreakpointDip Then
+                desiredFooterHeight = ZenleNor.Values.MediaFooterTokens.DenseHeightDip
+            ElseIf remWidth >= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip AndAlso remHeight >= ZenleNor.Values.MediaContainerTokens.MinimalChromeHeightDip Then
+                desiredFooterHeight = ZenleNor.Values.MediaFooterTokens.CompactHeightDip
             Else
-                desiredFooterHeight = 42.0F
+                desiredFooterHeight = ZenleNor.Values.MediaFooterTokens.MinimalHeightDip
             End If
 
             Dim footerHeight As Single = desiredFooterHeight * chromeUnitPx
             Dim availableHeight As Single = surface.Height - toolbarHeightPx
             ' Example with 1 px per unit: a 300 px surface with a 56 px toolbar leaves 244 px,
             ' capping the footer at 162 px.
-            Const minimumVisualSurfaceHeightUnits As Single = 82.0F
+            Const minimumVisualSurfaceHeightUnits As Single = ZenleNor.Values.MediaContainerTokens.EmergencyPreviewHeightDip
             Dim maxFooterHeight As Single = Math.Max(0.0F,
                                                      availableHeight - minimumVisualSurfaceHeightUnits * chromeUnitPx)
             footerHeight = Math.Min(footerHeight, maxFooterHeight)
-            If footerHeight < 42.0F * chromeUnitPx Then Return 0.0F
+            If footerHeight < ZenleNor.Values.MediaFooterTokens.MinimalHeightDip * chromeUnitPx Then Return 0.0F
             Return footerHeight
         End Function
 
@@ -257,12 +257,12 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
-            If remWidth <= 330.0F Then
-                Return 7.0F * chromeUnitPx
-            ElseIf remWidth <= 560.0F Then
-                Return 12.0F * chromeUnitPx
+            If remWidth <= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip Then
+                Return ZenleNor.Values.MediaToolbarTokens.MinimalSideInsetDip * chromeUnitPx
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip Then
+                Return ZenleNor.Values.MediaToolbarTokens.CompactSideInsetDip * chromeUnitPx
             Else
-                Return 28.0F * chromeUnitPx
+                Return ZenleNor.Values.MediaToolbarTokens.SideInsetDip * chromeUnitPx
             End If
         End Function
 
@@ -332,14 +332,14 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
             Dim remHeight As Single = surface.Height / chromeUnitPx
-            If remWidth <= 330.0F OrElse remHeight <= 260.0F Then
-                Return 4.0F
-            ElseIf remWidth <= 560.0F OrElse remHeight <= 390.0F Then
-                Return 9.0F
-            ElseIf remWidth <= 720.0F OrElse remHeight <= 500.0F Then
-                Return 14.0F
+            If remWidth <= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.MinimalChromeHeightDip Then
+                Return ZenleNor.Values.MediaContainerTokens.EmergencyPreviewFrameInsetDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.CompactHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.CompactPreviewFrameInsetDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.DenseWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.DenseHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.DensePreviewFrameInsetDip
             Else
-                Return 18.0F
+                Return ZenleNor.Values.MediaContainerTokens.PreviewFrameInsetDip
             End If
         End Function
 
@@ -349,14 +349,14 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
             Dim remHeight As Single = surface.Height / chromeUnitPx
-            If remWidth <= 330.0F OrElse remHeight <= 260.0F Then
-                Return 4.0F
-            ElseIf remWidth <= 560.0F OrElse remHeight <= 390.0F Then
-                Return 9.0F
-            ElseIf remWidth <= 720.0F OrElse remHeight <= 500.0F Then
-                Return 15.0F
+            If remWidth <= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.MinimalChromeHeightDip Then
+                Return ZenleNor.Values.MediaContainerTokens.EmergencyPreviewFrameBottomInsetDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.CompactHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.CompactPreviewFrameBottomInsetDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.DenseWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.DenseHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.DensePreviewFrameBottomInsetDip
             Else
-                Return 20.0F
+                Return ZenleNor.Values.MediaContainerTokens.PreviewFrameBottomInsetDip
             End If
         End Function
 
@@ -366,14 +366,14 @@ Namespace ZenleNor.Components
             Dim chromeUnitPx As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Dim remWidth As Single = surface.Width / chromeUnitPx
             Dim remHeight As Single = surface.Height / chromeUnitPx
-            If remWidth <= 330.0F OrElse remHeight <= 260.0F Then
-                Return 2.0F
-            ElseIf remWidth <= 560.0F OrElse remHeight <= 390.0F Then
-                Return 5.0F
-            ElseIf remWidth <= 720.0F OrElse remHeight <= 500.0F Then
-                Return 8.0F
+            If remWidth <= ZenleNor.Values.MediaContainerTokens.MinimalChromeWidthDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.MinimalChromeHeightDip Then
+                Return ZenleNor.Values.MediaContainerTokens.EmergencyPreviewFrameTopGapAfterToolbarDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.CompactWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.CompactHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.CompactPreviewFrameTopGapAfterToolbarDip
+            ElseIf remWidth <= ZenleNor.Values.MediaContainerTokens.DenseWidthBreakpointDip OrElse remHeight <= ZenleNor.Values.MediaContainerTokens.DenseHeightBreakpointDip Then
+                Return ZenleNor.Values.MediaContainerTokens.DensePreviewFrameTopGapAfterToolbarDip
             Else
-                Return 11.0F
+                Return ZenleNor.Values.MediaContainerTokens.PreviewFrameTopGapAfterToolbarDip
             End If
         End Function
 
