@@ -474,7 +474,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         dpi = PixelSnap.SafeDpi(dpi)
         ' Radius of 16 × dpi, capped at half the frame's shorter side. For example, dpi 1.5 gives
         ' 24 px unless the frame is under 48 px.
-        Return PixelSnap.SafeRadius(Math.Min(Math.Max(0.0F, 16.0F * dpi), Math.Min(previewFrame.Width, previewFrame.Height) * 0.5F))
+        Return PixelSnap.SafeRadius(Math.Min(Math.Max(0.0F, MediaContainerTokens.PreviewFrameRadiusDip * dpi), Math.Min(previewFrame.Width, previewFrame.Height) * 0.5F))
     End Function
 
     Private Shared Sub DrawPreviewFrameSurface(canvas As SKCanvas, ctx As JalriRexContext, frameRect As SKRect, dpi As Single, composition As DRAVOLIOComponentSurfaceMaterialComposition, cornerRadiusPx As Single)
@@ -489,7 +489,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         If canvas Is Nothing OrElse ctx Is Nothing OrElse frameRect.Width <= 1.0F OrElse frameRect.Height <= 1.0F Then Return
 
         dpi = PixelSnap.SafeDpi(dpi)
-        Dim strokeWidth As Single = Math.Max(1.0F, 1.0F * dpi)
+        Dim strokeWidth As Single = Math.Max(1.0F, MediaContainerTokens.PreviewFrameOutlineStrokeDip * dpi)
         ' Inset by half the stroke width so the whole stroke lies inside the frame. The radius
         ' shrinks by the same amount to stay concentric.
         Dim strokeRect As New SKRect(
@@ -515,7 +515,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         If canvas Is Nothing OrElse ctx Is Nothing OrElse footerRect.Width <= 1.0F OrElse footerRect.Height <= 1.0F Then Return
 
         dpi = PixelSnap.SafeDpi(dpi)
-        Dim strokeWidth As Single = Math.Max(1.0F, 1.0F * dpi)
+        Dim strokeWidth As Single = Math.Max(1.0F, MediaContainerTokens.PreviewFrameFooterDividerStrokeDip * dpi)
         ' Snapped to a half pixel so a one-pixel line is centred on a pixel row and stays crisp.
         Dim y As Single = PixelSnap.SnapHalf(footerRect.Top + strokeWidth * 0.5F)
         Dim inset As Single = Math.Max(1.0F, 1.0F * dpi)
