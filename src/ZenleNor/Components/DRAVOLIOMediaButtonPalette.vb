@@ -191,7 +191,7 @@ Namespace ZenleNor.Components
             Dim unit As Single = ResolveChromeUnitPx(dpi, chromeScale)
             ' Floating strips and hosts no taller than 58 units (72.5 px at unit 1.25) never use
             ' the two large profiles. They try compact, then tight, then micro.
-            If floating OrElse hostHeight <= 58.0F * unit Then
+            If floating OrElse hostHeight <= MediaButtonTokens.CompactToolbarHeightThresholdDip * unit Then
                 Dim compact As DRAVOLIOMediaButtonStripLayoutProfile =
                     CreateCompactProfile(dpi, chromeScale)
                 If Measure(specs, compact) <= availableWidth Then
@@ -212,10 +212,10 @@ Namespace ZenleNor.Components
             ' The largest profile is tried first, and each step shrinks width, gaps and height. At
             ' unit 1, six buttons in two groups of three measure 6*72 + 4*11 + 15.5 = 491.5 px.
             Dim regular As New DRAVOLIOMediaButtonStripLayoutProfile(
-                72.0F * unit,
-                76.0F * unit,
-                11.0F * unit,
-                15.5F * unit,
+                MediaButtonTokens.PreferredTileWidthDip * unit,
+                MediaButtonTokens.PreferredTileHeightDip * unit,
+                MediaButtonTokens.PreferredTileGapDip * unit,
+                MediaButtonTokens.PreferredTileGroupGapDip * unit,
                 False)
             ' This comparison has no tolerance, while Build and CanFitAll allow 0.5 px. A strip
             ' that fits only within that margin drops to the next smaller profile.
@@ -224,10 +224,10 @@ Namespace ZenleNor.Components
             End If
 
             Dim narrow As New DRAVOLIOMediaButtonStripLayoutProfile(
-                68.0F * unit,
-                72.0F * unit,
-                9.0F * unit,
-                13.0F * unit,
+                MediaButtonTokens.DenseTileWidthDip * unit,
+                MediaButtonTokens.DenseTileHeightDip * unit,
+                MediaButtonTokens.DenseTileGapDip * unit,
+                MediaButtonTokens.DenseTileGroupGapDip * unit,
                 False)
             If Measure(specs, narrow) <= availableWidth Then
                 Return narrow
@@ -306,10 +306,10 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim unit As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Return New DRAVOLIOMediaButtonStripLayoutProfile(
-                40.0F * unit,
-                40.0F * unit,
-                2.0F * unit,
-                9.0F * unit,
+                MediaButtonTokens.CompactSizeDip * unit,
+                MediaButtonTokens.CompactSizeDip * unit,
+                MediaButtonTokens.CompactGapDip * unit,
+                MediaButtonTokens.CompactGroupGapDip * unit,
                 True)
         End Function
 
@@ -342,10 +342,10 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim unit As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Return New DRAVOLIOMediaButtonStripLayoutProfile(
-                34.0F * unit,
-                34.0F * unit,
-                1.0F * unit,
-                6.0F * unit,
+                MediaButtonTokens.TightCompactSizeDip * unit,
+                MediaButtonTokens.TightCompactSizeDip * unit,
+                MediaButtonTokens.TightCompactGapDip * unit,
+                MediaButtonTokens.TightCompactGroupGapDip * unit,
                 True)
         End Function
 
@@ -355,10 +355,10 @@ Namespace ZenleNor.Components
             dpi = PixelSnap.SafeDpi(dpi)
             Dim unit As Single = ResolveChromeUnitPx(dpi, chromeScale)
             Return New DRAVOLIOMediaButtonStripLayoutProfile(
-                32.0F * unit,
-                32.0F * unit,
-                1.0F * unit,
-                4.0F * unit,
+                MediaButtonTokens.MicroCompactSizeDip * unit,
+                MediaButtonTokens.MicroCompactSizeDip * unit,
+                MediaButtonTokens.MicroCompactGapDip * unit,
+                MediaButtonTokens.MicroCompactGroupGapDip * unit,
                 True)
         End Function
 
