@@ -117,8 +117,8 @@ Namespace ZenleNor.Components
             Dim breakCount As Integer = Math.Max(0, Math.Min(Math.Max(0, count - 1), groupBreakCount))
             Dim gapCount As Integer = Math.Max(0, count - 1 - breakCount)
             Dim paddingX As Single = ZenleNor.Values.MediaToolbarTokens.FloatingSideInsetDip * chromeUnitPx
-            Dim desiredWidth As Single = count * 40.0F * chromeUnitPx + gapCount * 2.0F * chromeUnitPx + breakCount * 9.0F * chromeUnitPx
-            Dim minimumWidth As Single = count * 32.0F * chromeUnitPx + gapCount * 1.0F * chromeUnitPx + breakCount * 4.0F * chromeUnitPx
+            Dim desiredWidth As Single = count * ZenleNor.Values.MediaButtonTokens.CompactSizeDip * chromeUnitPx + gapCount * ZenleNor.Values.MediaButtonTokens.CompactGapDip * chromeUnitPx + breakCount * ZenleNor.Values.MediaButtonTokens.CompactGroupGapDip * chromeUnitPx
+            Dim minimumWidth As Single = count * ZenleNor.Values.MediaButtonTokens.MicroCompactSizeDip * chromeUnitPx + gapCount * ZenleNor.Values.MediaButtonTokens.MicroCompactGapDip * chromeUnitPx + breakCount * ZenleNor.Values.MediaButtonTokens.MicroCompactGroupGapDip * chromeUnitPx
             Dim availableWidth As Single = Math.Min(ZenleNor.Values.MediaToolbarTokens.FloatingMaxWidthDip * chromeUnitPx, stageRect.Width - sideInset * 2.0F)
             Dim minimumRectWidth As Single = minimumWidth + paddingX * 2.0F
             If availableWidth < minimumRectWidth - 0.5F Then Return SKRect.Empty
