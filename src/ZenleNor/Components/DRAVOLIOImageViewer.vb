@@ -596,7 +596,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
             dpi,
             isRtl,
             floating,
-            2.0F * PixelSnap.SafeDpi(dpi) * chromeScale,
+            MediaToolbarTokens.PinnedActionVerticalOffsetDip * PixelSnap.SafeDpi(dpi) * chromeScale,
             chromeScale)
     End Function
 
@@ -725,7 +725,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         If canvas Is Nothing OrElse toolbarRect.Width <= 1.0F OrElse toolbarRect.Height <= 1.0F Then Return
 
         ' Fixed 16 × dpi radius, for example 24 px at dpi 1.5.
-        Dim cornerRadius As Single = PixelSnap.SafeRadius(16.0F * PixelSnap.SafeDpi(dpi))
+        Dim cornerRadius As Single = PixelSnap.SafeRadius(MediaToolbarTokens.FloatingChromeRadiusDip * PixelSnap.SafeDpi(dpi))
         Dim surfaceStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveSurfaceStrengthLevel(DRAVOLIOComponentSurfaceRegion.Overlay, 4)
         Dim borderStrengthLevel As Integer = DRAVOLIOImageViewerSurfacePolicy.ResolveBorderStrengthLevel(DRAVOLIOComponentSurfaceRegion.Overlay, 3)
         Dim frameStrength As DRAVOLIOSurfaceFrameStrength = DRAVOLIOImageViewerSurfacePolicy.ResolveFrameStrength(DRAVOLIOComponentSurfaceRegion.Overlay, DRAVOLIOSurfaceFrameStrength.Level4)
@@ -852,7 +852,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         If rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then Return 0.0F
         dpi = PixelSnap.SafeDpi(dpi)
         ' The same 16 × dpi cap as the preview frame, limited to half the shorter side.
-        Return PixelSnap.SafeRadius(Math.Min(16.0F * dpi, Math.Min(rect.Width, rect.Height) * 0.5F))
+        Return PixelSnap.SafeRadius(Math.Min(MediaContainerTokens.PreviewFrameRadiusDip * dpi, Math.Min(rect.Width, rect.Height) * 0.5F))
     End Function
 
     Private Sub DrawImageAura(canvas As SKCanvas, ctx As JalriRexContext, imageRect As SKRect, dpi As Single)
