@@ -85,13 +85,13 @@ Namespace ZenleNor.Components
             ' and content scale 0.62 gives 29.76 px, so the 42 px floor wins.
             Dim rowHeightPx As Single =
                 Math.Max(
-                    28.0F * p.DpiScale,
+                    CollectionTokens.RowMinHeightDip * p.DpiScale,
                     baseRowHeightDip * p.DpiScale * contentScale)
 
             ' At DpiScale 2 with chrome scale 1.0 this is 16 px. In collapsed mode it is at most 8
             ' × 0.66 = 5.28 DIP.
             Dim surfacePaddingPx As Single =
-                8.0F * p.DpiScale * chromeScale
+                CollectionTokens.SurfaceInnerPaddingDip * p.DpiScale * chromeScale
 
             Return New DRAVOLIOListBoxLayoutPlan(
                 p,
