@@ -32,7 +32,7 @@ Namespace ZenleNor.Components
             Dim textWidth = ResolveLongestItemTextWidth(measureContext)
             Dim desired = ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.ResolveListBoxDesiredSize(desiredScrollContent, textWidth, visibleRows, rowHeight)
             Dim minimum = ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.ResolveListBoxMinimumSize(rowHeight)
-            Return ZenleNor.Layout.DRAVOLIOSizeResolver.FromMeasured(desired, minimum, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), intent, measureContext, True, True, ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionContentInset(), ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(6.0F), ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, False)
+            Return ZenleNor.Layout.DRAVOLIOSizeResolver.FromMeasured(desired, minimum, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), intent, measureContext, True, True, ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionContentInset(), ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(ZenleNor.Values.CollectionTokens.SurfaceVisualOverflowDip), ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, False)
         End Function
 
         ''' <summary>
@@ -44,14 +44,14 @@ Namespace ZenleNor.Components
             Dim layoutPlan = DRAVOLIOListBoxLayoutPlan.Create(ZenleNor.Layout.DRAVOLIOResponsiveLayoutResolver.FromLogicalSize(measureContext.IntegrationContext, viewportSize, SizeIntent, DRAVOLIOListBoxLayoutPlan.Thresholds))
             Dim density = If(layoutPlan Is Nothing OrElse layoutPlan.Dpi <= 0.0F, 1.0F, layoutPlan.Dpi)
             Dim rowHeight = If(layoutPlan Is Nothing, ZenleNor.Values.CollectionTokens.RowHeightDip(ZenleNor.Values.DRAVOLIOListTreeIconSizeMode.Medium), layoutPlan.RowHeightPx / density)
-            Dim surfacePadding = If(layoutPlan Is Nothing, 8.0F, layoutPlan.SurfacePaddingPx / density)
+            Dim surfacePadding = If(layoutPlan Is Nothing, ZenleNor.Values.CollectionTokens.SurfaceInnerPaddingDip, layoutPlan.SurfacePaddingPx / density)
             ' Height covers every row plus padding top and bottom. A 32 DIP row, 10 items and 8
             ' DIP padding give 32 * 10 + 16 = 336.
             Dim contentHeight = rowHeight * System.Math.Max(0, _items.Count) + surfacePadding * 2.0F
             Dim textWidth = ResolveLongestItemTextWidth(measureContext)
             ' Width is the longest item, plus padding on both sides, plus a fixed 28. Text 120
             ' wide with padding 8 gives 120 + 16 + 28 = 164.
-            Dim desiredWidth = System.Math.Max(0.0F, textWidth + surfacePadding * 2.0F + 28.0F)
+            Dim desiredWidth = System.Math.Max(0.0F, textWidth + surfacePadding * 2.0F + ZenleNor.Values.CollectionTokens.ListBoxTextAllowanceDip)
             Return New SKSize(desiredWidth, contentHeight)
         End Function
 
