@@ -65,33 +65,33 @@ Friend NotInheritable Class DRAVOLIOListViewLayoutPlan
         ' The row height has a floor of 28 DIP before scaling and 28 DIP times DpiScale after, so
         ' the content scale can never shrink rows below that. Example: 32 DIP at DpiScale 1.5 and
         ' contentScale 0.68 gives 32.64, and the floor raises it to 42.
-        Dim rowHeightSource = Math.Max(28.0F, SanitizeLength(rowHeightDip))
-        Dim rowH = Math.Max(28.0F * profile.DpiScale, rowHeightSource * profile.DpiScale * contentScale)
+        Dim rowHeightSource = Math.Max(ZenleNor.Values.CollectionTokens.RowMinHeightDip, SanitizeLength(rowHeightDip))
+        Dim rowH = Math.Max(ZenleNor.Values.CollectionTokens.RowMinHeightDip * profile.DpiScale, rowHeightSource * profile.DpiScale * contentScale)
         ' The group header height is based on a fixed 30 DIP and ignores rowHeightDip.
-        Dim groupHeaderRowH = Math.Max(28.0F * profile.DpiScale, 30.0F * profile.DpiScale * chromeScale)
+        Dim groupHeaderRowH = Math.Max(ZenleNor.Values.CollectionTokens.RowMinHeightDip * profile.DpiScale, ZenleNor.Values.CollectionTokens.GroupHeaderRowHeightDip * profile.DpiScale * chromeScale)
         ' The header height stays 0 outside Details view and in Collapsed mode, which leaves no
         ' header band.
         Dim headerH As Single = 0.0F
         If viewMode = DRAVOLIOListViewMode.Details AndAlso profile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed Then
-            headerH = Math.Max(20.0F * profile.DpiScale * chromeScale, SanitizeLength(headerHeightDip) * profile.DpiScale * chromeScale)
+            headerH = Math.Max(ZenleNor.Values.CollectionTokens.ListViewHeaderMinHeightDip * profile.DpiScale * chromeScale, SanitizeLength(headerHeightDip) * profile.DpiScale * chromeScale)
             ' In Minimal mode the cap is 24 DIP with no chrome scale applied, so it wins over the
             ' 20 DIP floor whenever chromeScale is above 1.2.
             If profile.Mode = DRAVOLIOResponsiveLayoutMode.Minimal Then headerH = Math.Min(headerH, 24.0F * profile.DpiScale)
         End If
         ' A tile row is never shorter than a plain row.
-        Dim tileRowH = Math.Max(rowH, 68.0F * profile.DpiScale * contentScale)
+        Dim tileRowH = Math.Max(rowH, ZenleNor.Values.CollectionTokens.TileRowHeightDip * profile.DpiScale * contentScale)
         ' Icon requests below 44 DIP are raised to 44 before scaling.
-        Dim rawIconSize = Math.Max(44.0F, SanitizeLength(iconSizeDip))
-        Dim tileIconSize = Math.Max(12.0F * profile.DpiScale, rawIconSize * profile.DpiScale * contentScale)
-        Dim largeW = 104.0F * profile.DpiScale * contentScale
-        Dim largeH = 104.0F * profile.DpiScale * contentScale
+        Dim rawIconSize = Math.Max(ZenleNor.Values.CollectionTokens.TileIconSizeDip, SanitizeLength(iconSizeDip))
+        Dim tileIconSize = Math.Max(ZenleNor.Values.CollectionTokens.IconMinSizeDip * profile.DpiScale, rawIconSize * profile.DpiScale * contentScale)
+        Dim largeW = ZenleNor.Values.CollectionTokens.LargeIconTileWidthDip * profile.DpiScale * contentScale
+        Dim largeH = ZenleNor.Values.CollectionTokens.LargeIconTileHeightDip * profile.DpiScale * contentScale
         ' The minimum large-tile edge depends on the mode: 48, 58 or 72 DIP for Collapsed, Minimal
         ' and other modes. The maximum is 1.2 × 104 DIP. Example: DpiScale 1 and contentScale 0.62
         ' give 64.48, and in a normal mode this is raised to 72.
         Dim largeMin = (If(profile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed, 48.0F, If(profile.Mode = DRAVOLIOResponsiveLayoutMode.Minimal, 58.0F, 72.0F))) * profile.DpiScale
-        Dim largeMax = 104.0F * profile.DpiScale * 1.2F
+        Dim largeMax = ZenleNor.Values.CollectionTokens.LargeIconTileWidthDip * profile.DpiScale * 1.2F
         largeW = Clamp(largeW, largeMin, largeMax)
-        largeH = Clamp(largeH, largeMin, 104.0F * profile.DpiScale * 1.2F)
+        largeH = Clamp(largeH, largeMin, ZenleNor.Values.CollectionTokens.LargeIconTileHeightDip * profile.DpiScale * 1.2F)
 
         ' Secondary tile text is hidden in both Collapsed and Minimal modes. Large-icon captions
         ' are hidden only in Collapsed mode.
@@ -99,22 +99,22 @@ Friend NotInheritable Class DRAVOLIOListViewLayoutPlan
                                          rowHeight:=rowH,
                                          groupHeaderRowHeight:=groupHeaderRowH,
                                          headerHeight:=headerH,
-                                         surfacePadding:=8.0F * profile.DpiScale * chromeScale,
+                                         surfacePadding:=ZenleNor.Values.CollectionTokens.SurfaceInnerPaddingDip * profile.DpiScale * chromeScale,
                                          tileRowHeight:=tileRowH,
                                          tileIconSize:=tileIconSize,
-                                         tileIconLeft:=12.0F * profile.DpiScale * gapScale,
-                                         tileTextGap:=10.0F * profile.DpiScale * gapScale,
-                                         tileTextTop:=8.0F * profile.DpiScale * chromeScale,
-                                         tileSubTextTop:=30.0F * profile.DpiScale * chromeScale,
-                                         tileBottomPad:=6.0F * profile.DpiScale * chromeScale,
+                                         tileIconLeft:=ZenleNor.Values.CollectionTokens.TileIconLeftDip * profile.DpiScale * gapScale,
+                                         tileTextGap:=ZenleNor.Values.CollectionTokens.TileTextGapDip * profile.DpiScale * gapScale,
+                                         tileTextTop:=ZenleNor.Values.CollectionTokens.TileTextTopDip * profile.DpiScale * chromeScale,
+                                         tileSubTextTop:=ZenleNor.Values.CollectionTokens.TileSubTextTopDip * profile.DpiScale * chromeScale,
+                                         tileBottomPad:=ZenleNor.Values.CollectionTokens.TileBottomPadDip * profile.DpiScale * chromeScale,
                                          largeIconTileSize:=New SKSize(largeW, largeH),
-                                         largeIconTilePad:=4.0F * profile.DpiScale * gapScale,
-                                         largeIconIconSize:=64.0F * profile.DpiScale * contentScale,
-                                         largeIconTopPad:=5.0F * profile.DpiScale * chromeScale,
-                                         largeIconTextGap:=2.0F * profile.DpiScale * gapScale,
-                                         largeIconTextHeight:=20.0F * profile.DpiScale * contentScale,
-                                         largeIconTextSidePad:=8.0F * profile.DpiScale * gapScale,
-                                         largeIconTextBottomPad:=4.0F * profile.DpiScale * chromeScale,
+                                         largeIconTilePad:=ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * profile.DpiScale * gapScale,
+                                         largeIconIconSize:=ZenleNor.Values.CollectionTokens.LargeIconViewIconSizeDip * profile.DpiScale * contentScale,
+                                         largeIconTopPad:=ZenleNor.Values.CollectionTokens.LargeIconTopPadDip * profile.DpiScale * chromeScale,
+                                         largeIconTextGap:=ZenleNor.Values.CollectionTokens.LargeIconTextGapDip * profile.DpiScale * gapScale,
+                                         largeIconTextHeight:=ZenleNor.Values.CollectionTokens.LargeIconTextHeightDip * profile.DpiScale * contentScale,
+                                         largeIconTextSidePad:=ZenleNor.Values.CollectionTokens.LargeIconTextSidePadDip * profile.DpiScale * gapScale,
+                                         largeIconTextBottomPad:=ZenleNor.Values.CollectionTokens.LargeIconTextBottomPadDip * profile.DpiScale * chromeScale,
                                          largeIconRadius:=8.0F * profile.DpiScale * chromeScale,
                                          tileSecondaryTextVisible:=profile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed AndAlso profile.Mode <> DRAVOLIOResponsiveLayoutMode.Minimal,
                                          largeIconTextVisible:=profile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed)
