@@ -54,7 +54,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
             True,
             True,
             DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionContentInset(),
-            DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(6.0F),
+            DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(CollectionTokens.SurfaceVisualOverflowDip),
             DRAVOLIOLayoutInset.Empty,
             False)
     End Function
@@ -107,7 +107,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
     Private Function ResolveContentWidthDip(context As DRAVOLIOSizeContext, viewportSize As SKSize, plan As DRAVOLIOListViewLayoutPlan) As Single
         Dim planDpi As Single = If(plan Is Nothing OrElse plan.Dpi <= 0.0F, 1.0F, plan.Dpi)
-        Dim paddingDip As Single = If(plan Is Nothing, 8.0F, plan.SurfacePaddingPx / planDpi)
+        Dim paddingDip As Single = If(plan Is Nothing, CollectionTokens.SurfaceInnerPaddingDip, plan.SurfacePaddingPx / planDpi)
 
         ' In Details with columns, width is the sum of the visible columns, each at least its
         ' minimum, plus padding on both sides. Widths 200 and 60 with a minimum of 80 and 8 dip
@@ -147,13 +147,13 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
         Dim planDpi As Single = If(plan Is Nothing OrElse plan.Dpi <= 0.0F, 1.0F, plan.Dpi)
         ' Without a plan, rows are at least 28 dip and group headers 30 dip.
-        Dim rowHeight As Single = If(plan Is Nothing, Math.Max(28.0F, _rowHeightDip), plan.RowHeightPx / planDpi)
-        Dim groupHeaderHeight As Single = If(plan Is Nothing, Math.Max(28.0F, 30.0F), plan.GroupHeaderRowHeightPx / planDpi)
+        Dim rowHeight As Single = If(plan Is Nothing, Math.Max(CollectionTokens.RowMinHeightDip, _rowHeightDip), plan.RowHeightPx / planDpi)
+        Dim groupHeaderHeight As Single = If(plan Is Nothing, Math.Max(CollectionTokens.RowMinHeightDip, CollectionTokens.GroupHeaderRowHeightDip), plan.GroupHeaderRowHeightPx / planDpi)
 
         Select Case _viewMode
             Case DRAVOLIOListViewMode.LargeIcon
-                Dim tileWidth As Single = If(plan Is Nothing, 104.0F, plan.LargeIconTileSizePx.Width / planDpi)
-                Dim tileHeight As Single = If(plan Is Nothing, 104.0F, plan.LargeIconTileSizePx.Height / planDpi)
+                Dim tileWidth As Single = If(plan Is Nothing, CollectionTokens.LargeIconTileWidthDip, plan.LargeIconTileSizePx.Width / planDpi)
+                Dim tileHeight As Single = If(plan Is Nothing, CollectionTokens.LargeIconTileHeightDip, plan.LargeIconTileSizePx.Height / planDpi)
                 Dim columnCount As Integer = 1
 
                 ' Example: a 330 dip viewport with 104 dip tiles fits 3 columns; 10 items need 4
@@ -166,7 +166,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
             Case DRAVOLIOListViewMode.Tiles
                 Dim tileRowHeight As Single = If(plan Is Nothing,
-                                                 Math.Max(68.0F, CollectionTokens.RowHeightDip(ZenleNor.Values.DRAVOLIOListTreeIconSizeMode.Large)),
+                                                 Math.Max(CollectionTokens.TileRowHeightDip, CollectionTokens.RowHeightDip(ZenleNor.Values.DRAVOLIOListTreeIconSizeMode.Large)),
                                                  plan.TileRowHeightPx / planDpi)
                 ' Every item, group headers included, takes one tile row.
                 Return _items.Count * tileRowHeight
