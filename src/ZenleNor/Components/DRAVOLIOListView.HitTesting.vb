@@ -119,7 +119,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
             ResolveScrollOffsetPx(),
             ResolveLargeIconGridLeftPx(cols, tileSize.Width),
             tileSize.Width,
-            If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, 4.0F * dpi))
+            If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * dpi))
 
         If index < 0 OrElse index >= _items.Count Then
             Return -1

@@ -570,11 +570,11 @@ Partial Public NotInheritable Class DRAVOLIOListView
         Dim rowMetrics As ListRowLayout.RowMetrics =
             ListRowLayout.BuildRowMetrics(_rowContract, _lastRowsViewportPx, rowRect.Top, rowRect.Height, dpi, index, _items.Count)
         Dim body As SKRect = rowMetrics.BodyRect
-        Dim cellRect As New SKRect(nameColumnRect.Left + 8.0F * dpi, body.Top, nameColumnRect.Right - 8.0F * dpi, body.Bottom)
+        Dim cellRect As New SKRect(nameColumnRect.Left + CollectionTokens.DetailsCellPadLeftDip * dpi, body.Top, nameColumnRect.Right - CollectionTokens.DetailsCellPadRightDip * dpi, body.Bottom)
         Dim iconRect As SKRect = ResolveItemIconRect(cellRect, dpi)
 
         If iconRect.Width > 1.0F AndAlso iconRect.Height > 1.0F Then
-            cellRect = New SKRect(iconRect.Right + 7.0F * dpi, cellRect.Top, cellRect.Right, cellRect.Bottom)
+            cellRect = New SKRect(iconRect.Right + CollectionTokens.IconTextGapDip * dpi, cellRect.Top, cellRect.Right, cellRect.Bottom)
         End If
 
         textRect = cellRect
@@ -593,18 +593,18 @@ Partial Public NotInheritable Class DRAVOLIOListView
         Dim body As SKRect = rowMetrics.BodyRect
         ' Fixed offsets equal to DrawTileItemContent's fallbacks when no layout plan exists: a 44
         ' dip icon at 12 dip, and a text band 8 to 30 dip below the body top.
-        Dim iconSize As Single = 44.0F * dpi
+        Dim iconSize As Single = CollectionTokens.TileIconSizeDip * dpi
         Dim iconRect As New SKRect(
-            body.Left + 12.0F * dpi,
+            body.Left + CollectionTokens.TileIconLeftDip * dpi,
             body.MidY - iconSize * 0.5F,
-            body.Left + 12.0F * dpi + iconSize,
+            body.Left + CollectionTokens.TileIconLeftDip * dpi + iconSize,
             body.MidY + iconSize * 0.5F)
 
         textRect = New SKRect(
-            iconRect.Right + 10.0F * dpi,
-            body.Top + 8.0F * dpi,
-            body.Right - 10.0F * dpi,
-            body.Top + 30.0F * dpi)
+            iconRect.Right + CollectionTokens.TileTextGapDip * dpi,
+            body.Top + CollectionTokens.TileTextTopDip * dpi,
+            body.Right - CollectionTokens.TileTextGapDip * dpi,
+            body.Top + CollectionTokens.TileSubTextTopDip * dpi)
         align = TypographyTextPrimitives.TextAlign.Left
         Return textRect.Width > 1.0F AndAlso textRect.Height > 1.0F
     End Function
@@ -618,10 +618,10 @@ Partial Public NotInheritable Class DRAVOLIOListView
         ' Uses the layout plan values that DrawLargeIconItem uses, with the same fallbacks.
         Dim iconSize As Single = If(_lastLayoutPlan IsNot Nothing,
                                     _lastLayoutPlan.LargeIconIconSizePx,
-                                    64.0F * dpi)
+                                    CollectionTokens.LargeIconViewIconSizeDip * dpi)
         Dim topPad As Single = If(_lastLayoutPlan IsNot Nothing,
                                   _lastLayoutPlan.LargeIconTopPadPx,
-                                  5.0F * dpi)
+                                  CollectionTokens.LargeIconTopPadDip * dpi)
         Dim iconRect As New SKRect(
             tileRect.MidX - iconSize * 0.5F,
             tileRect.Top + topPad,
@@ -629,16 +629,16 @@ Partial Public NotInheritable Class DRAVOLIOListView
             tileRect.Top + topPad + iconSize)
         Dim textTop As Single = iconRect.Bottom + If(_lastLayoutPlan IsNot Nothing,
                                                      _lastLayoutPlan.LargeIconTextGapPx,
-                                                     2.0F * dpi)
+                                                     CollectionTokens.LargeIconTextGapDip * dpi)
         Dim textHeight As Single = If(_lastLayoutPlan IsNot Nothing,
                                       _lastLayoutPlan.LargeIconTextHeightPx,
-                                      20.0F * dpi)
+                                      CollectionTokens.LargeIconTextHeightDip * dpi)
         Dim sidePad As Single = If(_lastLayoutPlan IsNot Nothing,
                                    _lastLayoutPlan.LargeIconTextSidePadPx,
-                                   8.0F * dpi)
+                                   CollectionTokens.LargeIconTextSidePadDip * dpi)
         Dim bottomPad As Single = If(_lastLayoutPlan IsNot Nothing,
                                      _lastLayoutPlan.LargeIconTextBottomPadPx,
-                                     4.0F * dpi)
+                                     CollectionTokens.LargeIconTextBottomPadDip * dpi)
 
         ' The bottom is whichever is higher: the end of the text height or the tile's bottom
         ' padding.
@@ -722,7 +722,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                 Dim top As Single = y + rowIndex * tileSize.Height
                 Dim tilePad As Single = If(_lastLayoutPlan IsNot Nothing,
                                            _lastLayoutPlan.LargeIconTilePadPx,
-                                           4.0F * dpi)
+                                           CollectionTokens.LargeIconTilePadDip * dpi)
 
                 tileRect = New SKRect(
                     left + tilePad,

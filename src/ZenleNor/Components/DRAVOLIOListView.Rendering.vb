@@ -153,13 +153,13 @@ Partial Public NotInheritable Class DRAVOLIOListView
         Dim padPx As Single
         Select Case _chromeMode
             Case DRAVOLIOListViewChromeMode.Embedded
-                padPx = If(plan IsNot Nothing, plan.SurfacePaddingPx, 8.0F * dpi)
+                padPx = If(plan IsNot Nothing, plan.SurfacePaddingPx, CollectionTokens.SurfaceInnerPaddingDip * dpi)
 
             Case DRAVOLIOListViewChromeMode.Transparent
                 padPx = 0.0F
 
             Case Else
-                padPx = If(plan IsNot Nothing, plan.SurfacePaddingPx, 8.0F * dpi)
+                padPx = If(plan IsNot Nothing, plan.SurfacePaddingPx, CollectionTokens.SurfaceInnerPaddingDip * dpi)
         End Select
 
         If padPx <= 0.0F Then
@@ -428,9 +428,9 @@ Partial Public NotInheritable Class DRAVOLIOListView
             Dim colRect As SKRect = columnsPx(ci)
 
             Dim textRect As New SKRect(
-                colRect.Left + 8.0F * dpi,
+                colRect.Left + CollectionTokens.DetailsCellPadLeftDip * dpi,
                 metrics.BodyRect.Top,
-                colRect.Right - 8.0F * dpi,
+                colRect.Right - CollectionTokens.DetailsCellPadRightDip * dpi,
                 metrics.BodyRect.Bottom)
 
             ' Only the first visible column shows the icon; its text starts 7 dip after the icon.
@@ -439,7 +439,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
                 If iconRect.Width > 1.0F AndAlso iconRect.Height > 1.0F Then
                     DrawItemIcon(canvas, item, iconRect, dpi)
-                    textRect = New SKRect(iconRect.Right + 7.0F * dpi, textRect.Top, textRect.Right, textRect.Bottom)
+                    textRect = New SKRect(iconRect.Right + CollectionTokens.IconTextGapDip * dpi, textRect.Top, textRect.Right, textRect.Bottom)
                 End If
             End If
 
@@ -696,7 +696,7 @@ Partial Public NotInheritable Class DRAVOLIOListView
                     Dim sortRect As New SKRect(
                         colRect.Right - 16.0F * dpi,
                         colRect.Top,
-                        colRect.Right - 6.0F * dpi,
+                        colRect.Right - CollectionTokens.SortArrowRightInsetDip * dpi,
                         colRect.Bottom)
 
                     DrawSortArrow(canvas, sortRect, dpi, textColor, _sortDirection)
@@ -1224,22 +1224,22 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
         Dim iconSizePx As Single = If(_lastLayoutPlan IsNot Nothing,
                                       _lastLayoutPlan.TileIconSizePx,
-                                      44.0F * dpi)
+                                      CollectionTokens.TileIconSizeDip * dpi)
         Dim iconLeftPx As Single = If(_lastLayoutPlan IsNot Nothing,
                                       _lastLayoutPlan.TileIconLeftPx,
-                                      12.0F * dpi)
+                                      CollectionTokens.TileIconLeftDip * dpi)
         Dim textGapPx As Single = If(_lastLayoutPlan IsNot Nothing,
                                      _lastLayoutPlan.TileTextGapPx,
-                                     10.0F * dpi)
+                                     CollectionTokens.TileTextGapDip * dpi)
         Dim textTopPx As Single = If(_lastLayoutPlan IsNot Nothing,
                                      _lastLayoutPlan.TileTextTopPx,
-                                     8.0F * dpi)
+                                     CollectionTokens.TileTextTopDip * dpi)
         Dim subTextTopPx As Single = If(_lastLayoutPlan IsNot Nothing,
                                         _lastLayoutPlan.TileSubTextTopPx,
-                                        30.0F * dpi)
+                                        CollectionTokens.TileSubTextTopDip * dpi)
         Dim bottomPadPx As Single = If(_lastLayoutPlan IsNot Nothing,
                                        _lastLayoutPlan.TileBottomPadPx,
-                                       6.0F * dpi)
+                                       CollectionTokens.TileBottomPadDip * dpi)
 
         Dim iconRect As New SKRect(
             bodyRect.Left + iconLeftPx,
@@ -1379,10 +1379,10 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
                     ' Each tile is inset by the tile pad on every side.
                     Dim tileRect As New SKRect(
-                        cellLeft + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, 4.0F * dpi),
-                        cellTop + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, 4.0F * dpi),
-                        cellLeft + tileSize.Width - If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, 4.0F * dpi),
-                        cellTop + tileSize.Height - If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, 4.0F * dpi))
+                        cellLeft + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, CollectionTokens.LargeIconTilePadDip * dpi),
+                        cellTop + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, CollectionTokens.LargeIconTilePadDip * dpi),
+                        cellLeft + tileSize.Width - If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, CollectionTokens.LargeIconTilePadDip * dpi),
+                        cellTop + tileSize.Height - If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTilePadPx, CollectionTokens.LargeIconTilePadDip * dpi))
 
                     DrawLargeIconItem(canvas, ctx, dpi, tileRect, _items(itemIndex), itemIndex)
                 Next
@@ -1402,12 +1402,12 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
         Dim iconSizePx As Single = If(_lastLayoutPlan IsNot Nothing,
                                       _lastLayoutPlan.LargeIconIconSizePx,
-                                      64.0F * dpi)
+                                      CollectionTokens.LargeIconViewIconSizeDip * dpi)
         Dim iconRect As New SKRect(
             tileRect.MidX - iconSizePx * 0.5F,
-            tileRect.Top + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTopPadPx, 5.0F * dpi),
+            tileRect.Top + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTopPadPx, CollectionTokens.LargeIconTopPadDip * dpi),
             tileRect.MidX + iconSizePx * 0.5F,
-            tileRect.Top + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTopPadPx, 5.0F * dpi) + iconSizePx)
+            tileRect.Top + If(_lastLayoutPlan IsNot Nothing, _lastLayoutPlan.LargeIconTopPadPx, CollectionTokens.LargeIconTopPadDip * dpi) + iconSizePx)
 
         DrawItemIcon(canvas, item, iconRect, dpi)
 
@@ -1423,16 +1423,16 @@ Partial Public NotInheritable Class DRAVOLIOListView
         If showLargeIconText Then
             Dim textTop As Single = iconRect.Bottom + If(_lastLayoutPlan IsNot Nothing,
                                                          _lastLayoutPlan.LargeIconTextGapPx,
-                                                         2.0F * dpi)
+                                                         CollectionTokens.LargeIconTextGapDip * dpi)
             Dim textHeight As Single = If(_lastLayoutPlan IsNot Nothing,
                                           _lastLayoutPlan.LargeIconTextHeightPx,
-                                          20.0F * dpi)
+                                          CollectionTokens.LargeIconTextHeightDip * dpi)
             Dim textSidePad As Single = If(_lastLayoutPlan IsNot Nothing,
                                            _lastLayoutPlan.LargeIconTextSidePadPx,
-                                           8.0F * dpi)
+                                           CollectionTokens.LargeIconTextSidePadDip * dpi)
             Dim textBottomPad As Single = If(_lastLayoutPlan IsNot Nothing,
                                              _lastLayoutPlan.LargeIconTextBottomPadPx,
-                                             4.0F * dpi)
+                                             CollectionTokens.LargeIconTextBottomPadDip * dpi)
             Dim textRect As New SKRect(
                 tileRect.Left + textSidePad,
                 textTop,
@@ -1523,9 +1523,9 @@ Partial Public NotInheritable Class DRAVOLIOListView
 
             Case DRAVOLIOListViewMode.Tiles
                 Return New SKRect(
-                    cellRect.Left + 12.0F * dpiSafe,
+                    cellRect.Left + CollectionTokens.TileIconLeftDip * dpiSafe,
                     cellRect.MidY - iconSizePx * 0.5F,
-                    cellRect.Left + 12.0F * dpiSafe + iconSizePx,
+                    cellRect.Left + CollectionTokens.TileIconLeftDip * dpiSafe + iconSizePx,
                     cellRect.MidY + iconSizePx * 0.5F)
         End Select
 
