@@ -239,15 +239,15 @@ Namespace ZenleNor.Components
             Dim preferredWidthDip As Single = MeasureMenusWidthDip(safeContext)
             ' The preferred width is clamped to 220..760 DIP. For example, two labels measuring 30
             ' and 10 give 14 + 56 + 3 + 44 = 117, which becomes 220.
-            preferredWidthDip = Math.Max(220.0F, Math.Min(760.0F, preferredWidthDip))
-            Dim preferredHeightDip As Single = 42.0F
+            preferredWidthDip = Math.Max(MenuTokens.MenuBarMinWidthDip, Math.Min(MenuTokens.MenuBarMaxWidthDip, preferredWidthDip))
+            Dim preferredHeightDip As Single = MenuTokens.MenuBarHeightDip
 
             Dim preferredSize As New SKSize(preferredWidthDip, preferredHeightDip)
-            Dim minimumSize As New SKSize(220.0F, 32.0F)
+            Dim minimumSize As New SKSize(MenuTokens.MenuBarMinWidthDip, MenuTokens.MenuBarMinHeightDip)
             ' The maximum height equals the preferred height, so the bar never grows taller than
             ' 42 DIP.
-            Dim maximumSize As New SKSize(Single.PositiveInfinity, 42.0F)
-            Dim padding As New DRAVOLIOLayoutInset(7.0F, 5.0F, 7.0F, 5.0F)
+            Dim maximumSize As New SKSize(Single.PositiveInfinity, MenuTokens.MenuBarHeightDip)
+            Dim padding As New DRAVOLIOLayoutInset(MenuTokens.MenuBarPaddingHorizontalDip, MenuTokens.MenuBarPaddingVerticalDip, MenuTokens.MenuBarPaddingHorizontalDip, MenuTokens.MenuBarPaddingVerticalDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferredSize,
@@ -268,7 +268,7 @@ Namespace ZenleNor.Components
 
             If _menus.Count = 0 Then
                 ' An empty bar measures 106 DIP, which the caller then raises to the 220 minimum.
-                Return width + 92.0F
+                Return width + MenuTokens.MenuBarEmptyWidthDip
             End If
 
             For Each menu As MenuEntry In _menus
@@ -281,13 +281,13 @@ Namespace ZenleNor.Components
 
                 ' These constants (44 minimum, 26 padding, 3 gap) must stay in step with
                 ' DrawMenuItems, or the measured width will not match the drawn items.
-                width += Math.Max(44.0F, labelSize.Width + 26.0F)
-                width += 3.0F
+                width += Math.Max(MenuTokens.MenuBarItemMinWidthDip, labelSize.Width + 26.0F)
+                width += MenuTokens.MenuBarItemGapDip
             Next
 
             If _menus.Count > 0 Then
                 ' Removes the gap added after the last item, since gaps only sit between items.
-                width -= 3.0F
+                width -= MenuTokens.MenuBarItemGapDip
             End If
 
             Return width
@@ -317,7 +317,7 @@ Namespace ZenleNor.Components
             ' snapped above.
             dpi = layoutPlan.MetricDpi
 
-            Dim radius As Single = PixelSnap.SafeRadius(14.0F * dpi)
+            Dim radius As Single = PixelSnap.SafeRadius(MenuTokens.MenuBarRadiusDip * dpi)
             Dim accent As SKColor = ResolveAccentColor(ctx)
 
             ' The plain fill and accent border are drawn only when the toolbar surface could not
@@ -340,7 +340,7 @@ Namespace ZenleNor.Components
                 Using shadow As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = fill.WithAlpha(242)
+                .Color = fill.WithAlpha(MenuTokens.MenuBarSurfaceAlpha)
             }
                     canvas.DrawRoundRect(bounds, radius, radius, shadow)
                 End Using
@@ -348,8 +348,8 @@ Namespace ZenleNor.Components
                 Using border As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-                .Color = accent.WithAlpha(64)
+                .StrokeWidth = Math.Max(1.0F, MenuTokens.MenuBarStrokeDip * dpi),
+                .Color = accent.WithAlpha(MenuTokens.MenuBarBorderAlpha)
             }
                     canvas.DrawRoundRect(bounds, radius, radius, border)
                 End Using
@@ -397,7 +397,7 @@ Namespace ZenleNor.Components
 
                 ' Width scales the same 44 and 26 DIP constants used in measurement. Item rects
                 ' are then clipped to the content area.
-                Dim itemWidth As Single = Math.Max(44.0F * dpi, MeasureTextWidthPx(ctx, menu.Text) + 26.0F * dpi)
+                Dim itemWidth As Single = Math.Max(MenuTokens.MenuBarItemMinWidthDip * dpi, MeasureTextWidthPx(ctx, menu.Text) + 26.0F * dpi)
                 If isRtl Then x -= itemWidth
 
                 Dim rect As New SKRect(x, y, x + itemWidth, y + itemHeight)
@@ -413,12 +413,12 @@ Namespace ZenleNor.Components
                 End If
 
                 If isRtl Then
-                    x -= 3.0F * dpi
+                    x -= MenuTokens.MenuBarItemGapDip * dpi
                     ' Layout stops once the edge is reached. Menus after that point keep empty
                     ' bounds and cannot be clicked or opened.
                     If x <= content.Left Then Exit For
                 Else
-                    x += itemWidth + 3.0F * dpi
+                    x += itemWidth + MenuTokens.MenuBarItemGapDip * dpi
                     If x >= content.Right Then Exit For
                 End If
             Next
@@ -429,17 +429,17 @@ Namespace ZenleNor.Components
             Dim hover As Boolean = (menuIndex = _hoverIndex)
             Dim pressed As Boolean = (menuIndex = _pressedIndex)
 
-            Dim radius As Single = PixelSnap.SafeRadius(10.0F * dpi)
+            Dim radius As Single = PixelSnap.SafeRadius(MenuTokens.MenuBarItemRadiusDip * dpi)
             Dim accent As SKColor = ResolveAccentColor(ctx)
 
             ' Pressed wins with alpha 44. Otherwise, hover gives 28 even on the selected item, and
             ' a selected item that is not hovered gives 36.
             If active OrElse hover OrElse pressed Then
-                Dim alpha As Byte = 36
+                Dim alpha As Byte = MenuTokens.MenuBarItemSelectedAlpha
                 If pressed Then
-                    alpha = 44
+                    alpha = MenuTokens.MenuBarItemPressedAlpha
                 ElseIf hover Then
-                    alpha = 28
+                    alpha = MenuTokens.MenuBarItemHoverAlpha
                 End If
 
                 Using fill As New SKPaint() With {
@@ -453,7 +453,7 @@ Namespace ZenleNor.Components
 
             Dim textRect As SKRect = rect
             ' The 13 DIP inset on each side matches the 26 DIP padding added to the item width.
-            textRect.Inflate(-13.0F * dpi, 0.0F)
+            textRect.Inflate(-MenuTokens.MenuBarItemPaddingHorizontalDip * dpi, 0.0F)
 
             TypographyTextPrimitives.DrawSingleLineText(
             canvas,
@@ -483,8 +483,8 @@ Namespace ZenleNor.Components
                 Using ring As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.4F * dpi),
-                .Color = accent.WithAlpha(170)
+                .StrokeWidth = Math.Max(1.0F, MenuTokens.MenuBarFocusStrokeDip * dpi),
+                .Color = accent.WithAlpha(MenuTokens.MenuBarFocusAlpha)
             }
                     canvas.DrawRoundRect(focusRect, radius + dpi, radius + dpi, ring)
                 End Using
@@ -499,7 +499,7 @@ Namespace ZenleNor.Components
             content,
             dpi,
             DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-            ResolveMutedTextColor(ctx).WithAlpha(150),
+            ResolveMutedTextColor(ctx).WithAlpha(MenuTokens.MenuBarEmptyTextAlpha),
             TypographyTextPrimitives.TextAlign.Start,
             False,
             Nothing,
@@ -797,8 +797,8 @@ Namespace ZenleNor.Components
 
         Private Shared Function NormalizeMenuText(value As String) As String
             Dim safe As String = (If(value, String.Empty)).Trim()
-            If safe.Length > 42 Then
-                safe = safe.Substring(0, 42)
+            If safe.Length > MenuTokens.MenuBarMaxTextLength Then
+                safe = safe.Substring(0, MenuTokens.MenuBarMaxTextLength)
             End If
             Return safe
         End Function
@@ -839,9 +839,9 @@ Namespace ZenleNor.Components
         End Function
 
         Private Shared Function ResolveTextColor(ctx As JalriRexContext, active As Boolean, enabled As Boolean) As SKColor
-            If Not enabled Then Return ResolveMutedTextColor(ctx).WithAlpha(112)
-            If active Then Return ResolveAccentColor(ctx).WithAlpha(224)
-            Return ResolvePrimaryTextColor(ctx).WithAlpha(224)
+            If Not enabled Then Return ResolveMutedTextColor(ctx).WithAlpha(MenuTokens.MenuBarDisabledTextAlpha)
+            If active Then Return ResolveAccentColor(ctx).WithAlpha(MenuTokens.MenuBarTextAlpha)
+            Return ResolvePrimaryTextColor(ctx).WithAlpha(MenuTokens.MenuBarTextAlpha)
         End Function
 
 #End Region
