@@ -42,10 +42,10 @@ Namespace ZenleNor.Components
             Dim chromeScale = profile.DpiScale * ClampScale(profile.ChromeScale, 0.62F, 1.18F)
             ' Insets of 7 px on the sides and 5 px top and bottom grow with chrome scale: a chrome
             ' scale of 2 gives 14 px and 10 px.
-            Dim contentRect As New SKRect(boundsPx.Left + 7F * chromeScale,
-                                          boundsPx.Top + 5F * chromeScale,
-                                          boundsPx.Right - 7F * chromeScale,
-                                          boundsPx.Bottom - 5F * chromeScale)
+            Dim contentRect As New SKRect(boundsPx.Left + ZenleNor.Values.MenuTokens.MenuBarPaddingHorizontalDip * chromeScale,
+                                          boundsPx.Top + ZenleNor.Values.MenuTokens.MenuBarPaddingVerticalDip * chromeScale,
+                                          boundsPx.Right - ZenleNor.Values.MenuTokens.MenuBarPaddingHorizontalDip * chromeScale,
+                                          boundsPx.Bottom - ZenleNor.Values.MenuTokens.MenuBarPaddingVerticalDip * chromeScale)
             If profile.IsCollapsed Then contentRect = SKRect.Empty
             Return New DRAVOLIOMenuBarLayoutPlan(profile, metricDpiValue, contentRect)
         End Function
