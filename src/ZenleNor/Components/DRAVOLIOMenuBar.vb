@@ -337,12 +337,12 @@ Namespace ZenleNor.Components
 
                 Dim fill As SKColor = ResolveSurfaceColor(ctx)
 
-                Using shadow As New SKPaint() With {
+                Using surfacePaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
                 .Color = fill.WithAlpha(MenuTokens.MenuBarSurfaceAlpha)
             }
-                    canvas.DrawRoundRect(bounds, radius, radius, shadow)
+                    canvas.DrawRoundRect(bounds, radius, radius, surfacePaint)
                 End Using
 
                 Using border As New SKPaint() With {
