@@ -33,7 +33,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
         ' The grip is the larger of 12 DIP and the requested gap, and never under 6 DIP. If dpi
         ' resolves to 1.5 at scale 1, a gap of 8 gives 18 px. A negative, NaN or infinite gap
         ' counts as 0.
-        Return Math.Max(6.0F * scale, Math.Max(SplitterGripWidthDip, logicalWidth) * scale)
+        Return Math.Max(ZenleNor.Values.FileBrowserTokens.ExplorerSplitterGripMinWidth * scale, Math.Max(SplitterGripWidthDip, logicalWidth) * scale)
     End Function
 
     ''' <summary>
@@ -82,12 +82,12 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
             Return layout
         End If
 
-        Dim toolbarHeight As Single = Math.Max(24.0F * scale, ToolbarHeightDip * scale)
+        Dim toolbarHeight As Single = Math.Max(ZenleNor.Values.FileBrowserTokens.ExplorerToolbarMinHeight * scale, ToolbarHeightDip * scale)
         Dim toolbarGap As Single = Math.Max(0.0F, ToolbarGapDip * scale)
 
         ' The toolbar is dropped when the height cannot fit the toolbar, the gap and 4 more
         ' pixels. The panes then take the whole content area.
-        If contentBounds.Height <= toolbarHeight + toolbarGap + 4.0F Then
+        If contentBounds.Height <= toolbarHeight + toolbarGap + ZenleNor.Values.FileBrowserTokens.ExplorerToolbarCollapseReserve Then
             layout.ToolbarRectPx = SKRect.Empty
             layout.PaneHostRectPx = contentBounds
             Return layout
@@ -138,13 +138,13 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
         ' A NaN or infinite ratio becomes 0.3, and any ratio is kept within 0.18–0.82 so neither
         ' pane vanishes.
         If Single.IsNaN(widthRatio) OrElse Single.IsInfinity(widthRatio) Then
-            widthRatio = 0.3F
+            widthRatio = ZenleNor.Values.FileBrowserTokens.ExplorerRatioFallback
         End If
-        If widthRatio < 0.18F Then widthRatio = 0.18F
-        If widthRatio > 0.82F Then widthRatio = 0.82F
+        If widthRatio < ZenleNor.Values.FileBrowserTokens.ExplorerRatioMin Then widthRatio = ZenleNor.Values.FileBrowserTokens.ExplorerRatioMin
+        If widthRatio > ZenleNor.Values.FileBrowserTokens.ExplorerRatioMax Then widthRatio = ZenleNor.Values.FileBrowserTokens.ExplorerRatioMax
 
         Dim gripWidth As Single = ResolveSplitterGripWidthPx(splitGapDip, dpi, layoutScale)
-        Dim minPaneWidth As Single = Math.Max(48.0F * scale, MinPaneWidthDip * scale)
+        Dim minPaneWidth As Single = Math.Max(ZenleNor.Values.FileBrowserTokens.ExplorerMinPaneFloor * scale, MinPaneWidthDip * scale)
         Dim preferredTreeWidth As Single = Math.Max(minPaneWidth, PreferredTreePaneWidthDip * scale)
         Dim maxDefaultTreeWidth As Single = Math.Max(preferredTreeWidth, MaxDefaultTreePaneWidthDip * scale)
         Dim usableWidth As Single = paneHostBounds.Width - gripWidth
@@ -154,8 +154,8 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
         ' When two full minimum panes do not fit, each pane only keeps at least 40 DIP.
         If usableWidth < minPaneWidth * 2.0F Then
             treeWidth = usableWidth * widthRatio
-            treeWidth = Math.Max(40.0F * scale, treeWidth)
-            treeWidth = Math.Min(usableWidth - 40.0F * scale, treeWidth)
+            treeWidth = Math.Max(ZenleNor.Values.FileBrowserTokens.ExplorerEmergencyPaneWidth * scale, treeWidth)
+            treeWidth = Math.Min(usableWidth - ZenleNor.Values.FileBrowserTokens.ExplorerEmergencyPaneWidth * scale, treeWidth)
         Else
             treeWidth = usableWidth * widthRatio
             treeWidth = Math.Max(minPaneWidth, treeWidth)
@@ -163,7 +163,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerLayoutCalculator
 
             ' For ratios up to 0.45 with enough room, the tree is held between 286 and 326 DIP. At
             ' scale 1 with 1200 px usable and ratio 0.3, 360 px is cut to 326.
-            If widthRatio <= 0.45F AndAlso usableWidth >= maxDefaultTreeWidth + minPaneWidth Then
+            If widthRatio <= ZenleNor.Values.FileBrowserTokens.ExplorerDefaultRatioWideTreeLimit AndAlso usableWidth >= maxDefaultTreeWidth + minPaneWidth Then
                 treeWidth = Math.Min(treeWidth, maxDefaultTreeWidth)
                 treeWidth = Math.Max(treeWidth, Math.Min(preferredTreeWidth, usableWidth - minPaneWidth))
             End If
