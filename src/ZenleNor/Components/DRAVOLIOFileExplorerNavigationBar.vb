@@ -54,10 +54,10 @@ Namespace ZenleNor.Components
             ' ---------------------------------------------------------
             ' toolbar metrics
             ' ---------------------------------------------------------
-            HorizontalPaddingDip = 10.0F
-            VerticalInsetDip = 3.0F
-            GapDip = 6.0F
-            ItemHeightDip = 28.0F
+            HorizontalPaddingDip = ZenleNor.Values.FileBrowserTokens.ExplorerNavigationToolbarHorizontalPadding
+            VerticalInsetDip = ZenleNor.Values.FileBrowserTokens.ExplorerNavigationToolbarVerticalInset
+            GapDip = ZenleNor.Values.FileBrowserTokens.ExplorerNavigationToolbarGap
+            ItemHeightDip = ZenleNor.Values.FileBrowserTokens.ExplorerNavigationToolbarItemHeight
 
             ' ---------------------------------------------------------
             ' left navigation cluster
@@ -102,7 +102,7 @@ Namespace ZenleNor.Components
             ' ---------------------------------------------------------
             ' path display
             ' ---------------------------------------------------------
-            AddSpacer("NavigationToPathGap", 10.0F, DRAVOLIOToolbarItemAlignment.Left)
+            AddSpacer("NavigationToPathGap", ZenleNor.Values.FileBrowserTokens.ExplorerNavigationToPathGap, DRAVOLIOToolbarItemAlignment.Left)
 
             _pathBox = New DRAVOLIOPathDisplayBox With {
                 .Name = "ExplorerPathBox"
@@ -116,7 +116,7 @@ Namespace ZenleNor.Components
                 0.0F,
                 DRAVOLIOToolbarItemSizing.Fill,
                 DRAVOLIOToolbarItemAlignment.Left,
-                160.0F,
+                ZenleNor.Values.FileBrowserTokens.ExplorerPathMinWidth,
                 0.0F)
 
             ' ---------------------------------------------------------
@@ -125,10 +125,10 @@ Namespace ZenleNor.Components
             _searchBox = AddSearchBox(
                 "Search",
                 "Search in current folder...",
-                220.0F,
+                ZenleNor.Values.FileBrowserTokens.ExplorerSearchWidth,
                 DRAVOLIOToolbarItemSizing.Fixed,
                 DRAVOLIOToolbarItemAlignment.Right,
-                120.0F,
+                ZenleNor.Values.FileBrowserTokens.ExplorerSearchMinWidth,
                 0.0F)
 
             ' ---------------------------------------------------------
