@@ -29,8 +29,8 @@ Namespace ZenleNor.Components
         ''' The default lies inside the 0.18 to 0.82 clamp range. A NaN or infinite ratio becomes
         ''' 0.3, not this value.
         ''' </summary>
-        Private _treeWidthRatio As Single = 0.28F
-        Private _splitGapDip As Single = 12.0F
+        Private _treeWidthRatio As Single = FileBrowserTokens.ExplorerTreeWidthRatio
+        Private _splitGapDip As Single = FileBrowserTokens.ExplorerSplitGap
         Private _isHover As Boolean = False
         Private _isDragging As Boolean = False
         Private _dragOffsetPx As Single = 0.0F
@@ -52,7 +52,7 @@ Namespace ZenleNor.Components
                 Dim v As Single = value
                 ' Negative, NaN or infinite gaps fall back to 12 DIP, so the grip width derived
                 ' from this value is always usable.
-                If Single.IsNaN(v) OrElse Single.IsInfinity(v) OrElse v < 0 Then v = 12.0F
+                If Single.IsNaN(v) OrElse Single.IsInfinity(v) OrElse v < 0 Then v = FileBrowserTokens.ExplorerSplitGap
                 _splitGapDip = v
             End Set
         End Property
@@ -252,9 +252,9 @@ Namespace ZenleNor.Components
 
         Private Shared Function ClampTreeRatio(value As Single) As Single
             Dim v = value
-            If Single.IsNaN(v) OrElse Single.IsInfinity(v) Then v = 0.3F
-            If v < 0.18F Then v = 0.18F
-            If v > 0.82F Then v = 0.82F
+            If Single.IsNaN(v) OrElse Single.IsInfinity(v) Then v = FileBrowserTokens.ExplorerRatioFallback
+            If v < FileBrowserTokens.ExplorerRatioMin Then v = FileBrowserTokens.ExplorerRatioMin
+            If v > FileBrowserTokens.ExplorerRatioMax Then v = FileBrowserTokens.ExplorerRatioMax
             Return v
         End Function
 
