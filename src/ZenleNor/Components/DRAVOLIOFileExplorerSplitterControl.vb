@@ -89,7 +89,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerSplitterControl
         Return DRAVOLIOSizeResolver.FromMeasured(
                 desiredSize,
                 minimumSize,
-                New SKSize(12.0F, Single.PositiveInfinity),
+                New SKSize(ZenleNor.Values.FileBrowserTokens.ExplorerSplitterGripWidth, Single.PositiveInfinity),
                 DRAVOLIOSize.Normalize(intent),
                 normalizedContext,
                 False,
