@@ -110,12 +110,12 @@ Namespace ZenleNor.Components
             Return context.ToSizeContext()
         End Function
 
-        Private Const DefaultTreeWidthRatioValue As Single = 0.28F
-        Private Const DefaultSplitGapDipValue As Single = 12F
-        Private Const DefaultTreeRowHeightDip As Single = 38F
-        Private Const DefaultListRowHeightDip As Single = 38F
-        Private Const DefaultExplorerIconSizeDip As Single = 22F
-        Private Const DefaultListHeaderHeightDip As Single = 30F
+        Private Const DefaultTreeWidthRatioValue As Single = FileBrowserTokens.ExplorerTreeWidthRatio
+        Private Const DefaultSplitGapDipValue As Single = FileBrowserTokens.ExplorerSplitGap
+        Private Const DefaultTreeRowHeightDip As Single = FileBrowserTokens.ExplorerTreeRowHeight
+        Private Const DefaultListRowHeightDip As Single = FileBrowserTokens.ExplorerListRowHeight
+        Private Const DefaultExplorerIconSizeDip As Single = FileBrowserTokens.ExplorerIconSize
+        Private Const DefaultListHeaderHeightDip As Single = FileBrowserTokens.ExplorerListHeaderHeight
 
         ' --------------------------------------------------------
         ' Layout State
@@ -781,7 +781,7 @@ Namespace ZenleNor.Components
 
             Const navigationButtonWidthDip As Single = 28F
             Dim buttonGapDip As Single = _commandBar.GapDip
-            Const navigationItemCount As Single = 5F
+            Const navigationItemCount As Single = FileBrowserTokens.ExplorerCommandButtonsBeforePathCount
             ' Content width = padding + 5 buttons × 28 + 6 gaps. For example, padding 8 and gap 4
             ' give 8 + 140 + 24 = 172 dip, so a 300 dip zone leaves 128 dip for the spacer.
             Dim navigationZoneContentWidthDip As Single = _commandBar.HorizontalPaddingDip +
@@ -790,7 +790,7 @@ Namespace ZenleNor.Components
 
             ' The spacer never goes below 6 dip, even when the tree pane is narrower than the
             ' buttons need.
-            Const minPathWidthDip As Single = 6F
+            Const minPathWidthDip As Single = FileBrowserTokens.ExplorerNavigationSpacerMinWidth
             Dim pathWidthDip As Single = navigationZoneWidthDip - navigationZoneContentWidthDip
             If pathWidthDip < minPathWidthDip Then pathWidthDip = minPathWidthDip
             _commandBar.SetItemWidth("NavigationToPathGap", pathWidthDip)
