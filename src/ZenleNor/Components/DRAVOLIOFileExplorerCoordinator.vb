@@ -1019,21 +1019,21 @@ Namespace ZenleNor.Components
             Me._list.ClearColumns()
             Me._list.ViewMode = DRAVOLIOListViewMode.Details
 
-            Dim nameColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Name", 220.0F)
-            nameColumn.MinWidthDip = 140.0F
+            Dim nameColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Name", ZenleNor.Values.FileBrowserTokens.ExplorerNameColumnWidth)
+            nameColumn.MinWidthDip = ZenleNor.Values.FileBrowserTokens.ExplorerNameColumnMinWidth
             nameColumn.FillWeight = 1.0F
             nameColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Left
 
-            Dim typeColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Type", 130.0F)
-            typeColumn.MinWidthDip = 90.0F
+            Dim typeColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Type", ZenleNor.Values.FileBrowserTokens.ExplorerTypeColumnWidth)
+            typeColumn.MinWidthDip = ZenleNor.Values.FileBrowserTokens.ExplorerTypeColumnMinWidth
             typeColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Left
 
-            Dim sizeColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Size", 90.0F)
-            sizeColumn.MinWidthDip = 70.0F
+            Dim sizeColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Size", ZenleNor.Values.FileBrowserTokens.ExplorerSizeColumnWidth)
+            sizeColumn.MinWidthDip = ZenleNor.Values.FileBrowserTokens.ExplorerSizeColumnMinWidth
             sizeColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Right
 
-            Dim dateModifiedColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Date modified", 150.0F)
-            dateModifiedColumn.MinWidthDip = 110.0F
+            Dim dateModifiedColumn As DRAVOLIOListViewColumn = Me._list.AddColumn("Date modified", ZenleNor.Values.FileBrowserTokens.ExplorerDateModifiedColumnWidth)
+            dateModifiedColumn.MinWidthDip = ZenleNor.Values.FileBrowserTokens.ExplorerDateModifiedColumnMinWidth
             dateModifiedColumn.TextAlign = DRAVOLIOListViewColumnTextAlign.Left
         End Sub
 
