@@ -78,7 +78,7 @@ Public NotInheritable Partial Class DRAVOLIOListView
     Private _lastRowsViewportPx As SKRect = SKRect.Empty
 
     Private _viewMode As DRAVOLIOListViewMode = DRAVOLIOListViewMode.List
-    Private _headerHeightDip As Single = 32F
+    Private _headerHeightDip As Single = CollectionTokens.HeaderHeightDip
 
     Private ReadOnly _columnResize As New DRAVOLIOListViewColumnResizeController
     ''' <summary>
@@ -286,8 +286,8 @@ Public NotInheritable Partial Class DRAVOLIOListView
             Dim clean As Single = value
             ' Non-finite values or values below 20 dip reset to the 32 dip default instead of
             ' clamping; 12, for example, becomes 32, not 20.
-            If Single.IsNaN(clean) OrElse Single.IsInfinity(clean) OrElse clean < 20.0F Then
-                clean = 32.0F
+            If Single.IsNaN(clean) OrElse Single.IsInfinity(clean) OrElse clean < CollectionTokens.ListViewHeaderMinHeightDip Then
+                clean = CollectionTokens.HeaderHeightDip
             End If
 
             ' The tolerance avoids a repaint for float noise.
@@ -332,7 +332,7 @@ Public NotInheritable Partial Class DRAVOLIOListView
         End Get
         Set(value As Single)
             ' Clamped inside the current icon size band, so set IconSizeMode first.
-            Dim clean As Single = CollectionTokens.ClampRowHeightDip(value, _iconSizeMode, 28.0F)
+            Dim clean As Single = CollectionTokens.ClampRowHeightDip(value, _iconSizeMode, CollectionTokens.RowMinHeightDip)
             If Math.Abs(_rowHeightDip - clean) < 0.0001F Then
                 Return
             End If
