@@ -66,7 +66,7 @@ Namespace ZenleNor.Components
 
             ' The first visible column also holds the item icon, plus a 7 DIP gap.
             If visibleIndex = 0 Then
-                affordancePx += (itemIconSizeDip + 7.0F) * dpi
+                affordancePx += (itemIconSizeDip + CollectionTokens.IconTextGapDip) * dpi
             End If
 
             ' Room for the sort glyph is added only when this column is the active sort.
