@@ -315,10 +315,10 @@ Namespace ZenleNor.Components
                         ' Each side is inset by 4 times effectiveDpi, so the gap between tiles is
                         ' not a hit. With effectiveDpi 1.5 the inset is 6 px.
                         Dim tileRectPx As New SKRect(
-                        tileLeftPx + 4.0F * effectiveDpi,
-                        rowTopPx + 4.0F * effectiveDpi,
-                        tileLeftPx + tileSize.Width - 4.0F * effectiveDpi,
-                        rowTopPx + tileSize.Height - 4.0F * effectiveDpi
+                        tileLeftPx + ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * effectiveDpi,
+                        rowTopPx + ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * effectiveDpi,
+                        tileLeftPx + tileSize.Width - ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * effectiveDpi,
+                        rowTopPx + tileSize.Height - ZenleNor.Values.CollectionTokens.LargeIconTilePadDip * effectiveDpi
                     )
 
                         If tileRectPx.Contains(ptPx.X, ptPx.Y) Then
