@@ -310,14 +310,14 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
         Dim resolvedContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         ' Fixed sizes: preferred 920×636, minimum 320×220, width capped at 1240, height unbounded.
         ' The measurement never depends on the space offered.
-        Dim preferred As New SKSize(920.0F, 636.0F)
-        Dim minimum As New SKSize(320.0F, 220.0F)
+        Dim preferred As New SKSize(MediaContainerTokens.PreferredWidthDip, MediaContainerTokens.PreferredHeightDip)
+        Dim minimum As New SKSize(MediaContainerTokens.MinWidthDip, MediaContainerTokens.MinHeightDip)
         Dim zeroInset As New DRAVOLIOLayoutInset(0.0F, 0.0F, 0.0F, 0.0F)
 
         Return DRAVOLIOSizeResolver.FromMeasured(
             preferred,
             minimum,
-            New SKSize(1240.0F, Single.PositiveInfinity),
+            New SKSize(MediaContainerTokens.MaxWidthDip, Single.PositiveInfinity),
             intent,
             resolvedContext,
             contentInset:=zeroInset)
@@ -967,7 +967,7 @@ Partial Public NotInheritable Class DRAVOLIOImageViewer
 
         ' Shown as a whole percentage rounded away from zero: 1.2 gives 120%, and 0.875 gives 88%.
         Dim zoomPercent As Integer = CInt(Math.Round(_zoom * 100.0F, MidpointRounding.AwayFromZero))
-        Dim dotRadius As Single = Math.Max(6.0F, 8.0F * dpi) * 0.5F
+        Dim dotRadius As Single = Math.Max(6.0F, MediaFooterTokens.StatusDotSizeDip * dpi) * 0.5F
         Dim dotCenterX As Single = rect.Left + 17.0F * dpi
         Dim dotCenterY As Single = rect.MidY
 
