@@ -459,8 +459,8 @@ Namespace ZenleNor.Components
                 y += policyHeight
             End If
 
-            ' The button width follows the measured button text instead of a raw
-            ' pixel constant, so longer captions fit without clipping.
+            ' The button width follows the measured button text, so longer captions fit
+            ' without clipping.
             y += gap
             Dim buttonWidth As Single = ResolveBrowseButtonWidth(buttonTextPaint, dpi)
             Dim buttonRect As New SKRect(centerX - (buttonWidth * 0.5F), y, centerX + (buttonWidth * 0.5F), y + buttonHeight)
