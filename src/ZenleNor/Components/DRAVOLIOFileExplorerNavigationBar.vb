@@ -258,14 +258,14 @@ Namespace ZenleNor.Components
                 Return False
             End If
 
-            Dim b As SkiaSharp.SKRect =
+            Dim anchorBounds As SkiaSharp.SKRect =
                 ZenleNor.Layout.DRAVOLIOLayoutSlotBoundsResolver.ResolveFloatAnchorLogical(_btnView)
 
-            If b.IsEmpty OrElse b.Width <= 1.0F OrElse b.Height <= 1.0F Then
+            If anchorBounds.IsEmpty OrElse anchorBounds.Width <= 1.0F OrElse anchorBounds.Height <= 1.0F Then
                 Return False
             End If
 
-            bounds = b
+            bounds = anchorBounds
             Return True
         End Function
 
