@@ -178,14 +178,14 @@ Namespace ZenleNor.Components
             End If
 
             If Not result.ButtonsBarRect.IsEmpty Then
-                Dim footerExtraBottom As Single = ZenleNor.Values.FilePickerTokens.FooterLabelPadX * scaledDpi
+                Dim footerLabelRightInset As Single = ZenleNor.Values.FilePickerTokens.FooterLabelPadX * scaledDpi
                 ' The label needs a bar wider than 276 + 18 + 40 = 334 scaledDpi. On anything
                 ' narrower it is dropped.
                 Dim leftActionsClearance As Single = 276.0F * scaledDpi
                 result.FooterLabelRect = New SKRect(
                     result.ButtonsBarRect.Left + leftActionsClearance,
                     result.ButtonsBarRect.Top,
-                    result.ButtonsBarRect.Right - footerExtraBottom,
+                    result.ButtonsBarRect.Right - footerLabelRightInset,
                     result.ButtonsBarRect.Bottom)
 
                 If result.FooterLabelRect.Right <= result.FooterLabelRect.Left + ZenleNor.Values.FilePickerTokens.FooterLabelMinWidth * scaledDpi Then
