@@ -39,18 +39,18 @@ Namespace ZenleNor.Components
             ' inset is max(2, 0.756) = 2.
             Dim titleInset As Single = Math.Max(ZenleNor.Values.FilePickerTokens.ShellSideInsetMin * safeDpi, titleBarHeight * ZenleNor.Values.FilePickerTokens.ShellSideInsetOuterPadScale)
 
-            Dim titleLeft As Single = boundsPx.Left + titleInset
-            Dim titleRight As Single = boundsPx.Right - titleInset
-            Dim titleTop As Single = boundsPx.Top + titleBarHeight
-            Dim titleBottom As Single = boundsPx.Bottom - titleBarHeight
+            Dim contentLeft As Single = boundsPx.Left + titleInset
+            Dim contentRight As Single = boundsPx.Right - titleInset
+            Dim contentTop As Single = boundsPx.Top + titleBarHeight
+            Dim contentBottom As Single = boundsPx.Bottom - titleBarHeight
 
             ' Content narrower or shorter than one safeDpi returns the layout with no rects at
             ' all, ContentRect included.
-            If titleRight <= titleLeft + 1.0F * safeDpi OrElse titleBottom <= titleTop + 1.0F * safeDpi Then
+            If contentRight <= contentLeft + 1.0F * safeDpi OrElse contentBottom <= contentTop + 1.0F * safeDpi Then
                 Return result
             End If
 
-            result.ContentRect = New SKRect(titleLeft, titleTop, titleRight, titleBottom)
+            result.ContentRect = New SKRect(contentLeft, contentTop, contentRight, contentBottom)
             ' The title belongs to the picker's content, not to the base surface, so the title
             ' bar rect stays empty.
             result.TitleBarRect = SKRect.Empty
@@ -61,9 +61,9 @@ Namespace ZenleNor.Components
             ' The navigation bar is capped at the content bottom, so it never spills past
             ' ContentRect when the space is short.
             result.NavigationBarRect = New SKRect(
-                titleLeft,
+                contentLeft,
                 result.ContentRect.Top,
-                titleRight,
+                contentRight,
                 Math.Min(result.ContentRect.Bottom, result.ContentRect.Top + navigationBarHeight))
 
             Dim footerHeight As Single = ZenleNor.Values.FilePickerTokens.FooterHeight * scaledDpi
@@ -88,9 +88,9 @@ Namespace ZenleNor.Components
                 result.FooterVisualRect = SKRect.Empty
             Else
                 result.FooterVisualRect = New SKRect(
-                    titleLeft,
+                    contentLeft,
                     footerTop,
-                    titleRight,
+                    contentRight,
                     footerBottom)
             End If
 
@@ -115,14 +115,14 @@ Namespace ZenleNor.Components
                 ' navigation bar. Otherwise both stay empty and the browser takes the space.
                 If fileNameLabelTop > result.NavigationBarRect.Bottom Then
                     result.FileNameLabelRect = New SKRect(
-                        titleLeft,
+                        contentLeft,
                         fileNameLabelTop,
-                        titleRight,
+                        contentRight,
                         fileNameLabelTop + fileNameLabelHeight)
                     result.FileNameBoxRect = New SKRect(
-                        titleLeft,
+                        contentLeft,
                         result.FileNameLabelRect.Bottom + fileNameGap,
-                        titleRight,
+                        contentRight,
                         result.FileNameLabelRect.Bottom + fileNameGap + fileNameBoxHeight)
                 End If
             End If
@@ -156,9 +156,9 @@ Namespace ZenleNor.Components
                 result.BrowserRect = SKRect.Empty
             Else
                 result.BrowserRect = New SKRect(
-                    titleLeft,
+                    contentLeft,
                     browserTop,
-                    titleRight,
+                    contentRight,
                     browserBottom)
             End If
 
