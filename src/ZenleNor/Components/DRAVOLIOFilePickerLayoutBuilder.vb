@@ -33,16 +33,16 @@ Namespace ZenleNor.Components
             Dim safeDpi As Single = ZenleNor.General.PixelSnap.SafeDpi(dpi)
             Dim scaledDpi As Single = safeDpi * NormalizeScale(layoutScale)
 
-            'Titlebar grafica nativa del picker.
-            Dim titleBarHeight As Single = ZenleNor.Values.FilePickerTokens.OuterPad * scaledDpi * ZenleNor.Values.FilePickerTokens.ShellOuterPadScale
-            ' The inset has a floor of 2*safeDpi. At scaledDpi 1 the title bar is 4.2 and the
+            ' Margine esterno del guscio del picker, sopra e sotto il contenuto.
+            Dim shellOuterPad As Single = ZenleNor.Values.FilePickerTokens.OuterPad * scaledDpi * ZenleNor.Values.FilePickerTokens.ShellOuterPadScale
+            ' The inset has a floor of 2*safeDpi. At scaledDpi 1 the outer pad is 4.2 and the
             ' inset is max(2, 0.756) = 2.
-            Dim titleInset As Single = Math.Max(ZenleNor.Values.FilePickerTokens.ShellSideInsetMin * safeDpi, titleBarHeight * ZenleNor.Values.FilePickerTokens.ShellSideInsetOuterPadScale)
+            Dim shellSideInset As Single = Math.Max(ZenleNor.Values.FilePickerTokens.ShellSideInsetMin * safeDpi, shellOuterPad * ZenleNor.Values.FilePickerTokens.ShellSideInsetOuterPadScale)
 
-            Dim contentLeft As Single = boundsPx.Left + titleInset
-            Dim contentRight As Single = boundsPx.Right - titleInset
-            Dim contentTop As Single = boundsPx.Top + titleBarHeight
-            Dim contentBottom As Single = boundsPx.Bottom - titleBarHeight
+            Dim contentLeft As Single = boundsPx.Left + shellSideInset
+            Dim contentRight As Single = boundsPx.Right - shellSideInset
+            Dim contentTop As Single = boundsPx.Top + shellOuterPad
+            Dim contentBottom As Single = boundsPx.Bottom - shellOuterPad
 
             ' Content narrower or shorter than one safeDpi returns the layout with no rects at
             ' all, ContentRect included.
@@ -67,10 +67,10 @@ Namespace ZenleNor.Components
                 Math.Min(result.ContentRect.Bottom, result.ContentRect.Top + navigationBarHeight))
 
             Dim footerHeight As Single = ZenleNor.Values.FilePickerTokens.FooterHeight * scaledDpi
-            ' The footer outset is 0.42 of the title bar height, which is always less than the
+            ' The footer outset is 0.42 of the outer pad, which is always less than the
             ' content's bottom inset. The clamp below therefore pulls the footer bottom onto
             ' ContentRect.Bottom.
-            Dim footerOutset As Single = titleBarHeight * ZenleNor.Values.FilePickerTokens.FooterBottomInsetScale
+            Dim footerOutset As Single = shellOuterPad * ZenleNor.Values.FilePickerTokens.FooterBottomInsetScale
             Dim footerBottom As Single = boundsPx.Bottom - footerOutset
             Dim footerTop As Single = footerBottom - footerHeight
 
