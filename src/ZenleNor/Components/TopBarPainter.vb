@@ -630,7 +630,7 @@ Friend NotInheritable Class TopBarPainter
 
         ' The scale is applied after the 1 px floor. At dpi 1 with InnerBorderStrength 1.0, the
         ' width is 1.06 px.
-        sw *= CSng(0.98F + intensity.InnerBorderStrength * 0.08F)
+        sw *= 0.98F + intensity.InnerBorderStrength * 0.08F
 
         ' Moving up half the stroke width keeps the whole line inside the bar, with its lower edge
         ' on the bar bottom.
