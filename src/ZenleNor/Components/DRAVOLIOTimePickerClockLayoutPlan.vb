@@ -39,19 +39,19 @@ Namespace ZenleNor.Components
             ' Folds the content scale into the DPI used for content metrics. For example, a
             ' DpiScale of 1.5 with a ContentScale of 0.8 gives 1.2.
             MetricDpi = ActiveProfile.DpiScale * ContentScale
-            OuterPadPx = Math.Max(2.0F, 12.0F * ActiveProfile.DpiScale * ChromeScale)
-            InnerGapPx = Math.Max(1.0F, 8.0F * ActiveProfile.DpiScale * GapScale)
+            OuterPadPx = Math.Max(2.0F, Values.TimePickerTokens.ClockOuterPadDip * ActiveProfile.DpiScale * ChromeScale)
+            InnerGapPx = Math.Max(1.0F, Values.TimePickerTokens.ClockInnerGapDip * ActiveProfile.DpiScale * GapScale)
             ' Each height has a floor that scales with DPI but ignores the chrome scale. For
             ' example, at DpiScale 1 and ChromeScale 0.62 the header is max(18, 19.84) = 19.84.
-            HeaderHeightPx = Math.Max(18.0F * ActiveProfile.DpiScale, 32.0F * ActiveProfile.DpiScale * ChromeScale)
-            DisplayHeightPx = Math.Max(28.0F * ActiveProfile.DpiScale, 46.0F * ActiveProfile.DpiScale * ContentScale)
-            StepperHeightPx = Math.Max(48.0F * ActiveProfile.DpiScale, 86.0F * ActiveProfile.DpiScale * ContentScale)
-            ColumnGapPx = Math.Max(2.0F * ActiveProfile.DpiScale, 10.0F * ActiveProfile.DpiScale * GapScale)
-            StepperButtonHeightPx = Math.Max(18.0F * ActiveProfile.DpiScale, 26.0F * ActiveProfile.DpiScale * ChromeScale)
-            StepperLabelHeightPx = Math.Max(10.0F * ActiveProfile.DpiScale, 18.0F * ActiveProfile.DpiScale * ContentScale)
-            StepperGapPx = Math.Max(0.0F, 3.0F * ActiveProfile.DpiScale * GapScale)
-            FooterGapPx = Math.Max(1.0F, 8.0F * ActiveProfile.DpiScale * GapScale)
-            FooterButtonHeightPx = Math.Max(20.0F * ActiveProfile.DpiScale, 32.0F * ActiveProfile.DpiScale * ChromeScale)
+            HeaderHeightPx = Math.Max(18.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.ClockHeaderHeightDip * ActiveProfile.DpiScale * ChromeScale)
+            DisplayHeightPx = Math.Max(28.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.ClockDisplayHeightDip * ActiveProfile.DpiScale * ContentScale)
+            StepperHeightPx = Math.Max(48.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.ClockStepperHeightDip * ActiveProfile.DpiScale * ContentScale)
+            ColumnGapPx = Math.Max(2.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.ClockColumnGapDip * ActiveProfile.DpiScale * GapScale)
+            StepperButtonHeightPx = Math.Max(18.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.StepperButtonHeightDip * ActiveProfile.DpiScale * ChromeScale)
+            StepperLabelHeightPx = Math.Max(10.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.StepperLabelHeightDip * ActiveProfile.DpiScale * ContentScale)
+            StepperGapPx = Math.Max(0.0F, Values.TimePickerTokens.StepperGapDip * ActiveProfile.DpiScale * GapScale)
+            FooterGapPx = Math.Max(1.0F, Values.TimePickerTokens.FooterGapDip * ActiveProfile.DpiScale * GapScale)
+            FooterButtonHeightPx = Math.Max(20.0F * ActiveProfile.DpiScale, Values.TimePickerTokens.FooterButtonHeightDip * ActiveProfile.DpiScale * ChromeScale)
             ' This depends on the order of the mode enum: every mode at or below Compact shows the
             ' header meta. Reordering the enum changes which modes show it.
             ShowHeaderMeta = ActiveProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Compact
@@ -93,8 +93,8 @@ Namespace ZenleNor.Components
         ''' changing them changes all three.
         ''' </summary>
         Friend Shared ReadOnly Thresholds As New DRAVOLIOResponsiveLayoutThresholds(
-            292.0F,
-            254.0F,
+            Values.TimePickerTokens.ClockPopupWidthDip,
+            Values.TimePickerTokens.ClockPopupHeightDip,
             260.0F,
             220.0F,
             220.0F,
