@@ -518,7 +518,7 @@ Namespace ZenleNor.Components
 
             ' All sizes are in dips times dpi. At dpi 1.5 the icon is 24 px, its centre sits 21 +
             ' 12 = 33 px left of the right edge, and the radius is 11.04 px.
-            Dim iconSize As Single = 16.0F * dpi
+            Dim iconSize As Single = Values.TimePickerTokens.ClockIconSizeDip * dpi
             Dim iconMargin As Single = 14.0F * dpi
             Dim centerX As Single = rBase.Right - iconMargin - iconSize * 0.5F
             Dim centerY As Single = rBase.MidY
@@ -528,7 +528,7 @@ Namespace ZenleNor.Components
                 paint.IsAntialias = True
                 paint.Style = SKPaintStyle.Stroke
                 ' The stroke is never thinner than 1 px.
-                paint.StrokeWidth = Math.Max(1.0F, 1.45F * dpi)
+                paint.StrokeWidth = Math.Max(1.0F, Values.TimePickerTokens.ClockIconStrokeDip * dpi)
                 paint.Color = baseColor
 
                 canvas.DrawCircle(centerX, centerY, radius, paint)
@@ -986,17 +986,17 @@ Namespace ZenleNor.Components
                                                    anchorBoundsPx As SKRect) As SKSize
             Dim dpi As Single = ZenleNor.General.PixelSnap.SafeDpi(If(ctx Is Nothing, 1.0F, ctx.Dpi))
             Dim sourceBounds As New SKRect(0.0F, 0.0F,
-                Math.Max(anchorBoundsPx.Width, 292.0F * dpi),
-                254.0F * dpi)
+                Math.Max(anchorBoundsPx.Width, Values.TimePickerTokens.ClockPopupWidthDip * dpi),
+                Values.TimePickerTokens.ClockPopupHeightDip * dpi)
             Dim layoutPlan As DRAVOLIOTimePickerClockLayoutPlan =
                 DRAVOLIOTimePickerClockLayoutPlan.Create(ctx, sourceBounds, SizeIntent)
             Dim profile As DRAVOLIOResponsiveLayoutProfile = layoutPlan.ResponsiveProfile
             ' The width is at least the anchor width and at least 292 content dips, so the popup
             ' is never narrower than the field.
             Dim width As Single = Math.Max(
-                profile.ContentDipToPx(248.0F),
-                Math.Max(anchorBoundsPx.Width, profile.ContentDipToPx(292.0F)))
-            Dim height As Single = profile.ContentDipToPx(254.0F)
+                profile.ContentDipToPx(Values.TimePickerTokens.ClockPopupMinWidthDip),
+                Math.Max(anchorBoundsPx.Width, profile.ContentDipToPx(Values.TimePickerTokens.ClockPopupWidthDip)))
+            Dim height As Single = profile.ContentDipToPx(Values.TimePickerTokens.ClockPopupHeightDip)
             ' A collapsed plan caps the height at 208.28 content dips instead of 254.
             If layoutPlan.IsCollapsed Then
                 height = Math.Min(height, profile.ContentDipToPx(208.28F))
@@ -1018,7 +1018,7 @@ Namespace ZenleNor.Components
                     estimatedBounds,
                     SizeIntent,
                     DRAVOLIOTimePickerClockLayoutPlan.Thresholds)
-            Return Math.Max(1.0F, profile.GapDipToPx(6.0F))
+            Return Math.Max(1.0F, profile.GapDipToPx(Values.TimePickerTokens.ClockPopupGapDip))
         End Function
 
         Private Function ResolveClockAnchorBoundsPx(fallbackBoundsPx As SKRect) As SKRect
