@@ -120,8 +120,8 @@ Namespace ZenleNor.Components
         Friend Function MeasureIntrinsicSize(context As DRAVOLIOSizeContext, intent As DRAVOLIOSize) As DRAVOLIOSizeResult Implements IMASIntrinsicSizeContract.MeasureIntrinsicSize
             Dim sizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Both sizes share the same height, so the panel only gives ground in width.
-            Dim preferred As New SKSize(292.0F, 254.0F)
-            Dim minimum As New SKSize(248.0F, 254.0F)
+            Dim preferred As New SKSize(TimePickerTokens.ClockPopupWidthDip, TimePickerTokens.ClockPopupHeightDip)
+            Dim minimum As New SKSize(TimePickerTokens.ClockPopupMinWidthDip, TimePickerTokens.ClockPopupHeightDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferred,
@@ -131,7 +131,7 @@ Namespace ZenleNor.Components
                 sizeContext,
                 False,
                 False,
-                New DRAVOLIOLayoutInset(12.0F, 12.0F, 12.0F, 12.0F),
+                New DRAVOLIOLayoutInset(TimePickerTokens.ClockOuterPadDip, TimePickerTokens.ClockOuterPadDip, TimePickerTokens.ClockOuterPadDip, TimePickerTokens.ClockOuterPadDip),
                 DRAVOLIOIntrinsicControlSizeMetrics.InputVisualOverflowInset,
                 DRAVOLIOLayoutInset.Empty,
                 False)
@@ -286,7 +286,7 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint()
                 fillPaint.IsAntialias = True
                 fillPaint.Style = SKPaintStyle.Fill
-                fillPaint.Color = brandPrimary.WithAlpha(If(_isEditingTime, CByte(34), CByte(24)))
+                fillPaint.Color = brandPrimary.WithAlpha(If(_isEditingTime, CByte(34), TimePickerTokens.DisplayWashAlpha))
                 canvas.DrawRoundRect(display, radius, radius, fillPaint)
 
                 ' A selected buffer is shown as an inner highlight. Hover and press tints are not
@@ -540,13 +540,13 @@ Namespace ZenleNor.Components
                 backgroundPaint.IsAntialias = True
                 backgroundPaint.Style = SKPaintStyle.Fill
                 If filled Then
-                    backgroundPaint.Color = If(isPressed, brandPrimary.WithAlpha(CByte(240)), brandPrimary.WithAlpha(CByte(220)))
+                    backgroundPaint.Color = If(isPressed, brandPrimary.WithAlpha(TimePickerTokens.ButtonPressedFillAlpha), brandPrimary.WithAlpha(TimePickerTokens.ButtonFillAlpha))
                     canvas.DrawRoundRect(rect, radius, radius, backgroundPaint)
                 ElseIf isPressed Then
-                    backgroundPaint.Color = brandPrimary.WithAlpha(CByte(54))
+                    backgroundPaint.Color = brandPrimary.WithAlpha(TimePickerTokens.ButtonPressedOverlayAlpha)
                     canvas.DrawRoundRect(rect, radius, radius, backgroundPaint)
                 ElseIf isHovered Then
-                    backgroundPaint.Color = brandPrimary.WithAlpha(CByte(34))
+                    backgroundPaint.Color = brandPrimary.WithAlpha(TimePickerTokens.ButtonHoverOverlayAlpha)
                     canvas.DrawRoundRect(rect, radius, radius, backgroundPaint)
                 End If
             End Using
