@@ -310,13 +310,13 @@ Namespace ZenleNor.Components
             Dim desiredHeight As Single = CalculateDesiredHeightDip()
             ' The desired width is fixed at 720 DIP. Width may grow to 980 DIP, and height is
             ' unbounded. The minimum is 320 x 140 DIP.
-            Dim desired As New SKSize(720.0F, desiredHeight)
-            Dim minimum As New SKSize(320.0F, 140.0F)
+            Dim desired As New SKSize(TimelineTokens.PreferredWidthDip, desiredHeight)
+            Dim minimum As New SKSize(TimelineTokens.MinWidthDip, TimelineTokens.MinHeightDip)
             ' This inset is passed as the content margin around the whole timeline.
-            Dim padding As New DRAVOLIOLayoutInset(18.0F, 16.0F, 18.0F, 16.0F)
+            Dim padding As New DRAVOLIOLayoutInset(TimelineTokens.PaddingHorizontalDip, TimelineTokens.PaddingVerticalDip, TimelineTokens.PaddingHorizontalDip, TimelineTokens.PaddingVerticalDip)
             Return DRAVOLIOSizeResolver.FromMeasured(desired,
                                                 minimum,
-                                                New SKSize(980.0F, Single.PositiveInfinity),
+                                                New SKSize(TimelineTokens.MaxWidthDip, Single.PositiveInfinity),
                                                 intent,
                                                 safeContext,
                                                 canGrowWidth:=True,
@@ -337,8 +337,8 @@ Namespace ZenleNor.Components
             ' An empty list still reserves one row for the "No timeline items" placeholder.
             Dim count As Integer = Math.Max(1, _items.Count)
             height += count * ResolveRowHeightDip()
-            height += Math.Max(0, count - 1) * 6.0F
-            Return Math.Max(140.0F, height)
+            height += Math.Max(0, count - 1) * TimelineTokens.RowGapDip
+            Return Math.Max(TimelineTokens.MinHeightDip, height)
         End Function
 
         Private Function ResolveRowHeightDip() As Single
@@ -369,7 +369,7 @@ Namespace ZenleNor.Components
                 DRAVOLIOTimelineLayoutPlan.Create(ctx, bounds, SizeIntent)
             ' All DIP metrics below are scaled by the layout plan's DPI, not the raw context DPI.
             Dim metricDpi As Single = layoutPlan.MetricDpi
-            Dim radius As Single = PixelSnap.SafeRadius(18.0F * metricDpi)
+            Dim radius As Single = PixelSnap.SafeRadius(TimelineTokens.SurfaceRadiusDip * metricDpi)
 
             DrawSurface(canvas, ctx, bounds, radius, metricDpi)
 
@@ -405,13 +405,13 @@ Namespace ZenleNor.Components
                                       ResolvePrimaryTextColor(ctx).WithAlpha(226))
             Dim y As Single = titleRect.Bottom
             If _description.Length > 0 Then
-                y += 5.0F * dpi
+                y += TimelineTokens.HeaderGapDip * dpi
                 Dim descRect As New SKRect(content.Left, y, content.Right, y + 20.0F * dpi)
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _description, descRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
                                           ResolveMutedTextColor(ctx).WithAlpha(154))
                 y = descRect.Bottom
             End If
-            Return y + 14.0F * dpi
+            Return y + TimelineTokens.HeaderBottomGapDip * dpi
         End Function
 
         Private Sub DrawItems(canvas As SKCanvas,
@@ -434,13 +434,13 @@ Namespace ZenleNor.Components
             End If
 
             Dim railX As Single = If(isRtl,
-                                     itemsBounds.Right - 20.0F * dpi,
-                                     itemsBounds.Left + 20.0F * dpi)
+                                     itemsBounds.Right - TimelineTokens.RailOffsetDip * dpi,
+                                     itemsBounds.Left + TimelineTokens.RailOffsetDip * dpi)
             Dim railTop As Single = y + rowHeight * 0.5F
             ' The rail runs from the centre of the first row to the centre of the last, stepping
             ' by row height plus the 6 DIP gap. With 3 rows of 60 px at dpi 1, it spans 2 * (60 +
             ' 6) = 132 px starting 30 px below the top.
-            Dim railBottom As Single = railTop + Math.Max(0, _items.Count - 1) * (rowHeight + 6.0F * dpi)
+            Dim railBottom As Single = railTop + Math.Max(0, _items.Count - 1) * (rowHeight + TimelineTokens.RowGapDip * dpi)
             ' The rail is clamped to the centre of the lowest row that can fit, and it is drawn
             ' before the rows so the markers cover it.
             DrawRail(canvas, ctx, railX, railTop, Math.Min(railBottom, itemsBounds.Bottom - rowHeight * 0.5F), dpi)
@@ -453,9 +453,9 @@ Namespace ZenleNor.Components
                 Dim rowRect As New SKRect(itemsBounds.Left, y, itemsBounds.Right, y + rowHeight)
                 _hitRects.Add(rowRect)
                 DrawTimelineItem(canvas, ctx, rowRect, railX, _items(i), i, dpi, isRtl)
-                ' The 6 DIP gap must match the gap added in CalculateDesiredHeightDip, or the
-                ' measured height will not fit all rows.
-                y = rowRect.Bottom + 6.0F * dpi
+                ' CalculateDesiredHeightDip adds the same RowGapDip, so the measured height fits
+                ' all rows.
+                y = rowRect.Bottom + TimelineTokens.RowGapDip * dpi
             Next
         End Sub
 
@@ -469,7 +469,7 @@ Namespace ZenleNor.Components
             Using p As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 2.0F * dpi),
+                .StrokeWidth = Math.Max(1.0F, TimelineTokens.RailWidthDip * dpi),
                 .StrokeCap = SKStrokeCap.Round,
                 .Color = ResolveAccentColor(ctx).WithAlpha(92)
             }
@@ -490,8 +490,8 @@ Namespace ZenleNor.Components
             Dim hovered As Boolean = index = _hoveredIndex
             ' Selection takes precedence over hover: alpha is 54 when selected, 28 when hovered,
             ' and 20 otherwise.
-            Dim baseAlpha As Byte = If(selected, CByte(54), If(hovered, CByte(28), CByte(20)))
-            Dim radius As Single = PixelSnap.SafeRadius(14.0F * dpi)
+            Dim baseAlpha As Byte = If(selected, TimelineTokens.RowSelectedAlpha, If(hovered, TimelineTokens.RowHoverAlpha, TimelineTokens.RowFillAlpha))
+            Dim radius As Single = PixelSnap.SafeRadius(TimelineTokens.RowRadiusDip * dpi)
 
             Using bg As New SKPaint() With {
                 .IsAntialias = True,
@@ -507,21 +507,21 @@ Namespace ZenleNor.Components
             Dim textLeft As Single
             Dim textRight As Single
             If isRtl Then
-                textLeft = r.Left + 12.0F * dpi
-                textRight = railX - 18.0F * dpi
+                textLeft = r.Left + TimelineTokens.RowPaddingHorizontalDip * dpi
+                textRight = railX - TimelineTokens.ContentGapDip * dpi
             Else
-                textLeft = railX + 18.0F * dpi
-                textRight = r.Right - 12.0F * dpi
+                textLeft = railX + TimelineTokens.ContentGapDip * dpi
+                textRight = r.Right - TimelineTokens.RowPaddingHorizontalDip * dpi
             End If
             ' The row background and marker are already drawn. Only the text is skipped when less
             ' than 4 DIP of width remains.
             If textRight <= textLeft + 4.0F * dpi Then Return
 
-            Dim contentRect As New SKRect(textLeft, r.Top + 8.0F * dpi, textRight, r.Bottom - 8.0F * dpi)
+            Dim contentRect As New SKRect(textLeft, r.Top + TimelineTokens.RowPaddingVerticalDip * dpi, textRight, r.Bottom - TimelineTokens.RowPaddingVerticalDip * dpi)
             ' The timestamp takes at most 116 DIP or 34% of the text width. For 300 px of content
             ' at dpi 1 that is Math.Min(116, 102) = 102 px.
             Dim timestampWidth As Single = If(entry.TimestampText.Length > 0,
-                                              Math.Min(116.0F * dpi, contentRect.Width * 0.34F),
+                                              Math.Min(TimelineTokens.TimestampWidthDip * dpi, contentRect.Width * 0.34F),
                                               0.0F)
             Dim titleRect As SKRect
             Dim timestampRect As SKRect
@@ -561,7 +561,7 @@ Namespace ZenleNor.Components
                                dpi As Single)
             ' Current or selected markers are 17 DIP wide, and all others 13 DIP. The radius never
             ' drops below 3 px.
-            Dim size As Single = If(state = DRAVOLIOTimelineItemState.Current OrElse selected, 17.0F, 13.0F)
+            Dim size As Single = If(state = DRAVOLIOTimelineItemState.Current OrElse selected, TimelineTokens.CurrentMarkerSizeDip, TimelineTokens.MarkerSizeDip)
             Dim radius As Single = Math.Max(3.0F, size * dpi * 0.5F)
             Dim color As SKColor = ResolveStateColor(ctx, state)
             If DRAVOLIOTimelineVisualPolicy.ShouldDrawActiveMarkerRing(state, selected) Then
@@ -573,7 +573,7 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(225)}
                 canvas.DrawCircle(center, radius, fill)
             End Using
-            Using ring As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, 2.0F * dpi), .Color = ResolveSurfaceColor(ctx).WithAlpha(190)}
+            Using ring As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, TimelineTokens.MarkerStrokeDip * dpi), .Color = ResolveSurfaceColor(ctx).WithAlpha(190)}
                 canvas.DrawCircle(center, radius, ring)
             End Using
         End Sub
@@ -588,7 +588,7 @@ Namespace ZenleNor.Components
             ' The ring radius has a 5 px floor, above the marker's 3 px floor, so the ring stays
             ' outside the marker at low DPI.
             Dim radius As Single = Math.Max(5.0F, ringSizeDip * dpi * 0.5F)
-            Dim strokeWidth As Single = Math.Max(1.0F, 2.2F * dpi)
+            Dim strokeWidth As Single = Math.Max(1.0F, TimelineTokens.ActiveMarkerRingStrokeDip * dpi)
 
             Using halo As New SKPaint() With {
                 .IsAntialias = True,
@@ -613,7 +613,7 @@ Namespace ZenleNor.Components
         Private Sub DrawEmptyRow(canvas As SKCanvas, ctx As JalriRexContext, rowRect As SKRect, dpi As Single)
             Dim r As SKRect = PixelSnap.SnapRect(rowRect, dpi)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveSurfaceColor(ctx).WithAlpha(20)}
-                canvas.DrawRoundRect(r, 14.0F * dpi, 14.0F * dpi, fill)
+                canvas.DrawRoundRect(r, TimelineTokens.RowRadiusDip * dpi, TimelineTokens.RowRadiusDip * dpi, fill)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No timeline items", r, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.BodyStrong,
                                       ResolveMutedTextColor(ctx).WithAlpha(154), ZenleNor.Values.TypographyTextPrimitives.TextAlign.Center)
