@@ -49,8 +49,8 @@ Namespace ZenleNor.Components
                             ClampScale(profile.ChromeScale, 0.62F, 1.18F)
             ' Padding follows chrome scale, not content scale; with chromeDpi 1.5 this is 27px on
             ' each side and 24px top and bottom.
-            Dim horizontalPadding = 18.0F * chromeDpi
-            Dim verticalPadding = 16.0F * chromeDpi
+            Dim horizontalPadding = Values.TimelineTokens.PaddingHorizontalDip * chromeDpi
+            Dim verticalPadding = Values.TimelineTokens.PaddingVerticalDip * chromeDpi
             Dim contentRect = New SKRect(
                 boundsPx.Left + horizontalPadding,
                 boundsPx.Top + verticalPadding,
