@@ -49,11 +49,11 @@ Namespace ZenleNor.Components
 
         Friend Shared Function NormalizeMaxItems(itemCount As Integer) As Integer
             ' Negative counts become 0, and no more than 120 items are kept.
-            Return System.Math.Min(If(itemCount < 0, 0, itemCount), 120)
+            Return System.Math.Min(If(itemCount < 0, 0, itemCount), Values.TimelineTokens.MaxItems)
         End Function
 
         Friend Shared Function ResolveRowHeightDip(compact As Boolean) As Single
-            Return If(compact, 54.0F, 68.0F)
+            Return If(compact, Values.TimelineTokens.DenseRowHeightDip, Values.TimelineTokens.RowHeightDip)
         End Function
 
         ''' <summary>
@@ -67,7 +67,7 @@ Namespace ZenleNor.Components
             Dim markerSize = System.Math.Max(1.0F, markerSizeDip)
             ' The ring is at least 27 DIP, and otherwise 8 DIP larger than the marker; a 24 DIP
             ' marker gives a 32 DIP ring.
-            Return System.Math.Max(27.0F, markerSize + 8.0F)
+            Return System.Math.Max(Values.TimelineTokens.ActiveMarkerRingSizeDip, markerSize + 8.0F)
         End Function
 
         ''' <summary>
