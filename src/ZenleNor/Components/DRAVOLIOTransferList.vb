@@ -277,7 +277,7 @@ Namespace ZenleNor.Components
             Dim item As String = DRAVOLIOTransferListPolicy.NormalizeItem(text)
             ' Items that normalize to empty are dropped, and so is anything past 512 entries.
             ' Neither case raises an event or reports the rejection.
-            If item.Length = 0 OrElse _available.Count >= 512 Then Return Me
+            If item.Length = 0 OrElse _available.Count >= TransferListTokens.MaxStoredItems Then Return Me
             _available.Add(item)
             NormalizeSelectionAfterCollectionChange()
             RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTransferList.AddAvailableItem")
@@ -396,17 +396,17 @@ Namespace ZenleNor.Components
             Dim safeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' The preferred size is 760×360 and the minimum is 260×220. Width is capped at 1180
             ' and height is unbounded, with a 16 px inset on every side.
-            Dim desired As New SKSize(760.0F, 360.0F)
-            Dim min As New SKSize(260.0F, 220.0F)
+            Dim desired As New SKSize(TransferListTokens.PreferredWidthDip, TransferListTokens.PreferredHeightDip)
+            Dim min As New SKSize(TransferListTokens.ContractMinWidthDip, TransferListTokens.ContractMinHeightDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
                 min,
-                New SKSize(1180.0F, Single.PositiveInfinity),
+                New SKSize(TransferListTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 safeContext,
                 True,
                 True,
-                New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
+                New DRAVOLIOLayoutInset(TransferListTokens.PaddingDip, TransferListTokens.PaddingDip, TransferListTokens.PaddingDip, TransferListTokens.PaddingDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
@@ -527,7 +527,7 @@ Namespace ZenleNor.Components
             Dim padding As Single = plan.PanelPaddingPx
             ' The header is 30 logical px scaled by DPI and ChromeScale. HitTestRows repeats this
             ' formula.
-            Dim headerRect As New SKRect(rect.Left + padding, rect.Top + padding, rect.Right - padding, rect.Top + padding + (30.0F * dpi * plan.ResponsiveProfile.ChromeScale))
+            Dim headerRect As New SKRect(rect.Left + padding, rect.Top + padding, rect.Right - padding, rect.Top + padding + (TransferListTokens.HeaderHeightDip * dpi * plan.ResponsiveProfile.ChromeScale))
             Dim panelTitle As String = If(availablePanel, _availableTitle, _selectedTitle)
             ' The panel count reads as filtered/total, for example "3 / 10" while a filter is
             ' active.
@@ -703,7 +703,7 @@ Namespace ZenleNor.Components
             ' A disabled button keeps its dim fill (28) even while hovered or pressed. Otherwise
             ' pressed (84) takes precedence over hovered (58), which takes precedence over resting
             ' (36).
-            Dim alpha As Byte = If(Not enabledAction, CByte(28), If(_pressedAction = action, CByte(84), If(_hoverAction = action, CByte(58), CByte(36))))
+            Dim alpha As Byte = If(Not enabledAction, TransferListTokens.ButtonDisabledAlpha, If(_pressedAction = action, TransferListTokens.ButtonPressedAlpha, If(_hoverAction = action, TransferListTokens.ButtonHoverAlpha, TransferListTokens.ButtonFillAlpha)))
             Using buttonFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(alpha)}
                 canvas.DrawRoundRect(rect, plan.ButtonRadiusPx, plan.ButtonRadiusPx, buttonFill)
             End Using
@@ -957,7 +957,7 @@ Namespace ZenleNor.Components
         ''' no-op with no events.
         ''' </summary>
         Private Sub MoveOne(ByVal source As List(Of String), ByVal target As List(Of String), ByVal sourceIndex As Integer, ByVal movingToTarget As Boolean)
-            If source Is Nothing OrElse target Is Nothing OrElse sourceIndex < 0 OrElse sourceIndex >= source.Count OrElse target.Count >= 512 Then Return
+            If source Is Nothing OrElse target Is Nothing OrElse sourceIndex < 0 OrElse sourceIndex >= source.Count OrElse target.Count >= TransferListTokens.MaxStoredItems Then Return
             Dim item As String = source(sourceIndex)
             source.RemoveAt(sourceIndex)
             ' The item is appended to the end of the target list and does not return to any
@@ -981,7 +981,7 @@ Namespace ZenleNor.Components
             If source Is Nothing OrElse target Is Nothing OrElse source.Count = 0 Then Return
             ' Only as many items as the target can still hold are moved. For example, a target of
             ' 500 and a source of 20 moves 12 and leaves 8 behind.
-            Dim remainingCapacity As Integer = Math.Max(0, 512 - target.Count)
+            Dim remainingCapacity As Integer = Math.Max(0, TransferListTokens.MaxStoredItems - target.Count)
             If remainingCapacity <= 0 Then Return
             For index As Integer = 0 To Math.Min(remainingCapacity, source.Count) - 1
                 ' Items are taken from the front, so the source order is kept in the target, after
@@ -1068,7 +1068,7 @@ Namespace ZenleNor.Components
             ' This header height must stay equal to the one in DrawPanel (30 logical px × dpi ×
             ' ChromeScale). If the two drift apart, clicks will select the row above or below the
             ' one drawn.
-            Dim headerH As Single = 30.0F * dpi * plan.ResponsiveProfile.ChromeScale
+            Dim headerH As Single = TransferListTokens.HeaderHeightDip * dpi * plan.ResponsiveProfile.ChromeScale
             Dim rowsTop As Single = panelRect.Top + padding + headerH + plan.RowGapPx
             If plan.ShowSearch AndAlso plan.SearchHeightPx > 1.0F Then rowsTop += plan.SearchHeightPx + plan.RowGapPx
 
