@@ -133,7 +133,7 @@ Namespace ZenleNor.Components
             Dim maxVisibleRows As Integer
             Select Case resolvedProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    maxVisibleRows = 8
+                    maxVisibleRows = TransferListTokens.MaxVisibleRows
                 Case DRAVOLIOResponsiveLayoutMode.Dense
                     maxVisibleRows = 7
                 Case DRAVOLIOResponsiveLayoutMode.Compact
@@ -149,20 +149,20 @@ Namespace ZenleNor.Components
             Return New DRAVOLIOTransferListLayoutPlan(
                 resolvedProfile,
                 kind,
-                16.0F * chrome,
-                If(showTitle, 30.0F * chrome, 0.0F),
+                TransferListTokens.PaddingDip * chrome,
+                If(showTitle, TransferListTokens.HeaderHeightDip * chrome, 0.0F),
                 If(showTitle, 12.0F * gap, 0.0F),
-                12.0F * chrome,
-                12.0F * gap,
-                If(kind = DRAVOLIOTransferListLayoutKind.TwoPane, 72.0F * chrome, 0.0F),
+                TransferListTokens.PanelPaddingDip * chrome,
+                TransferListTokens.GapDip * gap,
+                If(kind = DRAVOLIOTransferListLayoutKind.TwoPane, TransferListTokens.CenterRailWidthDip * chrome, 0.0F),
                 If(kind = DRAVOLIOTransferListLayoutKind.TwoPane, 0.0F, 42.0F * chrome),
-                16.0F * chrome,
-                If(showSearch, 34.0F, 30.0F) * content,
-                4.0F * gap,
+                TransferListTokens.PanelRadiusDip * chrome,
+                If(showSearch, TransferListTokens.RowHeightDip, 30.0F) * content,
+                TransferListTokens.RowGapDip * gap,
                 If(showSearch, 26.0F * chrome, 0.0F),
-                32.0F * chrome,
-                8.0F * gap,
-                12.0F * chrome,
+                TransferListTokens.ButtonHeightDip * chrome,
+                TransferListTokens.ButtonGapDip * gap,
+                TransferListTokens.ButtonRadiusDip * chrome,
                 maxVisibleRows,
                 showTitle,
                 showSearch,
