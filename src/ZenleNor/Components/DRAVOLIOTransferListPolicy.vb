@@ -38,7 +38,7 @@ Namespace ZenleNor.Components
             For Each value In values
                 Dim normalized = NormalizeItem(value)
                 If normalized.Length = 0 Then Continue For
-                If result.Count >= 512 Then Exit For
+                If result.Count >= TransferListTokens.MaxStoredItems Then Exit For
                 result.Add(normalized)
             Next
             Return result
@@ -78,7 +78,7 @@ Namespace ZenleNor.Components
                                                      currentTopIndex As Integer,
                                                      itemCount As Integer) As Integer
             If itemCount <= 0 Then Return 0
-            Dim visibleRows = 8
+            Dim visibleRows = TransferListTokens.MaxVisibleRows
             Dim maxTop = Math.Max(0, itemCount - visibleRows)
             Dim top = Math.Max(0, Math.Min(currentTopIndex, maxTop))
             If selectedIndex < 0 Then Return top
