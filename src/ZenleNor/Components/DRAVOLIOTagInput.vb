@@ -424,7 +424,7 @@ Namespace ZenleNor.Components
                                                         content,
                                                         If(plan Is Nothing, PixelSnap.SafeDpi(ctx.Dpi), plan.MetricDpi),
                                                         DRAVOLIOTextStyle.Small,
-                                                        ResolveMutedTextColor(ctx).WithAlpha(If(Enabled, CByte(142), CByte(92))),
+                                                        ResolveMutedTextColor(ctx).WithAlpha(If(Enabled, TagInputTokens.PlaceholderAlpha, TagInputTokens.DisabledAlpha)),
                                                         TypographyTextPrimitives.TextAlign.Left)
         End Sub
 
@@ -541,15 +541,15 @@ Namespace ZenleNor.Components
             Dim selected As Boolean = index = _selectedIndex
             Dim hovered As Boolean = index = _hoverIndex
             Dim pressed As Boolean = index = _pressedIndex
-            Dim fillAlpha As Byte = 34
+            Dim fillAlpha As Byte = TagInputTokens.TagFillAlpha
             ' Pressed outranks hovered, which outranks selected. A disabled control uses alpha 92
             ' for every state.
             If pressed Then
-                fillAlpha = 76
+                fillAlpha = TagInputTokens.TagPressedAlpha
             ElseIf hovered Then
-                fillAlpha = 54
+                fillAlpha = TagInputTokens.TagHoverAlpha
             ElseIf selected Then
-                fillAlpha = 95
+                fillAlpha = TagInputTokens.TagSelectedAlpha
             End If
 
             Dim radius As Single = PixelSnap.SafeRadius(layoutPlan.TagRadiusPx)
@@ -598,7 +598,7 @@ Namespace ZenleNor.Components
                                                         removeRect,
                                                         layoutPlan.MetricDpi,
                                                         DRAVOLIOTextStyle.Small,
-                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, CByte(182), CByte(92))),
+                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, TagInputTokens.RemoveAlpha, TagInputTokens.DisabledAlpha)),
                                                         TypographyTextPrimitives.TextAlign.Center)
         End Sub
 
@@ -609,7 +609,7 @@ Namespace ZenleNor.Components
             Dim radius As Single = PixelSnap.SafeRadius(layoutPlan.TagRadiusPx)
 
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
-                fill.Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, CByte(24), CByte(92)))
+                fill.Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, TagInputTokens.PendingTagAlpha, TagInputTokens.DisabledAlpha))
                 canvas.DrawRoundRect(pendingBounds, radius, radius, fill)
             End Using
 
@@ -624,7 +624,7 @@ Namespace ZenleNor.Components
                                                         textRect,
                                                         layoutPlan.MetricDpi,
                                                         DRAVOLIOTextStyle.Small,
-                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, CByte(185), CByte(92))),
+                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, TagInputTokens.PendingTextAlpha, TagInputTokens.DisabledAlpha)),
                                                         If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
         End Sub
 
