@@ -93,26 +93,26 @@ Namespace ZenleNor.Components
             ' Minimal or smaller profiles always hide the capacity hint, whatever the caller
             ' requested.
             _HideCapacityHint = requestedHideCapacityHint OrElse safeProfile.IsMinimalOrSmaller
-            _MinWidthDip = SanitizeLength(requestedMinWidthDip, 240.0F)
+            _MinWidthDip = SanitizeLength(requestedMinWidthDip, Values.TagInputTokens.MinWidthDip)
             ' Runs after MinWidthDip is assigned and reads it back, so MinWidthDip <=
             ' PreferredMinWidthDip <= PreferredMaxWidthDip always holds. Keep these three
             ' assignments in this order.
-            _PreferredMinWidthDip = Math.Max(MinWidthDip, SanitizeLength(requestedPreferredMinWidthDip, 360.0F))
-            _PreferredMaxWidthDip = Math.Max(PreferredMinWidthDip, SanitizeLength(requestedPreferredMaxWidthDip, 720.0F))
-            _MinHeightDip = SanitizeLength(requestedMinHeightDip, 42.0F)
+            _PreferredMinWidthDip = Math.Max(MinWidthDip, SanitizeLength(requestedPreferredMinWidthDip, Values.TagInputTokens.PreferredMinWidthDip))
+            _PreferredMaxWidthDip = Math.Max(PreferredMinWidthDip, SanitizeLength(requestedPreferredMaxWidthDip, Values.TagInputTokens.PreferredMaxWidthDip))
+            _MinHeightDip = SanitizeLength(requestedMinHeightDip, Values.TagInputTokens.MinHeightDip)
             ' The measured height ceiling is never below the minimum height.
-            _MaxMeasuredHeightDip = Math.Max(MinHeightDip, SanitizeLength(requestedMaxMeasuredHeightDip, 112.0F))
-            _PaddingHorizontalDip = SanitizeLength(requestedPaddingHorizontalDip, 10.0F)
-            _PaddingVerticalDip = SanitizeLength(requestedPaddingVerticalDip, 7.0F)
-            _TagGapDip = SanitizeLength(requestedTagGapDip, 6.0F)
-            _RowGapDip = SanitizeLength(requestedRowGapDip, 6.0F)
-            _TagMinWidthDip = SanitizeLength(requestedTagMinWidthDip, 34.0F)
+            _MaxMeasuredHeightDip = Math.Max(MinHeightDip, SanitizeLength(requestedMaxMeasuredHeightDip, Values.TagInputTokens.MaxMeasuredHeightDip))
+            _PaddingHorizontalDip = SanitizeLength(requestedPaddingHorizontalDip, Values.TagInputTokens.PaddingHorizontalDip)
+            _PaddingVerticalDip = SanitizeLength(requestedPaddingVerticalDip, Values.TagInputTokens.PaddingVerticalDip)
+            _TagGapDip = SanitizeLength(requestedTagGapDip, Values.TagInputTokens.TagGapDip)
+            _RowGapDip = SanitizeLength(requestedRowGapDip, Values.TagInputTokens.RowGapDip)
+            _TagMinWidthDip = SanitizeLength(requestedTagMinWidthDip, Values.TagInputTokens.TagMinWidthDip)
             ' The text limit is never below the minimum tag width.
             _TagTextMaxWidthDip = Math.Max(TagMinWidthDip, SanitizeLength(requestedTagTextMaxWidthDip, 180.0F))
-            _TagHeightDip = SanitizeLength(requestedTagHeightDip, 28.0F)
-            _TagPaddingHorizontalDip = SanitizeLength(requestedTagPaddingHorizontalDip, 11.0F)
-            _TagRemoveWidthDip = SanitizeLength(requestedTagRemoveWidthDip, 18.0F)
-            _TagRemoveGapDip = SanitizeLength(requestedTagRemoveGapDip, 5.0F)
+            _TagHeightDip = SanitizeLength(requestedTagHeightDip, Values.TagInputTokens.TagHeightDip)
+            _TagPaddingHorizontalDip = SanitizeLength(requestedTagPaddingHorizontalDip, Values.TagInputTokens.TagPaddingHorizontalDip)
+            _TagRemoveWidthDip = SanitizeLength(requestedTagRemoveWidthDip, Values.TagInputTokens.TagRemoveWidthDip)
+            _TagRemoveGapDip = SanitizeLength(requestedTagRemoveGapDip, Values.TagInputTokens.TagRemoveGapDip)
             ' Each pixel value is the profile-scaled DIP value times the base DPI scale. Padding
             ' and the remove glyph use chrome scaling, gaps use gap scaling and tag sizes use
             ' content scaling.
@@ -139,9 +139,9 @@ Namespace ZenleNor.Components
                 TagRemoveWidthPx)
             ' The radii and the focus stroke are fixed DIP values scaled like chrome and floored
             ' at one pixel so they stay visible at tiny scales.
-            _RadiusPx = Math.Max(1.0F, safeProfile.ScaleChromeDip(13.0F) * baseDpiScale)
-            _TagRadiusPx = Math.Max(1.0F, safeProfile.ScaleChromeDip(12.0F) * baseDpiScale)
-            _FocusStrokePx = Math.Max(1.0F, safeProfile.ScaleChromeDip(1.6F) * baseDpiScale)
+            _RadiusPx = Math.Max(1.0F, safeProfile.ScaleChromeDip(Values.TagInputTokens.RadiusDip) * baseDpiScale)
+            _TagRadiusPx = Math.Max(1.0F, safeProfile.ScaleChromeDip(Values.TagInputTokens.TagRadiusDip) * baseDpiScale)
+            _FocusStrokePx = Math.Max(1.0F, safeProfile.ScaleChromeDip(Values.TagInputTokens.FocusStrokeDip) * baseDpiScale)
         End Sub
 
         ' --------------------------------------------------------------------------------------------
@@ -193,31 +193,31 @@ Namespace ZenleNor.Components
 
             ' Each metric has a floor so padding, gaps and tags stay usable when the scales are at
             ' their minimum.
-            Dim paddingHorizontalDip As Single = Math.Max(4.0F, 10.0F * chromeScale)
-            Dim paddingVerticalDip As Single = Math.Max(3.0F, 7.0F * chromeScale)
-            Dim tagHeightDip As Single = Math.Max(16.0F, 28.0F * contentScale)
-            Dim tagGapDip As Single = Math.Max(2.0F, 6.0F * gapScale)
-            Dim rowGapDip As Single = Math.Max(2.0F, 6.0F * gapScale)
-            Dim tagPaddingHorizontalDip As Single = Math.Max(5.0F, 11.0F * chromeScale)
-            Dim tagRemoveWidthDip As Single = Math.Max(12.0F, 18.0F * chromeScale)
-            Dim tagRemoveGapDip As Single = Math.Max(2.0F, 5.0F * gapScale)
+            Dim paddingHorizontalDip As Single = Math.Max(4.0F, Values.TagInputTokens.PaddingHorizontalDip * chromeScale)
+            Dim paddingVerticalDip As Single = Math.Max(3.0F, Values.TagInputTokens.PaddingVerticalDip * chromeScale)
+            Dim tagHeightDip As Single = Math.Max(16.0F, Values.TagInputTokens.TagHeightDip * contentScale)
+            Dim tagGapDip As Single = Math.Max(2.0F, Values.TagInputTokens.TagGapDip * gapScale)
+            Dim rowGapDip As Single = Math.Max(2.0F, Values.TagInputTokens.RowGapDip * gapScale)
+            Dim tagPaddingHorizontalDip As Single = Math.Max(5.0F, Values.TagInputTokens.TagPaddingHorizontalDip * chromeScale)
+            Dim tagRemoveWidthDip As Single = Math.Max(12.0F, Values.TagInputTokens.TagRemoveWidthDip * chromeScale)
+            Dim tagRemoveGapDip As Single = Math.Max(2.0F, Values.TagInputTokens.TagRemoveGapDip * gapScale)
             ' The field must fit one tag row plus top and bottom padding. At scale 1 this is 7 * 2
             ' + 28 = 42, the same as the constructor's fallback minimum height.
             Dim minHeightDip As Single = Math.Max(24.0F, paddingVerticalDip * 2.0F + tagHeightDip)
             ' The measured height may grow to about four rows at scale 1 but never below the
             ' single-row minimum.
-            Dim maxMeasuredHeightDip As Single = Math.Max(minHeightDip, 112.0F * contentScale)
+            Dim maxMeasuredHeightDip As Single = Math.Max(minHeightDip, Values.TagInputTokens.MaxMeasuredHeightDip * contentScale)
             ' The content scale is capped at 1 here, so a large scale never raises the minimum
             ' width above 240 or the preferred minimum above 360. The 72 floor keeps a usable
             ' field when the layout is collapsed.
-            Dim minWidthDip As Single = Math.Max(72.0F, 240.0F * Math.Min(contentScale, 1.0F))
-            Dim preferredMinWidthDip As Single = Math.Max(minWidthDip, 360.0F * Math.Min(contentScale, 1.0F))
+            Dim minWidthDip As Single = Math.Max(72.0F, Values.TagInputTokens.MinWidthDip * Math.Min(contentScale, 1.0F))
+            Dim preferredMinWidthDip As Single = Math.Max(minWidthDip, Values.TagInputTokens.PreferredMinWidthDip * Math.Min(contentScale, 1.0F))
             ' The preferred maximum scales within 0.82..1.12, which gives 590.4..806.4, and never
             ' falls below the preferred minimum.
             Dim preferredMaxWidthDip As Single = Math.Max(
                 preferredMinWidthDip,
-                720.0F * Math.Min(Math.Max(contentScale, 0.82F), 1.12F))
-            Dim tagMinWidthDip As Single = Math.Max(24.0F, 34.0F * contentScale)
+                Values.TagInputTokens.PreferredMaxWidthDip * Math.Min(Math.Max(contentScale, 0.82F), 1.12F))
+            Dim tagMinWidthDip As Single = Math.Max(24.0F, Values.TagInputTokens.TagMinWidthDip * contentScale)
             Dim tagTextMaxWidthDip As Single = Math.Max(tagMinWidthDip, 180.0F * contentScale)
 
             Return New DRAVOLIOTagInputLayoutPlan(
