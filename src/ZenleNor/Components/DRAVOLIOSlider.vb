@@ -30,11 +30,11 @@ Namespace ZenleNor.Components
         ''' </summary>
         Private Shared ReadOnly _contract As DRAVOLIOResolvedComponentContract = DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(GetType(DRAVOLIOSlider))
 
-        Private _minimum As Double = 0R
-        Private _maximum As Double = 100R
-        Private _value As Double = 0R
-        Private _step As Double = 1R
-        Private _tickFrequency As Double = 10R
+        Private _minimum As Double = SliderTokens.DefaultMinimum
+        Private _maximum As Double = SliderTokens.DefaultMaximum
+        Private _value As Double = SliderTokens.DefaultValue
+        Private _step As Double = SliderTokens.DefaultStep
+        Private _tickFrequency As Double = SliderTokens.DefaultTickFrequency
         Private _showTicks As Boolean = True
         Private _showValueLabel As Boolean
         Private _hoverThumb As Boolean
@@ -217,13 +217,13 @@ Namespace ZenleNor.Components
 
             Dim sizeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' The value label adds height only; the minimum height stays at 72 either way.
-            Dim preferredHeight As Single = If(_showValueLabel, 94.0F, 72.0F)
-            Dim preferredSize As New SKSize(360.0F, preferredHeight)
-            Dim minSize As New SKSize(180.0F, 72.0F)
-            Dim padding As New DRAVOLIOLayoutInset(16.0F, 12.0F, 16.0F, 12.0F)
+            Dim preferredHeight As Single = If(_showValueLabel, SliderTokens.HeightWithValueLabelDip, SliderTokens.HeightDip)
+            Dim preferredSize As New SKSize(SliderTokens.PreferredWidthDip, preferredHeight)
+            Dim minSize As New SKSize(SliderTokens.MinWidthDip, SliderTokens.HeightDip)
+            Dim padding As New DRAVOLIOLayoutInset(SliderTokens.PaddingHorizontalDip, SliderTokens.PaddingVerticalDip, SliderTokens.PaddingHorizontalDip, SliderTokens.PaddingVerticalDip)
             ' Width may grow to 720 but height is fixed at the preferred height, so the control
             ' stretches horizontally only.
-            Return DRAVOLIOSizeResolver.FromMeasured(preferredSize, minSize, New SKSize(720.0F, preferredHeight), intent, sizeContext, canGrowWidth:=True, contentInset:=padding)
+            Return DRAVOLIOSizeResolver.FromMeasured(preferredSize, minSize, New SKSize(SliderTokens.MaxWidthDip, preferredHeight), intent, sizeContext, canGrowWidth:=True, contentInset:=padding)
 
         End Function
 
@@ -256,17 +256,17 @@ Namespace ZenleNor.Components
             Dim bounds As SKRect = PixelSnap.SnapRect(pixelBounds, dpi)
             ' Same 16 by 12 inset as the padding reported by MeasureIntrinsicSize, scaled by DPI.
             Dim contentBounds As New SKRect(
-                bounds.Left + 16.0F * dpi,
-                bounds.Top + 12.0F * dpi,
-                bounds.Right - 16.0F * dpi,
-                bounds.Bottom - 12.0F * dpi)
+                bounds.Left + SliderTokens.PaddingHorizontalDip * dpi,
+                bounds.Top + SliderTokens.PaddingVerticalDip * dpi,
+                bounds.Right - SliderTokens.PaddingHorizontalDip * dpi,
+                bounds.Bottom - SliderTokens.PaddingVerticalDip * dpi)
 
             If contentBounds.Width <= 1.0F OrElse contentBounds.Height <= 1.0F Then
                 Return
             End If
 
             If _showValueLabel Then
-                DrawValueLabel(canvas, ctx, New SKRect(contentBounds.Left, contentBounds.Top, contentBounds.Right, contentBounds.Top + 18.0F * dpi), dpi)
+                DrawValueLabel(canvas, ctx, New SKRect(contentBounds.Left, contentBounds.Top, contentBounds.Right, contentBounds.Top + SliderTokens.ValueLabelHeightDip * dpi), dpi)
                 ' The label takes an 18 dip strip at the top; the track area starts 25 dip down.
                 contentBounds.Top += 25.0F * dpi
             End If
@@ -312,7 +312,7 @@ Namespace ZenleNor.Components
                 bounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                ResolvePrimaryTextColor(ctx).WithAlpha(If(Me.Enabled, CByte(214), CByte(92))),
+                ResolvePrimaryTextColor(ctx).WithAlpha(If(Me.Enabled, SliderTokens.TextAlpha, SliderTokens.DisabledAlpha)),
                 TypographyTextPrimitives.TextAlign.Center,
                 False,
                 Nothing,
@@ -331,9 +331,9 @@ Namespace ZenleNor.Components
                             ByVal track As SKRect,
                             ByVal dpi As Single)
 
-            Dim radius As Single = PixelSnap.SafeRadius(3.0F * dpi)
-            Dim trackColor As SKColor = ResolveMutedTextColor(ctx).WithAlpha(If(Me.Enabled, CByte(56), CByte(92)))
-            Dim fillColor As SKColor = ResolveAccentColor(ctx).WithAlpha(If(Me.Enabled, CByte(210), CByte(92)))
+            Dim radius As Single = PixelSnap.SafeRadius(SliderTokens.TrackRadiusDip * dpi)
+            Dim trackColor As SKColor = ResolveMutedTextColor(ctx).WithAlpha(If(Me.Enabled, SliderTokens.TrackInactiveAlpha, SliderTokens.DisabledAlpha))
+            Dim fillColor As SKColor = ResolveAccentColor(ctx).WithAlpha(If(Me.Enabled, SliderTokens.TrackActiveAlpha, SliderTokens.DisabledAlpha))
 
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
@@ -383,12 +383,12 @@ Namespace ZenleNor.Components
             End If
 
             Dim top As Single = track.Bottom + 5.0F * dpi
-            Dim bottom As Single = top + 5.0F * dpi
+            Dim bottom As Single = top + SliderTokens.TickHeightDip * dpi
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-                .Color = ResolveMutedTextColor(ctx).WithAlpha(If(Me.Enabled, CByte(112), CByte(92)))
+                .StrokeWidth = Math.Max(1.0F, SliderTokens.TickWidthDip * dpi),
+                .Color = ResolveMutedTextColor(ctx).WithAlpha(If(Me.Enabled, SliderTokens.TickAlpha, SliderTokens.DisabledAlpha))
             }
                 ' Runs from 0 to count inclusive, so count + 1 marks are drawn, including one at
                 ' the minimum.
@@ -416,17 +416,17 @@ Namespace ZenleNor.Components
             ' state.
             _lastThumbRect = New SKRect(x - diameter * 0.5F, y - diameter * 0.5F, x + diameter * 0.5F, y + diameter * 0.5F)
 
-            Dim thumbAlpha As Byte = CByte(245)
+            Dim thumbAlpha As Byte = SliderTokens.ThumbFillAlpha
             If _pressedThumb OrElse _dragging Then
-                thumbAlpha = CByte(255)
+                thumbAlpha = SliderTokens.ThumbPressedAlpha
             ElseIf _hoverThumb Then
-                thumbAlpha = CByte(255)
+                thumbAlpha = SliderTokens.ThumbHoverAlpha
             End If
 
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = ResolveAccentColor(ctx).WithAlpha(If(Me.Enabled, thumbAlpha, CByte(92)))
+                .Color = ResolveAccentColor(ctx).WithAlpha(If(Me.Enabled, thumbAlpha, SliderTokens.DisabledAlpha))
             }
                 canvas.DrawOval(_lastThumbRect, paint)
             End Using
@@ -434,8 +434,8 @@ Namespace ZenleNor.Components
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 2.0F * dpi),
-                .Color = ResolveSurfaceColor(ctx).WithAlpha(CByte(198))
+                .StrokeWidth = Math.Max(1.0F, SliderTokens.ThumbStrokeDip * dpi),
+                .Color = ResolveSurfaceColor(ctx).WithAlpha(SliderTokens.ThumbBorderAlpha)
             }
                 canvas.DrawOval(_lastThumbRect, paint)
             End Using
@@ -462,8 +462,8 @@ Namespace ZenleNor.Components
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 2.0F * dpi),
-                .Color = ResolveAccentColor(ctx).WithAlpha(CByte(176))
+                .StrokeWidth = Math.Max(1.0F, SliderTokens.FocusStrokeDip * dpi),
+                .Color = ResolveAccentColor(ctx).WithAlpha(SliderTokens.FocusAlpha)
             }
                 canvas.DrawOval(ring, paint)
             End Using
@@ -694,7 +694,7 @@ Namespace ZenleNor.Components
             Dim span As Double = _maximum - _minimum
             ' Guards the division. NormalizeRange keeps the span at least 1e-6, so this only
             ' triggers for values set outside it.
-            If span <= 0.000001R Then
+            If span <= SliderTokens.MinRangeSpan Then
                 Return 0.0F
             End If
 
@@ -707,7 +707,7 @@ Namespace ZenleNor.Components
                                 ByVal track As SKRect) As Single
 
             Dim span As Double = _maximum - _minimum
-            Dim ratio As Single = If(span <= 0.000001R,
+            Dim ratio As Single = If(span <= SliderTokens.MinRangeSpan,
                 0.0F,
                 CSng(Math.Max(0.0R, Math.Min(1.0R, (sliderValue - _minimum) / span))))
 
@@ -742,7 +742,7 @@ Namespace ZenleNor.Components
 
         Private Function ResolveThumbSizeDip() As Single
 
-            Return If(_pressedThumb OrElse _dragging, 24.0F, 20.0F)
+            Return If(_pressedThumb OrElse _dragging, SliderTokens.ThumbPressedSizeDip, SliderTokens.ThumbSizeDip)
 
         End Function
 
@@ -848,8 +848,8 @@ Namespace ZenleNor.Components
                                              ByRef maximum As Double)
 
             ' NaN or infinite bounds fall back to the default range ends of 0 and 100.
-            minimum = NormalizeNumber(minimum, 0.0R)
-            maximum = NormalizeNumber(maximum, 100.0R)
+            minimum = NormalizeNumber(minimum, SliderTokens.DefaultMinimum)
+            maximum = NormalizeNumber(maximum, SliderTokens.DefaultMaximum)
 
             ' Reversed bounds are swapped rather than rejected, e.g. (10, 2) becomes (2, 10).
             If maximum < minimum Then
@@ -860,7 +860,7 @@ Namespace ZenleNor.Components
 
             ' A collapsed range is widened by one so later divisions by the span stay finite, e.g.
             ' (5, 5) becomes (5, 6).
-            If maximum - minimum < 0.000001R Then
+            If maximum - minimum < SliderTokens.MinRangeSpan Then
                 maximum = minimum + 1.0R
             End If
 
@@ -917,7 +917,7 @@ Namespace ZenleNor.Components
 
             ' Without a step, keys move by one hundredth of the span but never less than 1. Range
             ' 0–1000 moves by 10, range 0–50 moves by 1.
-            Return Math.Max(1.0R, (maximum - minimum) / 100.0R)
+            Return Math.Max(1.0R, (maximum - minimum) / SliderTokens.KeyboardAutoStepDivisor)
 
         End Function
 
@@ -926,7 +926,7 @@ Namespace ZenleNor.Components
                                                        ByVal minimum As Double,
                                                        ByVal maximum As Double) As Double
 
-            Return ResolveKeyboardStep(stepValue, minimum, maximum) * 10.0R
+            Return ResolveKeyboardStep(stepValue, minimum, maximum) * SliderTokens.KeyboardPageStepMultiplier
 
         End Function
 
@@ -956,7 +956,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim span As Double = maximum - minimum
-            If span <= 0.000001R Then
+            If span <= SliderTokens.MinRangeSpan Then
                 Return 0
             End If
 
@@ -964,7 +964,7 @@ Namespace ZenleNor.Components
             ' of its own. Range 0–100 with frequency 30 gives 3.
             Dim count As Double = Math.Floor(span / frequency)
             ' More than 100 intervals draws no ticks at all instead of a dense band.
-            If count < 0 OrElse count > 100 Then
+            If count < 0 OrElse count > SliderTokens.MaxTickCount Then
                 Return 0
             End If
 
