@@ -34,7 +34,7 @@ Namespace ZenleNor.Components
         Private ReadOnly _starRects As New List(Of SKRect)()
         Private _label As String = "Rating"
         Private _value As Double = 0.0R
-        Private _maximum As Integer = 5
+        Private _maximum As Integer = RatingTokens.DefaultMaximum
         Private _allowHalfValues As Boolean = True
         Private _isReadOnly As Boolean
         Private _hoverStarIndex As Integer = -1
@@ -241,13 +241,13 @@ Namespace ZenleNor.Components
             Dim sizeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Desired width grows by 31 dip per star with a 260 dip floor. For example, 5 stars
             ' give 28 + 155 + 78 = 261, while 4 stars give 230, which becomes 260.
-            Dim desiredWidth As Single = Math.Max(260.0F, 28.0F + _maximum * 31.0F + 78.0F)
-            Dim desiredSize As New SKSize(desiredWidth, 92.0F)
-            Dim minimumSize As New SKSize(120.0F, 52.0F)
-            Dim maximumSize As New SKSize(520.0F, Single.PositiveInfinity)
+            Dim desiredWidth As Single = Math.Max(RatingTokens.PreferredWidthDip, 28.0F + _maximum * 31.0F + 78.0F)
+            Dim desiredSize As New SKSize(desiredWidth, RatingTokens.PreferredHeightDip)
+            Dim minimumSize As New SKSize(RatingTokens.ContractMinWidthDip, RatingTokens.ContractMinHeightDip)
+            Dim maximumSize As New SKSize(RatingTokens.MaxWidthDip, Single.PositiveInfinity)
             ' The 14 dip insets correspond to the 14 * gapScale padding applied in the layout
             ' plan.
-            Return DRAVOLIOSizeResolver.FromMeasured(desiredSize, minimumSize, maximumSize, intent, sizeContext, True, False, New DRAVOLIOLayoutInset(14.0F, 14.0F, 14.0F, 14.0F), DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
+            Return DRAVOLIOSizeResolver.FromMeasured(desiredSize, minimumSize, maximumSize, intent, sizeContext, True, False, New DRAVOLIOLayoutInset(RatingTokens.PaddingDip, RatingTokens.PaddingDip, RatingTokens.PaddingDip, RatingTokens.PaddingDip), DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
         End Function
 
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As JalriRexContext, pixelBounds As SKRect)
@@ -305,7 +305,7 @@ Namespace ZenleNor.Components
             Dim inactiveColor As SKColor = DRAVOLIORatingPolicy.ResolveMutedTextColor(ctx)
             ' Empty stars use a slightly stronger alpha when disabled, which keeps the outline
             ' shape readable under the dimmed accent.
-            Dim emptyColor As SKColor = inactiveColor.WithAlpha(If(Me.Enabled, CByte(72), CByte(92)))
+            Dim emptyColor As SKColor = inactiveColor.WithAlpha(If(Me.Enabled, RatingTokens.StarInactiveAlpha, CByte(92)))
 
             For i As Integer = 0 To safeMaximum - 1
                 Dim starLeft As Single = startX + i * (starSize + gap)
@@ -596,8 +596,8 @@ Namespace ZenleNor.Components
             ' height is available.
             Dim showHeader As Boolean = profile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed AndAlso
                                         profile.AvailableSizeDip.Height >= 52.0F
-            Dim starGap As Single = 7.0F * gapScale
-            Dim maxStarSize As Single = 24.0F * contentScale
+            Dim starGap As Single = RatingTokens.StarGapDip * gapScale
+            Dim maxStarSize As Single = RatingTokens.StarSizeDip * contentScale
             ' Star size is the width left after 28 * gapScale and the gaps, divided by the star
             ' count. For example, 300 px and 5 stars give (272 - 28) / 5 = 48.8, capped at 24 *
             ' contentScale. 120 px gives 12.8.
@@ -607,11 +607,11 @@ Namespace ZenleNor.Components
             Dim starSize As Single = Math.Max(12.0F, Math.Min(maxStarSize, fittedStarSize))
             Return New DRAVOLIORatingLayoutPlan(
             profile:=profile,
-            paddingPx:=14.0F * gapScale,
-            headerHeightPx:=If(showHeader, 22.0F * chromeScale, 0.0F),
+            paddingPx:=RatingTokens.PaddingDip * gapScale,
+            headerHeightPx:=If(showHeader, RatingTokens.HeaderHeightDip * chromeScale, 0.0F),
             starSizePx:=starSize,
             starGapPx:=starGap,
-            starStrokePx:=1.25F * chromeScale,
+            starStrokePx:=RatingTokens.StarStrokeDip * chromeScale,
             showHeader:=showHeader,
             showValueText:=profile.Mode = DRAVOLIOResponsiveLayoutMode.Normal OrElse profile.Mode = DRAVOLIOResponsiveLayoutMode.Dense)
         End Function
