@@ -36,7 +36,7 @@ Namespace ZenleNor.Components
         Friend Shared Function NormalizeMaximum(value As Integer) As Integer
             ' The star count is held to 1..10, and zero or negative counts become 1.
             If value < 1 Then Return 1
-            If value > 10 Then Return 10
+            If value > RatingTokens.MaxRatingItems Then Return RatingTokens.MaxRatingItems
             Return value
         End Function
 
