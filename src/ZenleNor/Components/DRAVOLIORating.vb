@@ -1,7 +1,6 @@
 Option Strict On
 Option Explicit On
 
-' File Path: Component/Feedback/Rating/DRAVOLIORating.vb
 ' Description: Professional canvas-rendered star rating control for feedback, review, and compact scoring workflows.
 ' Implementation Notes: Uses shared visual primitives for premium surface treatment and text primitives for typography, while keeping star hit testing local to the composed control.
 
