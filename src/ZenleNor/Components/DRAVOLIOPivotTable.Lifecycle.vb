@@ -83,7 +83,7 @@ Namespace ZenleNor.Components
             ' Past 24 columns the call is ignored without error. A duplicate key is also ignored,
             ' and the existing header is left as it was. Me is returned either way so calls can be
             ' chained.
-            If _columns.Count >= 24 Then Return Me
+            If _columns.Count >= PivotTableTokens.MaxColumns Then Return Me
             Dim normalizedKey As String = DRAVOLIOPivotTablePolicy.NormalizeKey(columnKey, "column", _columns.Count + 1)
             If FindColumn(normalizedKey) IsNot Nothing Then Return Me
             Dim state As New PivotColumnState(normalizedKey, DRAVOLIOPivotTablePolicy.NormalizeColumnHeader(header))
@@ -106,7 +106,7 @@ Namespace ZenleNor.Components
         Public Function AddRow(rowKey As String, label As String) As DRAVOLIOPivotTable
             ' Past 256 rows the call is ignored without error. A duplicate key is also ignored,
             ' and the existing label is left as it was.
-            If _rows.Count >= 256 Then Return Me
+            If _rows.Count >= PivotTableTokens.MaxRows Then Return Me
             Dim normalizedKey As String = DRAVOLIOPivotTablePolicy.NormalizeKey(rowKey, "row", _rows.Count + 1)
             If FindRow(normalizedKey) IsNot Nothing Then Return Me
             Dim state As New PivotRowState(normalizedKey, DRAVOLIOPivotTablePolicy.NormalizeRowLabel(label))
@@ -388,12 +388,12 @@ Namespace ZenleNor.Components
 
             Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(18)}
                 ' Corner radii scale with DPI. For example, 18 at 1.5x becomes 27 pixels.
-                canvas.DrawRoundRect(_gridRect, 18.0F * dpi, 18.0F * dpi, fillPaint)
+                canvas.DrawRoundRect(_gridRect, PivotTableTokens.GridRadiusDip * dpi, PivotTableTokens.GridRadiusDip * dpi, fillPaint)
             End Using
 
             ' The stroke never drops below one pixel, even when DPI is under 1.
             Using strokePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(48)}
-                canvas.DrawRoundRect(_gridRect, 18.0F * dpi, 18.0F * dpi, strokePaint)
+                canvas.DrawRoundRect(_gridRect, PivotTableTokens.GridRadiusDip * dpi, PivotTableTokens.GridRadiusDip * dpi, strokePaint)
             End Using
 
             Dim columnHeaderRect As New SKRect(_gridRect.Left, _gridRect.Top, _gridRect.Right, _gridRect.Top + plan.GridHeaderHeightPx)
@@ -424,7 +424,7 @@ Namespace ZenleNor.Components
             Dim valueColumnRects As List(Of SKRect) = GetVisibleValueColumnRects(headerRect, rowHeaderRect, totalRect, dpi, isRtl, plan.MaxVisibleColumns)
             Dim labelAlignment As TypographyTextPrimitives.TextAlign = If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left)
 
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Group", InsetHorizontal(rowHeaderRect, 12.0F * dpi), dpi,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Group", InsetHorizontal(rowHeaderRect, PivotTableTokens.CellPaddingDip * dpi), dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOPivotTablePolicy.ResolveMutedTextColor(ctx), labelAlignment,
                                   False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
 
@@ -440,17 +440,17 @@ Namespace ZenleNor.Components
                                          String.Equals(column.Key, _hoverColumnKey, StringComparison.Ordinal)
                 If isHover Then
                     Using hoverPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(34)}
-                        canvas.DrawRoundRect(valueColumnRects(i), 12.0F * dpi, 12.0F * dpi, hoverPaint)
+                        canvas.DrawRoundRect(valueColumnRects(i), PivotTableTokens.CellRadiusDip * dpi, PivotTableTokens.CellRadiusDip * dpi, hoverPaint)
                     End Using
                 End If
 
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, column.Header, InsetHorizontal(valueColumnRects(i), 12.0F * dpi), dpi,
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, column.Header, InsetHorizontal(valueColumnRects(i), PivotTableTokens.CellPaddingDip * dpi), dpi,
                                       DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, If(isHover, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx), DRAVOLIOPivotTablePolicy.ResolveMutedTextColor(ctx)), labelAlignment,
                                       False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
                 DrawVerticalDivider(canvas, valueColumnRects(i), dpi, accent)
             Next
 
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Total", InsetHorizontal(totalRect, 12.0F * dpi), dpi,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Total", InsetHorizontal(totalRect, PivotTableTokens.CellPaddingDip * dpi), dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx),
                                   If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
                                   False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -526,11 +526,11 @@ Namespace ZenleNor.Components
 
             If rowSelected OrElse rowHover Then
                 Using rowHeaderFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(30)}
-                    canvas.DrawRoundRect(rowHeaderRect, 12.0F * dpi, 12.0F * dpi, rowHeaderFill)
+                    canvas.DrawRoundRect(rowHeaderRect, PivotTableTokens.CellRadiusDip * dpi, PivotTableTokens.CellRadiusDip * dpi, rowHeaderFill)
                 End Using
             End If
 
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, row.Label, InsetHorizontal(rowHeaderRect, 12.0F * dpi), dpi,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, row.Label, InsetHorizontal(rowHeaderRect, PivotTableTokens.CellPaddingDip * dpi), dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
                                   If(rowSelected OrElse rowHover, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx), DRAVOLIOPivotTablePolicy.ResolveMutedTextColor(ctx)),
                                   If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
@@ -593,7 +593,7 @@ Namespace ZenleNor.Components
             ' A transparent fill is skipped rather than drawn.
             If fillColor.Alpha > 0 Then
                 Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = fillColor}
-                    canvas.DrawRoundRect(rect, 12.0F * dpi, 12.0F * dpi, fillPaint)
+                    canvas.DrawRoundRect(rect, PivotTableTokens.CellRadiusDip * dpi, PivotTableTokens.CellRadiusDip * dpi, fillPaint)
                 End Using
             End If
 
@@ -601,12 +601,12 @@ Namespace ZenleNor.Components
             ' while hovered or pressed.
             If isSelected Then
                 Using focusPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(150)}
-                    canvas.DrawRoundRect(rect, 12.0F * dpi, 12.0F * dpi, focusPaint)
+                    canvas.DrawRoundRect(rect, PivotTableTokens.CellRadiusDip * dpi, PivotTableTokens.CellRadiusDip * dpi, focusPaint)
                 End Using
             End If
 
             ' Numbers align to the trailing edge, opposite to the labels.
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, DRAVOLIOPivotTablePolicy.FormatValue(GetCellValue(row.Key, column.Key)), InsetHorizontal(rect, 12.0F * dpi), dpi,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, DRAVOLIOPivotTablePolicy.FormatValue(GetCellValue(row.Key, column.Key)), InsetHorizontal(rect, PivotTableTokens.CellPaddingDip * dpi), dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx),
                                   If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right),
                                   False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -624,10 +624,10 @@ Namespace ZenleNor.Components
                                   accent As SKColor,
                                   isRtl As Boolean)
             Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(CByte(50))}
-                canvas.DrawRoundRect(rect, 12.0F * dpi, 12.0F * dpi, fillPaint)
+                canvas.DrawRoundRect(rect, PivotTableTokens.CellRadiusDip * dpi, PivotTableTokens.CellRadiusDip * dpi, fillPaint)
             End Using
 
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, InsetHorizontal(rect, 12.0F * dpi), dpi,
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, InsetHorizontal(rect, PivotTableTokens.CellPaddingDip * dpi), dpi,
                                   DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOPivotTablePolicy.ResolvePrimaryTextColor(ctx),
                                   If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right),
                                   False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -780,7 +780,7 @@ Namespace ZenleNor.Components
             ' The width is at least 210 pixels at 1x or 32% of the width, whichever is larger,
             ' capped at 46%. For example, a width of 1000 gives 320, and a width of 400 gives
             ' min(210, 184) = 184.
-            Dim defaultWidth As Single = Math.Max(210.0F * dpi, rect.Width * 0.32F)
+            Dim defaultWidth As Single = Math.Max(PivotTableTokens.RowHeaderMinWidthDip * dpi, rect.Width * PivotTableTokens.RowHeaderPreferredRatio)
             Dim rowHeaderWidth As Single = Math.Min(defaultWidth, rect.Width * 0.46F)
             If isRtl Then
                 Return New SKRect(rect.Right - rowHeaderWidth, rect.Top, rect.Right, rect.Bottom)
@@ -791,7 +791,7 @@ Namespace ZenleNor.Components
         Private Function GetTotalColumnRect(rect As SKRect, rowHeaderRect As SKRect, dpi As Single, isRtl As Boolean) As SKRect
             ' The width is 118 pixels at 1x or 18% of the width, whichever is smaller. It sits on
             ' the side opposite the row header.
-            Dim totalWidth As Single = Math.Min(118.0F * dpi, rect.Width * 0.18F)
+            Dim totalWidth As Single = Math.Min(PivotTableTokens.TotalColumnWidthDip * dpi, rect.Width * 0.18F)
             If isRtl Then
                 Return New SKRect(rect.Left, rect.Top, rect.Left + totalWidth, rect.Bottom)
             End If
