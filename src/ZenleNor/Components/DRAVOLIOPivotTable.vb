@@ -67,8 +67,8 @@ Namespace ZenleNor.Components
         ''' The capacities are recomputed on every paint. These starting values only apply to
         ''' selection scrolling before the first paint.
         ''' </summary>
-        Private _rowViewportCapacity As Integer = 9
-        Private _columnViewportCapacity As Integer = 5
+        Private _rowViewportCapacity As Integer = PivotTableTokens.MaxVisibleRows
+        Private _columnViewportCapacity As Integer = PivotTableTokens.MaxVisibleColumns
         Private _contentRect As SKRect = SKRect.Empty
         Private _gridRect As SKRect = SKRect.Empty
         Private _lastDpi As Single = 1.0F
