@@ -14,8 +14,8 @@ Namespace ZenleNor.Components
 
         ''' <summary>Canonical component-owned responsive thresholds.</summary>
         Friend Shared ReadOnly Thresholds As DRAVOLIOResponsiveLayoutThresholds = New DRAVOLIOResponsiveLayoutThresholds(
-            920.0F,
-            500.0F,
+            Values.PivotTableTokens.PreferredWidthDip,
+            Values.PivotTableTokens.PreferredHeightDip,
             740.0F,
             380.0F,
             480.0F,
@@ -261,8 +261,8 @@ Namespace ZenleNor.Components
             ' single column. No mode goes above Full's 9 rows and 5 columns.
             Select Case sourceProfile.Mode
                 Case DRAVOLIOResponsiveLayoutMode.Full
-                    maxVisibleRows = 9
-                    maxVisibleColumns = 5
+                    maxVisibleRows = Values.PivotTableTokens.MaxVisibleRows
+                    maxVisibleColumns = Values.PivotTableTokens.MaxVisibleColumns
                 Case DRAVOLIOResponsiveLayoutMode.Dense
                     maxVisibleRows = 8
                     maxVisibleColumns = 4
@@ -280,15 +280,15 @@ Namespace ZenleNor.Components
             Return New DRAVOLIOPivotTableLayoutPlan(
                 sourceProfile,
                 chromeDpi,
-                contentInsetPx:=16.0F * chromeDpi,
-                headerHeightPx:=If(showHeader, 42.0F * chromeDpi, 0.0F),
+                contentInsetPx:=Values.PivotTableTokens.PaddingDip * chromeDpi,
+                headerHeightPx:=If(showHeader, Values.PivotTableTokens.HeaderHeightDip * chromeDpi, 0.0F),
                 headerGapPx:=If(showHeader, 10.0F * gapDpi, 0.0F),
-                footerHeightPx:=If(showFooter, 26.0F * chromeDpi, 0.0F),
+                footerHeightPx:=If(showFooter, Values.PivotTableTokens.FooterHeightDip * chromeDpi, 0.0F),
                 footerGapPx:=If(showFooter, 8.0F * gapDpi, 0.0F),
-                gridHeaderHeightPx:=34.0F * chromeDpi,
+                gridHeaderHeightPx:=Values.PivotTableTokens.GridHeaderHeightDip * chromeDpi,
                 gridInnerInsetPx:=6.0F * gapDpi,
-                rowHeightPx:=36.0F * contentDpi,
-                rowGapPx:=4.0F * gapDpi,
+                rowHeightPx:=Values.PivotTableTokens.RowHeightDip * contentDpi,
+                rowGapPx:=Values.PivotTableTokens.RowGapDip * gapDpi,
                 summaryWidthPx:=300.0F * chromeDpi,
                 maxVisibleRows:=maxVisibleRows,
                 maxVisibleColumns:=maxVisibleColumns,
