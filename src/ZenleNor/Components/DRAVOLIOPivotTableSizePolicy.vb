@@ -13,7 +13,7 @@ Namespace ZenleNor.Components
         End Sub
 
         Friend Shared ReadOnly Intrinsic As DRAVOLIOIntrinsicControlSizeSpec = New DRAVOLIOIntrinsicControlSizeSpec(
-            New SKSize(920.0F, 500.0F),
+            New SKSize(Values.PivotTableTokens.PreferredWidthDip, Values.PivotTableTokens.PreferredHeightDip),
             New SKSize(280.0F, 170.0F),
             New SKSize(Single.PositiveInfinity, Single.PositiveInfinity))
 
