@@ -25,18 +25,18 @@ Namespace ZenleNor.Components
             Dim metrics As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' These sizes are fixed and do not depend on row or column count. Content changes
             ' request a layout refresh but do not change these numbers.
-            Dim desired As New SKSize(900.0F, 500.0F)
-            Dim minimum As New SKSize(600.0F, 340.0F)
+            Dim desired As New SKSize(Values.TreeGridTokens.PreferredWidthDip, Values.TreeGridTokens.PreferredHeightDip)
+            Dim minimum As New SKSize(Values.TreeGridTokens.MinWidthDip, Values.TreeGridTokens.MinHeightDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
                 minimum,
-                New SKSize(1360.0F, Single.PositiveInfinity),
+                New SKSize(Values.TreeGridTokens.MaxWidthDip, Single.PositiveInfinity),
                 intent,
                 metrics,
                 True,
                 True,
-                New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F),
+                New DRAVOLIOLayoutInset(Values.TreeGridTokens.PaddingDip, Values.TreeGridTokens.PaddingDip, Values.TreeGridTokens.PaddingDip, Values.TreeGridTokens.PaddingDip),
                 DRAVOLIOLayoutInset.Empty,
                 DRAVOLIOLayoutInset.Empty,
                 False)
