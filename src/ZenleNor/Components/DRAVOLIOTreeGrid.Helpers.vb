@@ -453,7 +453,7 @@ Namespace ZenleNor.Components
         Private Shared Function GetLabelColumnRect(rect As SKRect, dpi As Single, isRtl As Boolean) As SKRect
             ' At least 230 px (scaled) or 38% of the width, capped at 64%. At width 1000 this
             ' gives 380; at width 500 it gives 230.
-            Dim labelWidth As Single = Math.Max(230.0F * dpi, rect.Width * 0.38F)
+            Dim labelWidth As Single = Math.Max(Values.TreeGridTokens.LabelColumnMinWidthDip * dpi, rect.Width * Values.TreeGridTokens.LabelColumnPreferredRatio)
             labelWidth = Math.Min(labelWidth, rect.Width * 0.64F)
 
             If isRtl Then
