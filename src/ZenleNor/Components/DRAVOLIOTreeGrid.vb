@@ -64,7 +64,7 @@ Namespace ZenleNor.Components
         ''' Placeholder capacity used until the first paint measures how many rows actually fit.
         ''' NormalizeViewState scrolls using whichever value is current.
         ''' </summary>
-        Private _rowViewportCapacity As Integer = 9
+        Private _rowViewportCapacity As Integer = TreeGridTokens.MaxVisibleRows
         Private _contentRect As SKRect = SKRect.Empty
         Private _gridRect As SKRect = SKRect.Empty
         Private _lastDpi As Single = 1.0F
@@ -167,7 +167,7 @@ Namespace ZenleNor.Components
                                   Optional widthWeight As Single = 1.0F) As DRAVOLIOTreeGrid
             ' Stops at 12 columns. Any further call is ignored silently but still returns Me, so
             ' fluent chains keep working.
-            If _columns.Count >= 12 Then Return Me
+            If _columns.Count >= TreeGridTokens.MaxColumns Then Return Me
 
             ' Passes the next 1-based column position along with the "column" prefix.
             Dim normalizedKey = DRAVOLIOTreeGridPolicy.NormalizeKey(columnKey, "column", _columns.Count + 1)
@@ -191,7 +191,7 @@ Namespace ZenleNor.Components
                                    Optional values As IEnumerable(Of String) = Nothing,
                                    Optional expanded As Boolean = True) As DRAVOLIOTreeGrid
             ' Stops at 384 rows across all depths. Extra calls are ignored but still return Me.
-            If _rowCount >= 384 Then Return Me
+            If _rowCount >= TreeGridTokens.MaxRows Then Return Me
 
             Dim normalizedKey = DRAVOLIOTreeGridPolicy.NormalizeKey(rowKey, "row", _rowCount + 1)
             ' A duplicate key is ignored and the existing row keeps its label, values and
@@ -226,7 +226,7 @@ Namespace ZenleNor.Components
                                     label As String,
                                     Optional values As IEnumerable(Of String) = Nothing,
                                     Optional expanded As Boolean = True) As DRAVOLIOTreeGrid
-            If _rowCount >= 384 Then Return Me
+            If _rowCount >= TreeGridTokens.MaxRows Then Return Me
 
             Dim parent = FindRow(parentRowKey)
             ' An unknown parent makes the call a no-op; the chain continues.
