@@ -91,7 +91,7 @@ Namespace ZenleNor.Components
                 fillPaint.IsAntialias = True
                 fillPaint.Style = SKPaintStyle.Fill
                 fillPaint.Color = accent.WithAlpha(18)
-                canvas.DrawRoundRect(_gridRect, 18.0F * dpi, 18.0F * dpi, fillPaint)
+                canvas.DrawRoundRect(_gridRect, TreeGridTokens.GridRadiusDip * dpi, TreeGridTokens.GridRadiusDip * dpi, fillPaint)
             End Using
 
             Using strokePaint As New SKPaint()
@@ -99,7 +99,7 @@ Namespace ZenleNor.Components
                 strokePaint.Style = SKPaintStyle.Stroke
                 strokePaint.StrokeWidth = Math.Max(1.0F, dpi)
                 strokePaint.Color = accent.WithAlpha(48)
-                canvas.DrawRoundRect(_gridRect, 18.0F * dpi, 18.0F * dpi, strokePaint)
+                canvas.DrawRoundRect(_gridRect, TreeGridTokens.GridRadiusDip * dpi, TreeGridTokens.GridRadiusDip * dpi, strokePaint)
             End Using
 
             Dim headerRect As New SKRect(_gridRect.Left, _gridRect.Top, _gridRect.Right, _gridRect.Top + plan.GridHeaderHeightPx)
@@ -131,7 +131,7 @@ Namespace ZenleNor.Components
 
             Dim labelRect As SKRect = GetLabelColumnRect(headerRect, dpi, isRtl)
             Dim labelAlign = If(isRtl, TypographyTextPrimitives.TextAlign.RightCenter, TypographyTextPrimitives.TextAlign.LeftCenter)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Item", InsetHorizontal(labelRect, 12.0F * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), labelAlign)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "Item", InsetHorizontal(labelRect, TreeGridTokens.CellPaddingDip * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), labelAlign)
 
             Dim valueColumns As List(Of SKRect) = GetVisibleValueColumnRects(headerRect, labelRect, dpi, isRtl, plan.MaxVisibleValueColumns)
             For i As Integer = 0 To valueColumns.Count - 1
@@ -141,7 +141,7 @@ Namespace ZenleNor.Components
                 If columnIndex >= _columns.Count Then Exit For
 
                 Dim headerText = _columns(columnIndex).Header
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, headerText, InsetHorizontal(valueColumns(i), 12.0F * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), labelAlign)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, headerText, InsetHorizontal(valueColumns(i), TreeGridTokens.CellPaddingDip * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), labelAlign)
                 DrawVerticalDivider(canvas, valueColumns(i), dpi, accent, isRtl)
             Next
         End Sub
@@ -223,7 +223,7 @@ Namespace ZenleNor.Components
                     fillPaint.IsAntialias = True
                     fillPaint.Style = SKPaintStyle.Fill
                     fillPaint.Color = rowFill
-                    canvas.DrawRoundRect(rowRect, 12.0F * dpi, 12.0F * dpi, fillPaint)
+                    canvas.DrawRoundRect(rowRect, TreeGridTokens.RowRadiusDip * dpi, TreeGridTokens.RowRadiusDip * dpi, fillPaint)
                 End Using
             End If
 
@@ -233,7 +233,7 @@ Namespace ZenleNor.Components
                     borderPaint.Style = SKPaintStyle.Stroke
                     borderPaint.StrokeWidth = Math.Max(1.0F, dpi)
                     borderPaint.Color = accent.WithAlpha(150)
-                    canvas.DrawRoundRect(rowRect, 12.0F * dpi, 12.0F * dpi, borderPaint)
+                    canvas.DrawRoundRect(rowRect, TreeGridTokens.RowRadiusDip * dpi, TreeGridTokens.RowRadiusDip * dpi, borderPaint)
                 End Using
 
                 ' A 2 px accent bar at the leading edge, inset 7 px top and bottom (scaled by
@@ -250,11 +250,11 @@ Namespace ZenleNor.Components
             Dim labelVisibleRect As New SKRect(labelTemplate.Left, rowRect.Top, textRight, rowRect.Bottom)
             ' Indentation is 18 px per level. At dpi 1, depth 2 gives 36 px, so the expander
             ' starts at left + 12 + 36 = 48.
-            Dim depthOffset As Single = item.Depth * 18.0F * dpi
-            Dim expanderSize As Single = 14.0F * dpi
+            Dim depthOffset As Single = item.Depth * TreeGridTokens.TreeIndentDip * dpi
+            Dim expanderSize As Single = TreeGridTokens.ExpanderSizeDip * dpi
             Dim expanderLeft As Single = If(isRtl,
-                labelVisibleRect.Right - 12.0F * dpi - depthOffset - expanderSize,
-                labelVisibleRect.Left + 12.0F * dpi + depthOffset)
+                labelVisibleRect.Right - TreeGridTokens.CellPaddingDip * dpi - depthOffset - expanderSize,
+                labelVisibleRect.Left + TreeGridTokens.CellPaddingDip * dpi + depthOffset)
             ' Computed for leaf rows too and stored in the hit record. ToggleRow returns False for
             ' leaves, so a click there selects the row.
             Dim expanderRect As SKRect = PixelSnap.SnapRect(New SKRect(expanderLeft, rowRect.MidY - expanderSize * 0.5F, expanderLeft + expanderSize, rowRect.MidY + expanderSize * 0.5F), dpi)
@@ -265,22 +265,22 @@ Namespace ZenleNor.Components
             Dim expanderGap As Single = expanderSize + 6.0F * dpi
             Dim textRect As SKRect
             If isRtl Then
-                textRect = New SKRect(labelVisibleRect.Left + 12.0F * dpi, labelVisibleRect.Top,
+                textRect = New SKRect(labelVisibleRect.Left + TreeGridTokens.CellPaddingDip * dpi, labelVisibleRect.Top,
                                       expanderRect.Left - 6.0F * dpi, labelVisibleRect.Bottom)
             Else
                 textRect = New SKRect(expanderRect.Right + 6.0F * dpi, labelVisibleRect.Top,
-                                      labelVisibleRect.Right - 12.0F * dpi, labelVisibleRect.Bottom)
+                                      labelVisibleRect.Right - TreeGridTokens.CellPaddingDip * dpi, labelVisibleRect.Bottom)
             End If
 
             ' Leaf labels start where parent labels start (12 + depth + 14 + 6 from the leading
             ' edge), so siblings line up.
             If state.Children.Count = 0 Then
                 If isRtl Then
-                    textRect = New SKRect(labelVisibleRect.Left + 12.0F * dpi, labelVisibleRect.Top,
-                                          labelVisibleRect.Right - 12.0F * dpi - depthOffset - expanderGap, labelVisibleRect.Bottom)
+                    textRect = New SKRect(labelVisibleRect.Left + TreeGridTokens.CellPaddingDip * dpi, labelVisibleRect.Top,
+                                          labelVisibleRect.Right - TreeGridTokens.CellPaddingDip * dpi - depthOffset - expanderGap, labelVisibleRect.Bottom)
                 Else
-                    textRect = New SKRect(labelVisibleRect.Left + 12.0F * dpi + depthOffset + expanderGap, labelVisibleRect.Top,
-                                          labelVisibleRect.Right - 12.0F * dpi, labelVisibleRect.Bottom)
+                    textRect = New SKRect(labelVisibleRect.Left + TreeGridTokens.CellPaddingDip * dpi + depthOffset + expanderGap, labelVisibleRect.Top,
+                                          labelVisibleRect.Right - TreeGridTokens.CellPaddingDip * dpi, labelVisibleRect.Bottom)
                 End If
             End If
 
@@ -323,8 +323,8 @@ Namespace ZenleNor.Components
                 ' = 12 and x = 30 from the leading edge.
                 For i As Integer = 0 To depth - 1
                     Dim x As Single = If(isRtl,
-                        labelRect.Right - 12.0F * dpi - i * 18.0F * dpi,
-                        labelRect.Left + 12.0F * dpi + i * 18.0F * dpi)
+                        labelRect.Right - TreeGridTokens.CellPaddingDip * dpi - i * TreeGridTokens.TreeIndentDip * dpi,
+                        labelRect.Left + TreeGridTokens.CellPaddingDip * dpi + i * TreeGridTokens.TreeIndentDip * dpi)
                     canvas.DrawLine(x, labelRect.Top + 7.0F * dpi, x, labelRect.Bottom - 7.0F * dpi, linePaint)
                 Next
             End Using
@@ -346,10 +346,10 @@ Namespace ZenleNor.Components
                 ' cell width minus 8. At dpi 1, "blocked" gives 67 px and "ok" gives 44 px.
                 Dim badgeWidth As Single = Math.Min(valueRect.Width - 8.0F * dpi, Math.Max(44.0F * dpi, text.Length * 7.0F * dpi + 18.0F * dpi))
                 Dim badgeRect As SKRect = If(isRtl,
-                    New SKRect(valueRect.Right - 12.0F * dpi - badgeWidth, valueRect.MidY - 10.0F * dpi,
-                               valueRect.Right - 12.0F * dpi, valueRect.MidY + 10.0F * dpi),
-                    New SKRect(valueRect.Left + 12.0F * dpi, valueRect.MidY - 10.0F * dpi,
-                               valueRect.Left + 12.0F * dpi + badgeWidth, valueRect.MidY + 10.0F * dpi))
+                    New SKRect(valueRect.Right - TreeGridTokens.CellPaddingDip * dpi - badgeWidth, valueRect.MidY - 10.0F * dpi,
+                               valueRect.Right - TreeGridTokens.CellPaddingDip * dpi, valueRect.MidY + 10.0F * dpi),
+                    New SKRect(valueRect.Left + TreeGridTokens.CellPaddingDip * dpi, valueRect.MidY - 10.0F * dpi,
+                               valueRect.Left + TreeGridTokens.CellPaddingDip * dpi + badgeWidth, valueRect.MidY + 10.0F * dpi))
                 Using badgePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(32)}
                     canvas.DrawRoundRect(badgeRect, 10.0F * dpi, 10.0F * dpi, badgePaint)
                 End Using
@@ -359,7 +359,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim alignment = If(isRtl, TypographyTextPrimitives.TextAlign.RightCenter, TypographyTextPrimitives.TextAlign.LeftCenter)
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, InsetHorizontal(valueRect, 12.0F * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), alignment)
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, InsetHorizontal(valueRect, TreeGridTokens.CellPaddingDip * dpi), dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx), alignment)
         End Sub
 
         ''' <summary>
