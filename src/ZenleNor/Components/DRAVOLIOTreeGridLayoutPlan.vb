@@ -12,8 +12,8 @@ Friend NotInheritable Class DRAVOLIOTreeGridLayoutPlan
     ''' and Create use the same set, so a null profile resolves the same way in both.
     ''' </summary>
     Friend Shared ReadOnly Thresholds As New DRAVOLIOResponsiveLayoutThresholds(
-        900.0F,
-        500.0F,
+        Values.TreeGridTokens.PreferredWidthDip,
+        Values.TreeGridTokens.PreferredHeightDip,
         720.0F,
         380.0F,
         460.0F,
@@ -130,8 +130,8 @@ Friend NotInheritable Class DRAVOLIOTreeGridLayoutPlan
         ' listed gets 4 rows and a single value column.
         Select Case p.Mode
             Case DRAVOLIOResponsiveLayoutMode.Full
-                maxVisibleRows = 9
-                maxVisibleValueColumns = 4
+                maxVisibleRows = Values.TreeGridTokens.MaxVisibleRows
+                maxVisibleValueColumns = Values.TreeGridTokens.MaxVisibleValueColumns
             Case DRAVOLIOResponsiveLayoutMode.Dense
                 maxVisibleRows = 8
                 maxVisibleValueColumns = 3
@@ -149,15 +149,15 @@ Friend NotInheritable Class DRAVOLIOTreeGridLayoutPlan
         Return New DRAVOLIOTreeGridLayoutPlan(
             p,
             chromeScale,
-            16.0F * chromeScale,
-            If(hasHeader, 42.0F * chromeScale, 0.0F),
+            Values.TreeGridTokens.PaddingDip * chromeScale,
+            If(hasHeader, Values.TreeGridTokens.HeaderHeightDip * chromeScale, 0.0F),
             If(hasHeader, 10.0F * gapScale, 0.0F),
-            If(hasFooter, 26.0F * chromeScale, 0.0F),
+            If(hasFooter, Values.TreeGridTokens.FooterHeightDip * chromeScale, 0.0F),
             If(hasFooter, 8.0F * gapScale, 0.0F),
-            34.0F * chromeScale,
+            Values.TreeGridTokens.GridHeaderHeightDip * chromeScale,
             6.0F * gapScale,
-            36.0F * contentScale,
-            4.0F * gapScale,
+            Values.TreeGridTokens.RowHeightDip * contentScale,
+            Values.TreeGridTokens.RowGapDip * gapScale,
             280.0F * chromeScale,
             maxVisibleRows,
             maxVisibleValueColumns,
