@@ -129,7 +129,7 @@ Friend NotInheritable Class DRAVOLIOTreeGridPolicy
             Return 0
         End If
 
-        Dim maxTopIndex As Integer = Math.Max(0, visibleRowCount - 9)
+        Dim maxTopIndex As Integer = Math.Max(0, visibleRowCount - TreeGridTokens.MaxVisibleRows)
         Dim top As Integer = Math.Max(0, Math.Min(currentTopIndex, maxTopIndex))
         If selectedIndex < 0 Then
             Return top
@@ -139,8 +139,8 @@ Friend NotInheritable Class DRAVOLIOTreeGridPolicy
             Return Math.Max(0, selectedIndex)
         End If
 
-        If selectedIndex >= top + 9 Then
-            Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - 9 + 1))
+        If selectedIndex >= top + TreeGridTokens.MaxVisibleRows Then
+            Return Math.Max(0, Math.Min(maxTopIndex, selectedIndex - TreeGridTokens.MaxVisibleRows + 1))
         End If
 
         Return top
