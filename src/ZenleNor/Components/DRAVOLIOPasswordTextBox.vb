@@ -173,8 +173,8 @@ Namespace ZenleNor.Components
         Protected Overrides ReadOnly Property RightReservedWidthDip As Single
             Get
                 ' Width in DIPs kept free at the right for the reveal button;
-                ' GetToggleButtonRectPx repeats this value for hit testing.
-                Return 34.0F
+                ' GetToggleButtonRectPx uses the same token for hit testing.
+                Return Values.InputTokens.PasswordRevealReservedWidth
             End Get
         End Property
 
@@ -345,9 +345,9 @@ Namespace ZenleNor.Components
             Dim bounds As SKRect = GetPixelBounds(ctx)
             Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
             Dim ringMetrics As DRAVOLIOSurfaceInteractionRing.Metrics = DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi, -1.0F, -1.0F, -1.0F, -1.0F)
-            ' Keep the 34 equal to RightReservedWidthDip so the hit-tested strip matches the strip
-            ' the button is drawn in.
-            Return InputLayoutPrimitives.ComputeInputRightAccessoryRect(DRAVOLIOSurfaceInteractionRing.SnapBaseRect(bounds, ringMetrics), dpi, 34.0F)
+            ' The same reserved width as RightReservedWidthDip, so the hit-tested strip matches the
+            ' strip the button is drawn in.
+            Return InputLayoutPrimitives.ComputeInputRightAccessoryRect(DRAVOLIOSurfaceInteractionRing.SnapBaseRect(bounds, ringMetrics), dpi, Values.InputTokens.PasswordRevealReservedWidth)
         End Function
 
         Private Sub ResetRevealInteractionState(hidePassword As Boolean)
