@@ -220,10 +220,10 @@ Namespace ZenleNor.Components
             Dim hasText = Not String.IsNullOrWhiteSpace(_text)
             ' The 18 and 8 here equal the bullet size and gap that RadioButtonLayoutHelper scales
             ' to pixels. Change them together so the measured size and the hit area agree.
-            Dim labelAvailableWidth As Single = DRAVOLIOIntrinsicControlSizeMetrics.ResolveSelectionLabelAvailableWidth(normalizedContext.AvailableSize.Width, 18.0F, 8.0F, 4.0F)
+            Dim labelAvailableWidth As Single = DRAVOLIOIntrinsicControlSizeMetrics.ResolveSelectionLabelAvailableWidth(normalizedContext.AvailableSize.Width, RadioButtonTokens.OuterSize, RadioButtonTokens.LabelGap, RadioButtonTokens.TextPadRight)
             Dim labelSize As SKSize = DRAVOLIOLayoutTextMeasureGateway.Measure(normalizedContext.IntegrationContext, _text, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, labelAvailableWidth, False).Size
-            Dim desired As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlDesiredSize(18.0F, 18.0F, 24.0F, 8.0F, 4.0F, 4.0F, labelSize, hasText, normalizedContext.AvailableSize.Width)
-            Dim minimum As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlMinimumSize(18.0F, 18.0F, 24.0F, 8.0F, 4.0F, 18.0F, 4.0F, labelSize, hasText)
+            Dim desired As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlDesiredSize(RadioButtonTokens.OuterSize, RadioButtonTokens.OuterSize, RadioButtonTokens.MinHeight, RadioButtonTokens.LabelGap, RadioButtonTokens.TextPadRight, RadioButtonTokens.VerticalTextSafetyPad, labelSize, hasText, normalizedContext.AvailableSize.Width)
+            Dim minimum As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlMinimumSize(RadioButtonTokens.OuterSize, RadioButtonTokens.OuterSize, RadioButtonTokens.MinHeight, RadioButtonTokens.LabelGap, RadioButtonTokens.TextPadRight, RadioButtonTokens.MinLabelWidth, RadioButtonTokens.VerticalTextSafetyPad, labelSize, hasText)
             Return DRAVOLIOSizeResolver.FromMeasured(desired, minimum, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), intent, normalizedContext, True, False, DRAVOLIOLayoutInset.Empty, DRAVOLIOIntrinsicControlSizeMetrics.DefaultVisualOverflowInset, DRAVOLIOIntrinsicControlSizeMetrics.CreateTouchHitOverflowInset(desired, normalizedContext.Density), False)
         End Function
 
@@ -898,8 +898,8 @@ Namespace ZenleNor.Components
                 Return info
             End If
 
-            Dim bulletSizePx As Single = 18.0F * dpi
-            Dim gapPx As Single = 8.0F * dpi
+            Dim bulletSizePx As Single = RadioButtonTokens.OuterSize * dpi
+            Dim gapPx As Single = RadioButtonTokens.LabelGap * dpi
             Dim focusPaddingPx As Single = 4.0F * dpi
             Dim contentGapPx As Single = Math.Max(6.0F * dpi, focusPaddingPx)
 
@@ -998,7 +998,7 @@ Namespace ZenleNor.Components
 
             ' Without typography the width is estimated at 7 px per character, scaled by dpi; 10
             ' characters at dpi 2 give 140 px.
-            Return text.Length * 7.0F * dpi
+            Return text.Length * RadioButtonTokens.FallbackCharacterWidth * dpi
         End Function
 
         Private Shared Sub PrepareMeasurementPaint(paint As SKPaint)
