@@ -212,8 +212,8 @@ Namespace ZenleNor.Components
                 Return SKRect.Empty
             End If
 
-            Dim dotDiameter As Single = 7.0F * dpi
-            If isPressed Then dotDiameter *= 0.94F
+            Dim dotDiameter As Single = RadioButtonTokens.DotSize * dpi
+            If isPressed Then dotDiameter *= RadioButtonTokens.DotPressedScale
 
             Dim dotRect = New SKRect(
         bulletRect.MidX - dotDiameter * 0.5F,
