@@ -18,11 +18,11 @@ Namespace ZenleNor.Components
         End Class
 
         ' --- Style knobs ---
-        Friend Property InsetXRatio As Single = 0.11F
-        Friend Property InsetYRatio As Single = 0.06F
-        Friend Property HeightRatioToRow As Single = 1.0952381F
-        Friend Property MinHeightDp As Single = 33.833332F
-        Friend Property InnerCornerDp As Single = 5.0F
+        Friend Property InsetXRatio As Single = Values.SegmentedControlTokens.InsetXRatio
+        Friend Property InsetYRatio As Single = Values.SegmentedControlTokens.InsetYRatio
+        Friend Property HeightRatioToRow As Single = Values.SegmentedControlTokens.HeightRatioToRow
+        Friend Property MinHeightDp As Single = Values.SegmentedControlTokens.MinHeight
+        Friend Property InnerCornerDp As Single = Values.SegmentedControlTokens.InnerCornerRadius
 
         Friend Function PreferredHeightPx(baseRowHeightPx As Single, dpi As Single) As Single
             dpi = ZenleNor.General.PixelSnap.SafeDpi(dpi)
