@@ -51,10 +51,10 @@ Namespace ZenleNor.Components
         End Structure
 
         ' ----- 설계 파라미터(dp) -----
-        Friend Property GapDp As Single = 7.0F
-        Friend Property PrefRowDp As Single = 42.0F
-        Friend Property MinRowDp As Single = 36.0F
-        Friend Property MaxRowDp As Single = 50.0F
+        Friend Property GapDp As Single = Values.SelectorItemTokens.RowGap
+        Friend Property PrefRowDp As Single = Values.SelectorItemTokens.PreferredRowHeight
+        Friend Property MinRowDp As Single = Values.SelectorItemTokens.MinRowHeight
+        Friend Property MaxRowDp As Single = Values.SelectorItemTokens.MaxRowHeight
         Friend Property ContentPadMinDp As Single = 12.0F
         Friend Property TopAnchorEnabled As Boolean = True
         Friend Property TopAnchorMinDp As Single = 2.0F
@@ -120,7 +120,7 @@ Namespace ZenleNor.Components
             lay.HairW = QuantizeHalf(Math.Max(1.0F, 1.0F * px))
             lay.XPad = QuantizeHalf(Math.Max(ContentPadMinDp * px, contentPadXLogical * px))
             ' The gap stays between 1 and 8 dp whatever GapDp is set to.
-            lay.Gap = QuantizeHalf(ClampSingle(GapDp * px, 1.0F * px, 8.0F * px))
+            lay.Gap = QuantizeHalf(ClampSingle(GapDp * px, Values.SelectorItemTokens.RowGapMin * px, Values.SelectorItemTokens.RowGapMax * px))
             lay.RowH = QuantizeHalf(ClampSingle(PrefRowDp * px, MinRowDp * px, MaxRowDp * px))
             ' RowH and Gap are already multiples of 0.5, so this quantization leaves their sum
             ' unchanged.
