@@ -1120,8 +1120,8 @@ Namespace ZenleNor.Components
         Private Shared Function ResolveSafeViewportSize(context As DRAVOLIOSizeContext, viewportSize As SKSize) As SKSize
             Dim w As Single = viewportSize.Width
             Dim h As Single = viewportSize.Height
-            If Single.IsNaN(w) OrElse Single.IsInfinity(w) OrElse w <= 0.0F Then w = If(context.AvailableSize.Width > 0.0F AndAlso Not Single.IsInfinity(context.AvailableSize.Width), context.AvailableSize.Width, 360.0F)
-            If Single.IsNaN(h) OrElse Single.IsInfinity(h) OrElse h <= 0.0F Then h = If(context.AvailableSize.Height > 0.0F AndAlso Not Single.IsInfinity(context.AvailableSize.Height), context.AvailableSize.Height, 240.0F)
+            If Single.IsNaN(w) OrElse Single.IsInfinity(w) OrElse w <= 0.0F Then w = If(context.AvailableSize.Width > 0.0F AndAlso Not Single.IsInfinity(context.AvailableSize.Width), context.AvailableSize.Width, Values.TileTokens.IntrinsicFallbackWidthDip)
+            If Single.IsNaN(h) OrElse Single.IsInfinity(h) OrElse h <= 0.0F Then h = If(context.AvailableSize.Height > 0.0F AndAlso Not Single.IsInfinity(context.AvailableSize.Height), context.AvailableSize.Height, Values.TileTokens.IntrinsicFallbackHeightDip)
             Return New SKSize(w, h)
         End Function
 
