@@ -11,40 +11,40 @@ Namespace ZenleNor.Components
     ''' </summary>
     Friend NotInheritable Class MessageBoxMetrics
 
-        Friend Property FixedPanelWidth As Single = 468.0F
-        Friend Property FixedPanelHeight As Single = 188.0F
-        Friend Property MaxPanelHeight As Single = 420.0F
-        Friend Property ViewportEdgeMargin As Single = 24.0F
+        Friend Property FixedPanelWidth As Single = Values.MessageBoxTokens.FixedPanelWidthDip
+        Friend Property FixedPanelHeight As Single = Values.MessageBoxTokens.FixedPanelHeightDip
+        Friend Property MaxPanelHeight As Single = Values.MessageBoxTokens.MaxPanelHeightDip
+        Friend Property ViewportEdgeMargin As Single = Values.MessageBoxTokens.ViewportEdgeMarginDip
 
-        Friend Property ContentTopGap As Single = 4.0F
-        Friend Property ContentBottomGap As Single = 10.0F
-        Friend Property MessageTopInset As Single = 4.0F
-        Friend Property DetailTopGap As Single = 6.0F
+        Friend Property ContentTopGap As Single = Values.MessageBoxTokens.ContentTopGapDip
+        Friend Property ContentBottomGap As Single = Values.MessageBoxTokens.ContentBottomGapDip
+        Friend Property MessageTopInset As Single = Values.MessageBoxTokens.MessageTopInsetDip
+        Friend Property DetailTopGap As Single = Values.MessageBoxTokens.DetailTopGapDip
 
-        Friend Property ButtonsBottomGap As Single = 0.0F
-        Friend Property ButtonsRowGap As Single = 6.0F
-        Friend Property ButtonsColumnGap As Single = 8.0F
-        Friend Property SingleLineButtonsTopGap As Single = 8.0F
-        Friend Property MultiLineButtonsTopGap As Single = 12.0F
+        Friend Property ButtonsBottomGap As Single = Values.MessageBoxTokens.ButtonsBottomGapDip
+        Friend Property ButtonsRowGap As Single = Values.MessageBoxTokens.ButtonsRowGapDip
+        Friend Property ButtonsColumnGap As Single = Values.MessageBoxTokens.ButtonsColumnGapDip
+        Friend Property SingleLineButtonsTopGap As Single = Values.MessageBoxTokens.SingleLineButtonsTopGapDip
+        Friend Property MultiLineButtonsTopGap As Single = Values.MessageBoxTokens.MultiLineButtonsTopGapDip
 
-        Friend Property ButtonHeight As Single = 32.0F
-        Friend Property ButtonMinWidth As Single = 84.0F
-        Friend Property ButtonMaxWidth As Single = 150.0F
-        Friend Property ButtonTextHorizontalPadding As Single = 16.0F
+        Friend Property ButtonHeight As Single = Values.MessageBoxTokens.ButtonHeightDip
+        Friend Property ButtonMinWidth As Single = Values.MessageBoxTokens.ButtonMinWidthDip
+        Friend Property ButtonMaxWidth As Single = Values.MessageBoxTokens.ButtonMaxWidthDip
+        Friend Property ButtonTextHorizontalPadding As Single = Values.MessageBoxTokens.ButtonTextHorizontalPaddingDip
 
-        Friend Property CompanyIconMinSize As Single = 0.0F
-        Friend Property CompanyIconPreferredSize As Single = 24.0F
-        Friend Property CompanyIconMaxSize As Single = 34.0F
-        Friend Property CompanyIconBottomGap As Single = 8.0F
+        Friend Property CompanyIconMinSize As Single = Values.MessageBoxTokens.CompanyIconMinSizeDip
+        Friend Property CompanyIconPreferredSize As Single = Values.MessageBoxTokens.CompanyIconPreferredSizeDip
+        Friend Property CompanyIconMaxSize As Single = Values.MessageBoxTokens.CompanyIconMaxSizeDip
+        Friend Property CompanyIconBottomGap As Single = Values.MessageBoxTokens.CompanyIconBottomGapDip
 
-        Friend Property ContentMaxReadableWidth As Single = 396.0F
-        Friend Property ContentMinViewportHeight As Single = 52.0F
-        Friend Property ContentScrollFadeHeightDip As Single = 12.0F
+        Friend Property ContentMaxReadableWidth As Single = Values.MessageBoxTokens.ContentMaxReadableWidthDip
+        Friend Property ContentMinViewportHeight As Single = Values.MessageBoxTokens.ContentMinViewportHeightDip
+        Friend Property ContentScrollFadeHeightDip As Single = Values.MessageBoxTokens.ContentScrollFadeHeightDip
 
-        Friend Property CheckBoxTopGap As Single = 6.0F
-        Friend Property CheckBoxHeight As Single = 24.0F
-        Friend Property CheckBoxBoxSize As Single = 16.0F
-        Friend Property CheckBoxTextGap As Single = 8.0F
+        Friend Property CheckBoxTopGap As Single = Values.MessageBoxTokens.CheckBoxTopGapDip
+        Friend Property CheckBoxHeight As Single = Values.MessageBoxTokens.CheckBoxHeightDip
+        Friend Property CheckBoxBoxSize As Single = Values.MessageBoxTokens.CheckBoxBoxSizeDip
+        Friend Property CheckBoxTextGap As Single = Values.MessageBoxTokens.CheckBoxTextGapDip
 
     End Class
 
