@@ -13,8 +13,8 @@ Namespace ZenleNor.Components
     Friend NotInheritable Class DRAVOLIOSplitViewLayoutPlan
         Friend Shared ReadOnly Thresholds As DRAVOLIOResponsiveLayoutThresholds =
             New DRAVOLIOResponsiveLayoutThresholds(
-                900.0F,
-                460.0F,
+                SplitViewTokens.PreferredWidthDip,
+                SplitViewTokens.PreferredHeightDip,
                 720.0F,
                 280.0F,
                 520.0F,
