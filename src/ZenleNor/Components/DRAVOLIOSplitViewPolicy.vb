@@ -61,7 +61,7 @@ Namespace ZenleNor.Components
 
         Friend Shared Function ClampRatio(value As Single) As Single
             ' NaN and infinity fall back to 0.26 for either side, not only the left side.
-            If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 0.26F
+            If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return SplitViewTokens.DefaultLeftRatio
             If value < SplitViewTokens.MinPaneRatio Then Return SplitViewTokens.MinPaneRatio
             If value > SplitViewTokens.MaxPaneRatio Then Return SplitViewTokens.MaxPaneRatio
             Return value
