@@ -556,7 +556,7 @@ Namespace ZenleNor.Components
                 _glyphStroke.Color = clr
                 ' The stroke width never falls below 1.08 * Dpi, so small icons keep a visible
                 ' line.
-                _glyphStroke.StrokeWidth = Math.Max(1.0F * env.Dpi * 1.08F, iconR.Width * IconStrokeWidthFactor)
+                _glyphStroke.StrokeWidth = Math.Max(IconStrokeMinPx * env.Dpi * 1.08F, iconR.Width * IconStrokeWidthFactor)
                 _glyphStroke.StrokeCap = SKStrokeCap.Round
                 _glyphStroke.StrokeJoin = SKStrokeJoin.Round
                 _glyphStroke.Shader = Nothing
