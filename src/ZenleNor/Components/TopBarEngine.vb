@@ -582,7 +582,7 @@ Namespace ZenleNor.Components
             End Sub
             ''' <summary>
             ''' 附著在 TopBar 上的 MenuButton 繪製器。
-            ''' Open / Closed 改採單一 Lottie 媒體，只用 progress 區間 0.0~0.5 表示兩段圖示。
+            ''' Open / Closed 使用單一 Lottie 媒體，只用 progress 區間 0.0~0.5 表示兩段圖示。
             ''' 未載入 Lottie 時，Normal / Hover / Pressed 視覺使用 chrome fallback。
             ''' </summary>
             Friend Sub Render(
