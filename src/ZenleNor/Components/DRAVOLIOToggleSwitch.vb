@@ -151,18 +151,18 @@ Public NotInheritable Class DRAVOLIOToggleSwitch
         Return Me
     End Function
 
-    '''<summary>[舊版 API] 設定 Checked 狀態後回傳自身</summary>
+    '''<summary>設定 Checked 狀態後回傳自身</summary>
     Public Function CheckedState(Optional ByVal value As Boolean = True) As DRAVOLIOToggleSwitch
         Return WithChecked(value)
     End Function
 
-    '''<summary>[舊版 API] 設為未選取後回傳自身</summary>
+    '''<summary>設為未選取後回傳自身</summary>
     Public Function [Unchecked]() As DRAVOLIOToggleSwitch
         Me.Checked = False
         Return Me
     End Function
 
-    '''<summary>[舊版 API] 切換 Checked 後回傳自身</summary>
+    '''<summary>切換 Checked 後回傳自身</summary>
     Public Function ToggleState() As DRAVOLIOToggleSwitch
         Toggle()
         Return Me
