@@ -10,7 +10,7 @@ Namespace ZenleNor.Components
     ''' <summary>
     ''' Gom các quy tắc thuần logic cho rating control. Nhóm hàm này được tách riêng
     ''' để việc normalize dữ liệu, hit-test, theme fallback và chính sách scope
-    ''' gọn bằng contract Smart Framework thay cho mớ heuristic rời rạc.
+    ''' gọn bằng contract Smart Framework.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIORatingPolicy
         Private Sub New()
