@@ -119,7 +119,7 @@ Namespace ZenleNor.Components
             Set(value As Single)
                 ' 28 dip is passed as the floor for the clamp. Changes smaller than 0.0001 dip are
                 ' ignored so they do not trigger a redraw.
-                Dim normalized As Single = Values.CollectionTokens.ClampRowHeightDip(value, _iconSizeMode, 28.0F)
+                Dim normalized As Single = Values.CollectionTokens.ClampRowHeightDip(value, _iconSizeMode, Values.CollectionTokens.TreeRowMinHeightDip)
                 If Math.Abs(_rowHeightDip - normalized) < 0.0001F Then Return
                 _rowHeightDip = normalized
                 InvalidateVisual()
@@ -798,12 +798,12 @@ Namespace ZenleNor.Components
             If _lastLayoutPlan IsNot Nothing Then Return _lastLayoutPlan.TopPaddingPx
             ' Before any layout plan exists, this falls back to 5 dip. For example, at dpi 1.5 the
             ' padding is 7.5 px.
-            Return Math.Max(0.0F, 5.0F * General.PixelSnap.SafeDpi(dpi))
+            Return Math.Max(0.0F, Values.CollectionTokens.TreeContentTopPaddingDip * General.PixelSnap.SafeDpi(dpi))
         End Function
 
         Private Function ResolveContentBottomPaddingPx(dpi As Single) As Single
             If _lastLayoutPlan IsNot Nothing Then Return _lastLayoutPlan.BottomPaddingPx
-            Return Math.Max(0.0F, 5.0F * General.PixelSnap.SafeDpi(dpi))
+            Return Math.Max(0.0F, Values.CollectionTokens.TreeContentBottomPaddingDip * General.PixelSnap.SafeDpi(dpi))
         End Function
 
         Private Function ResolveScrollOffsetPx() As Single
@@ -1091,9 +1091,9 @@ Namespace ZenleNor.Components
             Dim scale As Single = If(layoutPlan Is Nothing OrElse layoutPlan.Dpi <= 0.0F, 1.0F, layoutPlan.Dpi)
             ' Plan pixels are divided by the plan dpi to get dip. Without a plan, the defaults are
             ' 28 dip rows and 5 dip padding.
-            Dim rowHeight As Single = If(layoutPlan Is Nothing, Math.Max(28.0F, _rowHeightDip), layoutPlan.RowHeightPx / scale)
-            Dim topPaddingDip As Single = If(layoutPlan Is Nothing, 5.0F, layoutPlan.TopPaddingPx / scale)
-            Dim bottomPaddingDip As Single = If(layoutPlan Is Nothing, 5.0F, layoutPlan.BottomPaddingPx / scale)
+            Dim rowHeight As Single = If(layoutPlan Is Nothing, Math.Max(Values.CollectionTokens.TreeRowMinHeightDip, _rowHeightDip), layoutPlan.RowHeightPx / scale)
+            Dim topPaddingDip As Single = If(layoutPlan Is Nothing, Values.CollectionTokens.TreeContentTopPaddingDip, layoutPlan.TopPaddingPx / scale)
+            Dim bottomPaddingDip As Single = If(layoutPlan Is Nothing, Values.CollectionTokens.TreeContentBottomPaddingDip, layoutPlan.BottomPaddingPx / scale)
             ' For example, 10 visible rows at 28 dip with 5 dip padding give 5 + 280 + 5 = 290
             ' dip.
             Dim height As Single = topPaddingDip + rowHeight * Math.Max(0, visibleEntries.Count) + bottomPaddingDip
