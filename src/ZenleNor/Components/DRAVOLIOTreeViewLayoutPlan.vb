@@ -86,13 +86,13 @@ Namespace ZenleNor.Components
             End If
 
             ' A NaN, negative or too-small row height falls back to 28 DIP.
-            Dim baseRowHeightDip = Math.Max(28.0F, SanitizeLength(rowHeightDip))
+            Dim baseRowHeightDip = Math.Max(Values.CollectionTokens.TreeRowMinHeightDip, SanitizeLength(rowHeightDip))
             ' The result is never below 28 DIP in pixels. For example, 32 DIP at DpiScale 1.5 with
             ' content scale 0.8 gives 38.4, which is raised to 42 px.
-            Dim resolvedRowHeight = Math.Max(28.0F * resolvedProfile.DpiScale, baseRowHeightDip * resolvedProfile.DpiScale * contentScale)
+            Dim resolvedRowHeight = Math.Max(Values.CollectionTokens.TreeRowMinHeightDip * resolvedProfile.DpiScale, baseRowHeightDip * resolvedProfile.DpiScale * contentScale)
             ' For example, DpiScale 1.25 and gap scale 1.0 give 6.25 px of padding.
-            Dim resolvedTopInset = 5.0F * resolvedProfile.DpiScale * gapScale
-            Dim resolvedBottomInset = 5.0F * resolvedProfile.DpiScale * gapScale
+            Dim resolvedTopInset = Values.CollectionTokens.TreeContentTopPaddingDip * resolvedProfile.DpiScale * gapScale
+            Dim resolvedBottomInset = Values.CollectionTokens.TreeContentBottomPaddingDip * resolvedProfile.DpiScale * gapScale
             ' The icon size stays in DIP: it is scaled by content only, and DPI is applied where
             ' the icon is drawn.
             Dim resolvedIconSize = ZenleNor.Values.CollectionTokens.ClampIconSizeDip(nodeIconSizeDip, iconSizeMode) * contentScale
