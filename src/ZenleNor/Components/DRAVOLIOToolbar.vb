@@ -66,12 +66,12 @@ Namespace ZenleNor.Components
         Private _layout As DRAVOLIOToolbarLayout
         Private _lastLayoutPlan As DRAVOLIOToolbarLayoutPlan
 
-        Private _horizontalPaddingDip As Single = 10.0F
-        Private _verticalInsetDip As Single = 3.0F
-        Private _gapDip As Single = 8.0F
-        Private _itemHeightDip As Single = 28.0F
-        Private _defaultButtonWidthDip As Single = 28.0F
-        Private _defaultSeparatorWidthDip As Single = 10.0F
+        Private _horizontalPaddingDip As Single = Values.ToolbarTokens.HorizontalPadding
+        Private _verticalInsetDip As Single = Values.ToolbarTokens.VerticalInset
+        Private _gapDip As Single = Values.ToolbarTokens.Gap
+        Private _itemHeightDip As Single = Values.ToolbarTokens.ItemHeight
+        Private _defaultButtonWidthDip As Single = Values.ToolbarTokens.DefaultButtonWidth
+        Private _defaultSeparatorWidthDip As Single = Values.ToolbarTokens.DefaultSeparatorWidth
         Private _surfaceMaterialKey As String = "auto"
 
         Public Event ButtonClicked As EventHandler(Of DRAVOLIOToolbarButtonClickedEventArgs)
@@ -273,7 +273,7 @@ Namespace ZenleNor.Components
             button.Tooltip = ResolveCommandTooltip(description, button.Text)
             button.Intent = intent
             button.Personality = DRAVOLIOButtonPersonality.DRAVOLIO
-            button.WithMinSize(72.0F, 30.0F)
+            button.WithMinSize(Values.ToolbarTokens.CommandButtonMinimumWidth, Values.ToolbarTokens.CommandButtonMinimumHeight)
             button.WithPreferredSize(ResolveCommandButtonWidthDip(button.Text, iconKind), 34.0F)
             If action IsNot Nothing Then button.Command = action
             ApplyCommandIcon(button, iconKind)
@@ -290,8 +290,8 @@ Namespace ZenleNor.Components
 
             ' An explicit width is raised to at least 72 but is not capped at 180. Without one,
             ' the text-based estimate is used.
-            Dim itemWidth As Single = If(widthDip > 0.0F, Math.Max(widthDip, 72.0F), ResolveCommandButtonWidthDip(ResolveCommandText(commandId, text), iconKind))
-            AddControlInternal(commandId, button, itemWidth, DRAVOLIOToolbarItemKind.Control, DRAVOLIOToolbarItemSizing.Fixed, alignment, 72.0F, 180.0F)
+            Dim itemWidth As Single = If(widthDip > 0.0F, Math.Max(widthDip, Values.ToolbarTokens.CommandButtonMinimumWidth), ResolveCommandButtonWidthDip(ResolveCommandText(commandId, text), iconKind))
+            AddControlInternal(commandId, button, itemWidth, DRAVOLIOToolbarItemKind.Control, DRAVOLIOToolbarItemSizing.Fixed, alignment, Values.ToolbarTokens.CommandButtonMinimumWidth, Values.ToolbarTokens.CommandButtonMaximumWidth)
         End Sub
 
         Private Sub ConfigureCommandSplitButton(
@@ -346,11 +346,11 @@ Namespace ZenleNor.Components
         ''' </summary>
         Private Shared Function ResolveCommandButtonWidthDip(text As String, iconKind As DRAVOLIOIconKind) As Single
             Dim safeText As String = If(text, String.Empty).Trim()
-            Dim textWidth As Single = CSng(Math.Max(0, safeText.Length)) * 7.2F
-            Dim iconWidth As Single = If(iconKind = DRAVOLIOIconKind.None, 0.0F, 22.0F)
-            Dim paddingWidth As Single = 28.0F
+            Dim textWidth As Single = CSng(Math.Max(0, safeText.Length)) * Values.ToolbarTokens.CommandButtonAverageTextWidth
+            Dim iconWidth As Single = If(iconKind = DRAVOLIOIconKind.None, 0.0F, Values.ToolbarTokens.CommandButtonIconReserveWidth)
+            Dim paddingWidth As Single = Values.ToolbarTokens.CommandButtonHorizontalPadding
             Dim resolvedWidth As Single = paddingWidth + textWidth + iconWidth
-            Return Math.Min(180.0F, Math.Max(72.0F, resolvedWidth))
+            Return Math.Min(Values.ToolbarTokens.CommandButtonMaximumWidth, Math.Max(Values.ToolbarTokens.CommandButtonMinimumWidth, resolvedWidth))
         End Function
 
         ''' <summary>
@@ -1048,7 +1048,7 @@ Namespace ZenleNor.Components
                 ' The 0.5px tolerance lets an item that overruns by up to half a pixel still be
                 ' placed. An item that does not fit is hidden, and the loop goes on, so a later,
                 ' narrower item can still be placed.
-                If currentLeftPx + widthPx > currentRightPx + 0.5F Then
+                If currentLeftPx + widthPx > currentRightPx + Values.ToolbarTokens.PixelOverlapTolerance Then
                     item.Control.SetLocalLayoutBoundsInternal(SKRect.Empty)
                     Continue For
                 End If
@@ -1091,7 +1091,7 @@ Namespace ZenleNor.Components
             End If
             ' An item that would cross maxRightPx by more than 0.5px gets empty bounds. Later
             ' items are still tried.
-            If xPx + widthPx > maxRightPx + 0.5F Then
+            If xPx + widthPx > maxRightPx + Values.ToolbarTokens.PixelOverlapTolerance Then
                 item.Control.SetLocalLayoutBoundsInternal(SKRect.Empty)
                 Return xPx
             End If
@@ -1115,7 +1115,7 @@ Namespace ZenleNor.Components
             End If
 
             Dim leftPx As Single = rightPx - widthPx
-            If leftPx < minLeftPx - 0.5F Then
+            If leftPx < minLeftPx - Values.ToolbarTokens.PixelOverlapTolerance Then
                 item.Control.SetLocalLayoutBoundsInternal(SKRect.Empty)
                 Return rightPx
             End If
