@@ -79,14 +79,14 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Shared Function ResolveLogoRect(barRect As SKRect, leftLimit As Single, rightLimit As Single, availableWidth As Single) As SKRect
-            If availableWidth < 12.0F OrElse barRect.Height <= 1.0F Then Return SKRect.Empty
+            If availableWidth < Values.TopBarTokens.LogoMinimumAvailableWidthPx OrElse barRect.Height <= 1.0F Then Return SKRect.Empty
 
             ' Width is height times this ratio. A 40 px bar gives a 25.6 px high logo about 43.0
             ' px wide.
             Const logoAspect As Single = 1.6801504F
-            Dim drawHeight As Single = barRect.Height * 0.64F
+            Dim drawHeight As Single = barRect.Height * Values.TopBarTokens.LogoHeightRatio
             Dim drawWidth As Single = drawHeight * logoAspect
-            Dim maxLogoWidth As Single = Math.Min(barRect.Width * 0.7F, availableWidth * 0.78F)
+            Dim maxLogoWidth As Single = Math.Min(barRect.Width * Values.TopBarTokens.LogoMaxBarWidthRatio, availableWidth * Values.TopBarTokens.LogoMaxAvailableWidthRatio)
             If maxLogoWidth < 12.0F Then Return SKRect.Empty
 
             ' When the logo is shrunk, its height is recomputed so the aspect ratio is kept.
