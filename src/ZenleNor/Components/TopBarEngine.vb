@@ -601,7 +601,7 @@ Namespace ZenleNor.Components
                 dpi = NormalizeDpi(dpi)
 
                 Dim r As SKRect = PixelSnap.SnapRectHalf(boundsPx)
-                Dim radius As Single = PixelSnap.SafeRadius(7.5F * dpi)
+                Dim radius As Single = PixelSnap.SafeRadius(TopBarTokens.MenuButtonRadius * dpi)
 
                 ' With a clip loaded, the clip alone is drawn. Hover, pressed and open chrome are
                 ' not painted, and isOpen only seeds the initial progress.
@@ -632,7 +632,7 @@ Namespace ZenleNor.Components
                     ' 確保圖標只呈現在 Button 的圓內圖形，不帶白色大扇形。
                     Using clip As New SKRoundRect()
                     dpi = NormalizeDpi(dpi)
-                    Dim radius As Single = PixelSnap.SafeRadius(7.5F * dpi)
+                    Dim radius As Single = PixelSnap.SafeRadius(TopBarTokens.MenuButtonRadius * dpi)
                     clip.SetRectRadii(
                     boundsPx,
                     {New SKPoint(radius, radius),
@@ -779,11 +779,11 @@ Namespace ZenleNor.Components
                 Dim cy As Single = PixelSnap.SnapHalf(r.MidY)
                 ' The lines span 56% of the button width, with a gap of at least 2 px. Side 30 at
                 ' dpi 1.5 gives 16.8 px lines that are 3.75 px apart.
-                Dim halfW As Single = r.Width * 0.28F
-                Dim gap As Single = Math.Max(2.0F, 2.5F * dpi)
+                Dim halfW As Single = r.Width * TopBarTokens.MenuButtonHamburgerWidthRatio
+                Dim gap As Single = Math.Max(TopBarTokens.MenuButtonHamburgerGapMin, TopBarTokens.MenuButtonHamburgerGap * dpi)
 
                 ' The icon stroke is never thinner than 1.75 px.
-                _icon.StrokeWidth = Math.Max(1.75F, 1.85F * dpi)
+                _icon.StrokeWidth = Math.Max(TopBarTokens.MenuButtonHamburgerStrokeMin, TopBarTokens.MenuButtonHamburgerStroke * dpi)
                 _icon.Color = If(isEnabled, itemText.Icon, itemText.IconMuted)
                 _icon.Shader = Nothing
 
