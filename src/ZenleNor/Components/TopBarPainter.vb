@@ -145,7 +145,7 @@ Friend NotInheritable Class TopBarPainter
 
         ' The pad is in pixels, 22 per unit of dpi scale and at least 4, so the shadow and edge
         ' strokes drawn outside the bar rect still fit in the image. At dpi 1.5 it is 33 px.
-        Dim cachePadDip As Single = Math.Max(4.0F, 22.0F * ZenleNor.General.PixelSnap.SafeDpi(dpi))
+        Dim cachePadDip As Single = Math.Max(TopBarTokens.StaticCachePadMinPx, TopBarTokens.StaticCachePadDip * ZenleNor.General.PixelSnap.SafeDpi(dpi))
         ' Rounding outward (floor on left/top, ceiling on right/bottom) keeps the image origin on
         ' whole pixels and lets the pad only grow. With Left 10.4 and pad 33, the origin is
         ' Floor(-22.6) = -23.
