@@ -33,10 +33,10 @@ Friend NotInheritable Class ToggleSwitchLayoutHelper
 
         ' Sizes in DIP, scaled by dpi. At dpi 1.5 the track is 54x30 px, the label gap 12 px and
         ' the right padding 6 px.
-        Dim toggleW As Single = 36.0F * dpi
-        Dim toggleH As Single = 20.0F * dpi
-        Dim labelGap As Single = 8.0F * dpi
-        Dim pad As Single = 4.0F * dpi
+        Dim toggleW As Single = ToggleSwitchTokens.Width * dpi
+        Dim toggleH As Single = ToggleSwitchTokens.Height * dpi
+        Dim labelGap As Single = ToggleSwitchTokens.LabelGap * dpi
+        Dim pad As Single = ToggleSwitchTokens.TextPadRight * dpi
 
         Dim contentLeft As Single = boundsPx.Left
         Dim contentTop As Single = boundsPx.Top
@@ -51,8 +51,8 @@ Friend NotInheritable Class ToggleSwitchLayoutHelper
 
         ' Pressing adds 0.5 DIP of inset on each side, shrinking the thumb by 1 DIP. At dpi 1 with
         ' a 20 px track, the thumb is 16 px, or 15 px while pressed. It never goes below 2 px.
-        Dim knobInset As Single = 2.0F * dpi
-        If isPressed Then knobInset += 0.5F * dpi
+        Dim knobInset As Single = ToggleSwitchTokens.ThumbInset * dpi
+        If isPressed Then knobInset += ToggleSwitchTokens.ThumbPressedExtraInset * dpi
         Dim thumbDiameter As Single = Math.Max(2.0F, trackRect.Height - (knobInset * 2.0F))
         Dim thumbY As Single = trackRect.MidY - (thumbDiameter * 0.5F)
         Dim thumbX As Single = If(isChecked,
@@ -88,7 +88,7 @@ Friend NotInheritable Class ToggleSwitchLayoutHelper
         End If
 
         ' Without typography the width is estimated at 7 DIP per character.
-        Return text.Length * 7.0F * dpi
+        Return text.Length * ToggleSwitchTokens.FallbackCharacterWidth * dpi
     End Function
 
     Friend Structure LayoutInfo
