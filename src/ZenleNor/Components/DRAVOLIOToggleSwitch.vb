@@ -211,13 +211,13 @@ Public NotInheritable Class DRAVOLIOToggleSwitch
         Dim measureContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         ' The Text setter trims, so a whitespace-only label is already stored as empty.
         Dim hasLabel As Boolean = Not String.IsNullOrWhiteSpace(_text)
-        ' The same literal values recur in the desired-size and minimum-size calls below. Change
-        ' them together, or the three measurements drift apart.
+        ' The desired-size and minimum-size calls below read the same ToggleSwitchTokens values,
+        ' so the three measurements agree.
         Dim availableLabelWidth As Single = DRAVOLIOIntrinsicControlSizeMetrics.ResolveSelectionLabelAvailableWidth(
             measureContext.AvailableSize.Width,
-            36.0F,
-            8.0F,
-            4.0F)
+            Values.ToggleSwitchTokens.Width,
+            Values.ToggleSwitchTokens.LabelGap,
+            Values.ToggleSwitchTokens.TextPadRight)
         Dim textSize As SKSize = DRAVOLIOLayoutTextMeasureGateway.Measure(
             measureContext.IntegrationContext,
             _text,
@@ -225,10 +225,10 @@ Public NotInheritable Class DRAVOLIOToggleSwitch
             availableLabelWidth,
             False).Size
         Dim desiredSize As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlDesiredSize(
-            36.0F, 20.0F, 24.0F, 8.0F, 4.0F, 4.0F,
+            Values.ToggleSwitchTokens.Width, Values.ToggleSwitchTokens.Height, Values.ToggleSwitchTokens.MinHeight, Values.ToggleSwitchTokens.LabelGap, Values.ToggleSwitchTokens.TextPadRight, Values.ToggleSwitchTokens.VerticalTextSafetyPad,
             textSize, hasLabel, measureContext.AvailableSize.Width)
         Dim minSize As SKSize = DRAVOLIOIntrinsicControlSizeMetrics.ResolveChoiceControlMinimumSize(
-            36.0F, 20.0F, 24.0F, 8.0F, 4.0F, 18.0F, 4.0F,
+            Values.ToggleSwitchTokens.Width, Values.ToggleSwitchTokens.Height, Values.ToggleSwitchTokens.MinHeight, Values.ToggleSwitchTokens.LabelGap, Values.ToggleSwitchTokens.TextPadRight, Values.ToggleSwitchTokens.MinLabelWidth, Values.ToggleSwitchTokens.VerticalTextSafetyPad,
             textSize, hasLabel)
 
         ' The maximum size is unbounded in both directions.
