@@ -18,11 +18,11 @@ Friend NotInheritable Class SelectorItem
     Friend Event SelectionChanged As EventHandler
 
     Private _selectedIndex As Integer = -1
-    Private _outerPaddingDip As Single = 12.0F
-    Private _contentPadXDip As Single = 24.0F
-    Private _chipPreferredRowDip As Single = 42.0F
-    Private _chipMinRowDip As Single = 36.0F
-    Private _chipMaxRowDip As Single = 50.0F
+    Private _outerPaddingDip As Single = Values.SelectorItemTokens.OuterPadding
+    Private _contentPadXDip As Single = Values.SelectorItemTokens.ContentPaddingX
+    Private _chipPreferredRowDip As Single = Values.SelectorItemTokens.PreferredRowHeight
+    Private _chipMinRowDip As Single = Values.SelectorItemTokens.MinRowHeight
+    Private _chipMaxRowDip As Single = Values.SelectorItemTokens.MaxRowHeight
     Private _surfaceVisible As Boolean = True
 
     Private ReadOnly _bg As New SelectorItemBackground() With {.Palette = SelectorItemBackground.CardPaletteType.Default}
@@ -202,7 +202,7 @@ Friend NotInheritable Class SelectorItem
             Return _outerPaddingDip
         End Get
         Set(value As Single)
-            _outerPaddingDip = NormalizeDip(value, 0.0F, 48.0F, 12.0F)
+            _outerPaddingDip = NormalizeDip(value, Values.SelectorItemTokens.OuterPaddingMin, Values.SelectorItemTokens.OuterPaddingMax, Values.SelectorItemTokens.OuterPadding)
         End Set
     End Property
 
@@ -211,7 +211,7 @@ Friend NotInheritable Class SelectorItem
             Return _contentPadXDip
         End Get
         Set(value As Single)
-            _contentPadXDip = NormalizeDip(value, 0.0F, 96.0F, 24.0F)
+            _contentPadXDip = NormalizeDip(value, Values.SelectorItemTokens.ContentPaddingXMin, Values.SelectorItemTokens.ContentPaddingXMax, Values.SelectorItemTokens.ContentPaddingX)
         End Set
     End Property
 
@@ -223,7 +223,7 @@ Friend NotInheritable Class SelectorItem
             Return _chipPreferredRowDip
         End Get
         Set(value As Single)
-            _chipPreferredRowDip = NormalizeDip(value, 28.0F, 88.0F, 42.0F)
+            _chipPreferredRowDip = NormalizeDip(value, Values.SelectorItemTokens.RowPreferredFloor, Values.SelectorItemTokens.RowHeightCeiling, Values.SelectorItemTokens.PreferredRowHeight)
             NormalizeRowRange()
         End Set
     End Property
@@ -233,7 +233,7 @@ Friend NotInheritable Class SelectorItem
             Return _chipMinRowDip
         End Get
         Set(value As Single)
-            _chipMinRowDip = NormalizeDip(value, 24.0F, 88.0F, 36.0F)
+            _chipMinRowDip = NormalizeDip(value, Values.SelectorItemTokens.RowHeightFloor, Values.SelectorItemTokens.RowHeightCeiling, Values.SelectorItemTokens.MinRowHeight)
             NormalizeRowRange()
         End Set
     End Property
@@ -243,7 +243,7 @@ Friend NotInheritable Class SelectorItem
             Return _chipMaxRowDip
         End Get
         Set(value As Single)
-            _chipMaxRowDip = NormalizeDip(value, 28.0F, 88.0F, 50.0F)
+            _chipMaxRowDip = NormalizeDip(value, 28.0F, Values.SelectorItemTokens.RowHeightCeiling, Values.SelectorItemTokens.MaxRowHeight)
             NormalizeRowRange()
         End Set
     End Property
