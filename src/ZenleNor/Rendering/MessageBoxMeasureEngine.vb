@@ -166,8 +166,8 @@ Friend NotInheritable Class MessageBoxMeasureEngine
         Dim buttonsRowGap As Single = metrics.ButtonsRowGap * dpi
         Dim buttonsColumnGap As Single = metrics.ButtonsColumnGap * dpi
         Dim buttonHeight As Single = metrics.ButtonHeight * dpi
-        Dim messageExtraLeading As Single = 1.35F * dpi
-        Dim detailExtraLeading As Single = 1.28F * dpi
+        Dim messageExtraLeading As Single = MessageBoxTokens.MessageLeadingDip * dpi
+        Dim detailExtraLeading As Single = MessageBoxTokens.DetailLeadingDip * dpi
 
         Dim messageIconGap As Single = 0.0F * dpi
 
@@ -178,8 +178,8 @@ Friend NotInheritable Class MessageBoxMeasureEngine
                 metrics.CompanyIconMinSize * dpi,
                 metrics.CompanyIconPreferredSize * dpi,
                 metrics.CompanyIconMaxSize * dpi,
-                360.0F * dpi,
-                620.0F * dpi)
+                MessageBoxTokens.CompanyIconTextWidthMinDip * dpi,
+                MessageBoxTokens.CompanyIconTextWidthMaxDip * dpi)
         End If
 
         Dim companyIconOuterHeight As Single = 0.0F
@@ -198,7 +198,7 @@ Friend NotInheritable Class MessageBoxMeasureEngine
         End If
         ' A floor of 24 logical pixels keeps the wrap width positive after the rail reservation,
         ' so text is still laid out.
-        If effectiveMaxWidth < 24.0F * dpi Then effectiveMaxWidth = 24.0F * dpi
+        If effectiveMaxWidth < MessageBoxTokens.MessageTextMinWidthDip * dpi Then effectiveMaxWidth = MessageBoxTokens.MessageTextMinWidthDip * dpi
 
         Dim messageLines As List(Of String) = WrapTextUnlimited(If(request.Message, String.Empty), messagePaint, effectiveMaxWidth)
         Dim detailLines As List(Of String) = WrapTextUnlimited(If(request.Detail, String.Empty), detailPaint, effectiveMaxWidth)
@@ -246,7 +246,7 @@ Friend NotInheritable Class MessageBoxMeasureEngine
             If detailHeight > 0.0F OrElse messageLines.Count > 1 Then
                 naturalContentHeight += contentBottomGap
             Else
-                naturalContentHeight += Math.Min(contentBottomGap, 3.0F * dpi)
+                naturalContentHeight += Math.Min(contentBottomGap, MessageBoxTokens.ScrollBottomGapCapDip * dpi)
             End If
         End If
 
