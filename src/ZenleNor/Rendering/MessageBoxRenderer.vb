@@ -161,14 +161,14 @@ Namespace ZenleNor.Rendering
                     If messagePaint IsNot Nothing Then
                         ' Message and detail are shifted up by the same scrollY, so they scroll
                         ' together. The viewport clip hides lines that move outside it.
-                        DrawParagraphLines(canvas, OffsetRect(layout.MessageRect, 0.0F, -scrollY), layout.MessageLines, messagePaint, 1.35F * dpi)
+                        DrawParagraphLines(canvas, OffsetRect(layout.MessageRect, 0.0F, -scrollY), layout.MessageLines, messagePaint, MessageBoxTokens.MessageLeadingDip * dpi)
                     End If
                 End If
 
                 If Not layout.DetailRect.IsEmpty AndAlso layout.DetailLines IsNot Nothing AndAlso layout.DetailLines.Count > 0 Then
                     Dim detailPaint = ctx.Typography.GetPaint(DRAVOLIOTypography.DRAVOLIOTextStyle.Small, surfaceTheme.Chrome.TextDetail)
                     If detailPaint IsNot Nothing Then
-                        DrawParagraphLines(canvas, OffsetRect(layout.DetailRect, 0.0F, -scrollY), layout.DetailLines, detailPaint, 1.28F * dpi)
+                        DrawParagraphLines(canvas, OffsetRect(layout.DetailRect, 0.0F, -scrollY), layout.DetailLines, detailPaint, MessageBoxTokens.DetailLeadingDip * dpi)
                     End If
                 End If
             Finally
