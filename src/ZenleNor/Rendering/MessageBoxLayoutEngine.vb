@@ -215,7 +215,7 @@ Friend NotInheritable Class MessageBoxLayoutEngine
             If measure.DetailHeight > 0.0F OrElse measure.MessageLineCount > 1 Then
                 cursorY += contentBottomGapPx
             Else
-                cursorY += Math.Min(contentBottomGapPx, 3.0F * dpi)
+                cursorY += Math.Min(contentBottomGapPx, ZenleNor.Values.MessageBoxTokens.ScrollBottomGapCapDip * dpi)
             End If
         End If
 
