@@ -30,12 +30,11 @@ Namespace ZenleNor.Rendering
             options.IconKind = ResolveHeaderIconKind(request.Kind)
             options.ShowIcon = showHeaderIcon
             options.ShowCloseButton = request.AllowCloseButton
-            ' Padding is fixed in DIPs. Sides are symmetric at 22, the top is 12 and the bottom is
-            ' 14.
-            options.PaddingLeftDip = 22.0F
-            options.PaddingTopDip = 12.0F
-            options.PaddingRightDip = 22.0F
-            options.PaddingBottomDip = 14.0F
+            ' Padding is fixed in DIPs.
+            options.PaddingLeftDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingLeftDip
+            options.PaddingTopDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingTopDip
+            options.PaddingRightDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingRightDip
+            options.PaddingBottomDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingBottomDip
             Return DRAVOLIOPanelShellDialogHost.CreateSpec(panelRectPx, options, state.CloseHover, state.ClosePressed)
         End Function
 
