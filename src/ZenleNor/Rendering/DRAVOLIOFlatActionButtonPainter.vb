@@ -19,13 +19,13 @@ Namespace ZenleNor.Rendering
             Dim rect = General.PixelSnap.SnapRectHalf(spec.Rect)
             ' Radius is at least 6 DIP or 18 percent of the height: a 40 px tall button at dpi 1
             ' gets max(6, 7.2) = 7.2 px.
-            Dim radius = Math.Max(6.0F * dpi, rect.Height * 0.18F)
+            Dim radius = Math.Max(DRAVOLIOFlatActionButtonTokens.RadiusMinDip * dpi, rect.Height * DRAVOLIOFlatActionButtonTokens.RadiusRatio)
             radius = General.PixelSnap.SafeRadius(radius)
 
             Dim state = ResolveState(palette, spec)
 
             If spec.Enabled AndAlso Not spec.IsPressed AndAlso state.ShadowAlpha > 0 Then
-                Dim shadowRect = New SKRect(rect.Left, rect.Top + 0.0F * dpi, rect.Right, rect.Bottom + 0.0F * dpi)
+                Dim shadowRect = New SKRect(rect.Left, rect.Top + DRAVOLIOFlatActionButtonTokens.ShadowOffsetDip * dpi, rect.Right, rect.Bottom + DRAVOLIOFlatActionButtonTokens.ShadowOffsetDip * dpi)
                 DRAVOLIOShadowPainter.DrawFlatRoundRectShadow(canvas, shadowRect, radius, SKColors.Black.WithAlpha(state.ShadowAlpha))
             End If
 
@@ -41,7 +41,7 @@ Namespace ZenleNor.Rendering
             Using stroke As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
-                    .StrokeWidth = Math.Max(0.8F, 1.0F * dpi),
+                    .StrokeWidth = Math.Max(0.8F, DRAVOLIOFlatActionButtonTokens.StrokeWidthDip * dpi),
                     .Color = state.Stroke
                 }
                 ' The stroke is inset by half a DIP and the radius shrinks by the same amount,
@@ -60,34 +60,34 @@ Namespace ZenleNor.Rendering
         ''' </summary>
         Private Shared Function ResolveState(palette As DRAVOLIOFlatActionButtonPalette,
                                              spec As DRAVOLIOFlatActionButtonSpec) As DRAVOLIOFlatActionButtonResolvedState
-            Dim fillAlpha As Byte = 0
-            Dim strokeAlpha As Byte = 0
-            Dim shadowAlpha As Byte = 0
+            Dim fillAlpha As Byte = DRAVOLIOFlatActionButtonTokens.NormalFillAlpha
+            Dim strokeAlpha As Byte = DRAVOLIOFlatActionButtonTokens.NormalStrokeAlpha
+            Dim shadowAlpha As Byte = DRAVOLIOFlatActionButtonTokens.NormalShadowAlpha
 
-            Dim iconColor = palette.Icon.WithAlpha(224)
-            Dim textColor = palette.Text.WithAlpha(214)
+            Dim iconColor = palette.Icon.WithAlpha(DRAVOLIOFlatActionButtonTokens.NormalIconAlpha)
+            Dim textColor = palette.Text.WithAlpha(DRAVOLIOFlatActionButtonTokens.NormalTextAlpha)
 
             If spec.Emphasized Then
-                fillAlpha = 52
-                strokeAlpha = 54
+                fillAlpha = DRAVOLIOFlatActionButtonTokens.EmphasizedFillAlpha
+                strokeAlpha = DRAVOLIOFlatActionButtonTokens.EmphasizedStrokeAlpha
             End If
 
             If Not spec.Enabled Then
-                fillAlpha = 0
-                strokeAlpha = 0
+                fillAlpha = DRAVOLIOFlatActionButtonTokens.DisabledFillAlpha
+                strokeAlpha = DRAVOLIOFlatActionButtonTokens.DisabledStrokeAlpha
                 shadowAlpha = 0
-                iconColor = palette.Icon.WithAlpha(92)
-                textColor = palette.Text.WithAlpha(104)
+                iconColor = palette.Icon.WithAlpha(DRAVOLIOFlatActionButtonTokens.DisabledIconAlpha)
+                textColor = palette.Text.WithAlpha(DRAVOLIOFlatActionButtonTokens.DisabledTextAlpha)
             ElseIf spec.IsPressed Then
-                fillAlpha = 116
-                strokeAlpha = 112
-                shadowAlpha = 0
+                fillAlpha = DRAVOLIOFlatActionButtonTokens.PressedFillAlpha
+                strokeAlpha = DRAVOLIOFlatActionButtonTokens.PressedStrokeAlpha
+                shadowAlpha = DRAVOLIOFlatActionButtonTokens.PressedShadowAlpha
                 iconColor = palette.IconPressed.WithAlpha(224)
                 textColor = palette.Text.WithAlpha(214)
             ElseIf spec.IsHover Then
-                fillAlpha = 86
-                strokeAlpha = 92
-                shadowAlpha = 0
+                fillAlpha = DRAVOLIOFlatActionButtonTokens.HoverFillAlpha
+                strokeAlpha = DRAVOLIOFlatActionButtonTokens.HoverStrokeAlpha
+                shadowAlpha = DRAVOLIOFlatActionButtonTokens.HoverShadowAlpha
                 iconColor = palette.IconHover.WithAlpha(224)
                 textColor = palette.Text.WithAlpha(214)
             End If
@@ -122,7 +122,7 @@ Namespace ZenleNor.Rendering
             ' Compact buttons draw the glyph only, with no label. Padding is max(7 DIP, 24 percent
             ' of height), so a 32 px tall button at dpi 1 loses 7.68 px per side.
             If spec.Compact Then
-                Dim iconPadding = Math.Max(7.0F * dpi, rect.Height * 0.24F)
+                Dim iconPadding = Math.Max(DRAVOLIOFlatActionButtonTokens.CompactIconInsetMinDip * dpi, rect.Height * DRAVOLIOFlatActionButtonTokens.CompactIconInsetRatio)
                 Dim iconRectCompact = General.PixelSnap.InsetAll(rect, iconPadding)
                 DrawGlyph(canvas, iconRectCompact, dpi, spec.Glyph, iconColor)
                 Return
@@ -130,11 +130,11 @@ Namespace ZenleNor.Rendering
 
             ' Any spec value of zero or below means "use the default", so zero cannot be chosen
             ' explicitly.
-            Dim iconTop = If(spec.IconTopInsetDip > 0.0F, spec.IconTopInsetDip, 4.0F)
-            Dim iconAreaHeight = If(spec.IconAreaHeightRatio > 0.0F, spec.IconAreaHeightRatio, 0.54F)
-            Dim iconScale = If(spec.IconSizeRatio > 0.0F, spec.IconSizeRatio, 0.66F)
-            Dim iconMin = If(spec.IconSizeMinDip > 0.0F, spec.IconSizeMinDip, 16.5F)
-            Dim iconMax = If(spec.IconSizeMaxDip > 0.0F, spec.IconSizeMaxDip, 27.0F)
+            Dim iconTop = If(spec.IconTopInsetDip > 0.0F, spec.IconTopInsetDip, DRAVOLIOFlatActionButtonTokens.IconTopInsetDip)
+            Dim iconAreaHeight = If(spec.IconAreaHeightRatio > 0.0F, spec.IconAreaHeightRatio, DRAVOLIOFlatActionButtonTokens.IconAreaHeightRatio)
+            Dim iconScale = If(spec.IconSizeRatio > 0.0F, spec.IconSizeRatio, DRAVOLIOFlatActionButtonTokens.IconSizeRatio)
+            Dim iconMin = If(spec.IconSizeMinDip > 0.0F, spec.IconSizeMinDip, DRAVOLIOFlatActionButtonTokens.IconSizeMinDip)
+            Dim iconMax = If(spec.IconSizeMaxDip > 0.0F, spec.IconSizeMaxDip, DRAVOLIOFlatActionButtonTokens.IconSizeMaxDip)
 
             Dim iconArea = New SKRect(
                 rect.Left,
@@ -158,12 +158,12 @@ Namespace ZenleNor.Rendering
             Dim labelText = If(spec.Label, String.Empty)
             If labelText.Length = 0 Then Return
 
-            Dim labelTopRatio = If(spec.LabelTopRatio > 0.0F, spec.LabelTopRatio, 0.58F)
-            Dim labelBottomInset = If(spec.LabelBottomInsetDip > 0.0F, spec.LabelBottomInsetDip, 4.0F)
+            Dim labelTopRatio = If(spec.LabelTopRatio > 0.0F, spec.LabelTopRatio, DRAVOLIOFlatActionButtonTokens.LabelTopRatio)
+            Dim labelBottomInset = If(spec.LabelBottomInsetDip > 0.0F, spec.LabelBottomInsetDip, DRAVOLIOFlatActionButtonTokens.LabelBottomInsetDip)
 
             ' The label band starts at LabelTopRatio of the height and ends LabelBottomInsetDip
             ' above the bottom, with 4 DIP side insets.
-            Dim labelRect = New SKRect(rect.Left + 4.0F * dpi, rect.Top + rect.Height * labelTopRatio, rect.Right - 4.0F * dpi, rect.Bottom - labelBottomInset * dpi)
+            Dim labelRect = New SKRect(rect.Left + DRAVOLIOFlatActionButtonTokens.LabelSideInsetDip * dpi, rect.Top + rect.Height * labelTopRatio, rect.Right - DRAVOLIOFlatActionButtonTokens.LabelSideInsetDip * dpi, rect.Bottom - labelBottomInset * dpi)
             Values.TypographyTextPrimitives.DrawSingleLineText(
                 canvas,
                 ctx,
