@@ -192,16 +192,16 @@ Namespace ZenleNor.Rendering
             If viewportPx.Width <= 1.0F OrElse viewportPx.Height <= 1.0F Then Return map
 
             Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
-            Dim margin As Single = 18.0F * dpi
-            Dim gap As Single = 10.0F * dpi
+            Dim margin As Single = ToastTokens.OuterMargin * dpi
+            Dim gap As Single = ToastTokens.StackGap * dpi
             ' Width is 42% of the viewport, at least 160 px (not scaled by dpi) and at most 420
             ' dip. For example, an 800 px viewport at dpi 1 gives max(160, 336) = 336, then
             ' min(420, 336) = 336.
-            Dim width As Single = Math.Min(420.0F * dpi, Math.Max(160.0F, viewportPx.Width * 0.42F))
+            Dim width As Single = Math.Min(ToastTokens.MaxWidth * dpi, Math.Max(160.0F, viewportPx.Width * 0.42F))
             ' minWidth never exceeds width, so MeasureToast's Math.Max(minWidthPx, maxWidthPx)
             ' always returns width. Every toast is therefore the same width, and text wraps inside
             ' it.
-            Dim minWidth As Single = Math.Min(280.0F * dpi, width)
+            Dim minWidth As Single = Math.Min(ToastTokens.MinWidth * dpi, width)
             Dim y As Single =
                 If(placement = DRAVOLIOToastPlacement.BottomRight OrElse placement = DRAVOLIOToastPlacement.BottomLeft,
                    viewportPx.Bottom - margin,
@@ -223,7 +223,7 @@ Namespace ZenleNor.Rendering
                 ' Slide distance shrinks as the toast becomes opaque, e.g. opacity 0.5 at dpi 1
                 ' gives 6 px. The shifted edge feeds the next y, so toasts stacked behind a fading
                 ' one move with it.
-                Dim offsetY As Single = (1.0F - opacity) * (12.0F * dpi)
+                Dim offsetY As Single = (1.0F - opacity) * (ToastTokens.EnterSlide * dpi)
                 Dim measured As ToastMeasure = MeasureToast(ctx,
                                                             item.Title,
                                                             item.Message,
@@ -289,11 +289,11 @@ Namespace ZenleNor.Rendering
                                       minWidthPx As Single) _
             As ToastMeasure
             Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
-            Dim paddingX As Single = 14.0F * dpi
-            Dim paddingY As Single = 12.0F * dpi
-            Dim titleToMessageGap As Single = 4.0F * dpi
-            Dim actionGap As Single = 10.0F * dpi
-            Dim accentWidth As Single = 5.0F * dpi
+            Dim paddingX As Single = ToastTokens.PaddingX * dpi
+            Dim paddingY As Single = ToastTokens.PaddingY * dpi
+            Dim titleToMessageGap As Single = ToastTokens.TitleGap * dpi
+            Dim actionGap As Single = ToastTokens.BodyGap * dpi
+            Dim accentWidth As Single = ToastTokens.AccentStripWidth * dpi
             Dim actionButtonSize As Single = ResolveCompactGlyphButtonSizePx(dpi)
 
             ' The colour passed here does not matter; these paints are used only for measuring.
@@ -316,7 +316,7 @@ Namespace ZenleNor.Rendering
             If textMaxWidth < 80.0F Then textMaxWidth = 80.0F
 
             Dim titleLines As List(Of String) = WrapLines(title, titlePaint, textMaxWidth, 2)
-            Dim messageLines As List(Of String) = WrapLines(message, messagePaint, textMaxWidth, 4)
+            Dim messageLines As List(Of String) = WrapLines(message, messagePaint, textMaxWidth, ToastTokens.MaxBodyLines)
 
             ' The 1.25 line step and the 2 and 4 line limits here must match DrawWrappedText and
             ' DrawText. Otherwise drawn lines spill out of or fall short of the measured rects.
@@ -337,8 +337,8 @@ Namespace ZenleNor.Rendering
             If hasAction Then
                 Dim actionPadX As Single = 14.0F * dpi
                 Dim measureSession As DRAVOLIOTextWidthMeasureSession = DRAVOLIOTextWidthMeasureSession.ForPaint(actionPaint)
-                actionWidth = Math.Max(76.0F * dpi, measureSession.Measure(actionText) + actionPadX * 2.0F)
-                actionHeight = 28.0F * dpi
+                actionWidth = Math.Max(ToastTokens.ActionMinWidth * dpi, measureSession.Measure(actionText) + actionPadX * 2.0F)
+                actionHeight = ToastTokens.ActionHeight * dpi
             End If
 
             Dim viewportWidth As Single = Math.Max(minWidthPx, maxWidthPx)
@@ -356,7 +356,7 @@ Namespace ZenleNor.Rendering
             If hasClose OrElse hasUndo Then viewportHeight = Math.Max(viewportHeight, paddingY * 2.0F + actionButtonSize)
             viewportHeight += paddingY
             ' Floor of 76 dip, so at dpi 1 even a one-line toast is at least 76 px tall.
-            If viewportHeight < 76.0F * dpi Then viewportHeight = 76.0F * dpi
+            If viewportHeight < ToastTokens.MinHeight * dpi Then viewportHeight = ToastTokens.MinHeight * dpi
 
             Return New ToastMeasure() With {
                 .WidthPx = PixelSnap.SnapHalf(viewportWidth),
@@ -381,15 +381,15 @@ Namespace ZenleNor.Rendering
                                      showLifetimeBar As Boolean) _
             As DRAVOLIOToastLayoutInfo
             Dim dpi As Single = PixelSnap.SafeDpi(ctx.Dpi)
-            Dim paddingX As Single = 14.0F * dpi
-            Dim paddingY As Single = 12.0F * dpi
-            Dim accentWidth As Single = 5.0F * dpi
+            Dim paddingX As Single = ToastTokens.PaddingX * dpi
+            Dim paddingY As Single = ToastTokens.PaddingY * dpi
+            Dim accentWidth As Single = ToastTokens.AccentStripWidth * dpi
             Dim actionButtonSize As Single = ResolveCompactGlyphButtonSizePx(dpi)
             Dim actionContentGap As Single = ResolveCompactGlyphContentGapPx(dpi)
             Dim actionButtonGap As Single = ResolveCompactGlyphButtonGapPx(dpi)
-            Dim titleToMessageGap As Single = 4.0F * dpi
-            Dim actionGap As Single = 10.0F * dpi
-            Dim actionHeight As Single = 28.0F * dpi
+            Dim titleToMessageGap As Single = ToastTokens.TitleGap * dpi
+            Dim actionGap As Single = ToastTokens.BodyGap * dpi
+            Dim actionHeight As Single = ToastTokens.ActionHeight * dpi
 
             Dim textLeft As Single = panelRectPx.Left + accentWidth + paddingX
             Dim textTop As Single = panelRectPx.Top + paddingY
@@ -454,7 +454,7 @@ Namespace ZenleNor.Rendering
                 ' The bottom inset is at least 5 px and the height at least 2 px, so the bar stays
                 ' visible at low dpi. The bar spans the text column, not the whole panel.
                 Dim bottomInset As Single = Math.Max(5.0F, LifetimeBarBottomInsetDip * dpi)
-                Dim barHeight As Single = Math.Max(2.0F, 3.0F * dpi)
+                Dim barHeight As Single = Math.Max(2.0F, ToastTokens.LifetimeBarHeight * dpi)
                 Dim barLeft As Single = textLeft + horizontalInset
                 Dim barRight As Single = textRight - horizontalInset
                 ' A bar narrower than about 2 px is dropped.
@@ -493,16 +493,16 @@ Namespace ZenleNor.Rendering
         ''' </summary>
         Private Shared Function ResolveCompactGlyphButtonSizePx(dpi As Single) As Single
             Dim safeDpi As Single = PixelSnap.SafeDpi(dpi)
-            Dim actionButtonSize As Single = 26.0F * safeDpi
+            Dim actionButtonSize As Single = ToastTokens.ToastGlyphButtonSize * safeDpi
             Return PixelSnap.SnapHalf(Math.Max(1.0F, actionButtonSize))
         End Function
 
         Private Shared Function ResolveCompactGlyphButtonGapPx(dpi As Single) As Single
-            Return PixelSnap.SnapHalf(Math.Max(0.0F, 6.0F * PixelSnap.SafeDpi(dpi)))
+            Return PixelSnap.SnapHalf(Math.Max(0.0F, ToastTokens.ToastGlyphButtonGap * PixelSnap.SafeDpi(dpi)))
         End Function
 
         Private Shared Function ResolveCompactGlyphContentGapPx(dpi As Single) As Single
-            Return PixelSnap.SnapHalf(Math.Max(0.0F, 7.0F * PixelSnap.SafeDpi(dpi)))
+            Return PixelSnap.SnapHalf(Math.Max(0.0F, ToastTokens.CloseGap * PixelSnap.SafeDpi(dpi)))
         End Function
 
         ''' <summary>
@@ -684,7 +684,7 @@ Namespace ZenleNor.Rendering
             End If
 
             If layout.MessageRectPx.Width > 1.0F AndAlso Not String.IsNullOrWhiteSpace(item.Message) Then
-                DrawWrappedText(canvas, ctx, item.Message, layout.MessageRectPx, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, messageFinal, 4)
+                DrawWrappedText(canvas, ctx, item.Message, layout.MessageRectPx, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, messageFinal, ToastTokens.MaxBodyLines)
             End If
         End Sub
 
@@ -815,7 +815,7 @@ Namespace ZenleNor.Rendering
                               intent,
                               iconKind,
                               DRAVOLIOIconStyle.Outline,
-                              4.5F)
+                              ToastTokens.ToastGlyphIconPadding)
         End Sub
 
         Private Sub DrawLifetimeBar(canvas As SKCanvas,
