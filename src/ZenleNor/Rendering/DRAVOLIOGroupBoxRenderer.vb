@@ -310,32 +310,32 @@ Namespace ZenleNor.Rendering
             ' Lift is clamped to the range 0 to 1. For example, at dpi 1 the plate is 19 px high,
             ' and the default 0.38 raises its top 7.22 px above baseRect.
             lift = Clamp01(lift)
-            If lift <= 0.0F Then lift = 0.38F
+            If lift <= 0.0F Then lift = GroupBoxTokens.FloatingTitleDefaultLift
 
             ' This paint is used only to measure the title, so its color has no effect.
             Dim font As SKPaint = ctx.Typography.GetPaint(Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Button, SKColors.White)
             If font Is Nothing Then Return result
 
             Dim textSize As Single = TextRendering.DRAVOLIOShapedText.MeasureWidth(titleText, font)
-            Dim hPad As Single = 7.0F * dpi
-            Dim plateH As Single = 19.0F * dpi
+            Dim hPad As Single = GroupBoxTokens.FloatingTitlePadX * dpi
+            Dim plateH As Single = GroupBoxTokens.FloatingTitleHeight * dpi
             ' The plate width is the text width plus 7 px per dpi on each side. For example, 60 px
             ' of text at dpi 1 gives a 74 px plate.
             Dim plateW As Single = textSize + hPad * 2.0F
 
-            Dim plateX As Single = baseRect.Left + 18.0F * dpi
+            Dim plateX As Single = baseRect.Left + GroupBoxTokens.FloatingTitleInsetX * dpi
             Dim plateY As Single = baseRect.Top - plateH * lift
             ' The right edge is held 12 px per dpi inside the frame, so a long title is cut short.
             ' If the frame is too narrow, the width collapses and no title is drawn.
-            Dim plateRect As New SKRect(plateX, plateY, Math.Min(plateX + plateW, baseRect.Right - 12.0F * dpi), plateY + plateH)
+            Dim plateRect As New SKRect(plateX, plateY, Math.Min(plateX + plateW, baseRect.Right - GroupBoxTokens.FloatingTitleRightInset * dpi), plateY + plateH)
             plateRect = PixelSnap.SnapRectHalf(plateRect)
             If plateRect.Width <= 2.0F OrElse plateRect.Height <= 2.0F Then Return result
 
             Dim textRect As New SKRect(plateRect.Left + hPad, plateRect.Top, plateRect.Right - hPad, plateRect.Bottom)
 
-            Dim cutPadX As Single = 4.0F * dpi
-            Dim cutPadTop As Single = 2.0F * dpi
-            Dim cutPadBot As Single = 2.0F * dpi
+            Dim cutPadX As Single = GroupBoxTokens.FloatingTitleCutPadX * dpi
+            Dim cutPadTop As Single = GroupBoxTokens.FloatingTitleCutPadTop * dpi
+            Dim cutPadBot As Single = GroupBoxTokens.FloatingTitleCutPadBottom * dpi
             ' The cut extends 4 px per dpi past the plate on each side and 2 px per dpi above and
             ' below, so the border gap clears the plate's outline.
             Dim cutRect As SKRect = PixelSnap.SnapRectHalf(New SKRect(
@@ -390,8 +390,8 @@ Namespace ZenleNor.Rendering
             ' The shadow is skipped when its color is fully transparent. Its rect is shifted
             ' upward by 1.4 px per dpi at the top and 0.2 px per dpi at the bottom.
             If shadowColor.Alpha > 0 Then
-                Dim shadowRect As New SKRect(r.Left, r.Top - 1.4F * dpi, r.Right, r.Bottom - 0.2F * dpi)
-                DRAVOLIOShadowPainter.DrawImmediateBlurredRoundRectShadow(canvas, shadowRect, radius, 1.2F * dpi, shadowColor)
+                Dim shadowRect As New SKRect(r.Left, r.Top - GroupBoxTokens.TitlePlateHighlightOffsetY * dpi, r.Right, r.Bottom - GroupBoxTokens.TitlePlateShadowLiftY * dpi)
+                DRAVOLIOShadowPainter.DrawImmediateBlurredRoundRectShadow(canvas, shadowRect, radius, GroupBoxTokens.TitlePlateBlurSigma * dpi, shadowColor)
             End If
 
             Using gradient As SKShader = SKShader.CreateLinearGradient(
@@ -493,7 +493,7 @@ Namespace ZenleNor.Rendering
 
             ' The separator sits a fixed 34 px per dpi below the top, independent of the title
             ' layout. It is snapped to a half pixel so a 1 px line stays crisp.
-            Dim separatorY As Single = PixelSnap.SnapHalf(baseRect.Top + 34.0F * dpi)
+            Dim separatorY As Single = PixelSnap.SnapHalf(baseRect.Top + GroupBoxTokens.HeaderHeight * dpi)
             Dim separatorColor As SKColor = If(enabled, ctx.GroupBoxTheme.Separator.Color, ctx.GroupBoxTheme.Separator.DisabledColor)
             If separatorColor.Alpha = 0 Then Exit Sub
 
@@ -504,7 +504,7 @@ Namespace ZenleNor.Rendering
                     .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
                     .Color = separatorColor
                 }
-                canvas.DrawLine(baseRect.Left + 12.0F * dpi, separatorY, baseRect.Right - 12.0F * dpi, separatorY, p)
+                canvas.DrawLine(baseRect.Left + GroupBoxTokens.SeparatorInsetX * dpi, separatorY, baseRect.Right - GroupBoxTokens.SeparatorInsetX * dpi, separatorY, p)
             End Using
         End Sub
 
