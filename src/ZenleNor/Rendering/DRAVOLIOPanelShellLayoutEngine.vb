@@ -232,22 +232,22 @@ Namespace ZenleNor.Rendering
                     value = 0.0F
 
                 Case DRAVOLIOPanelShellHeaderSize.Thin
-                    value = 34.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderThinHeightDip
 
                 Case DRAVOLIOPanelShellHeaderSize.Compact
-                    value = 42.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderCompactHeightDip
 
                 Case DRAVOLIOPanelShellHeaderSize.Normal
-                    value = 52.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderNormalHeightDip
 
                 Case DRAVOLIOPanelShellHeaderSize.Comfortable
-                    value = 62.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderComfortableHeightDip
 
                 Case DRAVOLIOPanelShellHeaderSize.Hero
-                    value = 76.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderHeroHeightDip
 
                 Case Else
-                    value = 52.0F
+                    value = ZenleNor.Values.PanelShellTokens.HeaderNormalHeightDip
             End Select
 
             Select Case density
@@ -278,16 +278,16 @@ Namespace ZenleNor.Rendering
             ' This uses the panel's density, not the header's, so the two can differ.
             Select Case spec.Density
                 Case DRAVOLIOPanelShellDensity.Compact
-                    defaultX = 16.0F
-                    defaultY = 12.0F
+                    defaultX = ZenleNor.Values.PanelShellTokens.PaddingXCompactDip
+                    defaultY = ZenleNor.Values.PanelShellTokens.PaddingYCompactDip
 
                 Case DRAVOLIOPanelShellDensity.Comfortable
-                    defaultX = 24.0F
-                    defaultY = 20.0F
+                    defaultX = ZenleNor.Values.PanelShellTokens.PaddingXComfortableDip
+                    defaultY = ZenleNor.Values.PanelShellTokens.PaddingYComfortableDip
 
                 Case Else
-                    defaultX = 20.0F
-                    defaultY = 16.0F
+                    defaultX = ZenleNor.Values.PanelShellTokens.PaddingXNormalDip
+                    defaultY = ZenleNor.Values.PanelShellTokens.PaddingYNormalDip
             End Select
 
             l = (If(spec.Padding.LeftDip >= 0.0F, spec.Padding.LeftDip, defaultX)) * dpi
@@ -299,26 +299,26 @@ Namespace ZenleNor.Rendering
         Private Shared Function ResolveHeaderSidePaddingDip(density As DRAVOLIOPanelShellDensity) As Single
             Select Case density
                 Case DRAVOLIOPanelShellDensity.Compact
-                    Return 14.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderEdgeCompactDip
 
                 Case DRAVOLIOPanelShellDensity.Comfortable
-                    Return 22.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderEdgeComfortableDip
 
                 Case Else
-                    Return 18.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderEdgeNormalDip
             End Select
         End Function
 
         Private Shared Function ResolveHeaderGapDip(density As DRAVOLIOPanelShellDensity) As Single
             Select Case density
                 Case DRAVOLIOPanelShellDensity.Compact
-                    Return 9.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderGapCompactDip
 
                 Case DRAVOLIOPanelShellDensity.Comfortable
-                    Return 14.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderGapComfortableDip
 
                 Case Else
-                    Return 11.0F
+                    Return ZenleNor.Values.PanelShellTokens.HeaderGapNormalDip
             End Select
         End Function
 
