@@ -66,10 +66,10 @@ Namespace ZenleNor.Rendering
                 .SurfaceStrength = DRAVOLIOPanelShellStrength.Level5,
                 .SurfaceVisualStyleKey = "platform.dialog-frame",
                 .SurfaceMaterialKey = "auto",
-                .PaddingLeftDip = 14.0F,
-                .PaddingTopDip = 22.0F,
-                .PaddingRightDip = 14.0F,
-                .PaddingBottomDip = 14.0F,
+                .PaddingLeftDip = ZenleNor.Values.PanelShellTokens.SelectionDialogPaddingXDip,
+                .PaddingTopDip = ZenleNor.Values.PanelShellTokens.SelectionDialogPaddingTopDip,
+                .PaddingRightDip = ZenleNor.Values.PanelShellTokens.SelectionDialogPaddingXDip,
+                .PaddingBottomDip = ZenleNor.Values.PanelShellTokens.SelectionDialogPaddingBottomDip,
                 .AllowHeaderDrag = True
             }
         End Function
@@ -139,10 +139,10 @@ Namespace ZenleNor.Rendering
                 .SurfaceStrength = DRAVOLIOPanelShellStrength.Level3,
                 .SurfaceVisualStyleKey = "platform.dialog-frame",
                 .SurfaceMaterialKey = "auto",
-                .PaddingLeftDip = 22.0F,
-                .PaddingTopDip = 12.0F,
-                .PaddingRightDip = 22.0F,
-                .PaddingBottomDip = 14.0F,
+                .PaddingLeftDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingLeftDip,
+                .PaddingTopDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingTopDip,
+                .PaddingRightDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingRightDip,
+                .PaddingBottomDip = ZenleNor.Values.MessageBoxTokens.BodyPaddingBottomDip,
                 .AllowHeaderDrag = True
             }
         End Function
