@@ -546,7 +546,7 @@ Namespace ZenleNor.Rendering
 
             dpi = PixelSnap.SafeDpi(dpi)
 
-            Dim desired As Single = 4.0F * dpi
+            Dim desired As Single = ZenleNor.Values.ProgressBarTokens.ContainerPadding * dpi
             Dim maxYInset As Single =
                 Math.Max(
                     0.0F,
