@@ -1,7 +1,6 @@
 #Region "Header"
 ' ============================================================
 ' ZenleNor — MI (Framework)
-' File: Core/Framework/Animation/DRAVOLIOLottiePlayer.vb
 ' ------------------------------------------------------------
 ' Contract:
 '   - Internal runtime implementation detail for DRAVOLIO.
