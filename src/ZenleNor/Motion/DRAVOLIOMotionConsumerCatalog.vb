@@ -1,8 +1,7 @@
 Namespace ZenleNor.Motion
     ''' <summary>
     ''' Registry thay Äáŧi cho cÃĄc consumer hiáŧn tÃĄi tháŧąc sáŧą kášŋt náŧi vÃ o MotionSystem.
-    ''' KhÃīng táŧą Äáŧng scan toÃ n UI theo tÃŠn thuáŧc tÃ­nh; cÃĄc cháš·ng sau má»i thÃŠm consumer bášąng cÃĄch
-    ''' Äᚥng kÃ― táŧ ­ dᚧu qua catalog nÃ y sau khi rule xÃĄc nháš­n.
+    ''' Consumers are not found by scanning the UI for property names; each one is registered in this catalog.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOMotionConsumerBinding
         ''' <summary>
