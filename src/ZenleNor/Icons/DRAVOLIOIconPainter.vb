@@ -344,35 +344,34 @@ Friend NotInheritable Class DRAVOLIOIconPainter
 
     Private Shared Sub DrawDelete(ctx As DRAVOLIOIconDrawContext, box As SKRect)
         ' A simple trash can with lid and handle.
-        Dim bounds As SKRect = box
         Dim bodyBox As New SKRect(
-            bounds.Left + bounds.Width * 0.14F,
-            bounds.Top + bounds.Height * 0.32F,
-            bounds.Right - bounds.Width * 0.14F,
-            bounds.Bottom - bounds.Height * 0.04F)
+            box.Left + box.Width * 0.14F,
+            box.Top + box.Height * 0.32F,
+            box.Right - box.Width * 0.14F,
+            box.Bottom - box.Height * 0.04F)
         ' The lid sits at 24% of the height and the handle at 14%. The handle's sides slope inward
         ' from ±8% of the width at the handle to ±4% at the lid.
-        Dim lidY As Single = bounds.Top + bounds.Height * 0.24F
-        Dim handleY As Single = bounds.Top + bounds.Height * 0.14F
+        Dim lidY As Single = box.Top + box.Height * 0.24F
+        Dim handleY As Single = box.Top + box.Height * 0.14F
 
         ' Lid
         DRAVOLIOIconPrimitivePainter.DrawLine(ctx,
-                                         bounds.Left + bounds.Width * 0.16F, lidY,
-                                         bounds.Right - bounds.Width * 0.16F, lidY,
+                                         box.Left + box.Width * 0.16F, lidY,
+                                         box.Right - box.Width * 0.16F, lidY,
                                          1.0F)
 
         ' Handle on top
         DRAVOLIOIconPrimitivePainter.DrawLine(ctx,
-                                         bounds.MidX - bounds.Width * 0.12F, handleY,
-                                         bounds.MidX + bounds.Width * 0.12F, handleY,
+                                         box.MidX - box.Width * 0.12F, handleY,
+                                         box.MidX + box.Width * 0.12F, handleY,
                                          1.0F)
         DRAVOLIOIconPrimitivePainter.DrawLine(ctx,
-                                         bounds.MidX - bounds.Width * 0.08F, handleY,
-                                         bounds.MidX - bounds.Width * 0.04F, lidY,
+                                         box.MidX - box.Width * 0.08F, handleY,
+                                         box.MidX - box.Width * 0.04F, lidY,
                                          1.0F)
         DRAVOLIOIconPrimitivePainter.DrawLine(ctx,
-                                         bounds.MidX + bounds.Width * 0.08F, handleY,
-                                         bounds.MidX + bounds.Width * 0.04F, lidY,
+                                         box.MidX + box.Width * 0.08F, handleY,
+                                         box.MidX + box.Width * 0.04F, lidY,
                                          1.0F)
 
         ' Body
