@@ -47,14 +47,14 @@ Namespace ZenleNor.Rendering
             Using textPaint As SKPaint = DRAVOLIOTitleTypographyPolicy.ResolveTitlePaint(ctx, textColor)
                 If textPaint Is Nothing Then Return
 
-                Dim sidePadding As Single = Math.Max(12.0F * dpi, 18.0F * dpi)
+                Dim sidePadding As Single = Math.Max(TitleTokens.RendererHorizontalPadMinDip * dpi, TitleTokens.RendererHorizontalPadPreferredDip * dpi)
                 Dim leftX As Single = bounds.Left + sidePadding
                 Dim rightX As Single = bounds.Right - sidePadding
 
                 ' Padding plus the overhang estimate is reserved on each side for the text only.
                 ' At dpi 1 the title gets bounds.Width − 64, while the divider spans bounds.Width
                 ' − 36.
-                Dim glyphLeftOverhangEstimate As Single = 14.0F * dpi
+                Dim glyphLeftOverhangEstimate As Single = TitleTokens.RendererTextShiftDip * dpi
                 Dim safeTextLeft As Single = sidePadding + glyphLeftOverhangEstimate
                 Dim safeTextRight As Single = sidePadding + glyphLeftOverhangEstimate
 
@@ -80,15 +80,15 @@ Namespace ZenleNor.Rendering
                 ' at least 0.75 px. This is skipped only when both colors are fully transparent.
                 Dim embossBaseAlpha As Byte = DeriveEmbossAlpha(dividerColor, textColor)
                 If embossBaseAlpha > 0 Then
-                    Dim embossOffset As Single = Math.Max(0.75F * dpi, 0.75F)
+                    Dim embossOffset As Single = Math.Max(TitleTokens.RendererEmbossOffsetDip * dpi, 0.75F)
 
                     Dim highlight As SKColor = ColorMath.WithAlpha(
-                        ColorMath.Mix(textColor, SKColors.White, 0.25F),
+                        ColorMath.Mix(textColor, SKColors.White, TitleTokens.RendererEmbossHighlightMixT),
                         embossBaseAlpha
                     )
 
                     Dim shadow As SKColor = ColorMath.WithAlpha(
-                        ColorMath.Mix(SKColors.Black, textColor, 0.2F),
+                        ColorMath.Mix(SKColors.Black, textColor, TitleTokens.RendererEmbossShadowMixT),
                         embossBaseAlpha
                     )
 
@@ -104,34 +104,34 @@ Namespace ZenleNor.Rendering
 
                 If Not drawDivider Then Return
 
-                Dim separatorWidth As Single = Math.Max(1.75F * dpi, 2.0F)
+                Dim separatorWidth As Single = Math.Max(TitleTokens.DividerStrokePreferredDip * dpi, TitleTokens.DividerStrokeMinPx)
                 ' Aimed 13 DIPs below the baseline but kept 2 above the bottom, snapped to a half
                 ' pixel, then moved down by half the stroke. At dpi 1, baseline 30 and bottom 60:
                 ' min(43, 58) = 43, plus 1 gives 44.
-                Dim separatorY As Single = CSng(Math.Round(CDbl(Math.Min(baselineY + Math.Max(13.0F * dpi, 13.0F), bounds.Bottom - Math.Max(2.0F * dpi, 2.0F)) * 2.0F)) / 2.0) + (0.5F * separatorWidth)
+                Dim separatorY As Single = CSng(Math.Round(CDbl(Math.Min(baselineY + Math.Max(TitleTokens.DividerBaselineOffsetDip * dpi, 13.0F), bounds.Bottom - Math.Max(TitleTokens.DividerBottomInsetDip * dpi, 2.0F)) * 2.0F)) / 2.0) + (0.5F * separatorWidth)
                 Dim baseDividerColor As SKColor = dividerColor
                 Dim baseAlpha As Integer = baseDividerColor.Alpha
                 ' A fully transparent divider color still gets a line, drawn at alpha 85.
-                If baseAlpha = 0 Then baseAlpha = 85
+                If baseAlpha = 0 Then baseAlpha = TitleTokens.DividerFallbackAlpha
                 baseAlpha = Math.Max(0, Math.Min(255, baseAlpha))
 
                 _stroke.StrokeWidth = separatorWidth
 
                 Dim startX As Single = leftX
                 Dim endX As Single = rightX
-                If endX <= startX + (6.0F * dpi) Then Return
+                If endX <= startX + (TitleTokens.DividerMinLineWidthDip * dpi) Then Return
 
                 ' Fades at both ends; a short line fades over 22% of its length at each end
                 ' instead of 18 DIPs. At dpi 1 a 30 px line fades 6.6 px (stop 0.22), while 300 px
                 ' gives 0.06, raised to 0.08.
-                Dim fadeWidth As Single = Math.Max(18.0F * dpi, 18.0F)
+                Dim fadeWidth As Single = Math.Max(TitleTokens.DividerFadeDip * dpi, 18.0F)
                 Dim totalWidth As Single = endX - startX
-                If totalWidth <= fadeWidth * 2.2F Then
-                    fadeWidth = totalWidth * 0.22F
+                If totalWidth <= fadeWidth * TitleTokens.DividerShortLineThresholdRatio Then
+                    fadeWidth = totalWidth * TitleTokens.DividerShortLineFadeRatio
                 End If
 
                 Dim fadeStops As Single =
-                    Math.Max(0.08F, Math.Min(0.28F, fadeWidth / Math.Max(1.0F, totalWidth)))
+                    Math.Max(TitleTokens.DividerFadeMinRatio, Math.Min(TitleTokens.DividerFadeMaxRatio, fadeWidth / Math.Max(1.0F, totalWidth)))
 
                 Dim fadeStart As SKColor = ColorMath.WithAlpha(baseDividerColor, 0.0F)
                 Dim fadeFull As SKColor = ColorMath.WithAlpha(baseDividerColor, CByte(baseAlpha))
@@ -167,7 +167,7 @@ Namespace ZenleNor.Rendering
 
             dpi = PixelSnap.SafeDpi(dpi)
 
-            Dim separatorWidth As Single = Math.Max(1.75F * dpi, 2.0F)
+            Dim separatorWidth As Single = Math.Max(TitleTokens.DividerStrokePreferredDip * dpi, TitleTokens.DividerStrokeMinPx)
             Dim separatorY As Single = bounds.MidY
 
             _stroke.StrokeWidth = separatorWidth
@@ -189,8 +189,8 @@ Namespace ZenleNor.Rendering
             If alpha <= 0 Then alpha = text.Alpha
             If alpha <= 0 Then Return 0
 
-            alpha = CInt(Math.Round(alpha * 0.42F))
-            alpha = Math.Max(12, Math.Min(44, alpha))
+            alpha = CInt(Math.Round(alpha * TitleTokens.EmbossAlphaScale))
+            alpha = Math.Max(TitleTokens.EmbossAlphaMin, Math.Min(TitleTokens.EmbossAlphaMax, alpha))
 
             Return CByte(alpha)
         End Function
