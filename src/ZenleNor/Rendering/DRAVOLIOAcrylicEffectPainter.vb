@@ -131,7 +131,7 @@ Namespace ZenleNor.Rendering
 
         ''' <summary>
         ''' Paints the body ONLY (no shadows, no rims).
-        ''' This front-end now adapts old public/internal callers into the BaseRect API.
+        ''' This front-end adapts rect-based callers to the BaseRect API.
         ''' The real body pipeline below consumes the fixed BaseRect contract.
         ''' </summary>
         Friend Sub DrawCoolAcrylicBody_NoShadow(canvas As SKCanvas,
@@ -236,7 +236,7 @@ Namespace ZenleNor.Rendering
 
         ''' <summary>
         ''' Real rect-consuming implementation.
-        ''' This keeps the old theme-token path intact, but internally converts
+        ''' It uses the theme-token path, but internally converts
         ''' the incoming rect into a resolved BaseRect before the shared painter pipeline.
         ''' </summary>
         Private Sub DrawCoolAcrylicCore_NoShadow(canvas As SKCanvas,
