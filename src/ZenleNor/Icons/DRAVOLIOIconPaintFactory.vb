@@ -17,7 +17,7 @@ Friend NotInheritable Class DRAVOLIOIconPaintFactory
             .IsAntialias = True,
             .IsDither = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.15F, 1.82F * weight * dpi),
+            .StrokeWidth = Math.Max(1.15F, DRAVOLIOIconMetrics.StrokeNormal * weight * dpi),
             .StrokeCap = SKStrokeCap.Round,
             .StrokeJoin = SKStrokeJoin.Round,
             .Color = color
@@ -35,10 +35,10 @@ Friend NotInheritable Class DRAVOLIOIconPaintFactory
             .IsAntialias = True,
             .IsDither = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.45F, (1.82F * weight + 0.58F) * dpi),
+            .StrokeWidth = Math.Max(1.45F, (DRAVOLIOIconMetrics.StrokeNormal * weight + DRAVOLIOIconMetrics.StrokeSupportExtra) * dpi),
             .StrokeCap = SKStrokeCap.Round,
             .StrokeJoin = SKStrokeJoin.Round,
-            .Color = DRAVOLIOIconMetrics.WithAlpha(color, 46)
+            .Color = DRAVOLIOIconMetrics.WithAlpha(color, DRAVOLIOIconMetrics.StrokeSupportAlpha)
         }
     End Function
 
