@@ -176,7 +176,7 @@ Friend NotInheritable Class DRAVOLIOIconPrimitivePainter
 
         Dim originX = ctx.Bounds.Left + (ctx.Bounds.Width - unit) * 0.5F
         Dim originY = ctx.Bounds.Top + (ctx.Bounds.Height - unit) * 0.5F
-        Dim scale = unit / 24.0F
+        Dim scale = unit / DRAVOLIOIconMetrics.ViewBoxSize
 
         ' Save and Restore sit in Finally so the translate and scale never leak into the caller's
         ' canvas, even if the draw action throws.
