@@ -318,10 +318,10 @@ Namespace ZenleNor.Rendering
             Dim titleLines As List(Of String) = WrapLines(title, titlePaint, textMaxWidth, 2)
             Dim messageLines As List(Of String) = WrapLines(message, messagePaint, textMaxWidth, ToastTokens.MaxBodyLines)
 
-            ' The 1.25 line step and the 2 and 4 line limits here must match DrawWrappedText and
-            ' DrawText. Otherwise drawn lines spill out of or fall short of the measured rects.
-            Dim titleStep As Single = titlePaint.TextSize * 1.25F
-            Dim messageStep As Single = messagePaint.TextSize * 1.25F
+            ' The 2-line title limit here must match the one DrawText passes to DrawWrappedText.
+            ' Otherwise drawn lines spill out of or fall short of the measured rects.
+            Dim titleStep As Single = titlePaint.TextSize * DRAVOLIOTypography.WrapLineHeightMul
+            Dim messageStep As Single = messagePaint.TextSize * DRAVOLIOTypography.WrapLineHeightMul
 
             Dim titleHeight As Single = 0.0F
             If hasTitle AndAlso titleLines.Count > 0 Then
@@ -923,7 +923,7 @@ Namespace ZenleNor.Rendering
             Dim lines As List(Of String) = WrapLines(normalizedText, paint, bounds.Width, maxLines)
             If lines.Count = 0 Then Return
 
-            Dim lineStep As Single = paint.TextSize * 1.25F
+            Dim lineStep As Single = paint.TextSize * DRAVOLIOTypography.WrapLineHeightMul
             ' Skia's ascent is negative, so subtracting it puts the first line's top at the bounds
             ' top.
             Dim y As Single = bounds.Top - paint.FontMetrics.Ascent
