@@ -286,7 +286,7 @@ Namespace ZenleNor.Controls
             Dim desiredSize As SKSize = ResolveDesiredSize()
             ' The minimum is 220 wide and 180 high vertically, or 86 high horizontally. It matches
             ' the desired-size floors, so an empty stepper measures at its minimum.
-            Dim minSize As New SKSize(220.0F, If(_orientation = DRAVOLIOStepperOrientation.Vertical, 180.0F, 86.0F))
+            Dim minSize As New SKSize(StepperTokens.StepperMinWidthDip, If(_orientation = DRAVOLIOStepperOrientation.Vertical, StepperTokens.StepperVerticalMinHeightDip, StepperTokens.StepperHorizontalHeightDip))
             Return DRAVOLIOSizeResolver.FromMeasured(desiredSize, minSize, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), DRAVOLIOSize.Normalize(intent), normalizedContext, True, _orientation = DRAVOLIOStepperOrientation.Vertical, DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
         End Function
 
@@ -295,13 +295,13 @@ Namespace ZenleNor.Controls
             Dim stepCountNormalized As Integer = Math.Max(1, _steps.Count)
             If _orientation = DRAVOLIOStepperOrientation.Vertical Then
                 ' Five steps give 5 * 58 = 290 high. Three give 174, which the 180 floor raises.
-                Return New SKSize(220.0F, Math.Max(180.0F, stepCountNormalized * 58.0F))
+                Return New SKSize(StepperTokens.StepperMinWidthDip, Math.Max(StepperTokens.StepperVerticalMinHeightDip, stepCountNormalized * StepperTokens.StepperVerticalStepHeightDip))
             End If
 
             ' Example: four steps give 4 * 150 + 3 * 18 = 654 wide by 86 high. One step, or none,
             ' gives 150, which the 220 floor raises.
-            Dim desiredWidth As Single = Math.Max(220.0F, stepCountNormalized * 150.0F + (stepCountNormalized - 1) * 18.0F)
-            Return New SKSize(desiredWidth, 86.0F)
+            Dim desiredWidth As Single = Math.Max(StepperTokens.StepperMinWidthDip, stepCountNormalized * StepperTokens.StepTextMaxWidthDip + (stepCountNormalized - 1) * StepperTokens.StepGapDip)
+            Return New SKSize(desiredWidth, StepperTokens.StepperHorizontalHeightDip)
         End Function
 
         Private Shared Function CreateSizeContext(context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
