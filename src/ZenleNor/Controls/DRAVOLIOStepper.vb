@@ -464,11 +464,11 @@ Namespace ZenleNor.Controls
             Dim align As TypographyTextPrimitives.TextAlign = If(center, TypographyTextPrimitives.TextAlign.Center, TypographyTextPrimitives.TextAlign.Left)
             ' The title line is 20 px per DPI unit high. The description sits directly below it in
             ' a 17 px-per-unit line.
-            Dim titleRect As New SKRect(rect.Left, rect.Top, rect.Right, rect.Top + 20.0F * dpi)
+            Dim titleRect As New SKRect(rect.Left, rect.Top, rect.Right, rect.Top + StepperTokens.StepLabelHeightDip * dpi)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, titleText, titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, ResolveTitleColor(ctx, ResolveRenderState(index)), align, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             ' Blank descriptions are skipped, so whitespace-only text draws nothing.
             If plan.ShowDescriptions AndAlso Not String.IsNullOrWhiteSpace(descriptionText) Then
-                Dim descriptionRect As New SKRect(rect.Left, titleRect.Bottom, rect.Right, titleRect.Bottom + 17.0F * dpi)
+                Dim descriptionRect As New SKRect(rect.Left, titleRect.Bottom, rect.Right, titleRect.Bottom + StepperTokens.StepDescriptionHeightDip * dpi)
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, descriptionText, descriptionRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, ResolveDescriptionColor(ctx, ResolveRenderState(index)), align, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             End If
         End Sub
