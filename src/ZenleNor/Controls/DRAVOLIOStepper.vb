@@ -418,8 +418,8 @@ Namespace ZenleNor.Controls
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = If(plan Is Nothing, 1.0F, plan.ConnectorStrokePx),
                 .Color = If(completed,
-                            ResolveAccentColor(ctx).WithAlpha(CByte(235)),
-                            ResolveMutedColor(ctx).WithAlpha(CByte(92)))
+                            ResolveAccentColor(ctx).WithAlpha(StepperTokens.CompletedAlpha),
+                            ResolveMutedColor(ctx).WithAlpha(StepperTokens.ConnectorAlpha))
             }
                 canvas.DrawLine(x1, y1, x2, y2, paint)
             End Using
@@ -495,13 +495,13 @@ Namespace ZenleNor.Controls
                 Case DRAVOLIOStepperStepState.Current, DRAVOLIOStepperStepState.Completed
                     ' The current step is drawn slightly more opaque (245) than completed ones
                     ' (235).
-                    Return ResolveAccentColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Current, CByte(245), CByte(235)))
+                    Return ResolveAccentColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Current, StepperTokens.CurrentAlpha, StepperTokens.CompletedAlpha))
                 Case DRAVOLIOStepperStepState.Error
-                    Return Color.Interaction.DangerTint.WithAlpha(CByte(235))
+                    Return Color.Interaction.DangerTint.WithAlpha(StepperTokens.ErrorAlpha)
                 Case DRAVOLIOStepperStepState.Disabled
-                    Return ResolveMutedColor(ctx).WithAlpha(CByte(70))
+                    Return ResolveMutedColor(ctx).WithAlpha(StepperTokens.DisabledAlpha)
                 Case Else
-                    Return ResolveMutedColor(ctx).WithAlpha(CByte(34))
+                    Return ResolveMutedColor(ctx).WithAlpha(StepperTokens.SurfaceAlpha)
             End Select
         End Function
 
@@ -521,19 +521,19 @@ Namespace ZenleNor.Controls
 
         Private Shared Function ResolveTitleColor(ctx As JalriRexContext, state As DRAVOLIOStepperStepState) As SKColor
             If state = DRAVOLIOStepperStepState.Disabled Then
-                Return ResolveMutedColor(ctx).WithAlpha(CByte(70))
+                Return ResolveMutedColor(ctx).WithAlpha(StepperTokens.DisabledAlpha)
             End If
             If state = DRAVOLIOStepperStepState.Current Then
-                Return ResolveAccentColor(ctx).WithAlpha(CByte(245))
+                Return ResolveAccentColor(ctx).WithAlpha(StepperTokens.CurrentAlpha)
             End If
-            Return ResolveTitleFallbackColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Pending, CByte(120), CByte(235)))
+            Return ResolveTitleFallbackColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Pending, StepperTokens.PendingAlpha, StepperTokens.CompletedAlpha))
         End Function
 
         Private Shared Function ResolveDescriptionColor(ctx As JalriRexContext, state As DRAVOLIOStepperStepState) As SKColor
             If state = DRAVOLIOStepperStepState.Disabled Then
-                Return ResolveMutedColor(ctx).WithAlpha(CByte(70))
+                Return ResolveMutedColor(ctx).WithAlpha(StepperTokens.DisabledAlpha)
             End If
-            Return ResolveMutedColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Pending, CByte(120), CByte(235)))
+            Return ResolveMutedColor(ctx).WithAlpha(If(state = DRAVOLIOStepperStepState.Pending, StepperTokens.PendingAlpha, StepperTokens.CompletedAlpha))
         End Function
 
         Private Shared Function ResolveAccentColor(ctx As JalriRexContext) As SKColor
