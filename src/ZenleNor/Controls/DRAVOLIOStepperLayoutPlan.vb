@@ -26,16 +26,16 @@ Namespace ZenleNor.Controls
             Me.ResponsiveProfile = currentProfile
             Me.Dpi = currentProfile.DpiScale
             ' Example: at DpiScale 1.5 and contentScale 1.0 this is 39 px, so RadiusPx is 19.5.
-            Me.CircleDiameterPx = Math.Max(14.0F * currentProfile.DpiScale, 26.0F * currentProfile.DpiScale * contentScale)
+            Me.CircleDiameterPx = Math.Max(14.0F * currentProfile.DpiScale, Values.StepperTokens.StepCircleDiameterDip * currentProfile.DpiScale * contentScale)
             Me.RadiusPx = Me.CircleDiameterPx * 0.5F
-            Me.TextGapPx = 8.0F * currentProfile.DpiScale * gapScale
-            Me.TextMaxWidthPx = Math.Max(56.0F * currentProfile.DpiScale, 150.0F * currentProfile.DpiScale * contentScale)
+            Me.TextGapPx = Values.StepperTokens.StepTextGapDip * currentProfile.DpiScale * gapScale
+            Me.TextMaxWidthPx = Math.Max(56.0F * currentProfile.DpiScale, Values.StepperTokens.StepTextMaxWidthDip * currentProfile.DpiScale * contentScale)
             ' A step row is never shorter than the circle plus 8 DIP. Example: at DpiScale 1 with
             ' both scales 1.0, this is Max(34, 58) = 58 px.
-            Me.VerticalStepHeightPx = Math.Max(Me.CircleDiameterPx + (8.0F * currentProfile.DpiScale), 58.0F * currentProfile.DpiScale * chromeScale)
+            Me.VerticalStepHeightPx = Math.Max(Me.CircleDiameterPx + (8.0F * currentProfile.DpiScale), Values.StepperTokens.StepperVerticalStepHeightDip * currentProfile.DpiScale * chromeScale)
             ' A stroke never drops below 1 px. Example: 2 × 0.5 DPI × 0.64 = 0.64, which rises to
             ' 1.
-            Me.ConnectorStrokePx = Math.Max(1.0F, 2.0F * currentProfile.DpiScale * chromeScale)
+            Me.ConnectorStrokePx = Math.Max(1.0F, Values.StepperTokens.StepConnectorStrokeDip * currentProfile.DpiScale * chromeScale)
             Me.HorizontalEdgeInsetPx = Math.Max(3.0F * currentProfile.DpiScale, 6.0F * currentProfile.DpiScale * gapScale)
             Me.VerticalEdgeInsetPx = Math.Max(3.0F * currentProfile.DpiScale, 8.0F * currentProfile.DpiScale * gapScale)
             ' Descriptions are dropped from Compact down, while labels stay until Collapsed.
