@@ -218,10 +218,10 @@ Namespace ZenleNor.Controls
         Friend Function MeasureIntrinsicSize(context As DRAVOLIOSizeContext, intent As DRAVOLIOSize) As DRAVOLIOSizeResult Implements IMASIntrinsicSizeContract.MeasureIntrinsicSize
             Dim sizeContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             ' Fixed sizes that do not depend on step count or content size.
-            Dim preferred As New SKSize(560.0F, 420.0F)
-            Dim minimum As New SKSize(320.0F, 260.0F)
+            Dim preferred As New SKSize(Values.StepperTokens.WizardDefaultWidthDip, Values.StepperTokens.WizardDefaultHeightDip)
+            Dim minimum As New SKSize(Values.StepperTokens.WizardMinWidthDip, Values.StepperTokens.WizardMinHeightDip)
             ' Matches the layout plan's padding at chromeScale 1.0.
-            Dim padding As New DRAVOLIOLayoutInset(18.0F, 16.0F, 18.0F, 18.0F)
+            Dim padding As New DRAVOLIOLayoutInset(Values.StepperTokens.WizardPaddingLeftDip, Values.StepperTokens.WizardPaddingTopDip, Values.StepperTokens.WizardPaddingRightDip, Values.StepperTokens.WizardPaddingBottomDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(preferred, minimum, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), DRAVOLIOSize.Normalize(intent), sizeContext, True, True, padding, DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
         End Function
