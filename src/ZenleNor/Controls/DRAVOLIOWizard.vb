@@ -411,13 +411,13 @@ Namespace ZenleNor.Controls
             Dim gapScale As Single = Clamp(currentProfile.GapScale, 0.5F, 1.2F)
             Dim contentScale As Single = Clamp(currentProfile.ContentScale, 0.64F, 1.22F)
             Me.ResponsiveProfile = currentProfile
-            Me.PaddingLeftDip = 18.0F * chromeScale
-            Me.PaddingTopDip = 16.0F * chromeScale
-            Me.PaddingRightDip = 18.0F * chromeScale
-            Me.PaddingBottomDip = 18.0F * chromeScale
-            Me.ContentGapDip = 16.0F * gapScale
-            Me.StepperSlotHeightDip = 96.0F * contentScale
-            Me.VerticalStepperWidthDip = 200.0F * contentScale
+            Me.PaddingLeftDip = Values.StepperTokens.WizardPaddingLeftDip * chromeScale
+            Me.PaddingTopDip = Values.StepperTokens.WizardPaddingTopDip * chromeScale
+            Me.PaddingRightDip = Values.StepperTokens.WizardPaddingRightDip * chromeScale
+            Me.PaddingBottomDip = Values.StepperTokens.WizardPaddingBottomDip * chromeScale
+            Me.ContentGapDip = Values.StepperTokens.WizardContentGapDip * gapScale
+            Me.StepperSlotHeightDip = Values.StepperTokens.WizardStepperSlotHeightDip * contentScale
+            Me.VerticalStepperWidthDip = Values.StepperTokens.WizardVerticalStepperWidthDip * contentScale
             ' Compact, Minimal and Collapsed always stack, whatever the orientation.
             Me.ForceStacked = currentProfile.Mode = DRAVOLIOResponsiveLayoutMode.Compact OrElse currentProfile.Mode = DRAVOLIOResponsiveLayoutMode.Minimal OrElse currentProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed
             Me.HideContent = currentProfile.IsCollapsed
