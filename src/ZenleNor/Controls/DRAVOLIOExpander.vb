@@ -281,13 +281,13 @@ Namespace ZenleNor.Controls
                 False)
             ' Width is the title width plus 42 before and 14 after, but never below 220. For
             ' example, a 200-wide title gives 256.
-            Dim widthDip As Single = Math.Max(220.0F, 42.0F + titleMeasure.Size.Width + 14.0F)
+            Dim widthDip As Single = Math.Max(ExpanderTokens.MinWidthDip, 42.0F + titleMeasure.Size.Width + ExpanderTokens.HeaderPaddingRightDip)
             ' The desired height changes with the expanded state, so a toggle must trigger a size
             ' layout refresh.
-            Dim heightDip As Single = If(_isExpanded, 180.0F, 42.0F)
+            Dim heightDip As Single = If(_isExpanded, ExpanderTokens.DefaultExpandedHeightDip, ExpanderTokens.HeaderHeightDip)
             Dim desiredSize As New SKSize(widthDip, heightDip)
-            Dim minSize As New SKSize(220.0F, 42.0F)
-            Dim inset As New DRAVOLIOLayoutInset(16.0F, 54.0F, 16.0F, 16.0F)
+            Dim minSize As New SKSize(ExpanderTokens.MinWidthDip, ExpanderTokens.HeaderHeightDip)
+            Dim inset As New DRAVOLIOLayoutInset(ExpanderTokens.PaddingLeftDip, 54.0F, ExpanderTokens.PaddingRightDip, ExpanderTokens.PaddingBottomDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desiredSize,
                 minSize,
