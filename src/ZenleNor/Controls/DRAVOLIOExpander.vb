@@ -686,23 +686,23 @@ Namespace ZenleNor.Controls
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
                 ' Alpha 244 out of 255 for the title, 220 for the glyph and 26 for the separator.
                 ' Static theme values are used when the context has no text color theme.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(CByte(244))
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(ExpanderTokens.TitleTextAlpha)
             End If
-            Return Values.Color.Text.Primary.WithAlpha(CByte(244))
+            Return Values.Color.Text.Primary.WithAlpha(ExpanderTokens.TitleTextAlpha)
         End Function
 
         Private Shared Function ResolveGlyphColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(CByte(220))
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(ExpanderTokens.GlyphAlpha)
             End If
-            Return Values.Color.Text.Secondary.WithAlpha(CByte(220))
+            Return Values.Color.Text.Secondary.WithAlpha(ExpanderTokens.GlyphAlpha)
         End Function
 
         Private Shared Function ResolveSeparatorColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(CByte(26))
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(ExpanderTokens.SeparatorAlpha)
             End If
-            Return Values.Color.Text.Secondary.WithAlpha(CByte(26))
+            Return Values.Color.Text.Secondary.WithAlpha(ExpanderTokens.SeparatorAlpha)
         End Function
 
         Protected Overrides Sub Dispose(disposing As Boolean)
