@@ -58,26 +58,26 @@ Friend NotInheritable Class DRAVOLIOExpanderLayoutPlan
 
         Me.ResponsiveProfile = resolvedProfile
         Me.Dpi = resolvedProfile.DpiScale
-        Me.HeaderHeightDip = 42.0F * chromeScale
+        Me.HeaderHeightDip = Values.ExpanderTokens.HeaderHeightDip * chromeScale
         ' Because chrome scale is at least 0.64, the second term is at least 26.88 DIP times the
         ' density.
         Me.HeaderHeightPx = Math.Max(22.0F * resolvedProfile.DpiScale, HeaderHeightDip * resolvedProfile.DpiScale)
-        Me.HeaderPaddingLeftPx = 14.0F * resolvedProfile.DpiScale * chromeScale
-        Me.HeaderPaddingRightPx = 14.0F * resolvedProfile.DpiScale * chromeScale
-        Me.GlyphSlotPx = 20.0F * resolvedProfile.DpiScale * contentScale
-        Me.GlyphTextGapPx = 8.0F * resolvedProfile.DpiScale * gapScale
-        Me.GlyphSizePx = Math.Max(6.0F * resolvedProfile.DpiScale, 10.0F * resolvedProfile.DpiScale * contentScale)
+        Me.HeaderPaddingLeftPx = Values.ExpanderTokens.HeaderPaddingLeftDip * resolvedProfile.DpiScale * chromeScale
+        Me.HeaderPaddingRightPx = Values.ExpanderTokens.HeaderPaddingRightDip * resolvedProfile.DpiScale * chromeScale
+        Me.GlyphSlotPx = Values.ExpanderTokens.GlyphSlotDip * resolvedProfile.DpiScale * contentScale
+        Me.GlyphTextGapPx = Values.ExpanderTokens.GlyphTextGapDip * resolvedProfile.DpiScale * gapScale
+        Me.GlyphSizePx = Math.Max(6.0F * resolvedProfile.DpiScale, Values.ExpanderTokens.GlyphSizeDip * resolvedProfile.DpiScale * contentScale)
         ' Strokes never drop below one pixel, so outlines stay visible. At density 1 and chrome
         ' scale 0.64 this gives 1.056 px.
-        Me.GlyphStrokePx = Math.Max(1.0F, 1.65F * resolvedProfile.DpiScale * chromeScale)
+        Me.GlyphStrokePx = Math.Max(1.0F, Values.ExpanderTokens.GlyphStrokeDip * resolvedProfile.DpiScale * chromeScale)
         ' The content padding values are in DIP and not multiplied by density, unlike the header
         ' and glyph measurements in pixels.
-        Me.PaddingLeftDip = 16.0F * chromeScale
-        Me.PaddingTopDip = 12.0F * chromeScale
-        Me.PaddingRightDip = 16.0F * chromeScale
-        Me.PaddingBottomDip = 16.0F * chromeScale
-        Me.SeparatorInsetPx = 12.0F * resolvedProfile.DpiScale * gapScale
-        Me.SeparatorStrokePx = Math.Max(1.0F, 1.0F * resolvedProfile.DpiScale * chromeScale)
+        Me.PaddingLeftDip = Values.ExpanderTokens.PaddingLeftDip * chromeScale
+        Me.PaddingTopDip = Values.ExpanderTokens.PaddingTopDip * chromeScale
+        Me.PaddingRightDip = Values.ExpanderTokens.PaddingRightDip * chromeScale
+        Me.PaddingBottomDip = Values.ExpanderTokens.PaddingBottomDip * chromeScale
+        Me.SeparatorInsetPx = Values.ExpanderTokens.SeparatorInsetDip * resolvedProfile.DpiScale * gapScale
+        Me.SeparatorStrokePx = Math.Max(1.0F, Values.ExpanderTokens.SeparatorStrokeDip * resolvedProfile.DpiScale * chromeScale)
     End Sub
 
     ''' <summary>
