@@ -170,7 +170,7 @@ Friend NotInheritable Class DRAVOLIOExpanderDisclosurePolicy
             bounds.Left,
             bounds.Top,
             bounds.Right,
-            Math.Min(bounds.Bottom, bounds.Top + (42.0F * scale)))
+            Math.Min(bounds.Bottom, bounds.Top + (Values.ExpanderTokens.HeaderHeightDip * scale)))
 
     End Function
 
