@@ -84,10 +84,10 @@ Friend NotInheritable Class DRAVOLIOBadgeVisualPolicy
 
     Friend Shared Function BuildContentRect(bounds As SKRect, dpi As Single) As SKRect
         Return New SKRect(
-            bounds.Left + 8.0F * dpi,
-            bounds.Top + 3.0F * dpi,
-            bounds.Right - 8.0F * dpi,
-            bounds.Bottom - 3.0F * dpi)
+            bounds.Left + BadgeTokens.PaddingHorizontalDip * dpi,
+            bounds.Top + BadgeTokens.PaddingVerticalDip * dpi,
+            bounds.Right - BadgeTokens.PaddingHorizontalDip * dpi,
+            bounds.Bottom - BadgeTokens.PaddingVerticalDip * dpi)
     End Function
 
     Friend Shared Function BuildDotRect(bounds As SKRect, dpi As Single) As SKRect
