@@ -93,7 +93,7 @@ Friend NotInheritable Class DRAVOLIOBadgeVisualPolicy
     Friend Shared Function BuildDotRect(bounds As SKRect, dpi As Single) As SKRect
         ' The dot is capped at 9 units scaled by dpi. At dpi 1.5 the cap is 13.5, and the dot
         ' shrinks further to fit the smaller side of bounds.
-        Dim dotSize As Single = System.Math.Min(System.Math.Min(bounds.Width, bounds.Height), 9.0F * dpi)
+        Dim dotSize As Single = System.Math.Min(System.Math.Min(bounds.Width, bounds.Height), BadgeTokens.DotDiameterDip * dpi)
         ' A dot of 1 or less returns an empty rect.
         If dotSize <= 1.0F Then Return SKRect.Empty
 
@@ -144,22 +144,22 @@ Friend NotInheritable Class DRAVOLIOBadgeVisualPolicy
     End Function
 
     Friend Shared Function ResolveMinimumSize(dotOnly As Boolean) As SKSize
-        If dotOnly Then Return New SKSize(12.0F, 12.0F)
-        Return New SKSize(20.0F, 18.0F)
+        If dotOnly Then Return New SKSize(BadgeTokens.DotMinSizeDip, BadgeTokens.DotMinSizeDip)
+        Return New SKSize(BadgeTokens.MinWidthDip, BadgeTokens.MinHeightDip)
     End Function
 
     Friend Shared Function ResolveMinimumSize(textSize As SKSize, dotOnly As Boolean) As SKSize
         If dotOnly Then Return ResolveMinimumSize(dotOnly:=True)
         ' 8 padding on each side plus 2 extra around the text width, never below 20. A text width
         ' of 30 gives 48.
-        Return New SKSize(System.Math.Max(20.0F, 16.0F + SanitizeTextExtent(textSize.Width) + 2.0F), 18.0F)
+        Return New SKSize(System.Math.Max(BadgeTokens.MinWidthDip, 16.0F + SanitizeTextExtent(textSize.Width) + BadgeTokens.TextMeasureSafetyDip), BadgeTokens.MinHeightDip)
     End Function
 
     Friend Shared Function ResolveDesiredSize(textSize As SKSize, dotOnly As Boolean) As SKSize
         If dotOnly Then Return ResolveMinimumSize(dotOnly:=True)
         Return New SKSize(
-            System.Math.Max(20.0F, 16.0F + SanitizeTextExtent(textSize.Width) + 2.0F),
-            System.Math.Max(18.0F, 6.0F + SanitizeTextExtent(textSize.Height)))
+            System.Math.Max(BadgeTokens.MinWidthDip, 16.0F + SanitizeTextExtent(textSize.Width) + BadgeTokens.TextMeasureSafetyDip),
+            System.Math.Max(BadgeTokens.MinHeightDip, 6.0F + SanitizeTextExtent(textSize.Height)))
     End Function
 
     Friend Shared Function BuildReadinessManifest() As DRAVOLIOBadgeReadinessManifest
