@@ -192,8 +192,8 @@ Public NotInheritable Class DRAVOLIOBadge
 
         ' The gradient runs from the fill lightened 20% toward white down to the fill darkened 16%
         ' toward black.
-        Dim top = ColorMath.Mix(fill, SKColors.White, 0.2F)
-        Dim bottom = ColorMath.Mix(fill, SKColors.Black, 0.16F)
+        Dim top = ColorMath.Mix(fill, SKColors.White, BadgeTokens.TopLiftMix)
+        Dim bottom = ColorMath.Mix(fill, SKColors.Black, BadgeTokens.BottomDepthMix)
         Dim baseSpec = DRAVOLIOVisualPrimitivesPainter.BuildChipBaseSpec(top, bottom, 0.55F, 214, 196, 218)
         Dim fxSpec As New DRAVOLIOVisualPrimitivesPainter.ChipFxSpec() With {
             .WashColor = fill,
