@@ -157,24 +157,22 @@ Public NotInheritable Class DRAVOLIOCallout
 
         ' Width is the wider of title and body plus 16 dp padding on each side, held between 220
         ' and 360 dp. A 300 dp body gives 332 dp.
-        Dim width As Single = System.Math.Max(220.0F, System.Math.Min(360.0F, System.Math.Max(titleSize.Width, bodySize.Width) + 16.0F + 16.0F))
+        Dim width As Single = System.Math.Max(CalloutTokens.MinWidthDip, System.Math.Min(CalloutTokens.MaxWidthDip, System.Math.Max(titleSize.Width, bodySize.Width) + CalloutTokens.PaddingLeftDip + CalloutTokens.PaddingRightDip))
         ' Height adds the 13 dp top inset, the title capped at 42 dp, a 5 dp gap, the body capped
         ' at 96 dp and the 14 dp bottom inset. A 20 dp title and 40 dp body give 92 dp, and
         ' anything under 72 is raised to 72.
-        Dim height As Single = System.Math.Max(72.0F, 13.0F + System.Math.Min(titleSize.Height, 42.0F) + 5.0F + System.Math.Min(bodySize.Height, 96.0F) + 14.0F)
-        height = System.Math.Min(220.0F, height)
+        Dim height As Single = System.Math.Max(CalloutTokens.MinHeightDip, CalloutTokens.PaddingTopDip + System.Math.Min(titleSize.Height, 42.0F) + CalloutTokens.TitleMessageGapDip + System.Math.Min(bodySize.Height, 96.0F) + CalloutTokens.PaddingBottomDip)
+        height = System.Math.Min(CalloutTokens.MaxHeightDip, height)
 
-        ' The 220 x 72 minimum, the 360 x 220 maximum and the 16, 13, 16, 14 inset must match the
-        ' clamps above and the insets DrawContent subtracts. Change them together.
         Return DRAVOLIOSizeResolver.FromMeasured(
             New SKSize(width, height),
-            New SKSize(220.0F, 72.0F),
-            New SKSize(360.0F, 220.0F),
+            New SKSize(CalloutTokens.MinWidthDip, CalloutTokens.MinHeightDip),
+            New SKSize(CalloutTokens.MaxWidthDip, CalloutTokens.MaxHeightDip),
             DRAVOLIOSize.Normalize(intent),
             normalizedContext,
             True,
             False,
-            New DRAVOLIOLayoutInset(16.0F, 13.0F, 16.0F, 14.0F),
+            New DRAVOLIOLayoutInset(CalloutTokens.PaddingLeftDip, CalloutTokens.PaddingTopDip, CalloutTokens.PaddingRightDip, CalloutTokens.PaddingBottomDip),
             DRAVOLIOLayoutInset.Empty,
             DRAVOLIOLayoutInset.Empty,
             False)
