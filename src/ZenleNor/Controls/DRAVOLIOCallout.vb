@@ -220,10 +220,10 @@ Public NotInheritable Class DRAVOLIOCallout
 
     Private Sub DrawContent(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
         Dim inset As SKRect = New SKRect(
-            bounds.Left + 16.0F * dpi,
-            bounds.Top + 13.0F * dpi,
-            bounds.Right - 16.0F * dpi,
-            bounds.Bottom - 14.0F * dpi)
+            bounds.Left + CalloutTokens.PaddingLeftDip * dpi,
+            bounds.Top + CalloutTokens.PaddingTopDip * dpi,
+            bounds.Right - CalloutTokens.PaddingRightDip * dpi,
+            bounds.Bottom - CalloutTokens.PaddingBottomDip * dpi)
         ' When the insets use up the bounds, only the surface and arrow are drawn.
         If inset.Width <= 1.0F OrElse inset.Height <= 1.0F Then
             Return
@@ -235,13 +235,13 @@ Public NotInheritable Class DRAVOLIOCallout
         Dim bodyText As String = ResolveMessageText()
         ' The title area is 44 dp tall, room for the two title lines DrawWrappedText allows here.
         Dim titleRect As SKRect = New SKRect(inset.Left, inset.Top, inset.Right, inset.Top + 44.0F * dpi)
-        Dim bodyRect As SKRect = New SKRect(inset.Left, titleRect.Bottom + 5.0F * dpi, inset.Right, inset.Bottom)
+        Dim bodyRect As SKRect = New SKRect(inset.Left, titleRect.Bottom + CalloutTokens.TitleMessageGapDip * dpi, inset.Right, inset.Bottom)
         Dim rtlText As Boolean = DRAVOLIOCalloutVisualPolicy.ResolveTextIsRtl(titleText, bodyText)
 
         Dim titleBottom As Single = DrawWrappedText(canvas, ctx, titleText, titleRect, dpi, DRAVOLIOTextStyle.Small, titleColor, DRAVOLIOCalloutVisualPolicy.MaxTitleLines, rtlText)
         ' The body starts 5 dp below where the title actually ended, so a one-line title moves it
         ' up. Min keeps the top from passing the bottom.
-        bodyRect.Top = System.Math.Min(bodyRect.Bottom, titleBottom + 5.0F * dpi)
+        bodyRect.Top = System.Math.Min(bodyRect.Bottom, titleBottom + CalloutTokens.TitleMessageGapDip * dpi)
         DrawWrappedText(canvas, ctx, bodyText, bodyRect, dpi, DRAVOLIOTextStyle.Body, messageColor, DRAVOLIOCalloutVisualPolicy.MaxBodyLines, rtlText)
     End Sub
 
