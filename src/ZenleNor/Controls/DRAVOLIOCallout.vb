@@ -314,7 +314,7 @@ Public NotInheritable Class DRAVOLIOCallout
 
         Dim fill As SKColor = ResolveArrowFill(ctx)
         ' The arrow is 20 dp wide at its base and reaches 10 dp beyond the card edge.
-        Dim size As Single = 10.0F * dpi
+        Dim size As Single = CalloutTokens.ArrowSizeDip * dpi
         If size <= 1.0F Then
             Return
         End If
