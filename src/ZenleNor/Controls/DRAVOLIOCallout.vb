@@ -788,14 +788,14 @@ Friend NotInheritable Class DRAVOLIOPopoverPlacementPolicy
         ' Bodies up to 80 characters add no width. Each character beyond that adds 0.45 dp, up to
         ' 56 dp.
         Dim extraWidth As Single = System.Math.Min(56.0F, System.Math.Max(0, bodyLength - 80) * 0.45F)
-        Dim widthDp As Single = System.Math.Min(360.0F, System.Math.Max(220.0F, 320.0F + extraWidth))
+        Dim widthDp As Single = System.Math.Min(CalloutTokens.MaxWidthDip, System.Math.Max(CalloutTokens.MinWidthDip, CalloutTokens.DefaultWidthDip + extraWidth))
         Dim estimatedBodyLines As Integer = System.Math.Max(1, System.Math.Min(DRAVOLIOCalloutVisualPolicy.MaxBodyLines, CInt(System.Math.Ceiling(System.Math.Max(1, bodyLength) / 84.0R))))
         Dim estimatedTitleLines As Integer = System.Math.Max(1, System.Math.Min(DRAVOLIOCalloutVisualPolicy.MaxTitleLines, CInt(System.Math.Ceiling(System.Math.Max(1, titleLength) / 42.0R))))
         ' The 21 dp and 24 dp per-line heights add up to the 42 dp and 96 dp caps in
         ' MeasureIntrinsicSize for two title and four body lines. The largest result is 13 + 42 +
         ' 5 + 96 + 14 = 170 dp.
-        Dim heightDp As Single = 13.0F + estimatedTitleLines * 21.0F + 5.0F + estimatedBodyLines * 24.0F + 14.0F
-        heightDp = System.Math.Min(220.0F, System.Math.Max(72.0F, heightDp))
+        Dim heightDp As Single = CalloutTokens.PaddingTopDip + estimatedTitleLines * 21.0F + CalloutTokens.TitleMessageGapDip + estimatedBodyLines * 24.0F + CalloutTokens.PaddingBottomDip
+        heightDp = System.Math.Min(CalloutTokens.MaxHeightDip, System.Math.Max(CalloutTokens.MinHeightDip, heightDp))
 
         Return New SKSize(widthDp * scale, heightDp * scale)
     End Function
