@@ -184,7 +184,7 @@ Namespace ZenleNor.Controls
                                    Optional ByVal state As DRAVOLIOTextValidationState = DRAVOLIOTextValidationState.Error) As DRAVOLIOFormValidationSummary
             ' At most 24 messages are kept. Further adds are dropped silently, with no layout
             ' request and no change event.
-            If _messages.Count >= 24 Then Return Me
+            If _messages.Count >= FormValidationSummaryTokens.MaxMessages Then Return Me
 
             _messages.Add(New SummaryMessageState(
                 DRAVOLIOFormValidationSummaryPolicy.NormalizeFieldLabel(fieldLabel),
@@ -227,7 +227,7 @@ Namespace ZenleNor.Controls
                     If message Is Nothing Then Continue For
                     ' Uses the same 24-message cap as AddMessage. Later entries are ignored and
                     ' null entries are skipped before the cap is checked.
-                    If _messages.Count >= 24 Then Exit For
+                    If _messages.Count >= FormValidationSummaryTokens.MaxMessages Then Exit For
                     _messages.Add(New SummaryMessageState(
                         DRAVOLIOFormValidationSummaryPolicy.NormalizeFieldLabel(message.FieldLabel),
                         DRAVOLIOFormValidationSummaryPolicy.NormalizeMessage(message.Message),
