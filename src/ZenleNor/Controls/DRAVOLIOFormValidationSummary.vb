@@ -40,7 +40,7 @@ Namespace ZenleNor.Controls
         Private _interactionMode As DRAVOLIOFormValidationSummaryInteractionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable
         Private _topMessageIndex As Integer
         Private _selectedMessageIndex As Integer = -1
-        Private _visibleMessageCapacity As Integer = 4
+        Private _visibleMessageCapacity As Integer = FormValidationSummaryTokens.MaxVisibleMessages
 
         Public Event FormValidationSummaryChanged As EventHandler
 
@@ -432,7 +432,7 @@ Namespace ZenleNor.Controls
             ' At dpi 1 and a height of 100 px: floor(105/33) = 3 rows, using 94 px. The result is
             ' capped at four.
             Dim fittedRows As Integer = CInt(Math.Floor((messagesHeightPx + rowGap) / (rowHeight + rowGap)))
-            Return Math.Max(0, Math.Min(4, fittedRows))
+            Return Math.Max(0, Math.Min(FormValidationSummaryTokens.MaxVisibleMessages, fittedRows))
         End Function
 
         Private Sub DrawMessageRow(ByVal canvas As SKCanvas,
@@ -509,7 +509,7 @@ Namespace ZenleNor.Controls
                                         ByVal visibleRows As Integer)
             ' visibleRows is forced into 1..4, and the indicator is hidden whenever every message
             ' fits.
-            Dim maxVisibleRows As Integer = Math.Max(1, Math.Min(4, visibleRows))
+            Dim maxVisibleRows As Integer = Math.Max(1, Math.Min(FormValidationSummaryTokens.MaxVisibleMessages, visibleRows))
             If _messages.Count <= maxVisibleRows Then Return
             Dim trackWidth As Single = 4.0F * dpi
             Dim trackLeft As Single = If(isRtl, messagesRect.Left + 1.0F * dpi, messagesRect.Right - trackWidth - 1.0F * dpi)
