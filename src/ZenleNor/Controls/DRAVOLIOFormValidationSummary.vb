@@ -289,7 +289,7 @@ Namespace ZenleNor.Controls
             Dim controlContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
             Dim messagesHeightDip As Single = FormValidationSummaryTokens.ResolveDesiredHeightDip(MessageCount)
             Dim minHeightDip As Single = Math.Max(FormValidationSummaryTokens.ResolveDesiredHeightDip(0), FormValidationSummaryTokens.ResolveDesiredHeightDip(1))
-            Dim desired As New SKSize(FormValidationSummaryTokens.DesiredWidthDip, Math.Max(180.0F, messagesHeightDip))
+            Dim desired As New SKSize(FormValidationSummaryTokens.DesiredWidthDip, Math.Max(FormValidationSummaryTokens.PreferredHeightDip, messagesHeightDip))
             Dim minimum As New SKSize(FormValidationSummaryTokens.MinimumWidthDip, minHeightDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired, minimum,
@@ -297,7 +297,7 @@ Namespace ZenleNor.Controls
                 intent, controlContext,
                 canGrowWidth:=True,
                 canGrowHeight:=False,
-                contentInset:=DRAVOLIOLayoutInset.All(12.0F),
+                contentInset:=DRAVOLIOLayoutInset.All(FormValidationSummaryTokens.PaddingDip),
                 visualOverflowInset:=DRAVOLIOLayoutInset.Empty,
                 hitOverflowInset:=DRAVOLIOLayoutInset.Empty,
                 isFallback:=False)
@@ -320,7 +320,7 @@ Namespace ZenleNor.Controls
 
             ' This 12 dip inset matches the contentPadding given in MeasureIntrinsicSize, so
             ' measured size and painted content agree.
-            Dim content As SKRect = PixelSnap.SnapRect(Inset(outer, 12.0F * dpi), dpi)
+            Dim content As SKRect = PixelSnap.SnapRect(Inset(outer, FormValidationSummaryTokens.PaddingDip * dpi), dpi)
             If content.Width <= 1 OrElse content.Height <= 1 Then Return
 
             ' Direction is resolved on every paint, so each draw step below takes the same isRtl
