@@ -333,7 +333,7 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Sub DrawHeader(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal isRtl As Boolean)
-            Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + 34.0F * dpi)
+            Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + FormValidationSummaryTokens.HeaderHeightDip * dpi)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, titleRect, dpi, DRAVOLIOTextStyle.Title, DRAVOLIOFormValidationSummaryPolicy.ResolvePrimaryTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
             ' The counts text shares the header band with the title and is aligned to the opposite
             ' edge. It takes at most 230 dip or 48% of the width.
@@ -345,8 +345,8 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Sub DrawMetrics(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal isRtl As Boolean)
-            Dim metricsTop As Single = content.Top + 34.0F * dpi
-            Dim metricsRect As New SKRect(content.Left, metricsTop, content.Right, metricsTop + 32.0F * dpi)
+            Dim metricsTop As Single = content.Top + FormValidationSummaryTokens.HeaderHeightDip * dpi
+            Dim metricsRect As New SKRect(content.Left, metricsTop, content.Right, metricsTop + FormValidationSummaryTokens.MetricsHeightDip * dpi)
             ' Each chip takes a third of the row minus its 8 dip gap, kept between 72 and 140 dip.
             ' At dpi 1 a 300 px row gives 92 px chips, and a 600 px row is capped at 140 px.
             Dim chipWidth As Single = Math.Min(140.0F * dpi, Math.Max(72.0F * dpi, metricsRect.Width / 3.0F - 8.0F * dpi))
@@ -383,8 +383,8 @@ Namespace ZenleNor.Controls
             ' The message band starts below the 34 dip header and the 32 dip metrics row (66 dip
             ' in total), plus a 6 dip gap. It ends above the 20 dip footer and an 8 dip gap, and
             ' these numbers must match DrawHeader, DrawMetrics and DrawFooter.
-            Dim noticeTop As Single = content.Top + 66.0F * dpi + 6.0F * dpi
-            Dim noticeBottom As Single = content.Bottom - 20.0F * dpi - 8.0F * dpi
+            Dim noticeTop As Single = content.Top + 66.0F * dpi + FormValidationSummaryTokens.MessagesTopGapDip * dpi
+            Dim noticeBottom As Single = content.Bottom - FormValidationSummaryTokens.FooterHeightDip * dpi - FormValidationSummaryTokens.MessagesFooterGapDip * dpi
             Dim messagesRect As SKRect = PixelSnap.SnapRect(New SKRect(content.Left, noticeTop, content.Right, noticeBottom), dpi)
             If messagesRect.Width <= 1 OrElse messagesRect.Height <= 1 Then Return
 
@@ -485,7 +485,7 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Sub DrawFooter(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal isRtl As Boolean)
-            Dim footerRect As New SKRect(content.Left, content.Bottom - 20.0F * dpi, content.Right, content.Bottom)
+            Dim footerRect As New SKRect(content.Left, content.Bottom - FormValidationSummaryTokens.FooterHeightDip * dpi, content.Right, content.Bottom)
             Dim text As String = "Visual summary only • FormValidationSystem owns rules and submit state"
             If _messages.Count > _visibleMessageCapacity Then
                 NormalizeScrollState()
