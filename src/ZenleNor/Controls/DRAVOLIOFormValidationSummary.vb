@@ -397,8 +397,8 @@ Namespace ZenleNor.Controls
             ' cannot read past the end.
             NormalizeScrollState()
 
-            Dim rowHeight As Single = 28.0F * dpi
-            Dim rowGap As Single = 5.0F * dpi
+            Dim rowHeight As Single = FormValidationSummaryTokens.RowHeightDip * dpi
+            Dim rowGap As Single = FormValidationSummaryTokens.RowGapDip * dpi
             Dim visibleCapacity As Integer = ResolveVisibleMessageCapacity(messagesRect.Height, dpi)
             ' If not even one row fits, no rows are drawn and the scroll indicator is skipped as
             ' well.
@@ -424,8 +424,8 @@ Namespace ZenleNor.Controls
 
         Private Shared Function ResolveVisibleMessageCapacity(ByVal messagesHeightPx As Single, ByVal dpi As Single) As Integer
             Dim scale As Single = Math.Max(0.01F, dpi)
-            Dim rowHeight As Single = 28.0F * scale
-            Dim rowGap As Single = 5.0F * scale
+            Dim rowHeight As Single = FormValidationSummaryTokens.RowHeightDip * scale
+            Dim rowGap As Single = FormValidationSummaryTokens.RowGapDip * scale
             If messagesHeightPx < rowHeight Then Return 0
             ' Counts how many rows fit when each row but the last is followed by a gap, since n
             ' rows need n*28 + (n-1)*5 dip, which is at most h exactly when n is at most (h+5)/33.
@@ -445,18 +445,18 @@ Namespace ZenleNor.Controls
                                    ByVal isRtl As Boolean)
             Dim stateColor As SKColor = DRAVOLIOFormValidationSummaryPolicy.ResolveStateColor(ctx, item.State)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(24)}
-                canvas.DrawRoundRect(rect, 10.0F * dpi, 10.0F * dpi, fill)
+                canvas.DrawRoundRect(rect, FormValidationSummaryTokens.RowRadiusDip * dpi, FormValidationSummaryTokens.RowRadiusDip * dpi, fill)
             End Using
 
             If navigable Then
                 Using border As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = stateColor.WithAlpha(42)}
-                    canvas.DrawRoundRect(rect, 10.0F * dpi, 10.0F * dpi, border)
+                    canvas.DrawRoundRect(rect, FormValidationSummaryTokens.RowRadiusDip * dpi, FormValidationSummaryTokens.RowRadiusDip * dpi, border)
                 End Using
             End If
 
             If selected Then
                 Using selectedBorder As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, 1.4F * dpi), .Color = stateColor.WithAlpha(150)}
-                    canvas.DrawRoundRect(rect, 10.0F * dpi, 10.0F * dpi, selectedBorder)
+                    canvas.DrawRoundRect(rect, FormValidationSummaryTokens.RowRadiusDip * dpi, FormValidationSummaryTokens.RowRadiusDip * dpi, selectedBorder)
                 End Using
             End If
 
