@@ -349,21 +349,21 @@ Namespace ZenleNor.Controls
             Dim metricsRect As New SKRect(content.Left, metricsTop, content.Right, metricsTop + FormValidationSummaryTokens.MetricsHeightDip * dpi)
             ' Each chip takes a third of the row minus its 8 dip gap, kept between 72 and 140 dip.
             ' At dpi 1 a 300 px row gives 92 px chips, and a 600 px row is capped at 140 px.
-            Dim chipWidth As Single = Math.Min(140.0F * dpi, Math.Max(72.0F * dpi, metricsRect.Width / 3.0F - 8.0F * dpi))
+            Dim chipWidth As Single = Math.Min(140.0F * dpi, Math.Max(72.0F * dpi, metricsRect.Width / 3.0F - FormValidationSummaryTokens.ChipGapDip * dpi))
             ' In right-to-left layout the chips start at the right edge and step leftward in the
             ' same Messages, Errors, Warnings order.
             Dim firstLeft As Single = If(isRtl, metricsRect.Right - chipWidth, metricsRect.Left)
             DrawMetricChip(canvas, ctx, New SKRect(firstLeft, metricsRect.Top + 4.0F * dpi, firstLeft + chipWidth, metricsRect.Bottom - 4.0F * dpi), "Messages", MessageCount.ToString(CultureInfo.CurrentCulture), DRAVOLIOFormValidationSummaryPolicy.ResolveAccentColor(ctx), dpi, isRtl)
-            firstLeft = If(isRtl, firstLeft - (chipWidth + 8.0F * dpi), firstLeft + (chipWidth + 8.0F * dpi))
+            firstLeft = If(isRtl, firstLeft - (chipWidth + FormValidationSummaryTokens.ChipGapDip * dpi), firstLeft + (chipWidth + FormValidationSummaryTokens.ChipGapDip * dpi))
             DrawMetricChip(canvas, ctx, New SKRect(firstLeft, metricsRect.Top + 4.0F * dpi, firstLeft + chipWidth, metricsRect.Bottom - 4.0F * dpi), "Errors", ErrorCount.ToString(CultureInfo.CurrentCulture), DRAVOLIOFormValidationSummaryPolicy.ResolveStateColor(ctx, DRAVOLIOTextValidationState.Error), dpi, isRtl)
-            firstLeft = If(isRtl, firstLeft - (chipWidth + 8.0F * dpi), firstLeft + (chipWidth + 8.0F * dpi))
+            firstLeft = If(isRtl, firstLeft - (chipWidth + FormValidationSummaryTokens.ChipGapDip * dpi), firstLeft + (chipWidth + FormValidationSummaryTokens.ChipGapDip * dpi))
             DrawMetricChip(canvas, ctx, New SKRect(firstLeft, metricsRect.Top + 4.0F * dpi, firstLeft + chipWidth, metricsRect.Bottom - 4.0F * dpi), "Warnings", WarningCount.ToString(CultureInfo.CurrentCulture), DRAVOLIOFormValidationSummaryPolicy.ResolveStateColor(ctx, DRAVOLIOTextValidationState.Warning), dpi, isRtl)
         End Sub
 
         Private Sub DrawMetricChip(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rect As SKRect, ByVal label As String, ByVal value As String, ByVal color As SKColor, ByVal dpi As Single, ByVal isRtl As Boolean)
             Dim chipRect As SKRect = PixelSnap.SnapRect(rect, dpi)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(34)}
-                canvas.DrawRoundRect(chipRect, 9.0F * dpi, 9.0F * dpi, fill)
+                canvas.DrawRoundRect(chipRect, FormValidationSummaryTokens.ChipRadiusDip * dpi, FormValidationSummaryTokens.ChipRadiusDip * dpi, fill)
             End Using
 
             ' The value occupies a 34 dip box at the chip's trailing edge, and the label fills the
