@@ -460,7 +460,7 @@ Namespace ZenleNor.Controls
                 End Using
             End If
 
-            Dim dotWidth As Single = 3.0F * dpi
+            Dim dotWidth As Single = FormValidationSummaryTokens.ToneRailWidthDip * dpi
             ' The state dot sits 8 dip in from the leading edge, so it moves to the right side in
             ' right-to-left layout.
             Dim dotRect As SKRect = If(isRtl,
@@ -511,7 +511,7 @@ Namespace ZenleNor.Controls
             ' fits.
             Dim maxVisibleRows As Integer = Math.Max(1, Math.Min(FormValidationSummaryTokens.MaxVisibleMessages, visibleRows))
             If _messages.Count <= maxVisibleRows Then Return
-            Dim trackWidth As Single = 4.0F * dpi
+            Dim trackWidth As Single = FormValidationSummaryTokens.ScrollTrackWidthDip * dpi
             Dim trackLeft As Single = If(isRtl, messagesRect.Left + 1.0F * dpi, messagesRect.Right - trackWidth - 1.0F * dpi)
             Dim trackRect As SKRect = PixelSnap.SnapRect(New SKRect(trackLeft, messagesRect.Top, trackLeft + trackWidth, messagesRect.Bottom), dpi)
             Using trackPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(38)}
@@ -522,7 +522,7 @@ Namespace ZenleNor.Controls
             ' With 10 messages and 4 visible rows, the fraction is 0.4, maxTop is 6, and top 3
             ' puts the thumb halfway down the free track.
             Dim thumbFraction As Single = CSng(maxVisibleRows) / CSng(Math.Max(1, _messages.Count))
-            Dim thumbHeight As Single = Math.Max(18.0F * dpi, trackRect.Height * thumbFraction)
+            Dim thumbHeight As Single = Math.Max(FormValidationSummaryTokens.ScrollThumbMinHeightDip * dpi, trackRect.Height * thumbFraction)
             Dim maxTop As Integer = Math.Max(1, _messages.Count - maxVisibleRows)
             Dim position As Single = CSng(Math.Max(0, _topMessageIndex)) / CSng(maxTop)
             Dim thumbTop As Single = trackRect.Top + (trackRect.Height - thumbHeight) * position
