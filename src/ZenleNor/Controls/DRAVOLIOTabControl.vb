@@ -66,7 +66,7 @@ Namespace ZenleNor.Controls
             _itemsView = _items.AsReadOnly()
             _renderer = New DRAVOLIOTabRenderer(New DRAVOLIOVisualPrimitivesPainter())
             ' Default 320×40 bounds until layout assigns real ones.
-            SetLocalLayoutBoundsInternal(New SkiaSharp.SKRect(0.0F, 0.0F, 320.0F, 40.0F))
+            SetLocalLayoutBoundsInternal(New SkiaSharp.SKRect(0.0F, 0.0F, 320.0F, Values.TabsTokens.Height))
         End Sub
 
         Public Shared Function Create() As DRAVOLIOTabControl
