@@ -35,13 +35,13 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Friend Function MeasureIntrinsicSize(context As ZenleNor.Layout.DRAVOLIOSizeContext, intent As ZenleNor.Layout.DRAVOLIOSize) As ZenleNor.Layout.DRAVOLIOSizeResult Implements ZenleNor.Layout.IMASIntrinsicSizeContract.MeasureIntrinsicSize
             Dim metricContext As ZenleNor.Layout.DRAVOLIOSizeContext = ZenleNor.Layout.DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
-            Dim visibleRows As Integer = Math.Max(2, Math.Min(_items.Count, 4))
+            Dim visibleRows As Integer = Math.Max(NotificationPanelTokens.MinimumVisibleRows, Math.Min(_items.Count, NotificationPanelTokens.DefaultVisibleRows))
             ' With no items, the 150-unit empty-state block is used instead of rows, giving 58 +
             ' 150 + 16 = 224.
-            Dim rowsHeight As Single = If(_items.Count = 0, 150.0F, visibleRows * 74.0F + Math.Max(0, visibleRows - 1) * 8.0F)
-            Dim desired As New SKSize(430.0F, 58.0F + rowsHeight + 16.0F)
-            Dim minimum As New SKSize(320.0F, 220.0F)
-            Dim contentInset As New ZenleNor.Layout.DRAVOLIOLayoutInset(16.0F, 14.0F, 16.0F, 16.0F)
+            Dim rowsHeight As Single = If(_items.Count = 0, NotificationPanelTokens.EmptyStateHeightDip, visibleRows * NotificationPanelTokens.RowHeightDip + Math.Max(0, visibleRows - 1) * NotificationPanelTokens.RowGapDip)
+            Dim desired As New SKSize(NotificationPanelTokens.DefaultWidthDip, 58.0F + rowsHeight + NotificationPanelTokens.PaddingBottomDip)
+            Dim minimum As New SKSize(NotificationPanelTokens.MinWidthDip, NotificationPanelTokens.MinHeightDip)
+            Dim contentInset As New ZenleNor.Layout.DRAVOLIOLayoutInset(NotificationPanelTokens.PaddingLeftDip, NotificationPanelTokens.PaddingTopDip, NotificationPanelTokens.PaddingRightDip, NotificationPanelTokens.PaddingBottomDip)
             Return ZenleNor.Layout.DRAVOLIOSizeResolver.FromMeasured(desired, minimum, New SKSize(Single.PositiveInfinity, Single.PositiveInfinity), ZenleNor.Layout.DRAVOLIOSize.Normalize(intent), metricContext, True, True, contentInset, ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, False)
         End Function
 
