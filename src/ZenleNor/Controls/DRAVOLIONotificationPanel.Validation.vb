@@ -97,10 +97,10 @@ Namespace ZenleNor.Controls
         ''' count pill is right-aligned inside it.
         ''' </summary>
         Private Sub DrawHeader(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim left As Single = bounds.Left + 16.0F * dpi
-            Dim top As Single = bounds.Top + 14.0F * dpi
-            Dim right As Single = bounds.Right - 16.0F * dpi
-            Dim titleRect As New SKRect(left, top, right, top + 34.0F * dpi)
+            Dim left As Single = bounds.Left + NotificationPanelTokens.PaddingLeftDip * dpi
+            Dim top As Single = bounds.Top + NotificationPanelTokens.PaddingTopDip * dpi
+            Dim right As Single = bounds.Right - NotificationPanelTokens.PaddingRightDip * dpi
+            Dim titleRect As New SKRect(left, top, right, top + NotificationPanelTokens.HeaderHeightDip * dpi)
             If titleRect.Width <= 1.0F OrElse titleRect.Height <= 1.0F Then Return
 
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, ResolveTitleText(), titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Title, ResolveTitleColor(ctx), TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -110,7 +110,7 @@ Namespace ZenleNor.Controls
                 ' Pill width is the larger of 54 and 8 per character plus 22, capped at 42% of the
                 ' title width. At DPI 1, 5 characters give max(54, 62) = 62.
                 Dim pillWidth As Single = Math.Min(titleRect.Width * 0.42F, Math.Max(54.0F * dpi, countText.Length * 8.0F * dpi + 22.0F * dpi))
-                Dim pillHeight As Single = 24.0F * dpi
+                Dim pillHeight As Single = NotificationPanelTokens.HeaderBadgeHeightDip * dpi
                 Dim pillRect As New SKRect(titleRect.Right - pillWidth, titleRect.MidY - pillHeight / 2.0F, titleRect.Right, titleRect.MidY + pillHeight / 2.0F)
                 DrawCountPill(canvas, ctx, pillRect, countText, dpi)
             End If
