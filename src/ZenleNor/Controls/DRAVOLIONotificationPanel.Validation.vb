@@ -137,8 +137,8 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Private Sub DrawEmptyState(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
             Dim accent As SKColor = ResolveAccentColor(ctx)
-            Dim bellSize As Single = 38.0F * dpi
-            Dim bellRect As New SKRect(bounds.MidX - bellSize / 2.0F, bounds.Top + 16.0F * dpi, bounds.MidX + bellSize / 2.0F, bounds.Top + 16.0F * dpi + bellSize)
+            Dim bellSize As Single = NotificationPanelTokens.EmptyIconDiameterDip * dpi
+            Dim bellRect As New SKRect(bounds.MidX - bellSize / 2.0F, bounds.Top + NotificationPanelTokens.EmptyIconTopDip * dpi, bounds.MidX + bellSize / 2.0F, bounds.Top + NotificationPanelTokens.EmptyIconTopDip * dpi + bellSize)
             Using glow As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(28)}
                 canvas.DrawOval(bellRect, glow)
             End Using
@@ -147,8 +147,8 @@ Namespace ZenleNor.Controls
                 canvas.DrawLine(bellRect.MidX, bellRect.Top + bellRect.Height * 0.28F, bellRect.MidX, bellRect.Bottom - bellRect.Height * 0.28F, iconPaint)
             End Using
 
-            Dim titleRect As New SKRect(bounds.Left, bellRect.Bottom + 12.0F * dpi, bounds.Right, bellRect.Bottom + 34.0F * dpi)
-            Dim messageRect As New SKRect(bounds.Left, titleRect.Bottom + 4.0F * dpi, bounds.Right, titleRect.Bottom + 28.0F * dpi)
+            Dim titleRect As New SKRect(bounds.Left, bellRect.Bottom + NotificationPanelTokens.EmptyTitleGapDip * dpi, bounds.Right, bellRect.Bottom + 34.0F * dpi)
+            Dim messageRect As New SKRect(bounds.Left, titleRect.Bottom + NotificationPanelTokens.EmptyMessageGapDip * dpi, bounds.Right, titleRect.Bottom + 28.0F * dpi)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, ResolveEmptyTitleText(), titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, ResolveTitleColor(ctx), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, ResolveEmptyMessageText(), messageRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Body, ResolveMessageColor(ctx), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
         End Sub
