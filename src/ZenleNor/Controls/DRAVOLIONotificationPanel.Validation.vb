@@ -154,8 +154,8 @@ Namespace ZenleNor.Controls
         End Sub
 
         Private Sub DrawRows(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim rowHeight As Single = 74.0F * dpi
-            Dim gap As Single = 8.0F * dpi
+            Dim rowHeight As Single = NotificationPanelTokens.RowHeightDip * dpi
+            Dim gap As Single = NotificationPanelTokens.RowGapDip * dpi
             ' Adding one gap to the height accounts for the last row having no trailing gap. A
             ' 238-tall area gives floor(246 / 82) = 3 rows. At least one row is attempted.
             Dim visibleRows As Integer = Math.Max(1, CInt(Math.Floor((bounds.Height + gap) / Math.Max(1.0F, rowHeight + gap))))
