@@ -187,11 +187,11 @@ Namespace ZenleNor.Controls
             DrawIntegratedRowAccent(canvas, rowSurface, toneColor)
             DrawRowFrame(canvas, rowSurface, toneColor, item.IsUnread OrElse hovered)
 
-            Dim dotRadius As Single = If(item.IsUnread, 4.2F * rowSurface.Dpi, 2.8F * rowSurface.Dpi)
-            Using dotPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = toneColor.WithAlpha(If(item.IsUnread, CByte(236), CByte(138)))}
+            Dim dotRadius As Single = If(item.IsUnread, NotificationPanelTokens.UnreadDotRadiusDip * rowSurface.Dpi, NotificationPanelTokens.ReadDotRadiusDip * rowSurface.Dpi)
+            Using dotPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = toneColor.WithAlpha(If(item.IsUnread, NotificationPanelTokens.UnreadDotAlpha, NotificationPanelTokens.ReadDotAlpha))}
                 ' The dot sits at 18,25 inside the 30-wide accent strip. It is larger and more
                 ' opaque while unread.
-                canvas.DrawCircle(rowSurface.Bounds.Left + 18.0F * rowSurface.Dpi, rowSurface.Bounds.Top + 25.0F * rowSurface.Dpi, dotRadius, dotPaint)
+                canvas.DrawCircle(rowSurface.Bounds.Left + NotificationPanelTokens.RowDotCenterXDip * rowSurface.Dpi, rowSurface.Bounds.Top + NotificationPanelTokens.RowDotCenterYDip * rowSurface.Dpi, dotRadius, dotPaint)
             End Using
 
             Dim textLeft As Single = rowSurface.Bounds.Left + 50.0F * rowSurface.Dpi
