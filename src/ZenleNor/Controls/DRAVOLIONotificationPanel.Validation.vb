@@ -194,21 +194,21 @@ Namespace ZenleNor.Controls
                 canvas.DrawCircle(rowSurface.Bounds.Left + NotificationPanelTokens.RowDotCenterXDip * rowSurface.Dpi, rowSurface.Bounds.Top + NotificationPanelTokens.RowDotCenterYDip * rowSurface.Dpi, dotRadius, dotPaint)
             End Using
 
-            Dim textLeft As Single = rowSurface.Bounds.Left + 50.0F * rowSurface.Dpi
-            Dim textRight As Single = rowSurface.Bounds.Right - 12.0F * rowSurface.Dpi
+            Dim textLeft As Single = rowSurface.Bounds.Left + NotificationPanelTokens.RowTextLeftDip * rowSurface.Dpi
+            Dim textRight As Single = rowSurface.Bounds.Right - NotificationPanelTokens.RowPaddingRightDip * rowSurface.Dpi
             ' The timestamp (74) and action (82) reservations match the widths DrawRowMeta uses. A
             ' 398-wide row at DPI 1 keeps 386 - 74 - 82 - 50 = 180 for text.
             If _showTimestamps AndAlso Not String.IsNullOrWhiteSpace(item.TimestampText) Then
-                textRight -= 74.0F * rowSurface.Dpi
+                textRight -= NotificationPanelTokens.TimestampSlotWidthDip * rowSurface.Dpi
             End If
             If Not String.IsNullOrWhiteSpace(item.ActionText) Then
-                textRight -= 82.0F * rowSurface.Dpi
+                textRight -= NotificationPanelTokens.ActionSlotWidthDip * rowSurface.Dpi
             End If
 
             ' Max keeps each text rect at least 4 units wide, so it is never inverted when the
             ' reservations exceed the row.
-            Dim titleRect As New SKRect(textLeft, rowSurface.Bounds.Top + 12.0F * rowSurface.Dpi, System.Math.Max(textLeft + 4.0F * rowSurface.Dpi, textRight), rowSurface.Bounds.Top + 31.0F * rowSurface.Dpi)
-            Dim messageRect As New SKRect(textLeft, titleRect.Bottom + 4.0F * rowSurface.Dpi, System.Math.Max(textLeft + 4.0F * rowSurface.Dpi, textRight), titleRect.Bottom + 27.0F * rowSurface.Dpi)
+            Dim titleRect As New SKRect(textLeft, rowSurface.Bounds.Top + NotificationPanelTokens.RowTitleTopDip * rowSurface.Dpi, System.Math.Max(textLeft + 4.0F * rowSurface.Dpi, textRight), rowSurface.Bounds.Top + 31.0F * rowSurface.Dpi)
+            Dim messageRect As New SKRect(textLeft, titleRect.Bottom + NotificationPanelTokens.RowMessageGapDip * rowSurface.Dpi, System.Math.Max(textLeft + 4.0F * rowSurface.Dpi, textRight), titleRect.Bottom + 27.0F * rowSurface.Dpi)
             ' Direction is decided once from title and message together, so both lines share one
             ' alignment.
             Dim textAlign As TypographyTextPrimitives.TextAlign = If(DRAVOLIONotificationPanelContentPolicy.ResolveTextIsRtl(item.Title & " " & item.Message), _
