@@ -258,7 +258,7 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Private Shared Sub DrawIntegratedRowAccent(canvas As SKCanvas, surface As NotificationRowSurfaceGeometry, toneColor As SKColor)
             If canvas Is Nothing OrElse Not surface.HasValue Then Return
-            Dim accentWidth As Single = Math.Min(30.0F * surface.Dpi, surface.Bounds.Width)
+            Dim accentWidth As Single = Math.Min(NotificationPanelTokens.RowAccentPanelWidthDip * surface.Dpi, surface.Bounds.Width)
             If accentWidth <= 0.5F Then Return
 
             Dim accentRect As New SKRect(surface.Bounds.Left, surface.Bounds.Top, surface.Bounds.Left + accentWidth, surface.Bounds.Bottom)
