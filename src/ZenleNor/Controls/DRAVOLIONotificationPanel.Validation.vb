@@ -312,15 +312,15 @@ Namespace ZenleNor.Controls
         ''' the row.
         ''' </summary>
         Private Sub DrawRowMeta(canvas As SKCanvas, ctx As JalriRexContext, row As SKRect, dpi As Single, item As NotificationInfo, toneColor As SKColor)
-            Dim rightCursor As Single = row.Right - 12.0F * dpi
+            Dim rightCursor As Single = row.Right - NotificationPanelTokens.RowPaddingRightDip * dpi
             If _showTimestamps AndAlso Not String.IsNullOrWhiteSpace(item.TimestampText) Then
-                Dim timestampRect As New SKRect(System.Math.Max(row.Left, rightCursor - 74.0F * dpi), row.Top + 11.0F * dpi, rightCursor, row.Top + 28.0F * dpi)
+                Dim timestampRect As New SKRect(System.Math.Max(row.Left, rightCursor - NotificationPanelTokens.TimestampSlotWidthDip * dpi), row.Top + NotificationPanelTokens.RowTimestampTopDip * dpi, rightCursor, row.Top + 28.0F * dpi)
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.TimestampText, timestampRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, ResolveMutedColor(ctx), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
-                rightCursor = timestampRect.Left - 8.0F * dpi
+                rightCursor = timestampRect.Left - NotificationPanelTokens.MetaGapDip * dpi
             End If
 
             If Not String.IsNullOrWhiteSpace(item.ActionText) Then
-                Dim actionRect As New SKRect(System.Math.Max(row.Left, rightCursor - 82.0F * dpi), row.Bottom - 33.0F * dpi, rightCursor, row.Bottom - 10.0F * dpi)
+                Dim actionRect As New SKRect(System.Math.Max(row.Left, rightCursor - NotificationPanelTokens.ActionSlotWidthDip * dpi), row.Bottom - 33.0F * dpi, rightCursor, row.Bottom - NotificationPanelTokens.ActionBottomDip * dpi)
                 Dim actionRadius As Single = System.Math.Max(2.0F, actionRect.Height / 2.0F)
                 Using actionFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = toneColor.WithAlpha(42)}
                     canvas.DrawRoundRect(actionRect, actionRadius, actionRadius, actionFill)
