@@ -237,7 +237,7 @@ Namespace ZenleNor.Controls
 
             geometry.Bounds = rowRect
             ' The corner radius is at most 14 and never more than half the shorter side.
-            geometry.Radius = PixelSnap.SafeRadius(Math.Min(14.0F * geometry.Dpi, Math.Min(rowRect.Width, rowRect.Height) / 2.0F))
+            geometry.Radius = PixelSnap.SafeRadius(Math.Min(NotificationPanelTokens.RowRadiusDip * geometry.Dpi, Math.Min(rowRect.Width, rowRect.Height) / 2.0F))
             geometry.HasValue = geometry.Radius > 0.0F
             Return geometry
         End Function
