@@ -42,10 +42,10 @@ Namespace ZenleNor.Controls
             ' At DpiScale 1.5 with all scales 1, the insets are 24 on the left, right and bottom,
             ' and 21 + 51 + 15 = 87 at the top, which makes room for a header band above the
             ' content.
-            Dim left As Single = boundsPx.Left + 16.0F * chromeDpi
-            Dim top As Single = boundsPx.Top + 14.0F * chromeDpi + 34.0F * metricDpi + 10.0F * gapDpi
-            Dim right As Single = boundsPx.Right - 16.0F * chromeDpi
-            Dim bottom As Single = boundsPx.Bottom - 16.0F * chromeDpi
+            Dim left As Single = boundsPx.Left + Values.NotificationPanelTokens.PaddingLeftDip * chromeDpi
+            Dim top As Single = boundsPx.Top + Values.NotificationPanelTokens.PaddingTopDip * chromeDpi + Values.NotificationPanelTokens.HeaderHeightDip * metricDpi + Values.NotificationPanelTokens.HeaderContentGapDip * gapDpi
+            Dim right As Single = boundsPx.Right - Values.NotificationPanelTokens.PaddingRightDip * chromeDpi
+            Dim bottom As Single = boundsPx.Bottom - Values.NotificationPanelTokens.PaddingBottomDip * chromeDpi
             Dim contentRect As SKRect = If(profile.IsCollapsed OrElse right <= left + 1.0F OrElse bottom <= top + 1.0F,
                 SKRect.Empty,
                 New SKRect(left, top, right, bottom))
