@@ -291,7 +291,7 @@ Namespace ZenleNor.Controls
 
             Using rowPath As SKPath = BuildNotificationRowPath(surface.Bounds, surface.Radius)
                 Using strokePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, surface.Dpi)}
-                    strokePaint.Color = toneColor.WithAlpha(If(unread, CByte(126), CByte(54)))
+                    strokePaint.Color = toneColor.WithAlpha(If(unread, NotificationPanelTokens.UnreadRowStrokeAlpha, NotificationPanelTokens.ReadRowStrokeAlpha))
                     canvas.DrawPath(rowPath, strokePaint)
                 End Using
             End Using
