@@ -340,9 +340,9 @@ Namespace ZenleNor.Controls
         Friend Function MeasureIntrinsicSize(context As DRAVOLIOSizeContext,
                                              intent As DRAVOLIOSize) As DRAVOLIOSizeResult Implements ZenleNor.Layout.IMASIntrinsicSizeContract.MeasureIntrinsicSize
             Dim resolvedContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
-            Dim preferredPx = New SKSize(520.0F, 420.0F)
-            Dim minPx = New SKSize(360.0F, 260.0F)
-            Dim defaultPaddingPx = New DRAVOLIOLayoutInset(16.0F, 16.0F, 16.0F, 16.0F)
+            Dim preferredPx = New SKSize(CommandPaletteTokens.DesiredWidthDip, CommandPaletteTokens.DesiredHeightDip)
+            Dim minPx = New SKSize(CommandPaletteTokens.MinWidthDip, CommandPaletteTokens.MinHeightDip)
+            Dim defaultPaddingPx = New DRAVOLIOLayoutInset(CommandPaletteTokens.PaddingDip, CommandPaletteTokens.PaddingDip, CommandPaletteTokens.PaddingDip, CommandPaletteTokens.PaddingDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 preferredPx,
