@@ -883,7 +883,7 @@ Namespace ZenleNor.Controls
 
             ' Entries past the first 48 cannot be shown, selected or scrolled to, and 48 is also
             ' the upper bound of ResolveVisibleRowCount.
-            Dim limitedEntries = entries.Take(48).ToArray()
+            Dim limitedEntries = entries.Take(CommandPaletteTokens.MaxRenderedRows).ToArray()
             Dim rows As New List(Of PaletteRow)()
             Dim layoutPlan = If(plan, _lastLayoutPlan)
             If layoutPlan Is Nothing Then
@@ -983,7 +983,7 @@ Namespace ZenleNor.Controls
         ''' yet.
         ''' </summary>
         Private Function ResolveVisibleRowCount() As Integer
-            If _lastBoundsPx.IsEmpty Then Return 48
+            If _lastBoundsPx.IsEmpty Then Return CommandPaletteTokens.MaxRenderedRows
 
             Dim plan = If(_lastLayoutPlan, DRAVOLIOCommandPaletteLayoutPlan.Create(Nothing))
             Dim resultsRect = ResolveResultsRect(_lastBoundsPx, plan)
@@ -991,7 +991,7 @@ Namespace ZenleNor.Controls
 
             Dim rowHeight = plan.RowHeightPx
             Dim rowGap = plan.RowGapPx
-            Return Math.Max(1, Math.Min(48, CInt(Math.Floor((resultsRect.Height + rowGap) / Math.Max(1.0F, rowHeight + rowGap)))))
+            Return Math.Max(1, Math.Min(CommandPaletteTokens.MaxRenderedRows, CInt(Math.Floor((resultsRect.Height + rowGap) / Math.Max(1.0F, rowHeight + rowGap)))))
         End Function
 
         Private Function ResolveMaxTopRowIndex() As Integer
