@@ -473,7 +473,7 @@ Namespace ZenleNor.Controls
                 canvas.DrawRoundRect(searchRect, searchRadius, searchRadius, fillPaint)
             End Using
 
-            Using strokePaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = If(HasKeyboardFocusVisual(), plan.FocusStrokePx, plan.StrokePx), .Color = ResolveAccentColor(ctx).WithAlpha(If(HasKeyboardFocusVisual(), CByte(190), CByte(74)))}
+            Using strokePaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = If(HasKeyboardFocusVisual(), plan.FocusStrokePx, plan.StrokePx), .Color = ResolveAccentColor(ctx).WithAlpha(If(HasKeyboardFocusVisual(), CommandPaletteTokens.FocusAlpha, CommandPaletteTokens.BorderAlpha))}
                 canvas.DrawRoundRect(searchRect, searchRadius, searchRadius, strokePaint)
             End Using
 
@@ -573,7 +573,7 @@ Namespace ZenleNor.Controls
             Dim isHovered = row.Index = _hoverIndex
 
             If isSelected OrElse isHovered Then
-                Using highlightPaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveAccentColor(ctx).WithAlpha(If(isSelected, CByte(48), CByte(28)))}
+                Using highlightPaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveAccentColor(ctx).WithAlpha(If(isSelected, CommandPaletteTokens.RowSelectedAlpha, CommandPaletteTokens.RowHoverAlpha))}
                     Dim radius = plan.RowRadiusPx
                     canvas.DrawRoundRect(rowRect, radius, radius, highlightPaint)
                 End Using
@@ -611,7 +611,7 @@ Namespace ZenleNor.Controls
             Dim titleColor = If(row.Enabled,
                                 ResolveTitleColor(ctx).WithAlpha(222),
                                 ResolveMutedColor(ctx).WithAlpha(104))
-            Dim mutedColor = ResolveMutedColor(ctx).WithAlpha(If(row.Enabled, CByte(166), CByte(104)))
+            Dim mutedColor = ResolveMutedColor(ctx).WithAlpha(If(row.Enabled, CommandPaletteTokens.MutedAlpha, CommandPaletteTokens.DisabledAlpha))
 
             If plan.ShowCategory AndAlso categoryRect.Width > (8.0F * dpi) Then
                 Dim categoryText = If(row.Entry.Category, String.Empty)
