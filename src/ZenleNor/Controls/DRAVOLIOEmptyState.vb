@@ -139,20 +139,20 @@ Namespace ZenleNor.Controls
             Dim contentWidth As Single = Math.Max(titleSize.Width, descriptionSize.Width)
             ' The 56 is the 28 + 28 horizontal padding. Content 180 wide gives max(300, 236) =
             ' 300, and content 500 wide gives 56 + 420 = 476.
-            Dim desiredWidth As Single = Math.Max(300.0F, 56.0F + Math.Min(contentWidth, 420.0F))
+            Dim desiredWidth As Single = Math.Max(Values.EmptyStateTokens.MinWidthDip, 56.0F + Math.Min(contentWidth, Values.EmptyStateTokens.MaxTextWidthDip))
             ' The height is built from fixed slots. With the illustration it is 26 + 64 + 16 + 56
             ' + 7 + 66 + 26 = 261. Without it the sum is 181, which is raised to the 190 floor.
-            Dim desiredHeight As Single = Math.Max(190.0F,
-                26.0F +
+            Dim desiredHeight As Single = Math.Max(Values.EmptyStateTokens.MinHeightDip,
+                Values.EmptyStateTokens.PaddingTopDip +
                 illustrationHeight +
-                (If(_showIllustration, 16.0F, 0.0F)) +
+                (If(_showIllustration, Values.EmptyStateTokens.IllustrationTextGapDip, 0.0F)) +
                 56.0F +
-                7.0F +
+                Values.EmptyStateTokens.TitleDescriptionGapDip +
                 66.0F +
-                26.0F)
+                Values.EmptyStateTokens.PaddingBottomDip)
 
-            Dim minSize As New SKSize(300.0F, 190.0F)
-            Dim padding As New DRAVOLIOLayoutInset(28.0F, 26.0F, 28.0F, 26.0F)
+            Dim minSize As New SKSize(Values.EmptyStateTokens.MinWidthDip, Values.EmptyStateTokens.MinHeightDip)
+            Dim padding As New DRAVOLIOLayoutInset(Values.EmptyStateTokens.PaddingHorizontalDip, Values.EmptyStateTokens.PaddingTopDip, Values.EmptyStateTokens.PaddingHorizontalDip, Values.EmptyStateTokens.PaddingBottomDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 New SKSize(desiredWidth, desiredHeight),
@@ -170,12 +170,12 @@ Namespace ZenleNor.Controls
 
         Private Function MeasureText(context As DRAVOLIOSizeContext, text As String, style As DRAVOLIOTextStyle) As SKSize
             ' Empty text is measured as a single space so it still yields a line height.
-            Return DRAVOLIOLayoutTextMeasureGateway.Measure(If(context Is Nothing, Nothing, context.IntegrationContext), If(String.IsNullOrEmpty(text), " ", text), style, 420.0F, True).Size
+            Return DRAVOLIOLayoutTextMeasureGateway.Measure(If(context Is Nothing, Nothing, context.IntegrationContext), If(String.IsNullOrEmpty(text), " ", text), style, Values.EmptyStateTokens.MaxTextWidthDip, True).Size
         End Function
 
         Private Function ResolveIllustrationSlotHeight() As Single
             If Not _showIllustration Then Return 0.0F
-            Return 64.0F
+            Return Values.EmptyStateTokens.IllustrationDiameterDip
         End Function
 
         Private Shared Function CreateSizeContext(context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
