@@ -222,10 +222,10 @@ Namespace ZenleNor.Controls
             ' These insets are the logical 28/26 padding reported by MeasureIntrinsicSize, scaled
             ' to pixels.
             Dim contentRect As New SKRect(
-                bounds.Left + 28.0F * dpi,
-                bounds.Top + 26.0F * dpi,
-                bounds.Right - 28.0F * dpi,
-                bounds.Bottom - 26.0F * dpi)
+                bounds.Left + Values.EmptyStateTokens.PaddingHorizontalDip * dpi,
+                bounds.Top + Values.EmptyStateTokens.PaddingTopDip * dpi,
+                bounds.Right - Values.EmptyStateTokens.PaddingHorizontalDip * dpi,
+                bounds.Bottom - Values.EmptyStateTokens.PaddingBottomDip * dpi)
             Dim title As String = ResolveTitleText()
             Dim description As String = ResolveDescriptionText()
 
@@ -241,7 +241,7 @@ Namespace ZenleNor.Controls
                     Return
             End Select
 
-            Dim wrapWidth As Single = Math.Min(contentRect.Width, 420.0F * dpi)
+            Dim wrapWidth As Single = Math.Min(contentRect.Width, Values.EmptyStateTokens.MaxTextWidthDip * dpi)
             Dim titleLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(title, titlePaint, wrapWidth, DRAVOLIOEmptyStateContentPolicy.MaxTitleLines)
             Dim descriptionLines As List(Of String) = DRAVOLIOEmptyStateContentPolicy.BuildWrappedLines(description, descriptionPaint, wrapWidth, DRAVOLIOEmptyStateContentPolicy.MaxDescriptionLines)
             ' Resolved once from both texts so the title and description always align the same
