@@ -171,12 +171,12 @@ Friend NotInheritable Class DRAVOLIOEmptyStateContentPolicy
         Dim safeTitleLines As Integer = Math.Max(1, titleLineCount)
         Dim safeDescLines As Integer = Math.Max(1, descriptionLineCount)
 
-        Dim illustrationSize As Single = If(showIllustration, 64.0F * safeDpi, 0.0F)
-        Dim illustrationGap As Single = If(showIllustration, 16.0F * safeDpi, 0.0F)
+        Dim illustrationSize As Single = If(showIllustration, EmptyStateTokens.IllustrationDiameterDip * safeDpi, 0.0F)
+        Dim illustrationGap As Single = If(showIllustration, EmptyStateTokens.IllustrationTextGapDip * safeDpi, 0.0F)
 
-        Dim titleLineHeight As Single = 28.0F * safeDpi
-        Dim descLineHeight As Single = 22.0F * safeDpi
-        Dim sectionGap As Single = 7.0F * safeDpi
+        Dim titleLineHeight As Single = EmptyStateTokens.TitleLineHeightDip * safeDpi
+        Dim descLineHeight As Single = EmptyStateTokens.DescriptionLineHeightDip * safeDpi
+        Dim sectionGap As Single = EmptyStateTokens.TitleDescriptionGapDip * safeDpi
 
         ' Worked example at dpi 1 with the illustration shown, 2 title lines and 3 description
         ' lines: 64 + 16 + 56 + 7 + 66 = 209 px. That block is centred on content.MidY. When
@@ -208,7 +208,7 @@ Friend NotInheritable Class DRAVOLIOEmptyStateContentPolicy
         End If
 
         ' The text column is centred and is at most 420 px at dpi 1.
-        Dim textWidth As Single = Math.Min(content.Width, 420.0F * safeDpi)
+        Dim textWidth As Single = Math.Min(content.Width, EmptyStateTokens.MaxTextWidthDip * safeDpi)
         Dim textLeft As Single = content.MidX - textWidth / 2.0F
         Dim textRight As Single = content.MidX + textWidth / 2.0F
 
