@@ -269,7 +269,7 @@ Namespace ZenleNor.Controls
             Dim textMuted As SKColor = DRAVOLIOEmptyStateContentPolicy.ResolveDescriptionColor(ctx)
             ' For a 64px slot the corner radius is 7.68. The card spans 13.44..50.56 across and
             ' 16..50.56 down, which gives 37.12 x 34.56.
-            Dim baseRadius As Single = Math.Max(1.0F, bounds.Width * 0.12F)
+            Dim baseRadius As Single = Math.Max(1.0F, bounds.Width * Values.EmptyStateTokens.IllustrationCornerRatio)
 
             Using halo As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(30)}
                 ' The halo's diameter equals the slot width and it is centred, so a slot that is
@@ -294,7 +294,7 @@ Namespace ZenleNor.Controls
             Using borderPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
-                .StrokeWidth = Math.Max(1.0F, 1.2F * dpi),
+                .StrokeWidth = Math.Max(1.0F, Values.EmptyStateTokens.IllustrationStrokeDip * dpi),
                 .Color = accent.WithAlpha(150)
             }
                 canvas.DrawRoundRect(cardRect, baseRadius, baseRadius, borderPaint)
