@@ -197,20 +197,20 @@ Namespace ZenleNor.Controls
             ' The 4 matches the title-to-message spacing in DrawTextBlock, and the 21 matches the
             ' message line-height floor at 1x DPI, so the measured height agrees with the height
             ' the renderer lays out. Example: a 16 title and a 19 message give 16 + 4 + 21 = 41.
-            Dim textHeight = titleSize.Height + 4.0F + Math.Max(messageSize.Height, 21.0F)
+            Dim textHeight = titleSize.Height + StatusBannerTokens.TitleMessageGapDip + Math.Max(messageSize.Height, StatusBannerTokens.MessageLineHeightDip)
 
             ' Width is the leading reserve plus the widest single line plus a 20-unit trailing
             ' margin, with a floor of 320. Example: with the icon shown, 92 + 200 + 20 = 312,
             ' which becomes 320.
-            Dim idealWidth = Math.Max(320.0F, leadingReserve + textWidth + 20.0F)
+            Dim idealWidth = Math.Max(StatusBannerTokens.MinWidthDip, leadingReserve + textWidth + StatusBannerTokens.PaddingRightDip)
             ' There are 14 units of padding above and below the text, the same 14 that
             ' ResolveTextRect insets. Example: a text height of 41 gives 69, which is raised to
             ' the 86 floor.
-            Dim idealHeight = Math.Max(86.0F, 14.0F + textHeight + 14.0F)
-            Dim minSize = New SKSize(320.0F, 86.0F)
+            Dim idealHeight = Math.Max(StatusBannerTokens.MinHeightDip, StatusBannerTokens.PaddingTopDip + textHeight + StatusBannerTokens.PaddingBottomDip)
+            Dim minSize = New SKSize(StatusBannerTokens.MinWidthDip, StatusBannerTokens.MinHeightDip)
             ' This padding uses the same leading reserve and the same 14/20 margins as the ideal
             ' size above, so the padding stays consistent with the measurement.
-            Dim defaultPadding = New DRAVOLIOLayoutInset(ResolveLeadingContentReserve(), 14.0F, 20.0F, 14.0F)
+            Dim defaultPadding = New DRAVOLIOLayoutInset(ResolveLeadingContentReserve(), StatusBannerTokens.PaddingTopDip, StatusBannerTokens.PaddingRightDip, StatusBannerTokens.PaddingBottomDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 New SKSize(idealWidth, idealHeight),
@@ -246,7 +246,7 @@ Namespace ZenleNor.Controls
         Private Function ResolveLeadingContentReserve() As Single
             If _showIcon Then
                 Dim iconSlot = 52.0F
-                Dim iconGap = 15.0F
+                Dim iconGap = StatusBannerTokens.IconGapDip
                 Dim textInset = 25.0F
                 Return iconSlot + iconGap + textInset
             End If
