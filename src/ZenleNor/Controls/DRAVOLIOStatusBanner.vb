@@ -341,7 +341,7 @@ Namespace ZenleNor.Controls
             Dim accentWidth = Math.Min(
                 DRAVOLIOStatusBannerVisualPolicy.ResolveAccentSegmentWidth(showIcon) * safeDpi,
                 Math.Max(0.0F, bounds.Width))
-            Dim contentInset = 2.0F * safeDpi
+            Dim contentInset = StatusBannerTokens.ContentSurfaceInsetDip * safeDpi
 
             If isRtl Then
                 layout.AccentRect = New SKRect(
@@ -360,7 +360,7 @@ Namespace ZenleNor.Controls
             If showIcon Then
                 ' The plate overlaps the accent by up to 22 DIP but never by more than half the
                 ' accent width, so part of the accent always stays visible beside the plate.
-                Dim plateOverlap = Math.Min(22.0F * safeDpi, Math.Max(0.0F, accentWidth * 0.5F))
+                Dim plateOverlap = Math.Min(StatusBannerTokens.AccentContentOverlapDip * safeDpi, Math.Max(0.0F, accentWidth * 0.5F))
                 ' The text side keeps at least 80 DIP or 36% of the width, whichever is larger,
                 ' capped at the full width. Example: a width of 400 at 1x gives max(80, 144) =
                 ' 144.
@@ -395,7 +395,7 @@ Namespace ZenleNor.Controls
                     ' The badge tracks the height minus 16 DIP, clamped between 18 and 50 DIP.
                     ' Example: a height of 86 at 1x gives 70, clamped to 50; a height of 30 gives
                     ' 14, raised to 18.
-                    Dim badgeSize = Math.Min(50.0F * safeDpi, Math.Max(18.0F * safeDpi, bounds.Height - 16.0F * safeDpi))
+                    Dim badgeSize = Math.Min(StatusBannerTokens.IconBadgeDiameterDip * safeDpi, Math.Max(18.0F * safeDpi, bounds.Height - 16.0F * safeDpi))
                     ' The badge is centered on the plate's leading edge, so it straddles the seam
                     ' between the accent and the plate.
                     Dim badgeCenterX As Single = If(isRtl, layout.ContentPlateRect.Right, layout.ContentPlateRect.Left)
