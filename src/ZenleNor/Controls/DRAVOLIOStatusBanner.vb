@@ -442,27 +442,27 @@ Namespace ZenleNor.Controls
                                                 isRtl As Boolean,
                                                 dpi As Single) As SKRect
             ' The 14 DIP top and bottom insets match the vertical padding in MeasureIntrinsicSize.
-            Dim textTop = bounds.Top + 14.0F * dpi
-            Dim textBottom = bounds.Bottom - 14.0F * dpi
+            Dim textTop = bounds.Top + StatusBannerTokens.PaddingTopDip * dpi
+            Dim textBottom = bounds.Bottom - StatusBannerTokens.PaddingBottomDip * dpi
 
             If showIcon Then
-                Dim badgeInset = 20.0F * dpi
+                Dim badgeInset = StatusBannerTokens.ContentTextInsetDip * dpi
                 Dim textLeft = contentPlateRect.Left + badgeInset
                 Dim textRight = contentPlateRect.Right - badgeInset
 
                 If isRtl Then
                     ' In RTL the text ends 15 DIP before the badge; in LTR it starts 15 DIP after
                     ' it. In both cases the text stays at least 20 DIP inside the plate.
-                    textRight = Math.Min(textRight, iconBadgeRect.Left - 15.0F * dpi)
+                    textRight = Math.Min(textRight, iconBadgeRect.Left - StatusBannerTokens.IconGapDip * dpi)
                 Else
-                    textLeft = Math.Max(textLeft, iconBadgeRect.Right + 15.0F * dpi)
+                    textLeft = Math.Max(textLeft, iconBadgeRect.Right + StatusBannerTokens.IconGapDip * dpi)
                 End If
 
                 Return New SKRect(textLeft, textTop, textRight, textBottom)
             Else
                 ' Without the badge, the leading side reserves 10 + 20 = 30 DIP and the trailing
                 ' side reserves 20 DIP. This mirrors the 30-unit reserve used in measurement.
-                Dim emphasisWidth = 10.0F * dpi
+                Dim emphasisWidth = StatusBannerTokens.AccentSegmentWithoutIconWidthDip * dpi
                 Dim emphasisGap = 20.0F * dpi
 
                 If isRtl Then
