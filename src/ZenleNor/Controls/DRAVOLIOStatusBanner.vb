@@ -787,9 +787,9 @@ Namespace ZenleNor.Controls
 
             ' Line height is the larger of a DIP floor and 1.25 times the font size. The title
             ' spacing and line heights match the 4 and 21 used in measurement.
-            Dim titleLineHeight = Math.Max(18.0F * dpi, titlePaint.TextSize * 1.25F)
-            Dim messageLineHeight = Math.Max(21.0F * dpi, messagePaint.TextSize * 1.25F)
-            Dim titleSpacing = 4.0F * dpi
+            Dim titleLineHeight = Math.Max(StatusBannerTokens.TitleLineHeightDip * dpi, titlePaint.TextSize * 1.25F)
+            Dim messageLineHeight = Math.Max(StatusBannerTokens.MessageLineHeightDip * dpi, messagePaint.TextSize * 1.25F)
+            Dim titleSpacing = StatusBannerTokens.TitleMessageGapDip * dpi
             Dim totalHeight = titleLineHeight + titleSpacing + messageLineHeight * Math.Max(1, messageLines.Count)
             ' The block is centered vertically. Example at 1x with a two-line message: 18 + 4 + 21
             ' * 2 = 64, so the text starts 32 above the middle.
