@@ -109,7 +109,7 @@ Namespace ZenleNor.Controls
         End Function
 
         Friend Shared Function ResolveAccentSegmentWidth(showIcon As Boolean) As Single
-            Return If(showIcon, 74.0F, 10.0F)
+            Return If(showIcon, Values.StatusBannerTokens.AccentSegmentWithIconWidthDip, Values.StatusBannerTokens.AccentSegmentWithoutIconWidthDip)
         End Function
 
         ''' <summary>
