@@ -281,11 +281,11 @@ Namespace ZenleNor.Controls
             ' With no sections the minimum height is a fixed 42. Otherwise it is one header
             ' height, so a fully collapsed first section still fits. The minimum width is always
             ' 240 and the maximum is unbounded.
-            Dim minHeight As Single = If(Me._sections.Count = 0, 42.0F, plan.HeaderHeightDip)
+            Dim minHeight As Single = If(Me._sections.Count = 0, Values.AccordionTokens.EmptyHeightDip, plan.HeaderHeightDip)
 
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
-                New SKSize(240.0F, minHeight),
+                New SKSize(Values.AccordionTokens.MinWidthDip, minHeight),
                 New SKSize(Single.PositiveInfinity, Single.PositiveInfinity),
                 DRAVOLIOSize.Normalize(intent),
                 contextualSize,
@@ -311,11 +311,11 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Private Function MeasureSections(context As DRAVOLIOSizeContext, plan As DRAVOLIOAccordionLayoutPlan) As SKSize
             Dim width As Single = ResolveFiniteAvailableWidth(context)
-            Dim maxWidth As Single = 240.0F
+            Dim maxWidth As Single = Values.AccordionTokens.MinWidthDip
             Dim totalHeight As Single = 0.0F
 
             If Me._sections.Count = 0 Then
-                Return New SKSize(maxWidth, 42.0F)
+                Return New SKSize(maxWidth, Values.AccordionTokens.EmptyHeightDip)
             End If
 
             For index As Integer = 0 To Me._sections.Count - 1
