@@ -346,7 +346,7 @@ Namespace ZenleNor.Controls
                                                plan As DRAVOLIOAccordionLayoutPlan) As SKSize
             If section Is Nothing Then Return SKSize.Empty
 
-            Dim sectionWidth As Single = Math.Max(240.0F, availableWidth)
+            Dim sectionWidth As Single = Math.Max(Values.AccordionTokens.MinWidthDip, availableWidth)
             Dim sectionContext As DRAVOLIOSizeContext = If(context, DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(Nothing))
             Dim sectionAvailable As New DRAVOLIOSizeContext(
                 New SKSize(sectionWidth, Single.PositiveInfinity),
@@ -368,11 +368,11 @@ Namespace ZenleNor.Controls
         ''' are raised to 240. Example: 180 gives 240, and 500 stays 500.
         ''' </summary>
         Private Shared Function ResolveFiniteAvailableWidth(context As DRAVOLIOSizeContext) As Single
-            If context Is Nothing Then Return 240.0F
+            If context Is Nothing Then Return Values.AccordionTokens.MinWidthDip
 
             Dim width As Single = context.AvailableSize.Width
-            If Single.IsNaN(width) OrElse Single.IsInfinity(width) OrElse width <= 0 Then Return 240.0F
-            Return Math.Max(width, 240.0F)
+            If Single.IsNaN(width) OrElse Single.IsInfinity(width) OrElse width <= 0 Then Return Values.AccordionTokens.MinWidthDip
+            Return Math.Max(width, Values.AccordionTokens.MinWidthDip)
         End Function
 
         ''' <summary>
