@@ -567,7 +567,7 @@ Namespace ZenleNor.Controls
             ' 42, 0.5 gives 26.88, and 2 gives 52.92.
             Me._HeaderHeightDip = Math.Max(22.0F, 42.0F * Clamp(resolvedProfile.ChromeScale, 0.64F, 1.26F))
             ' Gap is 8 × GapScale clamped to 0.5–1.2, which gives 4 to 9.6.
-            Me._SectionGapDip = 8.0F * Clamp(resolvedProfile.GapScale, 0.5F, 1.2F)
+            Me._SectionGapDip = Values.AccordionTokens.SectionGapDip * Clamp(resolvedProfile.GapScale, 0.5F, 1.2F)
             Me._IsCollapsed = resolvedProfile.IsCollapsed
         End Sub
 

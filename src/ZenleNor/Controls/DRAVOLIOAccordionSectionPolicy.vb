@@ -56,7 +56,7 @@ Namespace ZenleNor.Controls
         ''' </summary>
         Friend Shared Function ResolveSectionTop(previousBottom As Single, isFirst As Boolean) As Single
             If isFirst Then Return previousBottom
-            Return previousBottom + 8.0F
+            Return previousBottom + Values.AccordionTokens.SectionGapDip
         End Function
 
         ''' <summary>
