@@ -97,9 +97,9 @@ Friend NotInheritable Class DRAVOLIOGroupBoxSurfacePolicy
     Friend Shared Function ResolveHeaderHeight(ByVal title As String, ByVal reserveHeaderWhenEmpty As Boolean) As Single
         ' When reserving is requested, the 34-unit header is kept even for an empty title.
         ' Otherwise only a title that is non-blank after trimming gets it.
-        If reserveHeaderWhenEmpty Then Return 34.0F
+        If reserveHeaderWhenEmpty Then Return Values.GroupBoxTokens.HeaderHeight
         If NormalizeTitle(title).Length = 0 Then Return 0.0F
-        Return 34.0F
+        Return Values.GroupBoxTokens.HeaderHeight
     End Function
 
     Friend Shared Function ResolveContentBounds(
