@@ -798,7 +798,7 @@ Namespace ZenleNor.Controls
         ' === Title notch / plate ===
         Private _titleNotchEnabled As Boolean = True
         Private _titlePlateStrength As DRAVOLIOGroupBoxTitlePlateStrength = DRAVOLIOGroupBoxTitlePlateStrength.Premium
-        Private _titleLift As Single = 0.38F
+        Private _titleLift As Single = Values.GroupBoxTokens.FloatingTitleDefaultLift
 
         Public Property TitleNotchEnabled As Boolean
             Get

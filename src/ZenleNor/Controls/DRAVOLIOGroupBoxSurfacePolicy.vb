@@ -72,7 +72,7 @@ Friend NotInheritable Class DRAVOLIOGroupBoxSurfacePolicy
     Friend Shared Function NormalizeTitleLift(ByVal value As Single) As Single
         ' Non-finite lift falls back to 0.38, while finite values are clamped to 0..1, so 1.5
         ' becomes 1.
-        If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 0.38F
+        If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return Values.GroupBoxTokens.FloatingTitleDefaultLift
         Return Math.Max(0.0F, Math.Min(1.0F, value))
     End Function
 
