@@ -713,10 +713,10 @@ Namespace ZenleNor.Controls
 
             Select Case placement
                 Case DRAVOLIOProgressBarLabelPlacement.Top, DRAVOLIOProgressBarLabelPlacement.Bottom
-                    Return 28.0F
+                    Return Values.ProgressBarTokens.LabelBlockExtent
 
                 Case DRAVOLIOProgressBarLabelPlacement.Left, DRAVOLIOProgressBarLabelPlacement.Right
-                    Return 110.0F
+                    Return Values.ProgressBarTokens.LabelSideExtent
 
                 Case Else
                     Return 0.0F
@@ -839,10 +839,10 @@ Namespace ZenleNor.Controls
         Private Shared Function ResolveDefaultLabelExtent(placement As DRAVOLIOProgressBarLabelPlacement) As Single
             Select Case NormalizeLabelPlacement(placement)
                 Case DRAVOLIOProgressBarLabelPlacement.Top, DRAVOLIOProgressBarLabelPlacement.Bottom
-                    Return 28.0F
+                    Return Values.ProgressBarTokens.LabelBlockExtent
 
                 Case DRAVOLIOProgressBarLabelPlacement.Left, DRAVOLIOProgressBarLabelPlacement.Right
-                    Return 110.0F
+                    Return Values.ProgressBarTokens.LabelSideExtent
 
                 Case Else
                     Return 0.0F
