@@ -41,7 +41,7 @@ Namespace ZenleNor.Controls
         ''' Matches the 8-unit gap that ResolveDefaultLabelGap uses for recommended sizing. Layout
         ''' and recommended size agree until LabelGap is changed.
         ''' </summary>
-        Private _labelGap As Single = 8.0F
+        Private _labelGap As Single = Values.ProgressBarTokens.LabelGap
         ''' <summary>
         ''' Zero means "use the placement default" (28 for Top/Bottom, 110 for Left/Right). Only a
         ''' positive value overrides it.
@@ -830,7 +830,7 @@ Namespace ZenleNor.Controls
                      DRAVOLIOProgressBarLabelPlacement.Bottom,
                      DRAVOLIOProgressBarLabelPlacement.Left,
                      DRAVOLIOProgressBarLabelPlacement.Right
-                    Return 8.0F
+                    Return Values.ProgressBarTokens.LabelGap
                 Case Else
                     Return 0.0F
             End Select
