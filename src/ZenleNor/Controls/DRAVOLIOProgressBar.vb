@@ -639,7 +639,7 @@ Namespace ZenleNor.Controls
         ''' 296x8 track. The result is never negative.
         ''' </summary>
         Private Shared Function ResolveContainerPaddingLogical(progressSlot As SKRect) As Single
-            Dim desired = 4.0F
+            Dim desired = Values.ProgressBarTokens.ContainerPadding
             Dim maxVerticalPadding = Math.Max(0.0F, (progressSlot.Height - 8.0F) * 0.5F)
             Dim maxHorizontalPadding = Math.Max(0.0F, (progressSlot.Width - 48.0F) * 0.5F)
             Return Math.Max(0.0F, Math.Min(desired, Math.Min(maxVerticalPadding, maxHorizontalPadding)))
