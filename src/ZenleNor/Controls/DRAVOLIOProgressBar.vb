@@ -858,7 +858,7 @@ Namespace ZenleNor.Controls
                 Case DRAVOLIOProgressBarSize.Jumbo
                     Return 420.0F
                 Case Else
-                    Return 300.0F
+                    Return Values.ProgressBarTokens.DefaultWidth
             End Select
         End Function
 
@@ -871,7 +871,7 @@ Namespace ZenleNor.Controls
                 Case DRAVOLIOProgressBarSize.Jumbo
                     Return 44.0F
                 Case Else
-                    Return 30.0F
+                    Return Values.ProgressBarTokens.Height
             End Select
         End Function
 
