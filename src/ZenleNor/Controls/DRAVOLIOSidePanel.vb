@@ -246,9 +246,9 @@ Public NotInheritable Class DRAVOLIOSidePanel
 
         ' Default is 360 x 420 and minimum is 260 x 240. Width is capped at 520 and height is
         ' unbounded.
-        Dim defaultSize As New SKSize(360.0F, 420.0F)
-        Dim minimumSize As New SKSize(260.0F, 240.0F)
-        Dim maximumSize As New SKSize(520.0F, Single.PositiveInfinity)
+        Dim defaultSize As New SKSize(DrawerTokens.DefaultWidthDip, DrawerTokens.DefaultHeightDip)
+        Dim minimumSize As New SKSize(DrawerTokens.MinWidthDip, DrawerTokens.MinHeightDip)
+        Dim maximumSize As New SKSize(DrawerTokens.MaxWidthDip, Single.PositiveInfinity)
         Dim contentInset As DRAVOLIOLayoutInset = DRAVOLIOSidePanelSurfacePolicy.ResolveContentInset()
 
         Return DRAVOLIOSizeResolver.FromMeasured(
