@@ -301,7 +301,7 @@ Public NotInheritable Class DRAVOLIOSidePanel
                            ByVal bounds As SKRect,
                            ByVal dpi As Single)
         ' The header is 56 logical units, scaled by dpi. For example, at dpi 1.5 it is 84 px tall.
-        Dim headerH As Single = 56.0F * dpi
+        Dim headerH As Single = DrawerTokens.HeaderHeightDip * dpi
         Dim header As New SKRect(bounds.Left, bounds.Top, bounds.Right, bounds.Top + headerH)
 
         Using separatorPaint As New SKPaint() With {
@@ -512,10 +512,9 @@ Public NotInheritable Class DRAVOLIOSidePanel
 
         ' A missing theme context is treated as scale 1.0.
         Dim dpi As Single = PixelSnap.SafeDpi(If(ctx Is Nothing, 1.0F, ctx.Dpi))
-        ' This repeats the 56-unit header geometry from DrawHeader. The two must change together
-        ' or the hit area drifts from the drawn button. Hit testing uses unsnapped pixel bounds,
-        ' while drawing uses snapped ones.
-        Dim header As New SKRect(bounds.Left, bounds.Top, bounds.Right, bounds.Top + 56.0F * dpi)
+        ' The header geometry is the one DrawHeader draws. Hit testing uses unsnapped pixel
+        ' bounds, while drawing uses snapped ones.
+        Dim header As New SKRect(bounds.Left, bounds.Top, bounds.Right, bounds.Top + DrawerTokens.HeaderHeightDip * dpi)
         Dim closeRect As SKRect = ResolveCloseButtonBoundsPx(header, dpi)
         Return closeRect.Contains(ptPx.X, ptPx.Y)
     End Function
