@@ -307,21 +307,21 @@ Public NotInheritable Class DRAVOLIOSidePanel
         Using separatorPaint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
+            .StrokeWidth = Math.Max(1.0F, DrawerTokens.SeparatorStrokeDip * dpi),
             .Color = ResolveSeparatorColor(ctx)
         }
             ' The separator runs along the header bottom, inset 18 units from each side. Its
             ' stroke never drops below 1 px.
             canvas.DrawLine(
-                header.Left + 18.0F * dpi,
+                header.Left + DrawerTokens.PaddingLeftDip * dpi,
                 header.Bottom,
-                header.Right - 18.0F * dpi,
+                header.Right - DrawerTokens.PaddingRightDip * dpi,
                 header.Bottom,
                 separatorPaint)
         End Using
 
         Dim titleRect As New SKRect(
-            header.Left + 18.0F * dpi,
+            header.Left + DrawerTokens.PaddingLeftDip * dpi,
             header.Top,
             header.Right - ResolveCloseReservePx(dpi),
             header.Bottom)
@@ -529,7 +529,7 @@ Public NotInheritable Class DRAVOLIOSidePanel
     ''' units, matching the 18-unit left inset. At dpi 2 that is 104 px or 36 px.
     ''' </summary>
     Private Function ResolveCloseReservePx(ByVal dpi As Single) As Single
-        If _showCloseButton = False Then Return 18.0F * dpi
+        If _showCloseButton = False Then Return DrawerTokens.PaddingRightDip * dpi
         Return 52.0F * dpi
     End Function
 
