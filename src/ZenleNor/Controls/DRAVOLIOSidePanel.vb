@@ -365,7 +365,7 @@ Public NotInheritable Class DRAVOLIOSidePanel
             }
                 ' The hover and press fill is the title color at alpha 28, or 45 while pressed,
                 ' with a 9-unit corner radius.
-                Dim radius As Single = 9.0F * dpi
+                Dim radius As Single = DrawerTokens.CloseButtonRadiusDip * dpi
                 canvas.DrawRoundRect(btn, radius, radius, hoverPaint)
             End Using
         End If
@@ -373,12 +373,12 @@ Public NotInheritable Class DRAVOLIOSidePanel
         Using paint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
-            .StrokeWidth = Math.Max(1.0F, 1.7F * dpi),
+            .StrokeWidth = Math.Max(1.0F, DrawerTokens.CloseGlyphStrokeDip * dpi),
             .StrokeCap = SKStrokeCap.Round,
             .Color = ResolveTitleColor(ctx).WithAlpha(230)
         }
             ' The X glyph is two diagonals inset 10 units from each button edge.
-            Dim pad As Single = 10.0F * dpi
+            Dim pad As Single = DrawerTokens.CloseGlyphInsetDip * dpi
             canvas.DrawLine(btn.Left + pad, btn.Top + pad, btn.Right - pad, btn.Bottom - pad, paint)
             canvas.DrawLine(btn.Right - pad, btn.Top + pad, btn.Left + pad, btn.Bottom - pad, paint)
         End Using
