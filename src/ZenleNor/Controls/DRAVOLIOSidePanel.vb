@@ -543,24 +543,24 @@ Public NotInheritable Class DRAVOLIOSidePanel
 
     Private Shared Function ResolveTitleColor(ByVal ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(CByte(245))
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(DrawerTokens.TitleTextAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(CByte(245))
+        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(DrawerTokens.TitleTextAlpha)
     End Function
 
     Private Shared Function ResolveSeparatorColor(ByVal ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(CByte(74))
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(DrawerTokens.SeparatorAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(CByte(74))
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(DrawerTokens.SeparatorAlpha)
     End Function
 
     Private Shared Function ResolveCloseFillColor(ByVal ctx As JalriRexContext,
                                                   ByVal pressed As Boolean) As SKColor
         Dim baseColor As SKColor = ResolveTitleColor(ctx)
-        Return baseColor.WithAlpha(If(pressed, CByte(45), CByte(28)))
+        Return baseColor.WithAlpha(If(pressed, DrawerTokens.ClosePressedFillAlpha, DrawerTokens.CloseHoverFillAlpha))
     End Function
 
     ''' <summary>
