@@ -30,11 +30,11 @@ Namespace ZenleNor.Controls
         Friend Shared Function NormalizeWidth(value As Single) As Single
             ' NaN fails every comparison, so it has to be caught before the clamps below or it
             ' would pass through unchanged. Any non-finite width falls back to 360.
-            If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return 360.0F
+            If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return Values.DrawerTokens.DefaultWidthDip
             ' Finite widths are clamped to 260..520. For example, 200 becomes 260 and 600 becomes
             ' 520.
-            If value < 260.0F Then Return 260.0F
-            If value > 520.0F Then Return 520.0F
+            If value < Values.DrawerTokens.MinWidthDip Then Return Values.DrawerTokens.MinWidthDip
+            If value > Values.DrawerTokens.MaxWidthDip Then Return Values.DrawerTokens.MaxWidthDip
             Return value
         End Function
 
