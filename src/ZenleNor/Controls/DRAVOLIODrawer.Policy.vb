@@ -131,7 +131,7 @@ Namespace ZenleNor.Controls
         End Function
 
         Friend Shared Function ResolveContentInset() As ZenleNor.Layout.DRAVOLIOLayoutInset
-            Return New ZenleNor.Layout.DRAVOLIOLayoutInset(18.0F, 72.0F, 18.0F, 18.0F)
+            Return New ZenleNor.Layout.DRAVOLIOLayoutInset(Values.DrawerTokens.PaddingLeftDip, 72.0F, Values.DrawerTokens.PaddingRightDip, Values.DrawerTokens.PaddingBottomDip)
         End Function
 
         Friend Shared Function ResolveContentBounds(bounds As SKRect) As SKRect
@@ -154,8 +154,8 @@ Namespace ZenleNor.Controls
             If header.Width <= 1.0F OrElse header.Height <= 1.0F Then Return SKRect.Empty
             ' At scale 1 the button is a 32 px square with a 12 px right margin. At scale 1.5 it
             ' becomes 48 px with an 18 px margin.
-            Dim size = 32.0F * scale
-            Dim right = header.Right - 12.0F * scale
+            Dim size = Values.DrawerTokens.CloseButtonSizeDip * scale
+            Dim right = header.Right - Values.DrawerTokens.CloseButtonRightInsetDip * scale
             ' The button is centred on the header's vertical midpoint and is not clipped. A header
             ' shorter than the button leaves it overhanging.
             Dim top = header.MidY - size / 2.0F
