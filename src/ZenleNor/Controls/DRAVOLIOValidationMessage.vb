@@ -129,7 +129,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         Dim ctx = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         Dim maxTextWidth = ResolveMeasureTextWidth(ctx)
         Dim textSize = MeasureText(ctx, maxTextWidth)
-        Dim measured = New SKSize(2 + ResolveIconSlotWidth() + textSize.Width + 2, Math.Max(22.0F, 3 + textSize.Height + 3))
+        Dim measured = New SKSize(2 + ResolveIconSlotWidth() + textSize.Width + 2, Math.Max(ValidationMessageTokens.MinHeightDip, 3 + textSize.Height + 3))
 
         ' The width is clamped only against a finite, positive available width. Infinite or
         ' non-positive widths leave the measured width as is.
@@ -137,7 +137,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
             measured.Width = Math.Min(measured.Width, ctx.AvailableSize.Width)
         End If
 
-        Dim minimum = New SKSize(96.0F, 22.0F)
+        Dim minimum = New SKSize(ValidationMessageTokens.MinWidthDip, ValidationMessageTokens.MinHeightDip)
         Dim padding = New DRAVOLIOLayoutInset(2, 3, 2, 3)
         ' The maximum width is 2 + slot + 420 + 2, which is 444 with the icon, so it matches the
         ' widest text allowed. The height is unbounded.
@@ -188,7 +188,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         Dim textBounds = New SKRect(pixelBounds.Left + 2 * dpi, pixelBounds.Top + 3 * dpi, pixelBounds.Right - 2 * dpi, pixelBounds.Bottom - 3 * dpi)
         If textBounds.Width <= 1.0F OrElse textBounds.Height <= 1.0F Then Return
         If _showIcon AndAlso _state <> DRAVOLIOTextValidationState.None Then
-            Dim iconSize = 14.0F * dpi
+            Dim iconSize = ValidationMessageTokens.IconDiameterDip * dpi
             ' The icon is centered in the 22-DIP minimum row so it lines up with the first text
             ' line. At dpi 1.5 the icon is 21 px with a 6 px top offset.
             Dim iconBounds = New SKRect(textBounds.Left, textBounds.Top + Math.Max(0.0F, (22 * dpi - iconSize) / 2), textBounds.Left + iconSize, textBounds.Top + Math.Max(0.0F, (22 * dpi - iconSize) / 2) + iconSize)
