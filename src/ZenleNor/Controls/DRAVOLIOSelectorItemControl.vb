@@ -180,7 +180,7 @@ Namespace ZenleNor.Controls
         Friend Function WithRowHeight(preferredDp As Single) As DRAVOLIOSelectorItemControl
             ' Preferred row height is kept within a 36 to 50 dp range unless the three-argument
             ' overload is used.
-            Return WithRowHeight(preferredDp, 36.0F, 50.0F)
+            Return WithRowHeight(preferredDp, Values.SelectorItemTokens.MinRowHeight, Values.SelectorItemTokens.MaxRowHeight)
         End Function
 
         <EditorBrowsable(EditorBrowsableState.Advanced)>
