@@ -159,7 +159,7 @@ Namespace ZenleNor.Composition
             Dim labelNode As IMASLayoutNode =
                 DRAVOLIOComposition.Vertical(
                     labelChildren.ToArray(),
-                    If(Description Is Nothing, 0.0F, 4.0F),
+                    If(Description Is Nothing, 0.0F, DRAVOLIOCompositionPageSizeTokens.RowDescriptionSpacing),
                     DRAVOLIOLayoutThickness.None(),
                     DRAVOLIOLayoutAlignment.Stretch)
 

@@ -636,7 +636,7 @@ Namespace ZenleNor.Composition
             ' A 4-unit gap separates the value from its description. If the description is hidden,
             ' only one child is visible and no gap is applied.
             Dim valueStack As IMASLayoutNode = DRAVOLIOComposition.Vertical(valueChildren.ToArray(),
-                                                                        If(Description Is Nothing, 0.0F, 4.0F),
+                                                                        If(Description Is Nothing, 0.0F, DRAVOLIOCompositionPageSizeTokens.RowDescriptionSpacing),
                                                                         DRAVOLIOLayoutThickness.None(),
                                                                         DRAVOLIOLayoutAlignment.Stretch)
 
