@@ -12,9 +12,9 @@ Namespace ZenleNor.Composition
     ''' </summary>
     <EditorBrowsable(EditorBrowsableState.Advanced)>
     Friend NotInheritable Class DRAVOLIOSelectionDialogPage
-        Private Const DEFAULT_SPACING As Single = 12.0F
-        Private Const DEFAULT_TOOLBAR_SPACING As Single = 10.0F
-        Private Const DEFAULT_ACTIONS_SPACING As Single = 10.0F
+        Private Const DEFAULT_SPACING As Single = DRAVOLIOCompositionPageSizeTokens.SelectionDialogSpacing
+        Private Const DEFAULT_TOOLBAR_SPACING As Single = DRAVOLIOCompositionPageSizeTokens.SelectionDialogToolbarSpacing
+        Private Const DEFAULT_ACTIONS_SPACING As Single = DRAVOLIOCompositionPageSizeTokens.SelectionDialogActionsSpacing
         ''' <summary>
         ''' Zero leaves the content uncapped, because WrapMaxContentWidth only wraps the node when
         ''' IsFinitePositive accepts the width.
