@@ -14,7 +14,7 @@ Namespace ZenleNor.Layout
             ' After SafeDpi, dpi is used as the multiplier from DIP to pixels.
             dpi = PixelSnap.SafeDpi(dpi)
             ' A negative pad means the 14 DIP default. An explicit 0 is kept as no padding.
-            If leftPadDip < 0.0F Then leftPadDip = 14.0F
+            If leftPadDip < 0.0F Then leftPadDip = Values.InputTokens.PaddingX
             Dim lp As Single = leftPadDip * dpi
             Dim rp As Single = rightPadDip * dpi
             Dim iw = iconBlockWidthDip * dpi
@@ -23,7 +23,7 @@ Namespace ZenleNor.Layout
         End Function
         Friend Shared Function ComputeInputIconSlotRect(r As SKRect, dpi As Single) As SKRect
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim leftPad As Single = 14.0F * dpi
+            Dim leftPad As Single = Values.InputTokens.PaddingX * dpi
             Dim idealSize = 18.0F * dpi
             ' The icon size is the smaller of 18 DIP and the larger of 8 DIP and 55% of the
             ' height. Example at dpi 1 and height 24: max(8, 13.2) is 13.2, then min(18, 13.2) is
@@ -44,7 +44,7 @@ Namespace ZenleNor.Layout
         End Function
         Friend Shared Function ComputeInputContentRect(r As SKRect, dpi As Single, hasIcon As Boolean, Optional rightReservedWidthDip As Single = 0.0F) As SKRect
             dpi = PixelSnap.SafeDpi(dpi)
-            Dim padL As Single = 14.0F * dpi
+            Dim padL As Single = Values.InputTokens.PaddingX * dpi
             Dim inset = DRAVOLIOSurfaceInteractionRing.GetMetrics(dpi, -1.0F, -1.0F, -1.0F, -1.0F).RingPathInsetPx
             Dim left = r.Left + padL + inset
             Dim right = r.Right - padL - inset
