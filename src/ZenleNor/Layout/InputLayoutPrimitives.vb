@@ -24,7 +24,7 @@ Namespace ZenleNor.Layout
         Friend Shared Function ComputeInputIconSlotRect(r As SKRect, dpi As Single) As SKRect
             dpi = PixelSnap.SafeDpi(dpi)
             Dim leftPad As Single = Values.InputTokens.PaddingX * dpi
-            Dim idealSize = 18.0F * dpi
+            Dim idealSize = Values.InputTokens.IconSize * dpi
             ' The icon size is the smaller of 18 DIP and the larger of 8 DIP and 55% of the
             ' height. Example at dpi 1 and height 24: max(8, 13.2) is 13.2, then min(18, 13.2) is
             ' 13.2, so the icon is a 13.2 px square centred vertically.
