@@ -11,8 +11,7 @@ Namespace ZenleNor.Layout
         Private Sub New()
         End Sub
 
-        ' تمت تغطية التحميل الأول بهذه الدالة: الحارس، القراءة الآمنة، التعداد القانوني، القيمة التالفة، fallback الثابت، وSwallowFileSystemBoundary.
-        ' كل هذا تم تغطيته بدون استثناءات تسقط كود ودون تعقيدات غير مفيدة.
+        ' هذه الدالة تتولى التحميل الأول: الحارس، القراءة الآمنة، التعداد القانوني، القيمة التالفة، fallback الثابت، وSwallowFileSystemBoundary.
         Friend Shared Function LoadOrDefault() As DRAVOLIOSizeProfile
             Dim kind As DRAVOLIOSizeProfileKind = DRAVOLIOSizeProfileKind.Default
             Try
@@ -39,7 +38,7 @@ Namespace ZenleNor.Layout
             Return DRAVOLIOSizeProfile.Default
         End Function
 
-        ' تمت تغطية الحفظ بالكامل: تحقق النوع، التطبيع، المسار، الهيكل، الكتابة الآمنة، swallow، وفشل I/O بدون كسر.
+        ' هذه الدالة تتولى الحفظ: تحقق النوع، التطبيع، المسار، الهيكل، الكتابة الآمنة، swallow، وفشل I/O بدون كسر.
         Friend Shared Function Save(profile As DRAVOLIOSizeProfile) As Boolean
             Try
                 Dim normalized As DRAVOLIOSizeProfile = DRAVOLIOSizeProfile.Normalize(profile)
