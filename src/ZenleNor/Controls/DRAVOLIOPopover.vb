@@ -327,7 +327,7 @@ Namespace ZenleNor.Controls
             dpi = ZenleNor.General.PixelSnap.SafeDpi(dpi)
             Dim desired = DRAVOLIOPopoverPlacementPolicy.ResolveCalloutSizePx(_title, _text, dpi)
             ' The gap is 8 units scaled by the DPI factor, so at 1.5 it is 12 px.
-            Dim gap = 8.0F * dpi
+            Dim gap = Values.CalloutTokens.PlacementGapDip * dpi
             Dim safeAnchor = DRAVOLIOPopoverPlacementPolicy.NormalizeAnchorPx(anchorPx, New SKPoint(availablePx.MidX, availablePx.MidY))
             Dim effectivePlacement = DRAVOLIOPopoverPlacementPolicy.ResolveEffectivePlacement(safeAnchor, availablePx, desired, gap, _placement)
 
