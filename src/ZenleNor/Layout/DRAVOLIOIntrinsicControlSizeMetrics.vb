@@ -431,17 +431,17 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' 28 for toolbar use and 32 otherwise. The 24 floor matches ResolveGlyphButtonMinimumSize.
     ''' </summary>
     Friend Shared Function ResolveGlyphButtonDesiredSize(ByVal isToolbarIntent As Boolean) As SkiaSharp.SKSize
-        Dim sideLength As Single = If(isToolbarIntent, 28.0F, 32.0F)
-        sideLength = Math.Max(24.0F, SanitizeLength(sideLength))
+        Dim sideLength As Single = If(isToolbarIntent, Values.ButtonTokens.GlyphToolbarSide, Values.ButtonTokens.GlyphDefaultSide)
+        sideLength = Math.Max(Values.ButtonTokens.GlyphMinimumSide, SanitizeLength(sideLength))
         Return New SkiaSharp.SKSize(sideLength, sideLength)
     End Function
 
     Friend Shared Function ResolveGlyphButtonMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(24.0F, 24.0F)
+        Return New SkiaSharp.SKSize(Values.ButtonTokens.GlyphMinimumSide, Values.ButtonTokens.GlyphMinimumSide)
     End Function
 
     Friend Shared Function CreateGlyphButtonContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(4.0F)
+        Return New DRAVOLIOLayoutInset(Values.ButtonTokens.GlyphContentInset)
     End Function
 
     Friend Shared Function CreateGlyphButtonVisualOverflowInset() As DRAVOLIOLayoutInset
