@@ -603,7 +603,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     End Function
 
     Friend Shared Function ResolveTabsEmptyWidth() As Single
-        Return 220.0F
+        Return Values.TabsTokens.DefaultWidth
     End Function
 
     Friend Shared Function ResolveTabsHorizontalPaddingWidth() As Single
@@ -614,11 +614,11 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' Text plus 24, at least 72.
     ''' </summary>
     Friend Shared Function ResolveTabsItemWidth(ByVal textWidth As Single) As Single
-        Return Math.Max(72.0F, SanitizeLength(textWidth) + 24.0F + 0.0F)
+        Return Math.Max(Values.TabsTokens.ItemMinWidth, SanitizeLength(textWidth) + 24.0F + 0.0F)
     End Function
 
     Friend Shared Function ResolveTabsItemGap() As Single
-        Return 6.0F
+        Return Values.TabsTokens.ItemGap
     End Function
 
     ''' <summary>
@@ -626,19 +626,19 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' height is fixed at 40.
     ''' </summary>
     Friend Shared Function ResolveTabsDesiredSize(ByVal totalItemWidth As Single) As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(Math.Max(ResolveTabsEmptyWidth(), SanitizeLength(totalItemWidth)), 40.0F)
+        Return New SkiaSharp.SKSize(Math.Max(ResolveTabsEmptyWidth(), SanitizeLength(totalItemWidth)), Values.TabsTokens.Height)
     End Function
 
     Friend Shared Function ResolveTabsMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(Math.Max(144.0F, 84.0F), 40.0F)
+        Return New SkiaSharp.SKSize(Math.Max(Values.TabsTokens.MinWidth, 84.0F), Values.TabsTokens.Height)
     End Function
 
     Friend Shared Function CreateTabsContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(6.0F, 4.0F, 6.0F, 4.0F)
+        Return New DRAVOLIOLayoutInset(Values.TabsTokens.PaddingX, Values.TabsTokens.PaddingY, Values.TabsTokens.PaddingX, Values.TabsTokens.PaddingY)
     End Function
 
     Friend Shared Function CreateTabsVisualOverflowInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(2.0F)
+        Return New DRAVOLIOLayoutInset(Values.TabsTokens.VisualOverflowDip)
     End Function
 
     ''' <summary>
@@ -647,7 +647,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' </summary>
     Friend Shared Function CreateTabsHitOverflowInset(ByVal desiredSize As SkiaSharp.SKSize, ByVal density As DRAVOLIOControlDensity) As DRAVOLIOLayoutInset
         Dim baseInset As DRAVOLIOLayoutInset = CreateTouchHitOverflowInset(desiredSize, density)
-        Dim resolvedVerticalInset As Single = Math.Max(2.0F, baseInset.Top)
+        Dim resolvedVerticalInset As Single = Math.Max(Values.TabsTokens.TouchComfortOverflowDip, baseInset.Top)
         Return New DRAVOLIOLayoutInset(baseInset.Left, resolvedVerticalInset, baseInset.Right, resolvedVerticalInset)
     End Function
 
