@@ -566,16 +566,16 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                           ByVal outerPaddingDip As Single,
                                                           ByVal contentPadXDip As Single,
                                                           ByVal chipPreferredRowDip As Single) As SkiaSharp.SKSize
-        Dim safeItemCount As Integer = Math.Min(Math.Max(Math.Max(1, itemCount), 3), 6)
-        Dim height As Single = (SanitizeLength(chipPreferredRowDip) * safeItemCount) + (7.0F * Math.Max(0, safeItemCount - 1)) + (SanitizeLength(outerPaddingDip) * 2.0F)
+        Dim safeItemCount As Integer = Math.Min(Math.Max(Math.Max(1, itemCount), Values.SelectorItemTokens.MinVisibleRows), Values.SelectorItemTokens.MaxVisibleRows)
+        Dim height As Single = (SanitizeLength(chipPreferredRowDip) * safeItemCount) + (Values.SelectorItemTokens.RowGap * Math.Max(0, safeItemCount - 1)) + (SanitizeLength(outerPaddingDip) * 2.0F)
         ' 42 + 12 + 54 = 108 of fixed width besides both paddings.
-        Dim nonTextWidth As Single = (SanitizeLength(outerPaddingDip) * 2.0F) + (SanitizeLength(contentPadXDip) * 2.0F) + 42.0F + 12.0F + 54.0F
-        Dim width As Single = Math.Max(260.0F, nonTextWidth + SanitizeLength(widestTextWidth))
+        Dim nonTextWidth As Single = (SanitizeLength(outerPaddingDip) * 2.0F) + (SanitizeLength(contentPadXDip) * 2.0F) + Values.SelectorItemTokens.LeadingGlyphSlotWidth + Values.SelectorItemTokens.CountSlotGap + Values.SelectorItemTokens.CountSlotWidth
+        Dim width As Single = Math.Max(Values.SelectorItemTokens.DefaultWidth, nonTextWidth + SanitizeLength(widestTextWidth))
         If Not Single.IsPositiveInfinity(availableWidth) AndAlso Not Single.IsNaN(availableWidth) AndAlso availableWidth > 0.0F Then
-            width = Math.Min(width, Math.Max(195.0F, availableWidth))
+            width = Math.Min(width, Math.Max(Values.SelectorItemTokens.MinWidth, availableWidth))
         End If
 
-        Return New SkiaSharp.SKSize(width, Math.Max(120.0F, height))
+        Return New SkiaSharp.SKSize(width, Math.Max(Values.SelectorItemTokens.DefaultHeight, height))
     End Function
 
     ''' <summary>
@@ -583,7 +583,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' </summary>
     Friend Shared Function ResolveSelectorItemMinimumSize(ByVal chipMinRowDip As Single, ByVal outerPaddingDip As Single) As SkiaSharp.SKSize
         Dim minHeight As Single = Math.Max(96.0F, SanitizeLength(chipMinRowDip) * 2.0F + SanitizeLength(outerPaddingDip) * 2.0F)
-        Return New SkiaSharp.SKSize(195.0F, minHeight)
+        Return New SkiaSharp.SKSize(Values.SelectorItemTokens.MinWidth, minHeight)
     End Function
 
     Friend Shared Function CreateSelectorItemContentInset(ByVal outerPaddingDip As Single) As DRAVOLIOLayoutInset
