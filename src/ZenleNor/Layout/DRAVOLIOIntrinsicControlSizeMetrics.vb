@@ -168,8 +168,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' Single-line available 150 gives 150; available 500 gives 184. The height is fixed.
     ''' </summary>
     Friend Shared Function ResolveTextInputDesiredSize(ByVal availableSize As SkiaSharp.SKSize, ByVal multiline As Boolean) As SkiaSharp.SKSize
-        Dim preferredWidth As Single = If(multiline, 240.0F, DRAVOLIOComponentSizeContractTokens.TextInputDefaultWidth)
-        Dim preferredHeight As Single = If(multiline, 120.0F, DRAVOLIOComponentSizeContractTokens.TextInputHeight)
+        Dim preferredWidth As Single = If(multiline, Values.InputTokens.MultilineDefaultWidth, DRAVOLIOComponentSizeContractTokens.TextInputDefaultWidth)
+        Dim preferredHeight As Single = If(multiline, Values.InputTokens.MultilineDefaultHeight, DRAVOLIOComponentSizeContractTokens.TextInputHeight)
         Dim availableWidth As Single = ResolveAvailableLength(availableSize.Width, preferredWidth, False)
         If availableWidth <= 0.0F Then availableWidth = preferredWidth
         availableWidth = Math.Min(preferredWidth, availableWidth)
@@ -178,7 +178,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
 
     Friend Shared Function ResolveTextInputMinimumSize(ByVal multiline As Boolean) As SkiaSharp.SKSize
         If multiline Then
-            Return New SkiaSharp.SKSize(120.0F, 80.0F)
+            Return New SkiaSharp.SKSize(Values.InputTokens.MultilineMinWidth, Values.InputTokens.MultilineMinHeight)
         End If
         Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.TextInputMinWidth, DRAVOLIOComponentSizeContractTokens.TextInputHeight)
     End Function
