@@ -188,10 +188,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' sanitized, to 14.
     ''' </summary>
     Friend Shared Function CreateTextInputContentInset(ByVal hasLeftIcon As Boolean, ByVal rightReservedWidthDip As Single) As DRAVOLIOLayoutInset
-        Dim leftInset As Single = 14.0F
+        Dim leftInset As Single = Values.InputTokens.PaddingX
         If hasLeftIcon Then leftInset += 28.0F
-        Dim rightInset As Single = 14.0F + SanitizeLength(rightReservedWidthDip)
-        Return New DRAVOLIOLayoutInset(leftInset, 5.0F, rightInset, 5.0F)
+        Dim rightInset As Single = Values.InputTokens.PaddingX + SanitizeLength(rightReservedWidthDip)
+        Return New DRAVOLIOLayoutInset(leftInset, Values.InputTokens.PaddingY, rightInset, Values.InputTokens.PaddingY)
     End Function
 
     ''' <summary>
