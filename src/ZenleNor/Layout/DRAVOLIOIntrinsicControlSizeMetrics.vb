@@ -233,10 +233,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     Friend Shared Function ResolveTitleDesiredSize(ByVal textSize As SkiaSharp.SKSize, ByVal drawDivider As Boolean) As SkiaSharp.SKSize
         Dim textWidth As Single = SanitizeLength(textSize.Width)
         Dim textHeight As Single = SanitizeLength(textSize.Height)
-        Dim verticalPadding As Single = If(drawDivider, 18.0F, 10.0F)
-        Dim minimumHeight As Single = If(drawDivider, 34.0F, 28.0F)
+        Dim verticalPadding As Single = If(drawDivider, Values.TitleTokens.DesiredDividerExtraHeight, Values.TitleTokens.DesiredNoDividerExtraHeight)
+        Dim minimumHeight As Single = If(drawDivider, Values.TitleTokens.DesiredMinHeight, Values.TitleTokens.DesiredNoDividerMinHeight)
         Return New SkiaSharp.SKSize(
-            Math.Max(160.0F, textWidth + 64.0F),
+            Math.Max(Values.TitleTokens.DesiredMinWidth, textWidth + Values.TitleTokens.TextWidthExtra),
             Math.Max(minimumHeight, textHeight + verticalPadding))
     End Function
 
@@ -245,13 +245,13 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' </summary>
     Friend Shared Function ResolveTitleMinimumSize(ByVal textSize As SkiaSharp.SKSize, ByVal drawDivider As Boolean) As SkiaSharp.SKSize
         Dim textHeight As Single = SanitizeLength(textSize.Height)
-        Dim minimumVerticalInset As Single = If(drawDivider, 12.0F, 6.0F)
-        Return New SkiaSharp.SKSize(96.0F, Math.Max(28.0F, textHeight + minimumVerticalInset))
+        Dim minimumVerticalInset As Single = If(drawDivider, Values.TitleTokens.MinimumDividerExtraHeight, Values.TitleTokens.MinimumNoDividerExtraHeight)
+        Return New SkiaSharp.SKSize(Values.TitleTokens.MinimumWidth, Math.Max(Values.TitleTokens.MinimumHeight, textHeight + minimumVerticalInset))
     End Function
 
     Friend Shared Function CreateTitleContentInset(ByVal drawDivider As Boolean) As DRAVOLIOLayoutInset
         ' Bottom inset of 8 only when a divider is drawn.
-        Return New DRAVOLIOLayoutInset(18.0F, 0.0F, 18.0F, If(drawDivider, 8.0F, 0.0F))
+        Return New DRAVOLIOLayoutInset(Values.TitleTokens.ContentInsetX, 0.0F, Values.TitleTokens.ContentInsetX, If(drawDivider, Values.TitleTokens.ContentDividerBottomInset, 0.0F))
     End Function
 
     ''' <summary>
