@@ -459,7 +459,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         If resolvedHeight > 0.0F AndAlso safeProfile.HeightScale > 0.0F Then
             Return resolvedHeight / safeProfile.HeightScale
         End If
-        Return 46.0F
+        Return Values.SegmentedControlTokens.DefaultHeight
     End Function
 
     ''' <summary>
@@ -472,10 +472,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                               ByVal segmentCount As Integer,
                                                               ByVal profileNeutralHeight As Single) As SkiaSharp.SKSize
         Dim segments As Single = Math.Max(2, segmentCount)
-        Dim desiredWidth As Single = Math.Max(240.0F, SanitizeLength(totalLabelWidth) + (22.0F * segments))
+        Dim desiredWidth As Single = Math.Max(Values.SegmentedControlTokens.DefaultWidth, SanitizeLength(totalLabelWidth) + (Values.SegmentedControlTokens.SegmentHorizontalPadding * segments))
         Dim baseHeight As Single = SanitizeLength(profileNeutralHeight)
-        If baseHeight <= 0.0F Then baseHeight = 46.0F
-        Dim desiredHeight As Single = Math.Max(baseHeight, SanitizeLength(maxLabelHeight) + 12.0F)
+        If baseHeight <= 0.0F Then baseHeight = Values.SegmentedControlTokens.DefaultHeight
+        Dim desiredHeight As Single = Math.Max(baseHeight, SanitizeLength(maxLabelHeight) + Values.SegmentedControlTokens.HeightTextPadding)
         Return New SkiaSharp.SKSize(desiredWidth, desiredHeight)
     End Function
 
@@ -485,12 +485,12 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' </summary>
     Friend Shared Function ResolveSegmentedControlMinimumSize(ByVal desiredSize As SkiaSharp.SKSize) As SkiaSharp.SKSize
         Return New SkiaSharp.SKSize(
-            Math.Min(SanitizeLength(desiredSize.Width), 130.90909F),
-            38.666668F)
+            Math.Min(SanitizeLength(desiredSize.Width), Values.SegmentedControlTokens.ContractMinWidth),
+            Values.SegmentedControlTokens.ContractMinHeight)
     End Function
 
     Friend Shared Function CreateSegmentedControlContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(12.0F, 0.0F, 12.0F, 0.0F)
+        Return New DRAVOLIOLayoutInset(Values.SegmentedControlTokens.ContentInsetX, 0.0F, Values.SegmentedControlTokens.ContentInsetX, 0.0F)
     End Function
 
     ''' <summary>
