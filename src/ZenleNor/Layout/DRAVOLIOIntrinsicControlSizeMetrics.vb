@@ -545,14 +545,14 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' Integer floor matching the 28 width in ResolveMenuButtonMinimumSize.
     ''' </summary>
     Friend Shared Function ResolveMenuButtonWidth(ByVal value As Integer) As Integer
-        Return Math.Max(28, value)
+        Return Math.Max(DRAVOLIOComponentSizeContractTokens.MenuButtonMinimumWidth, value)
     End Function
 
     ''' <summary>
     ''' Integer floor matching the 24 height in ResolveMenuButtonMinimumSize.
     ''' </summary>
     Friend Shared Function ResolveMenuButtonHeight(ByVal value As Integer) As Integer
-        Return Math.Max(24, value)
+        Return Math.Max(DRAVOLIOComponentSizeContractTokens.MenuButtonMinimumHeight, value)
     End Function
 
     ''' <summary>
