@@ -955,8 +955,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' floored at 24. So 0 gives 36 and 10 gives 24.
     ''' </summary>
     Friend Shared Function NormalizeDataGridExtent(ByVal value As Single, ByVal isHeader As Boolean) As Single
-        Dim defaultValue As Single = If(isHeader, 36.0F, 36.0F)
-        Dim minimumValue As Single = If(isHeader, 24.0F, 24.0F)
+        Dim defaultValue As Single = If(isHeader, DRAVOLIOComponentSizeContractTokens.DataGridDefaultHeaderHeightDip, DRAVOLIOComponentSizeContractTokens.DataGridDefaultRowHeightDip)
+        Dim minimumValue As Single = If(isHeader, DRAVOLIOComponentSizeContractTokens.DataGridMinimumHeaderHeightDip, DRAVOLIOComponentSizeContractTokens.DataGridMinimumRowHeightDip)
         If value <= 0.0F OrElse Single.IsNaN(value) OrElse Single.IsInfinity(value) Then Return defaultValue
         Return Math.Max(minimumValue, value)
     End Function
