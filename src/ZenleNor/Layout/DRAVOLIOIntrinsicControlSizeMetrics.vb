@@ -965,11 +965,11 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' Row count clamped to 4..12.
     ''' </summary>
     Friend Shared Function ResolveDataGridVisibleRows(ByVal visibleRowCount As Integer) As Integer
-        Return Math.Max(4, Math.Min(12, Math.Max(1, visibleRowCount)))
+        Return Math.Max(DRAVOLIOComponentSizeContractTokens.DataGridMinimumVisibleRows, Math.Min(DRAVOLIOComponentSizeContractTokens.DataGridMaximumVisibleRows, Math.Max(1, visibleRowCount)))
     End Function
 
     Friend Shared Function ResolveDataGridDesiredWidth(ByVal columnsWidthDip As Single) As Single
-        Return Math.Max(320.0F, SanitizeLength(columnsWidthDip))
+        Return Math.Max(DRAVOLIOComponentSizeContractTokens.DataGridDefaultWidthDip, SanitizeLength(columnsWidthDip))
     End Function
 
     ''' <summary>
@@ -982,7 +982,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim safeHeaderHeight As Single = NormalizeDataGridExtent(headerHeightDip, True)
         Dim safeRowHeight As Single = NormalizeDataGridExtent(rowHeightDip, False)
         Dim desiredRows As Integer = ResolveDataGridVisibleRows(visibleRowCount)
-        Dim horizontalInsets As Single = 16.0F
+        Dim horizontalInsets As Single = DRAVOLIOComponentSizeContractTokens.DataGridDesiredHeightAllowanceDip
         Return New SkiaSharp.SKSize(
             ResolveDataGridDesiredWidth(columnsWidthDip),
             safeHeaderHeight + (safeRowHeight * desiredRows) + horizontalInsets)
@@ -996,8 +996,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                       ByVal rowHeightDip As Single) As SkiaSharp.SKSize
         Dim safeHeaderHeight As Single = NormalizeDataGridExtent(headerHeightDip, True)
         Dim safeRowHeight As Single = NormalizeDataGridExtent(rowHeightDip, False)
-        Dim horizontalInsets As Single = 12.0F
-        Return New SkiaSharp.SKSize(280.0F, safeHeaderHeight + (safeRowHeight * 3.0F) + horizontalInsets)
+        Dim horizontalInsets As Single = DRAVOLIOComponentSizeContractTokens.DataGridMinimumHeightAllowanceDip
+        Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.DataGridMinimumWidthDip, safeHeaderHeight + (safeRowHeight * DRAVOLIOComponentSizeContractTokens.DataGridMinimumRowsForMinHeight) + horizontalInsets)
     End Function
 
     ''' <summary>
