@@ -982,10 +982,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim safeHeaderHeight As Single = NormalizeDataGridExtent(headerHeightDip, True)
         Dim safeRowHeight As Single = NormalizeDataGridExtent(rowHeightDip, False)
         Dim desiredRows As Integer = ResolveDataGridVisibleRows(visibleRowCount)
-        Dim horizontalInsets As Single = DRAVOLIOComponentSizeContractTokens.DataGridDesiredHeightAllowanceDip
+        Dim heightAllowance As Single = DRAVOLIOComponentSizeContractTokens.DataGridDesiredHeightAllowanceDip
         Return New SkiaSharp.SKSize(
             ResolveDataGridDesiredWidth(columnsWidthDip),
-            safeHeaderHeight + (safeRowHeight * desiredRows) + horizontalInsets)
+            safeHeaderHeight + (safeRowHeight * desiredRows) + heightAllowance)
     End Function
 
     ''' <summary>
@@ -996,8 +996,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                       ByVal rowHeightDip As Single) As SkiaSharp.SKSize
         Dim safeHeaderHeight As Single = NormalizeDataGridExtent(headerHeightDip, True)
         Dim safeRowHeight As Single = NormalizeDataGridExtent(rowHeightDip, False)
-        Dim horizontalInsets As Single = DRAVOLIOComponentSizeContractTokens.DataGridMinimumHeightAllowanceDip
-        Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.DataGridMinimumWidthDip, safeHeaderHeight + (safeRowHeight * DRAVOLIOComponentSizeContractTokens.DataGridMinimumRowsForMinHeight) + horizontalInsets)
+        Dim heightAllowance As Single = DRAVOLIOComponentSizeContractTokens.DataGridMinimumHeightAllowanceDip
+        Return New SkiaSharp.SKSize(DRAVOLIOComponentSizeContractTokens.DataGridMinimumWidthDip, safeHeaderHeight + (safeRowHeight * DRAVOLIOComponentSizeContractTokens.DataGridMinimumRowsForMinHeight) + heightAllowance)
     End Function
 
     ''' <summary>
