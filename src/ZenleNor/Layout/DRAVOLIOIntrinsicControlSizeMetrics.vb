@@ -1067,10 +1067,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim desiredWidth As Single = SanitizeLength(intrinsicSize.Width)
 
         If availableSize.Width > 0.0F AndAlso Not Single.IsInfinity(availableSize.Width) Then
-            If availableSize.Width >= 260.0F Then
+            If availableSize.Width >= Values.OperationProgressBoxTokens.MinWidth Then
                 desiredWidth = Math.Min(desiredWidth, availableSize.Width)
             Else
-                desiredWidth = 260.0F
+                desiredWidth = Values.OperationProgressBoxTokens.MinWidth
             End If
         End If
 
@@ -1078,15 +1078,15 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     End Function
 
     Friend Shared Function ResolveOperationProgressBoxMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(260.0F, 114.0F)
+        Return New SkiaSharp.SKSize(Values.OperationProgressBoxTokens.MinWidth, 114.0F)
     End Function
 
     Friend Shared Function CreateOperationProgressBoxContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(20.0F, 16.0F, 20.0F, 16.0F)
+        Return New DRAVOLIOLayoutInset(Values.OperationProgressBoxTokens.PaddingLeft, Values.OperationProgressBoxTokens.PaddingTop, Values.OperationProgressBoxTokens.PaddingRight, Values.OperationProgressBoxTokens.PaddingBottom)
     End Function
 
     Friend Shared Function CreateOperationProgressBoxVisualOverflowInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(8.0F)
+        Return New DRAVOLIOLayoutInset(Values.OperationProgressBoxTokens.VisualOverflowDip)
     End Function
 
     ''' <summary>
