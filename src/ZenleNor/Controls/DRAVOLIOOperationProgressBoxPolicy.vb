@@ -75,8 +75,8 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxPolicy
 
         ' Insets are 20 left and right and 16 top and bottom, so the owner must be at least 200
         ' wide to pass the next check.
-        Dim content As New SKRect(owner.Left + 20.0F, owner.Top + 16.0F, owner.Right - 20.0F, owner.Bottom - 16.0F)
-        If content.Width < 160.0F OrElse content.Height <= 1.0F Then Return DRAVOLIOOperationProgressBoxLayoutPlan.Empty
+        Dim content As New SKRect(owner.Left + Values.OperationProgressBoxTokens.PaddingLeft, owner.Top + Values.OperationProgressBoxTokens.PaddingTop, owner.Right - Values.OperationProgressBoxTokens.PaddingRight, owner.Bottom - Values.OperationProgressBoxTokens.PaddingBottom)
+        If content.Width < Values.OperationProgressBoxTokens.MinContentWidth OrElse content.Height <= 1.0F Then Return DRAVOLIOOperationProgressBoxLayoutPlan.Empty
 
         ' On a very short content box the title takes its height first, and status gets only what
         ' is left, possibly zero.
