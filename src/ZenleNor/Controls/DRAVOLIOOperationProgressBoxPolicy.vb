@@ -80,28 +80,28 @@ Friend NotInheritable Class DRAVOLIOOperationProgressBoxPolicy
 
         ' On a very short content box the title takes its height first, and status gets only what
         ' is left, possibly zero.
-        Dim titleHeight As Single = Math.Min(22.0F, content.Height)
-        Dim statusHeight As Single = Math.Min(20.0F, Math.Max(0.0F, content.Height - titleHeight))
-        Dim titleStatusGap As Single = 12.0F
-        Dim statusBarGap As Single = 10.0F
+        Dim titleHeight As Single = Math.Min(Values.OperationProgressBoxTokens.TitleHeight, content.Height)
+        Dim statusHeight As Single = Math.Min(Values.OperationProgressBoxTokens.StatusHeight, Math.Max(0.0F, content.Height - titleHeight))
+        Dim titleStatusGap As Single = Values.OperationProgressBoxTokens.TitleToProgressGap
+        Dim statusBarGap As Single = Values.OperationProgressBoxTokens.ProgressToStatusGap
 
         ' Example: content 88 high gives 88 - 22 - 20 - 12 - 10 = 24 for the bar, inside the
         ' 18..30 range.
         Dim progressHeight As Single = content.Height - titleHeight - statusHeight - titleStatusGap - statusBarGap
-        If progressHeight < 18.0F Then
+        If progressHeight < Values.OperationProgressBoxTokens.MinProgressHeight Then
             ' The gaps shrink by the shortfall, title gap first, then the status gap. With
             ' content 70 the raw bar is 6, the title gap becomes 0, and the bar is recomputed as 18.
-            statusBarGap = Math.Max(0.0F, statusBarGap + Math.Min(0.0F, titleStatusGap + progressHeight - 18.0F))
-            titleStatusGap = Math.Max(0.0F, titleStatusGap + progressHeight - 18.0F)
+            statusBarGap = Math.Max(0.0F, statusBarGap + Math.Min(0.0F, titleStatusGap + progressHeight - Values.OperationProgressBoxTokens.MinProgressHeight))
+            titleStatusGap = Math.Max(0.0F, titleStatusGap + progressHeight - Values.OperationProgressBoxTokens.MinProgressHeight)
             progressHeight = content.Height - titleHeight - statusHeight - titleStatusGap - statusBarGap
         End If
 
         ' The bar is always 18 to 30 high, and extra height is never given to it.
-        progressHeight = Math.Max(18.0F, Math.Min(30.0F, progressHeight))
+        progressHeight = Math.Max(Values.OperationProgressBoxTokens.MinProgressHeight, Math.Min(Values.OperationProgressBoxTokens.ProgressHeight, progressHeight))
 
         ' 18 is a floor even here: with content 50 the bar stays 18 although only 8 is free.
         If content.Height < titleHeight + titleStatusGap + progressHeight + statusBarGap + statusHeight Then
-            progressHeight = Math.Max(18.0F, content.Height - titleHeight - titleStatusGap - statusBarGap - statusHeight)
+            progressHeight = Math.Max(Values.OperationProgressBoxTokens.MinProgressHeight, content.Height - titleHeight - titleStatusGap - statusBarGap - statusHeight)
         End If
 
         Dim cursor As Single = content.Top
