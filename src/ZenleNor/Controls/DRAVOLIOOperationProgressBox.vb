@@ -311,7 +311,7 @@ Namespace ZenleNor.Controls
             ' at least 260, so an override of 200 gives 260. The current top-left corner is kept
             ' and the height is always the recommended height.
             Dim w As Single = If(widthOverride > 0.0F, widthOverride, rec.Width)
-            SetLocalLayoutBoundsInternal(New SkiaSharp.SKRect(BoundsLogical.Left, BoundsLogical.Top, BoundsLogical.Left + Math.Max(260.0F, w), BoundsLogical.Top + rec.Height))
+            SetLocalLayoutBoundsInternal(New SkiaSharp.SKRect(BoundsLogical.Left, BoundsLogical.Top, BoundsLogical.Left + Math.Max(Values.OperationProgressBoxTokens.MinWidth, w), BoundsLogical.Top + rec.Height))
             ArrangeChildren()
             Return Me
         End Function
@@ -321,7 +321,7 @@ Namespace ZenleNor.Controls
             Dim rec = RecommendedSize
             Dim w As Single = If(widthOverride > 0.0F, widthOverride, rec.Width)
             ' Uses the same width rule as WithRecommendedSize, but places the box at x, y.
-            Return WithBounds(x, y, Math.Max(260.0F, w), rec.Height)
+            Return WithBounds(x, y, Math.Max(Values.OperationProgressBoxTokens.MinWidth, w), rec.Height)
         End Function
 
         Public Function WithTitle(text As String) As DRAVOLIOOperationProgressBox
