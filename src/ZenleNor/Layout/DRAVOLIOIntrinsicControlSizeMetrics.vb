@@ -776,8 +776,8 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' 4 rows when empty, otherwise the item count clamped to 4..8.
     ''' </summary>
     Friend Shared Function ResolveListBoxVisibleRows(ByVal itemCount As Integer) As Integer
-        If itemCount <= 0 Then Return 4
-        Return Math.Min(8, Math.Max(4, itemCount))
+        If itemCount <= 0 Then Return Values.CollectionTokens.ListBoxEmptyVisibleRows
+        Return Math.Min(Values.CollectionTokens.ListBoxMaxVisibleRows, Math.Max(Values.CollectionTokens.ListBoxMinVisibleRows, itemCount))
     End Function
 
     ''' <summary>
@@ -791,9 +791,9 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                      ByVal rowHeightDip As Single) As SkiaSharp.SKSize
         Const listBoxPadding As Single = 8.0F
         Dim desiredWidth As Single = Math.Max(
-            220.0F,
-            Math.Max(SanitizeLength(contentSize.Width), SanitizeLength(widestTextWidth) + (listBoxPadding * 2.0F) + 28.0F))
-        Dim desiredHeight As Single = Math.Max(120.0F,
+            Values.CollectionTokens.ListBoxDesiredMinWidthDip,
+            Math.Max(SanitizeLength(contentSize.Width), SanitizeLength(widestTextWidth) + (listBoxPadding * 2.0F) + Values.CollectionTokens.ListBoxTextAllowanceDip))
+        Dim desiredHeight As Single = Math.Max(Values.CollectionTokens.ListBoxMinHeightDip,
             (SanitizeLength(rowHeightDip) * Math.Max(1, visibleRows)) + (listBoxPadding * 2.0F))
         Return New SkiaSharp.SKSize(desiredWidth, desiredHeight)
     End Function
@@ -803,7 +803,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' </summary>
     Friend Shared Function ResolveListBoxMinimumSize(ByVal rowHeightDip As Single) As SkiaSharp.SKSize
         Const listBoxPadding As Single = 8.0F
-        Return New SkiaSharp.SKSize(140.0F, (SanitizeLength(rowHeightDip) * 2.0F) + (listBoxPadding * 2.0F))
+        Return New SkiaSharp.SKSize(Values.CollectionTokens.ListBoxMinWidthDip, (SanitizeLength(rowHeightDip) * Values.CollectionTokens.ListBoxMinimumRowsForMinHeight) + (listBoxPadding * 2.0F))
     End Function
 
     Friend Shared Function CreateCollectionContentInset() As DRAVOLIOLayoutInset
