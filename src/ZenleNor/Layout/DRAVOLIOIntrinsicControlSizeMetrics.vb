@@ -819,10 +819,10 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                                   ByVal rowHeightDip As Single,
                                                                   ByVal includesHeader As Boolean,
                                                                   ByVal headerHeightDip As Single) As Single
-        Dim safeRowHeight As Single = Math.Max(28.0F, SanitizeLength(rowHeightDip))
-        Dim visibleRows As Integer = If(itemCount <= 0, 5, Math.Min(10, Math.Max(5, itemCount)))
-        Dim headerHeight As Single = If(includesHeader, Math.Max(20.0F, SanitizeLength(headerHeightDip)), 0.0F)
-        Return Math.Max(140.0F, headerHeight + (safeRowHeight * visibleRows) + 16.0F)
+        Dim safeRowHeight As Single = Math.Max(Values.CollectionTokens.RowMinHeightDip, SanitizeLength(rowHeightDip))
+        Dim visibleRows As Integer = If(itemCount <= 0, Values.CollectionTokens.ListViewEmptyVisibleRows, Math.Min(Values.CollectionTokens.ListViewMaxVisibleRows, Math.Max(Values.CollectionTokens.ListViewMinVisibleRows, itemCount)))
+        Dim headerHeight As Single = If(includesHeader, Math.Max(Values.CollectionTokens.ListViewHeaderMinHeightDip, SanitizeLength(headerHeightDip)), 0.0F)
+        Return Math.Max(Values.CollectionTokens.ListViewPreferredMinHeightDip, headerHeight + (safeRowHeight * visibleRows) + 16.0F)
     End Function
 
     ''' <summary>
@@ -830,7 +830,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' sanitized.
     ''' </summary>
     Friend Shared Function ResolveListViewViewportSize(ByVal availableWidth As Single, ByVal preferredHeightDip As Single) As SkiaSharp.SKSize
-        Dim viewportWidth As Single = ResolveViewportLength(availableWidth, 360.0F, 240.0F, 520.0F)
+        Dim viewportWidth As Single = ResolveViewportLength(availableWidth, Values.CollectionTokens.ListViewFallbackWidthDip, Values.CollectionTokens.ListViewViewportMinWidthDip, Values.CollectionTokens.ListViewViewportMaxWidthDip)
         Return New SkiaSharp.SKSize(viewportWidth, SanitizeLength(preferredHeightDip))
     End Function
 
@@ -840,13 +840,13 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     Friend Shared Function ResolveListViewDesiredSize(ByVal viewportSize As SkiaSharp.SKSize,
                                                       ByVal contentSize As SkiaSharp.SKSize,
                                                       ByVal preferredHeightDip As Single) As SkiaSharp.SKSize
-        Dim desiredWidth As Single = Math.Max(SanitizeLength(viewportSize.Width), Math.Min(Math.Max(SanitizeLength(contentSize.Width), 260.0F), 520.0F))
+        Dim desiredWidth As Single = Math.Max(SanitizeLength(viewportSize.Width), Math.Min(Math.Max(SanitizeLength(contentSize.Width), Values.CollectionTokens.ListViewDesiredMinWidthDip), Values.CollectionTokens.ListViewDesiredMaxWidthDip))
         Dim desiredHeight As Single = Math.Max(SanitizeLength(viewportSize.Height), SanitizeLength(preferredHeightDip))
         Return New SkiaSharp.SKSize(desiredWidth, desiredHeight)
     End Function
 
     Friend Shared Function ResolveListViewMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(160.0F, 120.0F)
+        Return New SkiaSharp.SKSize(Values.CollectionTokens.ListViewMinWidthDip, Values.CollectionTokens.ListViewMinHeightDip)
     End Function
 
     ''' <summary>
@@ -857,7 +857,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim safeViewportWidth As Single = If(viewportWidthDip > 0.0F AndAlso Not Single.IsInfinity(viewportWidthDip), viewportWidthDip, 0.0F)
         Return Math.Max(
             safeViewportWidth,
-            SanitizeLength(widestTextWidthDip) + 16.0F + 72.0F)
+            SanitizeLength(widestTextWidthDip) + 16.0F + Values.CollectionTokens.ListViewTextAllowanceDip)
     End Function
 
     ''' <summary>
