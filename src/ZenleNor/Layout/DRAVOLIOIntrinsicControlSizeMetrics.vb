@@ -868,9 +868,9 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                    ByVal visibleCount As Integer,
                                                    ByVal rowHeightDip As Single) As SkiaSharp.SKSize
         Const treeViewPadding As Single = 5.0F
-        Dim viewportWidth As Single = ResolveViewportLength(availableWidth, 320.0F, 240.0F, 520.0F)
-        Dim safeRowHeight As Single = Math.Max(28.0F, SanitizeLength(rowHeightDip))
-        Dim rows As Integer = If(visibleCount <= 0, 5, Math.Min(10, Math.Max(5, visibleCount)))
+        Dim viewportWidth As Single = ResolveViewportLength(availableWidth, Values.CollectionTokens.TreeFallbackWidthDip, Values.CollectionTokens.TreeViewportMinWidthDip, Values.CollectionTokens.TreeViewportMaxWidthDip)
+        Dim safeRowHeight As Single = Math.Max(Values.CollectionTokens.TreeRowMinHeightDip, SanitizeLength(rowHeightDip))
+        Dim rows As Integer = If(visibleCount <= 0, Values.CollectionTokens.TreeEmptyVisibleRows, Math.Min(Values.CollectionTokens.TreeMaxVisibleRows, Math.Max(Values.CollectionTokens.TreeMinVisibleRows, visibleCount)))
         Dim desiredHeight As Single = treeViewPadding + (safeRowHeight * rows) + treeViewPadding
         Return New SkiaSharp.SKSize(viewportWidth, desiredHeight)
     End Function
@@ -879,18 +879,18 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' The larger of content and viewport width, kept within 240..520. The height is at least 120.
     ''' </summary>
     Friend Shared Function ResolveTreeDesiredSize(ByVal viewportSize As SkiaSharp.SKSize, ByVal contentSize As SkiaSharp.SKSize) As SkiaSharp.SKSize
-        Dim desiredWidth As Single = Math.Max(240.0F, Math.Min(Math.Max(SanitizeLength(contentSize.Width), SanitizeLength(viewportSize.Width)), 520.0F))
-        Dim desiredHeight As Single = Math.Max(120.0F, SanitizeLength(viewportSize.Height))
+        Dim desiredWidth As Single = Math.Max(Values.CollectionTokens.TreeDesiredMinWidthDip, Math.Min(Math.Max(SanitizeLength(contentSize.Width), SanitizeLength(viewportSize.Width)), Values.CollectionTokens.TreeDesiredMaxWidthDip))
+        Dim desiredHeight As Single = Math.Max(Values.CollectionTokens.TreeMinHeightDip, SanitizeLength(viewportSize.Height))
         Return New SkiaSharp.SKSize(desiredWidth, desiredHeight)
     End Function
 
     Friend Shared Function ResolveTreeMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(160.0F, 120.0F)
+        Return New SkiaSharp.SKSize(Values.CollectionTokens.TreeMinWidthDip, Values.CollectionTokens.TreeMinHeightDip)
     End Function
 
     Friend Shared Function CreateTreeContentInset() As DRAVOLIOLayoutInset
         Const treeViewPadding As Single = 5.0F
-        Return New DRAVOLIOLayoutInset(8.0F, treeViewPadding, 8.0F, treeViewPadding)
+        Return New DRAVOLIOLayoutInset(Values.CollectionTokens.TreeContentPadLeftDip, treeViewPadding, Values.CollectionTokens.TreeContentPadRightDip, treeViewPadding)
     End Function
 
     ''' <summary>
