@@ -753,23 +753,23 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     ''' 3, so 32 + 336 = 368.
     ''' </summary>
     Friend Shared Function ResolveTileBoxDesiredSize(ByVal itemCount As Integer, ByVal availableSize As SkiaSharp.SKSize) As SkiaSharp.SKSize
-        Dim availableWidth As Single = ResolveViewportLength(availableSize.Width, 360.0F, 240.0F, 620.0F)
-        Dim columns As Integer = If(itemCount <= 0, 2, Math.Min(3, Math.Max(2, CInt(Math.Ceiling(itemCount / 3.0R)))))
+        Dim availableWidth As Single = ResolveViewportLength(availableSize.Width, Values.TileTokens.IntrinsicFallbackWidthDip, Values.TileTokens.IntrinsicViewportMinWidthDip, Values.TileTokens.IntrinsicViewportMaxWidthDip)
+        Dim columns As Integer = If(itemCount <= 0, Values.TileTokens.IntrinsicEmptyVisibleRows, Math.Min(Values.TileTokens.IntrinsicMaxVisibleRows, Math.Max(Values.TileTokens.IntrinsicMinVisibleRows, CInt(Math.Ceiling(itemCount / Values.TileTokens.IntrinsicAssumedColumns)))))
         ' With columns at least 2 the height is at least 256, above the 180 floor.
-        Dim desiredHeight As Single = Math.Max(180.0F, 32.0F + (columns * 112.0F))
+        Dim desiredHeight As Single = Math.Max(Values.TileTokens.IntrinsicPreferredMinHeightDip, Values.TileTokens.IntrinsicHeaderAllowanceDip + (columns * Values.TileTokens.IntrinsicRowAllowanceDip))
         Return New SkiaSharp.SKSize(availableWidth, desiredHeight)
     End Function
 
     Friend Shared Function ResolveTileBoxMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(180.0F, 140.0F)
+        Return New SkiaSharp.SKSize(Values.TileTokens.IntrinsicMinWidthDip, Values.TileTokens.IntrinsicMinHeightDip)
     End Function
 
     Friend Shared Function CreateTileBoxContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(10.0F)
+        Return New DRAVOLIOLayoutInset(Values.TileTokens.ContentInsetDip)
     End Function
 
     Friend Shared Function CreateTileBoxVisualOverflowInset() As DRAVOLIOLayoutInset
-        Return CreateCollectionVisualOverflowInset(6.0F)
+        Return CreateCollectionVisualOverflowInset(Values.TileTokens.SurfaceVisualOverflowDip)
     End Function
 
     ''' <summary>
