@@ -748,15 +748,15 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
     End Function
 
     ''' <summary>
-    ''' The width is the viewport rule with 360 clamped to 240..620. The value named columns is
+    ''' The width is the viewport rule with 360 clamped to 240..620. The row count is
     ''' ceil(itemCount / 3), kept in 2..3 and 2 when empty, and it scales the height: 7 items gives
     ''' 3, so 32 + 336 = 368.
     ''' </summary>
     Friend Shared Function ResolveTileBoxDesiredSize(ByVal itemCount As Integer, ByVal availableSize As SkiaSharp.SKSize) As SkiaSharp.SKSize
         Dim availableWidth As Single = ResolveViewportLength(availableSize.Width, Values.TileTokens.IntrinsicFallbackWidthDip, Values.TileTokens.IntrinsicViewportMinWidthDip, Values.TileTokens.IntrinsicViewportMaxWidthDip)
-        Dim columns As Integer = If(itemCount <= 0, Values.TileTokens.IntrinsicEmptyVisibleRows, Math.Min(Values.TileTokens.IntrinsicMaxVisibleRows, Math.Max(Values.TileTokens.IntrinsicMinVisibleRows, CInt(Math.Ceiling(itemCount / Values.TileTokens.IntrinsicAssumedColumns)))))
-        ' With columns at least 2 the height is at least 256, above the 180 floor.
-        Dim desiredHeight As Single = Math.Max(Values.TileTokens.IntrinsicPreferredMinHeightDip, Values.TileTokens.IntrinsicHeaderAllowanceDip + (columns * Values.TileTokens.IntrinsicRowAllowanceDip))
+        Dim visibleRows As Integer = If(itemCount <= 0, Values.TileTokens.IntrinsicEmptyVisibleRows, Math.Min(Values.TileTokens.IntrinsicMaxVisibleRows, Math.Max(Values.TileTokens.IntrinsicMinVisibleRows, CInt(Math.Ceiling(itemCount / Values.TileTokens.IntrinsicAssumedColumns)))))
+        ' With at least 2 rows the height is at least 256, above the 180 floor.
+        Dim desiredHeight As Single = Math.Max(Values.TileTokens.IntrinsicPreferredMinHeightDip, Values.TileTokens.IntrinsicHeaderAllowanceDip + (visibleRows * Values.TileTokens.IntrinsicRowAllowanceDip))
         Return New SkiaSharp.SKSize(availableWidth, desiredHeight)
     End Function
 
