@@ -903,27 +903,27 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                          ByVal itemCount As Integer,
                                                          ByVal availableSize As SkiaSharp.SKSize) As SkiaSharp.SKSize
         Dim visibleRows As Integer = If(itemCount <= 0, 5, Math.Min(10, Math.Max(5, itemCount)))
-        Dim fallbackHeight As Single = Math.Max(220.0F, 36.0F * visibleRows + 20.0F)
+        Dim fallbackHeight As Single = Math.Max(Values.FileBrowserTokens.MinHeight, Values.FileBrowserTokens.RowHeight * visibleRows + 20.0F)
         Dim desiredHeight As Single = Math.Max(fallbackHeight, SanitizeLength(listDesiredSize.Height))
-        Dim desiredWidth As Single = Math.Max(320.0F, Math.Max(SanitizeLength(listDesiredSize.Width), SanitizeLength(scrollContentSize.Width)))
+        Dim desiredWidth As Single = Math.Max(Values.FileBrowserTokens.MinWidth, Math.Max(SanitizeLength(listDesiredSize.Width), SanitizeLength(scrollContentSize.Width)))
 
         If availableSize.Width > 0.0F AndAlso Not Single.IsInfinity(availableSize.Width) Then
-            desiredWidth = Math.Min(desiredWidth, Math.Max(320.0F, availableSize.Width))
+            desiredWidth = Math.Min(desiredWidth, Math.Max(Values.FileBrowserTokens.MinWidth, availableSize.Width))
         End If
 
         If availableSize.Height > 0.0F AndAlso Not Single.IsInfinity(availableSize.Height) Then
-            desiredHeight = Math.Min(desiredHeight, Math.Max(220.0F, availableSize.Height))
+            desiredHeight = Math.Min(desiredHeight, Math.Max(Values.FileBrowserTokens.MinHeight, availableSize.Height))
         End If
 
         Return New SkiaSharp.SKSize(desiredWidth, desiredHeight)
     End Function
 
     Friend Shared Function ResolveFileBrowserMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(320.0F, 220.0F)
+        Return New SkiaSharp.SKSize(Values.FileBrowserTokens.MinWidth, Values.FileBrowserTokens.MinHeight)
     End Function
 
     Friend Shared Function CreateFileBrowserContentInset() As DRAVOLIOLayoutInset
-        Return New DRAVOLIOLayoutInset(10.0F, 10.0F, 10.0F, 10.0F)
+        Return New DRAVOLIOLayoutInset(Values.FileBrowserTokens.ContentPadX, Values.FileBrowserTokens.ContentPadY, Values.FileBrowserTokens.ContentPadX, Values.FileBrowserTokens.ContentPadY)
     End Function
 
     ''' <summary>
