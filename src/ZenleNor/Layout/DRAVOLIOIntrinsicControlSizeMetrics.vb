@@ -934,11 +934,11 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
         Dim visibleHeight As Single = If(availableSize.Height > 0.0F AndAlso Not Single.IsInfinity(availableSize.Height),
                                          availableSize.Height,
                                          220.0F)
-        Return New SkiaSharp.SKSize(12.0F, Math.Max(220.0F, SanitizeLength(visibleHeight)))
+        Return New SkiaSharp.SKSize(Values.FileBrowserTokens.ExplorerSplitterGripWidth, Math.Max(220.0F, SanitizeLength(visibleHeight)))
     End Function
 
     Friend Shared Function ResolveFileExplorerSplitterMinimumSize() As SkiaSharp.SKSize
-        Return New SkiaSharp.SKSize(6.0F, 220.0F)
+        Return New SkiaSharp.SKSize(Values.FileBrowserTokens.ExplorerSplitterGripMinWidth, 220.0F)
     End Function
 
     ''' <summary>
