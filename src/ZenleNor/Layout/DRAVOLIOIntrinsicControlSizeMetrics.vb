@@ -522,7 +522,7 @@ Friend NotInheritable Class DRAVOLIOIntrinsicControlSizeMetrics
                                                                   ByVal itemCount As Integer,
                                                                   ByVal dpi As Single) As Single
         Dim safeDpi As Single = Math.Max(0.01F, SanitizeLength(dpi))
-        Dim minWidth As Single = 120.0F * safeDpi
+        Dim minWidth As Single = Values.ComboBoxTokens.DropMinWidthL * safeDpi
         Dim scrollbarWidth As Single = If(itemCount > 9, 25.0F * safeDpi, 0.0F)
         Dim chromeWidth As Single = 44.0F * safeDpi
         Dim naturalWidth As Single = SanitizeLength(measuredItemTextWidthPx) + chromeWidth + scrollbarWidth
