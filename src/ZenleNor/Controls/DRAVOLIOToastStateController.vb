@@ -341,19 +341,19 @@ Friend NotInheritable Class DRAVOLIOToastStateController
         Dim removed As Boolean = False
         ' The queue is rebuilt in its original order. Only the first matching id is removed, and
         ' null entries are dropped along the way.
-        Dim temp As New Queue(Of DRAVOLIOToastItem)()
+        Dim remaining As New Queue(Of DRAVOLIOToastItem)()
         While _pending.Count > 0
             Dim item As DRAVOLIOToastItem = _pending.Dequeue()
             If item Is Nothing Then Continue While
             If Not removed AndAlso item.Id = toastId Then
                 removed = True
             Else
-                temp.Enqueue(item)
+                remaining.Enqueue(item)
             End If
         End While
 
-        While temp.Count > 0
-            _pending.Enqueue(temp.Dequeue())
+        While remaining.Count > 0
+            _pending.Enqueue(remaining.Dequeue())
         End While
 
         Return removed
