@@ -249,7 +249,7 @@ Namespace ZenleNor.Composition
             _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(contentMeasureSize, context.IntegrationContext, context.Diagnostics))
             ' When the content overflows, Arrange reserves 13 units for the scrollbar, so measure again at that width.
             If SafeSize(_lastMeasuredContentSize.Height) > paddedHeight + 0.5F Then
-                contentMeasureSize = New SKSize(ResolveContentWidth(Math.Max(0.0F, paddedWidth - 13.0F)), Single.PositiveInfinity)
+                contentMeasureSize = New SKSize(ResolveContentWidth(Math.Max(0.0F, paddedWidth - DRAVOLIOCompositionScrollState.ScrollbarGutterLogical)), Single.PositiveInfinity)
                 _lastMeasuredContentSize = _content.Measure(New DRAVOLIOLayoutMeasureContext(contentMeasureSize, context.IntegrationContext, context.Diagnostics))
             End If
             _hasMeasuredContent = True
@@ -322,7 +322,7 @@ Namespace ZenleNor.Composition
                 ' Keeps a 13-unit strip on the right for the scrollbar whenever scrolling is
                 ' possible. The clamp stops the content rect from turning inside out when the
                 ' viewport is narrower than 13.
-                contentViewportRect.Right = Math.Max(contentViewportRect.Left, contentViewportRect.Right - 13.0F)
+                contentViewportRect.Right = Math.Max(contentViewportRect.Left, contentViewportRect.Right - DRAVOLIOCompositionScrollState.ScrollbarGutterLogical)
             End If
 
             ' Width is taken from the narrowed rect, so content is arranged narrower once a scroll
