@@ -71,9 +71,9 @@ Namespace ZenleNor.Layout
                 Case DRAVOLIOFloatSurfaceKind.ToastStack
 
                     preferredSize = ClampPreferred(New SKSize(420.0F, 76.0F), resolvedAvailableSize, DRAVOLIOFloatSurfaceSizeTokens.ToastStackWidthRatio, DRAVOLIOFloatSurfaceSizeTokens.ToastStackHeightRatio)
-                    minimumSize = New SKSize(280.0F, 76.0F)
-                    maximumSize = New SKSize(420.0F, Single.PositiveInfinity)
-                    contentInset = New DRAVOLIOLayoutInset(14.0F, 12.0F, 14.0F, 12.0F)
+                    minimumSize = New SKSize(Values.ToastTokens.MinWidth, Values.ToastTokens.MinHeight)
+                    maximumSize = New SKSize(Values.ToastTokens.MaxWidth, Single.PositiveInfinity)
+                    contentInset = New DRAVOLIOLayoutInset(Values.ToastTokens.PaddingX, Values.ToastTokens.PaddingY, Values.ToastTokens.PaddingX, Values.ToastTokens.PaddingY)
                     edgeInset = DRAVOLIOIntrinsicControlSizeMetrics.CreateCollectionVisualOverflowInset(DRAVOLIOFloatSurfaceSizeTokens.ToastStackVisualOverflowDip)
 
                 Case DRAVOLIOFloatSurfaceKind.MessageBox
