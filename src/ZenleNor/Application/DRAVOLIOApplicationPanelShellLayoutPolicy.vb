@@ -14,10 +14,10 @@ Namespace ZenleNor.Application
         Friend Shared Sub ConfigureSelectionPanelChrome(panelOptions As DRAVOLIOApplicationPanelShellOptions)
             If panelOptions Is Nothing Then Return
 
-            panelOptions.Content.ScrollbarEdgeInsetPx = 6.0F
+            panelOptions.Content.ScrollbarEdgeInsetPx = DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelScrollbarEdgeInsetDip
             With panelOptions.Content.UseScrollableGroupBox(Nothing)
                 .Surface = DRAVOLIOApplicationPanelShellContentGroupBox.SurfaceKind.TransparentFrame
-                .SetPadding(14.0F, 12.0F)
+                .SetPadding(DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelGroupBoxPaddingHorizontalDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelGroupBoxPaddingVerticalDip)
                 .BorderStrength = DRAVOLIOApplicationPanelShellContentGroupBox.BorderStrengthKind.Level2
                 ' Selection panel uses theme-surface rendering here so each
                 ' vertical theme can show its own border glow through the panel's
@@ -36,7 +36,7 @@ Namespace ZenleNor.Application
             ' One constant feeds the first and third metrics so the two values cannot drift apart.
             Const selectionToolbarActionHeight As Single = 36.0F
             ' With no toolbar, the last metric drops to 0 while the other metrics are still set.
-            panelOptions.Toolbar.ConfigureActionMetrics(selectionToolbarActionHeight, 126.0F, selectionToolbarActionHeight, 8.0F, If(hasToolbar, 16.0F, 0.0F))
+            panelOptions.Toolbar.ConfigureActionMetrics(selectionToolbarActionHeight, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelToolbarButtonWidthDip, selectionToolbarActionHeight, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelToolbarButtonGapDip, If(hasToolbar, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelToolbarContentGapDip, 0.0F))
         End Sub
 
         Friend Shared Sub ConfigureSelectionPanelFooter(panelOptions As DRAVOLIOApplicationPanelShellOptions)
@@ -45,7 +45,7 @@ Namespace ZenleNor.Application
             panelOptions.Footer.Visible = True
             panelOptions.Footer.Alignment = DRAVOLIOApplicationPanelShellAlignment.Start
             Const selectionFooterActionHeight As Single = 38.0F
-            panelOptions.Footer.ConfigureActionMetrics(selectionFooterActionHeight, 118.0F, selectionFooterActionHeight, 10.0F, 14.0F)
+            panelOptions.Footer.ConfigureActionMetrics(selectionFooterActionHeight, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFooterButtonWidthDip, selectionFooterActionHeight, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFooterButtonGapDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFooterContentGapDip)
         End Sub
 
         Friend Shared Sub ApplySelectionPanelSizePreset(panelOptions As DRAVOLIOApplicationPanelShellOptions, preset As DRAVOLIOSelectionPanelSizePreset)
@@ -55,13 +55,13 @@ Namespace ZenleNor.Application
             ' the default SizePreset in the selection options.
             Select Case preset
                 Case DRAVOLIOSelectionPanelSizePreset.Compact
-                    panelOptions.ConfigureSurfaceSize(520.0F, 380.0F, 620.0F, 460.0F, 0.58F, 0.56F)
+                    panelOptions.ConfigureSurfaceSize(DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactMinWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactMinHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactMaxWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactMaxHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactWidthRatio, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCompactHeightRatio)
                 Case DRAVOLIOSelectionPanelSizePreset.Wide
-                    panelOptions.ConfigureSurfaceSize(820.0F, 520.0F, 940.0F, 620.0F, 0.82F, 0.72F)
+                    panelOptions.ConfigureSurfaceSize(DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideMinWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideMinHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideMaxWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideMaxHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideWidthRatio, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelWideHeightRatio)
                 Case DRAVOLIOSelectionPanelSizePreset.Default
-                    panelOptions.ConfigureSurfaceSize(620.0F, 460.0F, 700.0F, 520.0F, 0.64F, 0.64F)
+                    panelOptions.ConfigureSurfaceSize(DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultMinWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultMinHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultMaxWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultMaxHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultWidthRatio, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultHeightRatio)
                 Case Else
-                    panelOptions.ConfigureSurfaceSize(700.0F, 540.0F, 760.0F, 580.0F, 0.72F, 0.72F)
+                    panelOptions.ConfigureSurfaceSize(DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackMinWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackMinHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackMaxWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackMaxHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackWidthRatio, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelFallbackHeightRatio)
             End Select
         End Sub
 
@@ -71,7 +71,7 @@ Namespace ZenleNor.Application
             End If
 
             ' The cut-off is exclusive. Content 519.9px wide gets 44, and exactly 520px gets 28.
-            Return If(contentWidthPx < 520.0F, 44.0F, 28.0F)
+            Return If(contentWidthPx < DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelNarrowDescriptionWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelNarrowDescriptionHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDefaultDescriptionHeightDip)
         End Function
 
         ''' <summary>
@@ -79,47 +79,47 @@ Namespace ZenleNor.Application
         ''' one place.
         ''' </summary>
         Friend Shared Function SelectionPanelCountRowHeight() As Single
-            Return 26.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelCountRowHeightDip
         End Function
 
         Friend Shared Function SelectionPanelScrollTopGap() As Single
-            Return 10.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelScrollTopGapDip
         End Function
 
         Friend Shared Function SelectionPanelColumnGap() As Single
-            Return 18.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelColumnGapDip
         End Function
 
         Friend Shared Function SelectionPanelRowHeight() As Single
-            Return 30.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelRowHeightDip
         End Function
 
         Friend Shared Function SelectionPanelRowGap() As Single
-            Return 6.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelRowGapDip
         End Function
 
         Friend Shared Function SelectionPanelEstimatedScrollRailWidth() As Single
-            Return 22.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelEstimatedScrollRailWidthDip
         End Function
 
         Friend Shared Function SelectionPanelContentLeftPad() As Single
-            Return 2.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelContentLeftPadDip
         End Function
 
         Friend Shared Function SelectionPanelMinimumColumnWidth() As Single
-            Return 120.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelMinimumColumnWidthDip
         End Function
 
         Friend Shared Function SelectionPanelDescriptionBottomGap() As Single
-            Return 4.0F
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelDescriptionBottomGapDip
         End Function
 
         Friend Shared Function SelectionPanelGridThresholdItemCount() As Integer
-            Return 8
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelGridThresholdItemCount
         End Function
 
         Friend Shared Function SelectionPanelGridColumnCount() As Integer
-            Return 4
+            Return DRAVOLIOApplicationSurfaceSizeTokens.SelectionPanelGridColumnCount
         End Function
     End Class
 End Namespace
