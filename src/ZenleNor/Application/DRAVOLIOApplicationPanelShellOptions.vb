@@ -34,17 +34,17 @@ Namespace ZenleNor.Application
 
         Friend Property AvailableBoundsPx As SKRect = SKRect.Empty
 
-        Friend Property WidthRatio As Single = 0.72F
+        Friend Property WidthRatio As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultWidthRatio
 
-        Friend Property HeightRatio As Single = 0.72F
+        Friend Property HeightRatio As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultHeightRatio
 
-        Friend Property MinWidthPx As Single = 700.0F
+        Friend Property MinWidthPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMinWidthDip
 
-        Friend Property MinHeightPx As Single = 540.0F
+        Friend Property MinHeightPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMinHeightDip
 
-        Friend Property MaxWidthPx As Single = 760.0F
+        Friend Property MaxWidthPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMaxWidthDip
 
-        Friend Property MaxHeightPx As Single = 580.0F
+        Friend Property MaxHeightPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMaxHeightDip
 
         Friend Property VisualPadPx As Single = 0.0F
 
@@ -71,12 +71,12 @@ Namespace ZenleNor.Application
         ''' Assigning the properties directly skips these checks.
         ''' </summary>
         Friend Sub ConfigureSurfaceSize(minWidthPx As Single, minHeightPx As Single, maxWidthPx As Single, maxHeightPx As Single, widthRatio As Single, heightRatio As Single)
-            Me.MinWidthPx = SafePositive(minWidthPx, 700.0F)
-            Me.MinHeightPx = SafePositive(minHeightPx, 540.0F)
-            Me.MaxWidthPx = Math.Max(Me.MinWidthPx, SafePositive(maxWidthPx, 760.0F))
-            Me.MaxHeightPx = Math.Max(Me.MinHeightPx, SafePositive(maxHeightPx, 580.0F))
-            Me.WidthRatio = SafeRatio(widthRatio, 0.72F)
-            Me.HeightRatio = SafeRatio(heightRatio, 0.72F)
+            Me.MinWidthPx = SafePositive(minWidthPx, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMinWidthDip)
+            Me.MinHeightPx = SafePositive(minHeightPx, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMinHeightDip)
+            Me.MaxWidthPx = Math.Max(Me.MinWidthPx, SafePositive(maxWidthPx, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMaxWidthDip))
+            Me.MaxHeightPx = Math.Max(Me.MinHeightPx, SafePositive(maxHeightPx, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultMaxHeightDip))
+            Me.WidthRatio = SafeRatio(widthRatio, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultWidthRatio)
+            Me.HeightRatio = SafeRatio(heightRatio, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultHeightRatio)
         End Sub
 
 
