@@ -12,9 +12,9 @@ Namespace ZenleNor.Application
         ''' Each options object owns its own toolbar, content and footer. They are exposed
         ''' read-only, so callers configure them in place.
         ''' </summary>
-        Private ReadOnly _toolbar As New DRAVOLIOApplicationPanelShellCommandBar(True, False, DRAVOLIOApplicationPanelShellAlignment.Start, 36, 128, 36, 8, 0, 12)
+        Private ReadOnly _toolbar As New DRAVOLIOApplicationPanelShellCommandBar(True, False, DRAVOLIOApplicationPanelShellAlignment.Start, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellToolbarHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellToolbarButtonWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellToolbarButtonHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellToolbarButtonGapDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellSectionEdgeInsetDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellToolbarContentGapDip)
         Private ReadOnly _content As New DRAVOLIOApplicationPanelShellContentSection()
-        Private ReadOnly _footer As New DRAVOLIOApplicationPanelShellCommandBar(True, True, DRAVOLIOApplicationPanelShellAlignment.Start, 38, 118, 38, 10, 0, 14)
+        Private ReadOnly _footer As New DRAVOLIOApplicationPanelShellCommandBar(True, True, DRAVOLIOApplicationPanelShellAlignment.Start, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellFooterSectionHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellFooterActionWidthDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellFooterActionHeightDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellFooterActionGapDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellSectionEdgeInsetDip, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellFooterBodyGapDip)
 
         Private _shellOptions As DRAVOLIOPanelShellDialogOptions = DRAVOLIOPanelShellDialogOptions.SelectionDialog("DRAVOLIO")
         Friend Sub New()
