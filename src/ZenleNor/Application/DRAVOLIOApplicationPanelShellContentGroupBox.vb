@@ -80,13 +80,13 @@ Namespace ZenleNor.Application
 
 
         ' Khoảng cách bên trong, từ viền GroupBox tới vùng nội dung con.
-        Friend Property PaddingLeftPx As Single = 14
+        Friend Property PaddingLeftPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellContentGroupBoxPaddingHorizontalPx
 
-        Friend Property PaddingTopPx As Single = 12
+        Friend Property PaddingTopPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellContentGroupBoxPaddingTopPx
 
-        Friend Property PaddingRightPx As Single = 14
+        Friend Property PaddingRightPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellContentGroupBoxPaddingHorizontalPx
 
-        Friend Property PaddingBottomPx As Single = 14
+        Friend Property PaddingBottomPx As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellContentGroupBoxPaddingBottomPx
 
 
         ''' <summary>
