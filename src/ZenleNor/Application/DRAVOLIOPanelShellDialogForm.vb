@@ -32,7 +32,7 @@ Namespace ZenleNor.Application
         Private _closePressed As Boolean
         Private _dragging As Boolean
         Private _dragOffsetScreen As Point
-        Private _shellMarginLogical As Single = 18.0F
+        Private _shellMarginLogical As Single = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDialogShellMarginDip
 
         Friend Sub New()
             FormBorderStyle = FormBorderStyle.None
@@ -47,7 +47,7 @@ Namespace ZenleNor.Application
 
             _shellOptions = DRAVOLIOPanelShellDialogOptions.SelectionDialog("DRAVOLIO")
             _app = DRAVOLIOApplication.Create()
-            _sceneHost = _app.CreateLayeredSceneHost(Me, AddressOf DrawLayeredScene, 2, 1)
+            _sceneHost = _app.CreateLayeredSceneHost(Me, AddressOf DrawLayeredScene, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDialogRenderPaddingPx, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDialogSupersampleScale)
 
             ' Set last on purpose. Assigning ClientSize raises OnSizeChanged before _sceneHost
             ' exists. This flag, together with the null check in InvalidateContentLayoutGeometry,
@@ -72,7 +72,7 @@ Namespace ZenleNor.Application
             End Get
             Set(value As Single)
                 ' NaN or infinity falls back to the default of 18, and negative values clamp to 0.
-                If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then value = 18.0F
+                If Single.IsNaN(value) OrElse Single.IsInfinity(value) Then value = DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDialogShellMarginDip
                 _shellMarginLogical = Math.Max(0.0F, value)
                 InvalidateContentLayoutGeometry()
                 SafeRenderLayeredWindow()
