@@ -19,45 +19,45 @@ Namespace ZenleNor.Application
         Private Shared ReadOnly _utility As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Utility,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Compact,
-                                                 0.34F,
-                                                 0.32F,
-                                                 560,
-                                                 320)
+                                                 DRAVOLIOWindowPresentationSizeTokens.UtilityWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.UtilityHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.UtilityMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.UtilityMinHeight)
         Private Shared ReadOnly _compact As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Compact,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Compact,
-                                                 0.46F,
-                                                 0.54F,
-                                                 640,
-                                                 420)
+                                                 DRAVOLIOWindowPresentationSizeTokens.CompactWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.CompactHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.CompactMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.CompactMinHeight)
         Private Shared ReadOnly _standard As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Standard,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Default,
-                                                 0.68F,
-                                                 0.72F,
-                                                 860,
-                                                 560)
+                                                 DRAVOLIOWindowPresentationSizeTokens.StandardWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.StandardHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.StandardMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.StandardMinHeight)
         Private Shared ReadOnly _spacious As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Spacious,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Comfortable,
-                                                 0.76F,
-                                                 0.78F,
-                                                 980,
-                                                 620)
+                                                 DRAVOLIOWindowPresentationSizeTokens.SpaciousWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.SpaciousHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.SpaciousMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.SpaciousMinHeight)
         Private Shared ReadOnly _productive As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Productive,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Comfortable,
-                                                 0.84F,
-                                                 0.84F,
-                                                 1120,
-                                                 680)
+                                                 DRAVOLIOWindowPresentationSizeTokens.ProductiveWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ProductiveHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ProductiveMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ProductiveMinHeight)
         Private Shared ReadOnly _immersive As DRAVOLIOWindowPresentationProfile =
                 new DRAVOLIOWindowPresentationProfile(DRAVOLIOWindowPresentationProfileKind.Immersive,
                                                  ZenleNor.Layout.DRAVOLIOSizeProfileKind.Large,
-                                                 0.92F,
-                                                 0.9F,
-                                                 1240,
-                                                 720)
+                                                 DRAVOLIOWindowPresentationSizeTokens.ImmersiveWidthRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ImmersiveHeightRatio,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ImmersiveMinWidth,
+                                                 DRAVOLIOWindowPresentationSizeTokens.ImmersiveMinHeight)
 
         ''' <summary>
         ''' 建立窗体呈现基准。
