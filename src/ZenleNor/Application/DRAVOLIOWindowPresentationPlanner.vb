@@ -184,8 +184,8 @@ Namespace ZenleNor.Application
 
             ' This floor can exceed a tiny area again; the final sanitize caps it back to the
             ' area.
-            width = Math.Max(320, width)
-            height = Math.Max(240, height)
+            width = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleWidth, width)
+            height = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleHeight, height)
 
             Dim left As Integer = guardedArea.Left + (guardedArea.Width - width) \ 2
             Dim top As Integer = guardedArea.Top + (guardedArea.Height - height) \ 2
@@ -223,8 +223,8 @@ Namespace ZenleNor.Application
 
             ' The floor is applied first and the cap second, so the area wins over the 320×240
             ' floor.
-            width = Math.Max(320, width)
-            height = Math.Max(240, height)
+            width = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleWidth, width)
+            height = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleHeight, height)
             width = Math.Min(usableArea.Width, width)
             height = Math.Min(usableArea.Height, height)
 
@@ -309,7 +309,7 @@ Namespace ZenleNor.Application
             ' The guard is 24 pixels on each side, so 0,0,1920,1040 becomes 24,24,1872,992. Areas
             ' of 48 pixels or less in either direction are returned whole, so the result never has
             ' a zero or negative size.
-            Dim inset As Integer = 24
+            Dim inset As Integer = DRAVOLIOWindowPresentationSizeTokens.WorkAreaGuardInset
             If workArea.Width <= inset * 2 OrElse workArea.Height <= inset * 2 Then
                 Return workArea
             End If
