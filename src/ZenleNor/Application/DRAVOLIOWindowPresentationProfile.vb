@@ -84,8 +84,8 @@ Namespace ZenleNor.Application
             Me.HeightRatio = SanitizeRatio(heightRatio)
             ' This 320×240 floor matches the hard floor the planner applies to every rectangle, so
             ' a profile minimum never asks for less than the planner enforces anyway.
-            Me.MinimumWidth = Math.Max(320, minimumWidth)
-            Me.MinimumHeight = Math.Max(240, minimumHeight)
+            Me.MinimumWidth = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleWidth, minimumWidth)
+            Me.MinimumHeight = Math.Max(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleHeight, minimumHeight)
         End Sub
 
         ''' <summary>
