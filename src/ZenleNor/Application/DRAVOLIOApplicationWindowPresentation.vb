@@ -269,7 +269,7 @@ Namespace ZenleNor.Application
             If plan.Bounds.Width > 0 AndAlso plan.Bounds.Height > 0 Then
                 Me._owner.StartPosition = FormStartPosition.Manual
                 Me._owner.Bounds = plan.Bounds
-                Me._owner.MinimumSize = New Size(320, 240)
+                Me._owner.MinimumSize = New Size(DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleWidth, DRAVOLIOWindowPresentationSizeTokens.MinimumVisibleHeight)
             End If
 
             ' The form ends Maximized only when the plan says so. Every other case leaves it
