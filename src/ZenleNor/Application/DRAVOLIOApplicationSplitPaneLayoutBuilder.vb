@@ -77,7 +77,7 @@ Public NotInheritable Class DRAVOLIOApplicationSplitPaneLayoutBuilder
         If children.Count = 1 Then Return children(0)
         ' Both arguments are non-null here because children holds two nodes. The gap is scaled
         ' with the same profile as the pane spacing.
-        Return ZenleNor.Layout.DRAVOLIOLayoutBuilder.SplitPane(narrative, surface, ZenleNor.Layout.DRAVOLIOLayoutSpacingResolver.ScaleLength(_gap, resolvedProfile), ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, 340.0F, 760.0F)
+        Return ZenleNor.Layout.DRAVOLIOLayoutBuilder.SplitPane(narrative, surface, ZenleNor.Layout.DRAVOLIOLayoutSpacingResolver.ScaleLength(_gap, resolvedProfile), ZenleNor.Layout.DRAVOLIOLayoutInset.Empty, ZenleNor.Layout.DRAVOLIOApplicationLayoutSizeTokens.NarrativeSurfaceNarrativePreferredWidth, ZenleNor.Layout.DRAVOLIOApplicationLayoutSizeTokens.NarrativeSurfaceMinimumSplitWidth)
     End Function
 
     ''' <summary>
