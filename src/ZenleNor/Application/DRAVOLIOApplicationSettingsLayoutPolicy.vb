@@ -25,7 +25,7 @@ Namespace ZenleNor.Application
             Dim effectiveOptions As DRAVOLIOApplicationSettingsPageOptions = DRAVOLIOApplicationSettingsPageOptions.Normalize(options)
             page.Padding(ResolvePagePadding(effectiveOptions)).
                 Spacing(DRAVOLIOLayoutSpacing.Small).
-                MaxContentWidth(720.0F)
+                MaxContentWidth(DRAVOLIOApplicationLayoutSizeTokens.SettingsPageMaxContentWidth)
         End Sub
 
         ' Returns the spacing between generic presentation sections rendered by
