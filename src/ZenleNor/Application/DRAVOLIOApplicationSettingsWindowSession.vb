@@ -123,9 +123,9 @@ Namespace ZenleNor.Application
             normalized.IncludeActionButtons = True
             normalized.CloseAfterApply = True
             normalized.CloseAfterCancel = True
-            ' The same top bar height as ResolveTopBarLogicalRect and DrawTopBar, so the page content
-            ' starts right below the top bar.
-            normalized.ChromeTopInsetLogical = DRAVOLIOApplicationSurfaceSizeTokens.SettingsWindowTopBarHeightDip
+            ' Must match the 43.74 top bar height in ResolveTopBarLogicalRect and DrawTopBar.
+            ' Otherwise the page content and the top bar overlap or leave a gap.
+            normalized.ChromeTopInsetLogical = 43.74!
             Return normalized
         End Function
 
@@ -208,7 +208,7 @@ Namespace ZenleNor.Application
                 logicalWidth = Math.Max(1, _form.ClientSize.Width)
             End If
 
-            Return New SKRect(0, 0, logicalWidth, DRAVOLIOApplicationSurfaceSizeTokens.SettingsWindowTopBarHeightDip)
+            Return New SKRect(0, 0, logicalWidth, 43.74!)
         End Function
 
         Private Sub DrawTopBar(renderContext As DRAVOLIOApplicationRenderContext)
@@ -225,7 +225,7 @@ Namespace ZenleNor.Application
                 0.0!,
                 0.0!,
                 CSng(Math.Max(1, renderContext.WidthPx)),
-                DRAVOLIOApplicationSurfaceSizeTokens.SettingsWindowTopBarHeightDip * dpi)
+                43.74! * dpi)
 
             ' Environment.TickCount is milliseconds since system start, passed here as seconds.
             _window.Rendering.DrawTopBar(renderContext, _topBar, deviceBounds, CSng(Environment.TickCount / 1000.0R))
