@@ -46,7 +46,7 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
     ''' <summary>
     ''' Scaled by WidthScale, and reserved only when a content page is set.
     ''' </summary>
-    Private _minimumContentWidth As Single = 160.0F
+    Private _minimumContentWidth As Single = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceMinimumContentWidth
 
     Friend Sub New()
         Me.New(Nothing)
@@ -800,11 +800,11 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
         Dim baseWidth As Single
         Select Case NormalizeSidebarSize(size)
             Case DRAVOLIOApplicationSurfaceSideSize.Compact
-                baseWidth = 224.0F
+                baseWidth = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceSideCompactWidth
             Case DRAVOLIOApplicationSurfaceSideSize.Wide
-                baseWidth = 360.0F
+                baseWidth = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceSideWideWidth
             Case Else
-                baseWidth = 280.0F
+                baseWidth = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceSideDefaultWidth
         End Select
 
         Return baseWidth * DRAVOLIOSizeProfile.Normalize(profile).WidthScale
