@@ -814,11 +814,11 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
         Dim baseHeight As Single
         Select Case NormalizeBarSize(size)
             Case DRAVOLIOApplicationSurfaceBarSize.Compact
-                baseHeight = 52.89375F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceBarCompactHeight
             Case DRAVOLIOApplicationSurfaceBarSize.Large
-                baseHeight = 81.375F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceBarLargeHeight
             Case Else
-                baseHeight = 65.1F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceBarDefaultHeight
         End Select
 
         Return baseHeight * DRAVOLIOSizeProfile.Normalize(profile).HeightScale
@@ -831,11 +831,11 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
         Dim baseHeight As Single
         Select Case NormalizeBarSize(size)
             Case DRAVOLIOApplicationSurfaceBarSize.Compact
-                baseHeight = 68.25F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceFooterCompactHeight
             Case DRAVOLIOApplicationSurfaceBarSize.Large
-                baseHeight = 105.0F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceFooterLargeHeight
             Case Else
-                baseHeight = 84.0F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceFooterDefaultHeight
         End Select
 
         Return baseHeight * DRAVOLIOSizeProfile.Normalize(profile).HeightScale
@@ -850,11 +850,11 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
         Dim baseHeight As Single
         Select Case NormalizeBarSize(size)
             Case DRAVOLIOApplicationSurfaceBarSize.Compact
-                baseHeight = 52.89375F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceCommandBackgroundCompactHeight
             Case DRAVOLIOApplicationSurfaceBarSize.Large
-                baseHeight = 81.375F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceCommandBackgroundLargeHeight
             Case Else
-                baseHeight = 65.1F
+                baseHeight = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceCommandBackgroundDefaultHeight
         End Select
 
         Dim minimumHeight = baseHeight * DRAVOLIOSizeProfile.Normalize(profile).HeightScale
