@@ -33,10 +33,10 @@ Public NotInheritable Class DRAVOLIOApplicationSurfaceLayoutBuilder
     ''' Gaps, padding and the minimum content width are stored unscaled. GapScale or WidthScale is
     ''' applied only when a layout is built.
     ''' </summary>
-    Private _commandBodyGap As Single = 16.0F
-    Private _bodyFooterGap As Single = 16.0F
-    Private _columnGap As Single = 16.0F
-    Private _sidebarFooterGap As Single = 16.0F
+    Private _commandBodyGap As Single = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceGap
+    Private _bodyFooterGap As Single = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceGap
+    Private _columnGap As Single = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceGap
+    Private _sidebarFooterGap As Single = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceGap
     Private _outerPadding As DRAVOLIOLayoutInset = DRAVOLIOApplicationLayoutSizeTokens.ApplicationSurfaceOuterPaddingInset()
     Private _sidebarSize As DRAVOLIOApplicationSurfaceSideSize = DRAVOLIOApplicationSurfaceSideSize.Default
     Private _inspectorSize As DRAVOLIOApplicationSurfaceSideSize = DRAVOLIOApplicationSurfaceSideSize.Default
