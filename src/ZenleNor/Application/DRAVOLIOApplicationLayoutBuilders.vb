@@ -8,12 +8,12 @@ Public NotInheritable Class DRAVOLIOApplicationLayoutPageBuilder
     ''' <summary>
     ''' Base value in unscaled units. ScaleLength applies the size profile at build time.
     ''' </summary>
-    Private _spacing As Single = 14.0F
+    Private _spacing As Single = DRAVOLIOApplicationLayoutSizeTokens.PageSpacing
     Private _padding As DRAVOLIOLayoutInset = DRAVOLIOApplicationLayoutSizeTokens.PagePadding()
     ''' <summary>
     ''' 0 is the default, and BuildNode also passes 0 when a resolved profile has no width limit.
     ''' </summary>
-    Private _maxContentWidth As Single = 0.0F
+    Private _maxContentWidth As Single = DRAVOLIOApplicationLayoutSizeTokens.PageMaxContentWidth
     ''' <summary>
     ''' Set only by ApplicationPage and cleared by any later spacing, padding or width setter. While
     ''' set, BuildNode ignores _spacing, _padding and _maxContentWidth.
@@ -120,7 +120,7 @@ Public NotInheritable Class DRAVOLIOApplicationLayoutPageBuilder
         End If
 
         If entriesForSection.Count > 0 Then
-            _entries.Add(New DRAVOLIOApplicationLayoutSectionEntry(entriesForSection, 6.0F, DRAVOLIOLayoutInset.Empty))
+            _entries.Add(New DRAVOLIOApplicationLayoutSectionEntry(entriesForSection, DRAVOLIOApplicationLayoutSizeTokens.PageSectionSpacing, DRAVOLIOLayoutInset.Empty))
         End If
         Return Me
     End Function
@@ -444,7 +444,7 @@ End Class
 Public NotInheritable Class DRAVOLIOApplicationLayoutGridBuilder
     Private ReadOnly _children As New List(Of DRAVOLIOApplicationLayoutControlEntry)()
     Private ReadOnly _columns As Integer
-    Private _gap As Single = 14.0F
+    Private _gap As Single = DRAVOLIOApplicationLayoutSizeTokens.GridGap
     Private _padding As DRAVOLIOLayoutInset = DRAVOLIOLayoutInset.Empty
     Private _groupSizingMode As DRAVOLIOLayoutGroupSizingMode = DRAVOLIOLayoutGroupSizingMode.Intrinsic
 
@@ -545,7 +545,7 @@ End Class
 ''' </summary>
 Public NotInheritable Class DRAVOLIOApplicationLayoutFlowBuilder
     Private ReadOnly _children As New List(Of DRAVOLIOApplicationLayoutControlEntry)()
-    Private _gap As Single = 8.0F
+    Private _gap As Single = DRAVOLIOApplicationLayoutSizeTokens.FlowGap
     Private _padding As DRAVOLIOLayoutInset = DRAVOLIOLayoutInset.Empty
     Private _groupSizingMode As DRAVOLIOLayoutGroupSizingMode = DRAVOLIOLayoutGroupSizingMode.Intrinsic
 
@@ -629,7 +629,7 @@ End Class
 Public NotInheritable Class DRAVOLIOApplicationLayoutStackBuilder
     Private ReadOnly _children As New List(Of DRAVOLIOApplicationLayoutControlEntry)()
     Private ReadOnly _orientation As DRAVOLIOLayoutOrientation
-    Private _spacing As Single = 10.0F
+    Private _spacing As Single = DRAVOLIOApplicationLayoutSizeTokens.StackSpacing
     Private _padding As DRAVOLIOLayoutInset = DRAVOLIOLayoutInset.Empty
     Private _alignment As DRAVOLIOLayoutCrossAlignment = DRAVOLIOLayoutCrossAlignment.Stretch
     Private _groupSizingMode As DRAVOLIOLayoutGroupSizingMode = DRAVOLIOLayoutGroupSizingMode.Intrinsic
