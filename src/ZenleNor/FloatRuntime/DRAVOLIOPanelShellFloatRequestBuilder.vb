@@ -437,8 +437,8 @@ Namespace ZenleNor.FloatRuntime
             ' to the min when it is smaller. The final Min against the available size wins over
             ' MinWidthPx/MinHeightPx. Example: available 1000x800 at ratio 0.72 gives 720x576,
             ' centered at offsets 140 and 112.
-            Dim width = availablePx.Width * NormalizeRatio(options.WidthRatio, 0.72F)
-            Dim height = availablePx.Height * NormalizeRatio(options.HeightRatio, 0.72F)
+            Dim width = availablePx.Width * NormalizeRatio(options.WidthRatio, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultWidthRatio)
+            Dim height = availablePx.Height * NormalizeRatio(options.HeightRatio, DRAVOLIOApplicationSurfaceSizeTokens.PanelShellDefaultHeightRatio)
             width = Clamp(width, Math.Max(1.0F, options.MinWidthPx), Math.Max(options.MinWidthPx, options.MaxWidthPx))
             height = Clamp(height, Math.Max(1.0F, options.MinHeightPx), Math.Max(options.MinHeightPx, options.MaxHeightPx))
             width = Math.Min(width, availablePx.Width)
