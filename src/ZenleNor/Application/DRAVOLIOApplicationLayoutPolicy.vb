@@ -32,27 +32,27 @@ Namespace ZenleNor.Application
         End Function
 
         ''' <summary>
-        ''' Height offsets are fixed literal values and are not scaled by a size profile here.
+        ''' Height offsets are fixed token values and are not scaled by a size profile here.
         ''' TileGallery and Document share 168. Standard and undefined kinds get plain FillWidth.
         ''' </summary>
         Friend Shared Function ResolveControlSurfaceSize(kind As DRAVOLIOApplicationControlSurfaceSizeKind) As DRAVOLIOSize
             Select Case NormalizeControlSurfaceSizeKind(kind)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.SelectionList
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(67.200005F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceSelectionListHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.CollectionPair
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(92.4F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceCollectionPairHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.TreeSurface
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(113.4F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceTreeHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.TileGallery
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(168F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceTileGalleryHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.Document
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(168F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceDocumentHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.Inspector
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(126F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceInspectorHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.VisualProof
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(-210F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceVisualProofHeightOffsetDip)
                 Case DRAVOLIOApplicationControlSurfaceSizeKind.DataGrid
-                    Return DRAVOLIOSize.FillWidth.OffsetHeight(63F)
+                    Return DRAVOLIOSize.FillWidth.OffsetHeight(DRAVOLIOApplicationLayoutSizeTokens.ControlSurfaceDataGridHeightOffsetDip)
                 Case Else
                     Return DRAVOLIOSize.FillWidth
             End Select
