@@ -13,7 +13,7 @@ Namespace ZenleNor.FloatRuntime
 ''' 职责：
 ''' 1. 表示一个已准入但当前槽位不可立即展示的浮窗请求；
 ''' 2. 保存已完成解析的请求副本，避免重复依赖 Registry 与默认值推断；
-''' 3. 为后续 FIFO 队列、全局清理与状态统计提供统一数据节点；
+''' 3. 为 FIFO 队列、全局清理与状态统计提供统一数据节点；
 ''' 4. 为 Coordinator 提供单一排队请求对象，降低入队与出队逻辑耦合。
 '''
 ''' 说明：
@@ -27,13 +27,12 @@ Friend NotInheritable Class DRAVOLIOFloatQueueItem
 
     ''' <summary>
     ''' 排队顺序号。
-    ''' 后续队列实现应据此维持稳定 FIFO。
     ''' </summary>
     Friend ReadOnly Property Sequence As Long
 
     ''' <summary>
     ''' 入队时间。
-    ''' 用于调试、统计与后续超时治理。
+    ''' 用于调试与统计。
     ''' </summary>
     Friend ReadOnly Property CreatedUtc As DateTime
 
