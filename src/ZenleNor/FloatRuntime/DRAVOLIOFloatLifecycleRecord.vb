@@ -13,8 +13,7 @@ Namespace ZenleNor.FloatRuntime
 ''' 职责：
 ''' 1. 代表一个浮窗实例从创建到关闭的完整生命周期；
 ''' 2. 持有 Handle、ResolvedRequest、Result、CloseReason、State 以及关键时间戳；
-''' 3. 作为 Coordinator / Runtime 内部传递“当前浮窗实例”的统一记录对象；
-''' 4. 后续可在不破坏 Handle 的前提下扩展布局、输入、焦点和宿主表现字段。
+''' 3. 作为 Coordinator / Runtime 内部传递“当前浮窗实例”的统一记录对象。
 '''
 ''' 说明：
 ''' - DRAVOLIOFloatHandle 是对外暴露的稳定句柄；
