@@ -13,7 +13,7 @@ Namespace ZenleNor.FloatRuntime
 ''' 职责：
 ''' 1. 表示策略层对当前请求的处理结论；
 ''' 2. 统一 Allowed / Action / Reason 三元语义；
-''' 3. 为后续 PolicyEngine 与 Coordinator 联动提供稳定决策契约；
+''' 3. 为 PolicyEngine 与 Coordinator 联动提供稳定决策契约；
 ''' 4. 保持浮窗三策略裁决在 FloatRuntime 体系内闭环。
 '''
 ''' 说明：
