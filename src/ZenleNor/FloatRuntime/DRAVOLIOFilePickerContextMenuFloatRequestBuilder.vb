@@ -412,9 +412,9 @@ Friend NotInheritable Class DRAVOLIOFilePickerContextMenuFloatRequestBuilder
             Return DRAVOLIOFloatLayerLevel.Interactive
         End If
 
-        ' A parent whose layer value is 2 or lower gets Interactive. A parent above 2 passes its
+        ' A parent at Interactive or lower gets Interactive. A parent above Interactive passes its
         ' own layer on to the menu.
-        Return If(CInt(parentHandle.Layer) > 2,
+        Return If(parentHandle.Layer > DRAVOLIOFloatLayerLevel.Interactive,
                   parentHandle.Layer,
                   DRAVOLIOFloatLayerLevel.Interactive)
     End Function
