@@ -49,7 +49,7 @@ Namespace ZenleNor.Application
             Return DRAVOLIOLayoutSpacing.Tight
         End Function
 
-        ' Compatibility helper for older call sites. Settings action sizing now
+        ' Compatibility helper for older call sites. Settings action sizing
         ' uses DefaultActionIntent so all element size profiles resolve consistently.
         <EditorBrowsable(EditorBrowsableState.Never)>
         <Obsolete("Application Settings now uses DefaultActionIntent so settings actions follow the unified element-size contract.")>
