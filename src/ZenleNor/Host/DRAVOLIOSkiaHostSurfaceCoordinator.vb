@@ -14,7 +14,6 @@ Namespace ZenleNor.Host
     ' 作用：
     ' 1) 管理 Host form 與 SKGLControl 的真實附著、layout role、
     '    resize registration 與 disposal cleanup
-    ' 2) 不改變既有輸入/繪製/composition 行為
     ' =========================================================
     Friend NotInheritable Class DRAVOLIOSkiaHostSurfaceCoordinator
         Implements IDisposable
