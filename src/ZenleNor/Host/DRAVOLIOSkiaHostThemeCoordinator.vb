@@ -13,7 +13,6 @@ Namespace ZenleNor.Host
     ' 作用：
     ' 1) 管理 Host 的 ThemeHost ownership、EnsureForComposition
     '    與 ThemeHost.Invalidated continuation request
-    ' 2) 不改變 compositor、widget、graphics、theme owner 或 ThemeContext 的責任
     ' =========================================================
     Friend NotInheritable Class DRAVOLIOSkiaHostThemeCoordinator
         Implements IDisposable
