@@ -12,7 +12,7 @@ Namespace ZenleNor.Host
     ' DRAVOLIOSkiaHostViewportCoordinator.vb
     ' 作用：
     ' 1) 隔離 Host 的 surface/viewport/DPI/coordinate transform 選路
-    ' 2) 保留既有語意：client px -> logical point、logical/px rect
+    ' 2) 座標語意：client px -> logical point、logical/px rect
     '    轉換、screen point -> client px point
     ' =========================================================
     Friend NotInheritable Class DRAVOLIOSkiaHostViewportCoordinator
