@@ -27,7 +27,7 @@ Namespace ZenleNor.FloatRuntime
 ''' - 本类型不直接持有全局宿主，不实现 Host；
 ''' - 本类型面向模块其他控件或页面使用，是浮窗系统的统一运行时门面；
 ''' - 本类型只负责装配与转发，不承载具体布局、输入或焦点实现细节；
-''' - InputRouter 继续统一处理 Win32 IME 消息，避免 Host 提前吞噬 IME 或方向键事件。
+''' - InputRouter 统一处理 Win32 IME 消息，避免 Host 提前吞噬 IME 或方向键事件。
 '''
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOFloatRuntime
@@ -250,7 +250,7 @@ Friend NotInheritable Class DRAVOLIOFloatRuntime
     End Function
 
     ''' <summary>
-    ''' 代理输入路由器结果，继续保持“外部查询统一从 Runtime 发起”的门面契约。
+    ''' 代理输入路由器结果，保持“外部查询统一从 Runtime 发起”的门面契约。
     ''' </summary>
     ''' <returns>是否存在交互浮窗。</returns>
     Friend Function HasInteractiveFloat() As Boolean
