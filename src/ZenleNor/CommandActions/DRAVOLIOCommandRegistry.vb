@@ -12,7 +12,7 @@ Imports ZenleNor.Theming
 Namespace ZenleNor.CommandActions
 
     ''' <summary>
-    ''' Owns first-wave command registration and optional surface binding.
+    ''' Owns command registration and optional surface binding.
     ''' Command execution remains decoupled from buttons, menus, shortcuts, toolbars, command bars, and palettes.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOCommandRegistry
