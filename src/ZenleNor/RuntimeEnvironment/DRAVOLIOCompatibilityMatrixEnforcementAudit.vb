@@ -1,6 +1,6 @@
 Namespace ZenleNor.RuntimeEnvironment
     ''' <summary>
-    ''' Internal DRAVOLIO-4502 audit entrypoint. It deliberately binds existing compatibility-matrix artifacts together,
+    ''' Internal audit entrypoint. It deliberately binds existing compatibility-matrix artifacts together,
     ''' so package, build, CI, benchmark and platform support cannot drift silently.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOCompatibilityMatrixEnforcementAudit

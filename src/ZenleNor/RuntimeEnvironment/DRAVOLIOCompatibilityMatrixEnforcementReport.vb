@@ -1,6 +1,6 @@
 Namespace ZenleNor.RuntimeEnvironment
     ''' <summary>
-    ''' Internal DRAVOLIO-4502 enforcement report that validates compatibility-matrix robustness without duplicating
+    ''' Internal enforcement report that validates compatibility-matrix robustness without duplicating
     ''' platform, runtime, DPI or transform facts outside the matrix.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOCompatibilityMatrixEnforcementReport
