@@ -108,7 +108,7 @@ Namespace ZenleNor.Virtualization
 
     Friend NotInheritable Class DRAVOLIOVirtualizationBenchmarkSuite
         Private Shared ReadOnly DefaultScenarios As IReadOnlyList(Of DRAVOLIOVirtualizationBenchmarkScenario) =
-            New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkScenario)(CType({
+            New ReadOnlyCollection(Of DRAVOLIOVirtualizationBenchmarkScenario)({
                 New DRAVOLIOVirtualizationBenchmarkScenario("items-1000", 1000, 24.0F, 240.0F, 900, 3, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides),
                 New DRAVOLIOVirtualizationBenchmarkScenario("items-10000", 10000, 24.0F, 240.0F, 9000, 3, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides),
                 New DRAVOLIOVirtualizationBenchmarkScenario("items-100000", 100000, 20.0F, 320.0F, 50000, 2, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides),
@@ -116,7 +116,7 @@ Namespace ZenleNor.Virtualization
                 New DRAVOLIOVirtualizationBenchmarkScenario("scroll-to-index", 100000, 20.0F, 320.0F, 75000, 2, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides),
                 New DRAVOLIOVirtualizationBenchmarkScenario("resize", 10000, 24.0F, 640.0F, 5000, 3, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides),
                 New DRAVOLIOVirtualizationBenchmarkScenario("theme-dpi-invalidation", 10000, 24.0F, 240.0F, 4000, 3, DRAVOLIOVirtualizationExtentStrategy.EstimatedWithMeasuredOverrides)
-            }, IList(Of DRAVOLIOVirtualizationBenchmarkScenario)))
+            })
 
         ''' <summary>
         ''' The class exposes only shared members and is never instantiated.
