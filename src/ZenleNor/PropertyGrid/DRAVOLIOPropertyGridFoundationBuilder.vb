@@ -10,8 +10,7 @@ Friend NotInheritable Class DRAVOLIOPropertyGridFoundationBuilder
     End Sub
 
     ' Inspects an ordinary .NET object and turns writable/read-only-aware
-    ' public properties into a snapshot. This is the old public-property
-    ' behavior translated into the new foundation boundary.
+    ' public properties into a snapshot.
     Friend Shared Function BuildObjectSnapshot(source As Object) As DRAVOLIOPropertyGridSnapshot
         ' A Nothing source gives an empty snapshot.
         Return New DRAVOLIOPropertyGridSnapshot(DRAVOLIOPropertyGridObjectInspector.Inspect(source))

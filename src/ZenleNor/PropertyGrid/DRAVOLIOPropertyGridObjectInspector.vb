@@ -4,7 +4,7 @@ Namespace ZenleNor.PropertyGrid
 ''' <summary>
 ''' Inspects a normal .NET object and returns foundation property states.
 ''' This is the bridge from ordinary object properties to DRAVOLIO PropertyGrid
-''' state pilot. It keeps old public-property metadata, but does not create
+''' state. It keeps the public-property metadata, but does not create
 ''' visible list rows or editors.
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOPropertyGridObjectInspector

@@ -120,7 +120,7 @@ Friend NotInheritable Class DRAVOLIOPropertyGridPropertyState
         If target Is Nothing Then Throw New ArgumentNullException(NameOf(target))
         If propertyInfo Is Nothing Then Throw New ArgumentNullException(NameOf(propertyInfo))
 
-        ' Match the old DRAVOLIOPropertyGrid public metadata contract:
+        ' Match the DRAVOLIOPropertyGrid public metadata contract:
         ' CategoryAttribute -> Category, DisplayNameAttribute -> Name,
         ' ReadOnlyAttribute or no setter -> IsEditable is False.
         Dim category As String = fallbackCategory
@@ -173,7 +173,7 @@ Friend NotInheritable Class DRAVOLIOPropertyGridPropertyState
     End Sub
 
     ' Shared commit path: set object first for object-bound rows, then refresh
-    ' text/value. This keeps old DRAVOLIO Item compatibility on the LaunchWin side.
+    ' text/value. This keeps DRAVOLIO Item compatibility on the LaunchWin side.
     Private Function CommitValue(converted As Object) As DRAVOLIOPropertyGridEditResult
         ' Refresh first so the change check compares against the live object, not a stale cached
         ' value.

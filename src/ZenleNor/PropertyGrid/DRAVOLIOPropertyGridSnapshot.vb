@@ -1,6 +1,6 @@
 Namespace ZenleNor.PropertyGrid
 ''' <summary>
-''' Immutable summary of property states produced by the new foundation
+''' Immutable summary of property states produced by the foundation
 ''' builder. It is the common inspection target for both sample tool state
 ''' and object-bound state, and it remains diagnostic/data-only for bridge
 ''' tests.
