@@ -5,7 +5,7 @@ Imports System.ComponentModel
 Namespace ZenleNor.PropertyGrid
 ''' <summary>
 ''' Internal runtime state behind one DRAVOLIO PropertyGrid row.
-''' This state pilot can carry manually registered values for tests/tool
+''' This state can carry manually registered values for tests/tool
 ''' preparation and object-bound values from public properties.
 ''' It still must not create visible ListBox rows or editor controls.
 ''' </summary>
