@@ -21,7 +21,6 @@ Namespace ZenleNor.Localization
             Dim snapshot As DRAVOLIOLocalizationSnapshot = DRAVOLIOLocalizationSnapshotBuilder.Build()
             Dim findings As New List(Of DRAVOLIOLocalizationReadinessFinding)()
 
-            ' Must equal the version DRAVOLIOLocalizationSnapshotBuilder passes, currently 1.
             If snapshot.ContractVersion <> DRAVOLIOLocalizationContractVersion.Current Then
                 findings.Add(New DRAVOLIOLocalizationReadinessFinding("DRAVOLIOLocalization.ContractVersion", "Localization snapshot contract version is not current.", DRAVOLIOLocalizationReadinessSeverity.Error))
             End If

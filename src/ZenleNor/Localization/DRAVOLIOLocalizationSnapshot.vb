@@ -67,7 +67,7 @@ Namespace ZenleNor.Localization
 
         Friend ReadOnly Property ReadyForProductLayer As Boolean
             Get
-                ' Readiness needs all of these: contract version exactly 1; at least 3 cultures, 3
+                ' Readiness needs all of these: the current contract version; at least 3 cultures, 3
                 ' strings and 3 expansion samples; at least as many format samples as cultures,
                 ' counted only and not matched per culture; at least one right-to-left culture and
                 ' one mirrored-layout culture; and every string and format sample non-null and

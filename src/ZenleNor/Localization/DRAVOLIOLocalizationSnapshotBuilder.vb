@@ -12,7 +12,6 @@ Namespace ZenleNor.Localization
 
         ''' <summary>
         ''' Format samples are built from the same culture list that goes into the snapshot.
-        ''' Contract version 1 must match the value DRAVOLIOLocalizationReadinessGate checks.
         ''' </summary>
         Friend Shared Function Build() As DRAVOLIOLocalizationSnapshot
             Dim cultures As IReadOnlyList(Of DRAVOLIOLocalizationCultureEntry) = DRAVOLIOLocalizationCultureCatalog.CreateCultures()
