@@ -211,8 +211,6 @@ Friend NotInheritable Class JalriRexStudioReadinessGate
             Return New JalriRexStudioReadinessReport(0, 0, 0, 0, 0, 0, 0, findings)
         End If
 
-        ' This must match the contract version that
-        ' JalriRexStudioSnapshotBuilder.Build passes to the snapshot.
         If snapshot.ContractVersion <> JalriRexStudioContractVersion.Current Then
             findings.Add(New JalriRexStudioReadinessFinding(
                 "JalriRexStudio.ContractVersionMismatch",
