@@ -11,8 +11,7 @@ Namespace ZenleNor.Foundation
         Friend Const OfficialPublicTypeCount As Integer = 259
         Friend Const OfficialPublicMemberCount As Integer = 2863
         ''' <summary>
-        ''' These four constants must equal the literals in the report's exception-count check (487,
-        ''' 0, 0, 419). Changing only one side makes readiness false.
+        ''' The report's exception-count check compares its four counters with these constants.
         ''' </summary>
         Friend Const OfficialCatchBlockCount As Integer = 487
         Friend Const OfficialBareCatchBlockCount As Integer = 0

@@ -109,10 +109,10 @@ Namespace ZenleNor.Foundation
         Friend ReadOnly Property HasSynchronizedExceptionAuditCounts As Boolean
             Get
                 ' All four counters must match at once; one changed counter fails the whole check.
-                Return CatchBlockCount = 487 AndAlso
-                       BareCatchBlockCount = 0 AndAlso
-                       DirectBaseSwallowCount = 0 AndAlso
-                       CategorizedHelperCallSiteCount = 419
+                Return CatchBlockCount = DRAVOLIOFoundationDriftHardeningAudit.OfficialCatchBlockCount AndAlso
+                       BareCatchBlockCount = DRAVOLIOFoundationDriftHardeningAudit.OfficialBareCatchBlockCount AndAlso
+                       DirectBaseSwallowCount = DRAVOLIOFoundationDriftHardeningAudit.OfficialDirectBaseSwallowCount AndAlso
+                       CategorizedHelperCallSiteCount = DRAVOLIOFoundationDriftHardeningAudit.OfficialCategorizedHelperCallSiteCount
             End Get
         End Property
 
