@@ -90,10 +90,10 @@ Namespace ZenleNor.Virtualization
 
         Friend ReadOnly Property IsCommercialProofReady As Boolean
             Get
-                ' Seven is the size of the default suite. No id check exists for
+                ' The required scenario count is the size of the default suite. No id check exists for
                 ' theme-dpi-invalidation; that scenario counts only through
                 ' HasAutoInvalidationProof and the failed-scenario count.
-                Return ScenarioCount >= 7 AndAlso FailedScenarioCount = 0 AndAlso MaxLogicalItemCount >= 100000 AndAlso HasOneThousandItemProof AndAlso HasTenThousandItemProof AndAlso HasHundredThousandItemProof AndAlso HasFastScrollProof AndAlso HasScrollToIndexProof AndAlso HasResizeProof AndAlso HasAutoInvalidationProof AndAlso HasVariableExtentProof AndAlso HasBoundedRealizationProof AndAlso HasSparseMeasurementProof
+                Return ScenarioCount >= DRAVOLIOVirtualizationCommercialProofReport.RequiredBenchmarkScenarioCountValue AndAlso FailedScenarioCount = 0 AndAlso MaxLogicalItemCount >= DRAVOLIOVirtualizationCommercialProofReport.RequiredMaxLogicalItemCountValue AndAlso HasOneThousandItemProof AndAlso HasTenThousandItemProof AndAlso HasHundredThousandItemProof AndAlso HasFastScrollProof AndAlso HasScrollToIndexProof AndAlso HasResizeProof AndAlso HasAutoInvalidationProof AndAlso HasVariableExtentProof AndAlso HasBoundedRealizationProof AndAlso HasSparseMeasurementProof
             End Get
         End Property
         Private Shared Function ContainsPassingScenario(results As IEnumerable(Of DRAVOLIOVirtualizationBenchmarkResult), scenarioId As String) As Boolean
