@@ -515,19 +515,18 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
                                             ringStrokeDipOverride,
                                             ringMinStrokePxOverride)
 
-        Dim rPx As SKRect = baseRectPx
         Dim r As Single = PixelSnap.SafeRadius(baseRadiusPx)
 
         ' Caps the radius at half the shorter side so opposite corners cannot overlap. Example: a
         ' 40 x 20 px rect with radius 14 px is drawn with radius 10 px.
-        Dim baseMinSidePx As Single = Math.Max(0.0F, Math.Min(rPx.Width, rPx.Height) / 2.0F)
+        Dim baseMinSidePx As Single = Math.Max(0.0F, Math.Min(baseRectPx.Width, baseRectPx.Height) / 2.0F)
         If r > baseMinSidePx Then r = baseMinSidePx
 
         ' ------------------------------------------------------------
         ' Fill
         ' ------------------------------------------------------------
         If spec.FillEnabled Then
-            Dim rFill As SKRect = FillRect(rPx, metrics)
+            Dim rFill As SKRect = FillRect(baseRectPx, metrics)
 
             If spec.ExtraFillInsetPx > 0.0F Then
                 rFill = PixelSnap.SnapRect(PixelSnap.InsetAll(rFill, spec.ExtraFillInsetPx), metrics.SnapStepPx)
@@ -586,7 +585,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceInteractionRing
         ' ------------------------------------------------------------
         If spec.RingEnabled Then
             ' The ring is drawn after the fill so the stroke lies on top of it.
-            Dim rRing As SKRect = RingRect(rPx, metrics)
+            Dim rRing As SKRect = RingRect(baseRectPx, metrics)
 
             If spec.ExtraRingInsetPx > 0.0F Then
                 rRing = PixelSnap.SnapRect(PixelSnap.InsetAll(rRing, spec.ExtraRingInsetPx), metrics.SnapStepPx)
