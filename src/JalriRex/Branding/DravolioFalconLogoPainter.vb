@@ -164,8 +164,8 @@ Namespace JalriRex.Branding
         ''' Frees the parsed paths. Entries that failed to parse are Nothing, hence the null check.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            For Each _path As SKPath In _paths
-                _path?.Dispose()
+            For Each path As SKPath In _paths
+                path?.Dispose()
             Next
         End Sub
     End Class
