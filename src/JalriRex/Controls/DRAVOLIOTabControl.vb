@@ -16,11 +16,11 @@ Namespace JalriRex.Controls
 ''' <summary>
 ''' DRAVOLIO Tab Control control.
 ''' 
-''' Current phase scope:
-''' - real data model
-''' - real selection behavior
-''' - real keyboard navigation
-''' - real tooltip lookup by tab index
+''' Covers:
+''' - data model
+''' - selection behavior
+''' - keyboard navigation
+''' - tooltip lookup by tab index
 ''' - thin Control shell above the native tab renderer/layout
 ''' </summary>
 Public NotInheritable Class DRAVOLIOTabControl
