@@ -27,7 +27,6 @@ Namespace JalriRex.Components
     '''         3) Theme'deki `interaction.hover/pressed/selected/focused/disabled` renkleri tuningine göre
     '''            interpolasyon ve kontrastlı mix uygulanır.
     '''     • DRAVOLIO-0 `DRAVOLIORadiusResolver.ResolveSurfacePx` değeri korunur (yüzey yarıçapı drift yapmaz).
-    '''     • Tile drift helper'larının (çap/ofset/crop) davranış orijinalliği taşınır.
     '''
     ''' ⚙️ Behavior:
     '''     • None    : tüm shift/drift sıfır, yüzey ve overlay temel halinde
@@ -44,7 +43,7 @@ Namespace JalriRex.Components
     '''
     ''' ⚠️ Rules:
     '''     • Tuning, sadece state yüzeyinin okunabilirliğini ve izlenebilirliğini artırmak içindir.
-    '''     • Contract ve radius/state semantiğine dokunulmaz; drift orijinal değerlerle sınırlıdır.
+    '''     • Contract ve radius/state semantiğine dokunulmaz.
     '''     • Disabled her zaman pasif ve contrast-safe görünür; focused hiç küçültülmez.
     ''' --___________________________________________________________________________________________________________
     ''' </summary>
@@ -410,7 +409,7 @@ Namespace JalriRex.Components
         ''' 1.5, hover shifts it by −0.825 px and press by +1.125 px.
         ''' </summary>
         Private Shared Function ApplyShadowStateOffset(baseRect As SKRect, state As MelneZaState, dpi As Single) As SKRect
-            ' Orijinal drift davranışını koru: state'e göre ufak dikey kaydırma.
+            ' State'e göre ufak dikey kaydırma.
             Dim dy As Single = 0.0F
 
             Select Case state
@@ -437,7 +436,7 @@ Namespace JalriRex.Components
         ''' the icon.
         ''' </summary>
         Private Shared Function ResolveIconOffsetY(state As MelneZaState, dpi As Single) As Single
-            ' Icon drift orijinal davranıştaki küçük derinlik hareketidir.
+            ' Icon drift küçük bir derinlik hareketidir.
             Dim dy As Single
             Select Case state
                 Case MelneZaState.Hovered
