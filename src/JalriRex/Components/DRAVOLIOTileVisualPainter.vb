@@ -15,7 +15,7 @@ Namespace JalriRex.Components
     '''     yüzey resolver çağrılarını, state-specific transform hesaplarını ve içerik
     '''     çiziminin kendi katmanlarını yürütür.
     '''
-    '''     Temizlenmiş mimaride kart çizimi yalnızca:
+    '''     Kart çizimi yalnızca:
     '''     shadow -> base -> interaction overlay -> bitmap/icon
     '''
     '''     sırasıyla uygulanır.
@@ -27,8 +27,7 @@ Namespace JalriRex.Components
     '''     • DRAVOLIO-0 state -> evaluated contract -> overlay -> draw bir düz orkestrasyon.
     '''       Override, hover branch, pressed branch, selected branch, focused branch gibi
     '''       sembolik bir davranış sistemi yoktur.
-    '''     • Tile state drift değerleri orijinal değerlikleriyle korunur, ancak
-    '''       DRAVOLIOTileStateResolver ile tek yerde toplanır.
+    '''     • Tile state drift değerleri DRAVOLIOTileStateResolver ile tek yerde toplanır.
     '''     • Overlay ring, parent tile yarıçapını değil, inset yüzey yarıçapını kullanır.
     '''     • İç bitmap/icon yolu yalnızca crop ve çizim sorumluluğunu üstlenir;
     '''       content tokens sahipliği burada yoktur.
@@ -63,7 +62,6 @@ Namespace JalriRex.Components
         Private ReadOnly _p As SurfacePrimitivesPainter
         Private ReadOnly _shadow As SurfaceShadowPainter
 
-        ' Orijinal ressamdaki icon paint konfigürasyonu korunur.
         Private ReadOnly _pIcon As New SKPaint() With {.IsAntialias = True, .IsDither = True, .FilterQuality = SKFilterQuality.High}
 
         Private _disposed As Boolean
@@ -144,7 +142,7 @@ Namespace JalriRex.Components
                 Dim baseSpec = BuildTileBaseSpec(stateSpec.Surface)
                 _p.DrawChipBaseNoShadow(canvas, baseR, radiusPx, dpi, baseSpec)
 
-                ' Orijinal içeri lift katmanı korunur (highlight, idle rim, inner rim).
+                ' İçeri lift katmanı (highlight, idle rim, inner rim).
                 DrawTileInnerLift(canvas, baseR, radiusPx, dpi, stateSpec.Surface.InnerHighlight)
                 DrawTileIdleRim(canvas, baseR, radiusPx, dpi, stateSpec.Surface.BorderHairline)
                 DrawTileInnerRim(canvas, baseR, radiusPx, dpi, stateSpec.Surface.BorderInner)
