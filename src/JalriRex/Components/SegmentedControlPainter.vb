@@ -475,7 +475,7 @@ Namespace JalriRex.Components
                 canvas.DrawRoundRect(rr, bottomShadowPaint)
             End Using
 
-            ' Dome superior atmosférico para dar densidad sin reintroducir una pill
+            ' Dome superior atmosférico para dar densidad sin crear una pill
             ' independiente ni bloquear la lectura de la agrupación.
             Dim domeCx = r.MidX
             Dim domeCy = r.Top + (r.Height * 0.38F)
