@@ -41,7 +41,7 @@ Namespace JalriRex.Controls
         End Property
 
         ' -----------------------------------------------------------------
-        ' 外部唯一动作入口：保持与 DRAVOLIOTooltip 旧接口语义一致
+        ' 外部唯一动作入口：与 DRAVOLIOTooltip 接口语义一致
         Public Sub ShowAt(clientX As Single, clientY As Single, Optional text As String = Nothing)
             If _disposed Then Return
             ' Content first, then the float, then the show. Only ShowAt and ShowForRect create the
