@@ -8,7 +8,6 @@ Imports JalriRex.Theming
 Namespace JalriRex.Components.DropDownMenu
     ''' <summary>统一的下拉菜单弹窗服务，负责桥接 Builder、运行时和右键菜单容器。</summary>
     ''' <remarks>
-    ''' File: Component/Menus/Reusable/Services/DropDownMenuPopupService.vb
     ''' Layer: Component / DropDownMenu / Service
     '''
     ''' Responsibility:
