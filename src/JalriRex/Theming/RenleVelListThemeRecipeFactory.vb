@@ -35,39 +35,26 @@ Friend NotInheritable Class RenleVelListThemeRecipeFactory
             Throw New InvalidOperationException("Foundation.Surface is Nothing.")
         End If
 
-        Dim surfaceTopTarget As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(neutrals.Surface0, brand.BrandSilverSoft, 0.34F), surface.MaterialWash, 0.18F), 0.9F, 0.965F, 0.01F, 0.026F)
-        Dim surfaceTop As SkiaSharp.SKColor = surfaceTopTarget
+        Dim surfaceTop As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(neutrals.Surface0, brand.BrandSilverSoft, 0.34F), surface.MaterialWash, 0.18F), 0.9F, 0.965F, 0.01F, 0.026F)
         ' This starts from the foundation's SurfaceTop, not the local surfaceTop above, so
         ' retuning surfaceTop does not carry into the mid tone. Likewise surfaceBot and shadow
         ' read surface.SurfaceMid and surface.SurfaceBot.
-        Dim surfaceMidTarget As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceTop, brand.BrandSilverSoft, 0.22F), surface.BackgroundColdTint, 0.12F), 0.92F, 0.975F, 0.01F, 0.024F)
-        Dim surfaceMid As SkiaSharp.SKColor = surfaceMidTarget
-        Dim surfaceBotTarget As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceMid, neutrals.MetallicSoft, 0.18F), brand.BrandSilverSoft, 0.1F), 0.87F, 0.94F, 0.012F, 0.028F)
-        Dim surfaceBot As SkiaSharp.SKColor = surfaceBotTarget
-        Dim shadowTarget As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceBot, brand.BrandSilver, 0.18F), brand.BrandPrimarySoft, 0.04F), 0.83F, 0.91F, 0.012F, 0.028F)
-        Dim shadow As SkiaSharp.SKColor = shadowTarget
+        Dim surfaceMid As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceTop, brand.BrandSilverSoft, 0.22F), surface.BackgroundColdTint, 0.12F), 0.92F, 0.975F, 0.01F, 0.024F)
+        Dim surfaceBot As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceMid, neutrals.MetallicSoft, 0.18F), brand.BrandSilverSoft, 0.1F), 0.87F, 0.94F, 0.012F, 0.028F)
+        Dim shadow As SkiaSharp.SKColor = ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.SurfaceBot, brand.BrandSilver, 0.18F), brand.BrandPrimarySoft, 0.04F), 0.83F, 0.91F, 0.012F, 0.028F)
         ' An alpha of 92 out of 255 leaves the outer border about 36% opaque. The inner border's
         ' 58 is about 23%.
-        Dim outerBorderTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(surface.MaterialWash, brand.BrandSilverSoft, 0.16F), 0.9F, 0.96F, 0.01F, 0.024F), 92F)
-        Dim outerBorder As SkiaSharp.SKColor = outerBorderTarget
-        Dim innerBorderTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(surface.BackgroundColdTint, brand.BrandPrimarySoft, 0.08F), 0.9F, 0.97F, 0.012F, 0.03F), 58F)
-        Dim innerBorder As SkiaSharp.SKColor = innerBorderTarget
-        Dim accentTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.BorderOuter, neutrals.MetallicEdge, 0.22F), brand.BrandSilver, 0.12F), 0.7F, 0.82F, 0.016F, 0.034F), 82F)
-        Dim accent As SkiaSharp.SKColor = accentTarget
-        Dim accentSecondaryTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.BorderInner, brand.BrandHighlight, 0.14F), surface.SurfaceTop, 0.06F), 0.86F, 0.94F, 0.012F, 0.024F), 52F)
-        Dim accentSecondary As SkiaSharp.SKColor = accentSecondaryTarget
-        Dim focusRingTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.BorderDefault, brand.BrandSilver, 0.08F), 0.7F, 0.8F, 0.012F, 0.026F), 96F)
-        Dim focusRing As SkiaSharp.SKColor = focusRingTarget
-        Dim separatorTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.BorderDefault, brand.BrandSilver, 0.1F), 0.72F, 0.84F, 0.014F, 0.03F), 48F)
-        Dim separator As SkiaSharp.SKColor = separatorTarget
-        Dim motionRimTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(brand.BrandHighlight, brand.BrandPrimarySoft, 0.18F), 0.8F, 0.9F, 0.016F, 0.038F), 56F)
-        Dim motionRim As SkiaSharp.SKColor = motionRimTarget
+        Dim outerBorder As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(surface.MaterialWash, brand.BrandSilverSoft, 0.16F), 0.9F, 0.96F, 0.01F, 0.024F), 92F)
+        Dim innerBorder As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(surface.BackgroundColdTint, brand.BrandPrimarySoft, 0.08F), 0.9F, 0.97F, 0.012F, 0.03F), 58F)
+        Dim accent As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.BorderOuter, neutrals.MetallicEdge, 0.22F), brand.BrandSilver, 0.12F), 0.7F, 0.82F, 0.016F, 0.034F), 82F)
+        Dim accentSecondary As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(Values.ColorMath.Mix(surface.BorderInner, brand.BrandHighlight, 0.14F), surface.SurfaceTop, 0.06F), 0.86F, 0.94F, 0.012F, 0.024F), 52F)
+        Dim focusRing As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.BorderDefault, brand.BrandSilver, 0.08F), 0.7F, 0.8F, 0.012F, 0.026F), 96F)
+        Dim separator As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.BorderDefault, brand.BrandSilver, 0.1F), 0.72F, 0.84F, 0.014F, 0.03F), 48F)
+        Dim motionRim As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(brand.BrandHighlight, brand.BrandPrimarySoft, 0.18F), 0.8F, 0.9F, 0.016F, 0.038F), 56F)
         ' This reads the local surfaceMid, so it has to stay below that line. Its alpha of 74 is
         ' about 29%.
-        Dim materialGlowTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(surfaceMid, brand.BrandSilverSoft, 0.22F), 0.94F, 0.985F, 0.008F, 0.022F), 74F)
-        Dim materialGlow As SkiaSharp.SKColor = materialGlowTarget
-        Dim shadowMistTarget As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.MetallicEdge, surface.ShadowBase, 0.18F), 0.54F, 0.72F, 0.014F, 0.03F), 28F)
-        Dim shadowMist As SkiaSharp.SKColor = shadowMistTarget
+        Dim materialGlow As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(surfaceMid, brand.BrandSilverSoft, 0.22F), 0.94F, 0.985F, 0.008F, 0.022F), 74F)
+        Dim shadowMist As SkiaSharp.SKColor = Values.ColorMath.WithAlpha(ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.Mix(neutrals.MetallicEdge, surface.ShadowBase, 0.18F), 0.54F, 0.72F, 0.014F, 0.03F), 28F)
 
         ' Arguments are positional. focusRing and separator go second and third, ahead of
         ' surfaceMid, to follow the constructor rather than the declaration order above.
