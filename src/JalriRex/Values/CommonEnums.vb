@@ -20,11 +20,10 @@ Namespace JalriRex.Values
         Friend Shared Function MapKindToFamily(kind As ControlKind) As SurfaceFamily
             ' SurfaceFamily.Generic is 0, so this starts as Generic before any case assigns it.
             Dim family As SurfaceFamily
-            Dim k As ControlKind = kind
             ' Select Case compares numeric values. ControlKind.Button equals ButtonDravolio (0), so
             ' Button is caught by the ButtonDravolio case below and gets the ButtonDravolio family. A new
             ' member given an existing number is silently routed the same way.
-            Select Case k
+            Select Case kind
                 Case ControlKind.Input, ControlKind.TextBox, ControlKind.SearchBox, ControlKind.PathTextBox,
                      ControlKind.MultilineTextBox, ControlKind.PasswordBox, ControlKind.NumericInput
                     family = SurfaceFamily.Input
