@@ -55,8 +55,7 @@ Namespace JalriRex.TextRendering
                 Me.Text = If(text, String.Empty)
                 Dim tf = paint?.Typeface
                 If tf Is Nothing Then tf = Nothing
-                Dim ft = tf
-                TypefaceHandle = If(ft Is Nothing, 0L, CType(ft.Handle, IntPtr).ToInt64())
+                TypefaceHandle = If(tf Is Nothing, 0L, CType(tf.Handle, IntPtr).ToInt64())
                 Dim textSize = If(paint Is Nothing, 0.0F, paint.TextSize)
                 Size1000 = CInt(textSize * 1000)
             End Sub
