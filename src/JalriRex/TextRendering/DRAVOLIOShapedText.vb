@@ -55,7 +55,7 @@ Namespace JalriRex.TextRendering
                 Me.Text = If(text, String.Empty)
                 Dim tf = paint?.Typeface
                 If tf Is Nothing Then tf = Nothing
-                TypefaceHandle = If(tf Is Nothing, 0L, CType(tf.Handle, IntPtr).ToInt64())
+                TypefaceHandle = If(tf Is Nothing, 0L, tf.Handle.ToInt64())
                 Dim textSize = If(paint Is Nothing, 0.0F, paint.TextSize)
                 Size1000 = CInt(textSize * 1000)
             End Sub
@@ -126,7 +126,7 @@ Namespace JalriRex.TextRendering
             Public Sub New(text As String, paint As SKPaint)
                 Me.Text = If(text, String.Empty)
                 Dim tf As SKTypeface = If(paint Is Nothing, Nothing, paint.Typeface)
-                TypefaceHandle = If(tf Is Nothing, 0L, CType(tf.Handle, IntPtr).ToInt64())
+                TypefaceHandle = If(tf Is Nothing, 0L, tf.Handle.ToInt64())
                 Dim textSize As Single = If(paint Is Nothing, 0.0F, paint.TextSize)
                 ' Preserve the previous cache discrimination (text + typeface + size)
                 ' without allocating a formatted key string on every control tick.
