@@ -128,7 +128,7 @@ Namespace JalriRex.TextRendering
                 Dim tf As SKTypeface = If(paint Is Nothing, Nothing, paint.Typeface)
                 TypefaceHandle = If(tf Is Nothing, 0L, tf.Handle.ToInt64())
                 Dim textSize As Single = If(paint Is Nothing, 0.0F, paint.TextSize)
-                ' Preserve the previous cache discrimination (text + typeface + size)
+                ' The key tells entries apart by text, typeface and size
                 ' without allocating a formatted key string on every control tick.
                 Size1000 = CInt(textSize * 1000) ' distinguishes sizes safely
             End Sub
