@@ -129,21 +129,21 @@ Namespace JalriRex.Components
                 End If
             End If
 
-            Dim x2 As Single = contentRect.Left
+            Dim columnLeft As Single = contentRect.Left
 
             For i As Integer = 0 To visibleColumns.Count - 1
                 Dim w As Single = Math.Max(1.0F, minWidthsPx(i))
 
                 ' Columns are clipped at the right edge. The loop stops once the edge is reached,
                 ' so the list can hold fewer rectangles than there are visible columns.
-                If x2 + w > contentRect.Right Then
-                    w = Math.Max(0.0F, contentRect.Right - x2)
+                If columnLeft + w > contentRect.Right Then
+                    w = Math.Max(0.0F, contentRect.Right - columnLeft)
                 End If
 
-                rects.Add(New SKRect(x2, contentRect.Top, x2 + w, contentRect.Bottom))
-                x2 += w
+                rects.Add(New SKRect(columnLeft, contentRect.Top, columnLeft + w, contentRect.Bottom))
+                columnLeft += w
 
-                If x2 >= contentRect.Right Then Exit For
+                If columnLeft >= contentRect.Right Then Exit For
             Next
 
             Return rects
