@@ -525,12 +525,12 @@ Namespace JalriRex.Components
             ' from the drawn rows.
             Dim baseTop As Single = lay.ListR.Top + If(needScroll, 0.0F, lay.TopSpacer)
 
-            ' yy is the distance from the first row's top in content coordinates.
-            Dim yy As Single = (ptPx.Y - baseTop) + Math.Max(0.0F, scrollOffset)
-            If yy < 0.0F Then Return -1
+            ' contentY is the distance from the first row's top in content coordinates.
+            Dim contentY As Single = (ptPx.Y - baseTop) + Math.Max(0.0F, scrollOffset)
+            If contentY < 0.0F Then Return -1
 
-            ' For example, yy = 160 with Stride 48 gives index 3.
-            Dim idx As Integer = CInt(Math.Floor(yy / lay.Stride))
+            ' For example, contentY = 160 with Stride 48 gives index 3.
+            Dim idx As Integer = CInt(Math.Floor(contentY / lay.Stride))
             If idx < 0 OrElse idx >= count Then Return -1
 
             ' Soft guard: require being inside the row vertical pixel band (no gaps).
@@ -539,7 +539,7 @@ Namespace JalriRex.Components
             Dim off As Single = Math.Max(0.0F, scrollOffset)
             Dim rowTop As Single = baseTop + CSng(idx) * lay.Stride - off
             Dim rowBottom As Single = rowTop + lay.RowH
-            ' Points in the gap between rows return -1. With Stride 48 and RowH 42, yy = 190 falls
+            ' Points in the gap between rows return -1. With Stride 48 and RowH 42, contentY = 190 falls
             ' in row 3's trailing gap (144..186). Y equal to rowBottom still counts as a hit, and
             ' X is checked only against ListR.
             If ptPx.Y < rowTop OrElse ptPx.Y > rowBottom Then Return -1
