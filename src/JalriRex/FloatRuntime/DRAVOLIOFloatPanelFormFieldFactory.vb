@@ -69,7 +69,7 @@ Namespace JalriRex.FloatRuntime
         Public Shared Function AddButton(group As DRAVOLIOGroupBox,
                                          layout As DRAVOLIOFloatPanelStackLayout,
                                          button As DRAVOLIOButton,
-                                         Optional height As Single = 38.0F) As DRAVOLIOButton
+                                         Optional height As Single = DRAVOLIOFloatPanelTokens.ActionButtonHeightPx) As DRAVOLIOButton
             If group Is Nothing Then Return button
             If layout Is Nothing Then Return button
             If button Is Nothing Then Return Nothing
