@@ -56,7 +56,7 @@ Namespace JalriRex.Controls
             ' The radius is 34% of the shorter side, held between 8 and 14 px scaled by dpi. At
             ' dpi 1, a 30 px tall panel gets 10.2 and a 60 px one gets 14.
             Dim cornerRadius = PixelSnap.SafeRadius(Math.Min(panelRect.Width, panelRect.Height) * 0.34F)
-            cornerRadius = CSng(Math.Max(8.0F * dpi, Math.Min(cornerRadius, 14.0F * dpi)))
+            cornerRadius = Math.Max(8.0F * dpi, Math.Min(cornerRadius, 14.0F * dpi))
 
             Dim tooltipTheme = ctx.TooltipTheme
             Dim surface = If(tooltipTheme Is Nothing, Nothing, tooltipTheme.Surface)
