@@ -110,7 +110,7 @@ Public NotInheritable Class TitleSeparator
         ' fadeT is clamped to 0.08-0.28, which keeps the four gradient stops ascending. At dpi 1
         ' and width 300, 18/300 = 0.06 becomes 0.08, so each fade is 24px. At width 30, fadeLen
         ' drops to 6.6 and fadeT is 0.22.
-        Dim fadeT As Single = CSng(Math.Max(0.08F, Math.Min(0.28F, fadeLen / Math.Max(1.0F, width))))
+        Dim fadeT As Single = Math.Max(0.08F, Math.Min(0.28F, fadeLen / Math.Max(1.0F, width)))
 
         Dim fadeColor = ColorMath.WithAlpha(strongDivider, 0.0F)
         Dim peakColor = ColorMath.WithAlpha(strongDivider, CByte(lineAlpha))
