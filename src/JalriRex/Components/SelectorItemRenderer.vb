@@ -437,7 +437,7 @@ Friend NotInheritable Class SelectorItemRenderer
                                  env As SelectorItemRenderEnv)
 
         ' The divider is at least 1 px wide even when HairW is smaller.
-        Dim dvwPx As Single = Math.Max(1.0F, lay.HairW)
+        Dim dividerWidthPx As Single = Math.Max(1.0F, lay.HairW)
 
         Dim dvColBase As SKColor = ColorMath.Mix(env.Core.Hairline,
                                                  env.AppTheme.Brand.BrandHighlight,
@@ -462,7 +462,7 @@ Friend NotInheritable Class SelectorItemRenderer
         .Style = SKPaintStyle.Stroke,
         .StrokeCap = SKStrokeCap.Butt,
         .StrokeJoin = SKStrokeJoin.Miter,
-        .StrokeWidth = dvwPx,
+        .StrokeWidth = dividerWidthPx,
         .Shader = Nothing,
         .Color = dvColBase.WithAlpha(alpha)
     }
