@@ -56,9 +56,9 @@ Public NotInheritable Class DRAVOLIOPathDisplayBox
         End Get
         Set(value As String)
             ' Null is stored as empty. An ordinal-equal value skips the repaint.
-            Dim next1 As String = If(value, String.Empty)
-            If String.Equals(_text, next1, StringComparison.Ordinal) Then Exit Property
-            _text = next1
+            Dim newText As String = If(value, String.Empty)
+            If String.Equals(_text, newText, StringComparison.Ordinal) Then Exit Property
+            _text = newText
             InvalidateVisual()
         End Set
     End Property
