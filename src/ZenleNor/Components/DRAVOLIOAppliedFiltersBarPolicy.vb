@@ -122,14 +122,14 @@ Friend NotInheritable Class DRAVOLIOAppliedFiltersBarPolicy
     End Function
 
     Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-        ' Alpha 232 is applied both with and without a theme, so text looks the same either way.
-        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
-        Return Color.Text.Primary.WithAlpha(232)
+        ' The text alpha is applied both with and without a theme, so text looks the same either way.
+        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(AppliedFiltersBarTokens.TextAlpha)
+        Return Color.Text.Primary.WithAlpha(AppliedFiltersBarTokens.TextAlpha)
     End Function
 
     Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(158)
-        Return Color.Text.Secondary.WithAlpha(158)
+        If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(AppliedFiltersBarTokens.MutedTextAlpha)
+        Return Color.Text.Secondary.WithAlpha(AppliedFiltersBarTokens.MutedTextAlpha)
     End Function
 
     ''' <summary>
