@@ -354,7 +354,7 @@ Namespace ZenleNor.Components
         End Sub
 
         Private Sub DrawInitials(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, dpi As Single)
-            Dim textColor As SKColor = ResolveTextColor(ctx).WithAlpha(If(Enabled, CByte(235), CByte(88)))
+            Dim textColor As SKColor = ResolveTextColor(ctx).WithAlpha(If(Enabled, AvatarTokens.TextAlpha, AvatarTokens.DisabledAlpha))
             TypographyTextPrimitives.DrawSingleLineText(
                 canvas,
                 ctx,
