@@ -162,7 +162,7 @@ Namespace ZenleNor.Components
                 headerBounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(235),
+                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(AvatarTokens.TextAlpha),
                 If(rtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
                 False,
                 Nothing,
@@ -180,7 +180,7 @@ Namespace ZenleNor.Components
                 headerBounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(185),
+                DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(AvatarTokens.MutedTextAlpha),
                 If(rtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right),
                 False,
                 Nothing,
@@ -275,7 +275,7 @@ Namespace ZenleNor.Components
                 titleBounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(235),
+                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(AvatarTokens.TextAlpha),
                 If(rtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
                 False,
                 Nothing,
@@ -293,7 +293,7 @@ Namespace ZenleNor.Components
                 detailBounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(185),
+                DRAVOLIOAvatarIdentityPolicy.ResolveMutedColor(ctx).WithAlpha(AvatarTokens.MutedTextAlpha),
                 If(rtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left),
                 False,
                 Nothing,
@@ -309,8 +309,8 @@ Namespace ZenleNor.Components
             Dim avatarBounds As SKRect = PixelSnap.SnapRect(bounds, dpi)
             ' The gradient runs top to bottom, from a lighter mix of the accent to a darker mix of
             ' the accent.
-            Dim gradientStart As SKColor = ColorMath.Mix(item.AccentColor, SKColors.White, 0.28F).WithAlpha(235)
-            Dim gradientEnd As SKColor = ColorMath.Mix(item.AccentColor, SKColors.Black, 0.18F).WithAlpha(215)
+            Dim gradientStart As SKColor = ColorMath.Mix(item.AccentColor, SKColors.White, 0.28F).WithAlpha(AvatarTokens.FillTopAlpha)
+            Dim gradientEnd As SKColor = ColorMath.Mix(item.AccentColor, SKColors.Black, 0.18F).WithAlpha(AvatarTokens.FillBottomAlpha)
 
             Using gradient As SKShader = SKShader.CreateLinearGradient(
                     New SKPoint(avatarBounds.Left, avatarBounds.Top),
@@ -331,7 +331,7 @@ Namespace ZenleNor.Components
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Stroke,
                     .StrokeWidth = Math.Max(1.0F, 1.5F * dpi),
-                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveRingColor(ctx).WithAlpha(128)}
+                    .Color = DRAVOLIOAvatarIdentityPolicy.ResolveRingColor(ctx).WithAlpha(AvatarTokens.RingAlpha)}
                 canvas.DrawOval(avatarBounds, ring)
             End Using
 
@@ -342,7 +342,7 @@ Namespace ZenleNor.Components
                 avatarBounds,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Small,
-                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(235),
+                DRAVOLIOAvatarIdentityPolicy.ResolveTextColor(ctx).WithAlpha(AvatarTokens.TextAlpha),
                 TypographyTextPrimitives.TextAlign.Center,
                 False,
                 Nothing,
