@@ -163,13 +163,13 @@ Friend NotInheritable Class DRAVOLIOAgendaViewPolicy
     End Function
 
     Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-        If ctx?.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
-        Return Values.Color.Text.Primary.WithAlpha(232)
+        If ctx?.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(AgendaViewTokens.TextAlpha)
+        Return Values.Color.Text.Primary.WithAlpha(AgendaViewTokens.TextAlpha)
     End Function
 
     Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
-        If ctx?.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
-        Return Values.Color.Text.Secondary.WithAlpha(164)
+        If ctx?.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(AgendaViewTokens.MutedTextAlpha)
+        Return Values.Color.Text.Secondary.WithAlpha(AgendaViewTokens.MutedTextAlpha)
     End Function
 
     ''' <summary>
