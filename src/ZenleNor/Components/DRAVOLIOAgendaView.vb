@@ -341,7 +341,7 @@ Namespace ZenleNor.Components
             End If
 
             Using divider As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi)}
-                divider.Color = DRAVOLIOAgendaViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(48)
+                divider.Color = DRAVOLIOAgendaViewPolicy.ResolveMutedTextColor(ctx).WithAlpha(AgendaViewTokens.DividerAlpha)
                 canvas.DrawLine(header.Left, header.Bottom, header.Right, header.Bottom, divider)
             End Using
         End Sub
@@ -432,7 +432,7 @@ Namespace ZenleNor.Components
             Dim railRect As SKRect = If(isRtl, New SKRect(body.Right - railWidth, body.Top, body.Right, body.Bottom), New SKRect(body.Left, body.Top, body.Left + railWidth, body.Bottom))
             Dim muted As SKColor = DRAVOLIOAgendaViewPolicy.ResolveMutedTextColor(ctx)
             Dim accent As SKColor = DRAVOLIOAgendaViewPolicy.ResolveAccentColor(ctx)
-            Using rail As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = muted.WithAlpha(48)}
+            Using rail As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = muted.WithAlpha(AgendaViewTokens.DividerAlpha)}
                 Dim lineX As Single = If(isRtl, railRect.Left, railRect.Right)
                 canvas.DrawLine(lineX, railRect.Top, lineX, railRect.Bottom, rail)
             End Using
