@@ -602,7 +602,7 @@ Namespace ZenleNor.Components
                 labelRect,
                 dpi,
                 DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                ResolveMutedTextColor(ctx).WithAlpha(If(field.State = DRAVOLIODataFormFieldState.Disabled, CByte(110), CByte(160))),
+                ResolveMutedTextColor(ctx).WithAlpha(If(field.State = DRAVOLIODataFormFieldState.Disabled, DataFormTokens.DisabledTextAlpha, DataFormTokens.MutedTextAlpha)),
                 If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
 
             Dim valueTop = valueRect.Top
