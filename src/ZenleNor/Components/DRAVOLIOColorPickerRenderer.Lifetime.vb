@@ -152,10 +152,10 @@ Namespace ZenleNor.Components
                 _strokePaint.Shader = Nothing
             End Using
 
-            PrepareStrokePaint(theme.GradientSurface.WhiteStroke.WithAlpha(58I), Math.Max(1.0F, dpi))
+            PrepareStrokePaint(theme.GradientSurface.WhiteStroke.WithAlpha(ColorPickerTokens.HueWhiteStrokeAlpha), Math.Max(1.0F, dpi))
             canvas.DrawCircle(center, outerRadius - 0.5F * dpi, _strokePaint)
 
-            PrepareStrokePaint(SKColors.Black.WithAlpha(36I), Math.Max(1.0F, dpi))
+            PrepareStrokePaint(SKColors.Black.WithAlpha(ColorPickerTokens.HueBlackStrokeAlpha), Math.Max(1.0F, dpi))
             ' Inner edge line sits just inside the ring's inner edge at outerRadius - wheelWidth.
             ' The Max keeps the radius positive on very small wheels.
             canvas.DrawCircle(center, Math.Max(1.0F, outerRadius - wheelWidth - 1.0F * dpi), _strokePaint)
@@ -438,7 +438,7 @@ Namespace ZenleNor.Components
             PrepareStrokePaint(theme.GradientSurface.WhiteStroke.WithAlpha(168I), Math.Max(1.25F * dpi, 1.0F))
             canvas.DrawCircle(center, outerRadius + 0.75F * dpi, _strokePaint)
 
-            PrepareStrokePaint(theme.GradientSurface.BlackStroke.WithAlpha(34I), Math.Max(1.0F, dpi))
+            PrepareStrokePaint(theme.GradientSurface.BlackStroke.WithAlpha(ColorPickerTokens.SVBlackStrokeAlpha), Math.Max(1.0F, dpi))
             canvas.DrawCircle(center, Math.Max(1.0F, outerRadius - 0.75F * dpi), _strokePaint)
 
             PrepareStrokePaint(SKColors.White.WithAlpha(54I), Math.Max(1.0F, dpi))
