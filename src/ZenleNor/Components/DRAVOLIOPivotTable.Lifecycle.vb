@@ -386,13 +386,13 @@ Namespace ZenleNor.Components
             _gridRect = PixelSnap.SnapRect(New SKRect(content.Left, gridTop, content.Right, gridBottom), dpi)
             If _gridRect.Width <= 1.0F OrElse _gridRect.Height <= 1.0F Then Return
 
-            Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(18)}
+            Using fillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(PivotTableTokens.GridFillAlpha)}
                 ' Corner radii scale with DPI. For example, 18 at 1.5x becomes 27 pixels.
                 canvas.DrawRoundRect(_gridRect, PivotTableTokens.GridRadiusDip * dpi, PivotTableTokens.GridRadiusDip * dpi, fillPaint)
             End Using
 
             ' The stroke never drops below one pixel, even when DPI is under 1.
-            Using strokePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(48)}
+            Using strokePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(PivotTableTokens.GridStrokeAlpha)}
                 canvas.DrawRoundRect(_gridRect, PivotTableTokens.GridRadiusDip * dpi, PivotTableTokens.GridRadiusDip * dpi, strokePaint)
             End Using
 
@@ -413,7 +413,7 @@ Namespace ZenleNor.Components
                                       accent As SKColor,
                                       isRtl As Boolean)
             Dim dpi As Single = plan.Dpi
-            Using headerFillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(24)}
+            Using headerFillPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(PivotTableTokens.HeaderFillAlpha)}
                 canvas.DrawRoundRect(headerRect, 18.0F * dpi, 18.0F * dpi, headerFillPaint)
             End Using
 
@@ -468,7 +468,7 @@ Namespace ZenleNor.Components
             ' without both.
             If _rows.Count = 0 OrElse _columns.Count = 0 Then
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No pivot rows yet", rowsRect, dpi,
-                                      DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOPivotTablePolicy.ResolveMutedTextColor(ctx).WithAlpha(132),
+                                      DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOPivotTablePolicy.ResolveMutedTextColor(ctx).WithAlpha(PivotTableTokens.EmptyTextAlpha),
                                       TypographyTextPrimitives.TextAlign.Center,
                                       False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
                 Return
@@ -581,13 +581,13 @@ Namespace ZenleNor.Components
                 fillColor = accent.WithAlpha(16)
             End If
             If isSelected Then
-                fillColor = accent.WithAlpha(78)
+                fillColor = accent.WithAlpha(PivotTableTokens.CellSelectedAlpha)
             End If
             If isHover Then
-                fillColor = accent.WithAlpha(34)
+                fillColor = accent.WithAlpha(PivotTableTokens.CellHoverAlpha)
             End If
             If isPressed Then
-                fillColor = accent.WithAlpha(58)
+                fillColor = accent.WithAlpha(PivotTableTokens.CellPressedAlpha)
             End If
 
             ' A transparent fill is skipped rather than drawn.
@@ -1035,7 +1035,7 @@ Namespace ZenleNor.Components
         End Function
 
         Private Shared Sub DrawVerticalDivider(canvas As SKCanvas, rect As SKRect, dpi As Single, accent As SKColor)
-            Using linePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(34)}
+            Using linePaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = accent.WithAlpha(PivotTableTokens.DividerAlpha)}
                 canvas.DrawLine(rect.Left, rect.Top + 6.0F * dpi, rect.Left, rect.Bottom - 6.0F * dpi, linePaint)
             End Using
         End Sub
