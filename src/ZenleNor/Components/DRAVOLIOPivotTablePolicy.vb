@@ -175,16 +175,16 @@ Namespace ZenleNor.Components
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
                 ' Alpha 232 of 255 is about 91% opacity. The muted colour below uses 164, about
                 ' 64%.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(PivotTableTokens.TextAlpha)
             End If
-            Return Color.Text.Primary.WithAlpha(232)
+            Return Color.Text.Primary.WithAlpha(PivotTableTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(PivotTableTokens.MutedTextAlpha)
             End If
-            Return Color.Text.Secondary.WithAlpha(164)
+            Return Color.Text.Secondary.WithAlpha(PivotTableTokens.MutedTextAlpha)
         End Function
 
         #End Region
