@@ -90,7 +90,7 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint()
                 fillPaint.IsAntialias = True
                 fillPaint.Style = SKPaintStyle.Fill
-                fillPaint.Color = accent.WithAlpha(18)
+                fillPaint.Color = accent.WithAlpha(TreeGridTokens.GridFillAlpha)
                 canvas.DrawRoundRect(_gridRect, TreeGridTokens.GridRadiusDip * dpi, TreeGridTokens.GridRadiusDip * dpi, fillPaint)
             End Using
 
@@ -98,7 +98,7 @@ Namespace ZenleNor.Components
                 strokePaint.IsAntialias = True
                 strokePaint.Style = SKPaintStyle.Stroke
                 strokePaint.StrokeWidth = Math.Max(1.0F, dpi)
-                strokePaint.Color = accent.WithAlpha(48)
+                strokePaint.Color = accent.WithAlpha(TreeGridTokens.GridStrokeAlpha)
                 canvas.DrawRoundRect(_gridRect, TreeGridTokens.GridRadiusDip * dpi, TreeGridTokens.GridRadiusDip * dpi, strokePaint)
             End Using
 
@@ -125,7 +125,7 @@ Namespace ZenleNor.Components
             Using fillPaint As New SKPaint()
                 fillPaint.IsAntialias = True
                 fillPaint.Style = SKPaintStyle.Fill
-                fillPaint.Color = accent.WithAlpha(24)
+                fillPaint.Color = accent.WithAlpha(TreeGridTokens.HeaderFillAlpha)
                 canvas.DrawRoundRect(headerRect, 18.0F * dpi, 18.0F * dpi, fillPaint)
             End Using
 
@@ -159,7 +159,7 @@ Namespace ZenleNor.Components
             NormalizeViewState()
             Dim visibleRows As List(Of VisibleTreeGridRow) = BuildVisibleRows()
             If visibleRows.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No rows yet", rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx).WithAlpha(132))
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No rows yet", rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, DRAVOLIOTreeGridPolicy.ResolveMutedTextColor(ctx).WithAlpha(TreeGridTokens.EmptyTextAlpha))
                 Return
             End If
 
@@ -214,9 +214,9 @@ Namespace ZenleNor.Components
             ' Later assignments win, so pressed beats hover and hover beats selected. The
             ' selection border below is drawn regardless.
             Dim rowFill As SKColor = SKColors.Transparent
-            If isSelected Then rowFill = accent.WithAlpha(78)
-            If isHovered Then rowFill = accent.WithAlpha(34)
-            If isPressed Then rowFill = accent.WithAlpha(58)
+            If isSelected Then rowFill = accent.WithAlpha(TreeGridTokens.RowSelectedAlpha)
+            If isHovered Then rowFill = accent.WithAlpha(TreeGridTokens.RowHoverAlpha)
+            If isPressed Then rowFill = accent.WithAlpha(TreeGridTokens.RowPressedAlpha)
 
             If rowFill.Alpha > 0 Then
                 Using fillPaint As New SKPaint()
