@@ -522,7 +522,7 @@ Namespace ZenleNor.Components
                 dividerPaint.IsAntialias = True
                 dividerPaint.Style = SKPaintStyle.Stroke
                 dividerPaint.StrokeWidth = Math.Max(1.0F, dpi)
-                dividerPaint.Color = accent.WithAlpha(34)
+                dividerPaint.Color = accent.WithAlpha(Values.TreeGridTokens.DividerAlpha)
                 canvas.DrawLine(x, rect.Top + 5.0F * dpi, x, rect.Bottom - 5.0F * dpi, dividerPaint)
             End Using
         End Sub
