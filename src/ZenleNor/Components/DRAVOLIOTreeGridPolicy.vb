@@ -193,18 +193,18 @@ Friend NotInheritable Class DRAVOLIOTreeGridPolicy
     ''' </summary>
     Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(TreeGridTokens.TextAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(232)
+        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(TreeGridTokens.TextAlpha)
     End Function
 
     Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(TreeGridTokens.MutedTextAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(164)
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(TreeGridTokens.MutedTextAlpha)
     End Function
 
     ''' <summary>
