@@ -516,11 +516,11 @@ Namespace ZenleNor.Components
             Dim muted As SKColor = DRAVOLIOTransferListPolicy.ResolveMutedTextColor(ctx)
             Dim radius As Single = plan.PanelRadiusPx
 
-            Using panelFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(30)}
+            Using panelFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(TransferListTokens.PanelFillAlpha)}
                 canvas.DrawRoundRect(rect, radius, radius, panelFill)
             End Using
 
-            Using panelStroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = muted.WithAlpha(62)}
+            Using panelStroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = muted.WithAlpha(TransferListTokens.PanelStrokeAlpha)}
                 canvas.DrawRoundRect(Inset(rect, 0.5F * dpi), Math.Max(2.0F * dpi, radius - 0.5F * dpi), Math.Max(2.0F * dpi, radius - 0.5F * dpi), panelStroke)
             End Using
 
@@ -534,7 +534,7 @@ Namespace ZenleNor.Components
             Dim visibleCount As Integer = BuildVisibleIndexes(If(availablePanel, _available, _selected), If(availablePanel, _availableFilterText, _selectedFilterText)).Count
             Dim count As String = visibleCount.ToString(CultureInfo.CurrentCulture) & " / " & If(availablePanel, _available.Count, _selected.Count).ToString(CultureInfo.CurrentCulture)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, panelTitle, headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, primary, TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
-            If plan.ShowPanelCounts Then TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, count, headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, muted.WithAlpha(150), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+            If plan.ShowPanelCounts Then TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, count, headerRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, muted.WithAlpha(TransferListTokens.CountTextAlpha), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
 
             Dim cursorY As Single = headerRect.Bottom + plan.RowGapPx
 
@@ -584,7 +584,7 @@ Namespace ZenleNor.Components
             Dim visibleIndexes As List(Of Integer) = BuildVisibleIndexes(source, filterText)
             If visibleIndexes.Count <= 0 Then
                 Dim message As String = If(source.Count = 0, emptyText, "No matches")
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, message, rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, muted.WithAlpha(132), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, message, rowsRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Small, muted.WithAlpha(TransferListTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
                 Return
             End If
 
