@@ -128,16 +128,16 @@ Namespace ZenleNor.Components
         ''' </summary>
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(TransferListTokens.TextAlpha)
             End If
-            Return Color.Text.Primary.WithAlpha(232)
+            Return Color.Text.Primary.WithAlpha(TransferListTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(164)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(TransferListTokens.MutedTextAlpha)
             End If
-            Return Color.Text.Secondary.WithAlpha(164)
+            Return Color.Text.Secondary.WithAlpha(TransferListTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>
