@@ -385,7 +385,7 @@ Namespace ZenleNor.Components
             Using fill As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = ResolveSurfaceColor(ctx).WithAlpha(30)
+                .Color = ResolveSurfaceColor(ctx).WithAlpha(TimelineTokens.SurfaceAlpha)
             }
                 canvas.DrawRoundRect(bounds, radius, radius, fill)
             End Using
@@ -393,7 +393,7 @@ Namespace ZenleNor.Components
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, 1.0F * dpi),
-                .Color = ResolveAccentColor(ctx).WithAlpha(42)
+                .Color = ResolveAccentColor(ctx).WithAlpha(TimelineTokens.BorderAlpha)
             }
                 canvas.DrawRoundRect(bounds, radius, radius, stroke)
             End Using
@@ -402,13 +402,13 @@ Namespace ZenleNor.Components
         Private Function DrawHeader(canvas As SKCanvas, ctx As JalriRexContext, content As SKRect, dpi As Single) As Single
             Dim titleRect As New SKRect(content.Left, content.Top, content.Right, content.Top + 26.0F * dpi)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _title, titleRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Title,
-                                      ResolvePrimaryTextColor(ctx).WithAlpha(226))
+                                      ResolvePrimaryTextColor(ctx).WithAlpha(TimelineTokens.TextAlpha))
             Dim y As Single = titleRect.Bottom
             If _description.Length > 0 Then
                 y += TimelineTokens.HeaderGapDip * dpi
                 Dim descRect As New SKRect(content.Left, y, content.Right, y + 20.0F * dpi)
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _description, descRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                                          ResolveMutedTextColor(ctx).WithAlpha(154))
+                                          ResolveMutedTextColor(ctx).WithAlpha(TimelineTokens.MutedTextAlpha))
                 y = descRect.Bottom
             End If
             Return y + TimelineTokens.HeaderBottomGapDip * dpi
@@ -471,7 +471,7 @@ Namespace ZenleNor.Components
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, TimelineTokens.RailWidthDip * dpi),
                 .StrokeCap = SKStrokeCap.Round,
-                .Color = ResolveAccentColor(ctx).WithAlpha(92)
+                .Color = ResolveAccentColor(ctx).WithAlpha(TimelineTokens.RailAlpha)
             }
                 canvas.DrawLine(railX, topY, railX, bottomY, p)
             End Using
@@ -540,7 +540,7 @@ Namespace ZenleNor.Components
 
             If entry.TimestampText.Length > 0 AndAlso timestampWidth > 1.0F Then
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, entry.TimestampText, timestampRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption2,
-                                          ResolveMutedTextColor(ctx).WithAlpha(154), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right))
+                                          ResolveMutedTextColor(ctx).WithAlpha(TimelineTokens.MutedTextAlpha), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right))
             End If
 
             ' Compact mode hides detail text even when an item has one.
@@ -549,7 +549,7 @@ Namespace ZenleNor.Components
                 ' Disabled items use alpha 96 here, the same as their title colour in
                 ' ResolveItemTextColor.
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, entry.Detail, detailRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Caption,
-                                          ResolveMutedTextColor(ctx).WithAlpha(CByte(If(entry.State = DRAVOLIOTimelineItemState.Disabled, 96, 154))), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left))
+                                          ResolveMutedTextColor(ctx).WithAlpha(If(entry.State = DRAVOLIOTimelineItemState.Disabled, TimelineTokens.DisabledTextAlpha, TimelineTokens.MutedTextAlpha)), If(isRtl, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Right, ZenleNor.Values.TypographyTextPrimitives.TextAlign.Left))
             End If
         End Sub
 
@@ -570,10 +570,10 @@ Namespace ZenleNor.Components
                 DrawActiveMarkerRing(canvas, ctx, center, color, size, dpi)
             End If
 
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(225)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(TimelineTokens.MarkerFillAlpha)}
                 canvas.DrawCircle(center, radius, fill)
             End Using
-            Using ring As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, TimelineTokens.MarkerStrokeDip * dpi), .Color = ResolveSurfaceColor(ctx).WithAlpha(190)}
+            Using ring As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, TimelineTokens.MarkerStrokeDip * dpi), .Color = ResolveSurfaceColor(ctx).WithAlpha(TimelineTokens.MarkerStrokeAlpha)}
                 canvas.DrawCircle(center, radius, ring)
             End Using
         End Sub
@@ -593,7 +593,7 @@ Namespace ZenleNor.Components
             Using halo As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = ResolveSurfaceColor(ctx).WithAlpha(230)
+                .Color = ResolveSurfaceColor(ctx).WithAlpha(TimelineTokens.ActiveMarkerRailCutoutAlpha)
             }
                 ' The halo extends one stroke width past the ring so the rail line stops short of
                 ' the ring.
@@ -604,7 +604,7 @@ Namespace ZenleNor.Components
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = strokeWidth,
-                .Color = markerColor.WithAlpha(218)
+                .Color = markerColor.WithAlpha(TimelineTokens.ActiveMarkerRingAlpha)
             }
                 canvas.DrawCircle(center, radius, ring)
             End Using
@@ -612,11 +612,11 @@ Namespace ZenleNor.Components
 
         Private Sub DrawEmptyRow(canvas As SKCanvas, ctx As JalriRexContext, rowRect As SKRect, dpi As Single)
             Dim r As SKRect = PixelSnap.SnapRect(rowRect, dpi)
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveSurfaceColor(ctx).WithAlpha(20)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveSurfaceColor(ctx).WithAlpha(TimelineTokens.RowFillAlpha)}
                 canvas.DrawRoundRect(r, TimelineTokens.RowRadiusDip * dpi, TimelineTokens.RowRadiusDip * dpi, fill)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No timeline items", r, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.BodyStrong,
-                                      ResolveMutedTextColor(ctx).WithAlpha(154), ZenleNor.Values.TypographyTextPrimitives.TextAlign.Center)
+                                      ResolveMutedTextColor(ctx).WithAlpha(TimelineTokens.MutedTextAlpha), ZenleNor.Values.TypographyTextPrimitives.TextAlign.Center)
         End Sub
 
         '=========================================================
@@ -855,8 +855,8 @@ Namespace ZenleNor.Components
         End Function
 
         Private Shared Function ResolveItemTextColor(ctx As JalriRexContext, state As DRAVOLIOTimelineItemState) As SKColor
-            If state = DRAVOLIOTimelineItemState.Disabled Then Return ResolveMutedTextColor(ctx).WithAlpha(96)
-            Return ResolvePrimaryTextColor(ctx).WithAlpha(226)
+            If state = DRAVOLIOTimelineItemState.Disabled Then Return ResolveMutedTextColor(ctx).WithAlpha(TimelineTokens.DisabledTextAlpha)
+            Return ResolvePrimaryTextColor(ctx).WithAlpha(TimelineTokens.TextAlpha)
         End Function
 
         Protected Overrides Sub Dispose(disposing As Boolean)
