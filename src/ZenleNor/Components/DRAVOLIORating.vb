@@ -277,7 +277,7 @@ Namespace ZenleNor.Components
             Dim mutedColor As SKColor = DRAVOLIORatingPolicy.ResolveMutedTextColor(ctx)
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, _label, headerRect, plan.Dpi, DRAVOLIOTextStyle.Small, textColor, TypographyTextPrimitives.TextAlign.Left, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             If plan.ShowValueText Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, ValueText, headerRect, plan.Dpi, DRAVOLIOTextStyle.Micro, mutedColor.WithAlpha(168), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, ValueText, headerRect, plan.Dpi, DRAVOLIOTextStyle.Micro, mutedColor.WithAlpha(RatingTokens.ValueTextAlpha), TypographyTextPrimitives.TextAlign.Right, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
             End If
         End Sub
 
@@ -358,7 +358,7 @@ Namespace ZenleNor.Components
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = plan.StarStrokePx,
                 .StrokeJoin = SKStrokeJoin.Round,
-                .Color = accent.WithAlpha(160)
+                .Color = accent.WithAlpha(RatingTokens.StarStrokeAlpha)
             }
                 canvas.DrawPath(starPath, stroke)
             End Using
