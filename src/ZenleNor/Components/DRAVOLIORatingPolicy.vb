@@ -196,8 +196,8 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolvePrimaryTextColor(ctx As JalriRexContext) As SKColor
             ' Alpha 232 (about 91 percent) matches the fallback, so themed and unthemed primary
             ' text have the same opacity.
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
-            Return Color.Text.Primary.WithAlpha(232)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(RatingTokens.TextAlpha)
+            Return Color.Text.Primary.WithAlpha(RatingTokens.TextAlpha)
         End Function
 
         ''' <summary>
@@ -207,8 +207,8 @@ Namespace ZenleNor.Components
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SKColor
             ' Alpha 156 (about 61 percent) is used in both branches, so secondary text keeps the
             ' same opacity with or without a theme.
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(156)
-            Return Color.Text.Secondary.WithAlpha(156)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(RatingTokens.MutedTextAlpha)
+            Return Color.Text.Secondary.WithAlpha(RatingTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>
