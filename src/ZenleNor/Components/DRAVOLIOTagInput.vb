@@ -405,8 +405,8 @@ Namespace ZenleNor.Components
         Private Sub DrawSurface(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, radius As Single, plan As DRAVOLIOTagInputLayoutPlan)
             Dim accent As SKColor = ResolveAccentColor(ctx)
             ' The fill uses alpha 28 when enabled and 92 when disabled.
-            Dim bg As SKColor = ResolveSurfaceColor(ctx).WithAlpha(If(Enabled, CByte(28), CByte(92)))
-            Dim focusBorder As SKColor = accent.WithAlpha(48)
+            Dim bg As SKColor = ResolveSurfaceColor(ctx).WithAlpha(If(Enabled, TagInputTokens.SurfaceFillAlpha, TagInputTokens.DisabledAlpha))
+            Dim focusBorder As SKColor = accent.WithAlpha(TagInputTokens.SurfaceBorderAlpha)
             Dim strokeWidth As Single = If(plan Is Nothing, Math.Max(1.0F, PixelSnap.SafeDpi(ctx.Dpi)), plan.FocusStrokePx)
 
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = bg}
@@ -437,7 +437,7 @@ Namespace ZenleNor.Components
                                                         bounds,
                                                         If(plan Is Nothing, PixelSnap.SafeDpi(ctx.Dpi), plan.MetricDpi),
                                                         DRAVOLIOTextStyle.Micro,
-                                                        ResolveMutedTextColor(ctx).WithAlpha(168),
+                                                        ResolveMutedTextColor(ctx).WithAlpha(TagInputTokens.CapacityTextAlpha),
                                                         TypographyTextPrimitives.TextAlign.Right)
         End Sub
 
@@ -554,7 +554,7 @@ Namespace ZenleNor.Components
 
             Dim radius As Single = PixelSnap.SafeRadius(layoutPlan.TagRadiusPx)
             Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
-                fill.Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, fillAlpha, CByte(92)))
+                fill.Color = ResolveAccentColor(ctx).WithAlpha(If(Enabled, fillAlpha, TagInputTokens.DisabledAlpha))
                 canvas.DrawRoundRect(tagBounds, radius, radius, fill)
             End Using
 
@@ -590,7 +590,7 @@ Namespace ZenleNor.Components
                                                         contentRect,
                                                         layoutPlan.MetricDpi,
                                                         DRAVOLIOTextStyle.Small,
-                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, CByte(226), CByte(92))),
+                                                        ResolvePrimaryTextColor(ctx).WithAlpha(If(Enabled, TagInputTokens.TextAlpha, TagInputTokens.DisabledAlpha)),
                                                         TypographyTextPrimitives.TextAlign.Left)
             TypographyTextPrimitives.DrawSingleLineText(canvas,
                                                         ctx,
