@@ -150,7 +150,7 @@ Namespace ZenleNor.Components
                 .FillEnabled = False,
                 .RingEnabled = True,
                 .Fill = SKColors.Transparent,
-                .Ring = ringSoft.WithAlpha(88),
+                .Ring = ringSoft.WithAlpha(RadioButtonTokens.CheckedRingAlpha),
                 .FillBlendMode = SKBlendMode.SrcOver,
                 .ExtraFillInsetPx = 0F,
                 .ExtraRingInsetPx = 1F * dpi,
@@ -176,7 +176,7 @@ Namespace ZenleNor.Components
             Dim dotColor As SKColor = rbTheme.Selection.DotColor
             ' A disabled dot keeps its hue and only drops to alpha 120.
             If Not isEnabled Then
-                dotColor = dotColor.WithAlpha(120)
+                dotColor = dotColor.WithAlpha(RadioButtonTokens.DotDisabledAlpha)
             End If
 
             Dim dotRect =
