@@ -128,7 +128,7 @@ Namespace ZenleNor.Components
 
             ' Selection renginden belirgin ama patlamaya kaçmayan selected base'i kuruyoruz
             Dim baseColor As SKColor = ColorMath.Mix(rbTheme.Selection.FillBase, SKColors.White, 0.14F)
-            Dim baseAlpha As Byte = 52
+            Dim baseAlpha As Byte = RadioButtonTokens.CheckedFillAlpha
             ' When disabled, 52 - 20 = 32 is raised to the floor of 40, so a disabled base is
             ' always alpha 40.
             If Not isEnabled Then baseAlpha = CByte(Math.Max(40, baseAlpha - 20))
