@@ -179,7 +179,7 @@ Friend NotInheritable Class DRAVOLIOTreeRenderer
             .IsAntialias = True,
             .IsDither = True,
             .Style = SKPaintStyle.Fill,
-            .Color = ft.SurfaceTop.WithAlpha(28)
+            .Color = ft.SurfaceTop.WithAlpha(Values.CollectionTokens.TreeContainerWashAlpha)
         }
 
             canvas.DrawRoundRect(hostRectPx, radiusPx, radiusPx, p)
@@ -235,7 +235,7 @@ Friend NotInheritable Class DRAVOLIOTreeRenderer
         If row.State = TreeRowState.Disabled Then color = ctx.ListTheme.RowText.Disabled
         If color.Alpha = 0 Then color =ctx.TextColorTheme.PrimaryText
 
-        _glyph.Color =color.WithAlpha(190)
+        _glyph.Color =color.WithAlpha(Values.CollectionTokens.TreeExpanderAlpha)
         ' Stroke width is at least 1 px. For example, dpi 2 gives 2.9.
         _glyph.StrokeWidth =Math.Max(1.0F, 1.45F * dpi)
 
