@@ -237,13 +237,13 @@ Friend NotInheritable Class DRAVOLIOTreeRenderer
 
         _glyph.Color =color.WithAlpha(Values.CollectionTokens.TreeExpanderAlpha)
         ' Stroke width is at least 1 px. For example, dpi 2 gives 2.9.
-        _glyph.StrokeWidth =Math.Max(1.0F, 1.45F * dpi)
+        _glyph.StrokeWidth =Math.Max(1.0F, Values.CollectionTokens.TreeExpanderStrokeDip * dpi)
 
         Dim cx As Single = row.ExpanderRect.MidX
         Dim cy As Single = row.ExpanderRect.MidY
         ' s is the glyph half-size, with a minimum of 3. At dpi 1 the chevron spans 7.6 px across
         ' its long side.
-        Dim s As Single = Math.Max(3.0F, 3.8F * dpi)
+        Dim s As Single = Math.Max(Values.CollectionTokens.TreeExpanderArmMinPx, Values.CollectionTokens.TreeExpanderArmDip * dpi)
 
         Using path As New SKPath()
 
