@@ -41,8 +41,8 @@ Namespace ZenleNor.Components
             As TreeRowHitInfo
 
             Dim applyDpi = PixelSnap.SafeDpi(dpi)
-            Dim iconInset = 3.0F * applyDpi
-            Dim rightActionInset = 1.5F * applyDpi
+            Dim iconInset = ZenleNor.Values.CollectionTokens.TreeRowVisualInsetLeftDip * applyDpi
+            Dim rightActionInset = ZenleNor.Values.CollectionTokens.TreeRowVisualInsetRightDip * applyDpi
             Dim bodyRect = New SKRect(
                 metrics.BodyRect.Left + iconInset,
                 metrics.BodyRect.Top,
@@ -51,21 +51,21 @@ Namespace ZenleNor.Components
             ' Keeps the body at least 1 px wide when the row is narrower than the insets.
             If bodyRect.Right < bodyRect.Left + 1.0F Then bodyRect.Right = bodyRect.Left + 1.0F
             ' Every depth level indents by 16 DIP after a fixed 8 DIP lead.
-            Dim x = bodyRect.Left + 8.0F * applyDpi + entry.Depth * 16.0F * applyDpi
-            Dim expanderSize = 16.0F * applyDpi
+            Dim x = bodyRect.Left + ZenleNor.Values.CollectionTokens.TreeContentPadLeftDip * applyDpi + entry.Depth * ZenleNor.Values.CollectionTokens.TreeIndentWidthDip * applyDpi
+            Dim expanderSize = ZenleNor.Values.CollectionTokens.TreeExpanderBoxDip * applyDpi
             ' The expander box is reserved on every row, even rows without children, so text of
             ' sibling rows lines up.
             Dim expanderRect = New SKRect(x, bodyRect.MidY - expanderSize * 0.5F, x + expanderSize, bodyRect.MidY + expanderSize * 0.5F)
-            Dim textStartX = expanderRect.Right + 6.0F * applyDpi
+            Dim textStartX = expanderRect.Right + ZenleNor.Values.CollectionTokens.TreeExpanderGapDip * applyDpi
 
             Dim iconRect = SKRect.Empty
             If showNodeIcons Then
                 Dim iconSize = ZenleNor.Values.CollectionTokens.ClampIconSizeDip(nodeIconSizeDip, iconSizeMode) * applyDpi
                 iconRect = New SKRect(textStartX, bodyRect.MidY - iconSize * 0.5F, textStartX + iconSize, bodyRect.MidY + iconSize * 0.5F)
-                textStartX = iconRect.Right + 6.0F * applyDpi
+                textStartX = iconRect.Right + ZenleNor.Values.CollectionTokens.TreeIconTextGapDip * applyDpi
             End If
 
-            Dim textEndX = bodyRect.Right - 8.0F * applyDpi
+            Dim textEndX = bodyRect.Right - ZenleNor.Values.CollectionTokens.TreeContentPadRightDip * applyDpi
             ' The right edge is kept at or past the left edge, so a narrow row gives an empty text
             ' area rather than an inverted one.
             Dim textRect = New SKRect(textStartX, bodyRect.Top, Math.Max(textStartX, textEndX), bodyRect.Bottom)
