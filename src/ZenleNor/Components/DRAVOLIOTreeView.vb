@@ -728,7 +728,7 @@ Namespace ZenleNor.Components
             ' One wheel step scrolls three rows. For example, the fallback 28 dip at dpi 1.5 gives
             ' 42 px, so a step is 126 px.
             Dim wheelStep As Single = ResolveRowHeightPx(ctx.Dpi)
-            wheelStep *= 3.0F
+            wheelStep *= Values.CollectionTokens.TreeScrollWheelStepRows
             ' This returns False when the adapter cannot move further in that direction.
             Return _scroll.CanMouseWheel(delta, wheelStep)
         End Function
@@ -738,7 +738,7 @@ Namespace ZenleNor.Components
             EnsureRuntime(ctx)
             If _scroll Is Nothing Then Return
             Dim wheelStep As Single = ResolveRowHeightPx(ctx.Dpi)
-            wheelStep *= 3.0F
+            wheelStep *= Values.CollectionTokens.TreeScrollWheelStepRows
             If _scroll.MouseWheel(delta, wheelStep) Then InvalidateVisual()
         End Sub
 
