@@ -1131,11 +1131,11 @@ Namespace ZenleNor.Components
                     DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
                     Single.PositiveInfinity,
                     False)
-                Dim indent As Single = Math.Max(0, entry.Depth) * 16.0F
-                Dim iconWidth As Single = If(_showNodeIcons, _nodeIconSizeDip + 6.0F, 0.0F)
+                Dim indent As Single = Math.Max(0, entry.Depth) * Values.CollectionTokens.TreeIndentWidthDip
+                Dim iconWidth As Single = If(_showNodeIcons, _nodeIconSizeDip + Values.CollectionTokens.TreeIconTextGapDip, 0.0F)
                 ' Width is 8 + depth×16 + 16 + 6 + icon (size + 6) + text + 8. For example, depth
                 ' 2, a 16 dip icon and 100 dip text give 192 dip. The result is never below 80.
-                width = Math.Max(width, 8.0F + indent + 16.0F + 6.0F + iconWidth + measured.Size.Width + 8.0F)
+                width = Math.Max(width, Values.CollectionTokens.TreeContentPadLeftDip + indent + Values.CollectionTokens.TreeExpanderBoxDip + Values.CollectionTokens.TreeExpanderGapDip + iconWidth + measured.Size.Width + Values.CollectionTokens.TreeContentPadRightDip)
             Next
 
             Return width
