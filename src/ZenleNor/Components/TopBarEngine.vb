@@ -443,8 +443,8 @@ Namespace ZenleNor.Components
             ' The button side is capped at 40 px * dpi and otherwise leaves 6 px * dpi above and
             ' below. At dpi 1, bar height 32 gives side 20 and bar height 60 gives side 40. The
             ' Max keeps the side at least 1 px when the bar is shorter than 12 px * dpi.
-            Dim side As Single = Math.Min(40.0F * dpi, Math.Max(1.0F, barRectPx.Height - 12.0F * dpi))
-            Dim x As Single = barRectPx.Left + 8.0F * dpi
+            Dim side As Single = Math.Min(TopBarTokens.MenuButtonMaxSize * dpi, Math.Max(1.0F, barRectPx.Height - TopBarTokens.MenuButtonVerticalInset * dpi))
+            Dim x As Single = barRectPx.Left + TopBarTokens.MenuButtonLeftInset * dpi
             Dim y As Single = barRectPx.Top + (barRectPx.Height - side) * 0.5F
 
             Return PixelSnap.SnapRectHalf(New SKRect(x, y, x + side, y + side))
