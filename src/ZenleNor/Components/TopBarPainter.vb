@@ -615,7 +615,7 @@ Friend NotInheritable Class TopBarPainter
         If barRect.Width <= 1.0F Then Return
         If barRect.Height <= 1.0F Then Return
 
-        Dim bottomSeparatorAlpha As Integer = 44
+        Dim bottomSeparatorAlpha As Integer = TopBarTokens.BottomSeparatorAlpha
         ' With InnerBorderStrength and BottomAnchorStrength both 1.0, the alpha is 44 × 1.2 =
         ' 52.8, which becomes 53.
         bottomSeparatorAlpha = CInt(bottomSeparatorAlpha *
@@ -626,7 +626,7 @@ Friend NotInheritable Class TopBarPainter
         If bottomSeparatorAlpha = 0 Then Return
 
         Dim sw As Single =
-            Math.Max(1.0F, 1.0F * dpi)
+            Math.Max(1.0F, TopBarTokens.BottomSeparatorH * dpi)
 
         ' The scale is applied after the 1 px floor. At dpi 1 with InnerBorderStrength 1.0, the
         ' width is 1.06 px.
@@ -648,7 +648,7 @@ Friend NotInheritable Class TopBarPainter
             ).WithAlpha(CByte(bottomSeparatorAlpha))
 
         ' An inset of zero makes the separator span the full bar width.
-        Dim sepInsetDip As Single = 0.0F
+        Dim sepInsetDip As Single = TopBarTokens.BottomSeparatorInsetX
         Dim sepInset As Single =
             Math.Max(0.0F, sepInsetDip * dpi)
 
