@@ -692,7 +692,7 @@ Friend NotInheritable Class TopBarPainter
         If textRect.Height <= 2.0F Then Return
 
         ' With TopBandEmphasis 1.0 this gives 257, which the clamp holds at 255.
-        Dim a As Integer = CInt(252 * (1.0F + intensity.TopBandEmphasis * 0.02F))
+        Dim a As Integer = CInt(TopBarTokens.TitleAlpha * (1.0F + intensity.TopBandEmphasis * 0.02F))
         a = Math.Max(0, Math.Min(255, a))
 
         Dim fg As SKColor =
@@ -702,7 +702,7 @@ Friend NotInheritable Class TopBarPainter
                 0.03F
             ).WithAlpha(CByte(a))
 
-        Dim shA As Integer = 22
+        Dim shA As Integer = TopBarTokens.TitleEmbossAlpha
         ' With TopBandEmphasis and BottomAnchorStrength both 1.0, the alpha is 22 × 1.0 = 22.
         shA = CInt(shA *
                    (0.8F + intensity.TopBandEmphasis * 0.16F +
@@ -737,7 +737,7 @@ Friend NotInheritable Class TopBarPainter
             0.6F,
             CByte(18),
             CByte(shA),
-            0.55F,
+            TopBarTokens.TitleEmbossOffsetY,
             emboss,
             bevel
         )
