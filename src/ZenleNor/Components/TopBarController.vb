@@ -11,9 +11,9 @@ Namespace ZenleNor.Components
             leftReservedPx = DRAVOLIOTopBarChromePolicy.NormalizeLeftReservedPx(leftReservedPx)
 
             ' 1. 计算基础尺寸
-            Dim padX As Single = 16.0F * dpi
+            Dim padX As Single = Values.TopBarTokens.PaddingX * dpi
             ' Padding scales with dpi. At dpi 1.5, padX is 24 and padY is 13.5.
-            Dim padY As Single = 9.0F * dpi
+            Dim padY As Single = Values.TopBarTokens.PaddingY * dpi
 
             Dim barRectPx As SKRect = hostRectPx
             ' A host rect of 1 px or less clears every rect, so old geometry never stays on the
