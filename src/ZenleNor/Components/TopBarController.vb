@@ -47,12 +47,12 @@ Namespace ZenleNor.Components
             If item.ShowLogo Then
                 item.LogoRectPx = ResolveLogoRect(barRectPx, contentLeft, contentRight, availWidth)
             Else
-                If availWidth >= 10.0F Then
+                If availWidth >= Values.TopBarTokens.TitleMinimumWidthPx Then
                     ' The title slot takes 62% of the bar width, limited to the content width, and
                     ' is centered. Example: bar width 1000 at dpi 1 gives content 16..984 and a
                     ' slot from 190 to 810.
-                    Dim targetW As Single = Math.Min(Math.Max(0.0F, barRectPx.Width * 0.62F), availWidth)
-                    If targetW >= 10.0F Then
+                    Dim targetW As Single = Math.Min(Math.Max(0.0F, barRectPx.Width * Values.TopBarTokens.TitleMaxWidthRatio), availWidth)
+                    If targetW >= Values.TopBarTokens.TitleMinimumWidthPx Then
                         Dim tx As Single = contentLeft + availWidth * 0.5F - targetW * 0.5F
                         Dim tr As Single = tx + targetW
                         If tx < contentLeft Then
@@ -67,7 +67,7 @@ Namespace ZenleNor.Components
                         Dim by As Single = barRectPx.Bottom - padY
                         ' At dpi 1 the bar must be at least 24 px tall, because 9 px of padding is
                         ' taken off the top and the bottom.
-                        If tr - tx >= 10.0F AndAlso by - ty >= 6.0F Then
+                        If tr - tx >= Values.TopBarTokens.TitleMinimumWidthPx AndAlso by - ty >= Values.TopBarTokens.TitleMinimumHeightPx Then
                             item.TitleRectPx = New SKRect(tx, ty, tr, by)
                         End If
                     End If
