@@ -62,7 +62,7 @@ Friend NotInheritable Class DRAVOLIOSplitButtonSegmentPolicy
         ' The drop-down area is 36 units scaled by dpi, capped at 42% of the button width.
         ' Example: dpi 1.5 and width 200 gives min(54, 84) = 54, and width 100 gives min(54, 42) =
         ' 42.
-        Dim menuWidth As Single = Math.Min(Math.Max(36 * dpi, 28 * dpi), Math.Max(1, boundsPx.Width * 0.42F))
+        Dim menuWidth As Single = Math.Min(Math.Max(Values.ButtonTokens.SplitButtonMenuWidth * dpi, 28 * dpi), Math.Max(1, boundsPx.Width * 0.42F))
         Dim menuRect As SKRect
         Dim mainRect As SKRect
 
