@@ -454,7 +454,7 @@ Namespace ZenleNor.Components
                 False)
             Dim desired As SKSize = ResolveDesiredSize(textResult.Size)
             ' Preferred size passed to the resolver: 92 × 35.7.
-            Dim preferred As New SKSize(92.0F, 35.7F)
+            Dim preferred As New SKSize(Values.ButtonTokens.SplitButtonMinimumWidth, 35.7F)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
                 preferred,
@@ -463,7 +463,7 @@ Namespace ZenleNor.Components
                 measureContext,
                 False,
                 False,
-                New DRAVOLIOLayoutInset(14.0F, 0.0F, 36.0F, 0.0F),
+                New DRAVOLIOLayoutInset(14.0F, 0.0F, Values.ButtonTokens.SplitButtonMenuWidth, 0.0F),
                 DRAVOLIOIntrinsicControlSizeMetrics.DefaultVisualOverflowInset,
                 DRAVOLIOIntrinsicControlSizeMetrics.CreateTouchHitOverflowInset(desired, measureContext.Density),
                 False)
@@ -485,12 +485,12 @@ Namespace ZenleNor.Components
             ' Width is text, plus 26 for an icon, plus 28 and 36 of fixed space, never below 132.
             ' Example: an 80 px label with an icon gives 80 + 26 + 28 + 36 = 170. A 40 px label
             ' without an icon gives 104, raised to 132.
-            Dim minWidth As Single = Math.Max(132.0F, textWidth + iconInset + 28.0F + 36.0F)
+            Dim minWidth As Single = Math.Max(Values.ButtonTokens.SplitButtonDefaultWidth, textWidth + iconInset + 28.0F + Values.ButtonTokens.SplitButtonMenuWidth)
             ' Height is text plus 9.8 of padding, never below 42. Example: a 20 px line gives
             ' 29.8, raised to 42. A 36 px line gives 45.8.
             Dim minHeight As Single = Math.Max(42.0F, textHeight + 9.8F)
             ' The result is never smaller than 132 × 42.
-            Return New SKSize(Math.Max(minWidth, 92.0F), Math.Max(minHeight, 35.7F))
+            Return New SKSize(Math.Max(minWidth, Values.ButtonTokens.SplitButtonMinimumWidth), Math.Max(minHeight, 35.7F))
         End Function
 
         Private Shared Function CreateSizeContext(context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
