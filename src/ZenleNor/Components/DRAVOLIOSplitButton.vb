@@ -453,11 +453,11 @@ Namespace ZenleNor.Components
                 Single.PositiveInfinity,
                 False)
             Dim desired As SKSize = ResolveDesiredSize(textResult.Size)
-            ' Preferred size passed to the resolver: 92 × 35.7.
-            Dim preferred As New SKSize(Values.ButtonTokens.SplitButtonMinimumWidth, 35.7F)
+            ' Minimum size passed to the resolver: 92 × 35.7.
+            Dim minimumSize As New SKSize(Values.ButtonTokens.SplitButtonMinimumWidth, 35.7F)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 desired,
-                preferred,
+                minimumSize,
                 New SKSize(Single.PositiveInfinity, Single.PositiveInfinity),
                 DRAVOLIOSize.Normalize(intent),
                 measureContext,
