@@ -207,7 +207,7 @@ Namespace ZenleNor.Components
                 ' A Nothing action leaves the button's existing Command in place. An iconKind of
                 ' None removes any icon set earlier.
                 ConfigureCommandButton(existingButton, safeCommandId, text, description, iconKind, action, intent)
-                If widthDip > 0.0F Then entry.WidthDip = Math.Max(widthDip, 72.0F)
+                If widthDip > 0.0F Then entry.WidthDip = Math.Max(widthDip, Values.ToolbarTokens.CommandButtonMinimumWidth)
                 RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOToolbar.EnsureCommandButtonInternal")
                 InvalidateVisual()
                 Return existingButton
