@@ -230,7 +230,7 @@ Public NotInheritable Class DRAVOLIOBadge
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = ColorMath.Mix(color, SKColors.White, 0.28F).WithAlpha(120)
+            .Color = ColorMath.Mix(color, SKColors.White, 0.28F).WithAlpha(BadgeTokens.BorderAlpha)
         }
             canvas.DrawOval(dotBounds, border)
         End Using
@@ -241,7 +241,7 @@ Public NotInheritable Class DRAVOLIOBadge
             .IsAntialias = True,
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, dpi),
-            .Color = ColorMath.Mix(color, SKColors.White, 0.22F).WithAlpha(120)
+            .Color = ColorMath.Mix(color, SKColors.White, 0.22F).WithAlpha(BadgeTokens.BorderAlpha)
         }
             canvas.DrawRoundRect(bounds, radius, radius, paint)
         End Using
@@ -258,7 +258,7 @@ Public NotInheritable Class DRAVOLIOBadge
             textBounds,
             dpi,
             DRAVOLIOBadgeVisualPolicy.ResolveTextStyle(),
-            color.WithAlpha(245),
+            color.WithAlpha(BadgeTokens.TextAlpha),
             TypographyTextPrimitives.TextAlign.Center)
     End Sub
 

@@ -129,7 +129,7 @@ Friend NotInheritable Class DRAVOLIOBadgeVisualPolicy
     Friend Shared Function ResolveEffectiveFillColor(ctx As JalriRexContext, tone As DRAVOLIOToastTone, enabled As Boolean) As SKColor
         Dim fillColor = ResolveToneColor(ctx, tone)
         ' Sets alpha to 112 of 255 (about 44%), replacing any alpha the theme colour already had.
-        If Not enabled Then Return fillColor.WithAlpha(112)
+        If Not enabled Then Return fillColor.WithAlpha(BadgeTokens.DisabledAlpha)
         Return fillColor
     End Function
 
