@@ -361,26 +361,26 @@ Public NotInheritable Class DRAVOLIOCallout
 
     Private Shared Function ResolveTitleColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(245)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(CalloutTokens.TitleTextAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(245)
+        Return ZenleNor.Values.Color.Text.Primary.WithAlpha(CalloutTokens.TitleTextAlpha)
     End Function
 
     Private Shared Function ResolveMessageColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(218)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(CalloutTokens.MessageTextAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(218)
+        Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(CalloutTokens.MessageTextAlpha)
     End Function
 
     Private Shared Function ResolveArrowFill(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.SurfaceTheme IsNot Nothing Then
-            Return ctx.SurfaceTheme.SurfaceTop.WithAlpha(255)
+            Return ctx.SurfaceTheme.SurfaceTop.WithAlpha(CalloutTokens.ArrowAlpha)
         End If
 
-        Return ZenleNor.Values.Color.Surfaces.[Type].[Default].SurfaceTop.WithAlpha(255)
+        Return ZenleNor.Values.Color.Surfaces.[Type].[Default].SurfaceTop.WithAlpha(CalloutTokens.ArrowAlpha)
     End Function
 
     Private Function ResolveTitleText() As String
