@@ -407,12 +407,12 @@ Namespace ZenleNor.Controls
                 Return
             End If
 
-            Dim panel = ResolvePanelColor(ctx).WithAlpha(244)
+            Dim panel = ResolvePanelColor(ctx).WithAlpha(CommandPaletteTokens.SurfaceAlpha)
             Using fillPaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = panel}
                 canvas.DrawRoundRect(bounds, cornerRadiusPx, cornerRadiusPx, fillPaint)
             End Using
 
-            Using strokePaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = plan.StrokePx, .Color = ResolveAccentColor(ctx).WithAlpha(74)}
+            Using strokePaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = plan.StrokePx, .Color = ResolveAccentColor(ctx).WithAlpha(CommandPaletteTokens.BorderAlpha)}
                 canvas.DrawRoundRect(bounds, cornerRadiusPx, cornerRadiusPx, strokePaint)
             End Using
         End Sub
@@ -441,7 +441,7 @@ Namespace ZenleNor.Controls
                                                         titleRect,
                                                         dpi,
                                                         DRAVOLIOTypography.DRAVOLIOTextStyle.Title,
-                                                        ResolveTitleColor(ctx).WithAlpha(245),
+                                                        ResolveTitleColor(ctx).WithAlpha(CommandPaletteTokens.TitleAlpha),
                                                         TypographyTextPrimitives.TextAlign.Left,
                                                         False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
 
@@ -456,7 +456,7 @@ Namespace ZenleNor.Controls
                                                         metadataRect,
                                                         dpi,
                                                         DRAVOLIOTypography.DRAVOLIOTextStyle.Caption2,
-                                                        ResolveMutedColor(ctx).WithAlpha(166),
+                                                        ResolveMutedColor(ctx).WithAlpha(CommandPaletteTokens.MutedAlpha),
                                                         TypographyTextPrimitives.TextAlign.Right,
                                                         False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
         End Sub
@@ -469,7 +469,7 @@ Namespace ZenleNor.Controls
             Dim searchRect = ResolveSearchRect(bounds, plan)
             Dim searchRadius = plan.SearchRadiusPx
 
-            Using fillPaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveInputColor(ctx).WithAlpha(82)}
+            Using fillPaint = New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = ResolveInputColor(ctx).WithAlpha(CommandPaletteTokens.SearchFillAlpha)}
                 canvas.DrawRoundRect(searchRect, searchRadius, searchRadius, fillPaint)
             End Using
 
@@ -488,7 +488,7 @@ Namespace ZenleNor.Controls
                                                         queryRect,
                                                         dpi,
                                                         DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
-                                                        If(isQueryVisible, ResolveTitleColor(ctx).WithAlpha(222), ResolveMutedColor(ctx).WithAlpha(166)),
+                                                        If(isQueryVisible, ResolveTitleColor(ctx).WithAlpha(CommandPaletteTokens.BodyAlpha), ResolveMutedColor(ctx).WithAlpha(CommandPaletteTokens.MutedAlpha)),
                                                         TypographyTextPrimitives.TextAlign.Left,
                                                         False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
         End Sub
@@ -536,7 +536,7 @@ Namespace ZenleNor.Controls
                                                         titleRect,
                                                         dpi,
                                                         DRAVOLIOTypography.DRAVOLIOTextStyle.Body,
-                                                        ResolveMutedColor(ctx).WithAlpha(176),
+                                                        ResolveMutedColor(ctx).WithAlpha(CommandPaletteTokens.EmptyAlpha),
                                                         TypographyTextPrimitives.TextAlign.Center,
                                                         False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
             TypographyTextPrimitives.DrawSingleLineText(canvas,
@@ -545,7 +545,7 @@ Namespace ZenleNor.Controls
                                                         bodyRect,
                                                         dpi,
                                                         DRAVOLIOTypography.DRAVOLIOTextStyle.Caption1,
-                                                        ResolveMutedColor(ctx).WithAlpha(166),
+                                                        ResolveMutedColor(ctx).WithAlpha(CommandPaletteTokens.MutedAlpha),
                                                         TypographyTextPrimitives.TextAlign.Center,
                                                         False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
             TypographyTextPrimitives.DrawSingleLineText(canvas,
@@ -609,8 +609,8 @@ Namespace ZenleNor.Controls
                                        rowRect.Top + plan.RowPaddingVerticalPx + textHeight)
             Dim descriptionRect = New SKRect(titleRect.Left, titleRect.Bottom + (2.0F * dpi), titleRect.Right, rowRect.Bottom - plan.RowPaddingVerticalPx)
             Dim titleColor = If(row.Enabled,
-                                ResolveTitleColor(ctx).WithAlpha(222),
-                                ResolveMutedColor(ctx).WithAlpha(104))
+                                ResolveTitleColor(ctx).WithAlpha(CommandPaletteTokens.BodyAlpha),
+                                ResolveMutedColor(ctx).WithAlpha(CommandPaletteTokens.DisabledAlpha))
             Dim mutedColor = ResolveMutedColor(ctx).WithAlpha(If(row.Enabled, CommandPaletteTokens.MutedAlpha, CommandPaletteTokens.DisabledAlpha))
 
             If plan.ShowCategory AndAlso categoryRect.Width > (8.0F * dpi) Then
