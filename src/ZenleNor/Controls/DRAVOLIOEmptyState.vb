@@ -207,7 +207,7 @@ Namespace ZenleNor.Controls
             Using paint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = accent.WithAlpha(18)
+                .Color = accent.WithAlpha(Values.EmptyStateTokens.WashAlpha)
             }
                 canvas.DrawRoundRect(bounds, radius, radius, paint)
             End Using
@@ -271,7 +271,7 @@ Namespace ZenleNor.Controls
             ' 16..50.56 down, which gives 37.12 x 34.56.
             Dim baseRadius As Single = Math.Max(1.0F, bounds.Width * Values.EmptyStateTokens.IllustrationCornerRatio)
 
-            Using halo As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(30)}
+            Using halo As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(Values.EmptyStateTokens.IllustrationHaloAlpha)}
                 ' The halo's diameter equals the slot width and it is centred, so a slot that is
                 ' wider than it is tall lets the halo overflow vertically.
                 canvas.DrawCircle(bounds.MidX, bounds.MidY, bounds.Width * 0.5F, halo)
@@ -286,7 +286,7 @@ Namespace ZenleNor.Controls
             Using cardPaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = SKColors.White.WithAlpha(76)
+                .Color = SKColors.White.WithAlpha(Values.EmptyStateTokens.IllustrationCardAlpha)
             }
                 canvas.DrawRoundRect(cardRect, baseRadius, baseRadius, cardPaint)
             End Using
@@ -295,7 +295,7 @@ Namespace ZenleNor.Controls
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, Values.EmptyStateTokens.IllustrationStrokeDip * dpi),
-                .Color = accent.WithAlpha(150)
+                .Color = accent.WithAlpha(Values.EmptyStateTokens.IllustrationStrokeAlpha)
             }
                 canvas.DrawRoundRect(cardRect, baseRadius, baseRadius, borderPaint)
             End Using
@@ -311,7 +311,7 @@ Namespace ZenleNor.Controls
                 iconRect,
                 dpi,
                 DRAVOLIOEmptyStateContentPolicy.ResolveIllustrationKind(),
-                textMuted.WithAlpha(130),
+                textMuted.WithAlpha(Values.EmptyStateTokens.IllustrationLineAlpha),
                 DRAVOLIOIconStyle.Outline,
                 Nothing)
         End Sub
