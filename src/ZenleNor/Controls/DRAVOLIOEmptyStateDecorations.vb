@@ -73,19 +73,19 @@ Friend NotInheritable Class DRAVOLIOEmptyStateContentPolicy
     Friend Shared Function ResolveTitleColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
             ' The title is kept almost opaque (245 of 255).
-            Return ctx.TextColorTheme.PrimaryText.WithAlpha(245)
+            Return ctx.TextColorTheme.PrimaryText.WithAlpha(EmptyStateTokens.TitleTextAlpha)
         End If
 
-        Return Values.Color.Text.Primary.WithAlpha(245)
+        Return Values.Color.Text.Primary.WithAlpha(EmptyStateTokens.TitleTextAlpha)
     End Function
 
     Friend Shared Function ResolveDescriptionColor(ctx As JalriRexContext) As SKColor
         If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
             ' The description is drawn lighter than the title (210 of 255).
-            Return ctx.TextColorTheme.SecondaryText.WithAlpha(210)
+            Return ctx.TextColorTheme.SecondaryText.WithAlpha(EmptyStateTokens.DescriptionTextAlpha)
         End If
 
-        Return Values.Color.Text.Secondary.WithAlpha(210)
+        Return Values.Color.Text.Secondary.WithAlpha(EmptyStateTokens.DescriptionTextAlpha)
     End Function
     ''' <summary>
     ''' Returns between one and max(1, maxLines) lines and never an empty list, except when paint is
