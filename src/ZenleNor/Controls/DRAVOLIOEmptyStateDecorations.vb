@@ -712,7 +712,7 @@ Public NotInheritable Class DRAVOLIOLoadingSkeleton
             washPaint.IsAntialias = True
             washPaint.Style = SKPaintStyle.Fill
             ' Alpha 10 of 255 gives a faint accent tint.
-            washPaint.Color = ResolveAccentColor(ctx).WithAlpha(10)
+            washPaint.Color = ResolveAccentColor(ctx).WithAlpha(LoadingSkeletonTokens.SurfaceWashAlpha)
 
             canvas.DrawRoundRect(bounds, radius, radius, washPaint)
         End Using
@@ -844,7 +844,7 @@ Public NotInheritable Class DRAVOLIOLoadingSkeleton
         Using paint As New SKPaint()
             paint.IsAntialias = True
             paint.Style = SKPaintStyle.Fill
-            paint.Color = ResolveBaseColor(ctx).WithAlpha(42)
+            paint.Color = ResolveBaseColor(ctx).WithAlpha(LoadingSkeletonTokens.AvatarAlpha)
 
             canvas.DrawRoundRect(bounds, radius, radius, paint)
         End Using
@@ -866,8 +866,8 @@ Public NotInheritable Class DRAVOLIOLoadingSkeleton
         Dim radius As Single = Math.Min(safeBounds.Height / 2.0F, 7.0F * dpi)
         radius = PixelSnap.SafeRadius(radius)
 
-        Dim baseColor As SKColor = ResolveBaseColor(ctx).WithAlpha(34)
-        Dim accentColor As SKColor = ResolveAccentColor(ctx).WithAlpha(20)
+        Dim baseColor As SKColor = ResolveBaseColor(ctx).WithAlpha(LoadingSkeletonTokens.BarBaseAlpha)
+        Dim accentColor As SKColor = ResolveAccentColor(ctx).WithAlpha(LoadingSkeletonTokens.BarAccentAlpha)
 
         Using fillPaint As New SKPaint() With {
             .IsAntialias = True,
@@ -881,7 +881,7 @@ Public NotInheritable Class DRAVOLIOLoadingSkeleton
             strokePaint.IsAntialias = True
             strokePaint.Style = SKPaintStyle.Stroke
             strokePaint.StrokeWidth = Math.Max(1.0F, 1.0F * dpi)
-            strokePaint.Color = ResolveBaseColor(ctx).WithAlpha(18)
+            strokePaint.Color = ResolveBaseColor(ctx).WithAlpha(LoadingSkeletonTokens.StrokeAlpha)
 
             canvas.DrawRoundRect(safeBounds, radius, radius, strokePaint)
         End Using
