@@ -362,7 +362,7 @@ Namespace ZenleNor.Controls
 
         Private Sub DrawMetricChip(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal rect As SKRect, ByVal label As String, ByVal value As String, ByVal color As SKColor, ByVal dpi As Single, ByVal isRtl As Boolean)
             Dim chipRect As SKRect = PixelSnap.SnapRect(rect, dpi)
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(34)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = color.WithAlpha(FormValidationSummaryTokens.ChipFillAlpha)}
                 canvas.DrawRoundRect(chipRect, FormValidationSummaryTokens.ChipRadiusDip * dpi, FormValidationSummaryTokens.ChipRadiusDip * dpi, fill)
             End Using
 
@@ -376,7 +376,7 @@ Namespace ZenleNor.Controls
                 New SKRect(chipRect.Left + 8.0F * dpi, chipRect.Top, valueRect.Left, chipRect.Bottom))
 
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, label, labelRect, dpi, DRAVOLIOTextStyle.Micro, DRAVOLIOFormValidationSummaryPolicy.ResolveMutedTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, value, valueRect, dpi, DRAVOLIOTextStyle.Body, color.WithAlpha(232), If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right))
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, value, valueRect, dpi, DRAVOLIOTextStyle.Body, color.WithAlpha(FormValidationSummaryTokens.TextAlpha), If(isRtl, TypographyTextPrimitives.TextAlign.Left, TypographyTextPrimitives.TextAlign.Right))
         End Sub
 
         Private Sub DrawMessages(ByVal canvas As SKCanvas, ByVal ctx As JalriRexContext, ByVal content As SKRect, ByVal dpi As Single, ByVal isRtl As Boolean)
@@ -389,7 +389,7 @@ Namespace ZenleNor.Controls
             If messagesRect.Width <= 1 OrElse messagesRect.Height <= 1 Then Return
 
             If _messages.Count = 0 Then
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No validation messages", messagesRect, dpi, DRAVOLIOTextStyle.Small, DRAVOLIOFormValidationSummaryPolicy.ResolveMutedTextColor(ctx).WithAlpha(132), TypographyTextPrimitives.TextAlign.Center)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, "No validation messages", messagesRect, dpi, DRAVOLIOTextStyle.Small, DRAVOLIOFormValidationSummaryPolicy.ResolveMutedTextColor(ctx).WithAlpha(FormValidationSummaryTokens.EmptyTextAlpha), TypographyTextPrimitives.TextAlign.Center)
                 Return
             End If
 
@@ -444,12 +444,12 @@ Namespace ZenleNor.Controls
                                    ByVal dpi As Single,
                                    ByVal isRtl As Boolean)
             Dim stateColor As SKColor = DRAVOLIOFormValidationSummaryPolicy.ResolveStateColor(ctx, item.State)
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(24)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(FormValidationSummaryTokens.RowFillAlpha)}
                 canvas.DrawRoundRect(rect, FormValidationSummaryTokens.RowRadiusDip * dpi, FormValidationSummaryTokens.RowRadiusDip * dpi, fill)
             End Using
 
             If navigable Then
-                Using border As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = stateColor.WithAlpha(42)}
+                Using border As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, dpi), .Color = stateColor.WithAlpha(FormValidationSummaryTokens.RowStrokeAlpha)}
                     canvas.DrawRoundRect(rect, FormValidationSummaryTokens.RowRadiusDip * dpi, FormValidationSummaryTokens.RowRadiusDip * dpi, border)
                 End Using
             End If
@@ -466,7 +466,7 @@ Namespace ZenleNor.Controls
             Dim dotRect As SKRect = If(isRtl,
                 New SKRect(rect.Right - dotWidth - 8.0F * dpi, rect.Top + 8.0F * dpi, rect.Right - 8.0F * dpi, rect.Bottom - 8.0F * dpi),
                 New SKRect(rect.Left + 8.0F * dpi, rect.Top + 8.0F * dpi, rect.Left + 8.0F * dpi + dotWidth, rect.Bottom - 8.0F * dpi))
-            Using dot As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(78)}
+            Using dot As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = stateColor.WithAlpha(FormValidationSummaryTokens.ToneFillAlpha)}
                 canvas.DrawRoundRect(dotRect, dotWidth, dotWidth, dot)
             End Using
 
@@ -480,7 +480,7 @@ Namespace ZenleNor.Controls
             Dim messageRect As SKRect = If(isRtl,
                 New SKRect(rect.Left + 12.0F * dpi, rect.Top, labelRect.Left - 8.0F * dpi, rect.Bottom),
                 New SKRect(labelRect.Right + 8.0F * dpi, rect.Top, rect.Right - 12.0F * dpi, rect.Bottom))
-            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.FieldLabel, labelRect, dpi, DRAVOLIOTextStyle.Micro, stateColor.WithAlpha(232), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
+            TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.FieldLabel, labelRect, dpi, DRAVOLIOTextStyle.Micro, stateColor.WithAlpha(FormValidationSummaryTokens.TextAlpha), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.Message, messageRect, dpi, DRAVOLIOTextStyle.Small, DRAVOLIOFormValidationSummaryPolicy.ResolvePrimaryTextColor(ctx), If(isRtl, TypographyTextPrimitives.TextAlign.Right, TypographyTextPrimitives.TextAlign.Left))
         End Sub
 
