@@ -181,16 +181,16 @@ Namespace ZenleNor.Controls
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
                 ' An alpha of 232 is about 91% opacity. Secondary text uses 158, about 62%, to
                 ' stay visibly muted against primary text.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(232)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(Values.FormValidationSummaryTokens.TextAlpha)
             End If
-            Return Values.Color.Text.Primary.WithAlpha(232)
+            Return Values.Color.Text.Primary.WithAlpha(Values.FormValidationSummaryTokens.TextAlpha)
         End Function
 
         Friend Shared Function ResolveMutedTextColor(ctx As JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(158)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(Values.FormValidationSummaryTokens.MutedTextAlpha)
             End If
-            Return Values.Color.Text.Secondary.WithAlpha(158)
+            Return Values.Color.Text.Secondary.WithAlpha(Values.FormValidationSummaryTokens.MutedTextAlpha)
         End Function
 
         Friend Shared Function HasOfficialVisualSurface() As Boolean
