@@ -121,10 +121,10 @@ Namespace ZenleNor.Controls
             ' A radius of half the height gives a capsule; the floor of 2 keeps very small pills
             ' rounded.
             Dim radius As Single = Math.Max(2.0F, bounds.Height / 2.0F)
-            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(34)}
+            Using fill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(NotificationPanelTokens.CountPillFillAlpha)}
                 canvas.DrawRoundRect(bounds, radius, radius, fill)
             End Using
-            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = 1.0F * dpi, .Color = accent.WithAlpha(88)}
+            Using stroke As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = 1.0F * dpi, .Color = accent.WithAlpha(NotificationPanelTokens.CountPillStrokeAlpha)}
                 canvas.DrawRoundRect(bounds, radius, radius, stroke)
             End Using
             TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, text, bounds, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, ResolveTitleColor(ctx), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -139,10 +139,10 @@ Namespace ZenleNor.Controls
             Dim accent As SKColor = ResolveAccentColor(ctx)
             Dim bellSize As Single = NotificationPanelTokens.EmptyIconDiameterDip * dpi
             Dim bellRect As New SKRect(bounds.MidX - bellSize / 2.0F, bounds.Top + NotificationPanelTokens.EmptyIconTopDip * dpi, bounds.MidX + bellSize / 2.0F, bounds.Top + NotificationPanelTokens.EmptyIconTopDip * dpi + bellSize)
-            Using glow As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(28)}
+            Using glow As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = accent.WithAlpha(NotificationPanelTokens.EmptyIconFillAlpha)}
                 canvas.DrawOval(bellRect, glow)
             End Using
-            Using iconPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, bellSize * 0.065F), .Color = accent.WithAlpha(160)}
+            Using iconPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Stroke, .StrokeWidth = Math.Max(1.0F, bellSize * 0.065F), .Color = accent.WithAlpha(NotificationPanelTokens.EmptyIconStrokeAlpha)}
                 canvas.DrawArc(bellRect, 205.0F, 130.0F, False, iconPaint)
                 canvas.DrawLine(bellRect.MidX, bellRect.Top + bellRect.Height * 0.28F, bellRect.MidX, bellRect.Bottom - bellRect.Height * 0.28F, iconPaint)
             End Using
@@ -272,7 +272,7 @@ Namespace ZenleNor.Controls
                 Using rowPath As SKPath = BuildNotificationRowPath(surface.Bounds, surface.Radius)
                     canvas.ClipPath(rowPath, SKClipOperation.Intersect, True)
                 End Using
-                Using gradient As SKShader = SKShader.CreateLinearGradient(New SKPoint(accentRect.Left, accentRect.MidY), New SKPoint(accentRect.Right, accentRect.MidY), New SKColor() {ColorMath.Mix(toneColor, SKColors.White, 0.08F).WithAlpha(106), toneColor.WithAlpha(28)}, Nothing, SKShaderTileMode.Clamp)
+                Using gradient As SKShader = SKShader.CreateLinearGradient(New SKPoint(accentRect.Left, accentRect.MidY), New SKPoint(accentRect.Right, accentRect.MidY), New SKColor() {ColorMath.Mix(toneColor, SKColors.White, 0.08F).WithAlpha(NotificationPanelTokens.RowAccentPanelFillAlpha), toneColor.WithAlpha(NotificationPanelTokens.RowAccentPanelEndAlpha)}, Nothing, SKShaderTileMode.Clamp)
                     Using accentPaint As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Shader = gradient}
                         canvas.DrawRect(accentRect, accentPaint)
                     End Using
@@ -322,7 +322,7 @@ Namespace ZenleNor.Controls
             If Not String.IsNullOrWhiteSpace(item.ActionText) Then
                 Dim actionRect As New SKRect(System.Math.Max(row.Left, rightCursor - NotificationPanelTokens.ActionSlotWidthDip * dpi), row.Bottom - 33.0F * dpi, rightCursor, row.Bottom - NotificationPanelTokens.ActionBottomDip * dpi)
                 Dim actionRadius As Single = System.Math.Max(2.0F, actionRect.Height / 2.0F)
-                Using actionFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = toneColor.WithAlpha(42)}
+                Using actionFill As New SKPaint() With {.IsAntialias = True, .Style = SKPaintStyle.Fill, .Color = toneColor.WithAlpha(NotificationPanelTokens.ActionFillAlpha)}
                     canvas.DrawRoundRect(actionRect, actionRadius, actionRadius, actionFill)
                 End Using
                 TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.ActionText, actionRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.Micro, ResolveTitleColor(ctx), TypographyTextPrimitives.TextAlign.Center, False, Nothing, 0.6F, CByte(18), CByte(0), 0.75F, Nothing, Nothing)
@@ -360,18 +360,18 @@ Namespace ZenleNor.Controls
         End Function
 
         Private Shared Function ResolveTitleColor(ctx As JalriRexContext) As SKColor
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(246)
-            Return ZenleNor.Values.Color.Text.Primary.WithAlpha(246)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.PrimaryText.WithAlpha(NotificationPanelTokens.TitleTextAlpha)
+            Return ZenleNor.Values.Color.Text.Primary.WithAlpha(NotificationPanelTokens.TitleTextAlpha)
         End Function
 
         Private Shared Function ResolveMessageColor(ctx As JalriRexContext) As SKColor
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(212)
-            Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(212)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.SecondaryText.WithAlpha(NotificationPanelTokens.MessageTextAlpha)
+            Return ZenleNor.Values.Color.Text.Secondary.WithAlpha(NotificationPanelTokens.MessageTextAlpha)
         End Function
 
         Private Shared Function ResolveMutedColor(ctx As JalriRexContext) As SKColor
-            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.MutedText.WithAlpha(176)
-            Return ZenleNor.Values.Color.Text.Muted.WithAlpha(176)
+            If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then Return ctx.TextColorTheme.MutedText.WithAlpha(NotificationPanelTokens.MutedTextAlpha)
+            Return ZenleNor.Values.Color.Text.Muted.WithAlpha(NotificationPanelTokens.MutedTextAlpha)
         End Function
 
         ''' <summary>
