@@ -375,7 +375,7 @@ Public NotInheritable Class DRAVOLIOSidePanel
             .Style = SKPaintStyle.Stroke,
             .StrokeWidth = Math.Max(1.0F, DrawerTokens.CloseGlyphStrokeDip * dpi),
             .StrokeCap = SKStrokeCap.Round,
-            .Color = ResolveTitleColor(ctx).WithAlpha(230)
+            .Color = ResolveTitleColor(ctx).WithAlpha(DrawerTokens.CloseGlyphAlpha)
         }
             ' The X glyph is two diagonals inset 10 units from each button edge.
             Dim pad As Single = DrawerTokens.CloseGlyphInsetDip * dpi
