@@ -285,7 +285,7 @@ Namespace ZenleNor.Controls
                 Dim resolvedToneColor = DRAVOLIOStatusBannerVisualPolicy.ResolveToneColor(ctx, _tone)
 
                 If Not Enabled Then
-                    resolvedToneColor = resolvedToneColor.WithAlpha(98)
+                    resolvedToneColor = resolvedToneColor.WithAlpha(StatusBannerTokens.DisabledAccentAlpha)
                 End If
 
                 Dim resolvedTitleText As String = ResolveTitleText()
@@ -523,7 +523,7 @@ Namespace ZenleNor.Controls
                 End Using
 
                 Using washPaint As New SKPaint With {.IsAntialias = True, .Style = SKPaintStyle.Fill}
-                    washPaint.Color = toneColor.WithAlpha(24)
+                    washPaint.Color = toneColor.WithAlpha(StatusBannerTokens.WashAlpha)
                     canvas.DrawRect(surface.Bounds, washPaint)
                 End Using
             Finally
@@ -583,8 +583,8 @@ Namespace ZenleNor.Controls
                     gradientStart,
                     gradientEnd,
                     New SKColor() {
-                        ColorMath.Mix(toneColor, SKColors.White, 0.1F).WithAlpha(82),
-                        toneColor.WithAlpha(24)
+                        ColorMath.Mix(toneColor, SKColors.White, 0.1F).WithAlpha(StatusBannerTokens.AccentPanelFillAlpha),
+                        toneColor.WithAlpha(StatusBannerTokens.AccentPanelFillEndAlpha)
                     },
                     Nothing,
                     SKShaderTileMode.Clamp)
@@ -644,8 +644,8 @@ Namespace ZenleNor.Controls
             ' The theme surface colors are lightened toward white and given alpha 150, so the tone
             ' wash still tints the plate. When no surface theme is set, the fixed fallback colors
             ' are used instead.
-            surfaceTop = ColorMath.Mix(surfaceTop, SKColors.White, 0.28F).WithAlpha(150)
-            surfaceBottom = ColorMath.Mix(surfaceBottom, SKColors.White, 0.12F).WithAlpha(150)
+            surfaceTop = ColorMath.Mix(surfaceTop, SKColors.White, 0.28F).WithAlpha(StatusBannerTokens.ContentSurfaceFillAlpha)
+            surfaceBottom = ColorMath.Mix(surfaceBottom, SKColors.White, 0.12F).WithAlpha(StatusBannerTokens.ContentSurfaceFillAlpha)
 
             Dim revealCount = canvas.Save()
             Try
@@ -767,7 +767,7 @@ Namespace ZenleNor.Controls
 
             ' The title color is blended 36% toward the tone color, which ties the title to the
             ' severity.
-            Dim titleColor = ColorMath.Mix(DRAVOLIOStatusBannerVisualPolicy.ResolveTitleColor(ctx), toneColor, 0.36F).WithAlpha(245)
+            Dim titleColor = ColorMath.Mix(DRAVOLIOStatusBannerVisualPolicy.ResolveTitleColor(ctx), toneColor, 0.36F).WithAlpha(StatusBannerTokens.TitleTextAlpha)
             Dim titlePaint = ctx.Typography.GetPaint(DRAVOLIOTextStyle.Small, titleColor)
             Dim messagePaint = ctx.Typography.GetPaint(DRAVOLIOTextStyle.Body, DRAVOLIOStatusBannerVisualPolicy.ResolveMessageColor(ctx))
 
@@ -843,12 +843,12 @@ Namespace ZenleNor.Controls
             Dim shadowBounds = bounds
             ' The shadow is offset downward by at least 1 pixel so it stays visible at 1x.
             shadowBounds.Offset(0.0F, Math.Max(1.0F, 1.5F * dpi))
-            DRAVOLIOShadowPainter.DrawFlatOvalShadow(canvas, shadowBounds, SKColors.Black.WithAlpha(32))
+            DRAVOLIOShadowPainter.DrawFlatOvalShadow(canvas, shadowBounds, SKColors.Black.WithAlpha(StatusBannerTokens.IconBadgeShadowAlpha))
 
             Using basePaint As New SKPaint With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = SKColors.White.WithAlpha(246)
+                .Color = SKColors.White.WithAlpha(StatusBannerTokens.IconBadgeFillAlpha)
             }
                 canvas.DrawOval(bounds, basePaint)
             End Using
@@ -857,7 +857,7 @@ Namespace ZenleNor.Controls
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, dpi),
-                .Color = color.WithAlpha(124)
+                .Color = color.WithAlpha(StatusBannerTokens.IconBadgeBorderAlpha)
             }
                 canvas.DrawOval(bounds, strokePaint)
             End Using
@@ -874,7 +874,7 @@ Namespace ZenleNor.Controls
             Using bulbPaint As New SKPaint With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = color.WithAlpha(224)
+                .Color = color.WithAlpha(StatusBannerTokens.IconFillAlpha)
             }
                 canvas.DrawOval(symbolRect, bulbPaint)
             End Using
@@ -885,7 +885,7 @@ Namespace ZenleNor.Controls
                 symbolRect.Right - symbolRect.Width * 0.2F,
                 symbolRect.Bottom - symbolRect.Height * 0.2F)
 
-            DRAVOLIOIconPainter.Draw(canvas, iconRect, PixelSnap.SafeDpi(dpi), DRAVOLIOStatusBannerVisualPolicy.ResolveIconKind(tone), SKColors.White.WithAlpha(245), DRAVOLIOIconStyle.Outline, Nothing)
+            DRAVOLIOIconPainter.Draw(canvas, iconRect, PixelSnap.SafeDpi(dpi), DRAVOLIOStatusBannerVisualPolicy.ResolveIconKind(tone), SKColors.White.WithAlpha(StatusBannerTokens.IconGlyphAlpha), DRAVOLIOIconStyle.Outline, Nothing)
         End Sub
 
         Private Function ResolveTitleText() As String
