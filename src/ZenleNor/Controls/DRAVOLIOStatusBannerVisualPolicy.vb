@@ -144,18 +144,18 @@ Namespace ZenleNor.Controls
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
                 ' Alpha 245 of 255 is about 96% opacity. The message uses 214, about 84%, so it
                 ' reads as secondary.
-                Return ctx.TextColorTheme.PrimaryText.WithAlpha(245)
+                Return ctx.TextColorTheme.PrimaryText.WithAlpha(Values.StatusBannerTokens.TitleTextAlpha)
             End If
 
-            Return Values.Color.Text.Primary.WithAlpha(245)
+            Return Values.Color.Text.Primary.WithAlpha(Values.StatusBannerTokens.TitleTextAlpha)
         End Function
 
         Friend Shared Function ResolveMessageColor(ctx As Theming.JalriRexContext) As SkiaSharp.SKColor
             If ctx IsNot Nothing AndAlso ctx.TextColorTheme IsNot Nothing Then
-                Return ctx.TextColorTheme.SecondaryText.WithAlpha(214)
+                Return ctx.TextColorTheme.SecondaryText.WithAlpha(Values.StatusBannerTokens.MessageTextAlpha)
             End If
 
-            Return Values.Color.Text.Secondary.WithAlpha(214)
+            Return Values.Color.Text.Secondary.WithAlpha(Values.StatusBannerTokens.MessageTextAlpha)
         End Function
 
         ''' <summary>
