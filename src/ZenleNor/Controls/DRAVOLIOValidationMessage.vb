@@ -200,7 +200,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         ' A narrow control can leave no room for text after the icon. In that case the icon is
         ' still drawn.
         If textBounds.Width <= 1.0F Then Return
-        DrawWrappedMessageText(canvas, ctx, _text, textBounds, stateColor.WithAlpha(235), dpi)
+        DrawWrappedMessageText(canvas, ctx, _text, textBounds, stateColor.WithAlpha(ValidationMessageTokens.TextAlpha), dpi)
     End Sub
 
     Private Shared Sub DrawIcon(canvas As SKCanvas, ctx As JalriRexContext, bounds As SKRect, color As SKColor, state As DRAVOLIOTextValidationState, dpi As Single)
@@ -209,7 +209,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         Using paint As New SKPaint() With {
             .IsAntialias = True,
             .Style = SKPaintStyle.Fill,
-            .Color = color.WithAlpha(235)
+            .Color = color.WithAlpha(ValidationMessageTokens.IconFillAlpha)
         }
             canvas.DrawOval(bounds, paint)
         End Using
@@ -217,7 +217,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         ' The glyph is inset 19% on each side, so it fills the central 62% of the disc. A 21 px
         ' disc gives a glyph about 13 px wide.
         Dim iconBounds = New SKRect(bounds.Left + bounds.Width * 0.19F, bounds.Top + bounds.Height * 0.19F, bounds.Right - bounds.Width * 0.19F, bounds.Bottom - bounds.Height * 0.19F)
-        DRAVOLIOIconPainter.Draw(canvas, iconBounds, PixelSnap.SafeDpi(dpi), DRAVOLIOValidationMessagePolicy.ResolveIconKind(state), SKColors.White.WithAlpha(245), DRAVOLIOIconStyle.Outline, Nothing)
+        DRAVOLIOIconPainter.Draw(canvas, iconBounds, PixelSnap.SafeDpi(dpi), DRAVOLIOValidationMessagePolicy.ResolveIconKind(state), SKColors.White.WithAlpha(ValidationMessageTokens.IconGlyphAlpha), DRAVOLIOIconStyle.Outline, Nothing)
     End Sub
 
     Private Shared Sub DrawWrappedMessageText(canvas As SKCanvas, ctx As JalriRexContext, text As String, bounds As SKRect, color As SKColor, dpi As Single)
