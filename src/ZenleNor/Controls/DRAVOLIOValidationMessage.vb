@@ -129,7 +129,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         Dim ctx = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         Dim maxTextWidth = ResolveMeasureTextWidth(ctx)
         Dim textSize = MeasureText(ctx, maxTextWidth)
-        Dim measured = New SKSize(2 + ResolveIconSlotWidth() + textSize.Width + 2, Math.Max(ValidationMessageTokens.MinHeightDip, 3 + textSize.Height + 3))
+        Dim measured = New SKSize(ValidationMessageTokens.PaddingLeftDip + ResolveIconSlotWidth() + textSize.Width + ValidationMessageTokens.PaddingRightDip, Math.Max(ValidationMessageTokens.MinHeightDip, ValidationMessageTokens.PaddingTopDip + textSize.Height + ValidationMessageTokens.PaddingBottomDip))
 
         ' The width is clamped only against a finite, positive available width. Infinite or
         ' non-positive widths leave the measured width as is.
@@ -138,7 +138,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         End If
 
         Dim minimum = New SKSize(ValidationMessageTokens.MinWidthDip, ValidationMessageTokens.MinHeightDip)
-        Dim padding = New DRAVOLIOLayoutInset(2, 3, 2, 3)
+        Dim padding = New DRAVOLIOLayoutInset(ValidationMessageTokens.PaddingLeftDip, ValidationMessageTokens.PaddingTopDip, ValidationMessageTokens.PaddingRightDip, ValidationMessageTokens.PaddingBottomDip)
         ' The maximum width is 2 + slot + 420 + 2, which is 444 with the icon, so it matches the
         ' widest text allowed. The height is unbounded.
         Return DRAVOLIOSizeResolver.FromMeasured(measured, minimum, New SKSize(422 + ResolveIconSlotWidth() + 2, Single.PositiveInfinity), intent, ctx, True, True, padding, DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
@@ -158,7 +158,7 @@ Public NotInheritable Class DRAVOLIOValidationMessage
     Private Function ResolveMeasureTextWidth(context As DRAVOLIOSizeContext) As Single
         Dim fallback As Single = DRAVOLIOValidationMessagePolicy.MaxWrappedWidthDip
         If context IsNot Nothing AndAlso Not Single.IsPositiveInfinity(context.AvailableSize.Width) AndAlso context.AvailableSize.Width > 1.0F Then
-            fallback = context.AvailableSize.Width - 2 - ResolveIconSlotWidth() - 2
+            fallback = context.AvailableSize.Width - ValidationMessageTokens.PaddingLeftDip - ResolveIconSlotWidth() - ValidationMessageTokens.PaddingRightDip
         End If
 
         Return Math.Max(12.0F, Math.Min(DRAVOLIOValidationMessagePolicy.MaxWrappedWidthDip, fallback))
@@ -185,16 +185,16 @@ Public NotInheritable Class DRAVOLIOValidationMessage
         If _state = DRAVOLIOTextValidationState.None Then stateColor = DRAVOLIOValidationMessagePolicy.ResolveMutedColor(ctx)
 
         ' These insets are the same 2 and 3 DIP used as padding when measuring, scaled to pixels.
-        Dim textBounds = New SKRect(pixelBounds.Left + 2 * dpi, pixelBounds.Top + 3 * dpi, pixelBounds.Right - 2 * dpi, pixelBounds.Bottom - 3 * dpi)
+        Dim textBounds = New SKRect(pixelBounds.Left + ValidationMessageTokens.PaddingLeftDip * dpi, pixelBounds.Top + ValidationMessageTokens.PaddingTopDip * dpi, pixelBounds.Right - ValidationMessageTokens.PaddingRightDip * dpi, pixelBounds.Bottom - ValidationMessageTokens.PaddingBottomDip * dpi)
         If textBounds.Width <= 1.0F OrElse textBounds.Height <= 1.0F Then Return
         If _showIcon AndAlso _state <> DRAVOLIOTextValidationState.None Then
             Dim iconSize = ValidationMessageTokens.IconDiameterDip * dpi
             ' The icon is centered in the 22-DIP minimum row so it lines up with the first text
             ' line. At dpi 1.5 the icon is 21 px with a 6 px top offset.
-            Dim iconBounds = New SKRect(textBounds.Left, textBounds.Top + Math.Max(0.0F, (22 * dpi - iconSize) / 2), textBounds.Left + iconSize, textBounds.Top + Math.Max(0.0F, (22 * dpi - iconSize) / 2) + iconSize)
+            Dim iconBounds = New SKRect(textBounds.Left, textBounds.Top + Math.Max(0.0F, (ValidationMessageTokens.MinHeightDip * dpi - iconSize) / 2), textBounds.Left + iconSize, textBounds.Top + Math.Max(0.0F, (ValidationMessageTokens.MinHeightDip * dpi - iconSize) / 2) + iconSize)
             DrawIcon(canvas, ctx, iconBounds, stateColor, _state, dpi)
             ' Text starts after the icon plus a 6-DIP gap, which keeps the measured slot width.
-            textBounds.Left = iconBounds.Right + 6 * dpi
+            textBounds.Left = iconBounds.Right + ValidationMessageTokens.IconGapDip * dpi
         End If
 
         ' A narrow control can leave no room for text after the icon. In that case the icon is
