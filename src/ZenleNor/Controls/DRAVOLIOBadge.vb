@@ -124,7 +124,7 @@ Public NotInheritable Class DRAVOLIOBadge
         ' In dot mode the text is not measured at all. Desired, minimum and maximum are all 12×12
         ' with no padding.
         If _dotOnly Then
-            Dim dot = New SKSize(12, 12)
+            Dim dot = New SKSize(BadgeTokens.DotMinSizeDip, BadgeTokens.DotMinSizeDip)
             Return DRAVOLIOSizeResolver.FromMeasured(
                 dot,
                 dot,
@@ -144,7 +144,7 @@ Public NotInheritable Class DRAVOLIOBadge
         Dim measured = DRAVOLIOBadgeVisualPolicy.ResolveDesiredSize(textSize, _dotOnly)
         Dim minimum = DRAVOLIOBadgeVisualPolicy.ResolveMinimumSize(textSize, _dotOnly)
         ' The padding is 8 DIP horizontally and 3 DIP vertically.
-        Dim padding = New DRAVOLIOLayoutInset(8, 3, 8, 3)
+        Dim padding = New DRAVOLIOLayoutInset(BadgeTokens.PaddingHorizontalDip, BadgeTokens.PaddingVerticalDip, BadgeTokens.PaddingHorizontalDip, BadgeTokens.PaddingVerticalDip)
         Return DRAVOLIOSizeResolver.FromMeasured(
             measured,
             minimum,
