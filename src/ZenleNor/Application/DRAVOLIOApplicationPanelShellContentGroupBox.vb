@@ -255,8 +255,8 @@ Namespace ZenleNor.Application
         ''' counts as empty.
         ''' </summary>
         Private Function ResolveHeaderHeightPx(dpi As Single) As Single
-            If ReserveHeaderWhenEmpty Then Return 34 * dpi
-            If Not String.IsNullOrWhiteSpace(Title) Then Return 34 * dpi
+            If ReserveHeaderWhenEmpty Then Return Values.GroupBoxTokens.HeaderHeight * dpi
+            If Not String.IsNullOrWhiteSpace(Title) Then Return Values.GroupBoxTokens.HeaderHeight * dpi
             Return 0
         End Function
 
