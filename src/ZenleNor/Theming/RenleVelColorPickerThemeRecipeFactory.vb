@@ -48,10 +48,10 @@ Namespace ZenleNor.Theming
             Dim preview As DRAVOLIOColorPickerPreviewTheme = New DRAVOLIOColorPickerPreviewTheme(previewBorder, previewHighlight)
 
             Dim slotFill As SKColor = ColorMath.WithAlpha(ColorMath.Desaturate(ColorMath.Mix(surface.SurfaceTop, brand.BrandSilverSoft, 0.08F), 0.04F), 42F)
-            Dim slotHover As SKColor = ColorMath.WithAlpha(ColorMath.Mix(brand.BrandPrimarySoft, surface.SurfaceTop, 0.24F), CByte(44))
+            Dim slotHover As SKColor = ColorMath.WithAlpha(ColorMath.Mix(brand.BrandPrimarySoft, surface.SurfaceTop, 0.24F), ColorPickerTokens.SlotSelectedFillAlpha)
             Dim slotBorder As SKColor = ColorMath.WithAlpha(ColorMath.Mix(surface.BorderInner, neutrals.BorderDefault, 0.22F), 92F)
-            Dim slotSelectedBorder As SKColor = ColorMath.WithAlpha(ColorMath.Mix(brand.BrandPrimary, brand.BrandHighlight, 0.18F), CByte(112))
-            Dim slotHighlight As SKColor = ColorMath.WithAlpha(ColorMath.Mix(neutrals.MetallicSoft, SKColors.White, 0.18F), CByte(30))
+            Dim slotSelectedBorder As SKColor = ColorMath.WithAlpha(ColorMath.Mix(brand.BrandPrimary, brand.BrandHighlight, 0.18F), ColorPickerTokens.SlotSelectedStrokeAlpha)
+            Dim slotHighlight As SKColor = ColorMath.WithAlpha(ColorMath.Mix(neutrals.MetallicSoft, SKColors.White, 0.18F), ColorPickerTokens.SlotInnerSelectedStrokeAlpha)
             Dim slot As DRAVOLIOColorPickerSlotTheme = New DRAVOLIOColorPickerSlotTheme(slotFill, slotHover, slotBorder, slotSelectedBorder, slotHighlight)
 
             Dim primaryText As SKColor = ColorMath.Desaturate(ColorMath.Mix(textColors.PrimaryText, neutrals.BorderStrong, 0.05F), 0.03F)
