@@ -61,12 +61,12 @@ Namespace ZenleNor.Theming
             ' foundation, so they look the same under every theme. For example, alpha 48 of 255 is
             ' about 19 percent opacity.
             Dim gradientHighlight As DRAVOLIOColorPickerGradientSurfaceTheme = New DRAVOLIOColorPickerGradientSurfaceTheme(
-                SKColors.White.WithAlpha(48),
-                SKColors.Black.WithAlpha(34),
-                SKColors.White.WithAlpha(72),
-                SKColors.White.WithAlpha(34),
-                SKColors.White.WithAlpha(8),
-                SKColors.Black.WithAlpha(22))
+                SKColors.White.WithAlpha(ColorPickerTokens.SVWhiteStrokeAlpha),
+                SKColors.Black.WithAlpha(ColorPickerTokens.SVBlackStrokeAlpha),
+                SKColors.White.WithAlpha(ColorPickerTokens.HueGlossAlpha),
+                SKColors.White.WithAlpha(ColorPickerTokens.SVTopDepthAlpha0),
+                SKColors.White.WithAlpha(ColorPickerTokens.SVTopDepthAlpha1),
+                SKColors.Black.WithAlpha(ColorPickerTokens.SVBottomDepthAlpha))
 
             ' Marker entries alternate dark and light, each close to opaque. Their order decides
             ' which role each color plays in the marker theme.
