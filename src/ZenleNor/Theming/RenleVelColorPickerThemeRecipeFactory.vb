@@ -71,14 +71,14 @@ Namespace ZenleNor.Theming
             ' Marker entries alternate dark and light, each close to opaque. Their order decides
             ' which role each color plays in the marker theme.
             Dim marker As DRAVOLIOColorPickerMarkerTheme = New DRAVOLIOColorPickerMarkerTheme(
-                SKColors.Black.WithAlpha(145),
-                SKColors.White.WithAlpha(245),
-                SKColors.Black.WithAlpha(135),
-                SKColors.White.WithAlpha(245))
+                SKColors.Black.WithAlpha(ColorPickerTokens.SVMarkerBlackAlpha),
+                SKColors.White.WithAlpha(ColorPickerTokens.SVMarkerWhiteAlpha),
+                SKColors.Black.WithAlpha(ColorPickerTokens.HueMarkerBlackStrokeAlpha),
+                SKColors.White.WithAlpha(ColorPickerTokens.HueMarkerWhiteStrokeAlpha))
 
             Dim swatch As DRAVOLIOColorPickerSwatchTheme = New DRAVOLIOColorPickerSwatchTheme(
-                SKColors.Black.WithAlpha(58),
-                SKColors.White.WithAlpha(32))
+                SKColors.Black.WithAlpha(ColorPickerTokens.SwatchBlackStrokeAlpha),
+                SKColors.White.WithAlpha(ColorPickerTokens.SwatchWhiteStrokeAlpha))
 
             ' surface_ is the picker surface built above, not the foundation surface. The argument
             ' order follows the recipe constructor.
