@@ -57,7 +57,7 @@ Namespace ZenleNor.Theming
             ' Math.Max(4, 9) always gives 9, so the second separator color has half the alpha of
             ' the first (18).
             Dim sep As DRAVOLIOGroupBoxSeparatorTheme = New DRAVOLIOGroupBoxSeparatorTheme(
-                    ColorMath.WithAlpha(surface.BorderOuter, CByte(18)),
+                    ColorMath.WithAlpha(surface.BorderOuter, GroupBoxTokens.SeparatorAlpha),
                     ColorMath.WithAlpha(surface.BorderOuter, CByte(Math.Max(4, 9))))
 
             Return New GroupBoxThemeRecipe(surface_, titlePlate, text, sep)
