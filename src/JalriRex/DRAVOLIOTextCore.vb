@@ -27,19 +27,19 @@ Namespace JalriRex
             Implements IEquatable(Of FitKey)
 
             Public ReadOnly Value As String
-            Public ReadOnly MaxW10 As Integer
+            Public ReadOnly MaxWidthTenths As Integer
             Public ReadOnly PaintKey As String
 
             Public Sub New(value As String, maxWidth As Single, paint As SKPaint)
                 Me.Value = If(value, String.Empty)
                 ' Negative widths become 0. CInt rounds, so 120.37 gives 1204 and 120.34 gives
                 ' 1203. Widths in the same tenth share one entry.
-                MaxW10 = CInt(Math.Max(0.0F, maxWidth) * 10.0F)
+                MaxWidthTenths = CInt(Math.Max(0.0F, maxWidth) * 10.0F)
                 PaintKey = MakePaintKey(paint)
             End Sub
 
             Public Overloads Function Equals(other As FitKey) As Boolean Implements IEquatable(Of FitKey).Equals
-                Return MaxW10 = other.MaxW10 AndAlso
+                Return MaxWidthTenths = other.MaxWidthTenths AndAlso
                        String.Equals(Value, other.Value, StringComparison.Ordinal) AndAlso
                        String.Equals(PaintKey, other.PaintKey, StringComparison.Ordinal)
             End Function
@@ -53,7 +53,7 @@ Namespace JalriRex
 
             Public Overrides Function GetHashCode() As Integer
                 Dim hash As Long = 17
-                hash = (hash * 31L) Xor MaxW10
+                hash = (hash * 31L) Xor MaxWidthTenths
                 If Value IsNot Nothing Then hash = (hash * 31L) Xor Value.GetHashCode()
                 If PaintKey IsNot Nothing Then hash = (hash * 31L) Xor PaintKey.GetHashCode()
                 ' The high 32 bits are folded into the low ones and the sign bit is cleared, so
