@@ -458,7 +458,7 @@ Namespace JalriRex.Components
 
             ' --- chevron ---
             Dim glyph = SurfacePrimitivesPainter.ComputeChevronDownGlyphRect(rBase, dpi)
-            _primitives.DrawChevronDown_Nice(canvas, ctx, glyph, dpi, Not Enabled)
+            _primitives.DrawChevronDown(canvas, ctx, glyph, dpi, Not Enabled)
 
             ' --- text ---
             DrawText(canvas, ctx, rBase, dpi)

@@ -686,7 +686,7 @@ Namespace JalriRex.Components
                 End If
             End If
 
-            _prims.DrawInputSurface_SSOT(canvas, ctx, baseR, dpi,
+            _prims.DrawInputSurface(canvas, ctx, baseR, dpi,
                                         _hover, _pressed,
                                         hasFocus, isDisabled, contract, Me.IsReadOnlyBox)
             ' The validation bar is drawn after the surface so it lies on top of it.

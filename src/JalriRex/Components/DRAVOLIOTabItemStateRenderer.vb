@@ -70,7 +70,7 @@ Friend NotInheritable Class DRAVOLIOTabItemStateRenderer
         }
 
         _p.DrawChipBaseNoShadow(canvas, stripR, rr, env.Dpi, baseSpec)
-        _p.DrawChipFxSSOT(canvas, stripR, rr, env.Dpi, baseSpec, fx)
+        _p.DrawChipFx(canvas, stripR, rr, env.Dpi, baseSpec, fx)
 
         ' The rim is at least 1 px wide even when HairW is 0, as it is in Metrics returned early
         ' by DRAVOLIOTabLayout.Compute.
@@ -122,7 +122,7 @@ Friend NotInheritable Class DRAVOLIOTabItemStateRenderer
         End If
 
         _p.DrawChipBaseNoShadow(canvas, itemR, rr, env.Dpi, baseSpec)
-        _p.DrawChipFxSSOT(canvas, itemR, rr, env.Dpi, baseSpec, fxSpec)
+        _p.DrawChipFx(canvas, itemR, rr, env.Dpi, baseSpec, fxSpec)
 
         ' Order matters: the state overlay sits on the fill, the rims on the overlay, and the
         ' focus cue goes last so nothing hides it.

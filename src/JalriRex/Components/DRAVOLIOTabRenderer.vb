@@ -800,7 +800,7 @@ Namespace JalriRex.Components
             }
 
             _p.DrawChipBaseNoShadow(canvas, r, rad, env.Dpi, baseSpec)
-            _p.DrawChipFxSSOT(canvas, r, rad, env.Dpi, baseSpec, fxSpec)
+            _p.DrawChipFx(canvas, r, rad, env.Dpi, baseSpec, fxSpec)
 
             SurfaceRing.DrawIdleRim(
                 canvas,

@@ -116,7 +116,7 @@ Namespace JalriRex.Components
             Dim pillFxSpec = BuildSegmentedControlPillFxSpec(sw.Track)
 
             _p.DrawChipBaseNoShadow(canvas, pillR, pillRad, dpi, pillSpec)
-            _p.DrawChipFxSSOT(canvas, pillR, pillRad, dpi, pillSpec, pillFxSpec)
+            _p.DrawChipFx(canvas, pillR, pillRad, dpi, pillSpec, pillFxSpec)
 
             DrawSegmentedControlPillRim(canvas, pillR, pillRad, dpi, m.HairW, sw)
 

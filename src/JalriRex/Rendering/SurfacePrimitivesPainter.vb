@@ -540,7 +540,7 @@ Namespace JalriRex.Rendering
         ''' Draws a textbox surface (Fluent-inspired + premium bevel):
         ''' Input-box chrome – SSOT-conform, no shadow, no border, contract-only.
         ''' </summary>
-        Public Sub DrawInputSurface_SSOT(ByVal canvas As SKCanvas,
+        Public Sub DrawInputSurface(ByVal canvas As SKCanvas,
                                  ByVal ctx As ThemeContext,
                                  ByVal r As SKRect,
                                  ByVal dpi As Single,
@@ -580,7 +580,7 @@ Namespace JalriRex.Rendering
         ''' Draws a polished chevron-down caret (line art, Fluent-ish).
         ''' Must be used for BOTH Input-TextBox and ComboBox to stay visually consistent.
         ''' </summary>
-        Public Sub DrawChevronDown_Nice(ByVal canvas As SKCanvas,
+        Public Sub DrawChevronDown(ByVal canvas As SKCanvas,
                                     ByVal ctx As ThemeContext,
                                     ByVal glyphRect As SKRect,
                                     ByVal dpi As Single,
@@ -1064,7 +1064,7 @@ Namespace JalriRex.Rendering
         ''' <summary>
         ''' Internal: draws chip FX (wash + inner gloss).
         ''' </summary>
-        Friend Sub DrawChipFxSSOT(ByVal canvas As SKCanvas,
+        Friend Sub DrawChipFx(ByVal canvas As SKCanvas,
                               ByVal r As SKRect,
                               ByVal radius As Single,
                               ByVal dpi As Single,
@@ -1084,7 +1084,7 @@ Namespace JalriRex.Rendering
         ''' <summary>
         ''' Internal: draws chip FX with caller-provided locked wash/gloss.
         ''' </summary>
-        Friend Sub DrawChipFxSSOT(ByVal canvas As SKCanvas,
+        Friend Sub DrawChipFx(ByVal canvas As SKCanvas,
                               ByVal r As SKRect,
                               ByVal radius As Single,
                               ByVal dpi As Single,
