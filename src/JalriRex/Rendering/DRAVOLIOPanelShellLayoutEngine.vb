@@ -142,7 +142,7 @@ Namespace JalriRex.Rendering
             If textRect.Width <= 1.0F OrElse textRect.Height <= 1.0F Then Return
 
             Select Case header.Layout
-                Case DRAVOLIOPanelShellHeaderLayout.TitleAndSubtitle,
+                Case DRAVOLIOPanelShellHeaderLayout.TitleSubtitle,
                      DRAVOLIOPanelShellHeaderLayout.IconTitleSubtitle
                     ' The title and subtitle heights have dip floors, so the stack can be taller
                     ' than the header and extend past it. At dpi 1, a 30px text area gives 18 + 14
