@@ -69,7 +69,7 @@ Namespace JalriRex.FileSystem
 
         ''' <summary>
         ''' Gets whether the entry behaves like a folder target.
-        ''' Drive, Folder, QuickAccess, and VirtualCollection are folder-like.
+        ''' Drive, Folder, UserProfile, Desktop, Documents and Downloads are folder-like.
         ''' </summary>
         Friend ReadOnly Property IsFolderLike As Boolean
             Get
@@ -78,8 +78,10 @@ Namespace JalriRex.FileSystem
                 Select Case EntryType
                     Case FileSystemEntryType.Drive,
                          FileSystemEntryType.Folder,
-                         FileSystemEntryType.QuickAccess,
-                         FileSystemEntryType.VirtualCollection
+                         FileSystemEntryType.UserProfile,
+                         FileSystemEntryType.Desktop,
+                         FileSystemEntryType.Documents,
+                         FileSystemEntryType.Downloads
                         Return True
 
                     Case Else
