@@ -51,7 +51,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         End Get
     End Property
 
-    Public ReadOnly Property Session As IMASFloatSession Implements IMASFloatContent.Session
+    Public ReadOnly Property Session As IMASFloatSession
         Get
             Return _session
         End Get
