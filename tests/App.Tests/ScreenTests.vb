@@ -125,6 +125,18 @@ Public Class ScreenTests
         End Using
     End Sub
 
+    ' Every runtime surface-material consumer and gateway member has its proof, so the centre lists the surface
+    ' material lab as ready, not blocked.
+    <Fact>
+    Public Sub CertificationCenterListsTheProofedSurfaceMaterialLabAsReady()
+        Using w As New TestWindow()
+            Using ZenleNorCertification.AttachCenter(w.Window)
+                Dim lab = Controls(Of DRAVOLIOListView)(w).Single().Items.Single(Function(area) area.Text = "Surface Material Live Lab")
+                Assert.Equal("Ready", lab.SubItems(0))
+            End Using
+        End Using
+    End Sub
+
     ' Manifests and a visual-capture PNG are exported to files; PDF and printer are reported as not available.
     <Fact>
     Public Sub OutputExportsManifestsAndVisualCaptureAndRefusesPdfAndPrinter()

@@ -627,10 +627,10 @@ Namespace ZenleNor.Verification
 
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return {
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1"
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SurfaceMaterialProofCatchup",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicSurfaceMaterialGatewayTruthClosure",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SurfaceTreatmentRuntimeMaterialApplication",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: FinalClosureEvidenceGovernance"
             }
         End Function
 
