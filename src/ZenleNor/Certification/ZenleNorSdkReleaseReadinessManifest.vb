@@ -329,19 +329,20 @@ Namespace ZenleNor.Certification
         End Function
 
         ''' <summary>
-        ''' The constructor passes this list through NormalizeList, so repeated paths count only
-        ''' once toward RequiredGateNames.Count.
+        ''' One quality stage per evidence report below, plus the SDK harness. The constructor passes
+        ''' this list through NormalizeList, so a repeated name would count only once toward
+        ''' RequiredGateNames.Count.
         ''' </summary>
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return New ObjectModel.ReadOnlyCollection(Of String)(New List(Of String) From {
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicApiCanonicalSurface",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicMemberCanonicalSurface",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicApiManifest",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicApiFinalLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: ReleaseChecklist",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PlatformCertificationCenterCommercialEvidenceSurface",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: CertificationCenterSurfaceReadinessFinalAudit",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SdkReleaseReadinessPublicContractFreeze",
                 "eng/tests/Run-ZenleNorSdkHarness.ps1"
             })
         End Function
