@@ -261,13 +261,13 @@ Namespace ZenleNor.Components
 
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return New ReadOnlyCollection(Of String)(New List(Of String)({
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1"
+                "tools/quality/Run-ZenleNorQuality.ps1 :: RenderVerificationCommercialLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SummarySnapshotLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: DataViewProjectionBatchingLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: ColumnVirtualizationLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SurfaceFamilyLockdown",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: AdvancedFoundation",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: CommercialRuntimeReadinessFinalClosure"
             }))
         End Function
 
