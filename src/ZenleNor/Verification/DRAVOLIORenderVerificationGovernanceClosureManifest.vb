@@ -186,9 +186,9 @@ Namespace ZenleNor.Verification
 
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return New List(Of String) From {
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1"
+                "tools/quality/Run-ZenleNorQuality.ps1 :: RenderVerificationCoverageGraph",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: RenderVerificationReadinessGate",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: SurfaceMaterialRenderProofGate"
             }.AsReadOnly()
         End Function
 
