@@ -199,9 +199,9 @@ Namespace ZenleNor.Virtualization
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return New System.Collections.ObjectModel.ReadOnlyCollection(Of String)( _
                 New List(Of String) From { _
-                    "tools/quality/Run-ZenleNorQuality.ps1", _
-                    "tools/quality/Run-ZenleNorQuality.ps1", _
-                    "tools/quality/Run-ZenleNorQuality.ps1" _
+                    "tools/quality/Run-ZenleNorQuality.ps1 :: VirtualizationBenchmarkSuite", _
+                    "tools/quality/Run-ZenleNorQuality.ps1 :: VirtualizationIntegrationGate", _
+                    "tools/quality/Run-ZenleNorQuality.ps1 :: VirtualizationProfessionalReadinessGate" _
                 })
         End Function
 
