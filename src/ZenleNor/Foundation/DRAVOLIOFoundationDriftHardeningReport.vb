@@ -198,7 +198,8 @@ Namespace ZenleNor.Foundation
                        HasHistoricalDocumentationBoundary AndAlso
                        HasRequiredDocumentationSet AndAlso
                        _requiredGateNames.Contains("tools/quality/Run-ZenleNorQuality.ps1") AndAlso
-                       _requiredGateNames.Contains("tools/quality/Run-ZenleNorQuality.ps1") AndAlso
+                       _requiredGateNames.Contains("eng/tests/Run-ZenleNorTestSuite.ps1") AndAlso
+                       _requiredGateNames.Contains("eng/tests/Run-ZenleNorSdkHarness.ps1") AndAlso
                        HasNoPublicApiExpansion AndAlso
                        HasNoRuntimeBehaviorChange AndAlso
                        HasNoVisualBehaviorChange AndAlso
