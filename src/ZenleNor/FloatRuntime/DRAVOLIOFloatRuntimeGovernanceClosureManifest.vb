@@ -400,10 +400,10 @@ Namespace ZenleNor.FloatRuntime
 
         Private Shared Function CreateRequiredGateNames() As IReadOnlyList(Of String)
             Return New List(Of String)(New String() {
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1",
-                "tools/quality/Run-ZenleNorQuality.ps1"
+                "tools/quality/Run-ZenleNorQuality.ps1 :: LifecyclePolicyGovernance",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PresentationProfileGovernance",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: InputFocusRoutingGovernance",
+                "tools/quality/Run-ZenleNorQuality.ps1 :: PublicFacadeBoundary"
             }).AsReadOnly()
         End Function
 
