@@ -299,7 +299,7 @@ Namespace ZenleNor.FloatRuntime
                    HasPresentation(tooltip, DRAVOLIOFloatPlacement.Fullscreen, DRAVOLIOFloatTransitionOriginKind.AnchorTopCenter, False) AndAlso
                    HasPresentation(toast, DRAVOLIOFloatPlacement.Fullscreen, DRAVOLIOFloatTransitionOriginKind.BoundsBottomCenter, False) AndAlso
                    HasPresentation(progress, DRAVOLIOFloatPlacement.Center, DRAVOLIOFloatTransitionOriginKind.BoundsCenter, False) AndAlso
-                   HasPresentation(drawer, DRAVOLIOFloatPlacement.DockRight, DRAVOLIOFloatTransitionOriginKind.BoundsTopCenter, True)
+                   HasPresentation(drawer, DRAVOLIOFloatPlacement.DockRight, DRAVOLIOFloatTransitionOriginKind.BoundsRightCenter, True)
         End Function
 
         ''' <summary>
