@@ -193,6 +193,20 @@ Public Class ScreenTests
         End Try
     End Sub
 
+    ' The bundle manifest alone, asked for into a folder, writes that one file and lists no supporting artifacts.
+    <Fact>
+    Public Sub OutputExportsTheBundleManifestAloneIntoAFolder()
+        Dim dir = NewTempDir()
+        Try
+            Dim result = DRAVOLIOApplication.Create().Output.ExportProductEvidenceBundleManifest(DRAVOLIOOutputTarget.Directory(dir))
+            Assert.True(result.Succeeded, result.Summary)
+            Assert.Contains("""supportingArtifactCount"": 0,", File.ReadAllText(result.ArtifactPath))
+            Assert.Equal({"dravolio-output-product-bundle.json"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ' The settings window's size-profile section applies the chosen profile, saves it and closes.
     <Fact>
     Public Sub SettingsWindowAppliesAndSavesTheChosenSizeProfile()

@@ -355,9 +355,13 @@ Namespace ZenleNor.Application
         'DOC: VI: Chi export manifest bang chung product sang JSON hoac Markdown qua route `DRAVOLIOApplication.Output -> DRAVOLIOSystem.Output product facade -> DRAVOLIOSystem.Output foundations`.
         Public Function ExportProductEvidenceBundleManifest(Optional ByVal target As DRAVOLIOOutputTarget = Nothing,
                                                             Optional ByVal options As DRAVOLIOOutputOptions = Nothing) As DRAVOLIOOutputResult
-            ' Uses the same ProductEvidenceBundle request factory as ExportProductEvidenceBundle.
-            ' The only difference is that the target defaults to memory instead of being a
-            ' directory.
+            ' Uses the same ProductEvidenceBundle request factory as ExportProductEvidenceBundle,
+            ' with the target defaulting to memory. The runtime materializes the supporting
+            ' artifacts only for a directory target, so a directory becomes a file target under the
+            ' bundle manifest's default name there and the manifest alone is written.
+            If target IsNot Nothing AndAlso target.Kind = DRAVOLIOOutputTargetKind.Directory AndAlso target.IsValid Then
+                target = DRAVOLIOOutputTarget.File(IO.Path.Combine(target.DirectoryPath, GetDefaultArtifactFileName(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json)))
+            End If
             Return Export(DRAVOLIOOutputRequest.ProductEvidenceBundle(
                 If(target, DRAVOLIOOutputTarget.Memory()),
                 options))
