@@ -297,7 +297,9 @@ Namespace ZenleNor.Icons
 
         ''' <summary>
         ''' Removes at most one entry. If the first key has already gone, it stops without trying
-        ''' another.
+        ''' another. The evicted image is not disposed: this runs on a load's worker thread while the
+        ''' UI thread may still draw that image, returned earlier as a cache hit, so it is left to its
+        ''' finalizer once nothing holds it.
         ''' </summary>
         Private Sub RemoveOneFromCache()
 
@@ -310,7 +312,6 @@ Namespace ZenleNor.Icons
                 End If
 
                 Performance.DRAVOLIOPerformanceSystem.RecordCacheInvalidated(Performance.DRAVOLIOPerformanceCacheKind.IconResolver)
-                DisposeResult(removed)
                 Return
             Next
 
