@@ -35,6 +35,11 @@ Namespace ZenleNor.Components
         Private _placeholder As String = "Search icons..."
         Private ReadOnly _validationVisuals As New ZenleNor.TextInput.DRAVOLIOTextInputValidationVisualState()
         Private ReadOnly _layoutCache As New ZenleNor.TextInput.DRAVOLIOTextInputLayoutCache()
+        ''' <summary>
+        ''' The text paint the cached layout snapshot was built with and draws with while it is
+        ''' reused; it is freed when a rebuilt snapshot takes a newer paint, or at dispose.
+        ''' </summary>
+        Private _snapshotTextPaint As SKPaint
         Private ReadOnly _multilineController As New ZenleNor.TextInput.DRAVOLIOTextInputMultilineController()
         Private _fontProfile As ZenleNor.TextInput.DRAVOLIOTextInputFontProfile = ZenleNor.TextInput.DRAVOLIOTextInputFontProfile.CreateDefault()
         Private _textFontSizeDip As Single
@@ -356,12 +361,13 @@ Namespace ZenleNor.Components
             Dim lineAdvancePx As Single = 48.0F
 
             If ctx IsNot Nothing Then
-                Dim textPaint = CreateTextPaint(ctx)
+                Using textPaint = CreateTextPaint(ctx)
 
-                If textPaint IsNot Nothing Then
-                    Dim metrics = ZenleNor.TextRendering.DRAVOLIOTextMetrics.ResolveFontMetrics(textPaint)
-                    lineAdvancePx = Math.Max(16.0F, ZenleNor.TextRendering.DRAVOLIOTextMetrics.ResolveLineHeight(metrics, textPaint) * 3.0F)
-                End If
+                    If textPaint IsNot Nothing Then
+                        Dim metrics = ZenleNor.TextRendering.DRAVOLIOTextMetrics.ResolveFontMetrics(textPaint)
+                        lineAdvancePx = Math.Max(16.0F, ZenleNor.TextRendering.DRAVOLIOTextMetrics.ResolveLineHeight(metrics, textPaint) * 3.0F)
+                    End If
+                End Using
             End If
 
             Return lineAdvancePx
@@ -559,17 +565,18 @@ Namespace ZenleNor.Components
             If ctx Is Nothing Then Return New SKPoint(0.0F, 0.0F)
 
             Dim contentR = GetContentRectPx(ctx)
-            Dim textPaint = CreateTextPaint(ctx)
-            Dim displayText = GetDisplayText()
-            Return _imeController.ResolveCandidatePoint(
-        ctx,
-        contentR,
-        textPaint,
-        _layoutEngine,
-        _state,
-        _controller.ScrollOffsetPx,
-        displayText,
-        ResolveIsRtl(displayText))
+            Using textPaint = CreateTextPaint(ctx)
+                Dim displayText = GetDisplayText()
+                Return _imeController.ResolveCandidatePoint(
+            ctx,
+            contentR,
+            textPaint,
+            _layoutEngine,
+            _state,
+            _controller.ScrollOffsetPx,
+            displayText,
+            ResolveIsRtl(displayText))
+            End Using
         End Function
 
         Private Function GetSelectedText() As String
@@ -608,30 +615,31 @@ Namespace ZenleNor.Components
             Dim contentR = GetContentRectPx(ctx)
             If contentR.Width <= 2 Then Return False
 
-            Dim pText = CreateTextPaint(ctx)
-            If pText Is Nothing Then Return False
+            Using pText = CreateTextPaint(ctx)
+                If pText Is Nothing Then Return False
 
-            Dim displayText = GetDisplayText()
-            Dim isRtl = ResolveIsRtl(displayText)
-            Dim layout = _layoutEngine.BuildInlineLayout(
-        contentR,
-        pText,
-        _controller.ScrollOffsetPx,
-        isRtl,
-        displayText,
-        _textCrispRendering)
-            Dim nextIndex = layout.GetNextVisualCaretIndex(_state.CaretIndex, direction)
+                Dim displayText = GetDisplayText()
+                Dim isRtl = ResolveIsRtl(displayText)
+                Dim layout = _layoutEngine.BuildInlineLayout(
+            contentR,
+            pText,
+            _controller.ScrollOffsetPx,
+            isRtl,
+            displayText,
+            _textCrispRendering)
+                Dim nextIndex = layout.GetNextVisualCaretIndex(_state.CaretIndex, direction)
 
-            If extendSelection Then
-                _controller.ExtendSelectionTo(nextIndex)
-            Else
-                _controller.SetCaret(nextIndex)
-            End If
+                If extendSelection Then
+                    _controller.ExtendSelectionTo(nextIndex)
+                Else
+                    _controller.SetCaret(nextIndex)
+                End If
 
-            Return oldCaret <> _state.CaretIndex OrElse
-           oldSelectionStart <> _state.SelectionStart OrElse
-           oldSelectionLength <> _state.SelectionLength OrElse
-           oldAnchor <> _state.SelectionAnchor
+                Return oldCaret <> _state.CaretIndex OrElse
+               oldSelectionStart <> _state.SelectionStart OrElse
+               oldSelectionLength <> _state.SelectionLength OrElse
+               oldAnchor <> _state.SelectionAnchor
+            End Using
         End Function
 
         Private Function MoveCaretMultilineVertical(ctx As ZenleNor.Theming.JalriRexContext, direction As Integer, extendSelection As Boolean) As Boolean
@@ -691,18 +699,19 @@ Namespace ZenleNor.Components
             Dim contentR = GetContentRectPx(ctx)
             If contentR.Width <= 2 OrElse contentR.Height <= 2 Then Return Nothing
 
-            Dim pText = CreateTextPaint(ctx)
-            If pText Is Nothing Then Return Nothing
+            Using pText = CreateTextPaint(ctx)
+                If pText Is Nothing Then Return Nothing
 
-            Return _layoutEngine.BuildParagraphLayout(
-        contentR,
-        pText,
-        GetDisplayText(),
-        _multilineController.WordWrap,
-        _multilineController.VerticalScrollOffsetPx,
-        _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-        normalizeLineEndings:=True,
-        crispRendering:=True)
+                Return _layoutEngine.BuildParagraphLayout(
+            contentR,
+            pText,
+            GetDisplayText(),
+            _multilineController.WordWrap,
+            _multilineController.VerticalScrollOffsetPx,
+            _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
+            normalizeLineEndings:=True,
+            crispRendering:=True)
+            End Using
         End Function
 
         ''' <summary>
@@ -1384,6 +1393,7 @@ Namespace ZenleNor.Components
                 ' Render resources are released only on an explicit dispose, never from the
                 ' finalizer path.
                 _renderResources.Dispose()
+                If _snapshotTextPaint IsNot Nothing Then _snapshotTextPaint.Dispose()
             End If
 
             MyBase.Dispose(disposing)
@@ -1565,6 +1575,12 @@ Namespace ZenleNor.Components
                 canvas.ClipRect(contentR, SKClipOperation.Intersect, antialias:=False)
 
                 Dim snapshot = GetOrBuildTextSnapshot(_state, _layoutEngine, pText, contentR, _controller.ScrollOffsetPx, environmentStamp)
+                If snapshot.Paint IsNot pText Then
+                    pText.Dispose()
+                Else
+                    If _snapshotTextPaint IsNot Nothing Then _snapshotTextPaint.Dispose()
+                    _snapshotTextPaint = pText
+                End If
                 ' The placeholder is drawn under the renderer's output, so the caret can still be
                 ' drawn in an empty box.
                 If String.IsNullOrEmpty(snapshot.DisplayText) Then
@@ -1740,24 +1756,25 @@ Namespace ZenleNor.Components
             If ctx Is Nothing Then Return 0
 
             Dim contentR = GetContentRectPx(ctx)
-            Dim pText = CreateTextPaint(ctx)
-            If pText Is Nothing Then Return 0
-            Dim displayText = GetDisplayText()
+            Using pText = CreateTextPaint(ctx)
+                If pText Is Nothing Then Return 0
+                Dim displayText = GetDisplayText()
 
-            If _multilineController.Enabled Then
-                Return _layoutEngine.GetMultilineIndexFromPoint(
-            contentR,
-            pText,
-            ptPx,
-            displayText,
-            _multilineController.WordWrap,
-            _multilineController.VerticalScrollOffsetPx,
-            _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-            _textCrispRendering)
-            End If
+                If _multilineController.Enabled Then
+                    Return _layoutEngine.GetMultilineIndexFromPoint(
+                contentR,
+                pText,
+                ptPx,
+                displayText,
+                _multilineController.WordWrap,
+                _multilineController.VerticalScrollOffsetPx,
+                _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
+                _textCrispRendering)
+                End If
 
-            Dim isRtl = ResolveIsRtl(displayText)
-            Return _layoutEngine.GetIndexFromPoint(contentR, pText, _controller.ScrollOffsetPx, ptPx, isRtl, displayText, _textCrispRendering)
+                Dim isRtl = ResolveIsRtl(displayText)
+                Return _layoutEngine.GetIndexFromPoint(contentR, pText, _controller.ScrollOffsetPx, ptPx, isRtl, displayText, _textCrispRendering)
+            End Using
         End Function
 
         Private Function GetCaretX(contentR As SKRect, pText As SKPaint, isRtl As Boolean, drawText As String) As Single
@@ -1781,39 +1798,40 @@ Namespace ZenleNor.Components
                 Return
             End If
 
-            Dim pText = CreateTextPaint(ctx)
-            If pText Is Nothing Then Return
+            Using pText = CreateTextPaint(ctx)
+                If pText Is Nothing Then Return
 
-            Dim displayText = GetDisplayText()
-            If _multilineController.Enabled Then
-                Dim paragraphLayout = _layoutEngine.BuildParagraphLayout(
-                    contentR,
-                    pText,
-                    displayText,
-                    _multilineController.WordWrap,
-                    _multilineController.VerticalScrollOffsetPx,
-                    _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
-                    normalizeLineEndings:=True,
-                    crispRendering:=_textCrispRendering)
-                Dim resolvedVerticalScroll = _multilineViewport.EnsureCaretVisible(
-                    contentR,
-                    paragraphLayout,
-                    _state.CaretIndex,
-                    _multilineController.VerticalScrollOffsetPx)
-                If _multilineController.SetVerticalScrollOffset(resolvedVerticalScroll) Then
-                    InvalidateTextLayout()
+                Dim displayText = GetDisplayText()
+                If _multilineController.Enabled Then
+                    Dim paragraphLayout = _layoutEngine.BuildParagraphLayout(
+                        contentR,
+                        pText,
+                        displayText,
+                        _multilineController.WordWrap,
+                        _multilineController.VerticalScrollOffsetPx,
+                        _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
+                        normalizeLineEndings:=True,
+                        crispRendering:=_textCrispRendering)
+                    Dim resolvedVerticalScroll = _multilineViewport.EnsureCaretVisible(
+                        contentR,
+                        paragraphLayout,
+                        _state.CaretIndex,
+                        _multilineController.VerticalScrollOffsetPx)
+                    If _multilineController.SetVerticalScrollOffset(resolvedVerticalScroll) Then
+                        InvalidateTextLayout()
+                    End If
+                    Return
                 End If
-                Return
-            End If
 
-            Dim isRtl = ResolveIsRtl(displayText)
-            _controller.EnsureCaretVisible(
-            _layoutEngine,
-            contentR,
-            pText,
-            isRtl,
-            displayText,
-            _textCrispRendering)
+                Dim isRtl = ResolveIsRtl(displayText)
+                _controller.EnsureCaretVisible(
+                _layoutEngine,
+                contentR,
+                pText,
+                isRtl,
+                displayText,
+                _textCrispRendering)
+            End Using
         End Sub
 
         Private Sub EnsureScrollInRange(contentR As SKRect, pText As SKPaint, drawText As String, isRtl As Boolean)
