@@ -176,6 +176,25 @@ Public Class NavigationTests
         End Using
     End Sub
 
+    ' Under a right-to-left locale the bar runs from its right end: the first menu sits there.
+    <Fact>
+    Public Sub MenuBarUnderARightToLeftLocaleStartsAtTheRight()
+        Dim culture = Threading.Thread.CurrentThread.CurrentUICulture
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("ar-SA")
+        Try
+            Using w As New TestWindow()
+                Dim menu = w.Window.Controls.AddMenuBar(Sub(m) m.AddAction("File", "Open", "file.open").AddAction("Edit", "Copy", "edit.copy").AddAction("View", "Zoom", "view.zoom"))
+                w.Window.Controls.LayoutPage(Sub(p) p.FullWidth(menu))
+                w.Capture().Dispose()
+                Dim bar = w.Window.Geometry.ControlHitBoundsPx(menu)
+                Nav.ClickAt(w, New Point(CInt(bar.Right) - 30, CInt(bar.MidY)))
+                Assert.Equal("File", menu.GetMenuText(menu.SelectedIndex))
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = culture
+        End Try
+    End Sub
+
     ' A declarative page stacks its rows; an application surface puts navigation beside the workspace.
     <Fact>
     Public Sub LayoutPageAndApplicationSurfacePlaceTheirRegions()

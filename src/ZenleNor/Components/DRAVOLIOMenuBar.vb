@@ -384,10 +384,6 @@ Namespace ZenleNor.Components
                 indexes.Add(i)
             Next
 
-            If isRtl Then
-                indexes.Reverse()
-            End If
-
             Dim x As Single = If(isRtl, content.Right, content.Left)
             Dim y As Single = content.Top
             Dim itemHeight As Single = Math.Max(1.0F, content.Height)
@@ -592,7 +588,7 @@ Namespace ZenleNor.Components
 
             Select Case keyCode
                 Case System.Windows.Forms.Keys.Left
-                    ' In right-to-left layout the indexes are drawn in reverse, so the Left key
+                    ' In right-to-left layout the indexes run from the right edge, so the Left key
                     ' moves to the next higher index.
                     MoveSelection(If(_lastRenderedRtl, 1, -1))
                     Return True
