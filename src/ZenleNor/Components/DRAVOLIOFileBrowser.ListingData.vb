@@ -407,12 +407,11 @@ Namespace ZenleNor.Components
                 Dim selectedListItem = _list.SelectedItem
                 If selectedListItem IsNot Nothing Then
                     Dim selectedEntry = TryCast(selectedListItem.Tag, FileSystemEntry)
-                    ' The primary index is set even when the policy refuses the entry, so its path
-                    ' is not added.
+                    ' An entry the policy refuses is neither added nor made the primary index.
                     Dim index = _items.IndexOf(selectedEntry)
                     If selectedEntry IsNot Nothing AndAlso index >= 0 Then
-                        _selectedIndex = index
                         If CanSelect(selectedEntry) AndAlso Not String.IsNullOrWhiteSpace(selectedEntry.FullPath) Then
+                            _selectedIndex = index
                             _selectedPaths.Add(selectedEntry.FullPath)
                         End If
                     End If
@@ -427,10 +426,12 @@ Namespace ZenleNor.Components
                     Dim e = TryCast(listItem.Tag, FileSystemEntry)
                     Dim index = _items.IndexOf(e)
                     If e IsNot Nothing AndAlso index >= 0 Then
-                        ' The primary index is the first selected row in the order the list
-                        ' reports them.
-                        If _selectedIndex < 0 Then _selectedIndex = index
-                        If CanSelect(e) AndAlso Not String.IsNullOrWhiteSpace(e.FullPath) Then _selectedPaths.Add(e.FullPath)
+                        ' The primary index is the first row the policy allows, in the order the
+                        ' list reports them.
+                        If CanSelect(e) AndAlso Not String.IsNullOrWhiteSpace(e.FullPath) Then
+                            If _selectedIndex < 0 Then _selectedIndex = index
+                            _selectedPaths.Add(e.FullPath)
+                        End If
                     End If
                 Next
             End If

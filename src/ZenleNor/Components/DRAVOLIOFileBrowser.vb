@@ -47,8 +47,8 @@ Namespace ZenleNor.Components
         Private _selectionSignatureDirty As Boolean = True
         Private _selectionSignatureSnapshot As String = String.Empty
         ''' <summary>
-        ''' Index of the primary item, or -1. It can point at an item whose path is not in
-        ''' _selectedPaths, such as a row the list selected that the policy refuses.
+        ''' Index of the primary item, or -1. It points only at an item whose path is in
+        ''' _selectedPaths, never at a row the policy refuses.
         ''' </summary>
         Private _selectedIndex As Integer = -1
         Private _showHidden As Boolean = False
