@@ -452,6 +452,15 @@ Public Class FileTests
             Assert.Equal(_root, results(0).SelectedPath)
             Assert.Contains(P("sub"), results(1).SelectedPaths)
             Assert.Equal(2, cancelled)
+
+            ' A file that a folder picker refuses, clicked and then activated with Enter, is not what it reports as chosen.
+            handle = fp.ShowPickFolder(initialPath:=_root)
+            Settle()
+            picker = InFloat(Of DRAVOLIOFilePickerControl)(w, handle)
+            ClickRow(w, DirectCast(DataTests.MemberOf(picker.Browser, "_list"), DRAVOLIOListView), Index(picker, P("a.txt")))
+            Press(w, Keys.Enter)
+            Assert.True(fp.IsOpen(handle))
+            Assert.Equal("", picker.SelectedPath)
         End Using
     End Sub
 

@@ -142,10 +142,8 @@ Namespace ZenleNor.Components
             If entry Is Nothing Then Exit Sub
 
             Dim index = _items.IndexOf(entry)
-            ' The primary index moves even for entries the policy refuses. SelectOnly then sees no
-            ' index change and reports only a change of path.
-            If index >= 0 Then _selectedIndex = index
-
+            ' Only SelectOnly moves the primary index, so it follows the selection and a change is
+            ' reported. An entry the policy refuses leaves the selection as it was.
             If CanSelect(entry) AndAlso index >= 0 Then
                 SelectOnly(index)
             End If
