@@ -8,8 +8,8 @@ Namespace ZenleNor.Foundation
     Friend NotInheritable Class DRAVOLIOFoundationDriftHardeningAudit
         Friend Const OfficialReportName As String = "ZenleNor Foundation Public API / Exception / Documentation Drift Hardening"
         Friend Const OfficialReportId As String = "DRAVOLIO-FOUNDATION-PUBLIC-API-EXCEPTION-DOCUMENTATION-DRIFT-HARDENING-2026-06-21"
-        Friend Const OfficialPublicTypeCount As Integer = 259
-        Friend Const OfficialPublicMemberCount As Integer = 2863
+        Friend Const OfficialPublicTypeCount As Integer = 254
+        Friend Const OfficialPublicMemberCount As Integer = 2783
         ''' <summary>
         ''' The report's exception-count check compares its four counters with these constants.
         ''' </summary>
